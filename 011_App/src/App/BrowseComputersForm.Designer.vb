@@ -1,0 +1,154 @@
+Namespace App
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class BrowseComputersForm
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(BrowseComputersForm))
+        Me.NewDirectoryButton = New System.Windows.Forms.Button
+        Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
+        Me.tvwHiddenSource = New System.Windows.Forms.TreeView
+        Me.img16by16 = New System.Windows.Forms.ImageList(Me.components)
+        Me.cmdOK = New System.Windows.Forms.Button
+        Me.cmdCancel = New System.Windows.Forms.Button
+        Me.tvwEnterprise = New System.Windows.Forms.TreeView
+        Me.SuspendLayout()
+        '
+        'cmdNewDirectoryContext
+        '
+        Me.NewDirectoryButton.Image = CType(resources.GetObject("cmdNewDirectoryContext.Image"), System.Drawing.Image)
+        Me.NewDirectoryButton.ImageAlign = System.Drawing.ContentAlignment.TopLeft
+        Me.NewDirectoryButton.Location = New System.Drawing.Point(5, 329)
+        Me.NewDirectoryButton.Margin = New System.Windows.Forms.Padding(2, 3, 2, 3)
+        Me.NewDirectoryButton.Name = "cmdNewDirectoryContext"
+        Me.NewDirectoryButton.Size = New System.Drawing.Size(98, 25)
+        Me.NewDirectoryButton.TabIndex = 9
+        Me.NewDirectoryButton.Text = "Add Domains"
+        Me.NewDirectoryButton.TextImageRelation = System.Windows.Forms.TextImageRelation.ImageBeforeText
+        Me.NewDirectoryButton.UseVisualStyleBackColor = True
+        '
+        'tvwHiddenSource
+        '
+        Me.tvwHiddenSource.BorderStyle = System.Windows.Forms.BorderStyle.None
+        Me.tvwHiddenSource.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.tvwHiddenSource.LabelEdit = True
+        Me.tvwHiddenSource.Location = New System.Drawing.Point(176, 63)
+        Me.tvwHiddenSource.Margin = New System.Windows.Forms.Padding(2, 3, 2, 3)
+        Me.tvwHiddenSource.Name = "tvwHiddenSource"
+        Me.tvwHiddenSource.Size = New System.Drawing.Size(97, 53)
+        Me.tvwHiddenSource.TabIndex = 8
+        Me.tvwHiddenSource.Visible = False
+        '
+        'img16by16
+        '
+        Me.img16by16.ImageStream = CType(resources.GetObject("img16by16.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.img16by16.TransparentColor = System.Drawing.Color.FromArgb(CType(CType(192, Byte), Integer), CType(CType(192, Byte), Integer), CType(CType(192, Byte), Integer))
+        Me.img16by16.Images.SetKeyName(0, "computers")
+        Me.img16by16.Images.SetKeyName(1, "ipsecurity")
+        Me.img16by16.Images.SetKeyName(2, "net")
+        Me.img16by16.Images.SetKeyName(3, "computer")
+        Me.img16by16.Images.SetKeyName(4, "torch")
+        Me.img16by16.Images.SetKeyName(5, "computererror")
+        Me.img16by16.Images.SetKeyName(6, "domainerror")
+        Me.img16by16.Images.SetKeyName(7, "unchecked_old")
+        Me.img16by16.Images.SetKeyName(8, "checked_old")
+        Me.img16by16.Images.SetKeyName(9, "checked")
+        Me.img16by16.Images.SetKeyName(10, "unchecked")
+        Me.img16by16.Images.SetKeyName(11, "greencomputersel")
+        Me.img16by16.Images.SetKeyName(12, "greencomputer")
+        Me.img16by16.Images.SetKeyName(13, "dots")
+        Me.img16by16.Images.SetKeyName(14, "dotsexp")
+        '
+        'cmdOK
+        '
+        Me.cmdOK.BackColor = System.Drawing.SystemColors.Control
+        Me.cmdOK.Cursor = System.Windows.Forms.Cursors.Default
+        Me.cmdOK.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.cmdOK.ForeColor = System.Drawing.SystemColors.ControlText
+        Me.cmdOK.Location = New System.Drawing.Point(206, 328)
+        Me.cmdOK.Margin = New System.Windows.Forms.Padding(2, 3, 2, 3)
+        Me.cmdOK.Name = "cmdOK"
+        Me.cmdOK.RightToLeft = System.Windows.Forms.RightToLeft.No
+        Me.cmdOK.Size = New System.Drawing.Size(74, 25)
+        Me.cmdOK.TabIndex = 6
+        Me.cmdOK.Text = "&OK"
+        Me.cmdOK.UseVisualStyleBackColor = True
+        '
+        'cmdCancel
+        '
+        Me.cmdCancel.BackColor = System.Drawing.SystemColors.Control
+        Me.cmdCancel.Cursor = System.Windows.Forms.Cursors.Default
+        Me.cmdCancel.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.cmdCancel.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.cmdCancel.ForeColor = System.Drawing.SystemColors.ControlText
+        Me.cmdCancel.Location = New System.Drawing.Point(284, 328)
+        Me.cmdCancel.Margin = New System.Windows.Forms.Padding(2, 3, 2, 3)
+        Me.cmdCancel.Name = "cmdCancel"
+        Me.cmdCancel.RightToLeft = System.Windows.Forms.RightToLeft.No
+        Me.cmdCancel.Size = New System.Drawing.Size(74, 25)
+        Me.cmdCancel.TabIndex = 7
+        Me.cmdCancel.Text = "&Cancel"
+        Me.cmdCancel.UseVisualStyleBackColor = True
+        '
+        'tvwEnterprise
+        '
+        Me.tvwEnterprise.CheckBoxes = True
+        Me.tvwEnterprise.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.tvwEnterprise.HideSelection = False
+        Me.tvwEnterprise.Indent = 20
+        Me.tvwEnterprise.Location = New System.Drawing.Point(5, 5)
+        Me.tvwEnterprise.Margin = New System.Windows.Forms.Padding(2, 3, 2, 3)
+        Me.tvwEnterprise.Name = "tvwEnterprise"
+        Me.tvwEnterprise.Size = New System.Drawing.Size(359, 319)
+        Me.tvwEnterprise.TabIndex = 5
+        '
+        'frmBrowseComputers
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 14.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.ClientSize = New System.Drawing.Size(368, 357)
+        Me.Controls.Add(Me.NewDirectoryButton)
+        Me.Controls.Add(Me.tvwHiddenSource)
+        Me.Controls.Add(Me.cmdOK)
+        Me.Controls.Add(Me.cmdCancel)
+        Me.Controls.Add(Me.tvwEnterprise)
+        Me.Font = New System.Drawing.Font("Arial", 8.0!)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
+        Me.Margin = New System.Windows.Forms.Padding(2, 3, 2, 3)
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.Name = "frmBrowseComputers"
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+        Me.Text = "Browse Computers"
+        Me.ResumeLayout(False)
+
+    End Sub
+    Friend WithEvents NewDirectoryButton As System.Windows.Forms.Button
+    Public WithEvents ToolTip1 As System.Windows.Forms.ToolTip
+    Public WithEvents tvwHiddenSource As System.Windows.Forms.TreeView
+    Public WithEvents img16by16 As System.Windows.Forms.ImageList
+    Public WithEvents cmdOK As System.Windows.Forms.Button
+    Public WithEvents cmdCancel As System.Windows.Forms.Button
+    Public WithEvents tvwEnterprise As System.Windows.Forms.TreeView
+End Class
+End Namespace
