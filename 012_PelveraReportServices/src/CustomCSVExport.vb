@@ -100,7 +100,7 @@ Public Class CustomCSVExport
                                    Optional ByVal ItemstoHighlightwithBackColor As Dictionary(Of String, String) = Nothing)
 
 
-        Dim strline As New Text.StringBuilder
+        Dim strline As New System.Text.StringBuilder
         'Summary creation
         Dim HighlightComment As String
         Dim booIsDirHighlighted, DirHasExceptions, booIsAccountHighlighted As Boolean
@@ -125,7 +125,7 @@ Public Class CustomCSVExport
                 If IsReportInitialized = False Then
                     IsReportInitialized = True
                     'Append Headers
-                    Dim strheader As New Text.StringBuilder
+                    Dim strheader As New System.Text.StringBuilder
                     For Each Item In Headers
                         strheader.Append(DblQuotes(Item)).Append(",")
                     Next
@@ -295,7 +295,7 @@ Public Class CustomCSVExport
                                                              Optional ByVal Columnkey As String = "", Optional ByVal ItemstoHiglight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccounttoHighlight As List(Of String) = Nothing, _
                                      Optional ByVal ItemstoHighlightWithBackColor As Dictionary(Of String, String) = Nothing)
 
-        Dim strline As New Text.StringBuilder
+        Dim strline As New System.Text.StringBuilder
         'Summary creation
         Dim HighlightComment As String
         Dim booIsDirHighlighted, DirHasExceptions, booIsAccountHighlighted As Boolean
@@ -318,7 +318,7 @@ Public Class CustomCSVExport
                 If IsReportInitialized = False Then
                     IsReportInitialized = True
                     'Append Headers
-                    Dim strheader As New Text.StringBuilder
+                    Dim strheader As New System.Text.StringBuilder
                     For Each Item In Headers
                         strheader.Append(DblQuotes(Item)).Append(",")
                     Next
@@ -474,7 +474,7 @@ Public Class CustomCSVExport
                                  Optional ByVal Columnkey As String = "", Optional ByVal ItemstoHiglight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccounttoHighlight As List(Of String) = Nothing, _
                                 Optional ByVal IsCompareACLs As Boolean = False, Optional ByVal ItemstoHighlightwithBackColor As Dictionary(Of String, String) = Nothing, Optional ByVal ColumnName As String = "")
 
-        Dim strline As New Text.StringBuilder
+        Dim strline As New System.Text.StringBuilder
         Dim strOldfolderpath As String = ""
 
         'Summary creation
@@ -501,7 +501,7 @@ Public Class CustomCSVExport
                 If IsReportInitialized = False Then
                     IsReportInitialized = True
                     'Append Headers
-                    Dim strheader As New Text.StringBuilder
+                    Dim strheader As New System.Text.StringBuilder
                     For Each Item In Headers
                         ' Exit For drops ColumnName and all later headers. The row loop leaves at
                         ' the same column through GoTo SkipHeader, so header and data stay
@@ -743,7 +743,7 @@ SkipHeader:
                                   Optional ByVal Columnkey As String = "", Optional ByVal ItemstoHiglight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccounttoHighlight As List(Of String) = Nothing, _
                                  Optional ByVal IsCompareACLs As Boolean = False, Optional ByVal ItemstoHighlightwithBackColor As Dictionary(Of String, String) = Nothing, Optional ByVal ColumnName As String = "")
 
-        Dim strline As New Text.StringBuilder
+        Dim strline As New System.Text.StringBuilder
         Dim strOldfolderpath As String = ""
 
         'Summary creation
@@ -770,7 +770,7 @@ SkipHeader:
                 If IsReportInitialized = False Then
                     IsReportInitialized = True
                     'Append Headers
-                    Dim strheader As New Text.StringBuilder
+                    Dim strheader As New System.Text.StringBuilder
                     For Each Item In Headers
                         ' Stops at ColumnName, matching the GoTo SkipHeader in the row loop so
                         ' header and data stay aligned.
@@ -1058,7 +1058,7 @@ SkipHeader:
     ''' </summary>
     Public Sub AppendDataFromGridView(ByRef grd As DataGridView)
         'start
-        Dim strline As New Text.StringBuilder
+        Dim strline As New System.Text.StringBuilder
         Dim rownum As Int64
         Try
             'Headers
@@ -1068,7 +1068,7 @@ SkipHeader:
                 If IsReportInitialized = False Then
                     IsReportInitialized = True
                     'Append Headers
-                    Dim strheader As New Text.StringBuilder
+                    Dim strheader As New System.Text.StringBuilder
                     For Each Item As DataGridViewColumn In grd.Columns
                         strheader.Append(DblQuotes(Item.HeaderText)).Append(",")
                     Next
@@ -1141,7 +1141,7 @@ SkipHeader:
     ''' </summary>
     Public Sub AppendDataFromDatatable(ByRef grd As DataTable)
         'start
-        Dim strline As New Text.StringBuilder
+        Dim strline As New System.Text.StringBuilder
         Dim rownum As Int64
         Try
             'Headers
@@ -1151,7 +1151,7 @@ SkipHeader:
                 If IsReportInitialized = False Then
                     IsReportInitialized = True
                     'Append Headers
-                    Dim strheader As New Text.StringBuilder
+                    Dim strheader As New System.Text.StringBuilder
                     For Each Item As DataColumn In grd.Columns
                         strheader.Append(DblQuotes(Item.ColumnName)).Append(",")
                     Next

@@ -10,7 +10,6 @@ Imports System.Linq
 
 Partial Public Class CustomExcelExport
 
-    Dim v As Boolean
 
 #Region " Public Methods "
 
@@ -40,10 +39,10 @@ Partial Public Class CustomExcelExport
             Dim exitwords As String = "No"
             ' The title row and the blank row after it are written once, because the flag
             ' keeps its value across calls.
-            If Not blnWorkSheetHeadersInitialized Then
-                blnWorkSheetHeadersInitialized = True
+            If Not IsProductInfoWritten Then
+                IsProductInfoWritten = True
                 Dim oRow As New DocumentFormat.OpenXml.Spreadsheet.Row()
-                writer.WriteStartElement(oRow)
+                ExcelReportwriter.WriteStartElement(oRow)
                 Dim osheader As New DocumentFormat.OpenXml.Spreadsheet.Cell()
                 osheader.DataType = CellValues.String
                 osheader.StyleIndex = 14 'Specify formatting options for Header style .
@@ -52,11 +51,11 @@ Partial Public Class CustomExcelExport
                 ' ran.
                 oheader.Text = Productname & " v" & productVersion & " , " & DateTime.Now
                 osheader.Append(oheader)
-                writer.WriteElement(osheader)
-                writer.WriteEndElement()
+                ExcelReportwriter.WriteElement(osheader)
+                ExcelReportwriter.WriteEndElement()
                 Dim oRow1 = New DocumentFormat.OpenXml.Spreadsheet.Row()
-                writer.WriteStartElement(oRow1)
-                writer.WriteEndElement()
+                ExcelReportwriter.WriteStartElement(oRow1)
+                ExcelReportwriter.WriteEndElement()
                 oRow = Nothing
                 osheader = Nothing
                 oheader = Nothing
@@ -65,8 +64,8 @@ Partial Public Class CustomExcelExport
             End If
             ' One report-detail row is written for each ReportHeaders entry, followed by a
             ' blank row. Like the title, this is written only once.
-            If Not blnDomainHeaderInitialized Then
-                blnDomainHeaderInitialized = True
+            If Not IsHeaderWritten Then
+                IsHeaderWritten = True
                 Dim reportvalue As String = String.Empty
                 Dim oRow1 As New DocumentFormat.OpenXml.Spreadsheet.Row()
                 For Each datakey As String In ReportHeaders.Keys
@@ -74,20 +73,20 @@ Partial Public Class CustomExcelExport
                     Dim oreportrow As New DocumentFormat.OpenXml.Spreadsheet.Row()
                     Dim oReportheader As New CellValue()
                     ocellreport.StyleIndex = 14
-                    writer.WriteStartElement(oreportrow)
+                    ExcelReportwriter.WriteStartElement(oreportrow)
                     ReportHeaders.TryGetValue(datakey, reportvalue)
                     ocellreport.DataType = CellValues.String
                     oReportheader.Text = datakey & ": " & reportvalue
                     ocellreport.Append(oReportheader)
-                    writer.WriteElement(ocellreport)
-                    writer.WriteEndElement()
+                    ExcelReportwriter.WriteElement(ocellreport)
+                    ExcelReportwriter.WriteEndElement()
                     oReportheader = Nothing
                     oreportrow = Nothing
                     ocellreport = Nothing
                 Next
                 'Ending Report Header
-                writer.WriteStartElement(oRow1)
-                writer.WriteEndElement()
+                ExcelReportwriter.WriteStartElement(oRow1)
+                ExcelReportwriter.WriteEndElement()
                 oRow1 = Nothing
             End If
 
@@ -95,7 +94,7 @@ Partial Public Class CustomExcelExport
             If Not IsReportInitialized Then
                 IsReportInitialized = True
                 Dim oRow1 = New DocumentFormat.OpenXml.Spreadsheet.Row()
-                writer.WriteStartElement(oRow1)
+                ExcelReportwriter.WriteStartElement(oRow1)
                 For Each sHeader As String In Headers
                     ' The grouping column only controls separator rows, so it is left out of
                     ' the header row and the data rows.
@@ -106,7 +105,7 @@ Partial Public Class CustomExcelExport
                     ocell.StyleIndex = 14 'Specify formatting options for Header style .
                     oHCell.Text = sHeader
                     ocell.Append(oHCell)
-                    writer.WriteElement(ocell)
+                    ExcelReportwriter.WriteElement(ocell)
                     ocell = Nothing
                     oHCell = Nothing
                 Next
@@ -118,10 +117,10 @@ Partial Public Class CustomExcelExport
                     Dim ocommentHeader = New CellValue()
                     ocommentHeader.Text = "Highlight Comments"
                     ocell.Append(ocommentHeader)
-                    writer.WriteElement(ocell)
+                    ExcelReportwriter.WriteElement(ocell)
                 End If
                 oRow1 = Nothing
-                writer.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
             End If
             ' The dictionary keys are the cell values to look for. Their values are the colour
             ' names applied.
@@ -149,7 +148,7 @@ Partial Public Class CustomExcelExport
                     ' when ColumnName is empty.
                     If (String.Equals(sHead1, ColumnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(sHead1).ToString(), exitwords)) Then
                         Dim oRowcolumn = New DocumentFormat.OpenXml.Spreadsheet.Row()
-                        writer.WriteStartElement(oRowcolumn)
+                        ExcelReportwriter.WriteStartElement(oRowcolumn)
                         For Each sHeader As String In Headers
                             Dim ocell = New DocumentFormat.OpenXml.Spreadsheet.Cell()
                             ocell.DataType = CellValues.String
@@ -158,13 +157,13 @@ Partial Public Class CustomExcelExport
                             ocell.StyleIndex = 11
                             ocellvalue.Text = ""
                             ocell.Append(ocellvalue)
-                            writer.WriteElement(ocell)
+                            ExcelReportwriter.WriteElement(ocell)
                             ocell = Nothing
                             ocellvalue = Nothing
 
                         Next
                         oRowcolumn = Nothing
-                        writer.WriteEndElement()
+                        ExcelReportwriter.WriteEndElement()
                         If exitwords = "No" Then
                             exitwords = "Yes"
                         ElseIf exitwords = "Yes" Then
@@ -175,7 +174,7 @@ Partial Public Class CustomExcelExport
                 ' This row stays open through the sheet-full check below and is closed after
                 ' it.
                 Dim oRow = New DocumentFormat.OpenXml.Spreadsheet.Row()
-                writer.WriteStartElement(oRow)
+                ExcelReportwriter.WriteStartElement(oRow)
                 ' Both flags are cleared for every record so that blanking and back colour
                 ' from one row never carry into the next. foundElement is not cleared, so a
                 ' row with no match keeps the last colour found.
@@ -277,21 +276,21 @@ Partial Public Class CustomExcelExport
                         If (String.Equals(foldername, oSB.ToString(), StringComparison.InvariantCultureIgnoreCase)) Then
                             ocellvalue.Text = ""
                             ocell.Append(ocellvalue)
-                            writer.WriteElement(ocell)
+                            ExcelReportwriter.WriteElement(ocell)
                             IsSubFolder = True
                         ElseIf (IsSubFolder) Then
                             ocellvalue.Text = ""
                             ocell.Append(ocellvalue)
-                            writer.WriteElement(ocell)
+                            ExcelReportwriter.WriteElement(ocell)
                         Else
                             ocellvalue.Text = oSB.ToString()
                             ocell.Append(ocellvalue)
-                            writer.WriteElement(ocell)
+                            ExcelReportwriter.WriteElement(ocell)
                         End If
                     Else
                         ocellvalue.Text = oSB.ToString()
                         ocell.Append(ocellvalue)
-                        writer.WriteElement(ocell)
+                        ExcelReportwriter.WriteElement(ocell)
                     End If
                     oSB.Length = 0
                     ocell = Nothing
@@ -299,64 +298,64 @@ Partial Public Class CustomExcelExport
                 Next
                 oRow = Nothing
 
-                rowIndex = rowIndex + 1
+                AddedRowIndex = AddedRowIndex + 1
 
 
                 ' A full sheet is closed and writing continues on the next WorksheetPart
-                ' already in worksheetPartList. rowIndex counts data rows only and starts
+                ' already in Items. AddedRowIndex counts data rows only and starts
                 ' again at 0 on each sheet.
-                If rowIndex >= MAXNUMBEROFROWS Then
+                If AddedRowIndex >= RowsPerPage Then
                     'get the ID of the part (to be used later) before opening a new worksheet
-                    Dim relationshipId As String = worksheetPart.GetIdOfPart(oWorksheetPart)
+                    Dim relationshipId As String = CurrentWorkbookPart.GetIdOfPart(WorksheetPartItem)
 
                     'increment the worksheet number and reset the row index
-                    sheetIndex = sheetIndex + 1
-                    rowIndex = 0
+                    StartIndex = StartIndex + 1
+                    AddedRowIndex = 0
 
                     'set the end of the data. This can be done after the element was written
-                    If sheetIndex > 0 AndAlso worksheetPartList.Count > sheetIndex Then
-                        rowIndex = 0 'reset the rowindex here
+                    If StartIndex > 0 AndAlso Items.Count > StartIndex Then
+                        AddedRowIndex = 0 'reset the AddedRowIndex here
                         ' Clearing this flag makes the column-header row be written again at
                         ' the top of the new sheet.
                         IsReportInitialized = False ' reset value after every worksheet
-                        writer.WriteEndElement() ' SheetData
-                        writer.WriteEndElement() ' Worksheet
+                        ExcelReportwriter.WriteEndElement() ' SheetData
+                        ExcelReportwriter.WriteEndElement() ' Worksheet
 
                         'toggle state to Reader and close the ExcelWriter instance
-                        writer.Close()
+                        ExcelReportwriter.Close()
 
-                        'create a new ExcelWriter instance based on a new WorksheetPart from the existing worksheetPartList
-                        CreateExcelWriter()
+                        'create a new ExcelWriter instance based on a new WorksheetPart from the existing Items
+                        CreateSheet()
 
-                        'set the internal worksheetPart variable to the WorksheetPart at the given index
-                        oWorksheetPart = worksheetPartList(CInt(sheetIndex))
+                        'set the internal WorksheetPartItem variable to the WorksheetPart at the given index
+                        WorksheetPartItem = Items(CInt(StartIndex))
 
                         'toggle the state of the ExcelWriter instance
-                        writer = OpenXmlWriter.Create(oWorksheetPart)
+                        ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
 
                         'start the Worksheet and SheetData elements, which have to be written next
-                        writer.WriteStartElement(New Worksheet())
-                        writer.WriteStartElement(New SheetData())
+                        ExcelReportwriter.WriteStartElement(New Worksheet())
+                        ExcelReportwriter.WriteStartElement(New SheetData())
                         'For single and multiple account merging (Same folder structure with Different accounts) We need to write Headers for each worksheet
                         If Not IsReportInitialized Then
                             IsReportInitialized = True
                             Dim oRow1 = New DocumentFormat.OpenXml.Spreadsheet.Row()
-                            writer.WriteStartElement(oRow1)
+                            ExcelReportwriter.WriteStartElement(oRow1)
                             For Each sHeader As String In Headers
                                 Dim ocell = New DocumentFormat.OpenXml.Spreadsheet.Cell()
                                 ocell.DataType = CellValues.String
                                 Dim oHCell = New CellValue()
                                 oHCell.Text = sHeader
                                 ocell.Append(oHCell)
-                                writer.WriteElement(ocell)
+                                ExcelReportwriter.WriteElement(ocell)
                                 ocell = Nothing
                                 oHCell = Nothing
                             Next
-                            writer.WriteEndElement()
+                            ExcelReportwriter.WriteEndElement()
                             oRow1 = Nothing
                         End If
                         'begin the row
-                        writer.WriteStartElement(New Row())
+                        ExcelReportwriter.WriteStartElement(New Row())
 
                     Else
                         'no more sheets to fill data, exit
@@ -368,15 +367,15 @@ Partial Public Class CustomExcelExport
 
                 End If
 
-                writer.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
                 ' EvalCounter is not reset here, so the trial limit counts records across
                 ' calls and sheets. The record just written counts toward it. With a limit of
-                ' 100, exactly 100 data rows are exported before IsEvalLimitReached stops the
+                ' 100, exactly 100 data rows are exported before EvalLimiter stops the
                 ' export. Separator rows are not counted.
                 If IsEval = True Then
                     EvalCounter += 1
                     If EvalCounter >= EVAL_RECORD_COUNT Then
-                        IsEvalLimitReached = True
+                        EvalLimiter = True
                         Exit Sub
                     End If
                 End If

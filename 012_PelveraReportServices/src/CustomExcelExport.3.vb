@@ -44,10 +44,10 @@ Partial Public Class CustomExcelExport
 
             ' The title row is written once per report: product name, version and the current
             ' time. It is followed by an empty spacer row.
-            If Not IsReportLogoAdded Then
-                IsReportLogoAdded = True
+            If Not IsProductInfoWritten Then
+                IsProductInfoWritten = True
                 row = New Row()
-                xwReport.WriteStartElement(row)
+                ExcelReportwriter.WriteStartElement(row)
 
                 cell = New DocumentFormat.OpenXml.Spreadsheet.Cell()
                 cell.DataType = CellValues.String
@@ -56,14 +56,14 @@ Partial Public Class CustomExcelExport
                 cellValue.Text = "" & Productname & " v" & productVersion & " , " & DateTime.Now
 
                 cell.Append(cellValue)
-                xwReport.WriteElement(cell)
+                ExcelReportwriter.WriteElement(cell)
 
-                xwReport.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
 
                 ' Empty spacer row after the title.
                 Dim rowb As New Row()
-                xwReport.WriteStartElement(rowb)
-                xwReport.WriteEndElement()
+                ExcelReportwriter.WriteStartElement(rowb)
+                ExcelReportwriter.WriteEndElement()
 
                 row = Nothing
                 cell = Nothing
@@ -71,10 +71,10 @@ Partial Public Class CustomExcelExport
                 rowb = Nothing
             End If
             'append product details,description as header
-            If Not IsNewreportcreated Then
+            If Not IsHeaderWritten Then
 
 
-                IsNewreportcreated = True
+                IsHeaderWritten = True
                 Dim Headervalue As String = String.Empty
                 Dim rowa As Row = New Row()
                 Dim Page_Header As String
@@ -85,20 +85,20 @@ Partial Public Class CustomExcelExport
                     Dim rowHeader As New Row()
                     Dim CellValueHeader As New CellValue()
                     CellHeader.StyleIndex = 14
-                    xwReport.WriteStartElement(rowHeader)
+                    ExcelReportwriter.WriteStartElement(rowHeader)
                     ReportHeaders.TryGetValue(Page_Header, Headervalue)
                     CellHeader.DataType = CellValues.String
                     CellValueHeader.Text = "" & Page_Header & ": " & Headervalue & ""
                     CellHeader.Append(CellValueHeader)
-                    xwReport.WriteElement(CellHeader)
-                    xwReport.WriteEndElement()
+                    ExcelReportwriter.WriteElement(CellHeader)
+                    ExcelReportwriter.WriteEndElement()
                     CellValueHeader = Nothing
                     rowHeader = Nothing
                     CellHeader = Nothing
                 Next Page_Header
-                xwReport.WriteStartElement(rowa)
+                ExcelReportwriter.WriteStartElement(rowa)
 
-                xwReport.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
                 rowa = Nothing
 
             End If
@@ -109,7 +109,7 @@ Partial Public Class CustomExcelExport
 
                 ''get column header and insert into the xml writer
                 Dim newheaderrow As New Row()
-                xwReport.WriteStartElement(newheaderrow)
+                ExcelReportwriter.WriteStartElement(newheaderrow)
                 For Each columnheader As String In Headers
                     If String.Equals(columnheader, ColumnName, StringComparison.InvariantCultureIgnoreCase) Then Exit For
                     Dim newheadercell As New Cell()
@@ -118,7 +118,7 @@ Partial Public Class CustomExcelExport
                     newheadercell.StyleIndex = 14
                     newheadercellvalue.Text = columnheader
                     newheadercell.Append(newheadercellvalue)
-                    xwReport.WriteElement(newheadercell)
+                    ExcelReportwriter.WriteElement(newheadercell)
                     newheadercell = Nothing
                     newheadercellvalue = Nothing
                 Next columnheader
@@ -130,11 +130,11 @@ Partial Public Class CustomExcelExport
                     Dim newheadercellvalue As New CellValue()
                     newheadercellvalue.Text = "Highlight Comments"
                     newheadercell.Append(newheadercellvalue)
-                    xwReport.WriteElement(newheadercell)
+                    ExcelReportwriter.WriteElement(newheadercell)
                 End If
 
                 newheaderrow = Nothing
-                xwReport.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
             End If
             ' Keys are copied once, before the loop, so each row reuses the same order of
             ' keys.
@@ -162,7 +162,7 @@ Partial Public Class CustomExcelExport
 
                         Dim newheaderrow1 As New Row()
 
-                        xwReport.WriteStartElement(newheaderrow1)
+                        ExcelReportwriter.WriteStartElement(newheaderrow1)
 
                         For Each field In Headers
                             Dim newheadercell1 As New Cell()
@@ -176,14 +176,14 @@ Partial Public Class CustomExcelExport
 
                             newheadercellvalue1.Text = ""
                             newheadercell1.Append(newheadercellvalue1)
-                            xwReport.WriteElement(newheadercell1)
+                            ExcelReportwriter.WriteElement(newheadercell1)
                             newheadercell1 = Nothing
                             newheadercellvalue1 = Nothing
                         Next field
 
 
                         newheaderrow1 = Nothing
-                        xwReport.WriteEndElement()
+                        ExcelReportwriter.WriteEndElement()
                         If NoValue = "No" Then
                             NoValue = "Yes"
                         ElseIf NoValue = "Yes" Then
@@ -196,7 +196,7 @@ Partial Public Class CustomExcelExport
                 ' The data row is opened before the highlight scans and is closed after the
                 ' rollover check.
                 Dim newheaderrow As New Row()
-                xwReport.WriteStartElement(newheaderrow)
+                ExcelReportwriter.WriteStartElement(newheaderrow)
                 ' IsHeaderSet and IsBackColorColumnExists are reset for each record.
                 IsHeaderSet = False
                 IsBackColorColumnExists = False
@@ -302,59 +302,59 @@ Partial Public Class CustomExcelExport
                         If String.Equals(Path, str.ToString, StringComparison.InvariantCultureIgnoreCase) Then
                             newcellValue.Text = ""
                             newcell.Append(newcellValue)
-                            xwReport.WriteElement(newcell)
+                            ExcelReportwriter.WriteElement(newcell)
                             IsHeaderSet = True
                         Else
                             If IsHeaderSet = True Then
                                 newcellValue.Text = ""
                                 newcell.Append(newcellValue)
-                                xwReport.WriteElement(newcell)
+                                ExcelReportwriter.WriteElement(newcell)
                             Else
                                 newcellValue.Text = str.ToString
                                 newcell.Append(newcellValue)
-                                xwReport.WriteElement(newcell)
+                                ExcelReportwriter.WriteElement(newcell)
                             End If
 
                         End If
                     Else
                         newcellValue.Text = str.ToString
                         newcell.Append(newcellValue)
-                        xwReport.WriteElement(newcell)
+                        ExcelReportwriter.WriteElement(newcell)
                     End If
                     str.Length = 0
                     newcell = Nothing
                     newcellValue = Nothing
                 Next item
                 newheaderrow = Nothing
-                ' rowcnt counts data rows only. Title, header and separator rows do not count
-                ' toward MAX_XMLWRITER_ROW_COUNT.
-                rowcnt += 1
-                If rowcnt >= MAX_XMLWRITER_ROW_COUNT Then
+                ' AddedRowIndex counts data rows only. Title, header and separator rows do not count
+                ' toward RowsPerPage.
+                AddedRowIndex += 1
+                If AddedRowIndex >= RowsPerPage Then
                     'process to add new sheet in xls
-                    Dim rid As String = wbPart.GetIdOfPart(wsPart)
-                    filePartCount += 1
-                    rowcnt = 0
+                    Dim rid As String = CurrentWorkbookPart.GetIdOfPart(WorksheetPartItem)
+                    StartIndex += 1
+                    AddedRowIndex = 0
                     ' Sheets are never created here. The next part must already be in
-                    ' lstWorkSheetParts at index filePartCount; otherwise the remaining reader
+                    ' Items at index StartIndex; otherwise the remaining reader
                     ' rows are not written.
-                    If filePartCount > 0 AndAlso lstWorkSheetParts.Count > filePartCount Then
-                        rowcnt = 0
+                    If StartIndex > 0 AndAlso Items.Count > StartIndex Then
+                        AddedRowIndex = 0
                         ' Clearing the flag makes the block below always write a heading row
                         ' on the new sheet. The title and report header lines are not
                         ' repeated, because their flags stay set.
                         IsReportInitialized = False
                         ' The data row opened for the current record is still open here, so
                         ' the first end closes it and the second closes SheetData.
-                        xwReport.WriteEndElement()
-                        xwReport.WriteEndElement()
-                        xwReport.Close()
+                        ExcelReportwriter.WriteEndElement()
+                        ExcelReportwriter.WriteEndElement()
+                        ExcelReportwriter.Close()
 
-                        CloseFile()
-                        wsPart = lstWorkSheetParts(filePartCount)
-                        xwReport = DocumentFormat.OpenXml.OpenXmlWriter.Create(wsPart)
+                        CreateSheet()
+                        WorksheetPartItem = Items(StartIndex)
+                        ExcelReportwriter = DocumentFormat.OpenXml.OpenXmlWriter.Create(WorksheetPartItem)
 
-                        xwReport.WriteStartElement(New Worksheet)
-                        xwReport.WriteStartElement(New SheetData)
+                        ExcelReportwriter.WriteStartElement(New Worksheet)
+                        ExcelReportwriter.WriteStartElement(New SheetData)
 
 
                         If Not IsReportInitialized Then
@@ -362,7 +362,7 @@ Partial Public Class CustomExcelExport
 
                             ''get column header and insert into the xml writer
                             Dim sheetheaderrow As New Row()
-                            xwReport.WriteStartElement(sheetheaderrow)
+                            ExcelReportwriter.WriteStartElement(sheetheaderrow)
                             ' Headings on later sheets list every entry of Headers, with no
                             ' style index and no stop at ColumnName.
                             For Each columnheader As String In Headers
@@ -371,17 +371,17 @@ Partial Public Class CustomExcelExport
                                 Dim newheadercellvalue As New CellValue()
                                 newheadercellvalue.Text = columnheader
                                 newheadercell.Append(newheadercellvalue)
-                                xwReport.WriteElement(newheadercell)
+                                ExcelReportwriter.WriteElement(newheadercell)
                                 newheadercell = Nothing
                                 newheadercellvalue = Nothing
                             Next columnheader
-                            xwReport.WriteEndElement()
+                            ExcelReportwriter.WriteEndElement()
                             sheetheaderrow = Nothing
                         End If
                         ' This empty row exists only so the WriteEndElement after the rollover
                         ' block has an open row to close; removing it unbalances the writer on
                         ' the new sheet.
-                        xwReport.WriteStartElement(New Row)
+                        ExcelReportwriter.WriteStartElement(New Row)
 
                     Else
                         Call mGlob.WriteToLog(Err.Number, "Exiting since there are no more sheets to fill data", MODULE_NAME, "AppendDatareaderforMDB")
@@ -389,14 +389,14 @@ Partial Public Class CustomExcelExport
                     End If
 
                 End If
-                xwReport.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
                 ' EvalCounter lives on mGlob, so it keeps counting across calls. The check
                 ' comes after the row is closed, so with EVAL_RECORD_COUNT of 100 the 100th
                 ' row is written and the export stops.
                 If IsEval Then
                     mGlob.EvalCounter = mGlob.EvalCounter + 1
                     If mGlob.EvalCounter >= mGlob.EVAL_RECORD_COUNT Then
-                        IsThresholdReached = True
+                        EvalLimiter = True
                         Exit Sub
                     End If
                 End If

@@ -36,11 +36,11 @@ Partial Public Class CustomExcelExport
 
             ' The product and date line and the blank row after it are written only once per
             ' instance.
-            If Not v Then
-                v = True
+            If Not IsProductInfoWritten Then
+                IsProductInfoWritten = True
 
                 Dim rowStartElement As New Row()
-                openWriter.WriteStartElement(rowStartElement)
+                ExcelReportwriter.WriteStartElement(rowStartElement)
                 Dim cellType As New Cell()
                 cellType.DataType = CellValues.String
                 cellType.StyleIndex = 14
@@ -48,12 +48,12 @@ Partial Public Class CustomExcelExport
                 ' Date.Now is turned into text using the current culture's format.
                 cellvalue.Text = Productname + " v" + productVersion + " , " + Date.Now
                 cellType.Append(cellvalue)
-                openWriter.WriteElement(cellType)
-                openWriter.WriteEndElement()
+                ExcelReportwriter.WriteElement(cellType)
+                ExcelReportwriter.WriteEndElement()
 
                 Dim rowStartElement_1 As New Row()
-                openWriter.WriteStartElement(rowStartElement_1)
-                openWriter.WriteEndElement()
+                ExcelReportwriter.WriteStartElement(rowStartElement_1)
+                ExcelReportwriter.WriteEndElement()
                 rowStartElement = Nothing
                 cellType = Nothing
                 cellvalue = Nothing
@@ -63,8 +63,8 @@ Partial Public Class CustomExcelExport
 
             ' This writes one row per ReportHeaders entry as "key: value", then a blank row, once
             ' per instance.
-            If Not IsReportHeaderWritten Then
-                IsReportHeaderWritten = True
+            If Not IsHeaderWritten Then
+                IsHeaderWritten = True
 
                 Dim ReportHeaderstring As String = String.Empty
                 Dim rowStartElement As New Row()
@@ -73,20 +73,20 @@ Partial Public Class CustomExcelExport
                     Dim rowstartElement_1 As New Row()
                     Dim cellvalue_1 As New CellValue()
                     celltype.StyleIndex = 14
-                    openWriter.WriteStartElement(rowstartElement_1)
+                    ExcelReportwriter.WriteStartElement(rowstartElement_1)
                     ReportHeaders.TryGetValue(m_item, ReportHeaderstring)
                     celltype.DataType = CellValues.String
                     cellvalue_1.Text = m_item + ": " + ReportHeaderstring
                     celltype.Append(cellvalue_1)
-                    openWriter.WriteElement(celltype)
-                    openWriter.WriteEndElement()
+                    ExcelReportwriter.WriteElement(celltype)
+                    ExcelReportwriter.WriteEndElement()
                     cellvalue_1 = Nothing
                     rowstartElement_1 = Nothing
                     celltype = Nothing
                 Next
 
-                openWriter.WriteStartElement(rowStartElement)
-                openWriter.WriteEndElement()
+                ExcelReportwriter.WriteStartElement(rowStartElement)
+                ExcelReportwriter.WriteEndElement()
                 rowStartElement = Nothing
             End If
 
@@ -96,7 +96,7 @@ Partial Public Class CustomExcelExport
 
 
                 Dim rowStartElement As New Row()
-                openWriter.WriteStartElement(rowStartElement)
+                ExcelReportwriter.WriteStartElement(rowStartElement)
 
 
                 For Each item In Headers
@@ -107,7 +107,7 @@ Partial Public Class CustomExcelExport
                     Dim cellValue As New CellValue()
                     cellValue.Text = item
                     cell.Append(cellValue)
-                    openWriter.WriteElement(cell)
+                    ExcelReportwriter.WriteElement(cell)
                     cell = Nothing
                     cellValue = Nothing
 
@@ -123,12 +123,12 @@ Partial Public Class CustomExcelExport
                     cell.StyleIndex = 13
                     cellvalue.Text = "Highlight Comments"
                     cell.Append(cellvalue)
-                    openWriter.WriteElement(cell)
+                    ExcelReportwriter.WriteElement(cell)
 
                 End If
 
                 rowStartElement = Nothing
-                openWriter.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
 
             End If
 
@@ -155,7 +155,7 @@ Partial Public Class CustomExcelExport
 
 
                 Dim rowStartElement As New Row()
-                openWriter.WriteStartElement(rowStartElement)
+                ExcelReportwriter.WriteStartElement(rowStartElement)
                 For Each item In Headers
 
                     ' These flags are reset for every column, so after this loop they hold the
@@ -242,24 +242,24 @@ Partial Public Class CustomExcelExport
                     If IsHighlightColored Then
                         cell.StyleIndex = 15
                     End If
-                    ' arlist keeps the previous row's values by column name. Once it holds one
+                    ' ColumnCells keeps the previous row's values by column name. Once it holds one
                     ' entry per header, leading cells that match the row above (ignoring case) are
                     ' blanked until the first cell that differs, and every cell after that is
                     ' written. For example, with a previous row of "A","X","1", a current row of
                     ' "A","X","2" gives "", "", "2", and "A","Y","1" gives "", "Y", "1".
-                    If arlist.Count = Headers.Count Then
+                    If ColumnCells.Count = Headers.Count Then
                         If Not isfoundkeycolumn Then
-                            If String.Equals(arlist.Values(index), rowstringBuilder.ToString, StringComparison.InvariantCultureIgnoreCase) Then
+                            If String.Equals(ColumnCells.Values(index), rowstringBuilder.ToString, StringComparison.InvariantCultureIgnoreCase) Then
 
                                 cellValue.Text = ""
                                 cell.Append(cellValue)
-                                openWriter.WriteElement(cell)
+                                ExcelReportwriter.WriteElement(cell)
 
                             Else
 
                                 cellValue.Text = rowstringBuilder.ToString
                                 cell.Append(cellValue)
-                                openWriter.WriteElement(cell)
+                                ExcelReportwriter.WriteElement(cell)
                                 isfoundkeycolumn = True
 
                             End If
@@ -267,15 +267,15 @@ Partial Public Class CustomExcelExport
                         Else
                             cellValue.Text = rowstringBuilder.ToString
                             cell.Append(cellValue)
-                            openWriter.WriteElement(cell)
+                            ExcelReportwriter.WriteElement(cell)
 
                         End If
 
-                        ' The stored value is replaced only when arlist's key at this position is
+                        ' The stored value is replaced only when ColumnCells's key at this position is
                         ' this column.
-                        If arlist.Keys(index) = item Then
-                            arlist.Remove(item)
-                            arlist.Add(item, dataReader(item).ToString)
+                        If ColumnCells.Keys(index) = item Then
+                            ColumnCells.Remove(item)
+                            ColumnCells.Add(item, dataReader(item).ToString)
                         End If
 
                     Else
@@ -284,8 +284,8 @@ Partial Public Class CustomExcelExport
                         ' for comparison with the next row.
                         cellValue.Text = rowstringBuilder.ToString
                         cell.Append(cellValue)
-                        openWriter.WriteElement(cell)
-                        arlist.Add(item, dataReader(item).ToString)
+                        ExcelReportwriter.WriteElement(cell)
+                        ColumnCells.Add(item, dataReader(item).ToString)
 
                     End If
                     index += 1
@@ -315,7 +315,7 @@ Partial Public Class CustomExcelExport
 
                         cell.Append(cellValue_highlightcomments)
                         cell.StyleIndex = 1
-                        openWriter.WriteElement(cell)
+                        ExcelReportwriter.WriteElement(cell)
 
                     End If
 
@@ -323,36 +323,36 @@ Partial Public Class CustomExcelExport
                 End If
 
                 rowStartElement = Nothing
-                sheetrowcounter += 1
+                AddedRowIndex += 1
 
-                ' sheetrowcounter counts data rows on this sheet only. When it reaches rowindex,
-                ' output moves to the next sheet from SheetList.
-                If sheetrowcounter >= rowindex Then
-                    Dim relationid As String = openWorksheet.GetIdOfPart(openpart)
-                    CurrentsheetNumber += 1
-                    sheetrowcounter = 0
+                ' AddedRowIndex counts data rows on this sheet only. When it reaches RowsPerPage,
+                ' output moves to the next sheet from Items.
+                If AddedRowIndex >= RowsPerPage Then
+                    Dim relationid As String = CurrentWorkbookPart.GetIdOfPart(WorksheetPartItem)
+                    StartIndex += 1
+                    AddedRowIndex = 0
 
 
                     ' Column titles are written again on each new sheet, here without a style
                     ' index and without the Highlight Comments title.
-                    If CurrentsheetNumber > 0 AndAlso SheetList.Count > CurrentsheetNumber Then
-                        sheetrowcounter = 0
+                    If StartIndex > 0 AndAlso Items.Count > StartIndex Then
+                        AddedRowIndex = 0
                         IsReportInitialized = False
                         ' The current data row is still open here, so the first end closes it and
                         ' the second closes SheetData before the writer is closed.
-                        openWriter.WriteEndElement()
-                        openWriter.WriteEndElement()
-                        openWriter.Close()
+                        ExcelReportwriter.WriteEndElement()
+                        ExcelReportwriter.WriteEndElement()
+                        ExcelReportwriter.Close()
                         CreateSheet()
-                        openpart = SheetList.Item(CInt(CurrentsheetNumber))
-                        openWriter = OpenXmlWriter.Create(openpart)
-                        openWriter.WriteStartElement(New Worksheet())
-                        openWriter.WriteStartElement(New SheetData())
+                        WorksheetPartItem = Items.Item(CInt(StartIndex))
+                        ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
+                        ExcelReportwriter.WriteStartElement(New Worksheet())
+                        ExcelReportwriter.WriteStartElement(New SheetData())
                         If Not IsReportInitialized Then
                             IsReportInitialized = True
 
                             Dim rowStartElement_1 As New Row()
-                            openWriter.WriteStartElement(rowStartElement_1)
+                            ExcelReportwriter.WriteStartElement(rowStartElement_1)
                             For Each item In Headers
 
 
@@ -361,20 +361,20 @@ Partial Public Class CustomExcelExport
                                 Dim cellValue As New CellValue()
                                 cellValue.Text = item
                                 cell.Append(cellValue)
-                                openWriter.WriteElement(cell)
+                                ExcelReportwriter.WriteElement(cell)
                                 cell = Nothing
                                 cellValue = Nothing
 
                             Next
 
-                            openWriter.WriteEndElement()
+                            ExcelReportwriter.WriteEndElement()
                             rowStartElement_1 = Nothing
 
 
                         End If
                         ' This opens a row so that the unconditional WriteEndElement after this
                         ' block still has an open row to close on the new sheet.
-                        openWriter.WriteStartElement(New Row())
+                        ExcelReportwriter.WriteStartElement(New Row())
                     Else
                         ' With no further sheet, the remaining reader rows are not written.
                         WriteToLog(Err.Number, "Exiting since there are no more sheets to fill data", MODULE_NAME, "AppendDatareaderforMDB")
@@ -382,13 +382,13 @@ Partial Public Class CustomExcelExport
                     End If
 
                 End If
-                openWriter.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
                 ' EvalCounter is a field, so the limit applies across calls. The row that reaches
                 ' the limit has already been closed and is kept.
                 If IsEval Then
                     EvalCounter += 1
                     If EvalCounter >= EVAL_RECORD_COUNT Then
-                        IsEvalCopy = True
+                        EvalLimiter = True
                         Exit Sub
                     End If
                 End If

@@ -10,7 +10,7 @@ Partial Public Class CustomExcelExport
 
 #Region "8. Public methods................................................................................................"
     ''' <summary>
-    ''' Streams one reader's rows into the open sheet through scribe. The title line, report
+    ''' Streams one reader's rows into the open sheet through ExcelReportwriter. The title line, report
     ''' headers and column headings are each written only once, guarded by their flags, so later
     ''' calls only add data rows. Any exception is logged and swallowed, so the caller gets no
     ''' failure signal and the writer may be left inside an open element.
@@ -40,11 +40,11 @@ Partial Public Class CustomExcelExport
         Dim highlightingBackKeys As List(Of String) = New List(Of String)
         Try
             'Write some sheet related information once only(Platform name ,current date)
-            If IsSheetDetailsWritten = False Then
-                IsSheetDetailsWritten = True
+            If IsProductInfoWritten = False Then
+                IsProductInfoWritten = True
 
                 Dim CreateSheetdetails As Row = New Row()
-                scribe.WriteStartElement(CreateSheetdetails)
+                ExcelReportwriter.WriteStartElement(CreateSheetdetails)
                 Dim cells As Cell = New Cell()
                 cells.DataType = CellValues.String
                 cells.StyleIndex = 14
@@ -53,21 +53,21 @@ Partial Public Class CustomExcelExport
                 ' the machine's regional settings.
                 cellValue.Text = String.Concat(Productname, " v", productVersion, " , ", CStr(DateTime.Now))
                 cells.Append(cellValue)
-                scribe.WriteElement(cells)
-                scribe.WriteEndElement()
+                ExcelReportwriter.WriteElement(cells)
+                ExcelReportwriter.WriteEndElement()
 
                 ' A blank row separates the title from the report headers.
                 Dim emptyrow As Row = New Row
-                scribe.WriteStartElement(emptyrow)
-                scribe.WriteEndElement()
+                ExcelReportwriter.WriteStartElement(emptyrow)
+                ExcelReportwriter.WriteEndElement()
                 CreateSheetdetails = Nothing
                 cells = Nothing
                 cellValue = Nothing
                 emptyrow = Nothing
 
             End If
-            If IsReportHeaderexist = False Then
-                IsReportHeaderexist = True
+            If IsHeaderWritten = False Then
+                IsHeaderWritten = True
                 Dim HeaderName As String = String.Empty
                 Dim ReportHeader As Row = New Row
                 For Each item In ReportHeaders.Keys
@@ -75,27 +75,27 @@ Partial Public Class CustomExcelExport
                     Dim newrow As Row = New Row
                     Dim cellValue As New CellValue()
                     cell.StyleIndex = 14
-                    scribe.WriteStartElement(newrow)
+                    ExcelReportwriter.WriteStartElement(newrow)
                     ReportHeaders.TryGetValue(item, HeaderName)
                     cell.DataType = CellValues.String
                     cellValue.Text = String.Concat(item, ": ", HeaderName)
                     cell.Append(cellValue)
-                    scribe.WriteElement(cell)
-                    scribe.WriteEndElement()
+                    ExcelReportwriter.WriteElement(cell)
+                    ExcelReportwriter.WriteEndElement()
                     cellValue = Nothing
                     newrow = Nothing
                     cell = Nothing
                 Next
                 ' This empty row separates the report headers from the column headings.
-                scribe.WriteStartElement(ReportHeader)
-                scribe.WriteEndElement()
+                ExcelReportwriter.WriteStartElement(ReportHeader)
+                ExcelReportwriter.WriteEndElement()
                 ReportHeader = Nothing
             End If
             'Write headers at first once
             If IsReportInitialized = False Then
                 IsReportInitialized = True
                 Dim rowElement As Row = New Row()
-                scribe.WriteStartElement(rowElement)
+                ExcelReportwriter.WriteStartElement(rowElement)
                 For Each colName In Headers
                     Dim cell As Cell = New Cell()
                     cell.DataType = CellValues.String
@@ -103,7 +103,7 @@ Partial Public Class CustomExcelExport
                     Dim cellValue As New CellValue()
                     cellValue.Text = colName
                     cell.Append(cellValue)
-                    scribe.WriteElement(cell)
+                    ExcelReportwriter.WriteElement(cell)
                     cell = Nothing
                     cellValue = Nothing
                 Next
@@ -116,10 +116,10 @@ Partial Public Class CustomExcelExport
                     Dim cellValue As New CellValue()
                     cellValue.Text = "Highlight Comments"
                     cell.Append(cellValue)
-                    scribe.WriteElement(cell)
+                    ExcelReportwriter.WriteElement(cell)
                 End If
                 rowElement = Nothing
-                scribe.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
             End If
             ' Keys are copied once per call so that the per-column scan does not enumerate the
             ' dictionary again for each row.
@@ -136,7 +136,7 @@ Partial Public Class CustomExcelExport
             While (dataReader.Read())
                 '2. here create Row node in xml
                 Dim newRow2 As Row = New Row()
-                scribe.WriteStartElement(newRow2)
+                ExcelReportwriter.WriteStartElement(newRow2)
                 For Each column In Headers
                     ' Flags are reset at each column, so a row where no column matches leaves
                     ' the scan with no highlight.
@@ -214,32 +214,32 @@ ColumnScanCompleted:
                         newcell.StyleIndex = 15
                     End If
                     'compare with rowdetailcahce
-                    If (rowDetailsCache.Count = Headers.Count) Then
+                    If (ColumnCells.Count = Headers.Count) Then
                         If (CreateNewRow = False) Then
-                            If (String.Equals(rowDetailsCache.Values(columnIndex), reportRowBuilder.ToString(), StringComparison.InvariantCultureIgnoreCase) = True) Then
+                            If (String.Equals(ColumnCells.Values(columnIndex), reportRowBuilder.ToString(), StringComparison.InvariantCultureIgnoreCase) = True) Then
                                 newcellValue.Text = ""
                                 newcell.Append(newcellValue)
-                                scribe.WriteElement(newcell)
+                                ExcelReportwriter.WriteElement(newcell)
                             Else : newcellValue.Text = reportRowBuilder.ToString()
                                 newcell.Append(newcellValue)
-                                scribe.WriteElement(newcell)
+                                ExcelReportwriter.WriteElement(newcell)
                                 CreateNewRow = True
                             End If
                         Else : newcellValue.Text = reportRowBuilder.ToString()
                             newcell.Append(newcellValue)
-                            scribe.WriteElement(newcell)
+                            ExcelReportwriter.WriteElement(newcell)
                         End If
 
                         'Recapture the value if there is change
-                        If (rowDetailsCache.Keys(columnIndex) = column) Then
-                            rowDetailsCache.Remove(column)
-                            rowDetailsCache.Add(column, dataReader(column).ToString())
+                        If (ColumnCells.Keys(columnIndex) = column) Then
+                            ColumnCells.Remove(column)
+                            ColumnCells.Add(column, dataReader(column).ToString())
                         End If
                     Else
                         newcellValue.Text = reportRowBuilder.ToString()
                         newcell.Append(newcellValue)
-                        scribe.WriteElement(newcell)
-                        rowDetailsCache.Add(column, dataReader(column).ToString())
+                        ExcelReportwriter.WriteElement(newcell)
+                        ColumnCells.Add(column, dataReader(column).ToString())
                     End If
 
                     columnIndex = columnIndex + 1
@@ -257,59 +257,59 @@ ColumnScanCompleted:
                         newhighlightcommentValue.Text = isHighlightcomments
                         newhighlightcomment.Append(newhighlightcommentValue)
                         newhighlightcomment.StyleIndex = 1
-                        scribe.WriteElement(newhighlightcomment)
+                        ExcelReportwriter.WriteElement(newhighlightcomment)
                     End If
                 End If
                 newRow2 = Nothing
-                actualRowIndexInCurrentSheet += 1
+                AddedRowIndex += 1
 
 
                 'Creating new sheet if rowcount reaches max allowed rowcount in a sheet
-                If (actualRowIndexInCurrentSheet >= rowLimitPerWorksheet) Then
-                    Dim workSheetPartID As String = workbookPartforopenxml.GetIdOfPart(newPartforopenxml)
-                    activeWorksheetNumber += 1
-                    actualRowIndexInCurrentSheet = 0
-                    ' Only sheet parts already in listOfSheetParts can be used. When they run
+                If (AddedRowIndex >= RowsPerPage) Then
+                    Dim workSheetPartID As String = CurrentWorkbookPart.GetIdOfPart(WorksheetPartItem)
+                    StartIndex += 1
+                    AddedRowIndex = 0
+                    ' Only sheet parts already in Items can be used. When they run
                     ' out, the method logs and stops, and the rows left in the reader are
                     ' never read.
-                    If (activeWorksheetNumber > 0 AndAlso listOfSheetParts.Count > activeWorksheetNumber) Then
-                        actualRowIndexInCurrentSheet = 0
+                    If (StartIndex > 0 AndAlso Items.Count > StartIndex) Then
+                        AddedRowIndex = 0
                         IsReportInitialized = False
                         ' The current data row is still open at this point. These two calls
                         ' close it and then the SheetData before the writer moves to the next
                         ' pre-created sheet part.
-                        scribe.WriteEndElement()
-                        scribe.WriteEndElement()
-                        scribe.Close()
-                        CloseActiveSheet()
-                        newPartforopenxml = listOfSheetParts(CInt(activeWorksheetNumber))
-                        scribe = OpenXmlWriter.Create(newPartforopenxml)
-                        scribe.WriteStartElement(New Worksheet)
-                        scribe.WriteStartElement(New [SheetData]())
+                        ExcelReportwriter.WriteEndElement()
+                        ExcelReportwriter.WriteEndElement()
+                        ExcelReportwriter.Close()
+                        CreateSheet()
+                        WorksheetPartItem = Items(CInt(StartIndex))
+                        ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
+                        ExcelReportwriter.WriteStartElement(New Worksheet)
+                        ExcelReportwriter.WriteStartElement(New [SheetData]())
                         ' Continuation sheets repeat only the column headings. The title and
                         ' report header flags are never reset, so those lines appear on the
                         ' first sheet only.
                         If (IsReportInitialized = False) Then
                             IsReportInitialized = True
                             Dim newRowheadeing As Row = New Row()
-                            scribe.WriteStartElement(newRowheadeing)
+                            ExcelReportwriter.WriteStartElement(newRowheadeing)
                             For Each colName In Headers
                                 Dim columnHeading As Cell = New Cell()
                                 columnHeading.DataType = CellValues.String
                                 Dim columnHeadingValue As New CellValue()
                                 columnHeadingValue.Text = colName
                                 columnHeading.Append(columnHeadingValue)
-                                scribe.WriteElement(columnHeading)
+                                ExcelReportwriter.WriteElement(columnHeading)
                                 columnHeading = Nothing
                                 columnHeadingValue = Nothing
                             Next
-                            scribe.WriteEndElement()
+                            ExcelReportwriter.WriteEndElement()
                             newRowheadeing = Nothing
                         End If
                         ' Opens an empty row so that the WriteEndElement after this block,
                         ' which closes the current row, still has a matching start on the new
                         ' sheet.
-                        scribe.WriteStartElement(New Row())
+                        ExcelReportwriter.WriteStartElement(New Row())
                     Else
                         mGlob.WriteToLog(CStr(Err.Number), "Exiting since there are no more sheets to fill data", MODULE_NAME, "AppendDatareaderforSQL")
                         Exit Sub
@@ -317,7 +317,7 @@ ColumnScanCompleted:
 
                 End If
 
-                scribe.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
 
                 ' The evaluation count lives in mGlob, so it carries across calls. Once it
                 ' reaches EVAL_RECORD_COUNT, the flag is set and the remaining rows are not
@@ -325,7 +325,7 @@ ColumnScanCompleted:
                 If (IsEval) Then
                     mGlob.EvalCounter += 1
                     If mGlob.EvalCounter >= mGlob.EVAL_RECORD_COUNT Then
-                        IsEvalLimitExpired = True
+                        EvalLimiter = True
                         Exit Sub
                     End If
                 End If
@@ -338,7 +338,7 @@ ColumnScanCompleted:
     End Sub
     ''' <summary>
     ''' Call this once, after the last append. It adds an optional legend after a blank row,
-    ''' closes SheetData and Worksheet, and then closes the writers. Any later write to scribe
+    ''' closes SheetData and Worksheet, and then closes the writers. Any later write to ExcelReportwriter
     ''' will fail.
     ''' </summary>
     Public Sub EndReportProcessing(Optional ByVal legends As String = "")
@@ -350,26 +350,26 @@ ColumnScanCompleted:
             If (String.Equals(String.Empty, legends, StringComparison.InvariantCultureIgnoreCase) = False) Then
 
 
-                scribe.WriteStartElement(New Row)
-                scribe.WriteEndElement()
+                ExcelReportwriter.WriteStartElement(New Row)
+                ExcelReportwriter.WriteEndElement()
                 legend = legends
-                scribe.WriteStartElement(New Row)
+                ExcelReportwriter.WriteStartElement(New Row)
                 Dim cells As Cell = New Cell()
                 cells.DataType = CellValues.String
                 Dim cellValue As New CellValue()
                 reportRowBuilder.Append(legend.ToString())
                 cellValue.Text = reportRowBuilder.ToString()
                 cells.Append(cellValue)
-                scribe.WriteElement(cells)
-                scribe.WriteEndElement()
+                ExcelReportwriter.WriteElement(cells)
+                ExcelReportwriter.WriteEndElement()
 
             End If
-            scribe.WriteEndElement()
-            scribe.WriteEndElement()
+            ExcelReportwriter.WriteEndElement()
+            ExcelReportwriter.WriteEndElement()
 
-            scribe.Close()
-            scribe.Dispose()
-            spdSheetwriter.Close()
+            ExcelReportwriter.Close()
+            ExcelReportwriter.Dispose()
+            ReportDocument.Close()
 
         Catch ex As Exception
             mGlob.WriteToLog(CStr(Err.Number), Err.Description, MODULE_NAME, "EndReportProcessing")

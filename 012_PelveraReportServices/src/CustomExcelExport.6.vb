@@ -8,23 +8,6 @@ Imports System.Windows.Forms
 
 Partial Public Class CustomExcelExport
 
-#Region "Properties"
-
-	Public Property Productname As String
-
-	Public Property productVersion As String
-
-	Public Property IsEval As Boolean
-
-	Public Property DataAvailable As Boolean
-
-	Public Property InputFileName() As String
-
-	Public Property IsReportInitialized As Boolean
-
-	Public Property ReportHeaders As Generic.Dictionary(Of String, String)
-
-#End Region
 
 #Region "Methods"
 
@@ -150,10 +133,10 @@ Partial Public Class CustomExcelExport
 			Select Case XLSFormat
 				Case "XLS"
 					' This is the number of data rows per sheet before continuing on the next
-					' sheet. Any other format leaves d_xlsRowsPerSheet unchanged.
-					d_xlsRowsPerSheet = 1048576
+					' sheet. Any other format leaves RowsPerPage unchanged.
+					RowsPerPage = 1048576
 				Case "XLSX"
-					d_xlsRowsPerSheet = 1048576
+					RowsPerPage = 1048576
 			End Select
 		Catch ex As Exception
 			WriteToLog(Err.Number, Err.Description, MODULE_NAME, NameOf(GetRowsPerSheetInfo))
@@ -165,10 +148,10 @@ Partial Public Class CustomExcelExport
 		Try
 			' The flag is set first, so the title line is written only once per export. An empty
 			' spacer row follows it.
-			If Not d_SummaryWritten Then
-				d_SummaryWritten = True
+			If Not IsProductInfoWritten Then
+				IsProductInfoWritten = True
 				Dim r As DocumentFormat.OpenXml.Spreadsheet.Row = New DocumentFormat.OpenXml.Spreadsheet.Row()
-				_OpenXMLwriter.WriteStartElement(r)
+				ExcelReportwriter.WriteStartElement(r)
 				'Add the summary line
 				Dim c1 As New Cell
 				c1.DataType = CellValues.String
@@ -177,12 +160,12 @@ Partial Public Class CustomExcelExport
 				cv.Text = Productname & " v" & productVersion & " , " & Date.Now
 
 				c1.Append(cv)
-				_OpenXMLwriter.WriteElement(c1)
-				_OpenXMLwriter.WriteEndElement()
+				ExcelReportwriter.WriteElement(c1)
+				ExcelReportwriter.WriteEndElement()
 
 				Dim r1 As New Row
-				_OpenXMLwriter.WriteStartElement(r1)
-				_OpenXMLwriter.WriteEndElement()
+				ExcelReportwriter.WriteStartElement(r1)
+				ExcelReportwriter.WriteEndElement()
 
 				r = Nothing
 				cv = Nothing
@@ -192,28 +175,28 @@ Partial Public Class CustomExcelExport
 
 			' Each header goes on its own row as "key: value", in dictionary order, for example
 			' "Region: North". An empty row follows.
-			If Not d_HeadersWritten Then
-				d_HeadersWritten = True
+			If Not IsHeaderWritten Then
+				IsHeaderWritten = True
 				Dim vals As String = String.Empty
 				Dim r1 As DocumentFormat.OpenXml.Spreadsheet.Row = New DocumentFormat.OpenXml.Spreadsheet.Row()
 				For Each keys As String In ReportHeaders.Keys
 					Dim v As DocumentFormat.OpenXml.Spreadsheet.CellValue = New DocumentFormat.OpenXml.Spreadsheet.CellValue()
 					Dim tr As DocumentFormat.OpenXml.Spreadsheet.Row = New DocumentFormat.OpenXml.Spreadsheet.Row()
 					Dim tc As New Cell
-					_OpenXMLwriter.WriteStartElement(tr)
+					ExcelReportwriter.WriteStartElement(tr)
 					ReportHeaders.TryGetValue(keys, vals)
 					tc.DataType = CellValues.String
 					v.Text = keys & ": " & vals
 					tc.Append(v)
-					_OpenXMLwriter.WriteElement(tc)
-					_OpenXMLwriter.WriteEndElement()
+					ExcelReportwriter.WriteElement(tc)
+					ExcelReportwriter.WriteEndElement()
 
 					v = Nothing
 					tr = Nothing
 					tc = Nothing
 				Next
-				_OpenXMLwriter.WriteStartElement(r1)
-				_OpenXMLwriter.WriteEndElement()
+				ExcelReportwriter.WriteStartElement(r1)
+				ExcelReportwriter.WriteEndElement()
 				r1 = Nothing
 			End If
 
@@ -221,24 +204,24 @@ Partial Public Class CustomExcelExport
 			If Not IsReportInitialized Then
 				IsReportInitialized = True
 				Dim r As DocumentFormat.OpenXml.Spreadsheet.Row = New DocumentFormat.OpenXml.Spreadsheet.Row()
-				_OpenXMLwriter.WriteStartElement(r)
+				ExcelReportwriter.WriteStartElement(r)
 				For Each col As DataGridViewColumn In grd.Columns
 					Dim c1 As New Cell
 					c1.DataType = CellValues.String
 					Dim v As New CellValue
 					v.Text = col.HeaderText.ToString
 					c1.Append(v)
-					_OpenXMLwriter.WriteElement(c1)
+					ExcelReportwriter.WriteElement(c1)
 					c1 = Nothing
 					v = Nothing
 				Next
 				r = Nothing
-				_OpenXMLwriter.WriteEndElement()
+				ExcelReportwriter.WriteEndElement()
 			End If
 			For Each gridRow As DataGridViewRow In grd.Rows
-				If Not d_StopExport Then
+				If Not EvalLimiter Then
 					Dim r1 As DocumentFormat.OpenXml.Spreadsheet.Row = New DocumentFormat.OpenXml.Spreadsheet.Row()
-					_OpenXMLwriter.WriteStartElement(r1)
+					ExcelReportwriter.WriteStartElement(r1)
 					For j As Integer = 0 To grd.Columns.Count - 1
 						' This stays False when the grid has no rows or no columns.
 						If Not DataAvailable Then DataAvailable = True
@@ -255,52 +238,52 @@ Partial Public Class CustomExcelExport
 						End If
 						v.Text = CellText.ToString
 						c.Append(v)
-						_OpenXMLwriter.WriteElement(c)
+						ExcelReportwriter.WriteElement(c)
 						CellText.Length = 0
 						c = Nothing
 						v = Nothing
 					Next
 					r1 = Nothing
 
-					d_RowCount = d_RowCount + 1
+					AddedRowIndex = AddedRowIndex + 1
 					' Only data rows are counted, not summary, header or caption rows. With
 					' 1048576 per sheet, a new sheet is started after that many grid rows.
-					If d_RowCount >= d_xlsRowsPerSheet Then
-						d_SheetWriteCount = d_SheetWriteCount + 1
-						d_RowCount = 0
-						If d_SheetWriteCount > 0 AndAlso _WorksheetPartsList.Count > d_SheetWriteCount Then
-							d_RowCount = 0
+					If AddedRowIndex >= RowsPerPage Then
+						StartIndex = StartIndex + 1
+						AddedRowIndex = 0
+						If StartIndex > 0 AndAlso Items.Count > StartIndex Then
+							AddedRowIndex = 0
 							' This is reset so the column captions are repeated at the top of each
 							' new sheet.
 							IsReportInitialized = False
-							_OpenXMLwriter.WriteEndElement()
-							_OpenXMLwriter.WriteEndElement()
-							_OpenXMLwriter.Close()
-							CloseWorkbook()
-							_WorksheetPart = _WorksheetPartsList(d_SheetWriteCount)
-							_OpenXMLwriter = OpenXmlWriter.Create(_WorksheetPart)
-							_OpenXMLwriter.WriteStartElement(New Worksheet())
-							_OpenXMLwriter.WriteStartElement(New SheetData())
+							ExcelReportwriter.WriteEndElement()
+							ExcelReportwriter.WriteEndElement()
+							ExcelReportwriter.Close()
+							CreateSheet()
+							WorksheetPartItem = Items(StartIndex)
+							ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
+							ExcelReportwriter.WriteStartElement(New Worksheet())
+							ExcelReportwriter.WriteStartElement(New SheetData())
 							If Not IsReportInitialized Then
 								IsReportInitialized = True
 								Dim rn As DocumentFormat.OpenXml.Spreadsheet.Row = New DocumentFormat.OpenXml.Spreadsheet.Row()
-								_OpenXMLwriter.WriteStartElement(rn)
+								ExcelReportwriter.WriteStartElement(rn)
 								For Each col As DataGridViewColumn In grd.Columns
 									Dim c1 As New Cell
 									c1.DataType = CellValues.String
 									Dim v As New CellValue
 									v.Text = col.HeaderText.ToString
 									c1.Append(v)
-									_OpenXMLwriter.WriteElement(c1)
+									ExcelReportwriter.WriteElement(c1)
 									c1 = Nothing
 									v = Nothing
 								Next
-								_OpenXMLwriter.WriteEndElement()
+								ExcelReportwriter.WriteEndElement()
 								rn = Nothing
 							End If
 							' This row is opened so the end-of-row call below has an element to
 							' close.
-							_OpenXMLwriter.WriteStartElement(New Row())
+							ExcelReportwriter.WriteStartElement(New Row())
 						Else
 							WriteToLog(Err.Number, "Exiting since there are no more sheets to fill data", MODULE_NAME, NameOf(AppendDataFromGridView))
 							Exit Sub
@@ -308,14 +291,14 @@ Partial Public Class CustomExcelExport
 					End If
 
 					'End of row
-					_OpenXMLwriter.WriteEndElement()
+					ExcelReportwriter.WriteEndElement()
 					' The evaluation counter lives in mGlob, so it carries across calls. Once it
-					' reaches EVAL_RECORD_COUNT, d_StopExport makes every later call skip its
+					' reaches EVAL_RECORD_COUNT, EvalLimiter makes every later call skip its
 					' rows.
 					If IsEval Then
 						mGlob.EvalCounter += 1
 						If mGlob.EvalCounter >= EVAL_RECORD_COUNT Then
-							d_StopExport = True
+							EvalLimiter = True
 							Exit Sub
 						End If
 					End If

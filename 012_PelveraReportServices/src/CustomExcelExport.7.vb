@@ -23,27 +23,27 @@ Partial Public Class CustomExcelExport
             If IsProductInfoWritten = False Then
                 IsProductInfoWritten = True
                 aRow = New Row
-                ExcelWriter.WriteStartElement(aRow)
+                ExcelReportwriter.WriteStartElement(aRow)
                 aCell = New Cell
                 aCell.DataType = CellValues.String
                 aCellValue = New CellValue
                 aCellValue.Text = Productname & " v" & productVersion & " , " & DateTime.Now
                 aCell.Append(aCellValue)
-                ExcelWriter.WriteElement(aCell)
-                ExcelWriter.WriteEndElement()
+                ExcelReportwriter.WriteElement(aCell)
+                ExcelReportwriter.WriteEndElement()
                 aRow = New Row
-                ExcelWriter.WriteStartElement(aRow)
-                ExcelWriter.WriteEndElement()
+                ExcelReportwriter.WriteStartElement(aRow)
+                ExcelReportwriter.WriteEndElement()
             End If
 
-            If IsReportHeaderWritten = False Then
-                IsReportHeaderWritten = True
+            If IsHeaderWritten = False Then
+                IsHeaderWritten = True
                 ' Each header entry becomes a single-cell row such as "Region: North", and one
                 ' empty row follows the block.
                 For Each objKeyValuePair In ReportHeaders.Keys
                     Dim aKey As String = objKeyValuePair
                     Dim aRowh As New Row()
-                    ExcelWriter.WriteStartElement(aRowh)
+                    ExcelReportwriter.WriteStartElement(aRowh)
                     Dim strValue As String = String.Empty
                     ReportHeaders.TryGetValue(aKey, strValue)
 
@@ -52,38 +52,38 @@ Partial Public Class CustomExcelExport
                     Dim aCellValueh As New CellValue
                     aCellValueh.Text = aKey & ": " & strValue
                     aCellh.Append(aCellValueh)
-                    ExcelWriter.WriteElement(aCellh)
-                    ExcelWriter.WriteEndElement()
+                    ExcelReportwriter.WriteElement(aCellh)
+                    ExcelReportwriter.WriteEndElement()
                 Next
                 aRow = New Row
-                ExcelWriter.WriteStartElement(aRow)
-                ExcelWriter.WriteEndElement()
+                ExcelReportwriter.WriteStartElement(aRow)
+                ExcelReportwriter.WriteEndElement()
             End If
 
             If IsReportInitialized = False Then
                 IsReportInitialized = True
                 Dim sb As New StringBuilder()
                 Dim aRowHead As New Row
-                ExcelWriter.WriteStartElement(aRowHead)
+                ExcelReportwriter.WriteStartElement(aRowHead)
                 For Each col As DataColumn In grd.Columns
                     Dim aCellH As New Cell
                     aCellH.DataType = CellValues.String
                     Dim aCellValueH As New CellValue
                     aCellValueH.Text = col.ColumnName.ToString()
                     aCellH.Append(aCellValueH)
-                    ExcelWriter.WriteElement(aCellH)
+                    ExcelReportwriter.WriteElement(aCellH)
                 Next
-                ExcelWriter.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
             End If
 
             ' Once the evaluation cap is set, every remaining row is skipped, in this call and
             ' in later ones.
             For Each aRowData As DataRow In grd.Rows
-                If EvalDataLimitReached Then
+                If EvalLimiter Then
                     Continue For
                 End If
                 Dim aRowD As New Row
-                ExcelWriter.WriteStartElement(aRowD)
+                ExcelReportwriter.WriteStartElement(aRowD)
                 ' Every cell is typed as a string, so numbers and dates reach Excel as text.
                 For aColIndex = 0 To grd.Columns.Count - 1
                     If DataAvailable = False Then
@@ -100,77 +100,77 @@ Partial Public Class CustomExcelExport
                     End If
                     aCellValDat.Text = aFieldValue.ToString
                     aCellData.Append(aCellValDat)
-                    ExcelWriter.WriteElement(aCellData)
+                    ExcelReportwriter.WriteElement(aCellData)
 
                     ' The buffer is cleared after each cell; otherwise the next cell would
                     ' carry this cell's text in front of its own.
                     aFieldValue.Length = 0
                 Next
 
-                ' SheetRowCount counts data rows only, not header or spacer rows. With
-                ' InitSheetofByRows = 1000, the 1000th data row triggers the move to the next
+                ' AddedRowIndex counts data rows only, not header or spacer rows. With
+                ' RowsPerPage = 1000, the 1000th data row triggers the move to the next
                 ' sheet.
-                SheetRowCount += 1
-                If SheetRowCount >= InitSheetofByRows Then
-                    Dim relId As String = ExcelWorkbookPart.GetIdOfPart(CurrentWorksheetPart)
-                    SheetIndex += 1
-                    SheetRowCount = 0
+                AddedRowIndex += 1
+                If AddedRowIndex >= RowsPerPage Then
+                    Dim relId As String = CurrentWorkbookPart.GetIdOfPart(WorksheetPartItem)
+                    StartIndex += 1
+                    AddedRowIndex = 0
 
                     ' Writing continues only if a worksheet part exists at the new index.
                     ' Otherwise the method returns, and the remaining rows of this table are
                     ' not written.
-                    If SheetIndex > 0 AndAlso lstWorkSheet.Count > SheetIndex Then
-                        SheetRowCount = 0
+                    If StartIndex > 0 AndAlso Items.Count > StartIndex Then
+                        AddedRowIndex = 0
                         IsReportInitialized = False
                         ' The check runs while the current data row is still open, so these
                         ' two calls close that row and then SheetData.
-                        ExcelWriter.WriteEndElement()
-                        ExcelWriter.WriteEndElement()
+                        ExcelReportwriter.WriteEndElement()
+                        ExcelReportwriter.WriteEndElement()
 
-                        ExcelWriter.Close()
+                        ExcelReportwriter.Close()
 
-                        ' This closes and reopens SpreadSheetDoc, which is why
-                        ' ExcelWorkbookPart, lstWorkSheet and CurrentWorksheetPart are read
+                        ' This closes and reopens ReportDocument, which is why
+                        ' CurrentWorkbookPart, Items and WorksheetPartItem are read
                         ' again afterwards.
-                        InsertNewSheetAndUpdateSheetsIndex()
-                        CurrentWorksheetPart = lstWorkSheet(CInt(SheetIndex))
+                        CreateSheet()
+                        WorksheetPartItem = Items(CInt(StartIndex))
 
-                        ExcelWriter = OpenXmlWriter.Create(CurrentWorksheetPart)
+                        ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
                         'Create a new worksheet and write to it
-                        ExcelWriter.WriteStartElement(New Worksheet())
-                        ExcelWriter.WriteStartElement(New SheetData())
+                        ExcelReportwriter.WriteStartElement(New Worksheet())
+                        ExcelReportwriter.WriteStartElement(New SheetData())
 
                         If IsReportInitialized = False Then
                             IsReportInitialized = True
                             Dim aRowhead As New Row
-                            ExcelWriter.WriteStartElement(aRowhead)
+                            ExcelReportwriter.WriteStartElement(aRowhead)
                             For Each col As DataColumn In grd.Columns
                                 Dim aCELLhead As New Cell
                                 aCELLhead.DataType = CellValues.String
                                 Dim aCellValuehead As New CellValue
                                 aCellValuehead.Text = col.ColumnName.ToString()
                                 aCELLhead.Append(aCellValuehead)
-                                ExcelWriter.WriteElement(aCELLhead)
+                                ExcelReportwriter.WriteElement(aCELLhead)
                             Next
-                            ExcelWriter.WriteEndElement()
+                            ExcelReportwriter.WriteEndElement()
                         End If
 
                         ' This opens an empty row so the WriteEndElement after this block has
                         ' a matching start, whether or not the sheet changed.
-                        ExcelWriter.WriteStartElement(New Row)
+                        ExcelReportwriter.WriteStartElement(New Row)
                     Else
                         WriteToLog(Err.Number, "Exiting since there are no more sheets to fill data", MODULE_NAME, "AppendDatafromDataTable")
                         Exit Sub
                     End If
                 End If
-                ExcelWriter.WriteEndElement()
+                ExcelReportwriter.WriteEndElement()
 
                 ' EvalCounter persists across calls, so the cap applies to the whole export.
                 ' The row that reaches the cap is still written before the loop stops.
                 If IsEval = True Then
                     EvalCounter += 1
                     If EvalCounter >= EVAL_RECORD_COUNT Then
-                        EvalDataLimitReached = True
+                        EvalLimiter = True
                         Exit For
                     End If
                 End If
@@ -189,15 +189,15 @@ Partial Public Class CustomExcelExport
     Private Sub DeleteSecondWorkSheet(existingSheetName As String, newsheetName As String)
 
         Dim sds As DefinedNames
-        Dim result = From worksheetPart In SpreadSheetDoc.WorkbookPart.Workbook.Descendants(Of Sheet)() Where worksheetPart.Name = newsheetName
+        Dim result = From worksheetPart In ReportDocument.WorkbookPart.Workbook.Descendants(Of Sheet)() Where worksheetPart.Name = newsheetName
         Dim deletesheet As Sheet = result.FirstOrDefault()
         If result.FirstOrDefault IsNot Nothing Then
             Dim existingsheetid As String = deletesheet.SheetId
 
-            Dim existingworksheetPart As WorksheetPart = SpreadSheetDoc.WorkbookPart.GetPartById(deletesheet.Id)
+            Dim existingworksheetPart As WorksheetPart = ReportDocument.WorkbookPart.GetPartById(deletesheet.Id)
             deletesheet.Remove()
-            SpreadSheetDoc.WorkbookPart.DeletePart(existingworksheetPart)
-            sds = SpreadSheetDoc.WorkbookPart.Workbook.Descendants(Of DefinedNames).FirstOrDefault()
+            ReportDocument.WorkbookPart.DeletePart(existingworksheetPart)
+            sds = ReportDocument.WorkbookPart.Workbook.Descendants(Of DefinedNames).FirstOrDefault()
 
             If sds IsNot Nothing Then
                 For Each aNode As DefinedName In sds
@@ -208,7 +208,7 @@ Partial Public Class CustomExcelExport
                     End If
                 Next
             End If
-            Dim workbookPart As WorkbookPart = SpreadSheetDoc.WorkbookPart
+            Dim workbookPart As WorkbookPart = ReportDocument.WorkbookPart
             Dim calculationChainPart = workbookPart.CalculationChainPart
             If calculationChainPart IsNot Nothing Then
                 Dim calculationCellsToDelete = calculationChainPart.CalculationChain.Descendants(Of CalculationCell)().Where(Function(calc) calc.SheetId = existingsheetid)
@@ -223,7 +223,7 @@ Partial Public Class CustomExcelExport
                     workbookPart.DeletePart(calculationChainPart)
                 End If
             End If
-            SpreadSheetDoc.WorkbookPart.Workbook.Save()
+            ReportDocument.WorkbookPart.Workbook.Save()
         End If
 
     End Sub
@@ -236,7 +236,7 @@ Partial Public Class CustomExcelExport
         Try
 
             Dim myIdVal As String = ""
-            Dim aBook = SpreadSheetDoc.WorkbookPart
+            Dim aBook = ReportDocument.WorkbookPart
             Dim result = From worksheetPart In aBook.Workbook.Descendants(Of Sheet)() Where worksheetPart.Name = newsheetName
             Dim deletesheet As Sheet = result.FirstOrDefault()
             Dim sds As DefinedNames
@@ -264,41 +264,41 @@ Partial Public Class CustomExcelExport
     Private Sub InsertNewSheetAndUpdateSheetsIndex()
         Try
             ' The document is closed so InsertNewWorksheets can open the same file by path.
-            SpreadSheetDoc.Close()
+            ReportDocument.Close()
 
             For i As Integer = 1 To 1
                 InsertNewWorksheets(InputFileName)
             Next
 
-            lstWorkSheet = ExcelWorkbookPart.WorksheetParts.[Select](Function(x) x).ToList()
+            Items = CurrentWorkbookPart.WorksheetParts.[Select](Function(x) x).ToList()
             ' reopen the document because in new file we have to select the new worksheet
-            SpreadSheetDoc = SpreadsheetDocument.Open(InputFileName, True)
-            ExcelWorkbookPart = SpreadSheetDoc.WorkbookPart
+            ReportDocument = SpreadsheetDocument.Open(InputFileName, True)
+            CurrentWorkbookPart = ReportDocument.WorkbookPart
             ' get worksheets
-            lstWorkSheet = ExcelWorkbookPart.WorksheetParts.[Select](Function(x) x).ToList()
-            ' SheetIndex must be a valid index into lstWorkSheet here, or the lookup throws
+            Items = CurrentWorkbookPart.WorksheetParts.[Select](Function(x) x).ToList()
+            ' StartIndex must be a valid index into Items here, or the lookup throws
             ' and the error is only logged.
-            If lstWorkSheet.Count > 0 Then
-                CurrentWorksheetPart = lstWorkSheet(CInt(SheetIndex))
+            If Items.Count > 0 Then
+                WorksheetPartItem = Items(CInt(StartIndex))
             End If
-            ExcelWriter = OpenXmlWriter.Create(CurrentWorksheetPart)
-            ExcelWriter.WriteStartElement(New Worksheet())
+            ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
+            ExcelReportwriter.WriteStartElement(New Worksheet())
 
             ' Columns has to be written before SheetData, as the worksheet schema orders them.
             ' The single Column entry sets width 25 for columns 1 through ExcelColumnCount.
             If ExcelColumnCount <> 0 Then
-                ExcelWriter.WriteStartElement(New Columns())
+                ExcelReportwriter.WriteStartElement(New Columns())
                 Dim attributes As New List(Of OpenXmlAttribute)
                 attributes.Add(New OpenXmlAttribute("min", Nothing, "1"))
                 attributes.Add(New OpenXmlAttribute("max", Nothing, CStr(ExcelColumnCount)))
                 attributes.Add(New OpenXmlAttribute("width", Nothing, "25"))
                 attributes.Add(New OpenXmlAttribute("bestfit", Nothing, "1"))
-                ExcelWriter.WriteStartElement(New Column(), attributes)
-                ExcelWriter.WriteEndElement() ' column
-                ExcelWriter.WriteEndElement() ' columns
+                ExcelReportwriter.WriteStartElement(New Column(), attributes)
+                ExcelReportwriter.WriteEndElement() ' column
+                ExcelReportwriter.WriteEndElement() ' columns
             End If
 
-            ExcelWriter.WriteStartElement(New SheetData())
+            ExcelReportwriter.WriteStartElement(New SheetData())
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "InsertNewSheetAndUpdateSheetsIndex")
         End Try

@@ -315,5 +315,49 @@ Partial Public Class CustomExcelExport
     End Property
 #End Region
 
+    ''' <summary>
+    ''' Adds one more worksheet once a full sheet's writer is closed, so the next rollover still
+    ''' finds a sheet ahead: closes ReportDocument, inserts the sheet, reopens the file and reads
+    ''' Items again. The caller then opens the writer on Items(StartIndex).
+    ''' </summary>
+    Private Sub CreateSheet()
+        Try
+            ReportDocument.Close()
+            InsertNewWorksheets(InputFileName)
+            ReportDocument = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(InputFileName, True)
+            CurrentWorkbookPart = ReportDocument.WorkbookPart
+            Items = CurrentWorkbookPart.WorksheetParts.ToList()
+        Catch ex As Exception
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CreateSheet")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The cell formats at the StyleIndex values the Append methods set: 0 default, 1 red, 7 green,
+    ''' 8 blue, 9 to 12 the compare-ACL colours (light gray or white back colour, black or blue
+    ''' text), 13 column heading, 14 title and report headers, 15 back colour (Bisque). 2 to 6 are
+    ''' not used and keep the default.
+    ''' </summary>
+    Private Function CreateStylesheet() As Stylesheet
+        ' Fonts 0 to 4: default, red, green, blue, bold. Fills 0 and 1 are the two Excel requires,
+        ' then 2 light gray, 3 white, 4 bisque.
+        Dim oFonts As New Fonts()
+        For Each rgb As String In {"FF000000", "FFFF0000", "FF008000", "FF0000FF", "FF000000"}
+            oFonts.Append(New Font(New FontSize() With {.Val = 11}, New Color() With {.Rgb = rgb}, New FontName() With {.Val = "Calibri"}))
+        Next
+        oFonts.Elements(Of Font)().Last().PrependChild(New Bold())
+        Dim oFills As New Fills(New Fill(New PatternFill() With {.PatternType = PatternValues.None}), New Fill(New PatternFill() With {.PatternType = PatternValues.Gray125}))
+        For Each rgb As String In {"FFD3D3D3", "FFFFFFFF", "FFFFE4C4"}
+            oFills.Append(New Fill(New PatternFill(New ForegroundColor() With {.Rgb = rgb}) With {.PatternType = PatternValues.Solid}))
+        Next
+        Dim oFormats As New CellFormats()
+        ' Font and fill of each StyleIndex, 0 to 15.
+        Dim fontIds() As UInteger = {0, 1, 0, 0, 0, 0, 0, 2, 3, 0, 3, 0, 3, 4, 4, 0}
+        Dim fillIds() As UInteger = {0, 0, 0, 0, 0, 0, 0, 0, 0, 2, 2, 3, 3, 2, 0, 4}
+        For i As Integer = 0 To fontIds.Length - 1
+            oFormats.Append(New CellFormat() With {.FontId = fontIds(i), .FillId = fillIds(i), .BorderId = 0UI, .ApplyFont = True, .ApplyFill = fillIds(i) > 0})
+        Next
+        Return New Stylesheet(oFonts, oFills, New Borders(New Border()), oFormats)
+    End Function
 
 End Class
