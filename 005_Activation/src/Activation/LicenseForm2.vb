@@ -32,6 +32,12 @@ Friend Partial Class LicenseForm2
 			LoadLicenseFile((LicenseManager.gstrLicenseFileName))
 		End If
 	End Sub
+	''' <summary>
+	''' The About dialog's view: the licence file rather than the sample-key picture.
+	''' </summary>
+	Public Sub ShowLicenseAgreement()
+		gstrShowOption = "NONE"
+	End Sub
 	Public Sub LoadLicenseFile(ByVal strFileName As String)
 		On Error Resume Next
 		Dim strLine As String

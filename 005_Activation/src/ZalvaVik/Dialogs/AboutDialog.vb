@@ -269,7 +269,7 @@ Public Class AboutDialog
         End Try
     End Sub
     Private Sub LicenseAgreementButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LicenseAgreementButton.Click
-        Dim objDlg As New LicenseViewerDialog
+        Dim objDlg As New LicenseForm2
 
         objDlg.ShowLicenseAgreement()
         objDlg.ShowDialog(Me)
