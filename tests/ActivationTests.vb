@@ -1,0 +1,65 @@
+Imports System.Windows.Forms
+Imports Xunit
+Imports ZalvaVik
+
+Public Class ActivationTests
+    Private appPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "hvslic" & Guid.NewGuid.ToString("N"))
+    Private objEval As Fennodex_LicEvaluation
+
+    ' The licence object as 008 sets it up, over an application folder that holds no licence files.
+    Public Sub New()
+        IO.Directory.CreateDirectory(appPath)
+        objEval = New Fennodex_LicEvaluation
+        objEval.SetAppPath(appPath)
+        objEval.ProductLongName = "Hyper-V Management Suite"
+        objEval.ProductShortName = "HyperVManagementSuite"
+        objEval.ProductVersion = "1.0"
+    End Sub
+
+    ' Runs a call that opens modal forms, acting as a user: onForm may handle the topmost form;
+    ' any other form (the message boxes) is noted by its caption and closed.
+    Private Function AsUser(ByVal call_ As Action, Optional ByVal onForm As Func(Of Form, Boolean) = Nothing) As List(Of String)
+        Dim captions As New List(Of String)
+        Dim t As New Timer With {.Interval = 300}
+        AddHandler t.Tick, Sub()
+                               If Application.OpenForms.Count = 0 Then Return
+                               Dim f As Form = Application.OpenForms(Application.OpenForms.Count - 1)
+                               If onForm IsNot Nothing AndAlso onForm(f) Then Return
+                               captions.Add(f.Text)
+                               f.Close()
+                           End Sub
+        t.Start()
+        Try
+            call_()
+        Finally
+            t.Dispose()
+        End Try
+        Return captions
+    End Function
+
+    <Fact>
+    Public Sub EvaluationWithoutLicenceCancelsAndSaysSo()
+        Dim result As Fennodex_LicEvaluation.CReturn
+        Assert.Equal({"Hyper-V Management Suite"}, AsUser(Sub() result = objEval.Evaluation("HyperVManagementSuite", "1.0", 1)))
+        Assert.Equal(Fennodex_LicEvaluation.CReturn.AppCancel, result)
+        Assert.Equal("", objEval.LicenseType)
+        Assert.False(IO.File.Exists(IO.Path.Combine(appPath, "Fennodex.cfg")))
+    End Sub
+
+    <Fact>
+    Public Sub ActivationRefusesKeyThatDoesNotFit()
+        Dim result As Fennodex_LicEvaluation.CReturn
+        Dim typeKey = Function(f As Form) As Boolean
+                          Dim key As Control() = f.Controls.Find("txtFirst", False)
+                          If key.Length = 0 Then Return False
+                          If key(0).Text = "" Then
+                              key(0).Text = "NOT-A-LICENSE-KEY"
+                              f.BeginInvoke(New MethodInvoker(AddressOf DirectCast(f.Controls("cmdOk"), Button).PerformClick))
+                          End If
+                          Return True
+                      End Function
+        Assert.Equal({"Hyper-V Management Suite"}, AsUser(Sub() result = objEval.RegisterProduct(), typeKey))
+        Assert.Equal(Fennodex_LicEvaluation.CReturn.AppCancel, result)
+        Assert.False(IO.File.Exists(IO.Path.Combine(appPath, "Fennodex.cfg")))
+    End Sub
+End Class
