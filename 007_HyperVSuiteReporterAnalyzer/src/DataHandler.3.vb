@@ -11,7 +11,7 @@ Partial Public Class DataHandler
     ''' <summary>
     ''' Passing "." maps the current GStr_Resource instead of a literal resource name.
     ''' </summary>
-    Public Function DbName(ByVal AStr_Resource As String) As String
+    Public Function DbName(Optional ByVal AStr_Resource As String = ".") As String
         If AStr_Resource = "." Then AStr_Resource = GStr_Resource
         Select Case AStr_Resource
             ' Several resources share one file, so a mapping change here moves every resource in
@@ -69,12 +69,12 @@ Partial Public Class DataHandler
     ''' <summary>
     ''' Seeds default settings rows, but only into tables that have no rows at all.
     ''' </summary>
-    Private Sub CreateRepGenderTipSetting(ByRef AVar_ErrHandler As Object)
+    Private Sub ClearDb(ByRef AVar_ErrHandler As Object)
         Dim LObj_Rs As Object
         LObj_Rs = Nothing
-        If ADConnectionManager.BackEndDatabase = enuBackEndDatabase.adMDB Then
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             LObj_Rs = CreateObject("ADODB.Recordset")
-            LObj_Rs.Open("Select * from [tblTipSetting]", AVar_ErrHandler, enuadoCursorType.adOpenForwardOnly, enuadoLockType.adLockOptimistic)
+            LObj_Rs.Open("Select * from [tblTipSetting]", AVar_ErrHandler, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic)
         Else
             mGlob.OpenRecordsetEx(AVar_ErrHandler, LObj_Rs, "Select * from [tblTipSetting]")
         End If
@@ -88,8 +88,8 @@ Partial Public Class DataHandler
         LObj_Rs.Close()
 
         ' The same recordset object is reused after Close, which is why it must be closed first.
-        If ADConnectionManager.BackEndDatabase = enuBackEndDatabase.adMDB Then
-            LObj_Rs.Open("Select * from [tblCustomPropertySettings]", AVar_ErrHandler, enuadoCursorType.adOpenForwardOnly, enuadoLockType.adLockOptimistic)
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
+            LObj_Rs.Open("Select * from [tblCustomPropertySettings]", AVar_ErrHandler, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic)
         Else
             mGlob.OpenRecordsetEx(AVar_ErrHandler, LObj_Rs, "Select * from tblCustomPropertySettings")
         End If

@@ -29,7 +29,7 @@ Partial Public Class DataHandler
             LStr_DBName = SingleSQLDbName(AStr_Resource)
             ' This one flag decides both whether the shortcut below is taken and whether the
             ' database has to be created.
-            LBoolExists = Me.BaseObject.CheckSQLExistence(LStr_DBName)
+            LBoolExists = CheckSQLExistence(LStr_DBName)
             LStr_ResDBName = GetTableResName(AStr_Resource)
 
             Select Case UCase(AStr_Resource)
@@ -71,7 +71,7 @@ Partial Public Class DataHandler
             ' above never opened one. If creating the database fails, the function leaves before
             ' any table is attempted.
             If LBoolExists = False Then
-                If Me.BaseObject.CreateSQLDatabase(LStr_DBName) = True Then
+                If CreateSQLDatabase(LStr_DBName) = True Then
                     LBoolExists = True
                 Else
                     LBoolExists = False

@@ -73,7 +73,7 @@ Partial Public Class DataHandler
     ''' <summary>
     ''' Returns the database name for a resource. Every listed resource uses the same database.
     ''' </summary>
-    Public Function SingleSQLDbName(ByVal AStr_Resource As String) As String
+    Public Function SingleSQLDbName(Optional ByVal AStr_Resource As String = ".") As String
         Dim strSQLDBName As String = String.Empty
         Dim strResLevel As String
         SingleSQLDbName = String.Empty
@@ -89,7 +89,7 @@ Partial Public Class DataHandler
         If Not String.IsNullOrEmpty(strSQLDBName) = True Then
             ' Stand-alone mode gives each machine its own database. On a computer named HOST01 the
             ' result is "HyperVManagementSuite-HOST01".
-            If ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.StandAlone Then
+            If ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDB Then
                 strSQLDBName = strSQLDBName & "-" & My.Computer.Name
             End If
         End If
@@ -98,7 +98,7 @@ Partial Public Class DataHandler
     ''' <summary>
     ''' Reports whether any object in sys.objects has a name starting with strResource.
     ''' </summary>
-    Private Function ResourceTableExistsSQL(ByVal ObjSqlconnection As Object, ByRef strResource As String) As Boolean
+    Private Function CheckSQLTablesEx(ByVal ObjSqlconnection As Object, ByRef strResource As String) As Boolean
         Dim rstTemp As Object = Nothing
         Dim strQry As String
         Dim blnRetVal As Boolean
@@ -122,19 +122,19 @@ Partial Public Class DataHandler
             End If
         Catch AderIt
             ' On any error the result stays False and the failure is only logged.
-            Call WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ResourceTableExistsSQL")
+            Call WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckSQLTablesEx")
         End Try
-        ResourceTableExistsSQL = blnRetVal
+        CheckSQLTablesEx = blnRetVal
     End Function
     ''' <summary>
     ''' Seeds default settings rows into the tip and custom property settings tables when they are
     ''' empty.
     ''' </summary>
-    Private Sub MakeBaseTables(ByRef ObjSqlConnection As Object, ByVal strResource As String)
+    Private Sub Add_New_Tables(ByRef ObjSqlConnection As Object, ByVal strResource As String)
         Dim rsTemp As Object = Nothing
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.Access Then
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             rsTemp = CreateObject("ADODB.Recordset")
-            rsTemp.Open("Select * from [" & strResource & "tblTipSetting]", ObjSqlConnection, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockOptimistic)
+            rsTemp.Open("Select * from [" & strResource & "tblTipSetting]", ObjSqlConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic)
         Else
             OpenRecordsetEx(ObjSqlConnection, rsTemp, "Select * from [" & ADConnectionManager.GetSQLTablesName & strResource & "tblTipSetting]")
         End If
@@ -143,8 +143,8 @@ Partial Public Class DataHandler
             Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblTipSetting] values ('Y')", , 128S)
         End If
         rsTemp.Close()
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.Access Then
-            rsTemp.Open("Select * from [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings]", ObjSqlConnection, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockOptimistic)
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
+            rsTemp.Open("Select * from [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings]", ObjSqlConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic)
         Else
             OpenRecordsetEx(ObjSqlConnection, rsTemp, "Select * from [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings]")
         End If
@@ -173,12 +173,12 @@ Partial Public Class DataHandler
     ''' <summary>
     ''' Reports whether an object named exactly strResource exists, then closes the recordset.
     ''' </summary>
-    Private Function ResourceTableExists(ByVal ObjSqlconnection As Object, ByRef strResource As String) As Boolean
+    Private Function check_table_fields(ByVal ObjSqlconnection As Object, ByRef strResource As String) As Boolean
         Dim strQry As String
         Dim blnRetVal As Boolean
         Dim rstTemp As Object = Nothing
         rstTemp = CreateObject("ADODB.Recordset")
-        ' Unlike ResourceTableExistsSQL, this is an exact name match with no error handling, so a
+        ' Unlike CheckSQLTablesEx, this is an exact name match with no error handling, so a
         ' failing query raises to the caller.
         strQry = "Select count(*) as FldCount from sys.objects where name = " & Quotes(strResource)
         rstTemp = ObjSqlconnection.Execute(strQry)
@@ -192,6 +192,6 @@ Partial Public Class DataHandler
             End If
         End If
         CloseRecordsetEx(rstTemp)
-        ResourceTableExists = blnRetVal
+        check_table_fields = blnRetVal
     End Function
 End Class

@@ -70,7 +70,7 @@ Err_CreateMDB:
         Dim adoRsPrivate As Object
         HasData = False
         Try
-            If BackEndDatabase = eBackEnd.Access Then
+            If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 adoConPrivate = CreateObject("ADODB.Connection")
                 adoRsPrivate = CreateObject("ADODB.Recordset")
                 adoConPrivate.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & AStr_DbFullName)
@@ -87,7 +87,7 @@ Err_CreateMDB:
                 End If
                 CloseRecordset(adoRsPrivate)
                 CloseConnection(adoConPrivate)
-            ElseIf BackEndDatabase = eBackEnd.SQLServer Then
+            ElseIf BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 If mGlob.OpenDBConnectionEx(adoConPrivate, AStr_DbFullName) Then
                     If mGlob.OpenRecordsetEx(adoConPrivate, adoRsPrivate, AStr_Query) Then
                         If adoRsPrivate.State Then
@@ -103,13 +103,13 @@ Err_CreateMDB:
             ' also fills.
             mGlob.WriteToLog(Err().Number, Err().Description, MODULE_NAME, "HasData")
         Finally
-            If BackEndDatabase = eBackEnd.Access Then
+            If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 adoRsPrivate = Nothing
                 adoConPrivate = Nothing
             End If
             ' SQL Server objects are closed again here because an exception can skip the close in
             ' the Try block.
-            If BackEndDatabase = eBackEnd.SQLServer Then
+            If BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 mGlob.CloseRecordsetEx(adoRsPrivate)
                 mGlob.CloseDBConnectionEx(adoConPrivate)
             End If
@@ -321,7 +321,7 @@ CloseRecordset_Err:
         Dim SqlDatabaseName As String = String.Empty
         Try
             ' On an Access back end this always returns False.
-            If BackEndDatabase = eBackEnd.SQLServer Then
+            If BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 strsql = "Select count(*) from sys.databases where name= @name"
                 If mGlob.OpenSQLConnection(Sqlcon, "Master") Then
                     Sqlcom = New SqlCommand(strsql, Sqlcon)
@@ -351,7 +351,7 @@ CloseRecordset_Err:
         Dim blnstatus As Boolean = False
         Dim cnObj As Object = Nothing
         Try
-            If BackEndDatabase = eBackEnd.SQLServer Then
+            If BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 If mGlob.OpenDBConnectionEx(cnObj, "Master") Then
                     ' The name is bracket-quoted with any "]" doubled. For example, a]b becomes
                     ' [a]]b].
@@ -459,7 +459,7 @@ CloseRecordset_Err:
         Dim strsql As String
         Dim intCount As Integer
 
-        If BackEndDatabase = eBackEnd.Access Then
+        If BackEndDatabase = mGlob.DatabaseOption.MDB Then
             lCon = CreateObject("ADODB.Connection")
             Lrs = CreateObject("ADODB.Recordset")
             lCon.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Astr_DbName)
@@ -471,10 +471,10 @@ CloseRecordset_Err:
             Dim strquery As String = String.Empty
             ' On SQL Server each report has its own tables, named by prefix, time stamp and
             ' resource name. On Access the table names are fixed.
-            If BackEndDatabase = eBackEnd.SQLServer Then
+            If BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 strquery = "Select * from [" & ADConnectionManager.GetSQLTablesName _
                     & TimeStamp & strResname & "tblerror] order by src"
-            ElseIf BackEndDatabase = eBackEnd.Access Then
+            ElseIf BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 strquery = "Select * from tblerror order by src"
             End If
             ' Collected errors are removed after they are shown or skipped, so a later call does
@@ -486,7 +486,7 @@ CloseRecordset_Err:
                         .mstr_DbName = Astr_DbName
                         .mstr_ErrorTableName = ADConnectionManager.GetSQLTablesName & TimeStamp & strResname & "tblError"
                         .ShowDialog()
-                        If BackEndDatabase = eBackEnd.Access Then
+                        If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             lCon.Execute("Delete from " & "tblError")
                         Else
                             ZapSQLTable(("[" & ADConnectionManager.GetSQLTablesName _
@@ -498,9 +498,9 @@ CloseRecordset_Err:
 
                     End With
                 Else
-                    If BackEndDatabase = eBackEnd.Access Then
+                    If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         Zap("tblError", Astr_DbName)
-                    ElseIf BackEndDatabase = eBackEnd.SQLServer Then
+                    ElseIf BackEndDatabase = mGlob.DatabaseOption.SQL Then
                         ZapSQLTable(("[" & ADConnectionManager.GetSQLTablesName _
                                      & TimeStamp & strResname & "tblError]"), Astr_DbName)
                     End If
@@ -511,13 +511,13 @@ CloseRecordset_Err:
                 GetReportStatus = "Error"
 
             End If
-            If BackEndDatabase = eBackEnd.Access Then
+            If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 Lrs.Open((("Select ReportStatus,ReportDate" _
                             & " from tblStatus Where Src=" _
                              & Quotes(AStr_Key) & IIf(StatusOf = "", _
                              "", " And ReportName=" & Quotes(StatusOf)))) _
                             , lCon, (CursorTypeEnum.adOpenForwardOnly), (LockTypeEnum.adLockReadOnly))
-            ElseIf BackEndDatabase = eBackEnd.SQLServer Then
+            ElseIf BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 mGlob.OpenRecordsetEx(lCon, Lrs, "Select ReportStatus,ReportDate" _
                        & " from [" & ADConnectionManager.GetSQLTablesName _
                        & TimeStamp & strResname & "tblStatus]" & " Where Src=" _
@@ -593,7 +593,7 @@ GetStatus_Err:
         Dim strinfoTable As String = String.Empty
         With AObj_DataHandler
             GetFilter = ""
-            If BackEndDatabase = eBackEnd.Access Then
+            If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 Lcon = CreateObject("ADODB.Connection")
                 Lrs = CreateObject("ADODB.Recordset")
                 Lcon.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & .GStr_Path & "HyperVInfo.src")
@@ -612,7 +612,7 @@ GetStatus_Err:
                 ' domain.
                 StrQuery = StrQuery & IIf(Len(.GStr_Domain) = 0, "", " And [Domain Name]" _
                     & "=" & Quotes(.GStr_Domain))
-                If BackEndDatabase = eBackEnd.Access Then
+                If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     Lrs.Open(StrQuery, Lcon, (CursorTypeEnum.adOpenForwardOnly), _
                         (LockTypeEnum.adLockReadOnly))
                 Else
@@ -638,7 +638,7 @@ GetFilter_End:
         If Len(GetFilter) Then GetFilter = "(" & GetFilter & ")"
         ' The wrapped filter is kept here while the cleanup helpers run, then handed back.
         strCriteria = GetFilter
-        If BackEndDatabase = eBackEnd.Access Then
+        If BackEndDatabase = mGlob.DatabaseOption.MDB Then
             CloseRecordset(Lrs)
             CloseConnection(Lcon)
         Else
@@ -666,7 +666,7 @@ GetFilter_Err:
 
         With AObj_DataHandler
             GetCustom = ""
-            If BackEndDatabase = eBackEnd.Access Then
+            If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 Lcon = CreateObject("ADODB.Connection")
                 Lrs = CreateObject("ADODB.Recordset")
                 Lcon.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & .GStr_Path & "HyperVInfo.src")
@@ -681,7 +681,7 @@ GetFilter_Err:
                     & "RLevel=" & Quotes(.GStr_Resource) & " And STab=" & Quotes(.GStr_Tab)
                 StrQuery = StrQuery & IIf(Len(.GStr_Domain) = 0, "", " And [Domain Name]" _
                         & "=" & Quotes(.GStr_Domain))
-                If BackEndDatabase = eBackEnd.Access Then
+                If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     Lrs.Open(StrQuery, _
                              Lcon, _
                           (CursorTypeEnum.adOpenForwardOnly), _
@@ -703,12 +703,12 @@ GetFilter_Err:
         Lcon = Nothing
         Lrs = Nothing
 GetCustom_End:
-        If BackEndDatabase = eBackEnd.Access Then
+        If BackEndDatabase = mGlob.DatabaseOption.MDB Then
             CloseRecordset(Lrs)
         Else
             CloseRecordsetEx(Lrs)
         End If
-        If BackEndDatabase = eBackEnd.Access Then
+        If BackEndDatabase = mGlob.DatabaseOption.MDB Then
             CloseConnection(Lcon)
         Else
             CloseDBConnectionEx(Lcon)

@@ -123,7 +123,7 @@ Public Class VMCurrentStatusInfo
             lstrTemp1 = Mid(objDataHandler.GStr_Tab, InStr(objDataHandler.GStr_Tab, "-") + 1)
             lstrTemp = lstrTemp1.Trim()
             If lstrTemp = "Summary" Then
-                If ADConnectionManager.BackEndDatabase = BackendDb.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     ' The clause ends in a Where condition on the domain, so Query can add further
                     ' conditions with "And".
                     [From] = " From tblCurrentStatus Where [Domain Name]=" & Quotes(objDataHandler.GStr_Domain)
@@ -334,7 +334,7 @@ HandleError:
             lstrReportKey = .CollectionKey()
             ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called
             ' whichever backend is in use.
-            lstrSQLdb = IIf(ADConnectionManager.BackEndDatabase = BackendDb.MSAccess, .DbName(lstrResName), .SingleSQLDbName(lstrResName))
+            lstrSQLdb = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, .DbName(lstrResName), .SingleSQLDbName(lstrResName))
             ' This is set before any early exit, so "Error", "Done", "No" and any caught error all
             ' return True. Only Cancel in the prompt returns False.
             Collect = True
@@ -373,7 +373,7 @@ HandleError:
 RefreshData:
             'Delete Entries corresponding to the class from All Tables
             For iLoopCnt = 0 To UBound(Tables)
-                If ADConnectionManager.BackEndDatabase = BackendDb.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     If IS_RESOURCE_DOMAIN Then
                         Zap(Me.Tables(iLoopCnt), .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                     ElseIf IS_RESOURCE_HOST Then
@@ -392,7 +392,7 @@ RefreshData:
                 End If
             Next
 
-            If ADConnectionManager.BackEndDatabase = BackendDb.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If IS_RESOURCE_DOMAIN Then
                     ' The status row is keyed by source name and report key. Clearing it lets
                     ' GetReportStatus stop reporting the old result.

@@ -77,7 +77,7 @@ Public Class VMHardDiskInfo
             strTabName = Mid(mobj_DataHandler.GStr_Tab, InStr(mobj_DataHandler.GStr_Tab, "-") + 1)
             Select Case strTabName.Trim
                 Case "Summary"
-                    If ADConnectionManager.BackEndDatabase = Microsoft_Hyper_V_SuiteBackEnd.Jetdb Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         [From] = "From " + "tblHardDiskInfo" + " Where [Domain Name]=" + LegacyStrings.Quotes(mobj_DataHandler.GStr_Domain)
                     Else
                         [From] = " From [" + ADConnectionManager.GetSQLDBName + "]" _
@@ -86,7 +86,7 @@ Public Class VMHardDiskInfo
                                  & LegacyStrings.Quotes(mobj_DataHandler.GStr_Domain)
                     End If
                 Case "Permissions"
-                    If ADConnectionManager.BackEndDatabase = Microsoft_Hyper_V_SuiteBackEnd.Jetdb Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         [From] = "From " + "tblHardDiskACL" + " Where [Domain Name]=" + LegacyStrings.Quotes(mobj_DataHandler.GStr_Domain)
                     Else
                         [From] = " From [" + ADConnectionManager.GetSQLDBName + "]" _
@@ -235,7 +235,7 @@ ErrLabel:
         With mobj_DataHandler
             strResName = mobj_DataHandler.GStr_Resource
             strResKey = mobj_DataHandler.CollectionKey
-            strDBName = IIf(ADConnectionManager.BackEndDatabase = Microsoft_Hyper_V_SuiteBackEnd.Jetdb, mobj_DataHandler.DbName(strResName), mobj_DataHandler.SingleSQLDbName(strResName))
+            strDBName = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mobj_DataHandler.DbName(strResName), mobj_DataHandler.SingleSQLDbName(strResName))
             Collect = True
             If blnRefreshData = False Then   ' result from previous snapshot display
                 strStatus = LegacyStrings.GetReportStatus(.GStr_Domain, strResKey, strDBName, blnDispPrgs, .GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
@@ -265,7 +265,7 @@ ErrLabel:
             End If
 
             For i = 0 To UBound(Tables)
-                If ADConnectionManager.BackEndDatabase = Microsoft_Hyper_V_SuiteBackEnd.Jetdb Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     If IS_RESOURCE_DOMAIN Then
                         LegacyStrings.Zap(Tables(i), .DbName("."), "[Domain Name]=" + LegacyStrings.Quotes(.GStr_Domain))
                     ElseIf IS_RESOURCE_HOST Then
@@ -283,7 +283,7 @@ ErrLabel:
                     End If
                 End If
             Next i
-            If ADConnectionManager.BackEndDatabase = Microsoft_Hyper_V_SuiteBackEnd.Jetdb Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If IS_RESOURCE_DOMAIN Then
                     LegacyStrings.Zap("tblStatus", .DbName("."), "Src=" & LegacyStrings.Quotes(.GStr_Domain) & " And ReportName=" & LegacyStrings.Quotes(.CollectionKey))
                 ElseIf IS_RESOURCE_HOST Then

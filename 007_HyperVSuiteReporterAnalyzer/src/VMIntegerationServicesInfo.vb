@@ -98,7 +98,7 @@ Public Class VMIntegerationServicesInfo
                 Case "Summary"
                     ' Access uses the bare table name. SQL Server needs the database name, the dbo
                     ' schema and the timestamp-prefixed table name.
-                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         From = "From tblIntegerationServices Where [Domain Name]=" & Quotes(mObj_DataHandler.GStr_Domain)
                     Else
                         From = " From [" & ADConnectionManager.GetSQLDBName & "]" & ".dbo." & "[" & GetSQLTablesPrefixName("IntegrationServices", mObj_DataHandler.Gstr_TableTimeStamp) & "tblIntegerationServices] Where [Domain Name]=" & Quotes(mObj_DataHandler.GStr_Domain)
@@ -255,7 +255,7 @@ ErrorHandler:
             strPrefixKey = strKey
             ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called whatever
             ' the back end.
-            strDBName = IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess, mObj_DataHandler.DbName(strResource), mObj_DataHandler.SingleSQLDbName(strResource))
+            strDBName = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mObj_DataHandler.DbName(strResource), mObj_DataHandler.SingleSQLDbName(strResource))
 
             Dim intCount As Short
             ' Every early exit below reports True except a Cancel from the prompt.
@@ -301,7 +301,7 @@ ErrorHandler:
             ' Old rows are removed only for the scope being refreshed (domain, host or VM), so
             ' data for other scopes is kept.
             For intCount = 0 To UBound(Tables)
-                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     If IS_RESOURCE_DOMAIN Then
                         Zap(Tables(intCount), mObj_DataHandler.DbName("."), "[Domain Name]=" & Quotes(mObj_DataHandler.GStr_Domain))
                     ElseIf IS_RESOURCE_HOST Then
@@ -322,7 +322,7 @@ ErrorHandler:
             Next
             ' The status row is matched by source name and report key, so other reports' status
             ' rows stay.
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If IS_RESOURCE_DOMAIN Then
                     Zap("tblStatus", mObj_DataHandler.DbName("."), "Src=" & Quotes(mObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
                 ElseIf IS_RESOURCE_HOST Then

@@ -87,20 +87,20 @@ Public Class VMProcessorInfo
                 Case "Summary"
                     ' Access holds one table per report. SQL Server table names get a prefix built
                     ' from the table timestamp.
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.TYPEOFDATABASE.MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         PfromClause = "From " & "tblProcessorInfo" & " Where [Domain Name]=" & Quotes(m_dh.GStr_Domain)
                     Else
                         PfromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & GetSQLTablesPrefixName("Processor", m_dh.Gstr_TableTimeStamp) & "tblProcessorInfo" & "] Where [Domain Name]=" & Quotes(m_dh.GStr_Domain)
                     End If
                 Case "NUMA Topology"
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.TYPEOFDATABASE.MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         PfromClause = "From " & "tblNUMATopology" & " Where [Domain Name]=" & Quotes(m_dh.GStr_Domain)
                     Else
                         PfromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & GetSQLTablesPrefixName("Processor", m_dh.Gstr_TableTimeStamp) & "tblNUMATopology" & "] Where [Domain Name]=" & Quotes(m_dh.GStr_Domain)
                     End If
 
                 Case "Configuration"
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.TYPEOFDATABASE.MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         PfromClause = "From " & "tblConfiguration" & " Where [Domain Name]=" & Quotes(m_dh.GStr_Domain)
                     Else
                         PfromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & GetSQLTablesPrefixName("Processor", m_dh.Gstr_TableTimeStamp) & "tblConfiguration" & "] Where [Domain Name]=" & Quotes(m_dh.GStr_Domain)
@@ -249,7 +249,7 @@ Err_:     WriteToLog(Err.Number, Err.Description, mstrModuleName, "Tables")
         ReportName = m_dh.CollectionKey
         ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called whatever the
         ' backend.
-        DbName = IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.TYPEOFDATABASE.MSACCESS, m_dh.DbName(ResourceName), m_dh.SingleSQLDbName(ResourceName))
+        DbName = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, m_dh.DbName(ResourceName), m_dh.SingleSQLDbName(ResourceName))
         Collect = True
         ' A forced refresh skips the status check and always clears and re-collects.
         If blnRefreshData = False Then
@@ -293,7 +293,7 @@ Err_:     WriteToLog(Err.Number, Err.Description, mstrModuleName, "Tables")
         ' If the tab matches none of the three reports, Tables is Nothing and UBound raises. The
         ' handler then resumes at L1, so no collection runs and only the status is re-read.
         For I = 0 To UBound(Tables)
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.TYPEOFDATABASE.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If IS_RESOURCE_DOMAIN Then
                     Zap(Tables(I), m_dh.DbName, "[Domain Name]=" & Quotes(m_dh.GStr_Domain))
                 ElseIf IS_RESOURCE_HOST Then
@@ -312,7 +312,7 @@ Err_:     WriteToLog(Err.Number, Err.Description, mstrModuleName, "Tables")
             End If
         Next
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.TYPEOFDATABASE.MSACCESS Then
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             If IS_RESOURCE_DOMAIN Then
                 Zap("tblStatus", m_dh.DbName, "Src=" & Quotes(m_dh.GStr_Domain) & " And ReportName=" & Quotes(m_dh.CollectionKey))
             ElseIf IS_RESOURCE_HOST Then

@@ -83,7 +83,7 @@ Public Class VMReplicationStatusInfo
                 Case "Summary"
                     ' Access keeps the table unprefixed in its own file. SQL Server needs the
                     ' database, the dbo schema and a table name prefixed by the table time stamp.
-                    If BackEndDatabase = ADConnectionManager.EnumBackEndDatabase.Access Then
+                    If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         ' The clause always ends in a Where on the domain, so Query can only add
                         ' further conditions with And.
                         FromClause = "From tblReplicationInfo Where [Domain Name]=" & Quotes(mobj_DataHandler.GStr_Domain)
@@ -250,7 +250,7 @@ Herr:
             Key = mobj_DataHandler.CollectionKey
             ' Access keeps one database file per resource, while SQL Server uses a single
             ' database.
-            DBName = IIf(BackEndDatabase = ADConnectionManager.EnumBackEndDatabase.Access, mobj_DataHandler.DbName(Resource), mobj_DataHandler.SingleSQLDbName(Resource))
+            DBName = IIf(BackEndDatabase = mGlob.DatabaseOption.MDB, mobj_DataHandler.DbName(Resource), mobj_DataHandler.SingleSQLDbName(Resource))
             ' This is set before any early exit, so leaving because of the stored status still
             ' counts as success.
             Collect = True
@@ -293,7 +293,7 @@ refreshdata:
             'Delete the earlier generated data
             '============================================================================================
             For X = 0 To UBound(Tables)
-                If BackEndDatabase = ADConnectionManager.EnumBackEndDatabase.Access Then
+                If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     If IS_RESOURCE_DOMAIN Then
                         Zap(Tables(X), mobj_DataHandler.DbName("."), "[Domain Name]=" & Quotes(mobj_DataHandler.GStr_Domain))
                     ElseIf IS_RESOURCE_HOST Then
@@ -313,7 +313,7 @@ refreshdata:
             Next
             ' The status rows for this source and report are deleted as well. Otherwise the next
             ' status read would still find the old result.
-            If BackEndDatabase = ADConnectionManager.EnumBackEndDatabase.Access Then
+            If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If IS_RESOURCE_DOMAIN Then
                     Zap("tblStatus", mobj_DataHandler.DbName("."), "Src=" & Quotes(mobj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(mobj_DataHandler.CollectionKey))
                 ElseIf IS_RESOURCE_HOST Then

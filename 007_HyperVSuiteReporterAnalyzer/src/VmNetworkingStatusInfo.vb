@@ -68,7 +68,7 @@ Public Class VMNetworkingStatusInfo
             tmpvalue = Mid(obj_DataHandler.GStr_Tab, InStr(obj_DataHandler.GStr_Tab, "-") + 1)
             Select Case tmpvalue.Trim
                 Case "Summary"
-                    If ADConnectionManager.BackEndDatabase = BackEndDBType.eAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         [From] = "From tblVMNetworkingStatus Where [Domain Name]=" & ReportHelper.Quotes(obj_DataHandler.GStr_Domain)
                     Else
                         [From] = " From [" & _
@@ -78,7 +78,7 @@ Public Class VMNetworkingStatusInfo
                          ReportHelper.Quotes(obj_DataHandler.GStr_Domain)
                     End If
                 Case "Advanced Features"
-                    If ADConnectionManager.BackEndDatabase = BackEndDBType.eAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         [From] = "From tblAdvancedFeatures Where [Domain Name]=" & ReportHelper.Quotes(obj_DataHandler.GStr_Domain)
                     Else
                         [From] = " From [" & _
@@ -231,7 +231,7 @@ ErrorHandler:
         l_collection_key = Me.obj_DataHandler.CollectionKey()
         ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called whatever the
         ' back end.
-        l_str_database = IIf(ADConnectionManager.BackEndDatabase = BackEndDBType.eAccess, Me.obj_DataHandler.DbName(l_str_resource_name), Me.obj_DataHandler.SingleSQLDbName(l_str_resource_name))
+        l_str_database = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Me.obj_DataHandler.DbName(l_str_resource_name), Me.obj_DataHandler.SingleSQLDbName(l_str_resource_name))
         ' Set before any work so that a logged error still returns True. Only the Cancel answer
         ' returns False.
         Collect = True
@@ -275,7 +275,7 @@ ErrorHandler:
         ' Removes earlier rows for the chosen scope before collecting. If no scope flag is set,
         ' nothing is deleted.
         For l_int_Tables = 0 To UBound(Tables)
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.eAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If IS_RESOURCE_DOMAIN Then
                     Call ReportHelper.Zap(Tables(l_int_Tables), obj_DataHandler.DbName("."), "[Domain Name]=" & ReportHelper.Quotes(obj_DataHandler.GStr_Domain))
                 ElseIf IS_RESOURCE_HOST Then
@@ -295,7 +295,7 @@ ErrorHandler:
         Next
         ' Clears the status entry for this source and collection key, so the next status read
         ' reflects the new run.
-        If ADConnectionManager.BackEndDatabase = BackEndDBType.eAccess Then
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             If IS_RESOURCE_DOMAIN Then
                 Call ReportHelper.Zap("tblStatus", obj_DataHandler.DbName("."), "Src=" & ReportHelper.Quotes(obj_DataHandler.GStr_Domain) & " And ReportName=" & ReportHelper.Quotes(obj_DataHandler.CollectionKey()))
             ElseIf IS_RESOURCE_HOST Then

@@ -66,7 +66,7 @@ Imports Hyper_V_Suite_Common
             ' other name builds no clause.
             Select Case Trim(Mid(mObj_DataHandler.GStr_Tab, InStr(mObj_DataHandler.GStr_Tab, "-") + 1))
                 Case "Summary"
-                    If ADConnectionManager.BackEndDatabase = modSwitches.BackEndDatabase.lngAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         From = "From tblSummaryInfo Where [Domain Name]=" & Quotes(mObj_DataHandler.GStr_Domain)
                     Else
                         ' For SQL Server the table is fully qualified as [database].dbo.[prefix +
@@ -75,7 +75,7 @@ Imports Hyper_V_Suite_Common
                         From = " From " & "[" & ADConnectionManager.GetSQLDBName & "]" & ".dbo." & "[" & mGlob.GetSQLTablesPrefixName("Summary", mObj_DataHandler.Gstr_TableTimeStamp) & "tblSummaryInfo]" & " Where [Domain Name]=" & Quotes(mObj_DataHandler.GStr_Domain)
                     End If
                 Case "Management"
-                    If ADConnectionManager.BackEndDatabase = modSwitches.BackEndDatabase.lngAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         From = "From tblManagementInfo Where [Domain Name]=" & Quotes(mObj_DataHandler.GStr_Domain)
                     Else
                         ' This uses the same "Summary" prefix as tblSummaryInfo, so the Management
@@ -208,7 +208,7 @@ Imports Hyper_V_Suite_Common
         With mObj_DataHandler
             strResource = mObj_DataHandler.GStr_Resource
             strCollectionKey = mObj_DataHandler.CollectionKey
-            strDbName = IIf(ADConnectionManager.BackEndDatabase = BackEndDatabase.lngAccess, mObj_DataHandler.DbName(strResource), mObj_DataHandler.SingleSQLDbName(strResource))
+            strDbName = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mObj_DataHandler.DbName(strResource), mObj_DataHandler.SingleSQLDbName(strResource))
             ' Only a Cancel answer to the prompt turns this to False. Errors raised after this
             ' line are logged and the function still returns True.
             Collect = True
@@ -246,7 +246,7 @@ Imports Hyper_V_Suite_Common
                 ' Rows for the chosen scope are deleted before the collector runs, so the new run
                 ' does not add to stale rows. The delete condition uses the column that matches
                 ' the scope: domain, host or VM name.
-                If ADConnectionManager.BackEndDatabase = modSwitches.BackEndDatabase.lngAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     If IS_RESOURCE_DOMAIN = True Then
                         Call Zap(Tables(i), mObj_DataHandler.DbName(".") & "", "[Domain Name]=" & Quotes(mObj_DataHandler.GStr_Domain))
                     ElseIf IS_RESOURCE_HOST = True Then
@@ -266,7 +266,7 @@ Imports Hyper_V_Suite_Common
             Next i
             ' The status row for this source and collection key is removed as well, so the status
             ' read after collection comes only from the new run.
-            If ADConnectionManager.BackEndDatabase = modSwitches.BackEndDatabase.lngAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If IS_RESOURCE_DOMAIN = True Then
                     Call Zap("tblStatus", mObj_DataHandler.DbName(".") & "", "Src=" & Quotes(mObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
                 ElseIf IS_RESOURCE_HOST = True Then

@@ -959,7 +959,7 @@ namespace HyperVCommonUtilities
         /// <summary>
         /// Escapes a value for use inside a quoted WQL string. Null stays null.
         /// </summary>
-        private static string EscapeWqlValue(string value)
+        internal static string EscapeWqlValue(string value)
         {
             if (value == null)
             {

@@ -74,7 +74,7 @@ Module HyperVFunctions
 ' helper again here.
 ErrHandler:
         If Not strConnection Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 CloseDBConnectionEx(strConnection)
             Else
                 CloseConnection(strConnection)
@@ -113,10 +113,10 @@ ErrTrap:
         Dim oConn1 As Object = Nothing
         ' The function returns True on every path, including after an error has been logged.
         GetComputersInDomain = True
-        If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             strQuery = "Select * from [tblServers]"
         Else
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 strQuery = "Select * from [" & GetSQLTablesPrefixName(ReportName, TimeStamp) & "tblServers]"
             End If
         End If
@@ -126,7 +126,7 @@ ErrTrap:
         strCondition = strQuery & " where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
         ' Access looks in the given database file, while SQL Server uses the database name from
         ' the connection manager.
-        strDB = IIf((ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS), strDatabaseName, ADConnectionManager.GetSQLDBName())
+        strDB = IIf((ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB), strDatabaseName, ADConnectionManager.GetSQLDBName())
         ' Servers are fetched only when no rows exist yet for this domain, so repeated calls don't
         ' add them twice. The query passed on has no domain filter.
         If Not mGlob.HasData(strCondition, strDB) Then
@@ -161,7 +161,7 @@ ErrTrap:
         Dim blnFlag As Boolean
         Dim blnIsExist As Boolean = False
 
-        If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             blnIsExist = OpenConnection(objCn, strDatabase)
         Else
             blnIsExist = OpenDBConnectionEx(objCn, strDatabase)
@@ -178,13 +178,13 @@ ErrTrap:
                     If Not objRs.EOF Then
                         lngCount = objRs("Field1").Value
                     End If
-                    If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         blnFlag = True
                         CloseRecordset(objRs, blnFlag)
                     End If
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseConnection(objCn)
             End If
         End If
@@ -194,14 +194,14 @@ ErrHandler:
         ' The count is 0 when the connection fails, the recordset is empty or an error occurs.
         GetRecordCount = lngCount
         If Not objCn Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseConnection(objCn)
             Else
                 CloseDBConnectionEx(objCn)
             End If
         End If
         If Not objCn Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnFlag = True
                 CloseRecordset(objRs, blnFlag)
             Else
@@ -266,14 +266,14 @@ ErrTrap:
         ' The local log file is written before any database work. The error is therefore kept even
         ' when the report database can't be opened.
         LogError(strHostName, lngErrorNumber, strErrorMessage, strErrorItemDesc, strModuleName, strFunctionName)
-        If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             blnIsExist = OpenConnection(objConn, strReportDBName)
         Else
             blnIsExist = OpenDBConnectionEx(objConn, strReportDBName)
         End If
 
         If blnIsExist = True Then
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 ' "where 1=2" opens an empty recordset with the table's columns, so AddNew can
                 ' append a row without reading existing rows.
                 blnFlag = OpenRecordSet(rsError, "Select * from [tblError] where 1=2", objConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
@@ -292,14 +292,14 @@ ErrTrap:
                 rsError("ErrorMessage") = strErrorMessage
 
                 rsError.Update()
-                If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     blnIsError = True
                     CloseRecordset(rsError, blnIsError)
                 Else
                     CloseRecordsetEx(rsError)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -309,7 +309,7 @@ ErrTrap:
 ' handed to the close helpers a second time.
 ErrHandler:
         If Not rsError Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnIsError = True
                 CloseRecordset(rsError, blnIsError)
             Else
@@ -317,7 +317,7 @@ ErrHandler:
             End If
         End If
         If Not objConn Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -1756,8 +1756,8 @@ ErrTrap:
         Dim strFolder As String = String.Empty
 
         Try
-            strFolder = IIf(ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS, mGlob.CurrentPath("HyperVMonitor", True), "")
-            If (ADConnectionManager.BackEndDatabase = BackEndDBType.MSACCESS) Then
+            strFolder = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mGlob.CurrentPath("HyperVMonitor", True), "")
+            If (ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                 strConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strFolder & ""
                 ' Copies all rows from the same-named table in the external database using Jet's
                 ' "db.[table]" syntax. Because of select *, both tables need the same columns in
@@ -1770,7 +1770,7 @@ ErrTrap:
                 myCom.CommandText = strSQLQuery
                 myCom.ExecuteNonQuery()
 
-            ElseIf (ADConnectionManager.BackEndDatabase = BackEndDBType.SQLSERVER) Then
+            ElseIf (ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL) Then
                 OpenSQLConnection(sqlConn, strFolder)
                 sqlComm = New SqlClient.SqlCommand(strSQLQuery, sqlConn)
                 sqlAdap = New SqlClient.SqlDataAdapter(sqlComm)

@@ -307,7 +307,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(intLoopIndex, intrecordcount)
 
-            If (ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB) Then
+            If (ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB) Then
                 blnOpenTable = OpenConnection(objADRecordSet, strDatabaseName)
 
                 ' "where 1=2" returns no rows but still gives the table's columns, so AddNew can
@@ -510,25 +510,25 @@ ErrHandler:
 
                             Loop
 
-                            If ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB Then
+                            If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
                                 CloseRecordset(objTblRecordSet, True)
                             Else
                                 CloseRecordsetEx(objTblRecordSet)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB Then
+                        If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
                             CloseConnection(objTblConnection)
                         Else
                             CloseDBConnectionEx(objTblConnection)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB Then
+                    If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(rsVM, True)
                     Else
                         CloseRecordsetEx(rsVM)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB Then
+                If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
                     CloseConnection(objADRecordSet)
                 Else
                     CloseDBConnectionEx(objADRecordSet)
@@ -628,7 +628,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(intLoopIndex, iProcCount)
 
-            If (ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB) Then
+            If (ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB) Then
                 blnOpenTable = OpenConnection(objADRecordSet, strDatabaseName)
 
                 blnTableOpen = OpenRecordSet(rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2", objADRecordSet, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
@@ -734,13 +734,13 @@ ErrHandler:
                         HyperVFunctions.SetErrorInfo(strDatabaseName, strMachine, mstrTabName, mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetCurrentStatusReportForHost", "CurrentStatus", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB Then
+                    If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(rsVM, True)
                     Else
                         CloseRecordsetEx(rsVM)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB Then
+                If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
                     CloseConnection(objADRecordSet)
                 Else
                     CloseDBConnectionEx(objADRecordSet)
@@ -839,7 +839,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(intLoopIndex, intrecordcount)
 
-            If (ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB) Then
+            If (ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB) Then
                 blnOpenTable = OpenConnection(objADRecordSet, strDatabaseName)
 
                 blnTableOpen = OpenRecordSet(rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2", objADRecordSet, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
@@ -944,13 +944,13 @@ ErrHandler:
                         HyperVFunctions.SetErrorInfo(strDatabaseName, strMachine, mstrTabName, mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetCurrentStatusReportforVM", "CurrentStatus", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB Then
+                    If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(rsVM, True)
                     Else
                         CloseRecordsetEx(rsVM)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase() = BackEndDatabaseType.ACCESS_DB Then
+                If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
                     CloseConnection(objADRecordSet)
                 Else
                     CloseDBConnectionEx(objADRecordSet)

@@ -302,7 +302,7 @@ PrepareReport_Err:
 			objProcessingDlg.SetProgress(intCount, intRecordCount)
 
 			'Establish a connection with the database and create a recordset
-			If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+			If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 				blnResult = OpenConnection(connReportInfo, strDatabaseName)
 				' The 1=2 filter matches no rows, so this recordset starts empty and is used only
 				' to append new rows to the DVD drive table, without loading the rows already
@@ -442,21 +442,21 @@ GetNextHost:
 
 							' Resources are closed in reverse order of opening: host list
 							' recordset, its connection, report recordset, report connection.
-							If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+							If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 								CloseRecordset(DuplicateRecordSet, True)
 							Else
 								mGlob.CloseRecordsetEx(DuplicateRecordSet)
 							End If
 						End If
 
-						If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+						If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 							CloseConnection(DuplicateConnection)
 						Else
 							mGlob.CloseDBConnectionEx(DuplicateConnection)
 						End If
 					End If
 
-					If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+					If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 						CloseRecordset(rsReportInfo, True)
 					Else
 						mGlob.CloseRecordsetEx(rsReportInfo)
@@ -464,7 +464,7 @@ GetNextHost:
 
 				End If
 
-				If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+				If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 					CloseConnection(connReportInfo)
 				Else
 					mGlob.CloseDBConnectionEx(connReportInfo)
@@ -560,7 +560,7 @@ GetNextHost:
 			objProcessingDlg.SetProgress(intCount, intRecordCount)
 
 			'Establish a connection with the database and create a recordset
-			If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+			If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 				blnResult = OpenConnection(connReportInfo, strDatabaseName)
 				blnHostExists = OpenRecordSet(rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2", connReportInfo, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 			Else
@@ -621,7 +621,7 @@ GetNextHost:
 					End Try
 
 
-					If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+					If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 						CloseRecordset(rsReportInfo, True)
 					Else
 						mGlob.CloseRecordsetEx(rsReportInfo)
@@ -629,7 +629,7 @@ GetNextHost:
 
 				End If
 
-				If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+				If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 					CloseConnection(connReportInfo)
 				Else
 					mGlob.CloseDBConnectionEx(connReportInfo)
@@ -728,7 +728,7 @@ GetNextHost:
 			objProcessingDlg.SetProgress(intCount, intRecordCount)
 
 			'Establish a connection with the database and create a recordset
-			If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+			If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 				blnResult = OpenConnection(connReportInfo, strDatabaseName)
 				blnHostExists = OpenRecordSet(rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2", connReportInfo, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 			Else
@@ -785,7 +785,7 @@ GetNextHost:
 					End Try
 
 
-					If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+					If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 						CloseRecordset(rsReportInfo, True)
 					Else
 						mGlob.CloseRecordsetEx(rsReportInfo)
@@ -793,7 +793,7 @@ GetNextHost:
 
 				End If
 
-				If ADConnectionManager.BackEndDatabase = DB_TYPE.DB_Access Then
+				If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 					CloseConnection(connReportInfo)
 				Else
 					mGlob.CloseDBConnectionEx(connReportInfo)

@@ -162,7 +162,7 @@ ErrGetDllMachineList:
                     ' collects the whole host.
                     If Not IsNothing(mcolScheduleVMCollection) Then
                         If mcolScheduleVMCollection.Count >= 1 Then
-                            For Each vmName In mcolScheduleVMCollection
+                            For Each vmName As String In mcolScheduleVMCollection
                                 mstrVMName = vmName
                                 GetHardDiskInfoforHost(mstrReportDBName)
                             Next
@@ -184,7 +184,7 @@ ErrGetDllMachineList:
                     ' host.
                     If Not IsNothing(mcolScheduleVMCollection) Then
                         If mcolScheduleVMCollection.Count >= 1 Then
-                            For Each vmName In mcolScheduleVMCollection
+                            For Each vmName As String In mcolScheduleVMCollection
                                 mstrVMName = vmName
                                 GetHardDiskACLforVM(mstrReportDBName)
                             Next
@@ -324,7 +324,7 @@ ErrorLabel:
 
             ' Both backends get a writer and a reader, each on its own connection. The open and
             ' close helpers must come from the same pair for the chosen backend.
-            If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
                 ' "where 1=2" opens the output table with no rows. This recordset only serves
                 ' AddNew/Update, so it is opened with optimistic locking, while the host list at
@@ -521,25 +521,25 @@ ErrorLabel:
                             ' Closing order is reader recordset, reader connection, writer
                             ' recordset, writer connection. Each close sits inside the check that
                             ' its open succeeded.
-                            If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 CloseRecordset(objRs, True)
                             Else
                                 CloseRecordsetEx(objRs)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             CloseConnection(objcon)
                         Else
                             CloseDBConnectionEx(objcon)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(objrsAccess, True)
                     Else
                         CloseRecordsetEx(objrsAccess)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(objconACcess)
                 Else
                     CloseDBConnectionEx(objconACcess)
@@ -629,7 +629,7 @@ ErrorLabel:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
 
-            If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
                 blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
@@ -714,13 +714,13 @@ ErrorLabel:
                         HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskReportForHost", "HardDisk", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(objrsAccess, True)
                     Else
                         CloseRecordsetEx(objrsAccess)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(objconACcess)
                 Else
                     CloseDBConnectionEx(objconACcess)
@@ -812,7 +812,7 @@ ErrorLabel:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
 
-            If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
                 blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
@@ -889,13 +889,13 @@ ErrorLabel:
                         HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskReportforVM", "HardDisk", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(objrsAccess, True)
                     Else
                         CloseRecordsetEx(objrsAccess)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(objconACcess)
                 Else
                     CloseDBConnectionEx(objconACcess)
@@ -974,7 +974,7 @@ ErrorLabel:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
 
-            If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
                 blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
@@ -1147,25 +1147,25 @@ ErrorLabel:
                                 objRs.MoveNext()
                             End While
 
-                            If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 CloseRecordset(objRs, True)
                             Else
                                 CloseRecordsetEx(objRs)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             CloseConnection(objcon)
                         Else
                             CloseDBConnectionEx(objcon)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(objrsAccess, True)
                     Else
                         CloseRecordsetEx(objrsAccess)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(objconACcess)
                 Else
                     CloseDBConnectionEx(objconACcess)
@@ -1247,7 +1247,7 @@ ErrorLabel:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
 
-            If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
                 blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
@@ -1350,13 +1350,13 @@ ErrorLabel:
                         HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskACLForHost", "HardDisk", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(objrsAccess, True)
                     Else
                         CloseRecordsetEx(objrsAccess)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(objconACcess)
                 Else
                     CloseDBConnectionEx(objconACcess)
@@ -1443,7 +1443,7 @@ ErrorLabel:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
 
-            If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
                 blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
@@ -1544,13 +1544,13 @@ ErrorLabel:
                         HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskACLforVM", "HardDisk", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(objrsAccess, True)
                     Else
                         CloseRecordsetEx(objrsAccess)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = BACKDATABASE_TYPE.BACKDATABASE_MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(objconACcess)
                 Else
                     CloseDBConnectionEx(objconACcess)

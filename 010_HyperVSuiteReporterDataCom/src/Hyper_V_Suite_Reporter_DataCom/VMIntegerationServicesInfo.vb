@@ -285,7 +285,7 @@ ErrHandler:
             strSQL = "SELECT * from " & strTableName & " WHERE " & strWhereClause
             ' The count uses the same table and WHERE clause as strSQL, so the progress maximum
             ' matches the number of rows the loop reads.
-            lngComputers = GetRecordCount(strTableName, mstrDBName, "IntegrationServices", strWhereClause)
+            lngComputers = HyperVFunctions.GetRecordCount(strTableName, mstrDBName, "IntegrationServices", strWhereClause)
             objProcessingDlg.SetMaxProgressBarValue(lngComputers)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(intProcessCount, lngComputers)
@@ -296,11 +296,11 @@ ErrHandler:
                 ' recordset that AddNew can append to without loading existing data.
                 blnADDBRecordsetOpened = OpenRecordSet(adoCompNonAdDbRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2", _
-                adoCompNonAdDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClientBatch)
+                adoCompNonAdDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 blnCompADDBConnectionOpened = OpenConnection(adoCompADDbConnection, mstrDBName)
                 ' A second connection reads the host list forward-only and read-only while the
                 ' first one takes inserts.
-                blnCompADDbRecordsetOpened = OpenRecordSet(adoCompADDbRecordset, strSQL, adoCompADDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClientBatch)
+                blnCompADDbRecordsetOpened = OpenRecordSet(adoCompADDbRecordset, strSQL, adoCompADDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
                 'SQL
                 blnADDBConnectionOpened = OpenDBConnectionEx(adoCompNonAdDbConnection, mstrDBName)
@@ -335,8 +335,8 @@ ErrHandler:
                                     ' but fails IsHostingComputerSystem produces no row and no
                                     ' error.
                                     If IsHostPinging(strHostName, lngTimeTaken) Then
-                                        If IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                                            strWMIVersion = GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                                        If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                                            strWMIVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                                             ' Version strings beginning "6.0" or "6.1" use the
                                             ' root\virtualization namespace. Every other version
                                             ' uses root\virtualization\v2.
@@ -499,8 +499,8 @@ ErrHandler:
             ' An unreachable host logs one error and returns before any database connection is
             ' opened.
             If IsHostPinging(strHostName, lngTimeTaken) Then
-                If IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                    strWMIVersion = GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                    strWMIVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                     If strWMIVersion.StartsWith("6.0") Or strWMIVersion.StartsWith("6.1") Then
                         objScope = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization")
                     Else
@@ -544,7 +544,7 @@ ErrHandler:
                 blnADDBConnectionOpened = OpenConnection(adoCompNonAdDbConnection, mstrDBName)
                 blnADDBRecordsetOpened = OpenRecordSet(adoCompNonAdDbRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2", _
-                adoCompNonAdDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClientBatch)
+                adoCompNonAdDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
                 'SQL
                 blnADDBConnectionOpened = OpenDBConnectionEx(adoCompNonAdDbConnection, mstrDBName)
@@ -655,8 +655,8 @@ ErrHandler:
 
             lngTimeTaken = 0
             If IsHostPinging(strHostName, lngTimeTaken) Then
-                If IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                    strWMIVersion = GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                    strWMIVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                     If strWMIVersion.StartsWith("6.0") Or strWMIVersion.StartsWith("6.1") Then
                         objScope = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization")
                     Else
@@ -705,7 +705,7 @@ ErrHandler:
                 blnADDBConnectionOpened = OpenConnection(adoCompNonAdDbConnection, mstrDBName)
                 blnADDBRecordsetOpened = OpenRecordSet(adoCompNonAdDbRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2", _
-                adoCompNonAdDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClientBatch)
+                adoCompNonAdDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
                 'SQL
                 blnADDBConnectionOpened = OpenDBConnectionEx(adoCompNonAdDbConnection, mstrDBName)

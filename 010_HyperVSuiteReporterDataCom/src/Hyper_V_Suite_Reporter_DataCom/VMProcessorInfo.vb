@@ -478,7 +478,7 @@ ErrHandler:
             ' The Access back end uses the OpenConnection/OpenRecordSet family and every other
             ' back end uses the Ex family. Each object must be closed by the matching family, and
             ' the close blocks below choose it by the same test.
-            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
 
@@ -735,7 +735,7 @@ ErrHandler:
                             Loop
 
                             'Close recordset and connection symbols
-                            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                                 mGlob.CloseRecordset(rsDetailsProfile, True)
 
@@ -749,7 +749,7 @@ ErrHandler:
 
                         ' The profile connection is closed whenever it opened, even if its
                         ' recordset did not.
-                        If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                             mGlob.CloseConnection(varConnectionProfile)
 
@@ -761,7 +761,7 @@ ErrHandler:
 
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         mGlob.CloseRecordset(rsDetails, True)
 
@@ -773,7 +773,7 @@ ErrHandler:
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     mGlob.CloseConnection(varConnection)
 
@@ -914,7 +914,7 @@ ErrHandler:
 
             'Code to Collect and Save Report Details
             'Open Database connection and open all recordset needed to store report data
-            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
 
@@ -1025,7 +1025,7 @@ ErrHandler:
 
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         mGlob.CloseRecordset(rsDetails, True)
 
@@ -1038,7 +1038,7 @@ ErrHandler:
                 End If
 
                 'Close connection symbols
-                If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     mGlob.CloseConnection(varConnection)
 
@@ -1182,7 +1182,7 @@ ErrHandler:
 
             'Code to Collect and Save Report Details
             'Open Database connection and open all recordset needed to store report data
-            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
 
@@ -1288,7 +1288,7 @@ ErrHandler:
 
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         mGlob.CloseRecordset(rsDetails, True)
 
@@ -1301,7 +1301,7 @@ ErrHandler:
                 End If
 
                 'Close connection symbols
-                If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     mGlob.CloseConnection(varConnection)
 
@@ -1390,7 +1390,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrDomainName) & "...")
             'Set the progress bar value in the Progress Dialog
             objProcessingDlg.SetProgress(iCurrentRow, iRecordCount)
-            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordSet(rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2", varConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
@@ -1501,25 +1501,25 @@ ErrHandler:
                                 rsDetailsProfile.MoveNext()
                             Loop
                             'Close recordset and connection symbols
-                            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 mGlob.CloseRecordset(rsDetailsProfile, True)
                             Else
                                 mGlob.CloseRecordsetEx(rsDetailsProfile)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             mGlob.CloseConnection(varConnectionProfile)
                         Else
                             mGlob.CloseDBConnectionEx(varConnectionProfile)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         mGlob.CloseRecordset(rsDetails, True)
                     Else
                         mGlob.CloseRecordsetEx(rsDetails)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     mGlob.CloseConnection(varConnection)
                 Else
                     mGlob.CloseDBConnectionEx(varConnection)
@@ -1617,7 +1617,7 @@ ErrHandler:
 
             'Code to Collect and Save Report Details
             'Open Database connection and open all recordset needed to store report data
-            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
 
@@ -1694,7 +1694,7 @@ ErrHandler:
 
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         mGlob.CloseRecordset(rsDetails, True)
 
@@ -1707,7 +1707,7 @@ ErrHandler:
                 End If
 
                 'Close connection symbols
-                If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     mGlob.CloseConnection(varConnection)
 
@@ -1811,7 +1811,7 @@ ErrHandler:
 
             'Code to Collect and Save Report Details
             'Open Database connection and open all recordset needed to store report data
-            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
 
@@ -1885,7 +1885,7 @@ ErrHandler:
 
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         mGlob.CloseRecordset(rsDetails, True)
 
@@ -1898,7 +1898,7 @@ ErrHandler:
                 End If
 
                 'Close connection symbols
-                If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     mGlob.CloseConnection(varConnection)
 
@@ -2004,7 +2004,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrDomainName) & "...")
             'Set the progress bar value in the Progress Dialog
             objProcessingDlg.SetProgress(iCurrentRow, iRecordCount)
-            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordSet(rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2", varConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
@@ -2148,25 +2148,25 @@ ErrHandler:
                                 rsDetailsProfile.MoveNext()
                             Loop
                             'Close recordset and connection symbols
-                            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 mGlob.CloseRecordset(rsDetailsProfile, True)
                             Else
                                 mGlob.CloseRecordsetEx(rsDetailsProfile)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             mGlob.CloseConnection(varConnectionProfile)
                         Else
                             mGlob.CloseDBConnectionEx(varConnectionProfile)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         mGlob.CloseRecordset(rsDetails, True)
                     Else
                         mGlob.CloseRecordsetEx(rsDetails)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     mGlob.CloseConnection(varConnection)
                 Else
                     mGlob.CloseDBConnectionEx(varConnection)
@@ -2284,7 +2284,7 @@ ErrHandler:
 
             'Code to Collect and Save Report Details
             'Open Database connection and open all recordset needed to store report data
-            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
 
@@ -2385,7 +2385,7 @@ ErrHandler:
 
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         mGlob.CloseRecordset(rsDetails, True)
 
@@ -2398,7 +2398,7 @@ ErrHandler:
                 End If
 
                 'Close connection symbols
-                If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     mGlob.CloseConnection(varConnection)
 
@@ -2524,7 +2524,7 @@ ErrHandler:
             objProcessingDlg.SetProgress(iCurrentRecord, iTotalRecords)
             'Code to Collect and Save Report Details
             'Open Database connection and open all recordset needed to store report data
-            If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordSet(rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2", varConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
@@ -2594,14 +2594,14 @@ ErrHandler:
                     Catch excp As Exception
                         HyperVFunctions.SetErrorInfo(strDatabaseName, strHostNameProcessor, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetProcessorConfigurationForVM", "Processor", TimeStamp)
                     End Try
-                    If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         mGlob.CloseRecordset(rsDetails, True)
                     Else
                         mGlob.CloseRecordsetEx(rsDetails)
                     End If
                 End If
                 'Close connection symbols
-                If ADConnectionManager.BackEndDatabase = BackendDBTypeEnum.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     mGlob.CloseConnection(varConnection)
                 Else
                     mGlob.CloseDBConnectionEx(varConnection)

@@ -26,7 +26,7 @@ Public Class VMReplicationStatusInfo
     Private arrScheduleVMs As New List(Of String)
 
     ''' <summary>
-    ''' Compared against EnumerationMode.Domain when a domain scan runs. With Domain, the server
+    ''' Compared against ADGM_DIRECTORY when a domain scan runs. With ADGM_DIRECTORY, the server
     ''' table is filled from the domain first; any other value reads the existing AD server table.
     ''' </summary>
     Public Property EnumMode() As Integer
@@ -224,11 +224,11 @@ Err_Handler:
         ' The status is keyed by the domain, host or VM name, using the same flag order as the
         ' dispatch above.
         If mVariables.IS_RESOURCE_DOMAIN Then
-            HyperVFunctions.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, CategoryType.Replication.ToString, TimeStamp, strReportGenTime)
+            HyperVFunctions.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, "Replication", TimeStamp, strReportGenTime)
         ElseIf mVariables.IS_RESOURCE_HOST Then
-            HyperVFunctions.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, CategoryType.Replication.ToString, TimeStamp, strReportGenTime)
+            HyperVFunctions.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, "Replication", TimeStamp, strReportGenTime)
         ElseIf mVariables.IS_RESOURCE_VM Then
-            HyperVFunctions.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, CategoryType.Replication.ToString, TimeStamp, strReportGenTime)
+            HyperVFunctions.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, "Replication", TimeStamp, strReportGenTime)
         End If
 
 ' Reached on both the normal path and the error path, so the cursor is set to WaitCursor either
@@ -296,20 +296,20 @@ Err_Handler:
             If iScanOption = 0 Then '-- 0 ->Domain 
                 ' GetComputersInDomain runs before the count and the query, so tblServers holds
                 ' this domain's computers when it is read.
-                If Me.EnumMode = EnumerationMode.Domain Then
-                    HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, CategoryType.Replication.ToString, TimeStamp)
+                If Me.EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
+                    HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, "Replication", TimeStamp)
                     strResouceName = strDatabaseName
-                    strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblServers"
+                    strReplicationSummaryTableName = GetSQLTablesPrefixName("Replication", TimeStamp) & "tblServers"
                 Else
                     strResouceName = strDatabaseName
-                    strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblADServers"
+                    strReplicationSummaryTableName = GetSQLTablesPrefixName("Replication", TimeStamp) & "tblADServers"
                 End If
             ElseIf iScanOption = 1 Then
                 strResouceName = strDatabaseName
-                strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblDomainSummaryHostsList"
+                strReplicationSummaryTableName = GetSQLTablesPrefixName("Replication", TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf iScanOption = 2 Then
                 strResouceName = strDatabaseName
-                strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblProfileComputerList"
+                strReplicationSummaryTableName = GetSQLTablesPrefixName("Replication", TimeStamp) & "tblProfileComputerList"
                 ' Quotes wraps the profile name for the SQL filter.
                 strFilterExp = strFilterExp & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
@@ -318,16 +318,16 @@ Err_Handler:
 
             ' The count uses the same table and filter as the query, so the progress bar maximum
             ' matches the number of hosts read.
-            lngRecCount = HyperVFunctions.GetRecordCount(strReplicationSummaryTableName, strDatabaseName, CategoryType.Replication.ToString, strFilterExp)
+            lngRecCount = HyperVFunctions.GetRecordCount(strReplicationSummaryTableName, strDatabaseName, "Replication", strFilterExp)
             objProcessingDlg.SetMaxProgressBarValue(lngRecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngProcRecCount, lngRecCount)
 
-            If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 blnConnectionOpenForAdd = mGlob.OpenConnection(adoCNForAdd, strDatabaseName)
                 ' "where 1=2" returns no rows. This opens an empty, updatable recordset with the
                 ' table's columns, used only to add rows.
-                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2", _
+                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2", _
                                                     adoCNForAdd, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 ' A second connection holds the read-only host list, while the first one is used
                 ' for writes.
@@ -335,7 +335,7 @@ Err_Handler:
                 blnRecordsetOpen = mGlob.OpenRecordSet(adoRS, strSQLQuery, adoCN, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnConnectionOpenForAdd = mGlob.OpenDBConnectionEx(adoCNForAdd, strDatabaseName)
-                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2")
+                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2")
                 blnConnectionOpen = mGlob.OpenDBConnectionEx(adoCN, strDatabaseName)
                 blnRecordsetOpen = mGlob.OpenRecordsetEx(adoCN, adoRS, strSQLQuery)
             End If
@@ -451,7 +451,7 @@ Err_Handler:
                                         End If
                                     Else
                                         SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, intPingStatus, "Unable to Bind to computer", _
-                                                     mModuleName, "GetReplicationStatusReport", CategoryType.Replication.ToString, TimeStamp)
+                                                     mModuleName, "GetReplicationStatusReport", "Replication", TimeStamp)
                                     End If
 
                                 Catch ex As Exception
@@ -459,7 +459,7 @@ Err_Handler:
                                     ' The counter and MoveNext below still run, so one bad host
                                     ' does not end the scan.
                                     SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, _
-                                                     mModuleName, "GetReplicationStatusReport", CategoryType.Replication.ToString, TimeStamp)
+                                                     mModuleName, "GetReplicationStatusReport", "Replication", TimeStamp)
                                 End Try
 
                                 ' Counts every host read, including ones skipped or failed, so the
@@ -469,28 +469,28 @@ Err_Handler:
                                 adoRS.MoveNext()
                             End While
 
-                            If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                                 mGlob.CloseRecordset(adoRS, True)
                             Else
                                 mGlob.CloseRecordsetEx(adoRS)
                             End If
                         End If
 
-                        If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                             mGlob.CloseConnection(adoCN)
                         Else
                             mGlob.CloseDBConnectionEx(adoCN)
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                         mGlob.CloseRecordset(adoRSForAdd, True)
                     Else
                         mGlob.CloseRecordsetEx(adoRSForAdd)
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                     mGlob.CloseConnection(adoCNForAdd)
                 Else
                     mGlob.CloseDBConnectionEx(adoCNForAdd)
@@ -566,7 +566,7 @@ Err_Handler:
                 End If
             Else
                 SetErrorInfo(strDatabaseName, hostname, mstrTabName, mstrTabName, intPingStatus, "Unable to Bind to computer", _
-                                                    mModuleName, "GetReplicationStatusReportForHost", CategoryType.Replication.ToString, TimeStamp)
+                                                    mModuleName, "GetReplicationStatusReportForHost", "Replication", TimeStamp)
                 Exit Sub
             End If
 
@@ -576,13 +576,13 @@ Err_Handler:
             objProcessingDlg.SetMaxProgressBarValue(lngRecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngProcRecCount, lngRecCount)
-            If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 blnConnectionOpenForAdd = mGlob.OpenConnection(adoCNForAdd, strDatabaseName)
-                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2", _
+                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2", _
                                                     adoCNForAdd, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnConnectionOpenForAdd = mGlob.OpenDBConnectionEx(adoCNForAdd, strDatabaseName)
-                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2")
+                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2")
             End If
 
             If blnConnectionOpenForAdd Then
@@ -643,17 +643,17 @@ Err_Handler:
 
                     Catch ex As Exception
                         SetErrorInfo(strDatabaseName, hostname, mstrTabName, mstrTabName, Err.Number, Err.Description, _
-                                         mModuleName, "GetReplicationStatusReportForHost", CategoryType.Replication.ToString, TimeStamp)
+                                         mModuleName, "GetReplicationStatusReportForHost", "Replication", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                         mGlob.CloseRecordset(adoRSForAdd, True)
                     Else
                         mGlob.CloseRecordsetEx(adoRSForAdd)
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                     mGlob.CloseConnection(adoCNForAdd)
                 Else
                     mGlob.CloseDBConnectionEx(adoCNForAdd)
@@ -726,26 +726,26 @@ Err_Handler:
                     Else
                         ' Logs with the current Err values; no exception is caught at this point.
                         SetErrorInfo(strDatabaseName, hostname, mstrTabName, mstrTabName, Err.Number, Err.Description, _
-                                                                                mModuleName, "GetReplicationStatusReportforVM", CategoryType.Replication.ToString, TimeStamp)
+                                                                                mModuleName, "GetReplicationStatusReportforVM", "Replication", TimeStamp)
                         Exit Sub
                     End If
                 End If
             Else
                 SetErrorInfo(strDatabaseName, hostname, mstrTabName, mstrTabName, intPingStatus, "Unable to Bind to computer", _
-                                                    mModuleName, "GetReplicationStatusReportforVM", CategoryType.Replication.ToString, TimeStamp)
+                                                    mModuleName, "GetReplicationStatusReportforVM", "Replication", TimeStamp)
                 Exit Sub
             End If
 
             objProcessingDlg.SetMaxProgressBarValue(lngRecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(lngProcRecCount, lngRecCount)
-            If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 blnConnectionOpenForAdd = mGlob.OpenConnection(adoCNForAdd, strDatabaseName)
-                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2", _
+                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2", _
                                                     adoCNForAdd, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnConnectionOpenForAdd = mGlob.OpenDBConnectionEx(adoCNForAdd, strDatabaseName)
-                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2")
+                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2")
             End If
 
             If blnConnectionOpenForAdd Then
@@ -805,17 +805,17 @@ Err_Handler:
 
                     Catch ex As Exception
                         SetErrorInfo(strDatabaseName, hostname, mstrTabName, mstrTabName, Err.Number, Err.Description, _
-                                         mModuleName, "GetReplicationStatusReportforVM", CategoryType.Replication.ToString, TimeStamp)
+                                         mModuleName, "GetReplicationStatusReportforVM", "Replication", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                         mGlob.CloseRecordset(adoRSForAdd, True)
                     Else
                         mGlob.CloseRecordsetEx(adoRSForAdd)
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                     mGlob.CloseConnection(adoCNForAdd)
                 Else
                     mGlob.CloseDBConnectionEx(adoCNForAdd)

@@ -89,10 +89,10 @@ Partial Public Class VMSnapshotsInfo
                 blnConnOpen = mGlob.OpenConnection(objConn, objDomainConnection)
                 ' The "where 1=2" condition returns no rows, only the table's columns, so this
                 ' recordset serves purely as a target for AddNew and Update.
-                blnRecordSetOpen = mGlob.OpenRecordSet(objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2", objConn, mGlob.CursorTypeEnum.OpenForwardOnly, mGlob.LockTypeEnum.LockOptimistic, mGlob.CursorLocationEnum.UseClient)
+                blnRecordSetOpen = mGlob.OpenRecordSet(objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2", objConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
                 blnDomainConnOpen = mGlob.OpenConnection(objDomainConnection1, objDomainConnection)
-                blnDomainRecordSetOpen = mGlob.OpenRecordSet(objDomainRecordSet, strSQL, objDomainConnection1, mGlob.CursorTypeEnum.OpenForwardOnly, mGlob.LockTypeEnum.LockReadOnly, mGlob.CursorLocationEnum.UseClient)
+                blnDomainRecordSetOpen = mGlob.OpenRecordSet(objDomainRecordSet, strSQL, objDomainConnection1, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnConnOpen = mGlob.OpenDBConnectionEx(objConn, objDomainConnection)
                 blnRecordSetOpen = mGlob.OpenRecordsetEx(objConn, objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2")

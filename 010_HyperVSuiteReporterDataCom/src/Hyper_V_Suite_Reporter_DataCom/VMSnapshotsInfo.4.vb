@@ -71,7 +71,7 @@ Partial Public Class VMSnapshotsInfo
 
             objProcessingDlg.SetProgress(CurRecCount, RecCount)
 
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseOption.MSAccess Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnExists = mGlob.OpenConnection(OSConn, strTimeStamp)
                 ' The "where 1=2" filter opens an empty recordset whose only job is to supply the
                 ' table's columns for AddNew. No existing rows are loaded.
@@ -310,26 +310,26 @@ Partial Public Class VMSnapshotsInfo
                             ' Each close uses the same backend branch as its open. The read side
                             ' is closed before the write side, and each object is closed only if
                             ' it was opened successfully.
-                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseOption.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 mGlob.CloseRecordset(ExOSRS, True)
                             Else
                                 mGlob.CloseRecordsetEx(ExOSRS)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseOption.MSAccess Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             mGlob.CloseConnection(ExOSConn)
                         Else
                             mGlob.CloseDBConnectionEx(ExOSConn)
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseOption.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         mGlob.CloseRecordset(OSRS, True)
                     Else
                         mGlob.CloseRecordsetEx(OSRS)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseOption.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     mGlob.CloseConnection(OSConn)
                 Else
                     mGlob.CloseDBConnectionEx(OSConn)

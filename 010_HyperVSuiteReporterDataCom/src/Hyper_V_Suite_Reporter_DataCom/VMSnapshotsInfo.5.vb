@@ -12,19 +12,6 @@ Partial Public Class VMSnapshotsInfo
 #End Region
 
 #Region "Properties"
-
-    ''' <summary>
-    ''' Must be assigned before collection starts, because progress is reported on it
-    ''' unconditionally.
-    ''' </summary>
-    Private Property objProcessingDlg As ProgressDialog
-
-    ''' <summary>
-    ''' 0 enumerates the domain's computers before reading the host list. Other values read the
-    ''' existing AD server table.
-    ''' </summary>
-    Public Property EnumMode() As Integer
-
 #End Region
 
 #Region "Methods"

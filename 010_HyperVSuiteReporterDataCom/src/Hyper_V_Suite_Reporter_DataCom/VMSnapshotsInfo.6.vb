@@ -78,10 +78,10 @@ Namespace Hyper_V_Suite_Reporter_DataCom
                     ' The "where 1=2" clause returns no rows. This gives an empty recordset with
                     ' the table's columns, used only for AddNew and Update. It sits on its own
                     ' connection so the read cursor stays open while rows are added.
-                    blnInsertRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objInsertRs, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotReplicationInfo where 1=2", objInsertConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.DefaultType, Hyper_V_Suite_Common.mGlob.LockTypeEnum.Optimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.UseClient)
+                    blnInsertRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objInsertRs, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotReplicationInfo where 1=2", objInsertConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
 
                     blnReadConnOpened = Hyper_V_Suite_Common.mGlob.OpenConnection(objReadConn, strDatabasePath)
-                    blnReadRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objReadRs, strQuery, objReadConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.DefaultType, Hyper_V_Suite_Common.mGlob.LockTypeEnum.ReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.UseClient)
+                    blnReadRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objReadRs, strQuery, objReadConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                 Else
                     blnInsertConnOpened = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objInsertConn, strDatabasePath)
                     blnInsertRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objInsertConn, objInsertRs, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotReplicationInfo where 1=2")

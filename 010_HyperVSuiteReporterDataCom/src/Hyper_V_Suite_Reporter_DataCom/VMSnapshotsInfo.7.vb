@@ -86,11 +86,11 @@ Partial Public Class VMSnapshotsInfo
                 blnSnapshotIntegrationConnectionIsOpen = mGlob.OpenConnection(objSnapshotIntegrationConnection, strTargetBackEndDatabase)
                 ' The "where 1=2" filter opens an empty recordset that only carries the table's
                 ' columns, so AddNew can append rows without fetching existing data.
-                blnSnapshotIntegrationRSIsOpen = mGlob.OpenRecordSet(objSnapshotIntegrationRS, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotIntegrationInfo where 1=2", objSnapshotIntegrationConnection, mGlob.CursorTypeEnum.dbOpenDynaset, mGlob.LockTypeEnum.dbOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                blnSnapshotIntegrationRSIsOpen = mGlob.OpenRecordSet(objSnapshotIntegrationRS, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotIntegrationInfo where 1=2", objSnapshotIntegrationConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 ' A second connection keeps the read-only host list separate from the recordset
                 ' being written.
                 blnCollectionTypeConnectionIsOpen = mGlob.OpenConnection(objCollectionTypeConnection, strTargetBackEndDatabase)
-                blnCollectionTypeRSIsOpen = mGlob.OpenRecordSet(objCollectionTypeRS, strComputerlistCriteria, objCollectionTypeConnection, mGlob.CursorTypeEnum.dbOpenDynaset, mGlob.LockTypeEnum.dbReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                blnCollectionTypeRSIsOpen = mGlob.OpenRecordSet(objCollectionTypeRS, strComputerlistCriteria, objCollectionTypeConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnSnapshotIntegrationConnectionIsOpen = mGlob.OpenDBConnectionEx(objSnapshotIntegrationConnection, strTargetBackEndDatabase)
                 blnSnapshotIntegrationRSIsOpen = mGlob.OpenRecordsetEx(objSnapshotIntegrationConnection, objSnapshotIntegrationRS, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotIntegrationInfo where 1=2")

@@ -196,7 +196,7 @@ CollectDataErr:
                 Case "Replication"
                     Call CollectSnapshotsReplicationReport(miScanOption, mstrReportDBName)
                 Case "Integration Services"
-                    Call CollectSnapshotsIntegrationReport(miScanOption, mstrReportDBName)
+                    Call GetSnapshotsIntegrationReport(miScanOption, mstrReportDBName)
                 Case "Management Actions"
                     Call CollectSnapshotsReport2(miScanOption, mstrReportDBName)
                 Case "Show All"
@@ -322,15 +322,15 @@ PrepareReportErr:
                 objProcessingDlg.SetProgress(iCount, lngCount)
                 'opening connection and Recordset for the snapshots table
                 'To facilitate for the backend database ACCESS/SQL select
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.ADManagerDatabase.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     blnConOpenStatus = Hyper_V_Suite_Common.mGlob.OpenConnection(conMGR, strDBName)
                     ' The condition 1=2 opens an empty recordset that carries only the table
                     ' layout, used just for AddNew and Update.
-                    blnRecordSetOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsMGR, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2", conMGR, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.clPrjOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.clPrjLockTypeOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.clPrjUseClient)
+                    blnRecordSetOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsMGR, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2", conMGR, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                     blnConOpenStatus1 = Hyper_V_Suite_Common.mGlob.OpenConnection(conMGR1, strDBName)
                     ' The host list is read forward-only and read-only through a second
                     ' connection, so rows are written on conMGR while conMGR1 reads.
-                    blnRecordSetOpen1 = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsMGR1, strTempString, conMGR1, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.clPrjOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.clPrjLockTypeReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.clPrjUseClient)
+                    blnRecordSetOpen1 = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsMGR1, strTempString, conMGR1, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                 Else
                     blnConOpenStatus = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(conMGR, strDBName)
                     blnRecordSetOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(conMGR, rsMGR, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2")
@@ -512,28 +512,28 @@ PrepareReportErr:
                                     rsMGR1.MoveNext()
                                 Loop
 
-                                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.ADManagerDatabase.Access Then
+                                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                                     Call Hyper_V_Suite_Common.mGlob.CloseRecordset(rsMGR1, True)
                                 Else
                                     Call Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsMGR1)
                                 End If
                             End If
 
-                            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.ADManagerDatabase.Access Then
+                            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                                 Call Hyper_V_Suite_Common.mGlob.CloseConnection(conMGR1)
                             Else
                                 Call Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conMGR1)
                             End If
                         End If
 
-                        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.ADManagerDatabase.Access Then
+                        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                             Call Hyper_V_Suite_Common.mGlob.CloseRecordset(rsMGR, True)
                         Else
                             Call Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsMGR)
                         End If
                     End If
 
-                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.ADManagerDatabase.Access Then
+                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         Call Hyper_V_Suite_Common.mGlob.CloseConnection(conMGR)
                     Else
                         Call Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conMGR)

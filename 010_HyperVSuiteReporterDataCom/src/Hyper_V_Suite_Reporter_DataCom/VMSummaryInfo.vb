@@ -386,7 +386,7 @@ Err_Handler:
             objProcessingDlg.SetProgress(i, lngRecCount)
 
 
-            If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then 'Jet database connection
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then 'Jet database connection
 
                 '-----------------------------------------------
                 'Open the physical table
@@ -594,7 +594,7 @@ Err_Handler:
                             Loop 'objADORecordset1.EOF
 
                             '*** If there are no more records, close the Recordset
-                            If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                                 CloseRecordset(objADORecordset1, True)
 
@@ -604,7 +604,7 @@ Err_Handler:
                             End If
                         End If
 
-                        If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                             CloseConnection(objADOCon2)
 
@@ -614,7 +614,7 @@ Err_Handler:
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(objADORecordset, True)
 
@@ -625,7 +625,7 @@ Err_Handler:
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(objADOCon1)
 
@@ -750,7 +750,7 @@ Err_Handler:
             objProcessingDlg.SetProgress(i, lngRecCount)
 
 
-            If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then 'Jet database connection
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then 'Jet database connection
 
                 '-----------------------------------------------
                 'Open the physical table
@@ -849,7 +849,7 @@ Err_Handler:
                     End Try
 
 
-                    If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(objADORecordset, True)
 
@@ -860,7 +860,7 @@ Err_Handler:
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(objADOCon1)
 
@@ -977,7 +977,7 @@ Err_Handler:
 
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(i, lngRecCount)
-            If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then 'Jet database connection
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then 'Jet database connection
 
                 '-----------------------------------------------
                 'Open the physical table
@@ -1068,7 +1068,7 @@ Err_Handler:
 
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(objADORecordset, True)
 
@@ -1078,7 +1078,7 @@ Err_Handler:
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(objADOCon1)
 
@@ -1184,7 +1184,7 @@ Err_Handler:
 
 
 
-            If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then 'Jet database connection
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then 'Jet database connection
 
                 '-----------------------------------------------
                 'Open the physical table
@@ -1350,7 +1350,7 @@ Err_Handler:
                             Loop 'objADORecordset1.EOF
 
                             '*** If there are no more records, close the Recordset
-                            If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                                 CloseRecordset(objADORecordset1, True)
 
@@ -1360,7 +1360,7 @@ Err_Handler:
                             End If
                         End If
 
-                        If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                             CloseConnection(objADOCon2)
 
@@ -1370,7 +1370,7 @@ Err_Handler:
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(objADORecordset, True)
 
@@ -1380,7 +1380,7 @@ Err_Handler:
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(objADOCon1)
 
@@ -1491,7 +1491,7 @@ Err_Handler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(i, lngRecCount)
 
-            If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then 'Jet database connection
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then 'Jet database connection
 
                 '-----------------------------------------------
                 'Open the physical table
@@ -1575,7 +1575,7 @@ Err_Handler:
                     End Try
 
 
-                    If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(objADORecordset, True)
 
@@ -1585,7 +1585,7 @@ Err_Handler:
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(objADOCon1)
 
@@ -1698,7 +1698,7 @@ Err_Handler:
             objProcessingDlg.SetProgress(i, lngRecCount)
 
 
-            If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then 'Jet database connection
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then 'Jet database connection
 
                 '-----------------------------------------------
                 'Open the physical table
@@ -1777,7 +1777,7 @@ Err_Handler:
 
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(objADORecordset, True)
 
@@ -1788,7 +1788,7 @@ Err_Handler:
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = clsADOConnectionManager.DatabaseType.DATABASE_TYPE_JET Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(objADOCon1)
 

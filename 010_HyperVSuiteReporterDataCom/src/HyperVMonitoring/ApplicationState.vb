@@ -1,0 +1,17 @@
+Namespace HyperVMonitoring
+''' <summary>
+''' State shared by the collectors: the application folder, the connection state values and the
+''' input check the collection loops use before pumping messages.
+''' </summary>
+Module ApplicationState
+
+    Public gstrAppPath As String
+
+    Public Enum ConnectionStatus
+        ConMGRConnectionStatusNotConnected = 0
+    End Enum
+
+    Public Declare Function GetInputState Lib "user32" () As Integer
+
+End Module
+End Namespace
