@@ -375,7 +375,10 @@ Namespace ADODB
                 Buffer = CType(Rows(Pos).Clone(), Object())
                 Changed = New Boolean(Names.Length - 1) {}
             End If
-            If TypeOf value Is String AndAlso FieldType(i) = DataTypeEnum.adDate AndAlso IsDate(value) Then value = CDate(value)
+            If TypeOf value Is String AndAlso FieldType(i) = DataTypeEnum.adDate Then
+                If Not IsDate(value) Then Throw JetEngine.Fail("Multiple-step operation generated errors. Check each status value.", &H80040E21)
+                value = CDate(value)
+            End If
             Buffer(i) = If(value, DBNull.Value)
             Changed(i) = True
         End Sub
