@@ -2,7 +2,7 @@
 ' their collections), which Mono's System.DirectoryServices leaves unimplemented: only the members the suite
 ' calls. They answer over LDAP through Mono's DirectoryEntry/DirectorySearcher from the server the context
 ' names (a domain's or forest's DNS name reaches its domain controllers, as AD's DNS does); GetCurrentForest
-' asks the machine's own directory, as Mono's serverless binds do. The forest's domains are the domain crossRef
+' asks the directory on this machine (localhost, where Mono's DirectoryEntry sends binds with no path). The forest's domains are the domain crossRef
 ' objects under cn=Partitions of the configuration naming context. Each project that uses it links it in:
 ' <Compile Include="..\..\stubs\DirectoryServices\ActiveDirectory.vb" Condition="'$(OS)' != 'Windows_NT'" Link="ActiveDirectory.vb"/>
 ' The types are Friend, so the copy in each assembly stays its own.
@@ -54,9 +54,9 @@ Namespace Global.System.DirectoryServices.ActiveDirectory
             End Get
         End Property
 
-        ' An entry on the given server (none: the machine's own directory) with this context's credentials.
+        ' An entry on the given server (none: this machine's directory) with this context's credentials.
         Friend Function Entry(ByVal server As String, ByVal dn As String) As DirectoryEntry
-            Dim path As String = "LDAP://" & If(String.IsNullOrEmpty(server), "", server & "/") & dn
+            Dim path As String = "LDAP://" & If(String.IsNullOrEmpty(server), "localhost", server) & "/" & dn
             If _userName Is Nothing Then Return New DirectoryEntry(path)
             Return New DirectoryEntry(path, _userName, _password)
         End Function
@@ -152,21 +152,15 @@ Namespace Global.System.DirectoryServices.ActiveDirectory
             MyBase.New(context, server, name)
         End Sub
 
-        ' A domain context names the domain; a directory server answers for the domain it serves.
+        ' A domain context names the domain. A directory server reached by a domain's DNS name (as the DC locator
+        ' names it) serves that domain; one reached by its own name serves its default naming context.
         Public Shared Function GetDomain(ByVal context As DirectoryContext) As Domain
-            Select Case context.ContextType
-                Case DirectoryContextType.Domain
-                    Dim found As Boolean = False
-                    For Each d As Domain In New Forest(context, context.Name).Domains
-                        If String.Equals(d.Name, context.Name, StringComparison.OrdinalIgnoreCase) Then found = True
-                    Next
-                    If Not found Then Throw New ActiveDirectoryObjectNotFoundException("The domain " & context.Name & " does not exist.")
-                    Return New Domain(context, context.Name, context.Name.ToLowerInvariant)
-                Case DirectoryContextType.DirectoryServer
-                    Return New Domain(context, context.Name, DirectoryContext.DnsNameOf(context.RootDseValue(context.Name, "defaultNamingContext")))
-                Case Else
-                    Throw New ArgumentException("The context must name a domain or a directory server.", "context")
-            End Select
+            If context.ContextType <> DirectoryContextType.Domain AndAlso context.ContextType <> DirectoryContextType.DirectoryServer Then Throw New ArgumentException("The context must name a domain or a directory server.", "context")
+            For Each d As Domain In New Forest(context, context.Name).Domains
+                If String.Equals(d.Name, context.Name, StringComparison.OrdinalIgnoreCase) Then Return New Domain(context, context.Name, d.Name)
+            Next
+            If context.ContextType = DirectoryContextType.Domain Then Throw New ActiveDirectoryObjectNotFoundException("The domain " & context.Name & " does not exist.")
+            Return New Domain(context, context.Name, DirectoryContext.DnsNameOf(context.RootDseValue(context.Name, "defaultNamingContext")))
         End Function
 
         Public Function GetDirectoryEntry() As DirectoryEntry

@@ -30,7 +30,7 @@ Namespace System.DirectoryServices.AccountManagement
 
         Public Sub New(ByVal contextType As ContextType, ByVal name As String, ByVal userName As String, ByVal password As String)
             If contextType <> ContextType.Domain Then Throw New NotSupportedException("Only domain contexts are served here.")
-            Dim server As String = "LDAP://" & If(String.IsNullOrEmpty(name), "", name & "/")
+            Dim server As String = "LDAP://" & name & "/"
             Dim rootDse As New DirectoryEntry(server & "RootDSE", userName, password)
             _domainEntry = New DirectoryEntry(server & CStr(rootDse.Properties("defaultNamingContext").Value), userName, password)
         End Sub
