@@ -316,7 +316,7 @@ Partial Public Class ADConnectionManager
                     BStr_RemCMPName = String.Empty
                     BStr_RemCMPName = strDCName
                     If Not String.IsNullOrEmpty(BStr_RemCMPName) Then
-                        bRetVal = InSQMZ("\\" & BStr_RemCMPName, 0, True)
+                        bRetVal = WNetCancelConnection2("\\" & BStr_RemCMPName, 0, True)
 
                     End If
                 End If

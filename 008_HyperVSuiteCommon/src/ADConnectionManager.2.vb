@@ -174,8 +174,8 @@ L1:
 
             GetADComputersInDomain = True
 
-            OnProcessStatusUpdate("Enumerating servers....")
-            OnProcessStatusUpdate("Enumerating servers in domain" & Space(1) & strSelectedDomain)
+            processupdater.OnProcessStatusUpdate("Enumerating servers....")
+            processupdater.OnProcessStatusUpdate("Enumerating servers in domain" & Space(1) & strSelectedDomain)
 
             Dim strDBNmae As String = String.Empty
 
@@ -199,7 +199,7 @@ L1:
 
             End If
 
-            OnProcessStatusUpdate("Loading computers...")
+            processupdater.OnProcessStatusUpdate("Loading computers...")
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "mGlob", "GetADComputersInDomain")
@@ -237,7 +237,7 @@ L1:
         Try
             Try
 
-                OnProcessStatusUpdate("Binding to domain:" & Space(1) & strDomainName)
+                processupdater.OnProcessStatusUpdate("Binding to domain:" & Space(1) & strDomainName)
                 strPDCName = mGlob.GetPDCName(strDomainName, False)
 
                 If Not IsLocalBinding Then
@@ -404,7 +404,7 @@ L1:
                     ' Rows are appended with no duplicate check. Callers only reach this when the
                     ' domain has no cached rows, so each domain is written once per refresh.
                     For Each strComputerName In dcComputerItems.Keys
-                        OnProcessStatusUpdate("Loading computers...")
+                        processupdater.OnProcessStatusUpdate("Loading computers...")
 
                         strComputerType = String.Empty
                         dcComputerItems.TryGetValue(strComputerName, strComputerType)
@@ -477,8 +477,8 @@ L1:
 
         GetADComputersInDomainsEx = True
 
-        OnProcessStatusUpdate("Enumerating servers....")
-        OnProcessStatusUpdate("Enumerating servers in" & Space(1) & strSelectedDomain)
+        processupdater.OnProcessStatusUpdate("Enumerating servers....")
+        processupdater.OnProcessStatusUpdate("Enumerating servers in" & Space(1) & strSelectedDomain)
 
         Dim strDBNmae As String = String.Empty
 

@@ -241,7 +241,7 @@ Partial Public Class ADConnectionManager
 
                 If (blnIsLocalLoacal) Then
 
-                    blnRetVal = MakeBindingInvisibleMode(strDomainName, ServerEnumUserName, ServerEnumPassword, True, UpdaterUI)
+                    blnRetVal = MakeBindingInvisibleMode(strDomainName, ServerEnumUserName, ServerEnumPassword, True, processupdater.UpdaterUI)
 
                     If (blnRetVal) Then
                         blnEstabLdap = False
@@ -250,7 +250,7 @@ Partial Public Class ADConnectionManager
                     Dim ProfileName As String = String.Empty
                     If (ProfileManagment.IsProfileExists(ServerEnumUserName)) Then
                         ServerEnumPassword = ProfileManagment.GetPasswordForProfile(ServerEnumUserName)
-                        blnRetVal = MakeBindingInvisibleMode(strDomainName, ServerEnumUserName, ServerEnumPassword, False, UpdaterUI)
+                        blnRetVal = MakeBindingInvisibleMode(strDomainName, ServerEnumUserName, ServerEnumPassword, False, processupdater.UpdaterUI)
                         If (blnRetVal) Then
                             UpdateConnectionTable(strDomainName, "Connected")
                             blnEstabLdap = False
@@ -476,8 +476,8 @@ Partial Public Class ADConnectionManager
         Dim blnRetVal As Boolean = False
 
         Try
-            OnProcessStatusUpdate("Connecting...")
-            OnProcessStatusUpdate("Initializing connection....")
+            processupdater.OnProcessStatusUpdate("Connecting...")
+            processupdater.OnProcessStatusUpdate("Initializing connection....")
             ServerEnumUserName = String.Empty
             ServerEnumPassword = String.Empty
             If ((dgConnectEntries.Rows.Count > 0) AndAlso dgConnectEntries.SelectedRows.Count > 0) Then
@@ -490,8 +490,8 @@ Partial Public Class ADConnectionManager
 
                     strLoopFName = ProfileManagment.GetPasswordForProfile(strLoopUName)
 
-                    If MakeBinding(strLoopServer, strLoopUName, strLoopFName, False, UpdaterUI) Then
-                        OnProcessStatusUpdate("Binding to domain:" & Space(1) & strLoopServer)
+                    If MakeBinding(strLoopServer, strLoopUName, strLoopFName, False, processupdater.UpdaterUI) Then
+                        processupdater.OnProcessStatusUpdate("Binding to domain:" & Space(1) & strLoopServer)
 
                         dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Value = "Connected"
                         dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Style.BackColor = Color.Green
@@ -499,7 +499,7 @@ Partial Public Class ADConnectionManager
                         ServerEnumUserName = strLoopUName
                         ServerEnumPassword = strLoopFName
 
-                        OnProcessStatusUpdate("Updating connection information....")
+                        processupdater.OnProcessStatusUpdate("Updating connection information....")
                         UpdateConnectionTable(strLoopServer, "Connected")
                         blnRetVal = True
                     Else
@@ -537,7 +537,7 @@ Partial Public Class ADConnectionManager
                         ' password is known. Cancelling it leaves the password empty, so no
                         ' connection is attempted.
                         Dim objIran As New frmPasswordConnect(strLoopServer, strLoopUName)
-                        Select Case objIran.ShowDialog(UpdaterUI)
+                        Select Case objIran.ShowDialog(processupdater.UpdaterUI)
                             Case Windows.Forms.DialogResult.OK
                                 ServerEnumUserName = strLoopUName
                                 ServerEnumPassword = objIran.txtPassword.Text.Trim()
@@ -546,11 +546,11 @@ Partial Public Class ADConnectionManager
 
                     If Not blnLastStatus Then
                         If (Not String.IsNullOrEmpty(ServerEnumUserName) AndAlso Not String.IsNullOrEmpty(ServerEnumPassword)) Then
-                            ConnectToServer(strLoopServer, blnLastStatus, UpdaterUI, dgConnectEntries)
+                            ConnectToServer(strLoopServer, blnLastStatus, processupdater.UpdaterUI, dgConnectEntries)
                         End If
                     Else
                         ' An existing connection is reused without needing a password.
-                        ConnectToServer(strLoopServer, blnLastStatus, UpdaterUI, dgConnectEntries)
+                        ConnectToServer(strLoopServer, blnLastStatus, processupdater.UpdaterUI, dgConnectEntries)
                     End If
 
                 End If 'End If ProfileManagment.IsProfileExists(strLoopUName)
@@ -565,7 +565,7 @@ Partial Public Class ADConnectionManager
     ''' <summary>
     ''' Same flow as EstablishLDAPConnection, but for an explicit domain and user. Progress is
     ''' reported through SetReportDescription and the result through IsConnected. The password
-    ''' prompt is still a Windows Forms dialog owned by UpdaterUI.
+    ''' prompt is still a Windows Forms dialog owned by processupdater.UpdaterUI.
     ''' </summary>
     Public Shared Function EstablishLDAPConnectionForWPF(ByVal DomainName As String, ByVal Username As String, ByRef IsConnected As Boolean) As Boolean
         '
@@ -581,8 +581,8 @@ Partial Public Class ADConnectionManager
         Dim blnRetVal As Boolean = False
 
         Try
-            SetReportDescription("Connecting...")
-            SetReportDescription("Initializing connection...")
+            objProcessingDlg.SetReportDescription("Connecting...")
+            objProcessingDlg.SetReportDescription("Initializing connection...")
             ServerEnumUserName = String.Empty
             ServerEnumPassword = String.Empty
 
@@ -595,15 +595,15 @@ Partial Public Class ADConnectionManager
                 'changed to decrypt the ini file value
                 strLoopFName = ProfileManagment.GetPasswordForProfile(strLoopUName)
 
-                If MakeBinding(strLoopServer, strLoopUName, strLoopFName, False, UpdaterUI) Then
-                    SetReportDescription("Binding to domain:" & Space(1) & strLoopServer)
+                If MakeBinding(strLoopServer, strLoopUName, strLoopFName, False, processupdater.UpdaterUI) Then
+                    objProcessingDlg.SetReportDescription("Binding to domain:" & Space(1) & strLoopServer)
 
                     IsConnected = True
 
                     ServerEnumUserName = strLoopUName
                     ServerEnumPassword = strLoopFName
 
-                    SetReportDescription("Updating connection information....")
+                    objProcessingDlg.SetReportDescription("Updating connection information....")
                     UpdateConnectionTable(strLoopServer, "Connected")
                     blnRetVal = True
                 Else
@@ -634,7 +634,7 @@ Partial Public Class ADConnectionManager
                 '--- If current log on context is exists means that no need to open popup to get the password, if still not connected, then open the popup
                 If Not blnLastStatus AndAlso String.IsNullOrEmpty(ServerEnumPassword) Then
                     Dim objIran As New frmPasswordConnect(strLoopServer, strLoopUName)
-                    Select Case objIran.ShowDialog(UpdaterUI)
+                    Select Case objIran.ShowDialog(processupdater.UpdaterUI)
                         Case DialogResult.OK
                             ServerEnumUserName = strLoopUName
                             ServerEnumPassword = objIran.txtPassword.Text.Trim()
@@ -643,10 +643,10 @@ Partial Public Class ADConnectionManager
 
                 If Not blnLastStatus Then
                     If (Not String.IsNullOrEmpty(ServerEnumUserName) AndAlso Not String.IsNullOrEmpty(ServerEnumPassword)) Then
-                        ConnectToServerForWPF(strLoopServer, blnLastStatus, UpdaterUI, IsConnected)
+                        ConnectToServerForWPF(strLoopServer, blnLastStatus, processupdater.UpdaterUI, IsConnected)
                     End If
                 Else
-                    ConnectToServerForWPF(strLoopServer, blnLastStatus, UpdaterUI, IsConnected)
+                    ConnectToServerForWPF(strLoopServer, blnLastStatus, processupdater.UpdaterUI, IsConnected)
                 End If
 
             End If 'End If ProfileManagment.IsProfileExists(strLoopUName)

@@ -46,7 +46,7 @@ Partial Public Class ADConnectionManager
             Dim strTabeName As String = String.Empty
             ' Only SQL Server tables carry the prefix. For Access, strTabeName stays empty and the
             ' query reads plain [tblADServers].
-            If BackEndDatabase = Databases.SQLServer Then
+            If BackEndDatabase = DatabaseOption.SQL Then
                 strTabeName = GetSQLTablesName() & "MainDB"
             End If
 
@@ -59,7 +59,7 @@ Partial Public Class ADConnectionManager
                 ' This check decides between cache and directory. Any cached row for the domain
                 ' suppresses live enumeration, so newly added computers only appear after the
                 ' cached rows are removed.
-                If Not HasData(strQuery, IIf(BackEndDatabase = Databases.Access, CurrentPath("HyperVMain.lst", True), GetSQLDBName)) Then
+                If Not HasData(strQuery, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName)) Then
 
                     ProcessUpdater.OnProcessStatusUpdate("Enumerating servers for:" & Space(1) & strDomainName)
                     ' Live enumeration uses the ServerEnum credentials, not the per-connection
@@ -73,22 +73,22 @@ Partial Public Class ADConnectionManager
 
                     ' For SQL Server, cnt and RS start as Nothing and are handed to the Ex helpers
                     ' to open.
-                    If BackEndDatabase = Databases.Access Then
+                    If BackEndDatabase = DatabaseOption.MDB Then
                         cnt = CreateObject("ADODB.Connection")
                         RS = CreateObject("ADODB.Recordset")
                         blnIsConnectionOpen = OpenConnection(cnt, CurrentPath("HyperVMain.lst", True))
-                    ElseIf BackEndDatabase = Databases.SQLServer Then
+                    ElseIf BackEndDatabase = DatabaseOption.SQL Then
                         blnIsConnectionOpen = OpenDBConnectionEx(cnt, GetSQLDBName)
                     End If
 
                     If blnIsConnectionOpen Then
-                        If BackEndDatabase = Databases.Access Then
+                        If BackEndDatabase = DatabaseOption.MDB Then
                             blnIsRSOpen = OpenRecordSet(RS, "Select * from tblADServers" & _
                                                     " where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'", _
                                                          cnt, CursorTypeEnum.adOpenForwardOnly, _
                                                          LockTypeEnum.adLockReadOnly, _
                                                          CursorLocationEnum.adUseClient)
-                        ElseIf BackEndDatabase = Databases.SQLServer Then
+                        ElseIf BackEndDatabase = DatabaseOption.SQL Then
                             Dim Qu = "Select * from [" & GetSQLTablesName & "MainDBtblADServers]" & _
                              " where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
 
@@ -108,7 +108,7 @@ Partial Public Class ADConnectionManager
                             Loop
                         End If
 
-                        If BackEndDatabase = Databases.Access Then
+                        If BackEndDatabase = DatabaseOption.MDB Then
                             CloseRecordset(RS, True)
                         Else
                             CloseRecordsetEx(RS)
@@ -119,7 +119,7 @@ Partial Public Class ADConnectionManager
 
 
                     ' This runs whether or not the open succeeded.
-                    If BackEndDatabase = Databases.Access Then
+                    If BackEndDatabase = DatabaseOption.MDB Then
                         CloseConnection(cnt)
                     Else
                         CloseDBConnectionEx(cnt)
@@ -129,10 +129,10 @@ Partial Public Class ADConnectionManager
 
             Else
                 ' A domain that can no longer be bound has its cached server rows removed.
-                If BackEndDatabase = Databases.Access Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     Zap("tblADServers", CurrentPath("HyperVMain.lst", True), "[Domain Name]=" & Quotes(strDomainName))
 
-                ElseIf BackEndDatabase = Databases.SQLServer Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADServers]", GetSQLDBName,
                                 "[Domain Name]=" & Quotes(strDomainName))
                 End If
@@ -328,13 +328,13 @@ Partial Public Class ADConnectionManager
 
             'Checking Domain
             If GetBindingOptions(strDomainName, blCSR, ProcessUpdater.UpdaterUI) Then
-                If BackEndDatabase = Databases.SQLServer Then
+                If BackEndDatabase = DatabaseOption.SQL Then
                     strTabeName = GetSQLTablesName() & "MainDB"
                 End If
 
                 Dim strQuery As String = "Select * from [" & strTabeName & "tblADServers] where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
 
-                If Not HasData(strQuery, IIf(BackEndDatabase = Databases.Access, CurrentPath("HyperVMain.lst", True), GetSQLDBName)) Then
+                If Not HasData(strQuery, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName)) Then
 
                     ProcessUpdater.OnProcessStatusUpdate("Enumerating servers for:" & Space(1) & strDomainName)
                     lstServers = EnumerateComputersTreeNode(strDomainName, ServerEnumUserName, _
@@ -344,22 +344,22 @@ Partial Public Class ADConnectionManager
                 Else
 
 
-                    If BackEndDatabase = Databases.Access Then
+                    If BackEndDatabase = DatabaseOption.MDB Then
                         cnt = CreateObject("ADODB.Connection")
                         RS = CreateObject("ADODB.Recordset")
                         blnIsConnectionOpen = OpenConnection(cnt, CurrentPath("HyperVMain.lst", True))
-                    ElseIf BackEndDatabase = Databases.SQLServer Then
+                    ElseIf BackEndDatabase = DatabaseOption.SQL Then
                         blnIsConnectionOpen = OpenDBConnectionEx(cnt, GetSQLDBName)
                     End If
 
                     If blnIsConnectionOpen Then
-                        If BackEndDatabase = Databases.Access Then
+                        If BackEndDatabase = DatabaseOption.MDB Then
                             blnIsRSOpen = OpenRecordSet(RS, "Select * from tblADServers" & _
                                                     " where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'", _
                                                          cnt, CursorTypeEnum.adOpenForwardOnly, _
                                                          LockTypeEnum.adLockReadOnly, _
                                                          CursorLocationEnum.adUseClient)
-                        ElseIf BackEndDatabase = Databases.SQLServer Then
+                        ElseIf BackEndDatabase = DatabaseOption.SQL Then
                             Dim Qu = "Select * from [" & GetSQLTablesName & "MainDBtblADServers]" & _
                              " where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
 
@@ -378,7 +378,7 @@ Partial Public Class ADConnectionManager
                             Loop
                         End If
 
-                        If BackEndDatabase = Databases.Access Then
+                        If BackEndDatabase = DatabaseOption.MDB Then
                             CloseRecordset(RS, True)
                         Else
                             CloseRecordsetEx(RS)
@@ -386,7 +386,7 @@ Partial Public Class ADConnectionManager
                     End If
 
 
-                    If BackEndDatabase = Databases.Access Then
+                    If BackEndDatabase = DatabaseOption.MDB Then
                         CloseConnection(cnt)
                     Else
                         CloseDBConnectionEx(cnt)
@@ -395,10 +395,10 @@ Partial Public Class ADConnectionManager
                 End If
 
             Else
-                If BackEndDatabase = Databases.Access Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     Zap("tblADServers", CurrentPath("HyperVMain.lst", True), "[Domain Name]=" & Quotes(strDomainName))
 
-                ElseIf BackEndDatabase = Databases.SQLServer Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADServers]", GetSQLDBName,
                                 "[Domain Name]=" & Quotes(strDomainName))
                 End If

@@ -198,12 +198,12 @@ L1:
         Dim fmEnumeration As New frmEnumeration()
         Try
             If (ConnectionTable.Rows.Count > 0) Then
-                Call ld.OnProcessStatusUpdate("Collecting existing connection information...")
+                Call processupdater.OnProcessStatusUpdate("Collecting existing connection information...")
                 rows = ConnectionTable.Select("[Domain Name]=" & mGlob.Quotes(strDomainName))
                 Dim ConnectionInfo As DataRow
                 For Each ConnectionInfo In rows
-                    Call ld.OnProcessStatusUpdate("Loading connection information...")
-                    ObjConnection.OperationMode = frmEnumerationSB.OperationMode.EditModeDomain
+                    Call processupdater.OnProcessStatusUpdate("Loading connection information...")
+                    ObjConnection.OperationMode = frmEnumeration.Mode.Edit
                     ' A value of "1" in column 2 marks a domain chosen from the list; anything
                     ' else is treated as typed in.
                     If String.Equals(ConnectionInfo(2).ToString(), "1", StringComparison.InvariantCultureIgnoreCase) Then

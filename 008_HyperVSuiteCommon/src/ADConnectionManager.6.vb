@@ -46,11 +46,11 @@ Partial Public Class ADConnectionManager
             ' Once this point is reached, the function returns True even if a later step throws;
             ' the exception is only logged.
             blnRetValue = True
-            OnProcessStatusUpdate("Enumerating servers....")
-            OnProcessStatusUpdate("Enumerating servers in domain" & Space(1) & strDomainName)
+            processupdater.OnProcessStatusUpdate("Enumerating servers....")
+            processupdater.OnProcessStatusUpdate("Enumerating servers in domain" & Space(1) & strDomainName)
 
             strSQLTable = ""
-            If BackEndDatabase = Databases.SQLServer Then
+            If BackEndDatabase = DatabaseOption.SQL Then
                 ' Access uses the bare table [tblADServers]. SQL Server prefixes it with
                 ' GetSQLTablesName() & "MainDB", so a prefix P gives [PMainDBtblADServers].
                 strSQLTable = GetSQLTablesName() & "MainDB"
@@ -62,7 +62,7 @@ Partial Public Class ADConnectionManager
 
             ' HasData takes either the Access file path or the SQL Server database name, whichever
             ' matches the back end.
-            strDictName = IIf(BackEndDatabase = Databases.MSAccess, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
+            strDictName = IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
 
             ' Active Directory is queried only when no row for this domain exists yet. Domains
             ' that already have rows are never re-enumerated here.
@@ -76,7 +76,7 @@ Partial Public Class ADConnectionManager
                     SaveADComputerListToDB(strDomainName, objDict)
                 End If
             End If
-            OnProcessStatusUpdate("Loading computers...")
+            processupdater.OnProcessStatusUpdate("Loading computers...")
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetADComputersInDomainForCombo")
         End Try
@@ -102,21 +102,21 @@ Partial Public Class ADConnectionManager
         Try
             strXmlPath = Path.Combine(CurrentPath("Settings", True), "ConnectionDetails.xml")
 
-            If BackEndDatabase = Databases.MSAccess Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 'manipulation code to the back-end database
                 objCn = CreateObject("ADODB.Connection")
                 objRs = CreateObject("ADODB.Recordset")
                 blnConnectionOpened = OpenConnection(objCn, CurrentPath("HyperVMain.lst", True))
-            ElseIf BackEndDatabase = Databases.SQLServer Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 blnConnectionOpened = OpenDBConnectionEx(objCn, GetSQLDBName())
             End If
             If blnConnectionOpened = True Then
                 'Load a list of managed objects...
-                If BackEndDatabase = Databases.MSAccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     ' The "where 1=2" filter opens the table with its columns but no rows. The
                     ' recordset is used only for AddNew, so nothing existing is read or locked.
                     blnRecordSetOpened = OpenRecordSet(objRs, "select * from [tblADDomains] where 1=2", objCn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = Databases.SQLServer Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     blnRecordSetOpened = OpenRecordsetEx(objCn, objRs, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
                 End If
                 If blnRecordSetOpened = True Then
@@ -176,13 +176,13 @@ Partial Public Class ADConnectionManager
                     End If
                 End If
 
-                If BackEndDatabase = Databases.MSAccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
             End If
-            If BackEndDatabase = Databases.MSAccess Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objCn)
             Else
                 CloseDBConnectionEx(objCn)
@@ -221,19 +221,19 @@ Partial Public Class ADConnectionManager
 
 
         Try
-            If BackEndDatabase = Databases.MSAccess Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 'manipulation code to the back-end database
                 objCn = CreateObject("ADODB.Connection")
                 objRs = CreateObject("ADODB.Recordset")
                 blnConnectionOpened = OpenConnection(objCn, CurrentPath("HyperVMain.lst", True))
-            ElseIf BackEndDatabase = Databases.SQLServer Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 blnConnectionOpened = OpenDBConnectionEx(objCn, GetSQLDBName())
             End If
             If blnConnectionOpened = True Then
                 'Load a list of managed objects...
-                If BackEndDatabase = Databases.MSAccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     blnRecordSetOpened = OpenRecordSet(objRs, "select * from [tblADDomains] where 1=2", objCn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = Databases.SQLServer Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     blnRecordSetOpened = OpenRecordsetEx(objCn, objRs, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
                 End If
                 If blnRecordSetOpened = True Then
@@ -256,13 +256,13 @@ Partial Public Class ADConnectionManager
                     GetConnectedForestEntries()
                 End If
 
-                If BackEndDatabase = Databases.MSAccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
             End If
-            If BackEndDatabase = Databases.MSAccess Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objCn)
             Else
                 CloseDBConnectionEx(objCn)
@@ -297,25 +297,25 @@ Partial Public Class ADConnectionManager
 
         Try
             If blnCleanUp = True Then
-                If BackEndDatabase = Databases.MSAccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     Zap("tblADDomains", CurrentPath("HyperVMain.lst", True), "")
                 Else
                     'Delete data from the domains table
                     ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADDomains]", GetSQLDBName(), "")
                 End If
             End If
-            If BackEndDatabase = Databases.MSAccess Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 objCn = CreateObject("ADODB.Connection")
                 objRs = CreateObject("ADODB.Recordset")
                 blnConnectionOpened = OpenConnection(objCn, CurrentPath("HyperVMain.lst", True))
-            ElseIf BackEndDatabase = Databases.SQLServer Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 blnConnectionOpened = OpenDBConnectionEx(objCn, GetSQLDBName())
             End If
             If blnConnectionOpened = True Then
                 'Load a list of managed objects...
-                If BackEndDatabase = Databases.MSAccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     blnRecordSetOpened = OpenRecordSet(objRs, "select * from [tblADDomains] where 1=2", objCn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = Databases.SQLServer Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     blnRecordSetOpened = OpenRecordsetEx(objCn, objRs, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
                 End If
                 If blnRecordSetOpened = True Then
@@ -349,13 +349,13 @@ Partial Public Class ADConnectionManager
                     Next
                 End If
 
-                If BackEndDatabase = Databases.MSAccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
             End If
-            If BackEndDatabase = Databases.MSAccess Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objCn)
             Else
                 CloseDBConnectionEx(objCn)

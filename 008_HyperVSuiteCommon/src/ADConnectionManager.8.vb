@@ -26,9 +26,9 @@ Partial Public Class ADConnectionManager
         EstablishLDAPForestConnection = bIsConnected
 
         Try
-            Call ld.OnProcessStatusUpdate("Connecting...")
+            Call processupdater.OnProcessStatusUpdate("Connecting...")
 
-            Call ld.OnProcessStatusUpdate("Initializing connection....")
+            Call processupdater.OnProcessStatusUpdate("Initializing connection....")
 
             ' Shared credentials are cleared first so a failed or cancelled attempt cannot reuse
             ' the previous connection's user or password, and so the empty-password test below
@@ -47,13 +47,13 @@ Partial Public Class ADConnectionManager
                     ' Saved-profile path: a failed bind only marks the grid row as not connected,
                     ' and the forest table status is written only after a successful bind.
                     strPassword = ProfileManagment.GetPasswordForProfile(strUserName)
-                    If MakeForestBinding(strDomainName, strUserName, strPassword, False, ld.UpdaterUI) Then
-                        Call ld.OnProcessStatusUpdate("Binding to domain controller:" & Strings.Space(1) & strDomainName)
+                    If MakeForestBinding(strDomainName, strUserName, strPassword, False, processupdater.UpdaterUI) Then
+                        Call processupdater.OnProcessStatusUpdate("Binding to domain controller:" & Strings.Space(1) & strDomainName)
                         dgConnectEntries.SelectedRows(0).Cells("forestConnectionStatus").Value = "Connected"
                         dgConnectEntries.SelectedRows(0).Cells("forestConnectionStatus").Style.BackColor = System.Drawing.Color.Green
                         ForestEnumUserName = strUserName
                         ForestEnumPassword = strPassword
-                        Call ld.OnProcessStatusUpdate("Updating connection information....")
+                        Call processupdater.OnProcessStatusUpdate("Updating connection information....")
                         UpdateForestConnectionTable(strDomainName, "Connected")
                         bIsConnected = True
                     Else
@@ -91,7 +91,7 @@ Partial Public Class ADConnectionManager
                     If IsLogonContext = False AndAlso String.IsNullOrEmpty(ForestEnumPassword) Then
                         Dim ofrmPassword As New frmPasswordConnect(strDomainName, strUserName)
                         ofrmPassword.IsForestEnum = True
-                        If ofrmPassword.ShowDialog(ld.UpdaterUI) = System.Windows.Forms.DialogResult.OK Then
+                        If ofrmPassword.ShowDialog(processupdater.UpdaterUI) = System.Windows.Forms.DialogResult.OK Then
                             ForestEnumUserName = strUserName
                             ForestEnumPassword = ofrmPassword.txtPassword.Text.Trim()
                         End If
@@ -101,9 +101,9 @@ Partial Public Class ADConnectionManager
                     If IsLogonContext = False Then
                         If String.IsNullOrEmpty(ForestEnumUserName) Then Exit Function
                         If String.IsNullOrEmpty(ForestEnumPassword) Then Exit Function
-                        ConnectToForest(strDomainName, IsLogonContext, ld.UpdaterUI, dgConnectEntries)
+                        ConnectToForest(strDomainName, IsLogonContext, processupdater.UpdaterUI, dgConnectEntries)
                     Else
-                        ConnectToForest(strDomainName, IsLogonContext, ld.UpdaterUI, dgConnectEntries)
+                        ConnectToForest(strDomainName, IsLogonContext, processupdater.UpdaterUI, dgConnectEntries)
                     End If
                 End If
             End If
@@ -144,14 +144,14 @@ Partial Public Class ADConnectionManager
 
 
             If ForestConnectionTable.Rows.Count <= 0 Then Exit Sub
-            ld.OnProcessStatusUpdate("Collecting existing connection information...")
+            processupdater.OnProcessStatusUpdate("Collecting existing connection information...")
             drCollectionState = ForestConnectionTable.Select("[DC Name]=" & mGlob.Quotes(strDCName))
 
             Dim drRowState As DataRow
             ' Only the first matching row is opened in the edit form because of the Exit For
             ' below.
             For Each drRowState In drCollectionState
-                ld.OnProcessStatusUpdate("Loading connection information...")
+                processupdater.OnProcessStatusUpdate("Loading connection information...")
                 ConnectInfo.OperationMode = 1
                 ' When column 1 holds "1", DCName is left at its default on ConnectInfo.
                 If Not String.Equals(drRowState(1).ToString(), "1", StringComparison.InvariantCultureIgnoreCase) Then
@@ -205,7 +205,7 @@ Partial Public Class ADConnectionManager
                         If bIsLocal Then
                             ' With IsLocal True, MakeBindingInvisibleMode ignores the password and
                             ' binds with the current logon context.
-                            MakeBindingInvisibleMode(strDomainName, strProfileUserName, t, True, ld.UpdaterUI)
+                            MakeBindingInvisibleMode(strDomainName, strProfileUserName, t, True, processupdater.UpdaterUI)
                         Else
                             If bIsCredentialsSaved Then
                                 strPassword = String.Empty
@@ -213,7 +213,7 @@ Partial Public Class ADConnectionManager
                                 ' profile are skipped without logging.
                                 If ProfileManagment.IsProfileExists(strProfileUserName) = True Then
                                     strPassword = ProfileManagment.GetPasswordForProfile(strProfileUserName)
-                                    If MakeBindingInvisibleMode(strDomainName, strProfileUserName, strPassword, False, ld.UpdaterUI) Then
+                                    If MakeBindingInvisibleMode(strDomainName, strProfileUserName, strPassword, False, processupdater.UpdaterUI) Then
                                         UpdateConnectionTable(strDomainName, "Connected")
                                     End If
                                 End If
@@ -267,13 +267,13 @@ Partial Public Class ADConnectionManager
                         If Connect Then
                             ' With IsLocal True the forest bind uses no credentials, so the
                             ' password argument has no effect.
-                            MakeForestBindingInvisibleMode(strDCName, strProfileUserName, t, True, ld.UpdaterUI)
+                            MakeForestBindingInvisibleMode(strDCName, strProfileUserName, t, True, processupdater.UpdaterUI)
                         Else
                             If bIsCredentialsSaved Then
                                 strPassword = String.Empty
                                 If ProfileManagment.IsProfileExists(strProfileUserName) = True Then
                                     strPassword = ProfileManagment.GetPasswordForProfile(strProfileUserName)
-                                    If MakeForestBindingInvisibleMode(strDCName, strProfileUserName, strPassword, False, ld.UpdaterUI) Then
+                                    If MakeForestBindingInvisibleMode(strDCName, strProfileUserName, strPassword, False, processupdater.UpdaterUI) Then
                                         UpdateForestConnectionTable(strDCName, "Connected")
                                     End If
                                 End If
@@ -440,7 +440,7 @@ L1:
                     Dim PDCName As String = String.Empty
                     PDCName = PrimaryDCName
                     If Not String.IsNullOrEmpty(PDCName) Then
-                        blnIsConnected = InSQMZ("\\" & PDCName, 0, True)
+                        blnIsConnected = WNetCancelConnection2("\\" & PDCName, 0, True)
                     End If
                 End If
             End If
@@ -488,7 +488,7 @@ L1:
     Public Shared Sub ShowStatusForExistingBindings()
         Try
             ' Show process status form
-            Call ld.StartProcess(Nothing, "IVMODE", Nothing)
+            Call processupdater.StartProcess(Nothing, "IVMODE", Nothing)
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ShowStatusForExistingBindings")
@@ -498,7 +498,7 @@ L1:
     Public Shared Sub ShowStatusForDomainEnumeration()
         Try
             ' Show process status form
-            Call ld.StartProcess(Nothing, "DOMENUM", Nothing)
+            Call processupdater.StartProcess(Nothing, "DOMENUM", Nothing)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ShowStatusForDomainEnumeration")
         End Try
@@ -506,11 +506,11 @@ L1:
     End Sub
     Public Shared Sub MakeDomainEnumeration()
         Try
-            Call ld.OnProcessStatusUpdate("Initializing domain enumeration....")
+            Call processupdater.OnProcessStatusUpdate("Initializing domain enumeration....")
             ' Status messages bracket the load; errors inside LoadADDomainList that reach here are
             ' logged and not rethrown.
             LoadADDomainList()
-            Call ld.OnProcessStatusUpdate("Finishing domain enumeration....")
+            Call processupdater.OnProcessStatusUpdate("Finishing domain enumeration....")
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDomainEnumeration")
         End Try

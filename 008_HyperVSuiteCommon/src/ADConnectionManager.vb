@@ -135,13 +135,13 @@ L1:
         ' A forced refresh empties both the domain and server tables in the active repository,
         ' so the tree is built only from what LoadADDomainList writes afterwards.
         If ABForced = True Then
-            If BackEndDatabase = RepositoryType.MSAccess Then
+            If BackEndDatabase = DatabaseOption.MDB Then
 
                 Zap("tblADDomains", CurrentPath("HyperVMain.lst", True), "")
 
                 Zap("tblADServers", CurrentPath("HyperVMain.lst", True), "")
 
-            ElseIf BackEndDatabase = RepositoryType.SQLServer Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
 
                 ' The SQL table name is the shared prefix plus "MainDBtblADDomains" in
                 ' brackets. With a prefix of "X_" this gives [X_MainDBtblADDomains].
@@ -156,7 +156,7 @@ L1:
 
         ' Only SQL table names carry "MainDB". For MSAccess the prefix stays empty and the
         ' plain table name is used.
-        If BackEndDatabase = RepositoryType.SQLServer Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strSQLDBPrefix = "MainDB"
 
         End If
@@ -170,19 +170,19 @@ L1:
         ' read below.
         LoadADDomainList()
 
-        If BackEndDatabase = RepositoryType.MSAccess Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             ObjADOConnection = CreateObject("ADODB.Connection")
             ObjADORecordset = CreateObject("ADODB.Recordset")
 
             ABConnectionOpened = OpenConnection(ObjADOConnection, CurrentPath("HyperVMain.lst", True))
-        ElseIf BackEndDatabase = RepositoryType.SQLServer Then
+        ElseIf BackEndDatabase = DatabaseOption.SQL Then
             ABConnectionOpened = OpenDBConnectionEx(ObjADOConnection, GetSQLDBName())
         End If
 
         If ABConnectionOpened = True Then
-            If BackEndDatabase = RepositoryType.MSAccess Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 ABRecordSetOpened = OpenRecordSet(ObjADORecordset, "Select distinct * from tblADDomains", ObjADOConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-            ElseIf BackEndDatabase = RepositoryType.SQLServer Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 ABRecordSetOpened = OpenRecordsetEx(ObjADOConnection, ObjADORecordset, "Select distinct * from [" & GetSQLTablesName() & strSQLDBPrefix & "tblADDomains]")
             End If
 
@@ -235,13 +235,13 @@ L1:
 ' Both the normal path and the error path (via Resume L0) come here, so the recordset and
 ' connection are closed either way. Any backend other than MSAccess uses the Ex close calls.
 L0:
-        If BackEndDatabase = RepositoryType.MSAccess Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(ObjADORecordset, True)
         Else
             CloseRecordsetEx(ObjADORecordset)
         End If
 
-        If BackEndDatabase = RepositoryType.MSAccess Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(ObjADOConnection)
         Else
             CloseDBConnectionEx(ObjADOConnection)
@@ -270,23 +270,23 @@ L1:
 
         Try
 
-            If BackEndDatabase = RepositoryType.MSAccess Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 objCon = CreateObject("ADODB.Connection")
                 objRS = CreateObject("ADODB.Recordset")
                 currentConnection = OpenConnection(objCon, CurrentPath("HyperVMain.lst", True))
 
-            ElseIf BackEndDatabase = RepositoryType.SQLServer Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 currentConnection = OpenDBConnectionEx(objCon, GetSQLDBName)
 
             End If
 
             If currentConnection = True Then
 
-                If BackEndDatabase = RepositoryType.MSAccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     ' The "where 1=2" filter returns no rows. The recordset is opened only for
                     ' its columns, so AddNew can append domains without reading existing ones.
                     bln = OpenRecordSet(objRS, "select * from [tblADDomains] where 1=2", objCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = RepositoryType.SQLServer Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     bln = OpenRecordsetEx(objCon, objRS, "select * from [" & GetSQLTablesName & "MainDBtblADDomains] where 1=2")
                 End If
 
@@ -310,7 +310,7 @@ L1:
 
                 End If
 
-                If BackEndDatabase = RepositoryType.MSAccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRS, True)
                 Else
                     CloseRecordsetEx(objRS)
@@ -318,7 +318,7 @@ L1:
 
             End If
 
-            If BackEndDatabase = RepositoryType.MSAccess Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objCon)
             Else
                 CloseDBConnectionEx(objCon)

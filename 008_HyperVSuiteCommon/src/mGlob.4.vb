@@ -29,9 +29,9 @@ Partial Public Module mGlob
 
         On Error GoTo ErrHnd
 
-        ' Only the MS_Access_Database backend is closed here; for any other backend the reference
+        ' Only the SQL backend is closed here; for any other backend the reference
         ' is left untouched and still set.
-        If ADConnectionManager.BackEndDatabase = BackEndSelection.MS_Access_Database Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
 
             Err.Clear()
 
@@ -64,7 +64,7 @@ ErrHnd:
         Try
             OpenRecordsetEx = False
 
-            If ADConnectionManager.BackEndDatabase = BackEndSelection.MS_Access_Database Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
 
                 ' ByRef, so a recordset created here is handed back to the caller, who must close
                 ' it.
@@ -104,7 +104,7 @@ ErrHnd:
         Try
             OpenRecordsetExWithLocation = False
 
-            If ADConnectionManager.BackEndDatabase = BackEndSelection.MS_Access_Database Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
 
                 If objRsSrc Is Nothing = True Then
                     objRsSrc = CreateObject("ADODB.Recordset")
@@ -188,22 +188,22 @@ Optional ByRef ABWithRoot As Boolean = True) As Boolean
 
         GetComputersInDomainOnlyDC = True
 
-        If ADConnectionManager.BackEndDatabase = BackEndSelection.NTFS_Mdb Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             str = NTFS_MDB_COMPUTER_QUERY
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndSelection.MS_Access_Database Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             str = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
         End If
         ' When the inventory holds no servers for this domain, the support object is asked to
         ' collect them first. Single quotes are doubled so a domain name containing one stays
         ' inside the SQL literal.
-        If HasData(str & " where [Domain Name]='" & Replace(strDomain, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = BackEndSelection.NTFS_Mdb, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) = False Then
+        If HasData(str & " where [Domain Name]='" & Replace(strDomain, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) = False Then
             'To Activate The Log
             objCom = CreateObject("HyperVSuiteSupport.ARKInfo")
             objCom.ErrorLogFileName = CurrentPath("HyperVSuiteErrorLog.Log", True)
 
-            If ADConnectionManager.BackEndDatabase = BackEndSelection.NTFS_Mdb Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 objCom.IsMDB = True
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndSelection.MS_Access_Database Then
+            ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 objCom.IsMDB = False
                 ' The condition 1=2 returns the table's columns with no rows, giving the support
                 ' object an empty recordset to add servers into.
@@ -216,7 +216,7 @@ Optional ByRef ABWithRoot As Boolean = True) As Boolean
             'To Get The Servers Added To The Domains
             objCom.GetComputersInDomain(strDomain, CurrentPath("HyperVMain.lst", True), 0)
 
-            If ADConnectionManager.BackEndDatabase = BackEndSelection.MS_Access_Database Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 CloseRecordsetEx(objSQLRS)
                 CloseDBConnectionEx(objSQLCon)
             End If
@@ -225,7 +225,7 @@ Optional ByRef ABWithRoot As Boolean = True) As Boolean
 
         End If
 
-        If ADConnectionManager.BackEndDatabase = BackEndSelection.NTFS_Mdb Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             'Open The Lst Connection
             objCnSrc = CreateObject("ADODB.Connection")
             objRsSrc = CreateObject("ADODB.Recordset")
@@ -235,7 +235,7 @@ Optional ByRef ABWithRoot As Boolean = True) As Boolean
             OpenRecordSet(objRsSrc, "Select * from tblServers where [Domain Name]='" & Replace(strDomain, "'", "''") _
             & "' and [Server Type]='DC'", objCnSrc, CursorTypeEnum.adOpenForwardOnly, _
             LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndSelection.MS_Access_Database Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
 
             If OpenDBConnectionEx(objCnSrc, ADConnectionManager.GetSQLDBName()) Then
 
@@ -289,7 +289,7 @@ Optional ByRef ABWithRoot As Boolean = True) As Boolean
 ' Reached both on success and, through Resume cleanup, after an error, so the connections are
 ' always closed.
 cleanup:
-        If ADConnectionManager.BackEndDatabase = BackEndSelection.NTFS_Mdb Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             'Clean Up
             CloseRecordset(objRsSrc, True)
             CloseConnection(objCnSrc)
@@ -344,7 +344,7 @@ ByVal aObjectName As String, ByVal aFunctionName As String)
         ' Print adds no line break, so the date (MM-DD-YYYY), the time (HH:MM:SS) and the entry
         ' end up on one line.
         Print(iFileNumber, Format(Month(Now), "0#") & "-" & _
-        Format(Day(Now), "0#") & "-" & _
+        Format(DateAndTime.Day(Now), "0#") & "-" & _
         Format(Year(Now), "####"))
 
         Print(iFileNumber, " " & Format(Hour(Now), "0#") & ":" & _

@@ -12,8 +12,8 @@ Imports ZalvaVik
 
 Partial Public Module mGlob
 
-    Private appDataFolderChangeHandler As Vss_LicEvaluation.AppDataFolderChangeCallback
-    Private licenseActivatedHandler As Vss_LicEvaluation.LicenseActivatedCallback
+    Private appDataFolderChangeHandler As Fennodex_LicEvaluation.AppDataFolderChangeCallback
+    Private licenseActivatedHandler As Fennodex_LicEvaluation.LicenseActivatedCallback
 
     Public Function GetRecordCount(ByVal strTableName As String, ByVal strDatabase As String, ByVal strCondition As String) As Integer
 
@@ -24,7 +24,7 @@ Partial Public Module mGlob
 
         intCount = 0
 
-        If ADConnectionManager.BackEndDatabase = DBConnection.ACCESS Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
 
             vobjConnection = CreateObject("ADODB.Connection")
             vobjRecordSet = CreateObject("ADODB.RecordSet")
@@ -75,7 +75,7 @@ Partial Public Module mGlob
 L0: GetRecordCount = intCount
         If Not vobjConnection Is Nothing Then
 
-            If ADConnectionManager.BackEndDatabase = DBConnection.ACCESS Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
 
                 CloseConnection(vobjConnection)
             Else
@@ -86,7 +86,7 @@ L0: GetRecordCount = intCount
 
         If Not vobjRecordSet Is Nothing Then
 
-            If ADConnectionManager.BackEndDatabase = DBConnection.ACCESS Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
 
                 CloseRecordset(vobjRecordSet, True)
             Else
@@ -222,7 +222,7 @@ L1:
 
     End Sub
 
-    Private Sub OnLicenseActivated(ByVal lflags As Vss_LicEvaluation.CReturn)
+    Private Sub OnLicenseActivated(ByVal lflags As Fennodex_LicEvaluation.CReturn)
 
         Try
 
@@ -348,11 +348,11 @@ L1:
     End Function
 
     Public Sub ShowAboutDialog(ByVal parent As Form, ByVal productLogo As Bitmap, Optional ByVal loadAtStartup As Boolean = False)
-        Dim vobjevaluation As Vss_LicEvaluation = Nothing
+        Dim vobjevaluation As Fennodex_LicEvaluation = Nothing
 
         Try
 
-            vobjevaluation = New Vss_LicEvaluation()
+            vobjevaluation = New Fennodex_LicEvaluation()
 
             If ((vobjevaluation IsNot Nothing)) Then
 
@@ -366,7 +366,7 @@ L1:
 
                 Dim eval_type As EvalTypeEnum = gVssEvalType
 
-                vobjevaluation.ShowAboutDialog(parent, loadAtStartup, productLogo, ProgramFilePath("", True), CommonAppDataPath, CommonUserDataPath, "HyperVManagementSuite", False, appDataFolderChangeHandler, licenseActivatedHandler)
+                vobjevaluation.ShowAboutDialog(parent, loadAtStartup, productLogo, ProgramFilePath("", True), CommonAppDataPath, CommonUserDataPath, "HyperVManagementSuite", False, _appDataFolderChangeCallback, _licenseActivatedCallback)
                 ' Re-checks the license state after the dialog call returns.
                 CheckEval(False)
 

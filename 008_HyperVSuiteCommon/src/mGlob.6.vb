@@ -83,7 +83,7 @@ Partial Public Module mGlob
     Public Function IgnoreKeyboardInputForNodeSelection(ByRef KeyCode As Short) As Boolean
         Select Case KeyCode
             ' True tells the caller to ignore the key; only Enter and Space select.
-            Case KeyCodeConstants.vbKeyReturn, KeyCodeConstants.vbKeySpace
+            Case Keys.Return, Keys.Space
                 IgnoreKeyboardInputForNodeSelection = False
             Case Else
                 IgnoreKeyboardInputForNodeSelection = True
@@ -104,22 +104,22 @@ Partial Public Module mGlob
 
     Public Function GetPDCName(ByVal strInputtedDomainName As String, Optional ByRef blnIsDNS As Boolean = False) As String
         Dim Ptr As IntPtr = IntPtr.Zero
-        Dim dcInfo As New i
+        Dim dcInfo As New DOMAIN_CONTROLLER_INFO
 
         Try
             If Not String.IsNullOrEmpty(strInputtedDomainName) Then
                 Dim result As Integer
 
-                result = vVs0B("", strInputtedDomainName, 0, "", WqVIn.DS_FLAGS_NONE, Ptr)
+                result = DsGetDcName("", strInputtedDomainName, 0, "", DS_FLAG.DS_FLAGS_NONE, Ptr)
 
                 ' On a non-zero result or an empty domain, blnIsDNS keeps its incoming value
                 ' and the name comes from the default dcInfo.
                 If result = 0 Then
-                    dcInfo = DirectCast(Marshal.PtrToStructure(Ptr, GetType(i)), i)
-                    ' Fields are read from the copy in dcInfo, which is taken before jv
+                    dcInfo = DirectCast(Marshal.PtrToStructure(Ptr, GetType(DOMAIN_CONTROLLER_INFO)), DOMAIN_CONTROLLER_INFO)
+                    ' Fields are read from the copy in dcInfo, which is taken before NetApiBufferFree
                     ' receives Ptr.
-                    jv(Ptr)
-                    If dcInfo.DomainControllerAddressType = Ulnnh.DS_INET_ADDRESS Then
+                    NetApiBufferFree(Ptr)
+                    If dcInfo.DomainControllerAddressType = DS_INET.DS_INET_ADDRESS Then
                         blnIsDNS = True
                     Else
                         blnIsDNS = False

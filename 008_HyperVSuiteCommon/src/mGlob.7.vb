@@ -51,7 +51,7 @@ Partial Public Module mGlob
             Else
                 STemp = AStr_DomainName
             End If
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 cmdtemp = CreateObject("ADODB.Connection")
                 RsTemp = CreateObject("ADODB.Recordset")
                 ' The Access inventory is the local file HyperVMain.lst.
@@ -62,7 +62,7 @@ Partial Public Module mGlob
             End If
             If bOpen = True Then
                 'Create Recordset
-                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     ' Single quotes are doubled so the domain stays one SQL string literal, e.g.
                     ' O'Neil becomes O''Neil.
                     bOpenRs = OpenRecordSet(RsTemp, "Select distinct * from tblADServers where [Domain Name]='" & Replace(STemp, "'", "''") & "'", cmdtemp, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
@@ -181,7 +181,7 @@ Partial Public Module mGlob
                 End If
 
                 'Close Recordset
-                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     ' The recordset is closed only when the connection opened. Closing the
                     ' connection is attempted either way.
                     CloseRecordset(RsTemp, True)
@@ -190,7 +190,7 @@ Partial Public Module mGlob
                 End If
             End If
             'Close Connection
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(cmdtemp)
             Else
                 CloseDBConnectionEx(cmdtemp)

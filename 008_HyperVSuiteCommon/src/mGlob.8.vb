@@ -212,6 +212,21 @@ Partial Public Module mGlob
         VssEvalTypeConsulting = 5
     End Enum
 
+    Public Enum SystemResourceTypes
+        DomainsInSelectedForest = 0
+    End Enum
+
+    Public Enum ModeOfOperation
+        AddMode = 0
+    End Enum
+
+    Public Enum ConversionEnum
+        TOLowerCase = 0
+        ToUpperCase = 1
+        ToUnicode = 2
+        FromUniCode = 3
+    End Enum
+
 #End Region
 
 #Region "Core Functions"

@@ -231,8 +231,8 @@ Partial Public Module mGlob
     ''' Held in module fields so the delegates live as long as the module and are not collected
     ''' while registered.
     ''' </summary>
-    Private _appDataFolderChangeCallback As Vss_LicEvaluation.AppDataFolderChangeCallback = New Vss_LicEvaluation.AppDataFolderChangeCallback(AddressOf jw)
-    Private _licenseActivatedCallback As Vss_LicEvaluation.LicenseActivatedCallback = New Vss_LicEvaluation.LicenseActivatedCallback(AddressOf jx)
+    Private _appDataFolderChangeCallback As Fennodex_LicEvaluation.AppDataFolderChangeCallback = New Fennodex_LicEvaluation.AppDataFolderChangeCallback(AddressOf onappdatafolderchange)
+    Private _licenseActivatedCallback As Fennodex_LicEvaluation.LicenseActivatedCallback = New Fennodex_LicEvaluation.LicenseActivatedCallback(AddressOf OnLicenseActivated)
     Private _statusText As String = String.Empty
 
     Public Function HasInvalidAccountNameChars(ByVal strAccountName As String) As Boolean
@@ -347,11 +347,11 @@ Partial Public Module mGlob
     End Function
 
     <DllImport("Netapi32.dll", EntryPoint:="DsGetDcName", CharSet:=CharSet.Unicode)> _
-    Private Function DsGetDcName(ByVal ComputerName As String, ByVal DomainName As String, ByVal DomainGuid As Integer, ByVal SiteName As String, ByVal Flags As WqVIn, ByRef DomainControllerInfo As IntPtr) As Integer
+    Private Function DsGetDcName(ByVal ComputerName As String, ByVal DomainName As String, ByVal DomainGuid As Integer, ByVal SiteName As String, ByVal Flags As DS_FLAG, ByRef DomainControllerInfo As IntPtr) As Integer
     End Function
 
     <DllImport("Netapi32.dll", EntryPoint:="NetApiBufferFree")> _
-    Private Function NetApiBufferFree(ByRef Buffer As IntPtr) As Integer
+    Private Function NetApiBufferFree(ByVal Buffer As IntPtr) As Integer
     End Function
 
     ''' <summary>
@@ -412,7 +412,7 @@ Partial Public Module mGlob
         Dim lblnOpen As Boolean
         On Error GoTo L_Error
         'Open Connection
-        If ADConnectionManager.BackEndDatabase = eBackEndDatabase.AccessDB Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             LObj_Cn = CreateObject("ADODB.Connection")
             objRS = CreateObject("ADODB.Recordset")
             If OpenConnection(LObj_Cn, AStr_DbFullName) = True Then
@@ -438,7 +438,7 @@ Partial Public Module mGlob
 ' The close helpers must accept objects that are already closed.
 L_Exit:
         If Not objRS Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = eBackEndDatabase.AccessDB Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 lblnOpen = True
                 CloseRecordset(objRS, lblnOpen)
             Else
@@ -446,7 +446,7 @@ L_Exit:
             End If
         End If
         If Not LObj_Cn Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = eBackEndDatabase.AccessDB Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(LObj_Cn)
             Else
                 CloseDBConnectionEx(LObj_Cn)
@@ -689,11 +689,11 @@ L_Error:
     End Function
 
     Public Function ToAscii(ByRef strIn As String) As String
-        ToAscii = ConvertFromToUniCode(strIn, ConversionEnum.FromUniCode)
+        ToAscii = ConvertString(strIn, ConversionEnum.FromUniCode)
     End Function
 
     Public Function ToUnicode(ByRef strIn As String) As String
-        ToUnicode = ConvertFromToUniCode(strIn, ConversionEnum.ToUnicode)
+        ToUnicode = ConvertString(strIn, ConversionEnum.ToUnicode)
     End Function
 
     ''' <summary>
