@@ -378,6 +378,8 @@ Namespace ADODB
             If TypeOf value Is String AndAlso FieldType(i) = DataTypeEnum.adDate Then
                 If Not IsDate(value) Then Throw JetEngine.Fail("Multiple-step operation generated errors. Check each status value.", &H80040E21)
                 value = CDate(value)
+            ElseIf TypeOf value Is Date AndAlso FieldType(i) <> DataTypeEnum.adDate Then
+                value = CStr(value)
             End If
             Buffer(i) = If(value, DBNull.Value)
             Changed(i) = True
