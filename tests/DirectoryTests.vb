@@ -1,0 +1,25 @@
+Imports Hyper_V_Suite_Common
+Imports Xunit
+
+' Domain jobs of 008 against the directory stand-in (stubs/DirectoryServices: slapd with the seed forest
+' hvlab.test behind the bind-name proxy on 127.0.0.1:389), which .ci/run starts; the setup starts it too.
+Public Class DirectoryTests
+    Private Const Password As String = "HvLab#2024"
+
+    Public Sub New()
+        Dim script As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "stubs", "DirectoryServices", "start-slapd.sh")
+        Using p As Process = Process.Start(New ProcessStartInfo("sh", """" & script & """") With {.UseShellExecute = False})
+            p.WaitForExit()
+        End Using
+    End Sub
+
+    ' A forest's domains are known by their NetBIOS names, read from the crossRefs of cn=Partitions on the
+    ' forest's domain controller (found by the DC locator, which must answer first: without it the lookup
+    ' goes serverless and shows its error in a message box) with the connection's credentials.
+    <Fact>
+    Public Sub ForestDomainsHaveTheirNetBiosNames()
+        Assert.Equal("\\hvlab.test", mGlob.GetPDCName("hvlab.test"))
+        Assert.Equal("CHILD", ADConnectionManager.GetNetBiosDomainName("child.hvlab.test", "hvlab.test", "HVLAB\Administrator", Password))
+        Assert.Equal("HVLAB", ADConnectionManager.GetNetBiosDomainName("hvlab.test", "hvlab.test", "HVLAB\Administrator", Password))
+    End Sub
+End Class
