@@ -156,14 +156,13 @@ Partial Public Class CustomExcelExport
 
                 Dim rowStartElement As New Row()
                 ExcelReportwriter.WriteStartElement(rowStartElement)
+                ' These flags are reset for every record, so a match in any column, such as the
+                ' key column's colour or back colour, holds for the whole row.
+                IsHighlghtClored = False
+                IsHighlightColored = False
+                colored = False
                 For Each item In Headers
 
-                    ' These flags are reset for every column, so after this loop they hold the
-                    ' result of the last column examined. The exception is a rule match in the
-                    ' ElseIf branch, which ends the scan early and keeps its flag.
-                    IsHighlghtClored = False
-                    IsHighlightColored = False
-                    colored = False
 
                     ' When a colour dictionary is given, the item, permission and account lists
                     ' are never checked.
