@@ -73,9 +73,9 @@ Friend Class CustomViewDialog
             End If
         End If
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.ReportBackEndDatabase.ACCESS Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             RPBFlg = Hyper_V_Suite_Common.mGlob.OpenConnection(GObj_Conn, GObj_DataHandler.DbName("CustomView"))
-        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.ReportBackEndDatabase.SQL Then
+        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             RPBFlg = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(GObj_Conn, GObj_DataHandler.SingleSQLDbName("CustomView"))
             objDBName = GObj_DataHandler.GetTableResName("CustomView")
         End If
@@ -166,7 +166,7 @@ ErrRoutine:
 
         RtnFlg = False
         EditFlg = False
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.ReportBackEndDatabase.ACCESS Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             GObj_Conn = CreateObject("ADODB.Connection")
             GObj_RC1 = CreateObject("ADODB.Recordset")
         End If
@@ -204,10 +204,10 @@ ErrRoutine:
     ''' saved choices are applied.
     ''' </summary>
     Private Sub FillFromFields()
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.ReportBackEndDatabase.ACCESS Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Call Hyper_V_Suite_Common.mGlob.OpenConnection(GObj_Conn, GObj_DataHandler.DbName("."))
             Call Hyper_V_Suite_Common.mGlob.OpenRecordSet(GObj_RC1, GStr_QryStr, GObj_Conn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.ReportBackEndDatabase.SQL Then
+        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(GObj_Conn, GObj_DataHandler.SingleSQLDbName(".")) Then
                 Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(GObj_Conn, GObj_RC1, GStr_QryStr)
             End If

@@ -130,7 +130,7 @@ Namespace App.Scheduling.UI
             'PREPARE STRING FOR LIST
 
             If InStr(cbOperator.Text, "Null") = 0 Then
-                If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     ' ItemData holds the ADO field type code that LoadAllFields stored for this
                     ' entry. Under Access, type 202 goes through Quotes, type 7 is wrapped in "#"
                     ' and any other type is appended as typed.
@@ -142,7 +142,7 @@ Namespace App.Scheduling.UI
                         Case Else
                             strCondition += cbValues.Text
                     End Select
-                ElseIf ADConnectionManager.BackEndDatabase = Enums.Database.SQLDB Then
+                ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                     ' Under SQL Server every type except 7 goes through Quotes, including the Case
                     ' Else branch.
                     Select Case Microsoft.VisualBasic.Compatibility.VB6.Support.GetItemData(cbField, cbField.SelectedIndex)
@@ -291,7 +291,7 @@ Namespace App.Scheduling.UI
 
 
             'CREATE COMMON OBJECT VARIABLES
-            If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 ' For Access the form-level ADO objects are created here and reused by
                 ' LoadValuesOfFields and SaveConditions. They must exist before
                 ' cbField.SelectedIndex is set below, because that raises
@@ -592,11 +592,11 @@ MyError:
             'OPEN ADO CONNECTION
             Try
 
-                If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     mobjConnection = CreateObject("ADODB.Connection")
                     mobjRecordSet = CreateObject("ADODB.RecordSet")
                     bOpen = OpenConnection(mobjConnection, GObj_DataHandler.DbName("Filter"))
-                ElseIf ADConnectionManager.BackEndDatabase = Enums.Database.SQLDB Then
+                ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                     strTableName = GObj_DataHandler.GetTableResName("Filter")
                     bOpen = OpenDBConnectionEx(mobjConnection, GObj_DataHandler.SingleSQLDbName("Filter"))
                 End If
@@ -612,9 +612,9 @@ MyError:
                     strSQL = strSQL & IIf(Len(mstrDomain) = 0, "", " And [Domain Name]=" & Quotes(mstrDomain))
                     'CURRENT DOMAIN
                     strSQL = strSQL & IIf(Len(mstrHost) = 0, "", " And [Host Name]=" & Quotes(mstrHost)) & " Order By Sno"
-                    If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         bFoundRecord = OpenRecordSet(mobjRecordSet, strSQL, mobjConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-                    ElseIf ADConnectionManager.BackEndDatabase = Enums.Database.SQLDB Then
+                    ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                         bFoundRecord = OpenRecordsetEx(mobjConnection, mobjRecordSet, strSQL)
                     End If
                     If bFoundRecord Then
@@ -631,14 +631,14 @@ MyError:
                         End While
 
                     End If
-                    If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         CloseRecordset(mobjRecordSet, True)
                     Else
                         CloseRecordsetEx(mobjRecordSet)
                     End If
 
                 End If
-                If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     CloseConnection(mobjConnection)
                 Else
                     CloseDBConnectionEx(mobjConnection)
@@ -676,20 +676,20 @@ MyError:
 
             'OPEN ADO CONNECTION
             Try
-                If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     objConnection = CreateObject("ADODB.Connection")
                     objRecordSet = CreateObject("ADODB.RecordSet")
                     bOpen = OpenConnection(objConnection, GObj_DataHandler.DbName("."))
-                ElseIf ADConnectionManager.BackEndDatabase = Enums.Database.SQLDB Then
+                ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                     bOpen = OpenDBConnectionEx(objConnection, GObj_DataHandler.SingleSQLDbName("."))
                 End If
 
                 If bOpen Then
                     'IF OPEN
                     'CREATE SIMPLE RECORDSET
-                    If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         bFoundRecord = OpenRecordSet(objRecordSet, Me.MStrWhere, objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-                    ElseIf ADConnectionManager.BackEndDatabase = Enums.Database.SQLDB Then
+                    ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                         bFoundRecord = OpenRecordsetEx(objConnection, objRecordSet, Me.MStrWhere)
                     End If
 
@@ -704,7 +704,7 @@ MyError:
                         ' Access and 201 on SQL Server are not offered.
                         For I As Short = 0 To CShort(objRecordSet.Fields.Count - 1)
 
-                            If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                                 'DONT LOAD BLOB FIELDS
                                 If objRecordSet.Fields(I).Type <> 203 Then
                                     cbField.Items.Add("[" & objRecordSet.Fields(I).Name & "]")
@@ -713,7 +713,7 @@ MyError:
                                         cbField.Items.Count - 1, objRecordSet.Fields(I).Type)
                                 End If
 
-                            ElseIf ADConnectionManager.BackEndDatabase = Enums.Database.SQLDB Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                                 If objRecordSet.Fields(I).Type <> 201 Then
                                     cbField.Items.Add("[" & objRecordSet.Fields(I).Name & "]")
 
@@ -725,14 +725,14 @@ MyError:
 
                         Next I
                     End If
-                    If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         CloseRecordset(objRecordSet, True)
                     Else
                         CloseRecordsetEx(objRecordSet)
                     End If
 
                 End If
-                If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     CloseConnection(objConnection)
                 Else
                     CloseDBConnectionEx(objConnection)
@@ -796,13 +796,13 @@ MyError:
             Dim mStrFields As String
 
             Try
-                If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     ' Uses the form-level connection, which for Access is created in
                     ' FilterForm_Activated, and closes it again at the end. Errors are logged, and
                     ' the combo keeps its previous contents if the failure comes before it is
                     ' cleared.
                     OpenConnection(mobjConnection, GObj_DataHandler.DbName("."))
-                ElseIf ADConnectionManager.BackEndDatabase = Enums.Database.SQLDB Then
+                ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                     OpenDBConnectionEx(mobjConnection, GObj_DataHandler.SingleSQLDbName("."))
                 End If
 
@@ -830,9 +830,9 @@ MyError:
                 If InStr(strSQL, "Order By") > 0 Then _
                     strSQL = Strings.Left(strSQL, InStr(strSQL, "Order By") - 1)
 
-                If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     OpenRecordSet(mobjRecordSet, strSQL, mobjConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = Enums.Database.SQLDB Then
+                ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                     OpenRecordsetEx(mobjConnection, mobjRecordSet, strSQL)
                 End If
 
@@ -851,7 +851,7 @@ MyError:
                     mobjRecordSet.MoveNext()
                 End While
 
-                If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     CloseRecordset(mobjRecordSet, False)
                 Else
                     CloseRecordsetEx(mobjRecordSet)
@@ -950,11 +950,11 @@ MyError:
             ' Unlike LoadConditions, the domain test is always present here, and for Access the
             ' table name has no prefix. The dynamic, pessimistic cursor lets the recordset delete
             ' and add rows.
-            If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 OpenConnection(mobjConnection, GObj_DataHandler.DbName("Filter"))
 
                 OpenRecordSet(mobjRecordSet, "Select * from tblFilter Where RLevel=" & Quotes(mstrResource) & " And STab=" & Quotes(mstrTab) & " And [Domain Name]=" & Quotes(mstrDomain) & IIf(Len(mstrHost) = 0, "", " And [Host Name]=" & Quotes(mstrHost)) & " Order By Sno", mobjConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = Enums.Database.SQLDB Then
+            ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 If OpenDBConnectionEx(mobjConnection, GObj_DataHandler.SingleSQLDbName("Filter")) Then
                     strTableName = GObj_DataHandler.GetTableResName("Filter")
                     OpenRecordsetEx(mobjConnection, mobjRecordSet, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableName & "tblFilter] Where RLevel=" & Quotes(mstrResource) & " And STab=" & Quotes(mstrTab) & " And [Domain Name]=" & Quotes(mstrDomain) & IIf(Len(mstrHost) = 0, "", " And [Host Name]=" & Quotes(mstrHost)) & " Order By Sno")
@@ -990,7 +990,7 @@ MyError:
                 mobjRecordSet.Update()
 
             Next I
-            If ADConnectionManager.BackEndDatabase = Enums.Database.AccessDB Then
+            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 CloseRecordset(mobjRecordSet, False)
             Else
                 CloseRecordsetEx(mobjRecordSet)

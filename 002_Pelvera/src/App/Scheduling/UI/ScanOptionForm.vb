@@ -135,11 +135,11 @@ Partial Friend Class ScanOptionForm
     Dim strDeleteCriteria As String
     strTableName = "tblDomainSummaryHostsList"
     strDeleteCriteria = "lcase([Domain Name]) = " & LCase(Quotes(GStrDomain))
-    If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB Then
+    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
       Zap(strTableName, GObj_DataHandler.DbName("."), strDeleteCriteria)
     End If
     strDeleteCriteria = strDeleteCriteria & " And TaskName is null"
-    If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB Then
+    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
       Zap(strTableName, CurrentPath("HyperVInfo.src", True), strDeleteCriteria)
     End If
     cn = CreateObject("ADODB.Connection")
@@ -214,21 +214,21 @@ L1:
         Dim strSQL As String
         Dim strSQLDBName As String
         Dim strTableName As String = String.Empty
-        If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isSQL Then
+        If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
           strTableName = "MainDB"
         End If
-        If ADConnectionManager.EnumerationMode = ModeType.ldapMode Then
+        If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
           strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableName & _
                                         "tblServers] where [Domain Name] = " & Quotes(GStrDomain) & " And [Host Name] = " & Quotes(strComputer)
-          strSQLDBName = IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())
+          strSQLDBName = IIf(ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())
           If HasData(strSQL, strSQLDBName) = False Then
             MsgBox("The specified host was not found in the '" & GStrDomain & "' domain", MsgBoxStyle.Exclamation, GStr_MsgCap)
             Exit Function
           End If
-        ElseIf ADConnectionManager.EnumerationMode = ModeType.adComputerGroupMode Then
+        ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
           strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableName & _
                        "tblADServers] where [Domain Name] = " & Quotes(GStrDomain) & " And [Host Name] = " & Quotes(strComputer)
-          strSQLDBName = IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())
+          strSQLDBName = IIf(ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())
           If HasData(strSQL, strSQLDBName) = False Then
             MsgBox("The specified host was not found in the '" & GStrDomain & "' domain", MsgBoxStyle.Exclamation, GStr_MsgCap)
             Exit Function
@@ -340,7 +340,7 @@ L1:
               MsgBox("Unable to retrive profile type for " & Quotes(strProfileName) & ". The profile cannot be applied.", MsgBoxStyle.Exclamation, GStr_MsgCap)
               Exit Sub
             End If
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB Then
+            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
               blnIsRec = SaveComputerListForScanProfile(GObj_DataHandler.DbName("."), strProfileName, GStrDomain)
             Else
               blnIsRec = SaveComputerListForScanProfileSQL(GObj_DataHandler.SingleSQLDbName("."), strProfileName, GStrDomain, GObj_DataHandler.GetTableResName("."))
@@ -356,7 +356,7 @@ L1:
       End If
     End If
     SaveReportHostInputOption(strReportPcName, Nothing, False, enuRptHostInputOpt, strProfileName, enuProfileType)
-    If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB Then
+    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
       SaveComputerListForDomain(GStrDomain)
     Else
       SaveComputerListForDomainSQL(GStrDomain)
@@ -423,7 +423,7 @@ L1:
       System.Windows.Forms.Application.DoEvents()
       Cursor.Current = Cursors.WaitCursor
 
-      If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB Then
+      If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
         LoadFavourites()
       Else
         LoadFavouritesSQL()
@@ -442,19 +442,19 @@ L1:
           Dim strTableName As String
           Dim strSQLDBName As String
           strTableName = String.Empty
-          If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isSQL Then
+          If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             strTableName = "MainDB"
           End If
-          If ADConnectionManager.EnumerationMode = ModeType.ldapMode Then
+          If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
             strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableName _
                      & "tblServers] where [Domain Name] =" & Quotes(GStrDomain)
-            strSQLDBName = IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())
+            strSQLDBName = IIf(ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())
             If HasData(strSQL, strSQLDBName) = False Then
               objArkinfo = CreateObject("HyperVSuiteSupport.ARKInfo")
               objArkinfo.ErrorLogFileName = CurrentPath("HyperVSuiteErrorLog.Log", True)
-              If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB Then
+              If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 objArkinfo.IsMDB = True
-              ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isSQL Then
+              ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 objArkinfo.IsMDB = False
                 If GetSQLRecordSet(cnSQL, rsSQL, ADConnectionManager.GetSQLDBName(), "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableName & "tblServers] where 1=2") = False Then
                   Exit Sub
@@ -463,7 +463,7 @@ L1:
               End If
 
               Dim bGetComp As Integer = objArkinfo.GetComputersInDomain(GStrDomain, CurrentPath("HyperVMain.lst", True))
-              If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isSQL Then
+              If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 Call CloseRecordsetEx(rsSQL)
                 Call CloseDBConnectionEx(cnSQL)
               End If
@@ -479,13 +479,13 @@ L1:
 
               End If
             End If
-          ElseIf ADConnectionManager.EnumerationMode = ModeType.adComputerGroupMode Then
+          ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
             If GS_ScanOption = ScanProfileEnum.scanEntireDomain Then
               lstFavourites.Items.Clear()
             End If
             strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableName _
                      & "tblADServers] where [Domain Name] =" & Quotes(GStrDomain)
-            strSQLDBName = IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())
+            strSQLDBName = IIf(ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())
             If HasData(strSQL, strSQLDBName) = False Then
               dicServers.Clear()
               objStatusUpdater.StartProcess(Nothing, "LoadServers", Nothing)
@@ -566,7 +566,7 @@ L1:
     cmdOK.Enabled = False
     Call SetControls(True)
 
-    If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB Then
+    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
       LoadFavourites()
     Else
       LoadFavouritesSQL()
@@ -705,7 +705,7 @@ L1:
     strTableName = GObj_DataHandler.GetTableResName(".")
     Call ZapSQLTable(String.Concat("[", ADConnectionManager.GetSQLTablesName(), strTableName, "tblDomainSummaryHostsList]"), ADConnectionManager.GetSQLDBName(), strDeleteCriteria)
     strDeleteCriteria = strDeleteCriteria & " And TaskName is null"
-    If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isSQL Then
+    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
       Call ZapSQLTable(strInfoTableName, GObj_DataHandler.SingleSQLDbName("."), strDeleteCriteria)
     End If
     If OpenDBConnectionEx(cn, ADConnectionManager.GetSQLDBName()) = True Then
@@ -793,19 +793,19 @@ L1:
   Public Function LoadServers() As Dictionary(Of String, String)
     Try
       objStatusUpdater.OnProcessStatusUpdate("Collecting server list for '" & GStrDomain & "' Domain...")
-      If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB Then
+      If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
         Zap("tblADServers", CurrentPath("HyperVMain.lst", True), "[Domain Name]=" & Quotes(GStrDomain))
-      ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isSQL Then
+      ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
         ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers]", ADConnectionManager.GetSQLDBName(), "[Domain Name]=" & Quotes(GStrDomain))
       End If
       ADConnectionManager.StoredADComputersForDomain(GStrDomain, dicServers)
       ADConnectionManager.SaveADComputerListToDB(GStrDomain, dicServers)
 
       Dim SerTableName As String = String.Empty
-      If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isSQL Then
+      If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
         SerTableName = GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, GObj_DataHandler.Gstr_TableTimeStamp)
       End If
-      ADConnectionManager.SaveADComputersInDomainToDB(GStrDomain, IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.isMDB, GObj_DataHandler.DbName(GObj_DataHandler.GStr_Resource), GObj_DataHandler.SingleSQLDbName(GObj_DataHandler.GStr_Resource)), SerTableName, dicServers)
+      ADConnectionManager.SaveADComputersInDomainToDB(GStrDomain, IIf(ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, GObj_DataHandler.DbName(GObj_DataHandler.GStr_Resource), GObj_DataHandler.SingleSQLDbName(GObj_DataHandler.GStr_Resource)), SerTableName, dicServers)
       Return dicServers
     Catch ex As Exception
       WriteToLog(Err.Number, Err.Description, M_STR_MODULE_NAME, "LoadServers")

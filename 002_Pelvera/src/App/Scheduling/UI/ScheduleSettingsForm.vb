@@ -58,7 +58,7 @@ Friend Class ScheduleSettingsForm
                 mTmpDBName = "MDB"
             ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
                 mTmpDBName = "SQL"
-                If Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.OneTableForHostReports Then
+                If Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.MultipleDB Then
                     blnSQLDBCreation = True
                 Else : blnSQLDBCreation = False
                 End If

@@ -286,17 +286,17 @@ Friend Class frmSplash
         ' itself, so later calls see the already-changed text.
         gstrLicenseDescription = gstrLicenseDescription.Replace("software", "module")
 
-        If gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.vset_Eval Then
+        If gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.VssEvalTypeEval Then
             If Not ISEmpty(gstrLicenseDisplayName) Then
                 mStrEvalStatus = mStrEvalStatus & gstrLicenseDescription & vbCrLf & "(" & gstrLicenseDisplayName & ")"
             End If
-        ElseIf (gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.vset_NBS Or gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.VSET_Retail) Then
+        ElseIf (gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.VssEvalTypeCorporate Or gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.VssEvalTypeFull) Then
             mStrEvalStatus = mStrEvalStatus & "This Module is licensed to: " & vbCrLf & gstrCustomerName & vbCrLf & "(" & gstrLicenseDisplayName & ")" & vbCrLf & gstrLicenseDescription
-        ElseIf gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.vset_NFR Then
+        ElseIf gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.VssEvalTypeFullFeature Then
             mStrEvalStatus = mStrEvalStatus & gstrLicenseDescription & vbCrLf & "This NFR version is licensed to: " & vbCrLf & gstrCustomerName & vbCrLf & "(" & gstrLicenseDisplayName & ")"
-        ElseIf gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.vset_Auto_Evaluation Then
+        ElseIf gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.VssEvalTypeEval Then
             mStrEvalStatus = mStrEvalStatus & gstrLicenseDescription & vbCrLf & "(" & gstrLicenseDisplayName & ")"
-        ElseIf gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.vset_Consulting Then
+        ElseIf gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.VssEvalTypeConsulting Then
             mStrEvalStatus = mStrEvalStatus & gstrLicenseDescription & vbCrLf & "This consulting version is licensed to: " & vbCrLf & gstrCustomerName & vbCrLf & "(" & gstrLicenseDisplayName & ")"
         End If
 

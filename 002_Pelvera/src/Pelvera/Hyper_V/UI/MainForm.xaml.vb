@@ -103,7 +103,7 @@ Public Class MainForm
             ProductActivationPanel.Visibility = System.Windows.Visibility.Visible
         ElseIf selectedValue = "ProAboutItem" Then
             HelpPanel.Visibility = System.Windows.Visibility.Collapsed
-            Dim frm As New frmVouchers
+            Dim frm As New frmSplash
             ShowAboutDialog(Nothing, frm.LogoImageList.Images(0), False)
 
             ' Re-initialises only after the dialog reports a path change, then clears the flag so
@@ -112,7 +112,7 @@ Public Class MainForm
                 InitializeForAppChanges()
                 blnIsPathChanged = False
             End If
-            If (gVssEvalType = VSSEvalType.EVAL_VSS) Or (gVssEvalType = VSSEvalType.EVAL_VSS_FULL_VERSION) Then
+            If (gVssEvalType = VSSEvalType.VssEvalTypeEval) Or (gVssEvalType = VSSEvalType.VssEvalTypeEval) Then
                 Me.Title = "Hyper-V Management Suite  (Evaluation Version)"
             Else
                 Me.Title = "Hyper-V Management Suite "
@@ -120,7 +120,7 @@ Public Class MainForm
 
             ' Closes the window when the product is not installed, the evaluation has expired, or
             ' no licence type is set.
-            If (gVssEvalType = VSSEvalType.EVAL_NOT_INSTALLED_ERROR) Or (gblnEvalExpired = True) Or (IsNothing(gstrLicenseType) = True) Then
+            If (gVssEvalType = VSSEvalType.VSSEvalTypeExpired) Or (gblnEvalExpired = True) Or (IsNothing(gstrLicenseType) = True) Then
                 Me.Close()
 
             End If
@@ -498,9 +498,16 @@ Public Class MainForm
 
     End Sub
 
-    Public Sub CloseTab(ByVal tabItem As TabItem)
+    Public Sub CloseTab(ByVal tabItem As TabItem) Implements IActions.CloseTab
         MainTabControl.Items.Remove(tabItem)
     End Sub
+
+    ' The report a tab shows is kept by its Reportswindow; the main window holds none of its own.
+    Public Property ReportName As String Implements IActions.ReportName
+    Public Property ReportStatus As String Implements IActions.ReportStatus
+    Public Property ReportDate As String Implements IActions.ReportDate
+    Public Property ReportViewerSQLQuery As String Implements IActions.ReportViewerSQLQuery
+    Public Property ReportDBName As String Implements IActions.ReportDBName
 
     ''' <summary>
     ''' Maps a tab key to its header text. An unlisted key yields "", leaving only the two-space gap
@@ -553,20 +560,20 @@ Public Class MainForm
         Me.Show()
         IsInit = True
         Dim blnOpenSettingsForm As Boolean
-        If gVssEvalType = VSSEvalType.EVAL_VSS Or gVssEvalType = VSSEvalType.EVAL_VSS_FULL_VERSION Or _
-           gVssEvalType = VSSEvalType.EVAL_NOT_INSTALLED_ERROR Or gblnEvalExpired Then
+        If gVssEvalType = VSSEvalType.VssEvalTypeEval Or gVssEvalType = VSSEvalType.VssEvalTypeEval Or _
+           gVssEvalType = VSSEvalType.VSSEvalTypeExpired Or gblnEvalExpired Then
             'Display product activation and obtaining license key details dialog
             Dim objDialogStyle As mVariables.DialogButtonStyleEnum
             ' Without a licence, or after evaluation expiry, only the About button is offered;
             ' otherwise Cancel is allowed as well.
-            If gVssEvalType = VSSEvalType.EVAL_NOT_INSTALLED_ERROR Or gblnEvalExpired Then
+            If gVssEvalType = VSSEvalType.VSSEvalTypeExpired Or gblnEvalExpired Then
                 objDialogStyle = mVariables.DialogButtonStyleEnum.BUTTON_ABOUT_ONLY
             Else
                 objDialogStyle = mVariables.DialogButtonStyleEnum.BUTTON_ABOUT_CANCEL
             End If
             'Using code managed dialog
             Dim objImage As New System.Windows.Controls.Image
-            Dim objhead As New frmVouchers
+            Dim objhead As New frmSplash
 
             ShowAboutDialog(Nothing, objhead.LogoImageList.Images(0), True)
 
@@ -579,17 +586,17 @@ Public Class MainForm
 
         End If
 
-        If (gVssEvalType = VSSEvalType.EVAL_VSS) Or (gVssEvalType = VSSEvalType.EVAL_VSS_FULL_VERSION) Then
+        If (gVssEvalType = VSSEvalType.VssEvalTypeEval) Or (gVssEvalType = VSSEvalType.VssEvalTypeEval) Then
             Me.Title = "Hyper-V Management Suite v1.0 (Evaluation Version)"
         Else
             Me.Title = "Hyper-V Management Suite v1.0"
         End If
         'Close the form if license is not present
-        If (gVssEvalType = VSSEvalType.EVAL_NOT_INSTALLED_ERROR) Or (gblnEvalExpired = True) Or (IsNothing(Trim(gstrLicenseType)) = True) Then
+        If (gVssEvalType = VSSEvalType.VSSEvalTypeExpired) Or (gblnEvalExpired = True) Or (IsNothing(Trim(gstrLicenseType)) = True) Then
             blnOpenSettingsForm = False
 
         Else
-            If gVssEvalType = VSSEvalType.EVAL_VSS Then
+            If gVssEvalType = VSSEvalType.VssEvalTypeEval Then
                 blnOpenSettingsForm = True
             Else
                 blnOpenSettingsForm = True

@@ -986,8 +986,15 @@ Namespace Pelvera.Hyper_V.UI
         ''' </summary>
         ''' <param name="tabItem">tabItem to remove</param>
         ''' <remarks></remarks>
-        Public Sub CloseTab(ByVal tabItem As System.Windows.Controls.TabItem)
+        Public Sub CloseTab(ByVal tabItem As System.Windows.Controls.TabItem) Implements IActions.CloseTab
             ReportTabControl.Items.Remove(tabItem)
+        End Sub
+
+        ''' <summary>
+        ''' The licence check and first-run settings belong to MainForm.ActivateForm; a report tab has
+        ''' nothing of its own to do on activation.
+        ''' </summary>
+        Public Sub ActivateForm() Implements IActions.ActivateForm
         End Sub
 
 #End Region

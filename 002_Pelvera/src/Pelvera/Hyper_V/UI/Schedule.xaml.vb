@@ -116,7 +116,7 @@ Partial Public Class Schedule
         DisplayList.Visibility = Windows.Visibility.Collapsed
         DetailsGrid.Visibility = Windows.Visibility.Visible
         SummaryList.Visibility = Windows.Visibility.Visible
-        If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             objConn = CreateObject("ADODB.Connection")
             objRS = CreateObject("ADODB.Recordset")
             OpenConnection(objConn, GObj_DataHandler.DbName("Schedule"))
@@ -124,7 +124,7 @@ Partial Public Class Schedule
             ' the GetTableResName result.
             OpenRecordSet(objRS, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [tblScheduledReports]" & _
                           " where TaskName=" & Quotes(hostName) & " order by [Report Name]", objConn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.DBType_MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             If OpenDBConnectionEx(objConn, GObj_DataHandler.SingleSQLDbName("Schedule")) = True Then
                 strTaskProperty = GObj_DataHandler.GetTableResName("Schedule")
                 OpenRecordsetEx(objConn, objRS, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [" & ADConnectionManager.GetSQLTablesName() & strTaskProperty & "tblScheduledReports]" & _
@@ -169,10 +169,10 @@ Partial Public Class Schedule
         SummaryList.ItemsSource = oTaskSummaries
         Me.Cursor = Cursors.Arrow
         objMgr = Nothing
-        If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(objRS, True)
             CloseConnection(objConn)
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.DBType_MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             CloseRecordsetEx(objRS)
             CloseDBConnectionEx(objConn)
         End If
@@ -248,13 +248,13 @@ Partial Public Class Schedule
             WriteToLog(Err.Number, Err.Description, "frmSchedule", "FillTreeWithTasks - retrieve RunAs")
             Exit Sub
         End If
-        If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             objConn1 = CreateObject("ADODB.Connection")
             objRS1 = CreateObject("ADODB.Recordset")
             OpenConnection(objConn1, GObj_DataHandler.DbName("Schedule"))
             OpenRecordSet(objRS1, "Select * From tblScheduleMain", objConn1, _
                           CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.DBType_MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             ' Not (... = False) reads as "the connection opened".
             If Not OpenDBConnectionEx(objConn1, GObj_DataHandler.SingleSQLDbName("Schedule")) = False Then
                 strTaskString = GObj_DataHandler.GetTableResName("Schedule")
@@ -304,10 +304,10 @@ Partial Public Class Schedule
 
         objMgr = Nothing
         objTask = Nothing
-        If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(objRS1, True)
             CloseConnection(objConn1)
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.DBType_MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             CloseRecordsetEx(objRS1)
             CloseDBConnectionEx(objConn1)
         End If
@@ -356,13 +356,13 @@ Partial Public Class Schedule
             Return blnResult
         End If
         RootItem.Items.Clear()
-        If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             objConn = CreateObject("ADODB.Connection")
             objRS = CreateObject("ADODB.Recordset")
             OpenConnection(objConn, GObj_DataHandler.DbName("Schedule"))
             OpenRecordSet(objRS, "Select * From tblScheduleMain", objConn, _
                           CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.DBType_MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             If Not OpenDBConnectionEx(objConn, GObj_DataHandler.SingleSQLDbName("Schedule")) = False Then
                 strTaskString = GObj_DataHandler.GetTableResName("Schedule")
                 OpenRecordsetEx(objConn, objRS, "Select * From [" & ADConnectionManager.GetSQLTablesName() & strTaskString & "tblScheduleMain]")
@@ -382,11 +382,11 @@ Partial Public Class Schedule
             ' schedule tables. Opening the tab or pressing Refresh can therefore change the
             ' database, and the tree lists only tasks the scheduler still knows.
             If Err.Number <> 0 Then
-                If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     Zap("tblScheduleMain", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(objRS("TaskName")))
                     Zap("tblScheduleReports", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(objRS("TaskName")))
                     Zap("tblSchedules", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(objRS("TaskName").Value))
-                ElseIf ADConnectionManager.BackEndDatabase = DBType.DBType_MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "InfotblScheduleMain]", ADConnectionManager.GetSQLDBName(), "[TaskName]=" & Quotes(objRS("TaskName")))
                     ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "InfotblScheduleReports]", ADConnectionManager.GetSQLDBName(), "[TaskName]=" & Quotes(objRS("TaskName")))
                     ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "InfotblSchedules]", ADConnectionManager.GetSQLDBName(), "[TaskName]=" & Quotes(objRS("TaskName").Value))
@@ -466,7 +466,7 @@ Partial Public Class Schedule
 
         ' The task's export format is read into gTaskSettings before the editor opens. The
         ' database name depends on the back end.
-        UpdateTaskSettings(strLTaskName, IIf(ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess, GObj_DataHandler.DbName("Schedule"), GObj_DataHandler.SingleSQLDbName("Schedule")), gTaskSettings.TaskExportFormat, GObj_DataHandler.GetTableResName("Schedule"))
+        UpdateTaskSettings(strLTaskName, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, GObj_DataHandler.DbName("Schedule"), GObj_DataHandler.SingleSQLDbName("Schedule")), gTaskSettings.TaskExportFormat, GObj_DataHandler.GetTableResName("Schedule"))
         Call gTaskSettings.Initialize()
         gTaskSettings.Mode = "Edit"
         gTaskSettings.TaskName = strLTaskName
@@ -495,14 +495,14 @@ Err_Handler:
         Dim blnRSOpened As Boolean
         blnConnectionOpened = False
         blnRSOpened = False
-        If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             objConnProfile = CreateObject("ADODB.Connection")
             blnConnectionOpened = OpenConnection(objConnProfile, strProfileDBName)
         Else
             blnConnectionOpened = OpenDBConnectionEx(objConnProfile, strProfileDBName)
         End If
         If blnConnectionOpened = True Then
-            If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 objRSTaskSetting = CreateObject("ADODB.Recordset")
                 blnRSOpened = OpenRecordSet(objRSTaskSetting, "Select [Export Format] from [tblScheduledReports] where taskname=" & Quotes(strTaskName), objConnProfile, _
                                      CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
@@ -517,13 +517,13 @@ Err_Handler:
                 ' Only the first row's format is taken, although the task may list several
                 ' reports.
                 strExpFrmt = objRSTaskSetting("Export Format").value
-                If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRSTaskSetting, True)
                 Else
                     CloseRecordsetEx(objRSTaskSetting)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objConnProfile)
             Else
                 CloseDBConnectionEx(objConnProfile)
@@ -568,7 +568,7 @@ Err_Handler:
         End If
 
         objMgr = Nothing
-        If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             Zap("tblScheduleMain", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(strTaskName))
             Zap("tblSchedules", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(strTaskName))
             Zap("tblScheduledReports", CurrentPath("HyperVInfo.src", True), "[TaskName] = " & Quotes(strTaskName))
@@ -642,18 +642,18 @@ Err_Handler:
         blnRSOpened = False
         strGetName = Nothing
 
-        If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             objConn = CreateObject("ADODB.Connection")
             blnConnectionOpen = OpenConnection(objConn, GObj_DataHandler.DbName("Schedule"))
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.DBType_MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             blnConnectionOpen = OpenDBConnectionEx(objConn, GObj_DataHandler.SingleSQLDbName("Schedule"))
             strTaskString = GObj_DataHandler.GetTableResName("Schedule")
         End If
         If blnConnectionOpen = True Then
-            If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 objRS = CreateObject("ADODB.Recordset")
                 blnRSOpened = OpenRecordSet(objRS, "Select distinct [Export Path] from tblScheduledReports Where TaskName = " & Quotes(strExpTaskName), objConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.DBType_MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 blnRSOpened = OpenRecordsetEx(objConn, objRS, "Select distinct [Export Path] from [" & ADConnectionManager.GetSQLTablesName() & strTaskString & "tblScheduledReports] Where TaskName = " & Quotes(strExpTaskName))
             End If
             If blnRSOpened = True Then
@@ -662,13 +662,13 @@ Err_Handler:
                     ' query has no ORDER BY, so which row comes first is not fixed.
                     strGetName = objRS("Export Path").value
                 End If
-                If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRS, True)
                 Else
                     CloseRecordsetEx(objRS)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = DBType.DBType_MsAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)

@@ -91,12 +91,12 @@ Partial Public Class Scheduler
             Dim BackEndEditionOption As String = String.Empty
             'In case of SQL Backend, create the database if not existing.
             Dim blnIsBackEnd_SQLCreate As Boolean = False
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 BackEndEditionOption = "MDB"
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 BackEndEditionOption = "SQL"
                 'If the New Database option is selected, the database gets created
-                If Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.New_Database Then
+                If Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.MultipleDB Then
                     blnIsBackEnd_SQLCreate = True
                 Else
                     blnIsBackEnd_SQLCreate = False
@@ -108,7 +108,7 @@ Partial Public Class Scheduler
             End If
             'BackEndEditionOption decides whether the backend DB is MDB/SQL
             'and blnIsBackEnd_SQLCreate whether a new SQL database is created
-            Hyper_V_Suite_Common.mGlob.CheckandCreateTaskSettings(Hyper_V_Suite_Common.mGlob.CurrentPath("Schedules.XML"), Trim(ShedulerSettings.TaskNameBox.Text.Trim), BackEndEditionOption, blnIsBackEnd_SQLCreate, IIf(Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.EnumerationMode.NON_AD, Hyper_V_Suite_Common.mGlob.EnumerationMode.NON_AD, Hyper_V_Suite_Common.mGlob.EnumerationMode.AD))
+            Hyper_V_Suite_Common.mGlob.CheckandCreateTaskSettings(Hyper_V_Suite_Common.mGlob.CurrentPath("Schedules.XML"), Trim(ShedulerSettings.TaskNameBox.Text.Trim), BackEndEditionOption, blnIsBackEnd_SQLCreate, IIf(Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService, Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService, Hyper_V_Suite_Common.mGlob.ServerEnumeration.ActiveDirectory))
             SaveScheduledTaskDetails(ShedulerSettings.TaskNameBox.Text.Trim)
             Me.Cursor = Cursors.Arrow
             If gTaskSettings.Mode <> "Edit" Then
@@ -770,10 +770,10 @@ Partial Public Class Scheduler
         Dim rsOpen As Boolean = False
         Dim strResSuffix As String = String.Empty
         Try
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 cnTemp = CreateObject("ADODB.Connection")
                 blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenConnection(cnTemp, mGlob.GObj_DataHandler.DbName("Schedule"))
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(cnTemp, mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
                 'get the resource suffix to the database name
                 strResSuffix = mGlob.GObj_DataHandler.GetTableResName("Schedule")
@@ -781,7 +781,7 @@ Partial Public Class Scheduler
             If blnIsConnectionOpen Then
                 cnTemp.Execute("Delete from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduleTaskDetails] where [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName))
                 cnTemp.Execute("Delete from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduledReports] where [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName))
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseConnection(cnTemp)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(cnTemp)
@@ -799,18 +799,18 @@ Partial Public Class Scheduler
         blnOpen = False
         Dim rsObj As Boolean = False
         Dim tableName As String = String.Empty
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             cnnAppDB = CreateObject("ADODB.Connection")
             blnOpen = Hyper_V_Suite_Common.mGlob.OpenConnection(cnnAppDB, mGlob.GObj_DataHandler.DbName("Schedule"))
-        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             blnOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(cnnAppDB, mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             tableName = mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
         If blnOpen Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 rsvMDB = CreateObject("ADODB.Recordset")
                 rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsvMDB, "Select * from tblScheduleTaskDetails where 1=2", cnnAppDB, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(cnnAppDB, rsvMDB, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & tableName & "tblScheduleTaskDetails] where 1=2")
             End If
             If rsObj Then
@@ -844,14 +844,14 @@ Partial Public Class Scheduler
 
                 End If
                 m_clsExportSettings.IsDirty = False
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(rsvMDB)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsvMDB)
                 End If
 
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(cnnAppDB)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(cnnAppDB)
@@ -872,16 +872,16 @@ Partial Public Class Scheduler
         rsOpen = False
         sbsqltemp = String.Empty
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             cnTemp = CreateObject("ADODB.Connection")
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenConnection(cnTemp, mGlob.GObj_DataHandler.DbName("Schedule"))
             sbsqltemp = "Select * From [tblScheduleMain] Where 1=2"
-        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(cnTemp, mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             strResSuffix = mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
         If blnIsConnectionOpen Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 rsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsTemp, sbsqltemp, cnTemp, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                 If rsOpen Then
                     rsTemp.AddNew()
@@ -894,7 +894,7 @@ Partial Public Class Scheduler
                 Dim sbsqlinsert As String = "Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduleMain] " & "Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskname) & ")"
                 cnTemp.Execute("Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduleMain] " & "Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskname) & ")", System.Reflection.Missing.Value, CShort(128))
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(cnTemp)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(cnTemp)
@@ -902,7 +902,7 @@ Partial Public Class Scheduler
         End If
 
 Exit_Proc:
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Hyper_V_Suite_Common.mGlob.CloseConnection(cnTemp)
         Else
             Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(cnTemp)
@@ -957,10 +957,10 @@ Err_Proc:
         Dim strWhereClause As String
 
         Dim strResSuffix As String = String.Empty
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then strResSuffix = "Info"
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then strResSuffix = "Info"
         Dim strQueryTable As String = "[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduledReports]"
         strWhereClause = " WHERE [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             cnTemp = CreateObject("ADODB.Connection")
             blnopen = Hyper_V_Suite_Common.mGlob.OpenConnection(cnTemp, strDatabaseName)
         Else
@@ -968,7 +968,7 @@ Err_Proc:
         End If
         If blnopen Then
 
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 rsTemp = CreateObject("ADODB.Recordset")
                 rsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsTemp, "SELECT [Report Name] FROM " & strQueryTable & strWhereClause, cnTemp, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             Else
@@ -980,25 +980,25 @@ Err_Proc:
                     rsTemp.MoveNext()
                 Loop
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseRecordset(rsTemp)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsTemp)
             End If
         End If
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Hyper_V_Suite_Common.mGlob.CloseConnection(cnTemp)
         Else
             Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(cnTemp)
         End If
 
 mycleanup:
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Hyper_V_Suite_Common.mGlob.CloseRecordset(rsTemp)
         Else
             Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsTemp)
         End If
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Hyper_V_Suite_Common.mGlob.CloseConnection(cnTemp)
         Else
             Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(cnTemp)
@@ -1362,7 +1362,7 @@ Err_Proc:
 
         Dim strName As String
         If Not String.IsNullOrWhiteSpace(gTaskSettings.TaskName) Then
-            GetSelectedReports(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src"), mGlob.GObj_DataHandler.SingleSQLDbName("Schedule")), gTaskSettings.TaskName, lstReport)
+            GetSelectedReports(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src"), mGlob.GObj_DataHandler.SingleSQLDbName("Schedule")), gTaskSettings.TaskName, lstReport)
             Dim myccontrolObj As Object
 
             For Each strReportName As String In lstReport
@@ -1389,18 +1389,18 @@ Err_Proc:
         m_clsExportSettings.Initialize()
         If Len(Trim(StrTaskName)) = 0 Then Exit Sub
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             cnnAppDB = CreateObject("ADODB.Connection")
             blnOpen = Hyper_V_Suite_Common.mGlob.OpenConnection(cnnAppDB, mGlob.GObj_DataHandler.DbName("Schedule"))
-        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             blnOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(cnnAppDB, mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             strResSuffix = mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
         If blnOpen Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 rsvMDB = CreateObject("ADODB.Recordset")
                 rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsvMDB, "select Distinct [Export], [Export Path], [Export Format], [Email], [Email Format], [To Address], [From Address],[Mail Subject], [Mail Body], [SMTP Server], [Is Zip], [Display Name] from tblscheduledreports Where [TaskName] =  " & Hyper_V_Suite_Common.mGlob.Quotes(StrTaskName), cnnAppDB, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(cnnAppDB, rsvMDB, "select Distinct [Export], [Export Path], [Export Format], [Email], [Email Format], [To Address], [From Address],[Mail Subject], [Mail Body], [SMTP Server], [Is Zip], [Display Name] from " & "[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblscheduledreports]" & " Where [TaskName] =  " & Hyper_V_Suite_Common.mGlob.Quotes(StrTaskName))
             End If
             If rsObj Then
@@ -1422,14 +1422,14 @@ Err_Proc:
                     Hyper_V_Suite_Common.mGlob.strmailserver = rsvMDB("SMTP Server").value
                 End If
 
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(rsvMDB)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsvMDB)
                 End If
             End If
         End If
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Hyper_V_Suite_Common.mGlob.CloseConnection(cnnAppDB)
         Else
             Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(cnnAppDB)
@@ -1445,19 +1445,19 @@ Err_Proc:
         Dim rsOpen As Boolean = False
         Dim strResSuffix As String = String.Empty
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             cnTemp = CreateObject("ADODB.Connection")
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenConnection(cnTemp, mGlob.GObj_DataHandler.DbName("Schedule"))
-        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(cnTemp, mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             'Get the table suffix for res
             strResSuffix = mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
         If blnIsConnectionOpen Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 rsTemp = CreateObject("ADODB.Recordset")
                 rsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsTemp, "Select * from tblHostsCredential where 1=2", cnTemp, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 rsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(cnTemp, rsTemp, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblHostsCredential] where 1=2")
             End If
             If rsOpen Then
@@ -1480,14 +1480,14 @@ Err_Proc:
                 Next
 
                 m_clsExportSettings.IsDirty = False
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(rsTemp)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsTemp)
                 End If
 
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(cnTemp)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(cnTemp)
@@ -1504,18 +1504,18 @@ Err_Proc:
         Dim rsOpen As Boolean = False
         Dim strResSuffix As String = String.Empty
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             cnTemp = CreateObject("ADODB.Connection")
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenConnection(cnTemp, mGlob.GObj_DataHandler.DbName("Schedule"))
-        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(cnTemp, mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             strResSuffix = mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
         If blnIsConnectionOpen Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 rsTemp = CreateObject("ADODB.Recordset")
                 rsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsTemp, "Select * from tblScheduledReports where 1=2", cnTemp, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 rsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(cnTemp, rsTemp, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduledReports] where 1=2")
             End If
             If rsOpen Then
@@ -1558,13 +1558,13 @@ Err_Proc:
                 rsTemp.Update()
 
                 m_clsExportSettings.IsDirty = False
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(rsTemp)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsTemp)
                 End If
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(cnTemp)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(cnTemp)
@@ -1614,19 +1614,19 @@ Err_Proc:
         blnIsConnectionOpen = False
         Dim rsOpen As Boolean = False
         Dim strResSuffix As String = String.Empty
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             cnTemp = CreateObject("ADODB.Connection")
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenConnection(cnTemp, mGlob.GObj_DataHandler.DbName("Schedule"))
-        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(cnTemp, mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             'Get the table res suffix
             strResSuffix = mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
         If blnIsConnectionOpen Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 rsTemp = CreateObject("ADODB.Recordset")
                 rsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsTemp, "Select * from tblScanProfile where 1=2", cnTemp, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendSQL Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 rsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(cnTemp, rsTemp, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScanProfile] where 1=2")
             End If
 
@@ -1644,14 +1644,14 @@ Err_Proc:
                 rsTemp.Update()
 
                 m_clsExportSettings.IsDirty = False
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(rsTemp)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsTemp)
                 End If
 
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackEndDatabaseEnum.BackendMDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(cnTemp)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(cnTemp)

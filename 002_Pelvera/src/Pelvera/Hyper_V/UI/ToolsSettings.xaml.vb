@@ -193,7 +193,7 @@ Public Class ToolsSettings
                     ' box from the stored profile.
                     LoadUserCreatedProfiles(sqlCredentialsPage.UserNameComboBox, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName)
                 End If
-                If (Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.Auto) Then
+                If (Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.MultipleDB) Then
                     sqlCredentialsPage.MultipleDatabaseOption.IsChecked = True
                 Else
                     sqlCredentialsPage.SingleDatabaseOption.IsChecked = True
@@ -472,24 +472,24 @@ Public Class ToolsSettings
                 ' Only 0 selects ComputerBrowser. Every other value, negative included, selects
                 ' ActiveDirectory.
                 If ([ENum] = 0) Then
-                    Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.EnumerationMode.ComputerBrowser
+                    Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService
                 Else
-                    Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.EnumerationMode.ActiveDirectory
+                    Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.ActiveDirectory
                 End If
-                If (Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.EnumerationMode.ComputerBrowser) Then
+                If (Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService) Then
                     configSettingsPage.OptNetBrowser.IsChecked = True
-                ElseIf (Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.EnumerationMode.ActiveDirectory) Then
+                ElseIf (Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.ActiveDirectory) Then
                     configSettingsPage.OptAD.IsChecked = True
                 End If
             Else
                 If ([ENum] = 0) Then
-                    Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.EnumerationMode.ComputerBrowser
+                    Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService
                 Else
-                    Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.EnumerationMode.ActiveDirectory
+                    Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.ActiveDirectory
                 End If
-                If (Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.EnumerationMode.ComputerBrowser) Then
+                If (Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService) Then
                     configSettingsPage.OptNetBrowser.IsChecked = True
-                ElseIf (Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.EnumerationMode.ActiveDirectory) Then
+                ElseIf (Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.ActiveDirectory) Then
                     configSettingsPage.OptAD.IsChecked = True
                 End If
             End If

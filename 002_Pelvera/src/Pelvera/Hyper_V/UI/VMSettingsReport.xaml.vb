@@ -86,7 +86,7 @@ Partial Public Class VMSettingsReport
 
             ' The internal and SQL back ends each need their tables checked for this report
             ' category before any data is read.
-            If ADConnectionManager.BackEndDatabase = Mode.Internal Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 GObj_DataHandler.CheckDb(ResourceCategoryName)
             Else
                 GObj_DataHandler.CheckSQLDBTables(ResourceCategoryName)
@@ -94,9 +94,9 @@ Partial Public Class VMSettingsReport
 
             Dim objDomainsData As New GetDomainsData
 
-            If ADConnectionManager.EnumerationMode = Mode.PB Then
+            If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                 objDomainsData.GetDomainsForBrowserService(LstDomains, "computers", False)
-            ElseIf ADConnectionManager.EnumerationMode = Mode.AD Then
+            ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                 objDomainsData.GetDomainsAD(LstDomains, "computers", False)
             End If
 
@@ -105,7 +105,7 @@ Partial Public Class VMSettingsReport
 
             ' The Add Domain button is shown only in Active Directory mode, matching the check in
             ' BtnAddDomain_Click.
-            If ADConnectionManager.EnumerationMode = Mode.AD Then
+            If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                 AddDomainButton.Visibility = Visibility.Visible
             Else
                 AddDomainButton.Visibility = Visibility.Hidden
@@ -164,7 +164,7 @@ Partial Public Class VMSettingsReport
     Private Sub BtnAddDomain_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         ' Adding a domain applies only in Active Directory mode; after the binding options are
         ' set, the tree is rebuilt so the new domain appears.
-        If ADConnectionManager.EnumerationMode = Mode.AD Then
+        If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
             ADConnectionManager.GetBindingOptions("", False, Nothing)
             RefreshDomain()
         Else
@@ -262,14 +262,14 @@ Partial Public Class VMSettingsReport
                 ' depending on the enumeration mode; with a profile, only that profile's hosts are
                 ' loaded.
                 If IsNothing(ScanProfileName) Then
-                    If ADConnectionManager.EnumerationMode = Mode.PB Then
+                    If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                         ' The ConnectDomain step fills Username, Password and IsLocalCredential,
                         ' which the next call passes on, so it has to run first.
                         Me.objStatusUpdater.StartProcess(Nothing, "ConnectDomain", Nothing)
 
                         dlg02.GetHostsinDomainForBrowserService(SelectedDomain, tvwSenderNode, Username, Password, IsLocalCredential)
 
-                    ElseIf ADConnectionManager.EnumerationMode = Mode.AD Then
+                    ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                         Me.objStatusUpdater.StartProcess(Nothing, "LoadServers", Nothing)
                         dlg02.AddNodesForAD(tvwSenderNode, SelectedDomain, "Computers", False)
                     End If
@@ -471,9 +471,9 @@ Partial Public Class VMSettingsReport
                 GObj_DataHandler.GStr_Host = SelectedHost
             End If
 
-            If ADConnectionManager.BackEndDatabase = Mode.Internal Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 GObj_DataHandler.CheckDb(".")
-            ElseIf ADConnectionManager.BackEndDatabase = Mode.SQLDB Then
+            ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 GObj_DataHandler.CheckSQLDBTables(".")
             End If
 
@@ -493,7 +493,7 @@ Partial Public Class VMSettingsReport
                 GenerateReportForVM(ABForced, True, ReportGenerated, ReportStatus)
             End If
 
-            If ADConnectionManager.BackEndDatabase = Mode.Internal Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 FillDGridEx(Me.DisplayList, Me.DisplayGridView, Me.ReportViewerSQLQuery, Me.ReportDBName, "", False, False, True)
             Else
                 FillDGridSQLEX(Me.DisplayList, Me.DisplayGridView, Me.ReportViewerSQLQuery, Me.ReportDBName, "", False, False, True)
@@ -537,9 +537,9 @@ Partial Public Class VMSettingsReport
             blnIsQueryProcessingRequired = False
         End If
         LstDomains.Clear()
-        If ADConnectionManager.EnumerationMode = Mode.PB Then
+        If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
             dlg02.GetDomainsForBrowserService(LstDomains, "computers", False)
-        ElseIf ADConnectionManager.EnumerationMode = Mode.AD Then
+        ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
             dlg02.GetDomainsAD(LstDomains, "computers", False)
         End If
         CopyDomainsData(LstDomains)

@@ -1,4 +1,4 @@
-Imports Pelvera.Hyper_V_Suite_Common
+Imports Hyper_V_Suite_Common
 
 Namespace Pelvera.Hyper_V.UI
 Public Class frmAdditionalMailSettings

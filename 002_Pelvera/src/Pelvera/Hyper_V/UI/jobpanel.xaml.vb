@@ -110,7 +110,7 @@ Partial Public Class JobPanel : Inherits System.Windows.Controls.UserControl
         Dim obj As New Hyper_V_Suite_Common.ExportSettingsInfo
         obj.DomainName = ReportContext.RDomainName
         obj.ReportGenerateDate = ReportContext.RGeneratedDate
-        obj.ApplicationDirectoryPath = Hyper_V_Suite_Common.mGlob.CurrentPath(, True)
+        obj.ApplicationDirectoryPath = Hyper_V_Suite_Common.mGlob.CurrentPath(Nothing, True)
         obj.ReportName = ReportContext.RReportName
         mGlob.ExportReportUsingReportServices(obj, ReportContext.RDBName, ReportContext.ReportViewerQuery)
     End Sub

@@ -26,7 +26,7 @@ Imports System.Windows
 Imports My.Resources
 Imports SystemFonts = System.Drawing.SystemFonts
 Imports System.Security
-Imports Pelvera.Hyper_V_Suite_Common
+Imports Hyper_V_Suite_Common
 Imports Pelvera.Common.Logging
 Imports Pelvera.Common.Logging.VSSLogModel
 Imports System.Data.Common
@@ -72,28 +72,28 @@ Partial Public Module mGlob
                     sTestString = Mid(.GStr_Tab, InStr(.GStr_Tab, "-") + 1)
                     sTestString2 = String.Empty
                     sTestString3 = String.Empty
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.ACCESS Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         ' Access keeps tblStatus unprefixed in the resource database. SQL Server
                         ' builds a bracketed name from the tables name and the resource prefix.
                         sTestString2 = "Select ReportStatus from tblStatus Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sTestString)
                         sTestString3 = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sTestString)
-                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLSERVER Then
+                    ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         sTestString2 = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblStatus] Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sTestString)
                         sTestString3 = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblStatus] Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sTestString)
                     End If
                     ' ShowDialog becomes True only when tblStatus has no row for this host and
                     ' report name. Existing stored data therefore keeps fProceed False for the
                     ' listed resources, and no new collection runs.
-                    ShowDialog = Not HasData(sTestString2, IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.ACCESS, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)))
+                    ShowDialog = Not HasData(sTestString2, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)))
 
 
                     ' When stored data exists, ReportGenerated and ReportStatus are filled from
                     ' the stored row instead of from a collection.
                     If ShowDialog = False Then
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.ACCESS Then
-                            GetReportStatusWithTableName(sTestString3, IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.ACCESS, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
+                            GetReportStatusWithTableName(sTestString3, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         Else
-                            GetReportStatusWithTableName(sTestString3, IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.ACCESS, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                            GetReportStatusWithTableName(sTestString3, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         End If
                     End If
                 End If
@@ -149,12 +149,12 @@ Partial Public Module mGlob
                     If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationType.HostMode And .GStr_Resource = "Snapshots" Then
                         If Not .GFrm.IsCancelled Then
                             Dim strSQLTableNamePrefix As String = String.Empty
-                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLSERVER Then
+                            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                                 ' The prefix is used only for SQL Server. Access tables are named
                                 ' without one.
                                 strSQLTableNamePrefix = GetSQLTablesPrefixName(.GStr_Resource, .Gstr_TableTimeStamp) 'ex: orgName_HyperVMain_
                             End If
-                            Dim bResult As Boolean = ADConnectionManager.CollectADComputersInDomain(sSrcForSearch, IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.ACCESS, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), strSQLTableNamePrefix)
+                            Dim bResult As Boolean = ADConnectionManager.CollectADComputersInDomain(sSrcForSearch, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), strSQLTableNamePrefix)
                             If Not bResult Then
                                 If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationType.HostMode Then
                                     Dim strSql_,
@@ -162,10 +162,10 @@ Partial Public Module mGlob
                                     ' Single quotes are doubled so a domain name containing an
                                     ' apostrophe stays inside the SQL literal.
                                     strSql_ = "Select * from [" & strSQLTableNamePrefix & "tblADServers] where [Domain Name]='" & Replace(sSrcForSearch, "'", "''") & "'"
-                                    strDB = IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.ACCESS, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)
+                                    strDB = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)
                                     If HasData(strSql_, strDB) = False Then
                                         vaArrOsTables = GetWMITables(.GStr_Resource, .GStr_Tab, "")
-                                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLSERVER Then
+                                        If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                                             For Each sOsTable In vaArrOsTables
                                                 ZapSQLTable(sOsTable, .SingleSQLDbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                                             Next
@@ -201,10 +201,10 @@ Partial Public Module mGlob
                             Dim sql_,
                                 db As String
                             sql_ = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & Replace(sSrcForSearch, "'", "''") & "'"
-                            db = IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.ACCESS, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))
+                            db = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))
                             If HasData(sql_, db) = False Then
                                 vaArrOsTables = GetWMITables(.GStr_Resource, .GStr_Tab, "")
-                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.ACCESS Then
+                                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                                     For Each sDummy In vaArrOsTables
                                         Zap(sDummy, .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                                     Next
@@ -282,7 +282,7 @@ Partial Public Module mGlob
                 ' The viewer's query, database and date come from this run's collector and the
                 ' date returned by collection.
                 .GFrm.ReportViewerSQLQuery = sResourceObjName.Query
-                .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.ACCESS, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
+                .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
                 .GFrm.ReportDate = ReportGenerated
 
 

@@ -282,16 +282,16 @@ Partial Public Module mGlob
 
                 ' ReportContext mirrors the "V" and "F" tag flags for the dialogs.
                 If ComputerObject.IsCustomized Then
-                    Dialogs.ReportContext.IsCustomized = True
+                    Global.App.Scheduling.UI.ReportContext.IsCustomized = True
                 Else
-                    Dialogs.ReportContext.IsCustomized = False
+                    Global.App.Scheduling.UI.ReportContext.IsCustomized = False
                 End If
 
 
                 If ComputerObject.IsFiltered Then
-                    Dialogs.ReportContext.IsFiltered = True
+                    Global.App.Scheduling.UI.ReportContext.IsFiltered = True
                 Else
-                    Dialogs.ReportContext.IsFiltered = False
+                    Global.App.Scheduling.UI.ReportContext.IsFiltered = False
                 End If
 
                 ' The viewer reads its query, database and date from this run. It is left

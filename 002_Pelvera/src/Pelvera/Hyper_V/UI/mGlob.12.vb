@@ -165,7 +165,7 @@ ERR_:
 
         ' Both branches pick the same table and the Schedule database, so blnFromSchedule does not
         ' change where the option is stored.
-        If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             If blnFromSchedule = True Then
                 strOptionTable = "tblDomainScanOption"
                 strDbName = GObj_DataHandler.DbName("Schedule")
@@ -202,7 +202,7 @@ ERR_:
 
         End If
 
-        If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             objConn = CreateObject("ADODB.Connection")
 
 
@@ -248,7 +248,7 @@ ERR_:
 
                 End If
                 objRs.Update()
-                If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRs, True)
                 Else
 
@@ -258,7 +258,7 @@ ERR_:
             End If
 
 
-            If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objConn)
             Else
 
@@ -310,7 +310,7 @@ ERR_:
 
         Dim strReportTableResName As String = String.Empty
 
-        If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             If blnFromSchedule = True Then
 
                 strDbName = GObj_DataHandler.DbName("Schedule")
@@ -352,7 +352,7 @@ ERR_:
             strSql = strSql & " AND [TaskName] IS NULL"
         End If
 
-        If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             Zap(strOptionTable, strDbName, strSql)
         Else
             ZapSQLTable(strOptionTable, strDbName, strSql)
@@ -391,7 +391,7 @@ ERR_:
         Dim strOptionTable As String
         Dim strReportTableResName As String = String.Empty
 
-        If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             If blnFromSchedule = True Then
                 strDbName = GObj_DataHandler.DbName("Schedule")
 
@@ -426,7 +426,7 @@ ERR_:
 
         End If
 
-        If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             objConn = CreateObject("ADODB.Connection")
             blnOK = OpenConnection(objConn, strDbName)
 
@@ -463,14 +463,14 @@ ERR_:
                 objRs("Profile Type") = ProfileType
                 objRs.Update()
 
-                If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
 
             End If
-            If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -481,14 +481,14 @@ ERR_:
 ' paths.
 LABEL_EXIT:
 
-        If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(objRs, True)
         Else
             CloseRecordsetEx(objRs)
         End If
 
 
-        If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(objConn)
         Else
             CloseDBConnectionEx(objConn)
@@ -575,11 +575,11 @@ ERR_:
         LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
         Processing = True
 
-        If ADConnectionManager.EnumerationMode = ServerEnumerationModeEnum.LDAP_Enumeration Then
+        If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
 
             GetComputersInDomain(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
 
-        ElseIf ADConnectionManager.EnumerationMode = ServerEnumerationModeEnum.WMI_Domain_Enumeration Then
+        ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
 
             Dim strDomain As String = String.Empty
             ' The root node's text is the domain when a root is used. Otherwise the name passed in
@@ -594,7 +594,7 @@ ERR_:
 
             ' For SQL the table name gets the MainDB segment between the tables prefix and
             ' tblADServers. For Access it stays empty.
-            If ADConnectionManager.BackEndDatabase = SuiteDatabase.SQL Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 strDbString = "MainDB"
             End If
 
@@ -616,7 +616,7 @@ ERR_:
 
 
                 ' delete the domain name  from table
-                If ADConnectionManager.BackEndDatabase = SuiteDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     ' The domain cannot be bound, so its cached rows in tblADServers are removed
                     ' before AddNodes runs.
                     Zap("tblADServers", CurrentPath("HyperVMain.lst", True), "[Domain Name]=" & Quotes(strDomain))

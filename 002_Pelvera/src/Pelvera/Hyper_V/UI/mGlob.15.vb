@@ -1,7 +1,7 @@
 Imports Pelvera.Windows.Application.Classes
 Imports Pelvera.Windows.Management
 Imports Pelvera.Hyper_V.UI.HyperVManager.DataExtraction
-Imports Pelvera.Hyper_V_Suite_Common.Utilities
+Imports Hyper_V_Suite_Common.Utilities
 
 Namespace Pelvera.Hyper_V.UI
 Partial Public Module mGlob
@@ -37,7 +37,7 @@ Partial Public Module mGlob
 
                 ' Only these two modes are handled. With any other mode the node stays cleared and
                 ' gets no children.
-                If Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Pelvera.Windows.Management.WMI.ServerEnumerationMode.BrowserService Then
+                If Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                     ' These defaults are passed on unchanged when the domain has no binding
                     ' options, so hosts are then looked up with empty credentials and no local
                     ' binding.
@@ -55,7 +55,7 @@ Partial Public Module mGlob
 
 
 
-                ElseIf Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Pelvera.Windows.Management.WMI.ServerEnumerationMode.DirectoryService Then
+                ElseIf Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                     GetComputerinDomainAD(AtreeNode, StrValue)
                 End If
 
@@ -84,10 +84,10 @@ Partial Public Module mGlob
             ' A forced refresh empties both the domain and the server cache tables, so every
             ' domain's host list must be read again afterwards.
             If AB_Forced Then
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.Zap("tblADDomains", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
                     Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
-                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer Then
+                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     ' SQL Server tables are named by the configured table-name prefix followed by
                     ' "MainDB" and the Access table name, e.g. prefix "X" gives
                     ' [XMainDBtblADDomains].
@@ -95,7 +95,7 @@ Partial Public Module mGlob
                     Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers]", Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName(), "")
                 End If
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 lstrTablePrefix = "MainDB"
             End If
             ' Only the "greencomputer" picture marks a tree refresh. Other callers leave
@@ -106,19 +106,19 @@ Partial Public Module mGlob
             ' The domain list is loaded on every call, before the cache table is read, so the
             ' query sees its result.
             Hyper_V_Suite_Common.ADConnectionManager.LoadADDomainList()
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 lObjConnection = CreateObject("ADODB.Connection")
                 lObjRecordset = CreateObject("ADODB.Recordset")
                 lblnConnected = Hyper_V_Suite_Common.mGlob.OpenConnection(lObjConnection, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 lblnConnected = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(lObjConnection, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())
             End If
             If lblnConnected Then
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     ' DISTINCT drops identical rows, so a domain stored twice with the same values
                     ' is added once.
                     lblnRecordsetOpened = Hyper_V_Suite_Common.mGlob.OpenRecordSet(lObjRecordset, "Select distinct * from tblADDomains", lObjConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer Then
+                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     lblnRecordsetOpened = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(lObjConnection, lObjRecordset, "Select distinct * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & lstrTablePrefix & "tblADDomains]")
                 End If
                 If lblnRecordsetOpened Then
@@ -131,12 +131,12 @@ Partial Public Module mGlob
 ' Reached both on success and after the error handler. The close helpers run even when the
 ' connection or recordset was never opened.
 L0:
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseRecordset(lObjRecordset, True)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(lObjRecordset)
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(lObjConnection)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(lObjConnection)
@@ -166,31 +166,31 @@ L1:
             GetDomainsForBrowserService = True
             Try
                 If AB_Forced Then
-                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         Hyper_V_Suite_Common.mGlob.Zap("tblDomains", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
                         Hyper_V_Suite_Common.mGlob.Zap("tblServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
                         lstrQuery = HYPERV_MDB_DOMAIN_QUERY
-                    ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer Then
+                    ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]", Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName(), "")
                         Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]", Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName(), "")
                         lstrQuery = "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
                     End If
-                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     lstrQuery = HYPERV_MDB_DOMAIN_QUERY
-                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer Then
+                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     lstrQuery = "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
                 End If
                 ' IIf evaluates both branches, so GetSQLDBName and CurrentPath are both called
                 ' whichever backend is active. The SQL Server branch passes the database name; the
                 ' Access branch passes the file path.
-                If Not Hyper_V_Suite_Common.mGlob.HasData(lstrQuery, CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName(), Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True)))) Then
+                If Not Hyper_V_Suite_Common.mGlob.HasData(lstrQuery, CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName(), Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True)))) Then
                     If AStr_SelPict = "greencomputer" Then
                         Hyper_V_Suite_Common.mGlob.TreeLastRefreshed = Now
                     End If
                     ' Run only when the cache is empty; a filled cache is read as it is.
                     Hyper_V_Suite_Common.Utilities.GetDomainList(Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
                 End If
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     lObjConnection = CreateObject("ADODB.Connection")
                     lObjRecordset = CreateObject("ADODB.Recordset")
                     ' The Access connection here comes from the data handler's "DomainList" name
@@ -199,7 +199,7 @@ L1:
                     If lblnConnected Then
                         lblnRecordsetOpened = Hyper_V_Suite_Common.mGlob.OpenRecordSet(lObjRecordset, HYPERV_MDB_DOMAIN_QUERY, lObjConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                     End If
-                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer Then
+                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     lblnConnected = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(lObjConnection, GObj_DataHandler.SingleSQLDbName("DomainList"))
                     If lblnConnected Then
                         lblnRecordsetOpened = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(lObjConnection, lObjRecordset, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]")
@@ -218,7 +218,7 @@ L1:
                 ' connection.
                 Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "GetDomains")
             Finally
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(lObjRecordset, True)
                     Hyper_V_Suite_Common.mGlob.CloseConnection(lObjConnection)
                 Else
@@ -251,24 +251,24 @@ L1:
                 ATreeview.Items.Clear()
                 GetHostsinDomainForBrowserService = True
                 lstrDomain = domainName
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     lstrQuery = HYPERV_MDB_COMPUTER_QUERY
-                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer Then
+                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     lstrQuery = "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
                 End If
                 ' Single quotes in the domain name are doubled to keep it inside the SQL string
                 ' literal, e.g. a'b becomes 'a''b'. In this IIf the Access path is the first
                 ' branch, the reverse of GetDomainsForBrowserService.
-                If Not Hyper_V_Suite_Common.mGlob.HasData(lstrQuery & " where [Domain Name]='" & Replace(lstrDomain, "'", "''") & "'", CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()))) Then
+                If Not Hyper_V_Suite_Common.mGlob.HasData(lstrQuery & " where [Domain Name]='" & Replace(lstrDomain, "'", "''") & "'", CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()))) Then
                     ' The lookup uses the credentials resolved by the caller, which may be empty.
                     Hyper_V_Suite_Common.Utilities.GetComputersInDomain(lstrDomain, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), Username, Password, blnLocalCred)
                 End If
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     lObjConnection = CreateObject("ADODB.Connection")
                     lObjRecordset = CreateObject("ADODB.Recordset")
                     Hyper_V_Suite_Common.mGlob.OpenConnection(lObjConnection, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
                     Hyper_V_Suite_Common.mGlob.OpenRecordSet(lObjRecordset, "Select * from tblServers where [Domain Name]='" & Replace(lstrDomain, "'", "''") & "'", lObjConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer Then
+                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(lObjConnection, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()) Then
                         Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(lObjConnection, lObjRecordset, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblServers] where [Domain Name]='" & Replace(lstrDomain, "'", "''") & "'")
                     End If
@@ -303,12 +303,12 @@ L1:
                     End If
                     lObjRecordset.MoveNext()
                 Loop
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(lObjRecordset, True)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(lObjRecordset)
                 End If
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseConnection(lObjConnection)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(lObjConnection)
@@ -335,7 +335,7 @@ L1:
                 lstrTablePrefix = String.Empty
                 ' Gives the same table name as the forced clear in GetDomainsAD, e.g. prefix "X"
                 ' gives [XMainDBtblADServers].
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.SQLServer Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     lstrTablePrefix = "MainDB"
                 End If
                 If Hyper_V_Suite_Common.ADConnectionManager.GetBindingOptions(lstrDomain, False, Nothing) Then
@@ -350,7 +350,7 @@ L1:
                     ' domain's credentials for later use.
                     Me.GetADComputersInDomain(Hyper_V_Suite_Common.ADConnectionManager.ServerEnumUserName, Hyper_V_Suite_Common.ADConnectionManager.ServerEnumPassword, lblnLocalCred, ATreeView, lObjNode, False, Astr_SelPict, domainName, True)
                 Else
-                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.BackEndDatabaseType.Access Then
+                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         ' Only this domain's rows are deleted; cached servers of other domains
                         ' stay.
                         Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "[Domain Name]=" & Hyper_V_Suite_Common.mGlob.Quotes(lstrDomain))

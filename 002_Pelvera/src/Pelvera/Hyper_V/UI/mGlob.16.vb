@@ -437,6 +437,24 @@ Partial Public Module mGlob
         WindowsAuthentication
         SQLAuthentication
     End Enum
+    ''' <summary>
+    ''' Where a report takes its hosts from. Only SpecificHosts is kept as a row of
+    ''' tblReportHostInputSettings, so a missing row reads back as 0.
+    ''' </summary>
+    Public Enum ReportHostInputOptionEnum
+        DomainLevelScanOption = 0
+        ScanProfile = 1
+        SpecificHosts = 2
+    End Enum
+    ''' <summary>
+    ''' The domain scan option GetDomainScanOption returns: the whole domain, the hosts chosen, or a
+    ''' scan profile.
+    ''' </summary>
+    Public Enum ScanProfileEnum
+        scanEntireDomain = 0
+        scanSelectedHosts = 1
+        scanSelectedScanProfile = 2
+    End Enum
 
 End Module
 

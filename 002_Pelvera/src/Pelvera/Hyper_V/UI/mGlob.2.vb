@@ -23,7 +23,7 @@ Partial Public Module mGlob
         blnOK = False
         blnRSOK = False
         Dim sTbl As String = String.Empty
-        If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             If blnFromSchedule Then
                 strTbl = "tblDomainScanOption"
                 strDB = GObj_DataHandler.DbName("Schedule")
@@ -55,7 +55,7 @@ Partial Public Module mGlob
         If Not ISEmpty(strReport) Then
             strSubQuery = strSubQuery & " And [Report Name] = " & Quotes(strReport)
         End If
-        If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             ADOcn = CreateObject("ADODB.Connection")
             blnOK = OpenConnection(ADOcn, strDB)
             If blnOK Then
@@ -75,14 +75,14 @@ Partial Public Module mGlob
                 If Not ADOrs.EOF Then
                     GetDomainScanOption = ADOrs("Scan Option").Value
                 End If
-                If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(ADOrs)
                 Else
                     CloseRecordsetEx(ADOrs)
                 End If
 
             End If
-            If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(ADOcn)
             Else
                 CloseDBConnectionEx(ADOcn)
@@ -91,12 +91,12 @@ Partial Public Module mGlob
 ' This cleanup runs after both normal completion and an error, closing by backend type.
 ERR_HANDLER_EXIT:
         GetDomainScanOption = GetDomainScanOption
-        If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(ADOrs)
         Else
             CloseRecordsetEx(ADOrs)
         End If
-        If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(ADOcn)
         Else
             CloseDBConnectionEx(ADOcn)
@@ -157,22 +157,22 @@ errHandler:
             ' A forced refresh clears the servers table along with the domains, so the stored
             ' server rows are cleared with the domain list.
             If AB_Forced Then
-                If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     Call Zap("tblDomains", CurrentPath("HyperVMain.lst"), "")
                     Call Zap("tblServers", CurrentPath("HyperVMain.lst"), "")
                     strQuery = HYPERV_MDB_DOMAIN_QUERY
                 Else
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         Call ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]", ADConnectionManager.GetSQLDBName())
                         Call ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]", ADConnectionManager.GetSQLDBName())
                         strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
                     End If
                 End If
             Else
-                If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     strQuery = HYPERV_MDB_DOMAIN_QUERY
                 Else
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
                     End If
                 End If
@@ -180,7 +180,7 @@ errHandler:
             ' The network is enumerated only when the domain table is empty, either because it was
             ' never filled or because a forced call just cleared it. Otherwise the stored rows are
             ' reused.
-            If Not HasData(strQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer, ADConnectionManager.GetSQLDBName(), CurrentPath("HyperVMain.lst"))) Then
+            If Not HasData(strQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, ADConnectionManager.GetSQLDBName(), CurrentPath("HyperVMain.lst"))) Then
                 ' TreeLastRefreshed is stamped only for the "greencomputer" picture, and only when
                 ' an enumeration actually runs.
                 If AStr_SelPict = "greencomputer" Then
@@ -188,7 +188,7 @@ errHandler:
                 End If
                 Call Utilities.GetDomainList(CurrentPath("HyperVMain.lst"))
             End If
-            If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 ADOcn = CreateObject("ADODB.Connection")
                 ADORs = CreateObject("ADODB.Recordset")
                 blnOK = OpenConnection(ADOcn, GObj_DataHandler.DbName("DomainList"))
@@ -196,7 +196,7 @@ errHandler:
                     blnRSOK = OpenRecordSet(ADORs, HYPERV_MDB_DOMAIN_QUERY, ADOcn,
                     CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 blnOK = OpenDBConnectionEx(ADOcn, GObj_DataHandler.SingleSQLDbName("DomainList"))
                 If blnOK Then
                     blnRSOK = OpenRecordsetEx(ADOcn, ADORs, "Select * from " & "[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]")
@@ -216,7 +216,7 @@ errHandler:
         Finally
             ' Cleanup runs whether or not an exception was caught. The objects may still be
             ' Nothing if opening never happened.
-            If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 Call CloseRecordset(ADORs)
                 Call CloseConnection(ADOcn)
             Else
@@ -247,33 +247,33 @@ errHandler:
 
         Try
             If ABForced Then
-                If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     Call Zap("tblDomains", CurrentPath("HyperVMain.lst"), "")
                     Call Zap("tblServers", CurrentPath("HyperVMain.lst"), "")
                     strQuery = HYPERV_MDB_DOMAIN_QUERY
                 Else
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         Call ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]", ADConnectionManager.GetSQLDBName())
                         Call ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]", ADConnectionManager.GetSQLDBName())
                         strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
                     End If
                 End If
             Else
-                If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     strQuery = HYPERV_MDB_DOMAIN_QUERY
                 Else
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
                     End If
                 End If
             End If
-            If Not HasData(strQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer, ADConnectionManager.GetSQLDBName(), CurrentPath("HyperVMain.lst"))) Then
+            If Not HasData(strQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, ADConnectionManager.GetSQLDBName(), CurrentPath("HyperVMain.lst"))) Then
                 If AStr_SelPict = "greencomputer" Then
                     TreeLastRefreshed = Now
                 End If
                 Call Utilities.GetDomainList(CurrentPath("HyperVMain.lst"))
             End If
-            If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 ADOcn = CreateObject("ADODB.Connection")
                 ADORs = CreateObject("ADODB.Recordset")
                 blnOK = OpenConnection(ADOcn, GObj_DataHandler.DbName("DomainList"))
@@ -281,7 +281,7 @@ errHandler:
                     blnRSOK = OpenRecordSet(ADORs, HYPERV_MDB_DOMAIN_QUERY, ADOcn, _
                     CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 blnOK = OpenDBConnectionEx(ADOcn, GObj_DataHandler.SingleSQLDbName("DomainList"))
                 If blnOK Then
                     blnRSOK = OpenRecordsetEx(ADOcn, ADORs, "Select * from " & "[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]")
@@ -332,7 +332,7 @@ errHandler:
         Catch ex As Exception
             Call WriteToLog(Err.Number, Err.Description, "mGlob", "GetDomains")
         Finally
-            If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 Call CloseRecordset(ADORs)
                 Call CloseConnection(ADOcn)
             Else
@@ -364,11 +364,11 @@ errHandler:
 
         ' A forced call empties the directory domain and server tables before the reload.
         If AB_Forced Then
-            If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 Call Zap("tblADDomains", CurrentPath("HyperVMain.lst"), "")
                 Call Zap("tblADServers", CurrentPath("HyperVMain.lst"), "")
             Else
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     Call ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADDomains]", ADConnectionManager.GetSQLDBName())
                     Call ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers]", ADConnectionManager.GetSQLDBName())
                 End If
@@ -377,7 +377,7 @@ errHandler:
 
         ' Only SQL Server needs "MainDB" in the table name, giving "[<prefix>MainDBtblADDomains]".
         ' Access reads plain tblADDomains from HyperVMain.lst.
-        If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             strADDB = "MainDB"
         End If
         ' Here the timestamp is set for "greencomputer" on every call, since a reload always
@@ -386,20 +386,20 @@ errHandler:
             TreeLastRefreshed = Now
         End If
         ADConnectionManager.LoadADDomainList()
-        If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             ADOcn = CreateObject("ADODB.Connection")
             ADORs = CreateObject("ADODB.Recordset")
             blnOK = OpenConnection(ADOcn, CurrentPath("HyperVMain.lst"))
-        ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             blnOK = OpenDBConnectionEx(ADOcn, ADConnectionManager.GetSQLDBName())
         End If
         If blnOK Then
-            If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 ' DISTINCT over all columns removes only rows that are identical in every column.
                 ' Two rows with the same domain name but different other values both come through.
                 blnRSOK = OpenRecordSet(ADORs, "Select distinct * from " & "tblADDomains", ADOcn, CursorTypeEnum.adOpenForwardOnly,
                 LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 blnRSOK = OpenRecordsetEx(ADOcn, ADORs, "Select distinct * from " & "[" & ADConnectionManager.GetSQLTablesName() & strADDB & "tblADDomains]")
             End If
 
@@ -413,12 +413,12 @@ errHandler:
         End If
 
 ERR_HANDLER_EXIT:
-        If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(ADORs)
         Else
             CloseRecordsetEx(ADORs)
         End If
-        If ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(ADOcn)
         Else
             CloseDBConnectionEx(ADOcn)

@@ -49,9 +49,9 @@ Partial Public Module mGlob
         GetComputersInDomain = True
 
         'Load computers
-        If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSaccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             strSQL = HYPERV_MDB_COMPUTER_QUERY
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             ' On SQL Server the table name carries the configured prefix: prefix P gives
             ' [PMainDBtblServers].
             strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers]"
@@ -59,7 +59,7 @@ Partial Public Module mGlob
 
         ' The database is scanned and filled for this domain only when it has no rows for it.
         ' Single quotes are doubled for the SQL literal, so O'Neil becomes O''Neil.
-        If Not Hyper_V_Suite_Common.mGlob.HasData(strSQL & " where [Domain Name]='" & Replace(str, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSaccess, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)) Then
+        If Not Hyper_V_Suite_Common.mGlob.HasData(strSQL & " where [Domain Name]='" & Replace(str, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)) Then
             Dim Username1 As String = String.Empty
             Dim Password1 As String = String.Empty
             Dim buserCred1 As Boolean = False
@@ -73,7 +73,7 @@ Partial Public Module mGlob
 
             Hyper_V_Suite_Common.Utilities.GetComputersInDomain(str, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), Username1, Password1, buserCred1)
         End If
-        If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSaccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             dbConnection = CreateObject("ADODB.Connection")
             rs = CreateObject("ADODB.Recordset")
 
@@ -82,7 +82,7 @@ Partial Public Module mGlob
             ' A forward-only, read-only cursor is enough because the rows are read once, in order.
             Hyper_V_Suite_Common.mGlob.OpenRecordSet(rs, "Select * from tblServers where [Domain Name]='" & Replace(str, "'", "''") & "'", dbConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
 
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             ' If the SQL Server connection fails, rs stays Nothing and the rs.EOF test below
             ' raises an error, which is logged through the handler.
             If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(dbConnection, ADConnectionManager.GetSQLDBName) Then
@@ -214,7 +214,7 @@ Partial Public Module mGlob
 ' Reached on both success and error; the recordset and connection are closed by the helpers that
 ' match the back end.
 CleanUp:
-        If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSaccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             Hyper_V_Suite_Common.mGlob.CloseRecordset(rs, True)
             Hyper_V_Suite_Common.mGlob.CloseConnection(dbConnection)
         Else

@@ -263,7 +263,7 @@ Err:
         Dim blnresult As Boolean = False
         Try
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
-            If Hyper_V_Suite_Common.mGlob.gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.EvaluationMode Then
+            If Hyper_V_Suite_Common.mGlob.gVssEvalType = Hyper_V_Suite_Common.mGlob.VSSEvalType.VssEvalTypeEval Then
                 blnEvalType = True
             Else
                 blnEvalType = False

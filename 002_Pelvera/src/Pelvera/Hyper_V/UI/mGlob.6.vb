@@ -47,7 +47,7 @@ Partial Public Module mGlob
 
         Try
 
-            If gVssEvalType = VSSEvalType.EvaluationEdition Then IsEditionEvaluation = True Else IsEditionEvaluation = False
+            If gVssEvalType = VSSEvalType.VssEvalTypeEval Then IsEditionEvaluation = True Else IsEditionEvaluation = False
             Dim temp_Report_Name As String = strReportName
             ' An empty query leaves before any dialog is shown, and the function returns its
             ' default of False.
@@ -101,7 +101,7 @@ Partial Public Module mGlob
 
             ' The Access back end needs only the file path. SQL Server also needs the auth mode,
             ' server name and credentials from ADConnectionManager.
-            If (ADConnectionManager.BackEndDatabase = BackEndDBType.MSAccess) Then
+            If (ADConnectionManager.BackEndDatabase = DatabaseOption.MDB) Then
                 shtMailOption = m_Mailer.ShowEmailDialogForMDB(strQuery, strDBFullPath, FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, ValueDictionary)
             Else
                 shtMailOption = m_Mailer.ShowEmailDialog(strQuery, ADConnectionManager.CurrentAuthMode, strDBFullPath, ADConnectionManager.SQLServerName, ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword, FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, ValueDictionary)

@@ -4,8 +4,8 @@ Option Strict Off
 Imports System.IO
 Imports System.Xml.Serialization
 Imports Pelvera.Hyper_V.Framework
-Imports Pelvera.Hyper_V_Suite_Common
-Imports Pelvera.Hyper_V_Suite_Common.ADConnectionManager
+Imports Hyper_V_Suite_Common
+Imports Hyper_V_Suite_Common.ADConnectionManager
 
 Namespace Pelvera.Hyper_V.UI
 Partial Public Module mGlob
@@ -37,7 +37,7 @@ Partial Public Module mGlob
         If System.IO.File.Exists(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml")) = False Then
             ' A missing settings file is created with MDB, Windows authentication off and an empty
             ' server and user.
-            CheckandCreateDatabaseSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), "MDB", False, "", "", EnumerationMode, False, IIf(Pelvera.Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = ModuleSetting.ShowAll, "ShowAll", "LicensedOnly"))
+            CheckandCreateDatabaseSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), "MDB", False, "", "", EnumerationMode, False, IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = MoudlesShowOption.ShowAll, "ShowAll", "LicensedOnly"))
             IsFirstTimeLoad = True
         End If
 
@@ -45,26 +45,26 @@ Partial Public Module mGlob
         Dim db As String = FindDatabase(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), IsWinAuth, SQLServerName, SQLServerUserName, IsSQLDatabaseCreation)
         Select Case db
             Case "MDB"
-                BackEndDatabase = DataBaseType.MDB
+                BackEndDatabase = DatabaseOption.MDB
             Case Else
-                BackEndDatabase = DataBaseType.SQL
+                BackEndDatabase = DatabaseOption.SQL
         End Select
         If IsSQLDatabaseCreation = True Then
-            ADConnectionManager.SQLDatabaseCreation = Pelvera.Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.Yes
+            ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.MultipleDB
         Else
-            ADConnectionManager.SQLDatabaseCreation = Pelvera.Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.No
+            ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.SingleDB
         End If
 
         If IsWinAuth = False Then
-            Pelvera.Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Framework.SQLAuthenticationMode.SQL
+            Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = AuthenticationMode.SQLAuthentication
             ' The password is looked up by user name; with Windows authentication it is left
             ' unchanged.
             SQLServerUserPassword = ProfileManagment.GetPasswordForProfile(SQLServerUserName)
         Else
-            Pelvera.Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Framework.SQLAuthenticationMode.SSPI
+            Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = AuthenticationMode.WindowsAuthentication
         End If
 
-        If BackEndDatabase = DataBaseType.SQL Then
+        If BackEndDatabase = DatabaseOption.SQL Then
 
             If IsWinAuth = False Then
                 ' With SQL authentication, an empty server, user or password sends startup back to
@@ -85,9 +85,9 @@ Partial Public Module mGlob
         Zap("tblADServers", CurrentPath("HyperVMain.lst", True))
 
 
-        If BackEndDatabase = Pelvera.Hyper_V_Suite_Common.DataBaseType.SQL Then
+        If BackEndDatabase = DatabaseOption.SQL Then
 
-            If IsValidDBInputs(SQLServerName, CType(IIf(CurrentAuthMode = Framework.SQLAuthenticationMode.SSPI, True, False), Boolean), SQLServerUserName, SQLServerUserPassword) Then
+            If IsValidDBInputs(SQLServerName, CType(IIf(CurrentAuthMode = AuthenticationMode.WindowsAuthentication, True, False), Boolean), SQLServerUserName, SQLServerUserPassword) Then
                 GObj_DataHandler.CheckSQLDBTables("DomainList")
                 GObj_DataHandler.CheckSQLDBTables("Filter")
                 GObj_DataHandler.CheckSQLDBTables("Schedule")
@@ -106,17 +106,17 @@ Partial Public Module mGlob
 
         With reader
             .ErrorLogFileName = CurrentPath("HyperVSuiteErrorLog.Log", True)
-            If BackEndDatabase = Pelvera.Hyper_V_Suite_Common.DataBaseType.MDB Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 .IsMDB = True
                 .GetDomainList(CurrentPath("HyperVMain.lst", True))
-            ElseIf BackEndDatabase = Pelvera.Hyper_V_Suite_Common.DataBaseType.SQL Then
-                If IsValidDBInputs(SQLServerName, CType(IIf(Pelvera.Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Framework.SQLAuthenticationMode.SSPI, True, False), Boolean), SQLServerUserName, SQLServerUserPassword) Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
+                If IsValidDBInputs(SQLServerName, CType(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = AuthenticationMode.WindowsAuthentication, True, False), Boolean), SQLServerUserName, SQLServerUserPassword) Then
                     .IsMDB = False
                     GObj_DataHandler.CheckSQLDBTables("DomainList")
                     ' The "where 1=2" query returns no rows and only opens a recordset for the
                     ' reader. If it fails the sub exits here, so the data handler path, the table
                     ' checks and the saved connection profiles are all skipped.
-                    If (GetSQLRecordSet(Obj_ADOConnection, Obj_Rs, Pelvera.Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName, "Select * from [" & Pelvera.Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & "MainDBtblDomains] where 1=2") = False) Then
+                    If (GetSQLRecordSet(Obj_ADOConnection, Obj_Rs, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & "MainDBtblDomains] where 1=2") = False) Then
                         Exit Sub
                     End If
                     .rsSQLConnct = Obj_Rs
@@ -126,7 +126,7 @@ Partial Public Module mGlob
         End With
 
 
-        If BackEndDatabase = DataBaseType.MDB Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordsetEx(Obj_Rs)
             CloseDBConnectionEx(Obj_ADOConnection)
         End If
@@ -145,15 +145,15 @@ Partial Public Module mGlob
         GObj_DataHandler.CheckDb("Schedule")
         GObj_DataHandler.CheckDb("Reports")
 
-        If BackEndDatabase = Pelvera.Hyper_V_Suite_Common.DataBaseType.SQL Then
+        If BackEndDatabase = DatabaseOption.SQL Then
 
-            If IsValidDBInputs(SQLServerName, CType(IIf(CurrentAuthMode = Framework.SQLAuthenticationMode.SSPI, True, False), Boolean), SQLServerUserName, SQLServerUserPassword) Then
+            If IsValidDBInputs(SQLServerName, CType(IIf(CurrentAuthMode = AuthenticationMode.WindowsAuthentication, True, False), Boolean), SQLServerUserName, SQLServerUserPassword) Then
                 ' These are the SQL copies of the four tables emptied in the list file above,
                 ' named with the shared table prefix.
-                ZapSQLTable("[" & Pelvera.Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & "MainDBtblDomains]", Pelvera.Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName)
-                ZapSQLTable("[" & Pelvera.Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & "MainDBtblServers]", Pelvera.Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName)
-                ZapSQLTable("[" & Pelvera.Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & "MainDBtblADDomains]", Pelvera.Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName)
-                ZapSQLTable("[" & Pelvera.Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & "MainDBtblADServers]", Pelvera.Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName)
+                ZapSQLTable("[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & "MainDBtblDomains]", Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName)
+                ZapSQLTable("[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & "MainDBtblServers]", Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName)
+                ZapSQLTable("[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & "MainDBtblADDomains]", Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName)
+                ZapSQLTable("[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & "MainDBtblADServers]", Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName)
 
             End If
         End If
@@ -214,7 +214,7 @@ Partial Public Module mGlob
         Dim objADOConnection As Object = Nothing
         Dim objRecordSet As Object = Nothing
         Try
-            If ADConnectionManager.BackEndDatabase = DataBaseType.MDB Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 objADOConnection = CreateObject("ADODB.Connection")
                 objRecordSet = CreateObject("ADODB.Recordset")
 
@@ -250,7 +250,7 @@ Partial Public Module mGlob
             If System.IO.File.Exists(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml")) = False Then
                 ' Unlike startup, the new file takes the authentication, server, user and module
                 ' settings currently in memory, but always chooses MDB.
-                CheckandCreateDatabaseSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), "MDB", CType(IIf(ADConnectionManager.CurrentAuthMode = Framework.SQLAuthenticationMode.SSPI, True, False), Boolean), SQLServerName, SQLServerUserName, ADConnectionManager.EnumerationMode, CBool(ADConnectionManager.SQLDatabaseCreation), CType(IIf(Pelvera.Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = ModuleSetting.ShowAll, "ShowAll", "LicensedOnly"), String))
+                CheckandCreateDatabaseSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), "MDB", CType(IIf(ADConnectionManager.CurrentAuthMode = AuthenticationMode.WindowsAuthentication, True, False), Boolean), SQLServerName, SQLServerUserName, ADConnectionManager.EnumerationMode, CBool(ADConnectionManager.SQLDatabaseCreation), CType(IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = MoudlesShowOption.ShowAll, "ShowAll", "LicensedOnly"), String))
             End If
 
             IsWinAuth = False
@@ -258,20 +258,20 @@ Partial Public Module mGlob
             db = FindDatabase(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), IsWinAuth, SQLServerName, SQLServerUserName, IsSQLDatabaseCreation)
             Select Case db
                 Case "MDB"
-                    BackEndDatabase = DataBaseType.MDB
+                    BackEndDatabase = DatabaseOption.MDB
                 Case Else
-                    BackEndDatabase = DataBaseType.SQL
+                    BackEndDatabase = DatabaseOption.SQL
             End Select
             If IsSQLDatabaseCreation = True Then
-                ADConnectionManager.SQLDatabaseCreation = Pelvera.Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.Yes
+                ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.MultipleDB
             Else
-                ADConnectionManager.SQLDatabaseCreation = Pelvera.Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.No
+                ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.SingleDB
             End If
             If IsWinAuth = False Then
-                Pelvera.Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Framework.SQLAuthenticationMode.SQL
+                Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = AuthenticationMode.SQLAuthentication
                 SQLServerUserPassword = ProfileManagment.GetPasswordForProfile(SQLServerUserName)
             Else
-                Pelvera.Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Framework.SQLAuthenticationMode.SSPI
+                Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = AuthenticationMode.WindowsAuthentication
             End If
 
         Catch ex As Exception
@@ -280,13 +280,13 @@ Partial Public Module mGlob
     End Sub
 
     Public Sub StoreConfigSettings(ByVal SmtpServerName As String, ByVal emailaddress As String)
-        Dim objEmail As New Pelvera.Hyper_V_Suite_Common.EmailSettings
+        Dim objEmail As New Hyper_V_Suite_Common.EmailSettings
         Dim strEmailPath As String
         Dim writer As XmlSerializer
         Dim fileWriter As StreamWriter = Nothing
         strEmailPath = System.IO.Path.Combine(CurrentPath("Settings", True), "EmailSettings.xml")
         Try
-            writer = New XmlSerializer(GetType(Pelvera.Hyper_V_Suite_Common.EmailSettings))
+            writer = New XmlSerializer(GetType(Hyper_V_Suite_Common.EmailSettings))
             objEmail.SMTPServer = SmtpServerName
             objEmail.FromAddress = emailaddress
             ' False overwrites any existing file rather than appending to it.
@@ -302,7 +302,7 @@ Partial Public Module mGlob
 
     Public Sub GetPreviousSettings(ByRef SmtpServerName As String, ByRef emailaddress As String)
 
-        Dim objEmail As New Pelvera.Hyper_V_Suite_Common.EmailSettings
+        Dim objEmail As New Hyper_V_Suite_Common.EmailSettings
         Dim strEmailPath As String
         Dim writer As XmlSerializer
         Dim reader As StreamReader = Nothing
@@ -314,7 +314,7 @@ Partial Public Module mGlob
                 ' caller passed.
                 StoreConfigSettings(String.Empty, String.Empty)
             End If
-            writer = New XmlSerializer(GetType(Pelvera.Hyper_V_Suite_Common.EmailSettings))
+            writer = New XmlSerializer(GetType(Hyper_V_Suite_Common.EmailSettings))
             reader = New System.IO.StreamReader(strEmailPath)
             ' Option Strict Off lets the Object returned by Deserialize be assigned without a
             ' cast.
@@ -333,19 +333,19 @@ Partial Public Module mGlob
 
 
             If System.IO.File.Exists(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml")) = False Then
-                CheckandCreateDatabaseSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), "MDB", CType(IIf(ADConnectionManager.CurrentAuthMode = Framework.SQLAuthenticationMode.SSPI, True, False), Boolean), SQLServerName, SQLServerUserName, ADConnectionManager.EnumerationMode, CBool(ADConnectionManager.SQLDatabaseCreation), CType(IIf(Pelvera.Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = ModuleSetting.ShowAll, "ShowAll", "LicensedOnly"), String))
+                CheckandCreateDatabaseSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), "MDB", CType(IIf(ADConnectionManager.CurrentAuthMode = AuthenticationMode.WindowsAuthentication, True, False), Boolean), SQLServerName, SQLServerUserName, ADConnectionManager.EnumerationMode, CBool(ADConnectionManager.SQLDatabaseCreation), CType(IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = MoudlesShowOption.ShowAll, "ShowAll", "LicensedOnly"), String))
                 ' A missing settings file always forces the MDB backend, whatever was passed in.
                 strdatabase = "MDB"
             Else
-                CheckandCreateDatabaseSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), strdatabase, CType(IIf(ADConnectionManager.CurrentAuthMode = Framework.SQLAuthenticationMode.SSPI, True, False), Boolean), SQLServerName, SQLServerUserName, ADConnectionManager.EnumerationMode, CBool(ADConnectionManager.SQLDatabaseCreation), CType(IIf(Pelvera.Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = ModuleSetting.ShowAll, "ShowAll", "LicensedOnly"), String))
+                CheckandCreateDatabaseSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), strdatabase, CType(IIf(ADConnectionManager.CurrentAuthMode = AuthenticationMode.WindowsAuthentication, True, False), Boolean), SQLServerName, SQLServerUserName, ADConnectionManager.EnumerationMode, CBool(ADConnectionManager.SQLDatabaseCreation), CType(IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = MoudlesShowOption.ShowAll, "ShowAll", "LicensedOnly"), String))
             End If
 
             ' A value other than "MDB" or "SQL" is still written to the settings file, but the
             ' current backend is left as it was.
             If strdatabase = "MDB" Then
-                ADConnectionManager.BackEndDatabase = DataBaseType.MDB
+                ADConnectionManager.BackEndDatabase = DatabaseOption.MDB
             ElseIf strdatabase = "SQL" Then
-                ADConnectionManager.BackEndDatabase = DataBaseType.SQL
+                ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "HyperVManagementSuite-mMain", "SetConfigOptions")

@@ -17,10 +17,10 @@ Partial Module mGlob
             ' Settings go to SQLServerDetails.xml in the Settings folder. Backend is "MDB" for
             ' Access and "SQL" otherwise, and the display mode is "ShowAll" or "LicensedOnly".
             Call CheckandCreateDatabaseSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), _
-                                                 IIf(ADConnectionManager.BackEndDatabase = Pelvera.Providers.Active_Directory.BackEndDatabase.Access, "MDB", "SQL"), _
-                                                   CBool(IIf(ADConnectionManager.CurrentAuthMode = Pelvera.Providers.Active_Directory.AuthenticationMode.WindowsLoginName, True, False)), _
+                                                 IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, "MDB", "SQL"), _
+                                                   CBool(IIf(ADConnectionManager.CurrentAuthMode = AuthenticationMode.WindowsAuthentication, True, False)), _
                                                      ADConnectionManager.SQLServerName, ADConnectionManager.SQLServerUserName, ADConnectionManager.EnumerationMode, _
-                                                       ADConnectionManager.SQLDatabaseCreation, IIf(ADConnectionManager.DisplayModules = Pelvera.Providers.Active_Directory.DisplayModules.ShowAll, "ShowAll", "LicensedOnly"))
+                                                       ADConnectionManager.SQLDatabaseCreation, IIf(ADConnectionManager.DisplayModules = MoudlesShowOption.ShowAll, "ShowAll", "LicensedOnly"))
 
         Catch ex As Exception
             ' Errors are only logged, not rethrown, so the caller gets no sign the settings failed
@@ -30,12 +30,12 @@ Partial Module mGlob
 
             ' Each close must use the variant that matches the backend: Access uses CloseRecordset
             ' and CloseConnection, any other backend the Ex versions.
-            If ADConnectionManager.BackEndDatabase = Pelvera.Providers.Active_Directory.BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 Call CloseRecordset(LRS_Details, True)
             Else
                 Call CloseRecordsetEx(LRS_Details)
             End If
-            If ADConnectionManager.BackEndDatabase = Pelvera.Providers.Active_Directory.BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 Call CloseConnection(LCon_VirtualizationSuite)
             Else
                 Call CloseDBConnectionEx(LCon_VirtualizationSuite)
@@ -88,9 +88,9 @@ Partial Module mGlob
         DomainProfileName = String.Empty
         If String.IsNullOrEmpty(DomainProfileName) Then
             ' Any enumeration mode other than Database or ActiveDirectory adds no domains.
-            If ADConnectionManager.EnumerationMode = Pelvera.Providers.Active_Directory.EnumerationMode.Database Then
+            If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                 GetDomains(ATTreeView, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
-            ElseIf ADConnectionManager.EnumerationMode = Pelvera.Providers.Active_Directory.EnumerationMode.ActiveDirectory Then
+            ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                 Call ADConnectionManager.GetDomainsAD(ATTreeView, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
             End If
         End If

@@ -239,15 +239,15 @@ Partial Public Module mGlob
                 ' The shared report context is overwritten on every successful run to match this
                 ' collector.
                 If objTempFE.IsCustomized Then
-                    Dialogs.ReportContext.IsCustomized = True
+                    ReportContext.IsCustomized = True
                 Else
-                    Dialogs.ReportContext.IsCustomized = False
+                    ReportContext.IsCustomized = False
                 End If
 
                 If objTempFE.IsFiltered Then
-                    Dialogs.ReportContext.IsFiltered = True
+                    ReportContext.IsFiltered = True
                 Else
-                    Dialogs.ReportContext.IsFiltered = False
+                    ReportContext.IsFiltered = False
                 End If
                 .GFrm.ReportViewerSQLQuery = objTempFE.Query
                 .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))

@@ -1,8 +1,8 @@
 Imports VB = Microsoft.VisualBasic
 Imports System.IO
 
-Imports Pelvera.Hyper_V_Suite_Reporter_Analyzer
-Imports Pelvera.Hyper_V_Suite_Common
+Imports Hyper_V_Suite_Reporter_Analyzer
+Imports Hyper_V_Suite_Common
 
 Namespace Pelvera.Hyper_V.UI
 
@@ -319,7 +319,7 @@ Namespace Pelvera.Hyper_V.UI
 
                 ' Only the Access path creates the ADO objects here; the SQL Server path passes
                 ' Nothing to the Ex helpers.
-                If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
 
                     lobj_Connection = CreateObject("ADODB.Connection", "")
                     lobj_RecordSet = CreateObject("ADODB.Recordset", "")
@@ -331,7 +331,7 @@ Namespace Pelvera.Hyper_V.UI
                 End If
 
                 If lblnConnected Then
-                    If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         blnRecOpen = OpenRecordSet(lobj_RecordSet, "Select * from tblCustomPropertySettings", lobj_Connection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
 
                     Else
@@ -360,14 +360,14 @@ Namespace Pelvera.Hyper_V.UI
                             bRet = True
                         Loop
 
-                        If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                             CloseRecordset(lobj_RecordSet, True)
                         Else
                             CloseRecordsetEx(lobj_RecordSet)
                         End If
 
                     End If
-                    If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         CloseConnection(lobj_Connection)
                     Else
                         CloseDBConnectionEx(lobj_Connection)
@@ -383,12 +383,12 @@ Namespace Pelvera.Hyper_V.UI
 
                 ' Runs on every path, so the recordset and connection are also released when an
                 ' exception leaves the loop early.
-                If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(lobj_RecordSet, True)
                 Else
                     CloseRecordsetEx(lobj_RecordSet)
                 End If
-                If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseConnection(lobj_Connection)
                 Else
                     CloseDBConnectionEx(lobj_Connection)
@@ -416,7 +416,7 @@ Namespace Pelvera.Hyper_V.UI
 
             Try
 
-                If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
 
                     lobj_Connection = CreateObject("ADODB.Connection", "")
                     lobj_RecordSet = CreateObject("ADODB.Recordset", "")
@@ -428,7 +428,7 @@ Namespace Pelvera.Hyper_V.UI
                 End If
 
                 If lblnConnected Then
-                    If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         blnRecOpen = OpenRecordSet(lobj_RecordSet, "Select * from tblCustomPropertySettings", lobj_Connection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
 
                     Else
@@ -449,14 +449,14 @@ Namespace Pelvera.Hyper_V.UI
                             bRet = True
                         Loop
 
-                        If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                             CloseRecordset(lobj_RecordSet, True)
                         Else
                             CloseRecordsetEx(lobj_RecordSet)
                         End If
 
                     End If
-                    If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         CloseConnection(lobj_Connection)
                     Else
                         CloseDBConnectionEx(lobj_Connection)
@@ -468,12 +468,12 @@ Namespace Pelvera.Hyper_V.UI
                 bRet = False
             Finally
 
-                If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(lobj_RecordSet, True)
                 Else
                     CloseRecordsetEx(lobj_RecordSet)
                 End If
-                If ADConnectionManager.BackEndDatabase = eCollectionDatabaseType.Microsoft_Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseConnection(lobj_Connection)
                 Else
                     CloseDBConnectionEx(lobj_Connection)

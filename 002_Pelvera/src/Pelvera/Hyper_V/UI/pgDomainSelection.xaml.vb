@@ -66,7 +66,7 @@ Partial Public Class pgDomainSelection
 
             ' IIf evaluates both arguments, so CurrentPath and SingleSQLDbName are both called
             ' whichever backend is chosen.
-            Call GetHsotDomain(IIf(ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access, CurrentPath("HyperVInfo.src"), GObj_DataHandler.SingleSQLDbName("Schedule")), TaskName, DomainHost)
+            Call GetHsotDomain(IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src"), GObj_DataHandler.SingleSQLDbName("Schedule")), TaskName, DomainHost)
             FillDomainsOnLoad(DomainHost, TaskName)
         End If
 
@@ -180,7 +180,7 @@ Partial Public Class pgDomainSelection
 
                         Dim lstVMS As New List(Of String)
 
-                        GetSelectedHostVMS(IIf(ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access, CurrentPath("HyperVInfo.src"), GObj_DataHandler.SingleSQLDbName("Schedule")), taskName, lstValue, lstVMS)
+                        GetSelectedHostVMS(IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src"), GObj_DataHandler.SingleSQLDbName("Schedule")), taskName, lstValue, lstVMS)
                         ' Hosts with no saved VM rows get no children.
                         If (Not lstVMS.Count = 0) Then
                             Call FillVMsCheckBox(chkList, lstVMS, True)
@@ -218,21 +218,21 @@ Partial Public Class pgDomainSelection
         Dim UI As String = String.Empty
         ' The SQL Server table name has an extra "Info" part. With a table prefix "P" it is
         ' [PInfotblScheduleTaskDetails]; with Access it is [PtblScheduleTaskDetails].
-        If ADConnectionManager.BackEndDatabase = ApplicationDatabase.MSSQLServer Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             UI = "Info"
         End If
 
         strTable = "[" & ADConnectionManager.GetSQLTablesName & UI & "tblScheduleTaskDetails]"
         strCriteria = " WHERE [TaskName] = " & Quotes(strTaskName)
 
-        If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             cn = CreateObject("ADODB.Connection")
             blnFlag = OpenConnection(cn, strDatabaseName)
         Else
             blnFlag = OpenDBConnectionEx(cn, strDatabaseName)
         End If
         If blnFlag Then
-            If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 rs = CreateObject("ADODB.Recordset")
                 grswin = OpenRecordSet(rs, "SELECT [Domain Name], [Host Name] FROM " & strTable & strCriteria, cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
@@ -248,13 +248,13 @@ Partial Public Class pgDomainSelection
                     rs.MoveNext()
                 Loop
             End If
-            If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseRecordset(rs)
             Else
                 CloseRecordsetEx(rs)
             End If
         End If
-        If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(cn)
         Else
             CloseDBConnectionEx(cn)
@@ -262,12 +262,12 @@ Partial Public Class pgDomainSelection
 ' Reached both after the closes above and from ErrorHandler, so the recordset and connection are
 ' also released on the error path.
 ExitS:
-        If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(rs)
         Else
             CloseRecordsetEx(rs)
         End If
-        If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(cn)
         Else
             CloseDBConnectionEx(cn)
@@ -293,21 +293,21 @@ ErrorHandler:
         grswin = False
 
         Dim UI As String = String.Empty
-        If ADConnectionManager.BackEndDatabase = ApplicationDatabase.MSSQLServer Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             UI = "Info"
         End If
 
         strTable = "[" & ADConnectionManager.GetSQLTablesName & UI & "tblScheduleTaskDetails]"
         strCriteria = " WHERE [TaskName] = " & Quotes(strTaskName) & " And [Host Name] = " & Quotes(strHostName)
 
-        If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             cn = CreateObject("ADODB.Connection")
             blnFlag = OpenConnection(cn, strDatabaseName)
         Else
             blnFlag = OpenDBConnectionEx(cn, strDatabaseName)
         End If
         If blnFlag Then
-            If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 rs = CreateObject("ADODB.Recordset")
                 grswin = OpenRecordSet(rs, "SELECT [VM Name] FROM " & strTable & strCriteria, cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
@@ -324,25 +324,25 @@ ErrorHandler:
                     rs.MoveNext()
                 Loop
 
-                If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(rs)
                 Else
                     CloseRecordsetEx(rs)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(cn)
             Else
                 CloseDBConnectionEx(cn)
             End If
         End If
 ExitS:
-        If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(rs)
         Else
             CloseRecordsetEx(rs)
         End If
-        If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(cn)
         Else
             CloseDBConnectionEx(cn)
@@ -660,7 +660,7 @@ ErrorHandler:
 
                 If IsNothing(ScanProfileName) Then
 
-                    If ADConnectionManager.EnumerationMode = EnumerationMode.ServerBrowserService Then
+                    If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                         ' The ConnectDomain step stores the domain's binding credentials in
                         ' Username, Password and IsLocalCredential, which the call below passes
                         ' on.
@@ -669,7 +669,7 @@ ErrorHandler:
                         ' IsLocalCredential is a string property; it is converted to Boolean for
                         ' the isLocal parameter.
                         GetHostsinDomainForBrowserService(SelectedDomain, TaskNode, Username, Password, IsLocalCredential)
-                    ElseIf ADConnectionManager.EnumerationMode = EnumerationMode.ActiveDirectory Then
+                    ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                         ' The LoadServers step runs AddNodesForAD for TaskNode and SelectedDomain.
                         objStatusUpdater.StartProcess(Nothing, "LoadServers")
                         Mouse.OverrideCursor = Cursors.Wait
@@ -729,25 +729,25 @@ ErrorHandler:
             ' Set before any work and never changed, so the result is True even when an exception
             ' is swallowed below.
             GetHostsinDomainForBrowserService = True
-            If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 strQuery = "Select * from [tblServers]"
-            ElseIf ADConnectionManager.BackEndDatabase = ApplicationDatabase.MSSQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers]"
             End If
 
             ' Hosts are cached per domain in tblServers; the domain is enumerated only when it has
             ' no cached row. Doubling single quotes keeps the name a valid SQL literal, so a'b
             ' becomes 'a''b'.
-            If Not HasData(strQuery & " where [Domain Name]='" & Replace(strDomain, "'", "''") & "'", CStr(IIf(ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access, CurrentPath("HyperVMain.lst"), ADConnectionManager.GetSQLDBName))) Then
+            If Not HasData(strQuery & " where [Domain Name]='" & Replace(strDomain, "'", "''") & "'", CStr(IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst"), ADConnectionManager.GetSQLDBName))) Then
                 Utilities.GetComputersInDomain(strDomain, CurrentPath("HyperVMain.lst"), strUserName, strPassword, isLocal)
             End If
 
-            If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 cnn = CreateObject("ADODB.Connection")
                 rst = CreateObject("ADODB.Recordset")
                 OpenConnection(cnn, CurrentPath("HyperVMain.lst"))
                 OpenRecordSet(rst, "Select * from tblServers where [Domain Name]='" & Replace(strDomain, "'", "''") & "'", cnn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = ApplicationDatabase.MSSQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 If OpenDBConnectionEx(cnn, ADConnectionManager.GetSQLDBName) Then
                     OpenRecordsetEx(cnn, rst, "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers] where [Domain Name]='" & Replace(strDomain, "'", "''") & "'")
                 End If
@@ -787,12 +787,12 @@ ErrorHandler:
                 rst.MoveNext()
             Loop
 
-            If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseRecordset(rst)
             Else
                 CloseRecordsetEx(rst)
             End If
-            If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(cnn)
             Else
                 CloseDBConnectionEx(cnn)
@@ -926,7 +926,7 @@ ErrorHandler:
             strDomain = strDomainName
 
             DbInfo = String.Empty
-            If ADConnectionManager.BackEndDatabase = ApplicationDatabase.MSSQLServer Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 DbInfo = "MainDB"
             End If
 
@@ -950,7 +950,7 @@ ErrorHandler:
             Else
                 ' Without binding options, the cached tblADServers rows for this domain are
                 ' deleted before AddNodesADHosts reads that table.
-                If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     Zap("tblADServers", CurrentPath("HyperVMain.lst"), "[Domain Name]=" & Quotes(strDomain))
                 Else
                     ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & DbInfo & "tblADServers]", ADConnectionManager.GetSQLDBName, "[Domain Name]=" & Quotes(strDomain))
@@ -979,7 +979,7 @@ ErrorHandler:
             ' are added.
             TV.Items.Clear()
 
-            If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 cn = CreateObject("ADODB.Connection")
                 rs = CreateObject("ADODB.Recordset")
                 grswin = OpenConnection(cn, CurrentPath("HyperVMain.lst"))
@@ -987,7 +987,7 @@ ErrorHandler:
                 grswin = OpenDBConnectionEx(cn, ADConnectionManager.GetSQLDBName)
             End If
             If grswin Then
-                If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     grs = OpenRecordSet(rs, "Select distinct * from tblADServers where [Domain Name]='" & Replace(strDomain, "'", "''") & "'", cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 Else
                     grs = OpenRecordsetEx(cn, rs, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblADServers] where [Domain Name]='" & Replace(strDomain, "'", "''") & "'")
@@ -1025,12 +1025,12 @@ ErrorHandler:
                         rs.MoveNext()
                     Loop
                 End If
-                If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(rs)
                 Else
                     CloseRecordsetEx(rs)
                 End If
-                If ADConnectionManager.BackEndDatabase = ApplicationDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseConnection(cn)
                 Else
                     CloseDBConnectionEx(cn)
@@ -1074,10 +1074,10 @@ ErrorHandler:
     Public Sub RefreshDomain()
         RootNode.Items.Clear()
         DomainList.Clear()
-        If ADConnectionManager.EnumerationMode = EnumerationMode.ServerBrowserService Then
+        If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
 
             GetDomainsForBrowserService(DomainList, "computers", False)
-        ElseIf ADConnectionManager.EnumerationMode = EnumerationMode.ActiveDirectory Then
+        ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
             GetDomainsAD(DomainList, "computers", False)
         End If
         FillDomains(DomainList)

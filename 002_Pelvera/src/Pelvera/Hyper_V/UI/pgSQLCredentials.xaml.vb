@@ -32,7 +32,7 @@ Public Class pgSQLCredentials
                 If SqlAuthOption.IsChecked Then
                     optSqlAuth_CheckedChanged(sender, e)
                 End If
-                If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabase.SQL Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     If ADConnectionManager.CurrentAuthMode Then
                         SqlAuthOption.IsChecked = True
                         UserNameComboBox.Text = ADConnectionManager.SQLServerUserName
@@ -75,9 +75,9 @@ Public Class pgSQLCredentials
     Private Sub OptMultipleDB_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MultipleDatabaseOption.Checked, MultipleDatabaseOption.Unchecked
         Try
             If MultipleDatabaseOption.IsChecked Then
-                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDB
+                ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.MultipleDB
             Else
-                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB
+                ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.SingleDB
             End If
         Catch ex As Exception
             WriteToLog(Err().Number, Err().Description, "pgSQLCredentials", "OptMultipleDB_CheckedChanged")

@@ -4,7 +4,7 @@ Imports System.Diagnostics.Process
 Imports System.Windows.Forms
 Imports ZalvaVik
 Imports Hyper_V_Suite_Common
-Namespace Pelvera.Hyper_V.UI.Pelvera.Hyper_V.UI
+Namespace Pelvera.Hyper_V.UI
 Class App
     Inherits System.Windows.Application
 
@@ -55,15 +55,15 @@ Class App
                 ' Any value other than "MDB", including an empty one, selects SQL Server.
                 Select Case strBackEndDatabase
                     Case "MDB"
-                        ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseTypeObj.ACCESS
+                        ADConnectionManager.BackEndDatabase = DatabaseOption.MDB
                     Case Else
-                        ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseTypeObj.SQLSERVER
+                        ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
                 End Select
                 'Retrieve Database creation mode.
                 If bIsNewDatabase Then
-                    ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.CREATE_DATABASE_YES
+                    ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.MultipleDB
                 Else
-                    ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.CREATE_DATABASE_NO
+                    ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.SingleDB
                 End If
 
                 ' Auth mode 1 means SQL Server login and is the only case that loads a stored
@@ -74,7 +74,7 @@ Class App
                 Else
                     ADConnectionManager.CurrentAuthMode = 0
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseTypeObj.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     ' Only SQL Server with a SQL login and incomplete details forces first-load
                     ' handling; Access and Windows authentication never do here.
                     If Not bWindowsAuthentication AndAlso (String.IsNullOrEmpty(ADConnectionManager.SQLServerName) Or String.IsNullOrEmpty(ADConnectionManager.SQLServerUserName) Or String.IsNullOrEmpty(ADConnectionManager.SQLServerUserPassword)) Then
@@ -84,7 +84,7 @@ Class App
 
                 FindEnumMode(IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), ADConnectionManager.EnumerationMode)
 
-                Dim fLogo As New Global.App.Scheduling.UI.frmLogo
+                Dim fLogo As New Global.App.Scheduling.UI.frmSplash
 
                 ' The splash stays open through the checks below and is closed only if they all
                 ' succeed.

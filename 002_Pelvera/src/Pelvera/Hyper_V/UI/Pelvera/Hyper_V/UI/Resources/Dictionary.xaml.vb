@@ -1,6 +1,6 @@
 Imports System.Windows
 
-Namespace Pelvera.Hyper_V.UI.Pelvera.Hyper_V.UI.Resources
+Namespace Pelvera.Hyper_V.UI.Resources
 Partial Public Class Dictionary
     Inherits ResourceDictionary
     ''' <summary>
