@@ -96,9 +96,9 @@ Friend Partial Class BrowseComputersForm
                             If (ADConnectionManager.EnumerationMode = 0) Then
                                 ' IIf evaluates both branches, so CurrentPath and GetSQLDBName are
                                 ' both called whatever the back end is.
-                                ComputerTreeHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), dtt, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                                ReportState.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), dtt, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                             ElseIf (ADConnectionManager.EnumerationMode = 1) Then
-                                ComputerTreeHelper.LoadComputersToTreeForAD(dtt, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                                ReportState.LoadComputersToTreeForAD(dtt, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                             End If
                             SetChildNodeState(dtt, True)
                         End If
@@ -267,13 +267,13 @@ Friend Partial Class BrowseComputersForm
             If tmpNode.FirstNode.ImageKey = "torch" Then
                 ' Lets pending paint messages run before the form's redraw is locked for the load.
                 System.Windows.Forms.Application.DoEvents()
-                ComputerTreeHelper.LockWindowUpdate(Me.Handle.ToInt32)
+                mGlob.LockWindowUpdate(Me.Handle.ToInt32)
                 If (ADConnectionManager.EnumerationMode = 0) Then
-                    ComputerTreeHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), tmpNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                    ReportState.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), tmpNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                 Else
-                    ComputerTreeHelper.LoadComputersToTreeForAD(tmpNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                    ReportState.LoadComputersToTreeForAD(tmpNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                 End If
-                ComputerTreeHelper.LockWindowUpdate(0)
+                mGlob.LockWindowUpdate(0)
             End If
         End If
 
@@ -289,7 +289,7 @@ Friend Partial Class BrowseComputersForm
         If (Me.tvwEnterprise.SelectedNode Is Nothing) = False Then
             ' When the helper returns True, the flag makes the next NodeMouseClick return without
             ' touching check states. That handler clears the flag again.
-            mIgnoreNodeClick = ComputerTreeHelper.IgnoreKeyboardInputForNodeSelection(rl)
+            mIgnoreNodeClick = mGlob.IgnoreKeyboardInputForNodeSelection(rl)
             If mIgnoreNodeClick = False Then
                 rl = 0
                 ' Other keys are handled as a click on the selected node, so a keyboard check
@@ -324,12 +324,12 @@ Friend Partial Class BrowseComputersForm
         Dim oNode1 As System.Windows.Forms.TreeNode
         Dim CloneNode As System.Windows.Forms.TreeNode = Nothing
         oNode1 = Nothing
-        ComputerTreeHelper.GetTreeNode(tn.Name, tvwHiddenSource, oNode)
+        ReportState.GetTreeNode(tn.Name, tvwHiddenSource, oNode)
         If Not (oNode Is Nothing) Then
             If Not oNode.GetNodeCount(False) = 0 Then
                 oNode1 = oNode.FirstNode
                 While Not oNode1 Is Nothing
-                    ComputerTreeHelper.GetTreeNode(oNode1.Name, tvwEnterprise, CloneNode)
+                    ReportState.GetTreeNode(oNode1.Name, tvwEnterprise, CloneNode)
                     If Not (CloneNode Is Nothing) Then
                         tvwEnterprise_NodeMouseClick(tvwEnterprise, New System.Windows.Forms.TreeNodeMouseClickEventArgs(CloneNode, System.Windows.Forms.MouseButtons.None, 0, 0, 0))
                     End If
@@ -364,7 +364,7 @@ Friend Partial Class BrowseComputersForm
                 iter = InStr(ServerPath, "\")
                 ServerDomain = Mid(ServerPath, 1, iter - 1)
                 ServerName = Mid(ServerPath, iter + 1)
-                Call ComputerTreeHelper.GetTreeNode(LCase(ServerDomain), tv, oServerNameNode)
+                Call ReportState.GetTreeNode(LCase(ServerDomain), tv, oServerNameNode)
                 If ((oServerNameNode Is Nothing) = True) Then
                     ' The hidden tree mirrors the visible keys: the domain key is the lower-case
                     ' domain, the computer key is the lower-case full path. "CORP\HOST1" gives key
@@ -382,8 +382,8 @@ ExitProc:
         Exit Sub
 
 ErrorHandler:
-        If ComputerTreeHelper.ISEmpty(mErrorLogFile) = False Then
-            ComputerTreeHelper.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "TransferSelectedServers", Nothing)
+        If mGlob.ISEmpty(mErrorLogFile) = False Then
+            ReportState.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "TransferSelectedServers", Nothing)
         End If
         Resume ExitProc
 
@@ -403,7 +403,7 @@ ErrorHandler:
         oDomainPathNode = Nothing
         Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
         Dim stubPropHwnd As IntPtr = Me.Handle
-        ComputerTreeHelper.LockWindowUpdate(stubPropHwnd.ToInt32)
+        mGlob.LockWindowUpdate(stubPropHwnd.ToInt32)
         tv.Nodes.Clear()
         tv.ImageList = Me.img16by16
         ' Domain nodes go under this single root, and cmdOK walks only its children.
@@ -437,7 +437,7 @@ ErrorHandler:
 ' ExitProc is also reached from the handler through Resume, so the window is unlocked and the
 ' cursor restored after an error too.
 ExitProc:
-        ComputerTreeHelper.LockWindowUpdate(0)
+        mGlob.LockWindowUpdate(0)
         Cursor.Current = System.Windows.Forms.Cursors.Default
 
         If IsNothing(vDomains) = False Then
@@ -446,8 +446,8 @@ ExitProc:
         Exit Sub
 
 ErrorHandler:
-        If ComputerTreeHelper.ISEmpty(mErrorLogFile) = False Then
-            ComputerTreeHelper.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "LoadDomainsToTree", Nothing)
+        If mGlob.ISEmpty(mErrorLogFile) = False Then
+            ReportState.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "LoadDomainsToTree", Nothing)
         End If
         Resume ExitProc
 
@@ -466,12 +466,12 @@ ErrorHandler:
                 ' Domain keys in both trees are the lower-case domain name, so a domain from the
                 ' caller's list matches only one still offered by the profile or directory. Its
                 ' computers are loaded at once so earlier choices exist as nodes.
-                ComputerTreeHelper.GetTreeNode(oNode.Name, tvwEnterprise, oDomainPathNode)
+                ReportState.GetTreeNode(oNode.Name, tvwEnterprise, oDomainPathNode)
                 If Not oDomainPathNode Is Nothing Then
                     If (ADConnectionManager.EnumerationMode = 0) Then
-                        ComputerTreeHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), oDomainPathNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                        ReportState.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), oDomainPathNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                     Else
-                        ComputerTreeHelper.LoadComputersToTreeForAD(oDomainPathNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                        ReportState.LoadComputersToTreeForAD(oDomainPathNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                     End If
                 End If
                 oNode = oNode.NextNode
@@ -493,8 +493,8 @@ ErrorHandler:
             End If
 
         Catch exc As System.Exception
-            If ComputerTreeHelper.ISEmpty(mErrorLogFile) = False Then
-                ComputerTreeHelper.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "cmdNewDirectoryContext_Click", Nothing)
+            If mGlob.ISEmpty(mErrorLogFile) = False Then
+                ReportState.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "cmdNewDirectoryContext_Click", Nothing)
             End If
         End Try
 
@@ -515,7 +515,7 @@ ErrorHandler:
         Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
         Dim strDomain As String
         Dim stubPropHwnd As IntPtr = Me.Handle
-        ComputerTreeHelper.LockWindowUpdate(stubPropHwnd.ToInt32)
+        mGlob.LockWindowUpdate(stubPropHwnd.ToInt32)
         tv.Nodes.Clear()
         tv.ImageList = Me.img16by16
         oDomainPathNode = tv.Nodes.Add("" _
@@ -541,13 +541,13 @@ ErrorHandler:
         End If
 
 ExitProc:
-        ComputerTreeHelper.LockWindowUpdate(0)
+        mGlob.LockWindowUpdate(0)
         Cursor.Current = System.Windows.Forms.Cursors.Default
         Exit Sub
 
 ErrorHandler:
-        If ComputerTreeHelper.ISEmpty(mErrorLogFile) = False Then
-            ComputerTreeHelper.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "LoadDomainsToTreeForAD", Nothing)
+        If mGlob.ISEmpty(mErrorLogFile) = False Then
+            ReportState.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "LoadDomainsToTreeForAD", Nothing)
         End If
         Resume ExitProc
 

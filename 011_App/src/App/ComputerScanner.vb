@@ -43,7 +43,7 @@ Friend Class ComputerScanner
         Dim strCondition As String
         Dim strTableName As String = String.Empty
         IsDomainMember = False
-        strCondition = "[Domain Name]=" & ComputerTreeHelper.Quotes(strDomainName) & " AND [Host Name]=" & ComputerTreeHelper.Quotes(strHostName)
+        strCondition = "[Domain Name]=" & mGlob.Quotes(strDomainName) & " AND [Host Name]=" & mGlob.Quotes(strHostName)
         ' The backend flag picks the table. 0 means the desktop database, and any other value
         ' means the server database with its table-name prefix.
         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
@@ -60,8 +60,8 @@ exit_function:
 LocalError:
         ' Errors are logged only when a log file name has been set; otherwise they are dropped
         ' silently and only the return value shows the failure.
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "IsDomainMember", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "IsDomainMember", Nothing)
         End If
         IsDomainMember = False
         Resume exit_function
@@ -122,8 +122,8 @@ exit_function:
         End If
         Exit Function
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetRecordCount", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetRecordCount", Nothing)
         End If
         ' -1 marks a query error so callers can tell it apart from an empty table; the checks "=
         ' 0" and "> 0" both reject it.
@@ -154,8 +154,8 @@ exit_function:
         OpenConnection = blnIsSuccess
         Exit Function
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "OpenConnection", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "OpenConnection", Nothing)
         End If
         blnIsSuccess = False
         Resume exit_function
@@ -185,8 +185,8 @@ exit_function:
         OpenRecordSet = blnIsOpen
         Exit Function
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseRecordset", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseRecordset", Nothing)
         End If
         blnIsOpen = False
         Resume exit_function
@@ -207,8 +207,8 @@ exit_sub:
         If blnSetNothing = True Then objRecordset = Nothing
         Exit Sub
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseRecordset", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseRecordset", Nothing)
         End If
         Resume exit_sub
     End Sub
@@ -224,8 +224,8 @@ exit_sub:
         objConnection = Nothing
         Exit Sub
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseConnection", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseConnection", Nothing)
         End If
         Resume exit_sub
     End Sub
@@ -259,8 +259,8 @@ exit_function:
         DeleteRecords = blnIsRecordDeleted
         Exit Function
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "DeleteRecords", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "DeleteRecords", Nothing)
         End If
         DeleteRecords = False
         Resume exit_function
@@ -278,7 +278,7 @@ LocalError:
         Dim intRecordCount As Integer
         Dim strTableName As String = String.Empty
 
-        strCondition = "[Domain Name]=" & ComputerTreeHelper.Quotes(strDomainName)
+        strCondition = "[Domain Name]=" & mGlob.Quotes(strDomainName)
         GetComputerList = True
         ' On the desktop database the prefix stays empty, so the table is "[tblServers]". On the
         ' server it gets the SQL prefix and "SCPRCOMP", so a prefix of "X_" gives
@@ -304,8 +304,8 @@ exit_function:
         GetComputerList = GetComputerList
         Exit Function
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetComputerList", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetComputerList", Nothing)
         End If
         GetComputerList = False
         Resume exit_function
@@ -380,8 +380,8 @@ exit_function:
         Windows.Forms.Cursor.Current = Cursors.Default
         Exit Function
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "SaveComputerList", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "SaveComputerList", Nothing)
         End If
         blnIsComputerAdded = False
         Resume exit_function
@@ -481,8 +481,8 @@ exit_function:
         Windows.Forms.Cursor.Current = Cursors.Default
         Exit Function
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "SaveDomainList", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "SaveDomainList", Nothing)
         End If
         blnIsDomainAdded = False
         Resume exit_function
@@ -515,8 +515,8 @@ LocalError:
         varErrorInfo = New Object(1) {}
         varErrorInfo(0) = intErrNumber
         varErrorInfo(1) = Err.Description
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, intErrNumber, strErrDescription, MODULE_NAME, "LookupIPAddress", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, intErrNumber, strErrDescription, MODULE_NAME, "LookupIPAddress", Nothing)
         End If
         blnIsComputerFound = False
         Resume exit_function
@@ -526,7 +526,7 @@ LocalError:
         Dim arrIPString() As String
         Dim blnIsValid As Boolean
         blnIsValid = False
-        If Not ComputerTreeHelper.ISEmpty(Trim(strIPaddress)) Then
+        If Not mGlob.ISEmpty(Trim(strIPaddress)) Then
             ' Trim is used only for the empty test. The split uses the untrimmed text, so a
             ' leading space counts toward the first part's length.
             arrIPString = Split(strIPaddress, ".")
@@ -573,8 +573,8 @@ LocalError:
         varErrorInfo = New Object(1) {}
         varErrorInfo(0) = intErrNumber
         varErrorInfo(1) = Err.Description
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, intErrNumber, strErrDescription, MODULE_NAME, "GetComputerDomainName", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, intErrNumber, strErrDescription, MODULE_NAME, "GetComputerDomainName", Nothing)
         End If
         blnIsComputerFound = False
         Resume exit_function
@@ -592,7 +592,7 @@ LocalError:
         Else
             strTableName = "[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblServers]"
         End If
-        strCondition = "[Domain Name]=" & ComputerTreeHelper.Quotes(strDomainName)
+        strCondition = "[Domain Name]=" & mGlob.Quotes(strDomainName)
         GetComputerListForUserProfile = True
         intRecordCount = GetRecordCount(strTableName, strDatabaseName, strCondition)
         If intRecordCount = 0 Then
@@ -612,8 +612,8 @@ exit_function:
         GetComputerListForUserProfile = GetComputerListForUserProfile
         Exit Function
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetComputerList", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetComputerList", Nothing)
         End If
         GetComputerListForUserProfile = False
         Resume exit_function
@@ -630,7 +630,7 @@ LocalError:
         End If
         objHost = CreateObject("HyperVDomainScannerHelper.ScanProfileHelper")
         ' The log file is passed on only when one is set.
-        If ComputerTreeHelper.ISEmpty(strErrorLogFileName) = False Then
+        If mGlob.ISEmpty(strErrorLogFileName) = False Then
             objHost.ErrorLogFileName = strErrorLogFileName
         End If
         ' The helper takes the count before the array, the reverse of this method's parameter
@@ -643,8 +643,8 @@ exit_function:
         EnumerateDomain = blnIsSuccess
         Exit Function
 LocalError:
-        If Not ComputerTreeHelper.ISEmpty(strErrorLogFileName) Then
-            ComputerTreeHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "EnumerateDomain", Nothing)
+        If Not mGlob.ISEmpty(strErrorLogFileName) Then
+            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "EnumerateDomain", Nothing)
         End If
         blnIsSuccess = False
         Resume exit_function

@@ -71,7 +71,7 @@ Friend Class ScanProfileForm
     ''' </summary>
     Private Sub EnableControls()
         If _optProfileType_2.Checked Then
-            If Not ComputerTreeHelper.ISEmpty(Trim(txtComputerListFileName.Text)) Then
+            If Not mGlob.ISEmpty(Trim(txtComputerListFileName.Text)) Then
                 _cmdImportEntries_0.Enabled = True
             Else
                 _cmdImportEntries_0.Enabled = False
@@ -87,7 +87,7 @@ Friend Class ScanProfileForm
                 _cmdVerifyImportedList_0.Enabled = False
             End If
         ElseIf _optProfileType_3.Checked Then
-            If Not ComputerTreeHelper.ISEmpty(Trim(txtIPAddressListFileName.Text)) Then
+            If Not mGlob.ISEmpty(Trim(txtIPAddressListFileName.Text)) Then
                 _cmdImportEntries_1.Enabled = True
             Else
                 _cmdImportEntries_1.Enabled = False
@@ -128,7 +128,7 @@ Friend Class ScanProfileForm
         End If
         ' ImportData fills m_cImportedComputers from the text file. A False result means the file
         ' could not be used at all, while problems with single lines show up in ErrorItemsCount.
-        If m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, ScanConstants.ImportDataSourceTypeEnum.ImportDataFromTextFile, sImportFile) Then
+        If m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, ScanConstants.ImportDataSource.ImportDataFromTextFile, sImportFile) Then
             EnableControls()
             If m_cImportedComputers.ErrorItemsCount = 0 Then
                 MsgBox("Imported successfully.", MsgBoxStyle.Information, "Scan Profile (Host Computers)")
@@ -154,14 +154,14 @@ CleanUp:
         System.Windows.Forms.Cursor.Current = Cursors.Default
         Exit Sub
 ErrorHandler:
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
         End If
         Resume CleanUp
     End Sub
     ''' <summary>
     ''' Edit mode: reloads the entries stored with a saved imported profile. The source is the saved
-    ''' profile store (SavedProfiles.dat for the Be_0 back end, the SQL database otherwise), not the
+    ''' profile store (SavedProfiles.dat for the Access back end, the SQL database otherwise), not the
     ''' original text file.
     ''' </summary>
     Private Function LoadImportedList() As Boolean
@@ -181,7 +181,7 @@ ErrorHandler:
         End If
         ' IIf evaluates both branches, so CurrentPath and GetSQLDBName are both called whichever
         ' back end is active.
-        bSuccess = m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, 0, IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0, Hyper_V_Suite_Common.mGlob.CurrentPath("SavedProfiles.dat", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()))
+        bSuccess = m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, 0, IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("SavedProfiles.dat", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()))
         LoadImportedList = bSuccess
     End Function
 
@@ -251,7 +251,7 @@ ErrorHandler:
         dlgOpenOpen.FileName = vbNullString
         dlgOpenOpen.ShowDialog()
         sFileName = Trim(dlgOpenOpen.FileName)
-        If ComputerTreeHelper.ISEmpty(sFileName) Then
+        If mGlob.ISEmpty(sFileName) Then
             Exit Sub
         End If
         If Index = 0 Then
@@ -320,7 +320,7 @@ ErrorHandler:
         Else
             lProfileType = HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum.spTypeUnknown
         End If
-        If ComputerTreeHelper.ISEmpty(sProfileName) Then
+        If mGlob.ISEmpty(sProfileName) Then
             'Display a message and exit.
             MsgBox("Profile name cannot be empty.", MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
             Me.txtProfileName.Focus()
@@ -330,7 +330,7 @@ ErrorHandler:
         ' and the existing profile is updated.
         If Me.m_eConnectionMode = ScanProfile.ScanProfileCreationDispositionEnum.spDispositionCreateNew Then
             If Me.m_ProfileObject.ScanProfileExists(sProfileName) Then
-                MsgBox("A Profile called " & ComputerTreeHelper.Quotes(sProfileName) & " already exists.", MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
+                MsgBox("A Profile called " & mGlob.Quotes(sProfileName) & " already exists.", MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                 Exit Sub
             End If
         End If
@@ -338,7 +338,7 @@ ErrorHandler:
         ' Window painting is frozen from here on. Every later path, including the error handler,
         ' goes through CleanUp, which releases the lock.
         Dim hWnd As System.IntPtr = Me.Handle
-        ComputerTreeHelper.LockWindowUpdate(hWnd.ToInt32)
+        mGlob.LockWindowUpdate(hWnd.ToInt32)
         bUserRequestedOK = False
         If ValidateProfileData(sProfileName, lProfileType) Then
             System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
@@ -348,7 +348,7 @@ ErrorHandler:
                     If Me.m_eConnectionMode = ScanProfile.ScanProfileCreationDispositionEnum.spDispositionCreateNew Then
                         sMsg = "Profile created successfully."
                     ElseIf Me.m_eConnectionMode = ScanProfile.ScanProfileCreationDispositionEnum.spDispositionEditExisting Then
-                        sMsg = ComputerTreeHelper.Quotes(sProfileName) & " has been updated."
+                        sMsg = mGlob.Quotes(sProfileName) & " has been updated."
                     End If
                     ' For the OS filter types the saved sub-type is the version bitmask built by
                     ' PrepareProfileData. Other types pass 0.
@@ -384,7 +384,7 @@ CleanUp:
             End If
         End If
         System.Windows.Forms.Cursor.Current = Cursors.Default
-        ComputerTreeHelper.LockWindowUpdate(0)
+        mGlob.LockWindowUpdate(0)
         If bUserRequestedOK Then
             Me.Close()
         End If
@@ -392,8 +392,8 @@ CleanUp:
 ErrorHandler:
         lErrNum = Err.Number
         sErrDes = Err.Description
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, lErrNum, sErrDes, MODULE_NAME, "cmdOK_Click", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, lErrNum, sErrDes, MODULE_NAME, "cmdOK_Click", Nothing)
         End If
         System.Windows.Forms.Cursor.Current = Cursors.Default
         MsgBox("The following error occurred saving the profile:" & vbNewLine & sErrDes, MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
@@ -416,17 +416,17 @@ ErrorHandler:
         bIsDomainListAvailable = False
         bResult = False
         Me.lstDomainList.Items.Clear()
-        ' The cache lives in Hosts.lst for the Be_0 back end and in the SQL database otherwise.
+        ' The cache lives in Hosts.lst for the Access back end and in the SQL database otherwise.
         ' Each later step uses the helper that matches the back end.
-        If Me.m_objScanner.GetDomainList(CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()))) Then
+        If Me.m_objScanner.GetDomainList(CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()))) Then
             System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 bSuccess = Me.m_objScanner.OpenConnection(oConnection, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True))
             Else
                 bSuccess = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(oConnection, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())
             End If
             If bSuccess Then
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0 Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     'Load Domain Objects
                     bIsDomainListAvailable = Me.m_objScanner.OpenRecordSet(rs, "SELECT [Domain Name] FROM [tblDomains]", oConnection, ScanConstants.CursorType.adOpenForwardOnly, ScanConstants.LockType.adLockReadOnly, ScanConstants.CursorLocation.adUseServer)
                 Else
@@ -445,14 +445,14 @@ ErrorHandler:
 ' family that opened them.
 CleanUp:
         If rs IsNot Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 Me.m_objScanner.CloseRecordset(rs, True)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rs)
             End If
         End If
         If oConnection IsNot Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 Me.m_objScanner.CloseConnection(oConnection)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(oConnection)
@@ -467,8 +467,8 @@ CleanUp:
         LoadAllDomains = bResult
         Exit Function
 ErrorHandler:
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadAllDomains", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadAllDomains", Nothing)
         End If
         Resume CleanUp
     End Function
@@ -489,7 +489,7 @@ ErrorHandler:
             ' loads.
             Me.Refresh()
             System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
-            ComputerTreeHelper.LockWindowUpdate(Me.Handle.ToInt32)
+            mGlob.LockWindowUpdate(Me.Handle.ToInt32)
             If Me.m_eConnectionMode = ScanProfile.ScanProfileCreationDispositionEnum.spDispositionEditExisting Then
                 If Me.m_ProfileObject.GetProfileSettings(Me.m_sProfileName, m_eProfileType, vImportedComputers, m_cSelectedDomains) Then
                     If LoadProfileDetails(Me.m_sProfileName, m_eProfileType, vImportedComputers, m_cSelectedDomains) Then
@@ -515,7 +515,7 @@ ErrorHandler:
                 Me.optProfileType(OPT_SELECT_COMPUTERS).Checked = True
             End If
             System.Windows.Forms.Cursor.Current = Cursors.Default
-            ComputerTreeHelper.LockWindowUpdate(0)
+            mGlob.LockWindowUpdate(0)
         End If
         If m_eProfileType = ScanProfile.ScanProfileTypeEnum.spTypeSelectedComputerList Then
             'Clear selected computer list
@@ -584,15 +584,15 @@ ErrorHandler:
         Else
             Me.cmdRemove.Enabled = True
         End If
-        ' For Be_0 the prefix stays empty and the plain table names are used.
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_1 Then
+        ' For the Access back end the prefix stays empty and the plain table names are used.
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
             sDesc = Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "SCPRCOMP"
         End If
 
         ' Both host cache tables are emptied every time the dialog opens. Domain and host lookups
         ' in cmdAdd_Click and LoadAllDomains therefore rebuild them from the network.
-        Me.m_objScanner.DeleteRecords("[" & sDesc & "tblServers]", CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), "")
-        Me.m_objScanner.DeleteRecords("[" & sDesc & "tblDomains]", CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), "")
+        Me.m_objScanner.DeleteRecords("[" & sDesc & "tblServers]", CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), "")
+        Me.m_objScanner.DeleteRecords("[" & sDesc & "tblDomains]", CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), "")
         Me.m_ProfileObject.IsDirty = False
         ' Cancel is the default outcome, and only a successful save in cmdOK_Click changes it to
         ' Apply. Closing with the title-bar button therefore counts as cancel.
@@ -638,7 +638,7 @@ ErrorHandler:
                 ' Domains are loaded only on the first switch to the OS versions option: from the
                 ' scanner cache in WMI mode, from Active Directory otherwise.
                 If Me.lstDomainList.Items.Count = 0 Then
-                    If Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = eEnumerationMode.peModeWMI Then
+                    If Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                         LoadAllDomains()
                     Else
                         LoadAllDomainsForAD()
@@ -715,8 +715,8 @@ CleanUp:
         Exit Function
 ErrorHandler:
         bIsProfileAvailable = False
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "PrepareProfileData", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "PrepareProfileData", Nothing)
         End If
         Resume CleanUp
     End Function
@@ -887,8 +887,8 @@ CleanUp:
         End If
         Exit Function
 ErrorHandler:
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "IsValidFile", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "IsValidFile", Nothing)
         End If
         bValid = False
         Resume CleanUp
@@ -915,7 +915,7 @@ ErrorHandler:
             Me.txtComputer.SelectionStart = 0
             Me.txtComputer.SelectionLength = Len(Me.txtComputer.Text)
             sComputer = UCase(Trim(txtComputer.Text))
-            If ComputerTreeHelper.IsValidHostName(sComputer) = False Then
+            If ReportState.IsValidHostName(sComputer) = False Then
                 sMsg = "Enter a valid computer name in Domain\Computer format."
                 MsgBox(sMsg, MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                 If Me.txtComputer.Enabled Then
@@ -924,7 +924,7 @@ ErrorHandler:
                 Exit Sub
             End If
             If Me.IsDuplicateEntry(Me.lstComputers, sComputer, iIndex) Then
-                sMsg = ComputerTreeHelper.Quotes(sComputer) & " is already added to the Host list"
+                sMsg = mGlob.Quotes(sComputer) & " is already added to the Host list"
                 MsgBox(sMsg, MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                 If Me.txtComputer.Enabled Then
                     Me.txtComputer.Focus()
@@ -947,25 +947,25 @@ ErrorHandler:
                 ' If the WMI ping itself fails, the host is not rejected. The failure is logged
                 ' from the number and text in v_AddressStatusInformation and the checks go on.
                 If Not bIsHostAvailable Then
-                    If Not IsNothing(v_AddressStatusInformation) AndAlso Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-                        ComputerTreeHelper.WriteToLogFile(mlLogFile, CInt(v_AddressStatusInformation(0)), CStr(v_AddressStatusInformation(1)), MODULE_NAME, "cmdAdd_Click", "Ping: " & sHostName)
+                    If Not IsNothing(v_AddressStatusInformation) AndAlso Not mGlob.ISEmpty(mlLogFile) Then
+                        ReportState.WriteToLogFile(mlLogFile, CInt(v_AddressStatusInformation(0)), CStr(v_AddressStatusInformation(1)), MODULE_NAME, "cmdAdd_Click", "Ping: " & sHostName)
                     End If
                 Else
                     ' A non-zero WMI status is a failed ping. A second ping through
                     ' My.Computer.Network is tried before rejecting, but only when a log file is
                     ' set.
                     If lStatusCode > 0 Then
-                        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
+                        If Not mGlob.ISEmpty(mlLogFile) Then
                             Try
                                 If My.Computer.Network.Ping(sHostName) Then
                                     ' Skips the rejection and continues with the domain checks.
                                     GoTo HostReachable
                                 End If
                             Catch exPing As Exception
-                                ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdAdd_Click", Nothing)
+                                ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdAdd_Click", Nothing)
                             End Try
                             sMsg = "The specified host was not found."
-                            ComputerTreeHelper.WriteToLogFile(mlLogFile, -1, sMsg, MODULE_NAME, "cmdAdd_Click", Nothing)
+                            ReportState.WriteToLogFile(mlLogFile, -1, sMsg, MODULE_NAME, "cmdAdd_Click", Nothing)
                         End If
                         MsgBox(sMsg, MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                         If Me.txtComputer.Enabled Then
@@ -979,9 +979,9 @@ HostReachable:
 
                 System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
                 ' Filter used against the cached tables, with the domain name quoted by
-                ' ComputerTreeHelper.Quotes.
-                sRequestedDomainName = "[Domain Name]=" & ComputerTreeHelper.Quotes(sDomainName)
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0 Then
+                ' mGlob.Quotes.
+                sRequestedDomainName = "[Domain Name]=" & mGlob.Quotes(sDomainName)
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     m_tblDomains = "[tbldomains]"
                     m_tblServers = "[tblServers]"
                 Else
@@ -990,19 +990,19 @@ HostReachable:
                 End If
 
                 System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
-                lRecordCount = m_objScanner.GetRecordCount(m_tblDomains, CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), "")
+                lRecordCount = m_objScanner.GetRecordCount(m_tblDomains, CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), "")
                 ' Fills the domain cache only when it is empty. Load empties it each time the
                 ' dialog opens.
                 If lRecordCount = 0 Then
-                    bIsDomainMember = m_objScanner.GetDomainList(CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())))
+                    bIsDomainMember = m_objScanner.GetDomainList(CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())))
                 End If
                 System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
-                lRecordCount = m_objScanner.GetRecordCount(m_tblDomains, CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), sRequestedDomainName)
+                lRecordCount = m_objScanner.GetRecordCount(m_tblDomains, CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), sRequestedDomainName)
                 ' A domain missing from the cache is still accepted if IsDomainExist finds it
                 ' through the WinNT provider, the forest or the connection table.
                 If lRecordCount = 0 AndAlso Me.IsDomainExist(sDomainName) = False Then
                     'Display a message and exit.
-                    MsgBox("The domain " & ComputerTreeHelper.Quotes(sDomainName) & " was not found.", MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
+                    MsgBox("The domain " & mGlob.Quotes(sDomainName) & " was not found.", MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                     If Me.txtComputer.Enabled Then
                         Me.txtComputer.Focus()
                     End If
@@ -1011,15 +1011,15 @@ HostReachable:
                 End If
 
                 System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
-                lRecordCount = m_objScanner.GetRecordCount(m_tblServers, CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), sRequestedDomainName)
+                lRecordCount = m_objScanner.GetRecordCount(m_tblServers, CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), sRequestedDomainName)
                 ' Host names for a domain are fetched once and then served from the cache.
                 If lRecordCount = 0 Then
                     'Get the host names
-                    bIsDomainMember = m_objScanner.GetComputerList(CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), sDomainName)
+                    bIsDomainMember = m_objScanner.GetComputerList(CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), sDomainName)
                 End If
                 System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
                 'Check whether the host name specified belongs to an AD domain member.
-                bIsDomainMember = m_objScanner.IsDomainMember(CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = eBackendSelection.Be_0, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), sDomainName, sHostName)
+                bIsDomainMember = m_objScanner.IsDomainMember(CStr(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("Hosts.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())), sDomainName, sHostName)
             Else
                 bIsDomainMember = True
             End If
@@ -1037,8 +1037,8 @@ HostReachable:
                 Me.cmdRemove.Enabled = False
             End If
         Catch ex As Exception
-            If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-                ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdAdd_Click", Nothing)
+            If Not mGlob.ISEmpty(mlLogFile) Then
+                ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdAdd_Click", Nothing)
             End If
             Exit Sub
         Finally
@@ -1170,8 +1170,8 @@ HostReachable:
         ahAddressStatusCode = -1
         Dim sDescription As String
 
-        If ComputerTreeHelper.WMIOpenObjectEx(Nothing, "root\cimv2", Nothing, Nothing, oNetWmi, v_AddressStatusInformation) Then
-            oPingResults = oNetWmi.ExecQuery("SELECT * FROM Win32_PingStatus WHERE Address = " & ComputerTreeHelper.Quotes(sHostAddress))
+        If mGlob.WMIOpenObjectEx(Nothing, "root\cimv2", Nothing, Nothing, oNetWmi, v_AddressStatusInformation) Then
+            oPingResults = oNetWmi.ExecQuery("SELECT * FROM Win32_PingStatus WHERE Address = " & mGlob.Quotes(sHostAddress))
             For Each oPingStatus In oPingResults
                 If Not IsDBNull(oPingStatus.StatusCode) Then
                     ahAddressStatusCode = CInt(oPingStatus.StatusCode)
@@ -1193,8 +1193,8 @@ CleanUp:
 ErrorHandler:
         lErrorNumber = Err.Number
         sDescription = Err.Description
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, lErrorNumber, sDescription, MODULE_NAME, "IsHostAvailable", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, lErrorNumber, sDescription, MODULE_NAME, "IsHostAvailable", Nothing)
         End If
         v_AddressStatusInformation = New Object(1) {}
         v_AddressStatusInformation(0) = lErrorNumber
@@ -1254,8 +1254,8 @@ CleanUp:
         LoadProfileDetails = bIsProfileAvailable
         Exit Function
 ErrorHandler:
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadProfileDetails", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadProfileDetails", Nothing)
         End If
         bIsProfileAvailable = False
         Resume CleanUp
@@ -1277,8 +1277,8 @@ ErrorHandler:
         End If
         Exit Sub
 ErrorHandler:
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadDomainList", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadDomainList", Nothing)
         End If
     End Sub
     Private Sub SetImportFileName(ByVal sFiles As Object, ByVal eProfileType As HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum)
@@ -1355,13 +1355,13 @@ CleanUp:
         LoadAllDomainsForAD = bSuccess
         Exit Function
 ErrorHandler:
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadAllDomainsForAD", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadAllDomainsForAD", Nothing)
         End If
         Resume CleanUp
     End Function
     Private Sub btnEnumDomains_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        If (Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = eEnumerationMode.peModeAD AndAlso Hyper_V_Suite_Common.ADConnectionManager.EnumerateDomainsInForest()) Then
+        If (Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory AndAlso Hyper_V_Suite_Common.ADConnectionManager.EnumerateDomainsInForest()) Then
             LoadAllDomainsForAD()
         End If
     End Sub
@@ -1386,7 +1386,7 @@ ErrorHandler:
         dlgOpenOpen.FileName = vbNullString
         dlgOpenOpen.ShowDialog()
         Dim filName As String = Trim(dlgOpenOpen.FileName)
-        If ComputerTreeHelper.ISEmpty(filName) Then
+        If mGlob.ISEmpty(filName) Then
             Exit Sub
         End If
         txtIPAddressListFileName.Text = filName
@@ -1408,7 +1408,7 @@ ErrorHandler:
         If m_cImportedComputers Is Nothing Then
             m_cImportedComputers = New ImportResults
         End If
-        If m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, ScanConstants.ImportDataSourceTypeEnum.ImportDataFromTextFile, sImportFile) Then
+        If m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, ScanConstants.ImportDataSource.ImportDataFromTextFile, sImportFile) Then
             EnableControls()
             If m_cImportedComputers.ErrorItemsCount = 0 Then
                 MsgBox("Imported successfully.", MsgBoxStyle.Information, "Scan Profile (Host Computers)")
@@ -1426,8 +1426,8 @@ CleanUp:
         System.Windows.Forms.Cursor.Current = Cursors.Default
         Exit Sub
 ErrorHandler:
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
         End If
         Resume CleanUp
 
@@ -1437,10 +1437,10 @@ ErrorHandler:
     ''' to the review dialog.
     ''' </summary>
     Private Sub _cmdVerifyImportedList_1_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles _cmdVerifyImportedList_1.Click
-        Dim lImportSource As ScanConstants.ImportDataSourceTypeEnum
+        Dim lImportSource As ScanConstants.ImportDataSource
         Dim objfrmImportedList As ImportDialog
         Dim lProfileType As HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum = HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum.spTypeImportedIPAddressList
-        lImportSource = ScanConstants.ImportDataSourceTypeEnum.ImportDataSourceUnspecified
+        lImportSource = ScanConstants.ImportDataSource.ImportDataSourceUnspecified
         Dim sImportFile As String = ""
         objfrmImportedList = New ImportDialog
         objfrmImportedList.SetInfo(m_sAppPath, mlLogFile, Trim(txtProfileName.Text), lProfileType, lImportSource, sImportFile, Me.m_ProfileObject, m_cImportedComputers)
@@ -1455,7 +1455,7 @@ ErrorHandler:
         dlgOpenOpen.FileName = vbNullString
         dlgOpenOpen.ShowDialog()
         Dim filName As String = Trim(dlgOpenOpen.FileName)
-        If ComputerTreeHelper.ISEmpty(filName) Then
+        If mGlob.ISEmpty(filName) Then
             Exit Sub
         End If
         txtComputerListFileName.Text = filName
@@ -1476,7 +1476,7 @@ ErrorHandler:
         If m_cImportedComputers Is Nothing Then
             m_cImportedComputers = New ImportResults
         End If
-        If m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, ScanConstants.ImportDataSourceTypeEnum.ImportDataFromTextFile, sImportFile) Then
+        If m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, ScanConstants.ImportDataSource.ImportDataFromTextFile, sImportFile) Then
             EnableControls()
             If m_cImportedComputers.ErrorItemsCount = 0 Then
                 MsgBox("Imported successfully.", MsgBoxStyle.Information, "Scan Profile (Host Computers)")
@@ -1494,16 +1494,16 @@ CleanUp:
         System.Windows.Forms.Cursor.Current = Cursors.Default
         Exit Sub
 ErrorHandler:
-        If Not ComputerTreeHelper.ISEmpty(mlLogFile) Then
-            ComputerTreeHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
+        If Not mGlob.ISEmpty(mlLogFile) Then
+            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
         End If
         Resume CleanUp
     End Sub
     Private Sub _cmdVerifyImportedList_0_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles _cmdVerifyImportedList_0.Click
-        Dim lImportSource As ScanConstants.ImportDataSourceTypeEnum
+        Dim lImportSource As ScanConstants.ImportDataSource
         Dim objfrmImportedList As ImportDialog
         Dim lProfileType As HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum = HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum.spTypeImportedComputerList
-        lImportSource = ScanConstants.ImportDataSourceTypeEnum.ImportDataSourceUnspecified
+        lImportSource = ScanConstants.ImportDataSource.ImportDataSourceUnspecified
         Dim sImportFile As String = ""
         objfrmImportedList = New ImportDialog
         objfrmImportedList.SetInfo(m_sAppPath, mlLogFile, Trim(txtProfileName.Text), lProfileType, lImportSource, sImportFile, Me.m_ProfileObject, m_cImportedComputers)

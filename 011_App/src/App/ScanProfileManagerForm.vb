@@ -679,7 +679,7 @@ ERR_SECTION:
         Dim computerSavedProfileDetailsOpen As Boolean = False
 
         Try
-            computerSavedProfileDetailsOpen = OpenSQLConnection(computerSavedProfileDetailsCon, ADConnectionManager.GetSQLDBName, Nothing)
+            computerSavedProfileDetailsOpen = OpenSQLConnection(computerSavedProfileDetailsCon, ADConnectionManager.GetSQLDBName)
             ' A missing or empty DataTable skips the copy, leaving the destination table with no
             ' rows.
             If IsNothing(computerSavedProfileDetailsDT) = False AndAlso computerSavedProfileDetailsDT.Rows.Count > 0 Then     ' datatable is not empty
@@ -701,7 +701,7 @@ ERR_SECTION:
                 End Using
             End If
 
-            Call CloseSQLConnection(computerSavedProfileDetailsCon, False, Nothing)
+            Call CloseSQLConnection(computerSavedProfileDetailsCon, False)
         Catch ex As Exception
             Call WriteToLogFile(ErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CopyToComputerSavedProfileDetails", Nothing)
         Finally
@@ -829,7 +829,7 @@ ERR_SECTION:
         Dim computersavedProfilesOpen As Boolean = False
 
         Try
-            computersavedProfilesOpen = OpenSQLConnection(computersavedProfilesCon, ADConnectionManager.GetSQLDBName, Nothing)
+            computersavedProfilesOpen = OpenSQLConnection(computersavedProfilesCon, ADConnectionManager.GetSQLDBName)
             If IsNothing(computerSavedProfilesDT) = False AndAlso computerSavedProfilesDT.Rows.Count > 0 Then     ' datatable is not empty
                 '
                 ' Get the columns that are added in the dataset and add it to computerSavedProfiles datatable.
@@ -849,7 +849,7 @@ ERR_SECTION:
                 End Using
             End If
 
-            Call CloseSQLConnection(computersavedProfilesCon, False, Nothing)
+            Call CloseSQLConnection(computersavedProfilesCon, False)
         Catch ex As Exception
             Call WriteToLogFile(ErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CopyToComputerSavedProfiles", Nothing)
         Finally

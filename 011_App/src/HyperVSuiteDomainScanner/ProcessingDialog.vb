@@ -141,13 +141,13 @@ Public Class ProcessingDialog
     End Sub
 
     ''' <summary>
-    ''' Handlers of onReportCollectionCanceled run before ReportState.isReportCancelled is set, so
+    ''' Handlers of onReportCollectionCanceled run before mGlob.isReportCancelled is set, so
     ''' they still see its previous value. The "C" flag is written last.
     ''' </summary>
     Private Sub objProgressDlg_OnCancelClicked() Handles objProgressDlg.OnCancelClicked
         If Not objProgressDlg Is Nothing Then
             RaiseEvent onReportCollectionCanceled()
-            ReportState.isReportCancelled = True
+            mGlob.isReportCancelled = True
             SetCancel() 'Set the 'C' flag in the hidden TextBox
         End If
     End Sub

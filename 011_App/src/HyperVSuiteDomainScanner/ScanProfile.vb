@@ -250,7 +250,7 @@ Namespace HyperVSuiteDomainScanner
         End Get
         Set(ByVal Value As String)
 
-            If Not ReportState.ISEmpty(Trim(Value)) Then
+            If Not mGlob.ISEmpty(Trim(Value)) Then
                 m_strAppPath = Value
             Else
                 Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, m_errorInvalidAppName)
@@ -265,7 +265,7 @@ Namespace HyperVSuiteDomainScanner
         End Get
         Set(ByVal Value As String)
 
-            If Not ReportState.ISEmpty(Trim(Value)) Then
+            If Not mGlob.ISEmpty(Trim(Value)) Then
                 m_strLogFilePathName = Value
             Else
                 Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, m_errorInvalidLogFileName)
@@ -279,7 +279,7 @@ Namespace HyperVSuiteDomainScanner
             Return m_strProductVersionNumber
         End Get
         Set(ByVal Value As String)
-            If Not ReportState.ISEmpty(Trim(Value)) Then
+            If Not mGlob.ISEmpty(Trim(Value)) Then
                 m_strProductVersionNumber = Value
             End If
         End Set
@@ -377,7 +377,7 @@ Namespace HyperVSuiteDomainScanner
 
         If m_CreationDisposition = ScanProfileDialogResultEnum.spDialogResultApply Then
 
-            If Not ReportState.ISEmpty(Trim(m_strProfileName)) And Not m_ProfileType = ScanProfileTypeEnum.spTypeUnknown Then
+            If Not mGlob.ISEmpty(Trim(m_strProfileName)) And Not m_ProfileType = ScanProfileTypeEnum.spTypeUnknown Then
                 varProfileInfo = New ProfileInfo
                 varProfileInfo.ProfileName = m_strProfileName
                 varProfileInfo.profileType = m_ProfileType
@@ -392,7 +392,7 @@ ExitProc:
         m_bInvokeDlgComplete = False
         Exit Function
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ShowProfileMgrDialog", Nothing)
         End If
         Resume ExitProc
@@ -428,7 +428,7 @@ ErrHandler:
         ' check if the profile name is provided when Edit Existing option is 
         ' selected for displaying the Edit View dialog
         If creationDisposition = ScanProfileCreationDispositionEnum.spDispositionEditExisting Then
-            If ReportState.ISEmpty(Trim(strProfileName)) Then
+            If mGlob.ISEmpty(Trim(strProfileName)) Then
                 Dim strMsg As String
                 strMsg = m_errorInvalidProfileName
                 Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, strMsg)
@@ -436,7 +436,7 @@ ErrHandler:
                 bProfileExists = Me.ScanProfileExists(strProfileName)
                 If bProfileExists = False Then
                     Dim strMsg As String
-                    strMsg = "The profile " & ReportState.Quotes(strProfileName) & " was not found."
+                    strMsg = "The profile " & mGlob.Quotes(strProfileName) & " was not found."
                     Err.Raise(ScanProfileErrorConstants.spErrorProfileNotFound, m_strClassName, strMsg)
                 End If
             End If
@@ -479,7 +479,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "InvokeDialog", Nothing)
         End If
         Resume EXITPROC
@@ -601,7 +601,7 @@ ErrHandler:
             'Check for profile name if creation disposition is CreateNew
             If creationDisposition = ScanProfileCreationDispositionEnum.spDispositionCreateNew Then
                 If ScanProfileExists(strProfileName) = True Then
-                    strMsg = "A Profile called " & ReportState.Quotes(strProfileName) & " already exists."
+                    strMsg = "A Profile called " & mGlob.Quotes(strProfileName) & " already exists."
                     Err.Raise(ScanProfileErrorConstants.spErrorProfileAlreadyExists, m_strClassName, strMsg)
                 End If
             End If
@@ -705,7 +705,7 @@ ErrHandler:
             'Check for profile name if creation disposition is CreateNew
             If creationDisposition = ScanProfileCreationDispositionEnum.spDispositionCreateNew Then
                 If ScanProfileExists(strProfileName) = True Then
-                    strMsg = "A Profile called " & ReportState.Quotes(strProfileName) & " already exists."
+                    strMsg = "A Profile called " & mGlob.Quotes(strProfileName) & " already exists."
                     Err.Raise(ScanProfileErrorConstants.spErrorProfileAlreadyExists, m_strClassName, strMsg)
                 End If
             End If
@@ -806,7 +806,7 @@ ErrHandler:
         'Check for profile name if creation disposition is CreateNew
         If creationDisposition = ScanProfileCreationDispositionEnum.spDispositionCreateNew Then
             If ScanProfileExists(strProfileName) Then
-                strMsg = "A Profile called " & ReportState.Quotes(strProfileName) & " already exists."
+                strMsg = "A Profile called " & mGlob.Quotes(strProfileName) & " already exists."
                 Err.Raise(ScanProfileErrorConstants.spErrorProfileAlreadyExists, m_strClassName, strMsg)
             End If
         End If
@@ -942,7 +942,7 @@ ErrHandler:
         End If
 
         If Not ScanProfileExists(strProfileName) Then
-            strMsg = "The profile " & ReportState.Quotes(strProfileName) & " was not found."
+            strMsg = "The profile " & mGlob.Quotes(strProfileName) & " was not found."
             Err.Raise(ScanProfileErrorConstants.spErrorProfileNotFound, m_strClassName, strMsg)
         End If
 
@@ -956,11 +956,11 @@ ErrHandler:
                     varEntriesRead = UBound(varComputerList) + 1
                 Else
                     If IsNothing(Trim(strDomainName)) Then
-                        strMsg = "Unable to retrieve computer list for" & ReportState.Quotes(strProfileName) & " profile."
+                        strMsg = "Unable to retrieve computer list for" & mGlob.Quotes(strProfileName) & " profile."
                     Else
                         strMsg = "Unable to retrieve computer list for " & _
-                                    ReportState.Quotes(strDomainName) & " domain in " & _
-                                    ReportState.Quotes(strProfileName) & " profile."
+                                    mGlob.Quotes(strDomainName) & " domain in " & _
+                                    mGlob.Quotes(strProfileName) & " profile."
                     End If
 
                     Err.Raise(ScanProfileErrorConstants.spErrorProfileComputerListReadFailed, _
@@ -971,7 +971,7 @@ ErrHandler:
 
                 ' If domain name empty, raise an invalid argument, else read the data for
                 ' the corresponding profile
-                If Not ReportState.ISEmpty(strDomainName) Then
+                If Not mGlob.ISEmpty(strDomainName) Then
 
                     If IsDomainExistsInProfile(strProfileName, profileType, strDomainName) Then
 
@@ -984,16 +984,16 @@ ErrHandler:
                                 Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, strMsg)
                             End If
                         Else
-                            strMsg = "Unable to retrieve OS version mask for " & ReportState.Quotes(strProfileName) & " profile."
+                            strMsg = "Unable to retrieve OS version mask for " & mGlob.Quotes(strProfileName) & " profile."
                             Err.Raise(ScanProfileErrorConstants.spErrorProfileOSVersionMaskReadFailed, m_strClassName, strMsg)
                         End If
                     Else
                         If IsNothing(Trim(strDomainName)) Then
-                            strMsg = "Unable to retrieve computer list for" & ReportState.Quotes(strProfileName) & " profile."
+                            strMsg = "Unable to retrieve computer list for" & mGlob.Quotes(strProfileName) & " profile."
                         Else
                             strMsg = "Unable to retrieve computer list for " & _
-                                        ReportState.Quotes(strDomainName) & " domain in " & _
-                                        ReportState.Quotes(strProfileName) & " profile."
+                                        mGlob.Quotes(strDomainName) & " domain in " & _
+                                        mGlob.Quotes(strProfileName) & " profile."
                         End If
 
                         Err.Raise(ScanProfileErrorConstants.spErrorProfileComputerListReadFailed, _
@@ -1006,7 +1006,7 @@ ErrHandler:
 
             ElseIf profileType = ScanProfileTypeEnum.spTypeGenericOSFilterWithoutDomains Then  'GenericOSFwod
 
-                If Not ReportState.ISEmpty(strDomainName) Then
+                If Not mGlob.ISEmpty(strDomainName) Then
 
                     If GetProfileOSVersionMask(strProfileName, iOSVersionMask) Then
                         If iOSVersionMask >= 0 Then
@@ -1017,7 +1017,7 @@ ErrHandler:
                             Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, strMsg)
                         End If
                     Else
-                        strMsg = "Unable to retrieve OS version mask for " & ReportState.Quotes(strProfileName) & " profile."
+                        strMsg = "Unable to retrieve OS version mask for " & mGlob.Quotes(strProfileName) & " profile."
                         Err.Raise(ScanProfileErrorConstants.spErrorProfileOSVersionMaskReadFailed, m_strClassName, strMsg)
                     End If
 
@@ -1147,7 +1147,7 @@ EXITPROC:
         Exit Function
 
 StdErrorHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileSettings", Nothing)
         End If
         Resume EXITPROC
@@ -1172,7 +1172,7 @@ StdErrorHandler:
         varParserObj = CreateObject("HyperVDomainScannerHelper.ScanProfileHelper")
 
         ' Set parser obj error log file name
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             varParserObj.ErrorLogFileName = m_strLogFilePathName
         End If
 
@@ -1187,7 +1187,7 @@ EXITPROC:
         EnumerateDomain = bSuccess
         Exit Function
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "EnumerateDomain", Nothing)
         End If
         bSuccess = False
@@ -1207,7 +1207,7 @@ ErrHandler:
         varParserObj = CreateObject("HyperVDomainScannerHelper.ScanProfileHelper")
 
         ' Set parser obj error log file name
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             varParserObj.ErrorLogFileName = m_strLogFilePathName
         End If
 
@@ -1219,7 +1219,7 @@ EXITPROC:
         varParserObj = Nothing
         Exit Function
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetDomains", Nothing)
         End If
         bSuccess = False
@@ -1237,7 +1237,7 @@ ErrHandler:
                 If ScanProfileExists(strProfileName) Then
                     bSuccess = GetProfileOSVersionMask(strProfileName, iosTypeMask)
                 Else
-                    strMsg = "The " & ReportState.Quotes(strProfileName) & " was not found."
+                    strMsg = "The " & mGlob.Quotes(strProfileName) & " was not found."
                     Err.Raise(ScanProfileErrorConstants.spErrorProfileNotFound, m_strClassName, strMsg)
                 End If
 
@@ -1283,9 +1283,9 @@ ErrHandler:
 
         If bConnectionSuccess Then
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                bRSOpen = OpenRecordSet(rs, "SELECT DISTINCT([OS Type Mask]) FROM [tblSavedProfileDetails] WHERE [Profile Name]=" & ReportState.Quotes(strProfileName), db, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                bRSOpen = OpenRecordSet(rs, "SELECT DISTINCT([OS Type Mask]) FROM [tblSavedProfileDetails] WHERE [Profile Name]=" & mGlob.Quotes(strProfileName), db, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                bRSOpen = OpenRecordsetEx(db, rs, "SELECT DISTINCT([OS Type Mask]) FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfileDetails] WHERE [Profile Name]=" & ReportState.Quotes(strProfileName))
+                bRSOpen = OpenRecordsetEx(db, rs, "SELECT DISTINCT([OS Type Mask]) FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfileDetails] WHERE [Profile Name]=" & mGlob.Quotes(strProfileName))
             End If
 
             If bRSOpen Then
@@ -1333,7 +1333,7 @@ EXITPROC:
 
 ErrHandler:
 
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileOSVersionMask", Nothing)
         End If
 
@@ -1369,9 +1369,9 @@ ErrHandler:
         If bConnectionSuccess Then
             'Open the recordset based on the database option
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                haveData = OpenRecordSet(rs, "SELECT [Data Source] FROM [tblSavedProfileDetails] WHERE [Profile Name]=" & ReportState.Quotes(strProfileName), db, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                haveData = OpenRecordSet(rs, "SELECT [Data Source] FROM [tblSavedProfileDetails] WHERE [Profile Name]=" & mGlob.Quotes(strProfileName), db, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                haveData = OpenRecordsetEx(db, rs, "SELECT [Data Source] FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfileDetails] WHERE [Profile Name]=" & ReportState.Quotes(strProfileName))
+                haveData = OpenRecordsetEx(db, rs, "SELECT [Data Source] FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfileDetails] WHERE [Profile Name]=" & mGlob.Quotes(strProfileName))
             End If
 
             If haveData Then
@@ -1416,7 +1416,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileDataSourceName", Nothing)
         End If
         Resume EXITPROC
@@ -1462,9 +1462,9 @@ ErrHandler:
         End If
 
         strSelectionString = "SELECT [Domain Name], [Host Name], [IP Address] FROM " & _
-                                 strProfileTable & " WHERE [Profile Name]=" & ReportState.Quotes(strProfileName)
+                                 strProfileTable & " WHERE [Profile Name]=" & mGlob.Quotes(strProfileName)
         If IsNothing(strDomainName) = False Then
-            strSelectionString = strSelectionString & " AND [Domain Name] = " & ReportState.Quotes(strDomainName)
+            strSelectionString = strSelectionString & " AND [Domain Name] = " & mGlob.Quotes(strDomainName)
             bBindSuccess = False
         Else
             bBindSuccess = True
@@ -1552,7 +1552,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileSelectedComputerList", Nothing)
         End If
 
@@ -1608,7 +1608,7 @@ ExitProc:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "IsValidDomainList", Nothing)
         End If
 
@@ -1646,7 +1646,7 @@ ExitProc:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "IsValidComputerList", Nothing)
         End If
 
@@ -1798,7 +1798,7 @@ ErrHandler:
         End If
 
         If Not ScanProfileExists(strProfileName) Then
-            strMsg = "The profile " & ReportState.Quotes(strProfileName) & " was not found."
+            strMsg = "The profile " & mGlob.Quotes(strProfileName) & " was not found."
             Err.Raise(ScanProfileErrorConstants.spErrorProfileNotFound, m_strClassName, strMsg)
         End If
 
@@ -1835,12 +1835,12 @@ ErrHandler:
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
 
                 bDBConnectionActive = OpenRecordSet(rs, "SELECT [Profile Type] FROM [tblSavedProfiles]" _
-                                    & " WHERE [Profile Name]=" & ReportState.Quotes(strProfileName), db,
+                                    & " WHERE [Profile Name]=" & mGlob.Quotes(strProfileName), db,
                                     CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
             Else
 
                 bDBConnectionActive = OpenRecordsetEx(db, rs, "SELECT [Profile Type] FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfiles]" _
-                                    & " WHERE [Profile Name]=" & ReportState.Quotes(strProfileName))
+                                    & " WHERE [Profile Name]=" & mGlob.Quotes(strProfileName))
 
             End If
 
@@ -1893,7 +1893,7 @@ EXITPROC:
 
 ErrHandler:
 
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, _
                                Err.Number, _
                                Err.Description, _
@@ -1925,7 +1925,7 @@ ErrHandler:
                 If ScanProfileExists(strProfileName) Then
                     bSuccess = DeleteProfileFromDB(IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath(m_cdatabaseConnectionFileName, True), ADConnectionManager.GetSQLDBName()), strProfileName)
                 Else
-                    strMsg = "The profile " & ReportState.Quotes(strProfileName) & " was not found."
+                    strMsg = "The profile " & mGlob.Quotes(strProfileName) & " was not found."
                     Err.Raise(ScanProfileErrorConstants.spErrorProfileNotFound, m_strClassName, strMsg)
                 End If
 
@@ -1989,9 +1989,9 @@ ErrHandler:
         End If
 
         If bOpen Then
-            db.Execute("DELETE FROM " & strProfileTable & " WHERE [Profile Name]=" & ReportState.Quotes(strProfileName), , 128)
+            db.Execute("DELETE FROM " & strProfileTable & " WHERE [Profile Name]=" & mGlob.Quotes(strProfileName), , 128)
 
-            db.Execute("DELETE FROM " & strProfileDetailsTable & " WHERE [Profile Name]=" & ReportState.Quotes(strProfileName), , 128)
+            db.Execute("DELETE FROM " & strProfileDetailsTable & " WHERE [Profile Name]=" & mGlob.Quotes(strProfileName), , 128)
 
             bLoopVar = True
 
@@ -2016,7 +2016,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "DeleteProfileFromDB", Nothing)
         End If
         bLoopVar = False
@@ -2067,7 +2067,7 @@ ErrHandler:
                 objRecordSet("Profile Type") = profileType
                 objRecordSet("Obsolete") = bObsolete
 
-                If Not ReportState.ISEmpty(strVersion) Then
+                If Not mGlob.ISEmpty(strVersion) Then
                     objRecordSet("Version") = strVersion
                 End If
 
@@ -2110,7 +2110,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveProfileInDB", Nothing)
         End If
         bSuccess = False
@@ -2141,12 +2141,12 @@ ErrHandler:
 
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 If OpenConnection(db, strDBName) Then
-                    db.Execute("DELETE * FROM [tblSavedProfileDetails] WHERE [Profile Name]=" & ReportState.Quotes(strProfileName))
+                    db.Execute("DELETE * FROM [tblSavedProfileDetails] WHERE [Profile Name]=" & mGlob.Quotes(strProfileName))
                     CloseConnection(db)
                 End If
             Else
                 If OpenDBConnectionEx(db, strDBName) Then
-                    db.Execute("DELETE FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfileDetails] WHERE [Profile Name]=" & ReportState.Quotes(strProfileName))
+                    db.Execute("DELETE FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfileDetails] WHERE [Profile Name]=" & mGlob.Quotes(strProfileName))
                     CloseDBConnectionEx(db)
                 End If
             End If
@@ -2181,7 +2181,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveProfileDetailsInDB", Nothing)
         End If
         bSuccess = False
@@ -2199,7 +2199,7 @@ ErrHandler:
         objComputerScanner.AppPath = AppPath
         objComputerScanner.ErrorLogFileName = ErrorLogFileName
         objComputerScanner.ProfileObject = Me
-        strWhereClause = "[Profile Name]=" & ReportState.Quotes(strProfileName)
+        strWhereClause = "[Profile Name]=" & mGlob.Quotes(strProfileName)
 
         If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             strTableName = "[tblSavedProfiles]"
@@ -2308,7 +2308,7 @@ ErrHandler:
         lErrorNumber = Err.Number
         strErrorDescription = Err.Description
 
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, lErrorNumber, strErrorDescription, m_strClassName, "CreateSavedProfilesDatabase", Nothing)
         End If
 
@@ -2378,7 +2378,7 @@ ErrHandler:
         lErrorNumber = Err.Number
         strErrorDescription = Err.Description
 
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, lErrorNumber, strErrorDescription, m_strClassName, "CreateHostListDatabase", Nothing)
         End If
 
@@ -2446,11 +2446,11 @@ ErrHandler:
                         If IsValidName(strHostName) Then
 
                             If objComputerScanner.GetComputerDomainName(strHostName, False, "", "", strFoundDomain, varError) Then
-                                If Not ReportState.ISEmpty(Trim(strFoundDomain)) Then
+                                If Not mGlob.ISEmpty(Trim(strFoundDomain)) Then
                                     If LCase(strFoundDomain) <> LCase(strDomainName) Then
                                         lErrorNumber = -1
-                                        strErrorDescription = "The computer " & ReportState.Quotes(UCase(strHostName)) & _
-                                                              " does not belong to " & ReportState.Quotes(UCase(strDomainName)) & " domain."
+                                        strErrorDescription = "The computer " & mGlob.Quotes(UCase(strHostName)) & _
+                                                              " does not belong to " & mGlob.Quotes(UCase(strDomainName)) & " domain."
                                     End If
                                 Else
                                     lErrorNumber = -1
@@ -2468,7 +2468,7 @@ ErrHandler:
                                     End If
                                 Else
                                     lErrorNumber = -1
-                                    strErrorDescription = "The Specified " & ReportState.Quotes(UCase(strHostName)) & " computer is not a host."
+                                    strErrorDescription = "The Specified " & mGlob.Quotes(UCase(strHostName)) & " computer is not a host."
                                 End If
                             End If
 
@@ -2497,7 +2497,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ImportComputerListFromFile", Nothing)
         End If
         bSuccess = False
@@ -2631,7 +2631,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveOSTypeProfile", Nothing)
         End If
         bSuccess = False
@@ -2735,7 +2735,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveSelectedComputerList", Nothing)
         End If
         bSuccess = False
@@ -2838,7 +2838,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetSavedProfileListFromDB", Nothing)
         End If
         bSuccess = False
@@ -2866,9 +2866,9 @@ ErrHandler:
         End If
 
         If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-            strSelectionString = "SELECT DISTINCT([Domain Name]) FROM [tblSavedProfileDetails] WHERE [Profile Name] = " & ReportState.Quotes(varProfileName)
+            strSelectionString = "SELECT DISTINCT([Domain Name]) FROM [tblSavedProfileDetails] WHERE [Profile Name] = " & mGlob.Quotes(varProfileName)
         Else
-            strSelectionString = "SELECT DISTINCT([Domain Name]) FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfileDetails] WHERE [Profile Name] = " & ReportState.Quotes(varProfileName)
+            strSelectionString = "SELECT DISTINCT([Domain Name]) FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfileDetails] WHERE [Profile Name] = " & mGlob.Quotes(varProfileName)
         End If
 
         If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
@@ -2893,7 +2893,7 @@ ErrHandler:
                     ReDim varDomainList(rs.RecordCount - 1)
 
                     While Not rs.EOF
-                        strDomainName = ReportState.Nvl(UCase(rs("Domain Name").Value), Nothing)
+                        strDomainName = mGlob.Nvl(UCase(rs("Domain Name").Value), Nothing)
                         varDomainList(iIndex) = strDomainName
                         iIndex = iIndex + 1
                         rs.MoveNext()
@@ -2937,7 +2937,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileSelectedDomainList", Nothing)
         End If
         Resume EXITPROC
@@ -2975,7 +2975,7 @@ ErrHandler:
         End If
 
         If Not ScanProfileExists(strProfileName) Then
-            strMsg = "The profile " & ReportState.Quotes(strProfileName) & " was not found."
+            strMsg = "The profile " & mGlob.Quotes(strProfileName) & " was not found."
             Err.Raise(ScanProfileErrorConstants.spErrorProfileNotFound, m_strClassName, strMsg)
         End If
 
@@ -2992,7 +2992,7 @@ ErrHandler:
                             bSuccess = True
                         End If
                     Else
-                        strMsg = "Unable to retrieve domain list for " & ReportState.Quotes(strProfileName) & " profile."
+                        strMsg = "Unable to retrieve domain list for " & mGlob.Quotes(strProfileName) & " profile."
                         Err.Raise(ScanProfileErrorConstants.spErrorProfileDomainListReadFailed, m_strClassName, strMsg)
                     End If
 
@@ -3026,7 +3026,7 @@ ErrHandler:
             Err.Raise(ScanProfileErrorConstants.spErrorObjectNotInitialized, m_strClassName, m_errorObjectNotInitialized)
         End If
 
-        If ReportState.ISEmpty(Trim(strProfileName)) Then
+        If mGlob.ISEmpty(Trim(strProfileName)) Then
             strMsg = m_errorInvalidProfileName
             Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, strMsg)
         End If
@@ -3043,7 +3043,7 @@ ErrHandler:
 
             bSuccess = True
         Else
-            strMsg = "The profile " & ReportState.Quotes(strProfileName) & " was not found."
+            strMsg = "The profile " & mGlob.Quotes(strProfileName) & " was not found."
             Err.Raise(ScanProfileErrorConstants.spErrorProfileNotFound, m_strClassName, strMsg)
         End If
 
@@ -3077,9 +3077,9 @@ ErrHandler:
 
         iRecordCount = objComputerScanner.GetRecordCount(strTableName, _
                             IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath(m_cdatabaseConnectionFileName, True), ADConnectionManager.GetSQLDBName()), _
-                            "[Profile Name] = " & ReportState.Quotes(strProfileName) & _
+                            "[Profile Name] = " & mGlob.Quotes(strProfileName) & _
                             " AND [Profile Type] = " & profileType & _
-                            " AND [Domain Name] = " & ReportState.Quotes(strDomainName))
+                            " AND [Domain Name] = " & mGlob.Quotes(strDomainName))
 
         If iRecordCount > 0 Then
             bExists = True
@@ -3093,7 +3093,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "IsDomainExistsInProfile", Nothing)
         End If
         bExists = False
@@ -3150,7 +3150,7 @@ ErrHandler:
                                             ByVal profileType As ScanProfileTypeEnum, _
                                             ByVal strDBName As String, _
                                             ByVal strTableName As String, _
-                                            ByRef hostInfoMgr As ViStS) As Boolean
+                                            ByRef hostInfoMgr As ImportResults) As Boolean
         Dim bSuccess As Boolean
         On Error GoTo ErrHandler
 
@@ -3168,7 +3168,7 @@ ErrHandler:
 
         If bConnectionSuccess Then
             Dim strDomainName, strHostName, strIPAddress As String
-            Dim strSelectionString As String = "SELECT * FROM " & strTableName & " WHERE [Profile Name] = " & ReportState.Quotes(strProfileName)
+            Dim strSelectionString As String = "SELECT * FROM " & strTableName & " WHERE [Profile Name] = " & mGlob.Quotes(strProfileName)
 
             hostInfoMgr.RemoveAll()
 
@@ -3215,7 +3215,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "LoadImportedListFromDB", Nothing)
         End If
         bSuccess = False
@@ -3226,7 +3226,7 @@ ErrHandler:
                                             ByVal profileType As ScanProfileTypeEnum, _
                                             ByVal strDBName As String, _
                                             ByVal strTableName As String, _
-                                            ByRef hostInfoMgr As ViStS) As Boolean
+                                            ByRef hostInfoMgr As ImportResults) As Boolean
         Dim bSuccess As Boolean
         On Error GoTo ErrHandler
 
@@ -3244,7 +3244,7 @@ ErrHandler:
 
         If bConnectionSuccess Then
             Dim strDomainName, strHostName As String
-            Dim strSelectionString As String = "SELECT * FROM " & strTableName & " WHERE [Profile Name] = " & ReportState.Quotes(strProfileName)
+            Dim strSelectionString As String = "SELECT * FROM " & strTableName & " WHERE [Profile Name] = " & mGlob.Quotes(strProfileName)
 
             hostInfoMgr.RemoveAll()
 
@@ -3285,7 +3285,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "LoadComputerListFromDB", Nothing)
         End If
         bSuccess = False
@@ -3344,7 +3344,7 @@ ErrHandler:
                             End If
                         Else
                             lErrorNumber = -1
-                            strErrorDescription = "The Specified " & ReportState.Quotes(UCase(strHostName)) & " computer is not a host."
+                            strErrorDescription = "The Specified " & mGlob.Quotes(UCase(strHostName)) & " computer is not a host."
                         End If
                     End If
                 End If
@@ -3365,7 +3365,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ImportIPAddressListFromFile", Nothing)
         End If
         bSuccess = False
@@ -3381,7 +3381,7 @@ ErrHandler:
     Friend Function ImportData(ByVal strProfileName As String, _
                             ByVal profileType As ScanProfileTypeEnum, _
                             ByRef varHostInfoMgr As Object, _
-                            ByVal importSource As ScanConstants.q, _
+                            ByVal importSource As ScanConstants.ImportDataSource, _
                             ByVal varDataSource As Object) As Boolean
         On Error GoTo ErrHandler
 
@@ -3394,9 +3394,9 @@ ErrHandler:
 
             Case ScanProfileTypeEnum.spTypeImportedComputerList
 
-                If importSource = ScanConstants.q.ImportDataFromTextFile Then
+                If importSource = ScanConstants.ImportDataSource.ImportDataFromTextFile Then
                     bSuccess = ImportComputerListFromFile(varDataSource, varHostInfoMgr)
-                ElseIf importSource = ScanConstants.q.ImportDataFromDatabase Then
+                ElseIf importSource = ScanConstants.ImportDataSource.ImportDataFromDatabase Then
 
                     If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         strTableName = "[tblSavedProfileDetails]"
@@ -3410,9 +3410,9 @@ ErrHandler:
 
             Case ScanProfileTypeEnum.spTypeImportedIPAddressList
 
-                If importSource = ScanConstants.q.ImportDataFromTextFile Then
+                If importSource = ScanConstants.ImportDataSource.ImportDataFromTextFile Then
                     bSuccess = ImportIPAddressListFromFile(varDataSource, varHostInfoMgr)
-                ElseIf importSource = ScanConstants.q.ImportDataFromDatabase Then
+                ElseIf importSource = ScanConstants.ImportDataSource.ImportDataFromDatabase Then
 
                     If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         strTableName = "[tblSavedProfileDetails]"
@@ -3432,7 +3432,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ImportData", Nothing)
         End If
         bSuccess = False
@@ -3472,7 +3472,7 @@ ErrHandler:
             End If
 
             If bConnectionSuccess Then
-                db.Execute("DELETE FROM " & strTableName & "  WHERE [Profile Name] = " & ReportState.Quotes(strProfileName), , CShort(128))
+                db.Execute("DELETE FROM " & strTableName & "  WHERE [Profile Name] = " & mGlob.Quotes(strProfileName), , CShort(128))
 
                 If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     bRecordsetSuccess = OpenRecordSet(rs, "SELECT * FROM " & strTableName & " WHERE 1=2", db, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
@@ -3528,7 +3528,7 @@ EXITPROC:
         Exit Function
 
 ErrHandler:
-        If Not ReportState.ISEmpty(m_strLogFilePathName) Then
+        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
             ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveProfileFromHostInfoMgrObject", Nothing)
         End If
         bSuccess = False
@@ -3567,11 +3567,11 @@ ErrHandler:
                     Dim strMsg As String
 
                     If IsNothing(Trim(strDomainName)) Then
-                        strMsg = "Unable to retrieve computer list for" & ReportState.Quotes(strProfileName) & " profile."
+                        strMsg = "Unable to retrieve computer list for" & mGlob.Quotes(strProfileName) & " profile."
                     Else
                         strMsg = "Unable to retrieve computer list for " & _
-                                    ReportState.Quotes(strDomainName) & " domain in " & _
-                                    ReportState.Quotes(strProfileName) & " profile."
+                                    mGlob.Quotes(strDomainName) & " domain in " & _
+                                    mGlob.Quotes(strProfileName) & " profile."
                     End If
 
                     Err.Raise(ScanProfileErrorConstants.spErrorProfileComputerListReadFailed, _
@@ -3606,7 +3606,7 @@ ErrHandler:
             And profileType <> ScanProfileTypeEnum.spTypeImportedIPAddressList Then
 
             If OpenConnection(db, strDBName) Then
-                db.Execute("DELETE * FROM [tblSavedProfileDetails] WHERE [Profile Name]=" & ReportState.Quotes(strProfileName))
+                db.Execute("DELETE * FROM [tblSavedProfileDetails] WHERE [Profile Name]=" & mGlob.Quotes(strProfileName))
                 CloseConnection(db)
             End If
 
