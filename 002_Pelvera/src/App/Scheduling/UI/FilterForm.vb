@@ -287,7 +287,7 @@ Namespace App.Scheduling.UI
             Me.Refresh()
             ' LockWindowUpdate stops redraw while the combos fill. Only one window can be locked
             ' at a time, so each lock here is paired with LockWindowUpdate(0).
-            LockWindowUpdate(Me.Handle.ToInt32())
+            Hyper_V_Suite_Common.mGlob.LockWindowUpdate(Me.Handle.ToInt32())
 
 
             'CREATE COMMON OBJECT VARIABLES
@@ -309,9 +309,9 @@ Namespace App.Scheduling.UI
 
             ' Unlocking and refreshing between the two loads lets the field list paint before the
             ' saved conditions are read.
-            LockWindowUpdate(0)
+            Hyper_V_Suite_Common.mGlob.LockWindowUpdate(0)
             Me.Refresh()
-            LockWindowUpdate(Me.Handle.ToInt32())
+            Hyper_V_Suite_Common.mGlob.LockWindowUpdate(Me.Handle.ToInt32())
             'LOAD SAVED FILTER CONDITIONS
             LoadConditions()
 
@@ -323,7 +323,7 @@ Namespace App.Scheduling.UI
 
             'LOAD COMMAND AND MENU BUTTON
             LoadCommand()
-            LockWindowUpdate(0)
+            Hyper_V_Suite_Common.mGlob.LockWindowUpdate(0)
 
 
         End Sub
@@ -338,7 +338,7 @@ Namespace App.Scheduling.UI
 
             Dim DisplayTabInternalName As String
 
-            LockWindowUpdate(Me.Handle.ToInt32())
+            Hyper_V_Suite_Common.mGlob.LockWindowUpdate(Me.Handle.ToInt32())
 
             m_bLoad = False 'TURN FLAG OFF
             Dim obj As DataHandler
@@ -365,7 +365,7 @@ Namespace App.Scheduling.UI
             Me.Text = "Filter - " & DisplayTabInternalName
 
             obj = Nothing
-            LockWindowUpdate(0)
+            Hyper_V_Suite_Common.mGlob.LockWindowUpdate(0)
 
         End Sub
 
@@ -613,7 +613,7 @@ MyError:
                     'CURRENT DOMAIN
                     strSQL = strSQL & IIf(Len(mstrHost) = 0, "", " And [Host Name]=" & Quotes(mstrHost)) & " Order By Sno"
                     If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                        bFoundRecord = OpenRecordSet(mobjRecordSet, strSQL, mobjConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                        bFoundRecord = OpenRecordSet(mobjRecordSet, strSQL, mobjConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                     ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                         bFoundRecord = OpenRecordsetEx(mobjConnection, mobjRecordSet, strSQL)
                     End If
@@ -688,7 +688,7 @@ MyError:
                     'IF OPEN
                     'CREATE SIMPLE RECORDSET
                     If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                        bFoundRecord = OpenRecordSet(objRecordSet, Me.MStrWhere, objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                        bFoundRecord = OpenRecordSet(objRecordSet, Me.MStrWhere, objConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                     ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                         bFoundRecord = OpenRecordsetEx(objConnection, objRecordSet, Me.MStrWhere)
                     End If
@@ -831,7 +831,7 @@ MyError:
                     strSQL = Strings.Left(strSQL, InStr(strSQL, "Order By") - 1)
 
                 If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                    OpenRecordSet(mobjRecordSet, strSQL, mobjConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    OpenRecordSet(mobjRecordSet, strSQL, mobjConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                 ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                     OpenRecordsetEx(mobjConnection, mobjRecordSet, strSQL)
                 End If
@@ -953,7 +953,7 @@ MyError:
             If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 OpenConnection(mobjConnection, GObj_DataHandler.DbName("Filter"))
 
-                OpenRecordSet(mobjRecordSet, "Select * from tblFilter Where RLevel=" & Quotes(mstrResource) & " And STab=" & Quotes(mstrTab) & " And [Domain Name]=" & Quotes(mstrDomain) & IIf(Len(mstrHost) = 0, "", " And [Host Name]=" & Quotes(mstrHost)) & " Order By Sno", mobjConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
+                OpenRecordSet(mobjRecordSet, "Select * from tblFilter Where RLevel=" & Quotes(mstrResource) & " And STab=" & Quotes(mstrTab) & " And [Domain Name]=" & Quotes(mstrDomain) & IIf(Len(mstrHost) = 0, "", " And [Host Name]=" & Quotes(mstrHost)) & " Order By Sno", mobjConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 If OpenDBConnectionEx(mobjConnection, GObj_DataHandler.SingleSQLDbName("Filter")) Then
                     strTableName = GObj_DataHandler.GetTableResName("Filter")
@@ -1045,7 +1045,7 @@ MyError:
             'OPEN ADO CONNECTION
             Try
                 OpenConnection(mobjConnection, GObj_DataHandler.DbName("."))
-                OpenRecordSet(mobjRecordSet, Me.MStrWhere, mobjConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                OpenRecordSet(mobjRecordSet, Me.MStrWhere, mobjConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                 cbField.Items.Clear()
 
                 For I = 0 To CShort(mobjRecordSet.Fields.Count - 1)

@@ -69,7 +69,7 @@ Partial Friend Class ScanOptionForm
     If cboScanProfiles.Items.Count > 0 AndAlso cboScanProfiles.SelectedIndex >= 0 Then
       If Compatibility.VB6.Support.GetItemData(cboScanProfiles, cboScanProfiles.SelectedIndex) <> -1 Then
         strProfileName = Compatibility.VB6.Support.GetItemString(cboScanProfiles, cboScanProfiles.SelectedIndex)
-        Call Pelvera.Hyper_V.UI.mGlob.InvokeScanProfileDialog(Me.cboScanProfiles, strProfileName, ScanProfileCreationDispositionEnum.EDIT_EXISTING_PROFILE, strNewProfileName, 1)
+        Call Pelvera.Hyper_V.UI.mGlob.InvokeScanProfileDialog(Me.cboScanProfiles, strProfileName, ScanProfileCreationDispositionEnum.spDispositionEditExisting, strNewProfileName, 1)
       End If
     End If
     If cmdEditProfile.Enabled = True And cmdEditProfile.Visible = True Then
@@ -85,7 +85,7 @@ Partial Friend Class ScanOptionForm
     If cboScanProfiles.Items.Count > 0 AndAlso cboScanProfiles.SelectedIndex >= 0 Then
       If Compatibility.VB6.Support.GetItemData(cboScanProfiles, cboScanProfiles.SelectedIndex) <> -1 Then strProfileName = Compatibility.VB6.Support.GetItemString(cboScanProfiles, cboScanProfiles.SelectedIndex)
     End If
-    Call Pelvera.Hyper_V.UI.mGlob.InvokeScanProfileDialog(Me.cboScanProfiles, strProfileName, ScanProfileCreationDispositionEnum.CREATE_NEW_PROFILE, strNewProfileName, 1)
+    Call Pelvera.Hyper_V.UI.mGlob.InvokeScanProfileDialog(Me.cboScanProfiles, strProfileName, ScanProfileCreationDispositionEnum.spDispositionCreateNew, strNewProfileName, 1)
 
   End Sub
   Private Sub HandleCmdOkState()
@@ -147,8 +147,8 @@ Partial Friend Class ScanOptionForm
       cn1 = CreateObject("ADODB.Connection")
       If OpenConnection(cn1, GObj_DataHandler.DbName(".")) = True Then
         rs = CreateObject("ADODB.Recordset")
-        If OpenRecordSet(rs, "SELECT * FROM " & strTableName & " WHERE 1=2", cn, CursorTypeEnum.adOpenDynamic, _
-                LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient) = True Then
+        If OpenRecordSet(rs, "SELECT * FROM " & strTableName & " WHERE 1=2", cn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, _
+                Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient) = True Then
           For intCount = 0 To lstFavourites.Items.Count - 1
             rs.AddNew()
             rs("Domain Name").Value = strDomainName
@@ -289,8 +289,8 @@ L1:
     cn = CreateObject("ADODB.Connection")
     If OpenConnection(cn, CurrentPath("HyperVInfo.src", True)) = True Then
       rs = CreateObject("ADODB.Recordset")
-      If OpenRecordSet(rs, strSQL, cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, _
-                            CursorLocationEnum.adUseClient) = True Then
+      If OpenRecordSet(rs, strSQL, cn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, _
+                            Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient) = True Then
         While Not rs.EOF
           lstFavourites.Items.Add(rs("Host Name").Value)
           rs.MoveNext()
@@ -521,7 +521,7 @@ L1:
     End If
 L0:
     objArkinfo = Nothing
-    LockWindowUpdate(0)
+    Hyper_V_Suite_Common.mGlob.LockWindowUpdate(0)
     Cursor.Current = Cursors.Default
     Me.Cursor = Cursors.Default
     Exit Sub

@@ -18,13 +18,13 @@ Public Class ConnectionManagerPage
             Ofrm.Text = "Add domain"
             Ofrm.OperationMode = 0
             ' The list is reloaded only when the dialog returns OK.
-            If Ofrm.ShowDialog = Windows.Forms.DialogResult.OK Then
+            If Ofrm.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 LoadConnection(ADConnectionManager.ConnectionTable)
             End If
         Catch ex As Exception
             ' Errors are only logged, so a failed action leaves the list unchanged without telling
             ' the user.
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "MakeNewConnection")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "MakeNewConnection")
         End Try
     End Sub
     Private Sub EnumerateDomainsInForest(ByVal a As Object, ByVal b As System.Windows.RoutedEventArgs) Handles AddForestButton.Click
@@ -32,7 +32,7 @@ Public Class ConnectionManagerPage
             ADConnectionManager.EnumerateDomainsInForest()
             LoadConnection(ADConnectionManager.ConnectionTable)
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "EnumerateDomainsInForest")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "EnumerateDomainsInForest")
         End Try
     End Sub
     Private Sub EditButton_Click(ByVal a As Object, ByVal b As System.Windows.RoutedEventArgs)
@@ -65,7 +65,7 @@ Public Class ConnectionManagerPage
                 ConnectButton.IsEnabled = False
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "InvalidateEditItems")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "InvalidateEditItems")
         End Try
     End Sub
     Sub LoadConnection(ByRef ConnectionTable As DataTable)
@@ -78,9 +78,9 @@ Public Class ConnectionManagerPage
                 ' Each load binds a new collection, so a sort applied by ApplySort does not carry
                 ' over to the reloaded list.
                 ConnectionsList.ItemsSource = Nothing
-                ' Rows whose Domain Name equals the value mGlob.Quotes returns for an empty string
+                ' Rows whose Domain Name equals the value Hyper_V_Suite_Common.mGlob.Quotes returns for an empty string
                 ' are left out of the list.
-                DRFiltered = ConnectionTable.Select("[Domain Name]<>" & mGlob.Quotes(""))
+                DRFiltered = ConnectionTable.Select("[Domain Name]<>" & Hyper_V_Suite_Common.mGlob.Quotes(""))
                 Dim iI As Integer = 0
                 For Each DRow As DataRow In DRFiltered
                     Dim sPwdChar As String = String.Empty
@@ -101,7 +101,7 @@ Public Class ConnectionManagerPage
                 ConnectionsList.ItemsSource = Nothing
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "LoadExistingConnection")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "LoadExistingConnection")
         Finally
             DRFiltered = Nothing
         End Try
@@ -116,7 +116,7 @@ Public Class ConnectionManagerPage
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "delete_Click")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "delete_Click")
         End Try
     End Sub
     Private Sub ConnectButton_Click(ByVal a As Object, ByVal b As System.Windows.RoutedEventArgs) Handles ConnectButton.Click
@@ -128,7 +128,7 @@ Public Class ConnectionManagerPage
                 LoadConnection(ADConnectionManager.ConnectionTable)
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "Connect_Click")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "Connect_Click")
         End Try
     End Sub
     Private Sub ListView1_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
@@ -182,7 +182,7 @@ Public Class ConnectionManagerPage
     End Sub
     Private Sub ConnectionManagerPage_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         ' This gives the Windows Forms dialogs opened from this page the system visual styles.
-        Windows.Forms.Application.EnableVisualStyles()
+        System.Windows.Forms.Application.EnableVisualStyles()
     End Sub
     Private Sub ConnectionsList_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles ConnectionsList.SelectionChanged
         InvalidateEditItems()

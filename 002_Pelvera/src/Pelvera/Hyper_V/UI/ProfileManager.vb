@@ -42,9 +42,9 @@ Partial Public Class pgProfileManager
                 ' The description is stored only when the credential was added.
                 If ProfileManagment.AddProfile(frm.txtUserName.Text, frm.txtPassword.Text) = True Then
                     LoadExistingProfiles()
-                    Path = System.IO.Path.Combine(mGlob.CurrentPath("Settings", True), "ProfileDetails.xml")
-                    If System.IO.Directory.Exists(mGlob.CurrentPath("Settings", True)) = False Then
-                        MkDir(mGlob.CurrentPath("Settings", True))
+                    Path = System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ProfileDetails.xml")
+                    If System.IO.Directory.Exists(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True)) = False Then
+                        MkDir(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True))
                     End If
                     CheckandCreateProfileSettings(Path, frm.txtUserName.Text.Trim(), frm.txtDescription.Text.Trim())
                 End If
@@ -63,7 +63,7 @@ Partial Public Class pgProfileManager
                     ' Only the first selected item is removed. Its credential is deleted before
                     ' its description row.
                     Pelvera.Windows.Management.StoredCredential.Delete(ProfilesListView.SelectedItems(0).Profile, StoredCredentialType.Generic)
-                    RemoveProfileDetails(ProfilesListView.SelectedItems(0).Profile, System.IO.Path.Combine(mGlob.CurrentPath("Settings", True), "ProfileDetails.xml"))
+                    RemoveProfileDetails(ProfilesListView.SelectedItems(0).Profile, System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ProfileDetails.xml"))
                     LoadExistingProfiles()
                 End If
             End If
@@ -89,7 +89,7 @@ Partial Public Class pgProfileManager
             For Each profile As String In lstPeofiles
                 count += 1
                 Description = String.Empty
-                Description = FindDescription(profile, System.IO.Path.Combine(mGlob.CurrentPath("Settings", True), "ProfileDetails.xml"))
+                Description = FindDescription(profile, System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ProfileDetails.xml"))
                 objProfile = New MyProfile
                 objProfile.Profile = profile
                 objProfile.Description = Description
@@ -224,7 +224,7 @@ Partial Public Class pgProfileManager
                 frm.txtUserName.Text = ProfilesListView.SelectedItems(0).Profile
                 frm.txtPassword.Text = ProfileManagment.GetPasswordForProfile(ProfilesListView.SelectedItems(0).Profile)
                 frm.txtxConfirmPassword.Text = ProfileManagment.GetPasswordForProfile(ProfilesListView.SelectedItems(0).Profile)
-                frm.txtDescription.Text = FindDescription(ProfilesListView.SelectedItems(0).Profile, System.IO.Path.Combine(mGlob.CurrentPath("Settings", True), "ProfileDetails.xml"))
+                frm.txtDescription.Text = FindDescription(ProfilesListView.SelectedItems(0).Profile, System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ProfileDetails.xml"))
                 frm.IsEdit = True
                 frm.ShowDialog()
                 If frm.DialogResult = System.Windows.Forms.DialogResult.OK Then
@@ -233,13 +233,13 @@ Partial Public Class pgProfileManager
                     ' entries are already gone.
                     If ProfileManagment.IsProfileExists(frm.txtUserName.Text) = True Then
                         Pelvera.Windows.Management.StoredCredential.Delete(frm.txtUserName.Text, StoredCredentialType.Generic)
-                        RemoveProfileDetails(frm.txtUserName.Text, System.IO.Path.Combine(mGlob.CurrentPath("Settings", True), "ProfileDetails.xml"))
+                        RemoveProfileDetails(frm.txtUserName.Text, System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ProfileDetails.xml"))
                     End If
                     If ProfileManagment.AddProfile(frm.txtUserName.Text, frm.txtPassword.Text) = True Then
                         LoadExistingProfiles()
-                        Path = System.IO.Path.Combine(mGlob.CurrentPath("Settings", True), "ProfileDetails.xml")
-                        If System.IO.Directory.Exists(mGlob.CurrentPath("Settings", True)) = False Then
-                            MkDir(mGlob.CurrentPath("Settings", True))
+                        Path = System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ProfileDetails.xml")
+                        If System.IO.Directory.Exists(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True)) = False Then
+                            MkDir(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True))
                         End If
                         CheckandCreateProfileSettings(Path, frm.txtUserName.Text.Trim(), frm.txtDescription.Text.Trim())
                     End If

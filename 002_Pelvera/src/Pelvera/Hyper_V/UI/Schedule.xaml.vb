@@ -113,9 +113,9 @@ Partial Public Class Schedule
         ' DisplayList spans both rows of the right panel and overlaps the details grid and
         ' SummaryList, so only one of the two views may be visible at a time. LoadTaskDefault
         ' switches them back.
-        DisplayList.Visibility = Windows.Visibility.Collapsed
-        DetailsGrid.Visibility = Windows.Visibility.Visible
-        SummaryList.Visibility = Windows.Visibility.Visible
+        DisplayList.Visibility = System.Windows.Visibility.Collapsed
+        DetailsGrid.Visibility = System.Windows.Visibility.Visible
+        SummaryList.Visibility = System.Windows.Visibility.Visible
         If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             objConn = CreateObject("ADODB.Connection")
             objRS = CreateObject("ADODB.Recordset")
@@ -235,9 +235,9 @@ Partial Public Class Schedule
         Dim strTaskString As String = String.Empty
         DisplayList.ItemsSource = Nothing
         Me.Cursor = Cursors.Wait
-        DisplayList.Visibility = Windows.Visibility.Visible
-        DetailsGrid.Visibility = Windows.Visibility.Collapsed
-        SummaryList.Visibility = Windows.Visibility.Collapsed
+        DisplayList.Visibility = System.Windows.Visibility.Visible
+        DetailsGrid.Visibility = System.Windows.Visibility.Collapsed
+        SummaryList.Visibility = System.Windows.Visibility.Collapsed
         ' Clears any earlier error so the check below reacts only to creating the scheduler
         ' object.
         Err.Clear()
@@ -317,8 +317,8 @@ Partial Public Class Schedule
         Dim blnVerifyTask As Boolean
         blnVerifyTask = VerifyTask()
         If blnVerifyTask = False Then
-            DetailsGrid.Visibility = Windows.Visibility.Collapsed
-            SummaryList.Visibility = Windows.Visibility.Collapsed
+            DetailsGrid.Visibility = System.Windows.Visibility.Collapsed
+            SummaryList.Visibility = System.Windows.Visibility.Collapsed
             MsgBox("Unable to load Scheduled Tasks for '" & Environ("COMPUTERNAME") & "'", MsgBoxStyle.Information, GStr_MsgCap)
             Exit Sub
         End If
@@ -690,8 +690,8 @@ Err_Handler:
     Private Sub RefreshButton_Click(sender As Object, e As RoutedEventArgs) Handles RefreshButton.Click
         RootItem.Items.Clear()
         If VerifyTask() = False Then
-            DetailsGrid.Visibility = Windows.Visibility.Collapsed
-            SummaryList.Visibility = Windows.Visibility.Collapsed
+            DetailsGrid.Visibility = System.Windows.Visibility.Collapsed
+            SummaryList.Visibility = System.Windows.Visibility.Collapsed
             MsgBox("Unable to load Scheduled Tasks for '" & Environ("COMPUTERNAME") & "'", MsgBoxStyle.Information, GStr_MsgCap)
             Exit Sub
         End If

@@ -301,35 +301,35 @@ Partial Public Class Scheduler
         objInfo.m_lScheduleType = objTriggerSchedule.ScheduleType
 
         Select Case objTriggerSchedule.ScheduleType
-            Case mGlob.ScheduleType.DAILY
+            Case ScheduleTaskRunType.Daily
                 objTriggerSchedule.GetDaysInterval(objInfo.m_varvnInterval)
-            Case mGlob.ScheduleType.WEEKLY
+            Case ScheduleTaskRunType.Weekly
                 objTriggerSchedule.GetWeekInfo(objInterval, objMaxValue)
                 objInfo.m_varvnInterval = objInterval
                 objInfo.m_varvmsMax = objMaxValue
-            Case mGlob.ScheduleType.MONTHLY
+            Case ScheduleTaskRunType.MonthlyByDay
                 objTriggerSchedule.GetMonthlyDateInfo(objInterval, objMonths)
                 objInfo.m_varvnInterval = objInterval
                 objInfo.m_varMonthsSel = objMonths
-            Case mGlob.ScheduleType.MONTHLYDOW
+            Case ScheduleTaskRunType.MonthlyByWeek
                 objTriggerSchedule.GetMonthlyDOWInfo(objRunWeek, objWeekDays, objMonths)
                 objInfo.m_lRunWeek = objRunWeek
                 objInfo.m_lWeekDays = objWeekDays
                 objInfo.m_varMonthsSel = objMonths
-            Case mGlob.ScheduleType.ONCE
+            Case ScheduleTaskRunType.Once
                 objInfo.m_strStartDate = CDate(ConvertToDisplayDate(objTriggerSchedule.StartDate))
-            Case mGlob.ScheduleType.STARTUP, mGlob.ScheduleType.Logon
+            Case ScheduleTaskRunType.OnSystemStart, ScheduleTaskRunType.OnLogon
                 'No Information needed For this schedule Type
-            Case mGlob.ScheduleType.IDLE
+            Case ScheduleTaskRunType.OnIdle
                 objMainSchedule.GetTaskIdleTime(objInterval, objMonths)
                 objInfo.m_varvnInterval = objInterval
                 objInfo.m_varvmsMax = objMonths
         End Select
 
         Select Case objTriggerSchedule.ScheduleType
-            Case mGlob.ScheduleType.DAILY, mGlob.ScheduleType.WEEKLY, _
-                mGlob.ScheduleType.MONTHLY, mGlob.ScheduleType.MONTHLYDOW, _
-                mGlob.ScheduleType.ONCE
+            Case ScheduleTaskRunType.Daily, ScheduleTaskRunType.Weekly, _
+                ScheduleTaskRunType.MonthlyByDay, ScheduleTaskRunType.MonthlyByWeek, _
+                ScheduleTaskRunType.Once
                 'Retrieve Start and End date and Time making sure they are in US format
                 objInfo.m_strStartDate = CDate(Format(objTriggerSchedule.StartDate, "MM/dd/yyyy"))
                 objInfo.m_strEndDate = CDate(Format(objTriggerSchedule.EndDate, "MM/dd/yyyy"))
@@ -404,7 +404,7 @@ Partial Public Class Scheduler
         ShedulerSettings.RunAsBox.Text = objInfo.m_strRunAs
 
         If ScheduleExists Then
-            ShedulerSettings.ScheduleTaskCombo.SelectedIndex = IIf(objInfo.m_lScheduleType < mGlob.ScheduleType.MONTHLYDOW, objInfo.m_lScheduleType, objInfo.m_lScheduleType - 1)
+            ShedulerSettings.ScheduleTaskCombo.SelectedIndex = IIf(objInfo.m_lScheduleType < ScheduleTaskRunType.MonthlyByWeek, objInfo.m_lScheduleType, objInfo.m_lScheduleType - 1)
 
             Select Case ShedulerSettings.ScheduleTaskCombo.Text
                 Case "Daily"
@@ -422,7 +422,7 @@ Partial Public Class Scheduler
                     ShedulerSettings.SaturdayCheck.IsChecked = IIf(InStr(objInfo.m_varvmsMax, UCase(Replace(ShedulerSettings.SaturdayCheck.Content, "&", ""))) > 0, True, False)
 
                 Case "Monthly"
-                    If objInfo.m_lScheduleType = mGlob.ScheduleType.MONTHLY Then
+                    If objInfo.m_lScheduleType = ScheduleTaskRunType.MonthlyByDay Then
                         ShedulerSettings.DayOption.IsChecked = True
                         ShedulerSettings.DayPatternCombo.IsEnabled = False
                         ShedulerSettings.WeekPatternCombo.IsEnabled = False
@@ -518,7 +518,7 @@ Partial Public Class Scheduler
             .m_blnEndDate = False
             .m_blnRepeat = False
             .m_varMonthsSel = ""
-            .m_lScheduleType = mGlob.ScheduleType.DAILY
+            .m_lScheduleType = ScheduleTaskRunType.Daily
 
             aryMonthNames = mGlob.GetMonthNames()
             If IsNothing(aryMonthNames) = False Then

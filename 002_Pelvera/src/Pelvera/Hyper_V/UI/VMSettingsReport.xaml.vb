@@ -626,11 +626,11 @@ Partial Public Class VMSettingsReport
         ' match these literals exactly. BtnRefresh_Click also resets the label.
         Select Case Me.ApplyScanText.Text
             Case "Apply Profile"
-                Dim Style As ScanProfileDialogStyleEnum = ScanProfileDialogStyleEnum.ApplyProfile
+                Dim Style As ScanProfileDialogStyleEnum = ScanProfileDialogStyleEnum.SCAN_MODE
                 blnApplyProfileClickStatus = InvokeScanProfileMgr(Style, ProfileApplyResult, Nothing, Me.ScanProfileName, StrProfileName)
                 ' The profile is applied when the dialog reports Only_Apply_Profile or when the
                 ' call itself returns True.
-                If ProfileApplyResult = ScanProfileDialogResultEnum.Only_Apply_Profile Or blnApplyProfileClickStatus = True Then
+                If ProfileApplyResult = ScanProfileDialogResultEnum.SCAN_PROFILE_DIALOG_OK_RESULT Or blnApplyProfileClickStatus = True Then
                     ' ApplyScanProfile fills lstProfileHosts; if the profile yields no hosts,
                     ' CopyDomainsData1 leaves the tree as is while the label still switches to
                     ' "Clear Profile".

@@ -111,7 +111,7 @@ Public Class frmAdditionalMailSettings
 
         Catch ex As Exception
             ' Errors are logged and swallowed, so the dialog still opens.
-            Call mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "frmAdditionalMailSettings_Load")
+            Call Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "frmAdditionalMailSettings_Load")
         End Try
     End Sub
 
@@ -166,7 +166,7 @@ Public Class frmAdditionalMailSettings
             End If
         Catch ex As Exception
             ' Any exception is logged and treated as an invalid address.
-            Call mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "IsValidMailAddress")
+            Call Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "IsValidMailAddress")
             blnMailAddressValidationFlag = False
         Finally
             ' Exit Function inside the Try still runs this Finally, so every early exit above

@@ -122,7 +122,7 @@ Partial Public Class JobPanel : Inherits System.Windows.Controls.UserControl
         rep1.ReportTabControl = mGlob.ReportTab
         Dim res As System.Windows.Forms.DialogResult = Frm.ShowDialog
         ' Only OK redraws the report tab; a cancelled dialog leaves it unchanged.
-        If res = Windows.Forms.DialogResult.OK Then
+        If res = System.Windows.Forms.DialogResult.OK Then
             rep1.TabClicked(True, "", "", False)
         End If
     End Sub
@@ -134,7 +134,7 @@ Partial Public Class JobPanel : Inherits System.Windows.Controls.UserControl
         rep1.EnterpriseTree = mGlob.ReportTreeView
         rep1.ReportTabControl = mGlob.ReportTab
         Dim res As System.Windows.Forms.DialogResult = frm.ShowDialog
-        If res = Windows.Forms.DialogResult.OK Then
+        If res = System.Windows.Forms.DialogResult.OK Then
             rep1.TabClicked(True, "", "", False)
         End If
         frm = Nothing

@@ -146,7 +146,7 @@ Partial Public Module mGlob
                     ' In host mode for Snapshots, the domain's computer list is refreshed first.
                     ' If that fails and the domain has no tblADServers row, its rows in every WMI
                     ' table and its status row are deleted so no stale results are shown.
-                    If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationType.HostMode And .GStr_Resource = "Snapshots" Then
+                    If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory And .GStr_Resource = "Snapshots" Then
                         If Not .GFrm.IsCancelled Then
                             Dim strSQLTableNamePrefix As String = String.Empty
                             If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
@@ -156,7 +156,7 @@ Partial Public Module mGlob
                             End If
                             Dim bResult As Boolean = ADConnectionManager.CollectADComputersInDomain(sSrcForSearch, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), strSQLTableNamePrefix)
                             If Not bResult Then
-                                If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationType.HostMode Then
+                                If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                                     Dim strSql_,
                                         strDB As String
                                     ' Single quotes are doubled so a domain name containing an
@@ -197,7 +197,7 @@ Partial Public Module mGlob
                     ' This does the same stale-row cleanup when nothing was collected and the form
                     ' was cancelled.
                     If Not fProceed AndAlso .GFrm.IsCancelled Then
-                        If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationType.HostMode Then
+                        If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                             Dim sql_,
                                 db As String
                             sql_ = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & Replace(sSrcForSearch, "'", "''") & "'"

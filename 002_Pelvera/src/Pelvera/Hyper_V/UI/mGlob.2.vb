@@ -121,7 +121,7 @@ ERR_HANDLER:
         With objScanProfile
             ' The profile list is read only after Initialize succeeds with the application path
             ' and its error log file.
-            If .Initialize(CurrentPath(), CurrentPath("HyperVSuiteErrorLog.Log"), "1.0") Then
+            If .Initialize(CurrentPath(Nothing), CurrentPath("HyperVSuiteErrorLog.Log"), "1.0") Then
                 blnOK = objScanProfile.GetProfileComputerList(strProfileName, strDomainName, varComputerList, varEntriesRead)
             End If
         End With

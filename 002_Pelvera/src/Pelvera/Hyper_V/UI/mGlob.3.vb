@@ -320,7 +320,7 @@ error_handler:
 
         dialogResult = ShowProfileManagerDialog(dialogButtons, objProfileInfo)
 
-        If dialogResult = ScanProfileDialogResultEnum.scanProfileDialogResultOK Then
+        If dialogResult = ScanProfileDialogResultEnum.SCAN_PROFILE_DIALOG_OK_RESULT Then
             If varNewlyAppliedProfileName <> "IsMissing" Then
                 varNewlyAppliedProfileName = objProfileInfo.ProfileName
             End If
@@ -388,15 +388,15 @@ error_handler:
         strNewlyAppliedProfileName = Nothing
 
         ' Any other disposition shows no dialog, and dialogResult keeps its default value.
-        If creationDisposition = ScanProfileCreationDispositionEnum.ScanProfileCreationAllSettings Then
+        If creationDisposition = ScanProfileCreationDispositionEnum.spDispositionCreateNew Then
             ' A new profile starts with no name, while a reset reopens the currently applied
             ' profile.
             dialogResult = ShowScanProfileDialog(creationDisposition, vbNullString, objProfileInfo, spFlags)
-        ElseIf creationDisposition = ScanProfileCreationDispositionEnum.ScanProfileCreationResetSettings Then
+        ElseIf creationDisposition = ScanProfileCreationDispositionEnum.spDispositionEditExisting Then
             dialogResult = ShowScanProfileDialog(creationDisposition, strCurrentlyAppliedProfileName, objProfileInfo, spFlags)
         End If
 
-        If dialogResult = ScanProfileDialogResultEnum.scanProfileDialogResultOK Then
+        If dialogResult = ScanProfileDialogResultEnum.SCAN_PROFILE_DIALOG_OK_RESULT Then
             strNewlyAppliedProfileName = objProfileInfo.ProfileName    'Current applied Profile object property
             blnProfileApplied = True
         End If

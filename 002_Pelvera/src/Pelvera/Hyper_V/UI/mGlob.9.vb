@@ -104,7 +104,7 @@ Partial Public Module mGlob
                 Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
                 Dim Cancel As Boolean
                 Cancel = False
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
                 'When the value of cancel becomes True then SQL Exception is raised so Skip the rest 
                 If Cancel Then
                     GoTo Finish

@@ -62,6 +62,11 @@ Namespace Pelvera.Hyper_V.UI
 
 #Region "Variables "
         Public GObj_DataHandler As New Hyper_V_Suite_Reporter_Analyzer.DataHandler
+        ''' <summary>
+        ''' The domain connections (credentials per domain), made by the splash's Initialize and
+        ''' handed to every collector.
+        ''' </summary>
+        Public gobjConnectionMGR As Hyper_V_Suite_Common.ConnectionManager
         Private _domainProfileName As String = String.Empty
         Private _selectedDomain As String = String.Empty
 

@@ -76,6 +76,23 @@ Partial Public Class pgExport
     End Sub
 #End Region
 
+    ''' <summary>
+    ''' Opens the directory picker on the user's domain and adds the names chosen to the To box,
+    ''' separated by ";". Finish resolves names without "@" to e-mail addresses in the directory.
+    ''' </summary>
+    Private Sub btncheckname(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        Try
+            Dim objPicker As New Global.DirectorySearch.RecipientPickerDialog(System.Environment.UserDomainName, String.Empty, "user|group|contact", String.Empty, String.Empty, "AD", "Select Recipients", "Select the users, groups or contacts the report is mailed to.", 0)
+            If objPicker.ShowDialog = System.Windows.Forms.DialogResult.OK AndAlso objPicker.RecipientObjectsInfo IsNot Nothing Then
+                For Each objRecipient In objPicker.RecipientObjectsInfo
+                    ToAddressBox.Text = ToAddressBox.Text.Trim.TrimEnd(";"c) & IIf(ToAddressBox.Text.Trim = "", "", ";") & objRecipient.Name
+                Next
+            End If
+        Catch ex As Exception
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "ScheduleExport", "btncheckname")
+        End Try
+    End Sub
+
     Private Sub chkEmail_Checked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles EmailCheckBox.Checked
         EmailPanel.IsEnabled = True
         CompressCheckBox.IsEnabled = True
@@ -105,7 +122,7 @@ Partial Public Class pgExport
         With BrowseInfo
             ' The zero handle passed by btnbrowsepath leaves the dialog without an owner window.
             .hWndOwner = hWindow
-            .ulFlags = mGlob.BIF_RETURNONLYFSDIRS
+            .ulFlags = Hyper_V_Suite_Common.mGlob.BIF_RETURNONLYFSDIRS
         End With
         PidlPtr = mGlob.SHBrowseForFolder(BrowseInfo)
         ' A zero pointer means the dialog was cancelled, and an empty string is returned.
