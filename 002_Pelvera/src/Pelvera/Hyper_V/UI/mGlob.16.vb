@@ -247,8 +247,8 @@ Partial Public Module mGlob
 
             Dim dom As System.DirectoryServices.ActiveDirectory.Domain
             Dim ACControlNom As Integer = 0
-            Dim DcSearch As DirectoryServices.DirectorySearcher
-            Dim DtDomain As DirectoryServices.DirectoryEntry
+            Dim DcSearch As System.DirectoryServices.DirectorySearcher
+            Dim DtDomain As System.DirectoryServices.DirectoryEntry
 
             Dim StrPDCName As String = String.Empty
             Dim IntNumComputers, BIntCount As Integer
@@ -292,16 +292,16 @@ Partial Public Module mGlob
 
                         StarrADProperties = {"useraccountcontrol", "name", "lastlogon", "pwdlastset"}
                         ' Only the four listed attributes are loaded for each computer object.
-                        DcSearch = New DirectoryServices.DirectorySearcher(DtDomain, "(&(objectcategory=computer))", StarrADProperties)
+                        DcSearch = New System.DirectoryServices.DirectorySearcher(DtDomain, "(&(objectcategory=computer))", StarrADProperties)
 
-                        Dim dirsr As DirectoryServices.SearchResultCollection = DcSearch.FindAll()
-                        Dim trNodes As DirectoryServices.SearchResult
+                        Dim dirsr As System.DirectoryServices.SearchResultCollection = DcSearch.FindAll()
+                        Dim trNodes As System.DirectoryServices.SearchResult
                         IntNumComputers = dirsr.Count
                         For Each trNodes In dirsr
 
                             StrTypeNew = String.Empty
                             StrComputerName = String.Empty
-                            Dim dpro As DirectoryServices.ResultPropertyCollection = trNodes.Properties()
+                            Dim dpro As System.DirectoryServices.ResultPropertyCollection = trNodes.Properties()
                             For Each BIntAccountControl As Integer In dpro("useraccountcontrol")
                                 ACControlNom = BIntAccountControl
                             Next

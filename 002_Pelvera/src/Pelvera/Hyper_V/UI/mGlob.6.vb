@@ -314,7 +314,7 @@ Proc_Err:
             If ScanProfile.Initialize(CurrentPath(Nothing, True), CurrentPath("HyperVSuiteErrorLog.Log", True), "1.0") Then
                 ' The disposition asks not to replace an existing "Favorites" profile. The outcome
                 ' is left in result.
-                result = ScanProfile.CreateProfileFromComputerList("Favorites", HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum.Favorites, HyperVSuiteDomainScanner.ScanProfile.ScanProfileCreationDispositionEnum.FailIfAlreadyExists, arrScanProfile)
+                result = ScanProfile.CreateProfileFromComputerList("Favorites", HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum.spTypeSelectedComputerList, HyperVSuiteDomainScanner.ScanProfile.ScanProfileCreationDispositionEnum.spDispositionCreateNew, arrScanProfile)
             End If
             ' Zap runs even when Initialize or profile creation fails.
             Zap("tblFavorites", strDBFullPath)
