@@ -169,10 +169,11 @@ namespace System.Management
                 {
                     Instance child = LoadInstance(d, ns, c, inst, all);
                     Instance assoc = NewInstance(d, ns, via);
-                    ClassDef def = Def(d, ns, via);
+                    string[] roles = Roles(d, assoc);
+                    if (roles.Length != 2) throw new InvalidDataException("Inventory: " + via + " is no association with two Roles");
                     assoc.Id = "#" + (++autoId).ToString(CultureInfo.InvariantCulture);
-                    Set(d, ns, assoc, def.Roles[0], new[] { "@" + inst.Id });
-                    Set(d, ns, assoc, def.Roles[1], new[] { "@" + child.Id });
+                    Set(d, ns, assoc, roles[0], new[] { "@" + inst.Id });
+                    Set(d, ns, assoc, roles[1], new[] { "@" + child.Id });
                     ns.Instances.Add(assoc);
                     all.Add(assoc);
                 }
@@ -194,23 +195,35 @@ namespace System.Management
         private static Instance NewInstance(Data d, Namespace ns, string className)
         {
             Instance inst = new Instance { ClassName = className, Ns = ns };
-            for (ClassDef def = Def(d, ns, className); def != null; def = Def(d, ns, def.Super))
+            foreach (ClassDef def in Chain(d, ns, className))
                 foreach (KeyValuePair<string, CimType> t in def.Types)
                     if (inst.Find(t.Key) == null) inst.Properties.Add(new PropertyData(t.Key, null, t.Value, def.Arrays.Contains(t.Key)));
             return inst;
         }
 
-        private static ClassDef Def(Data d, Namespace ns, string className)
+        /// <summary>The definitions of the class and its superclasses, the namespace's own before the common ones.</summary>
+        private static IEnumerable<ClassDef> Chain(Data d, Namespace ns, string className)
         {
-            ClassDef def;
-            if (className == null) return null;
-            if (ns != null && d.Classes.TryGetValue(ns.Name + ":" + className, out def)) return def;
-            return d.Classes.TryGetValue(className, out def) ? def : null;
+            while (className != null)
+            {
+                ClassDef own = null, common;
+                if (ns != null && d.Classes.TryGetValue(ns.Name + ":" + className, out own)) yield return own;
+                if (d.Classes.TryGetValue(className, out common)) yield return common;
+                className = own != null && own.Super != null ? own.Super : common == null ? null : common.Super;
+            }
+        }
+
+        private static bool Known(Data d, Namespace ns, string className) { return Chain(d, ns, className).Any(); }
+
+        private static string[] Roles(Data d, Instance i)
+        {
+            ClassDef def = Chain(d, i.Ns, i.ClassName).FirstOrDefault(c => c.Roles.Length > 0);
+            return def == null ? new string[0] : def.Roles;
         }
 
         private static bool IsArray(Data d, Namespace ns, string className, string property)
         {
-            for (ClassDef def = Def(d, ns, className); def != null; def = Def(d, ns, def.Super))
+            foreach (ClassDef def in Chain(d, ns, className))
                 if (def.Types.Any(t => string.Equals(t.Key, property, StringComparison.OrdinalIgnoreCase))) return def.Arrays.Contains(property);
             return false;
         }
@@ -311,9 +324,8 @@ namespace System.Management
 
         private static string MakePath(Data d, Instance i)
         {
-            List<string> keys = new List<string>();
-            for (ClassDef def = Def(d, i.Ns, i.ClassName); def != null && keys.Count == 0; def = Def(d, i.Ns, def.Super))
-                keys.AddRange(def.Keys.Length > 0 ? def.Keys : def.Roles);
+            ClassDef keyed = Chain(d, i.Ns, i.ClassName).FirstOrDefault(c => c.Keys.Length > 0 || c.Roles.Length > 0);
+            List<string> keys = keyed == null ? new List<string>() : (keyed.Keys.Length > 0 ? keyed.Keys : keyed.Roles).ToList();
             StringBuilder path = new StringBuilder(@"\\" + i.Ns.Host.Name + @"\" + i.Ns.Name + ":" + i.ClassName);
             if (keys.Count == 0) return path.Append(".__Id=\"" + i.Id + "\"").ToString();
             for (int k = 0; k < keys.Count; k++)
@@ -370,7 +382,10 @@ namespace System.Management
         private static Host FindHost(Data d, string server)
         {
             server = (server ?? "").Trim();
-            Host host = d.Hosts.Find(h => string.Equals(h.Name, server, StringComparison.OrdinalIgnoreCase));
+            // A machine answers to its name and to its DNS names (hv03.child.hvlab.test is HV03).
+            string label = Regex.IsMatch(server, "^[0-9.]+$") ? server : server.Split('.')[0];
+            Host host = d.Hosts.Find(h => string.Equals(h.Name, server, StringComparison.OrdinalIgnoreCase))
+                ?? d.Hosts.Find(h => string.Equals(h.Name, label, StringComparison.OrdinalIgnoreCase));
             if (host != null) return host;
             if (server.Length > 0 && server != "." && !string.Equals(server, Environment.MachineName, StringComparison.OrdinalIgnoreCase)
                 && !string.Equals(server, "localhost", StringComparison.OrdinalIgnoreCase) && server != "127.0.0.1") return null;
@@ -400,7 +415,7 @@ namespace System.Management
                 candidates = q.EqualsValues("Address").Select(a => Ping(d, ns, a)).ToList();
             else
             {
-                if (Def(d, ns, q.ClassName) == null && !ns.Instances.Any(i => IsA(d, i, q.ClassName)))
+                if (!Known(d, ns, q.ClassName) && !ns.Instances.Any(i => IsA(d, i, q.ClassName)))
                     throw new ManagementException(ManagementStatus.InvalidClass, "Invalid class ");
                 candidates = ns.Instances.Where(i => IsA(d, i, q.ClassName)).ToList();
             }
@@ -442,13 +457,8 @@ namespace System.Management
 
         private static bool IsA(Data d, Instance i, string className)
         {
-            for (string c = i.ClassName; c != null; )
-            {
-                if (string.Equals(c, className, StringComparison.OrdinalIgnoreCase)) return true;
-                ClassDef def = Def(d, i.Ns, c);
-                c = def == null ? null : def.Super;
-            }
-            return false;
+            return string.Equals(i.ClassName, className, StringComparison.OrdinalIgnoreCase)
+                || Chain(d, i.Ns, i.ClassName).Any(c => string.Equals(c.Super, className, StringComparison.OrdinalIgnoreCase));
         }
 
         internal static Instance GetObject(ManagementObject mo)
@@ -480,9 +490,9 @@ namespace System.Management
         private static IEnumerable<KeyValuePair<Instance, string>> Links(Data d, Instance target)
         {
             foreach (Instance a in target.Ns.Instances)
-                foreach (PropertyData p in a.Properties)
-                    if (p.Type == CimType.Reference && string.Equals(p.Value as string, target.Path, StringComparison.OrdinalIgnoreCase))
-                        yield return new KeyValuePair<Instance, string>(a, p.Name);
+                foreach (string role in Roles(d, a))
+                    if (string.Equals(a[role] as string, target.Path, StringComparison.OrdinalIgnoreCase))
+                        yield return new KeyValuePair<Instance, string>(a, role);
         }
 
         internal static List<ManagementBaseObject> Related(ManagementObject mo, string relatedClass, string relationshipClass, string relatedRole, string thisRole)
@@ -495,12 +505,12 @@ namespace System.Management
             {
                 if (!string.IsNullOrEmpty(relationshipClass) && !IsA(d, link.Key, relationshipClass.Trim())) continue;
                 if (!string.IsNullOrEmpty(thisRole) && !string.Equals(thisRole, link.Value, StringComparison.OrdinalIgnoreCase)) continue;
-                foreach (PropertyData other in link.Key.Properties)
+                foreach (string other in Roles(d, link.Key))
                 {
-                    if (other.Type != CimType.Reference || other.Name == link.Value || other.Value == null) continue;
-                    if (!string.IsNullOrEmpty(relatedRole) && !string.Equals(relatedRole, other.Name, StringComparison.OrdinalIgnoreCase)) continue;
+                    if (other == link.Value || link.Key[other] == null) continue;
+                    if (!string.IsNullOrEmpty(relatedRole) && !string.Equals(relatedRole, other, StringComparison.OrdinalIgnoreCase)) continue;
                     Instance target;
-                    if (!d.Paths.TryGetValue((string)other.Value, out target)) continue;
+                    if (!d.Paths.TryGetValue((string)link.Key[other], out target)) continue;
                     if (!string.IsNullOrEmpty(relatedClass) && !IsA(d, target, relatedClass.Trim())) continue;
                     if (seen.Add(target)) result.Add(new ManagementObject(target, mo.Scope));
                 }
@@ -520,11 +530,11 @@ namespace System.Management
         {
             List<Instance> result = new List<Instance>();
             foreach (KeyValuePair<Instance, string> link in Links(d, self).ToList())
-                foreach (PropertyData other in link.Key.Properties)
+                foreach (string other in Roles(d, link.Key))
                 {
                     Instance target;
-                    if (other.Type == CimType.Reference && other.Name != link.Value && other.Value != null
-                        && d.Paths.TryGetValue((string)other.Value, out target) && IsA(d, target, relatedClass) && !result.Contains(target)) result.Add(target);
+                    if (other != link.Value && link.Key[other] != null
+                        && d.Paths.TryGetValue((string)link.Key[other], out target) && IsA(d, target, relatedClass) && !result.Contains(target)) result.Add(target);
                 }
             return result;
         }
