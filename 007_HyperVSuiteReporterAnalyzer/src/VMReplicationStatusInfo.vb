@@ -223,7 +223,7 @@ Herr:
     Public Function Collect(ByRef strStatus As String, _
                             ByVal blnRefreshData As Boolean, _
                             ByRef lngWndHandle As Integer, _
-                            Optional ByVal iScanOption As Short = enuScanOption.enuFull, _
+                            Optional ByVal iScanOption As Short = 0, _
                             Optional ByVal strScanProfileName As String = "", _
                             Optional ByRef GeneratedDate As String = "") As Boolean
         On Error GoTo Herr
