@@ -392,7 +392,7 @@ namespace System.Management
             // This machine: its inventory entry, else a machine with no Hyper-V, reachable all the same.
             host = d.Hosts.Find(h => string.Equals(h.Name, Environment.MachineName, StringComparison.OrdinalIgnoreCase))
                 ?? d.Hosts.Find(h => string.Equals(h.Name, "localhost", StringComparison.OrdinalIgnoreCase));
-            if (host == null) d.Hosts.Add(host = new Host { Name = Environment.MachineName });
+            if (host == null) lock (sync) d.Hosts.Add(host = new Host { Name = Environment.MachineName });
             return host;
         }
 
