@@ -202,7 +202,7 @@ Module DirectoryHelper
                     strFilterString = "(&(objectCategory=publicFolder)(objectClass=publicFolder)(|(homeMDB=*)(msExchHomeServerName=*)))"
                 Else
                     ' The default matches every recipient kind handled above.
-                    strFilterString = "(&(&(& (mailnickname=*) (|(&(objectCategory=person)(objectClass=user)(!(homeMDB=*))(!(msExchHomeServerName=*)))(&(objectCategory=person)(objectClass=user)(|(homeMDB=*)(msExchHomeServerName=*)))(&(objectCategory=person)(objectClass=contact))(objectCategory=group)(objectCategory=publicFolder)))))"
+                    strFilterString = "(&(&(&(mailnickname=*)(|(&(objectCategory=person)(objectClass=user)(!(homeMDB=*))(!(msExchHomeServerName=*)))(&(objectCategory=person)(objectClass=user)(|(homeMDB=*)(msExchHomeServerName=*)))(&(objectCategory=person)(objectClass=contact))(objectCategory=group)(objectCategory=publicFolder)))))"
                 End If
             End If
             GetLDAPFilterString = strFilterString
@@ -331,13 +331,13 @@ Module DirectoryHelper
                     If lstQuery.Count <> 0 Then
                         ' Queries run in list order, all against the same mergedObjects.
                         For Each Query As String In lstQuery
-                            objReportExporter.ScheduleReportExportMDB(mergedObjects, strMDBFileName, Query, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, PermissionstoHighlight, AccounttoHighlight, Nothing, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                            objReportExporter.ScheduleReportExportMDB(mergedObjects, strMDBFileName, Query, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                         Next
                     Else
-                        objReportExporter.ScheduleReportExportMDB(mergedObjects, strMDBFileName, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, PermissionstoHighlight, AccounttoHighlight, Nothing, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                        objReportExporter.ScheduleReportExportMDB(mergedObjects, strMDBFileName, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                     End If
                 Else
-                    objReportExporter.ScheduleReportExportMDB(mergedObjects, strMDBFileName, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, PermissionstoHighlight, AccounttoHighlight, Nothing, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                    objReportExporter.ScheduleReportExportMDB(mergedObjects, strMDBFileName, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                 End If
             Catch ex As Exception
                 WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
@@ -395,13 +395,13 @@ Module DirectoryHelper
                     If Not lstQuery Is Nothing Then
                         If lstQuery.Count <> 0 Then
                             For Each Query As String In lstQuery
-                                objReportExporter.ScheduleReportExportMDB(mergedObjects, MDBFile, Query, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, PermissionstoHighlight, AccounttoHighlight, Nothing, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                                objReportExporter.ScheduleReportExportMDB(mergedObjects, MDBFile, Query, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                             Next
                         Else
-                            objReportExporter.ScheduleReportExportMDB(mergedObjects, MDBFile, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, PermissionstoHighlight, AccounttoHighlight, Nothing, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                            objReportExporter.ScheduleReportExportMDB(mergedObjects, MDBFile, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                         End If
                     Else
-                        objReportExporter.ScheduleReportExportMDB(mergedObjects, MDBFile, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, PermissionstoHighlight, AccounttoHighlight, Nothing, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                        objReportExporter.ScheduleReportExportMDB(mergedObjects, MDBFile, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                     End If
                 Next
             Catch ex As Exception
@@ -468,7 +468,7 @@ Module DirectoryHelper
             intFieldCount = 0
             ' The connection string is built from mGlob settings, so the server, user, password
             ' and auth-mode parameters do not reach it.
-            If Pelvera.ReportServices.mGlob.CurrentAuthMode = Pelvera.ReportServices.mGlob.AuthenticationMode.SQLServerAuthentication Then
+            If Pelvera.ReportServices.mGlob.CurrentAuthMode = Pelvera.ReportServices.mGlob.AuthenticationMode.SQLAuthentication Then
                 strConnectionString = "Data Source=" & Pelvera.ReportServices.mGlob.strSQLServerName & ";Initial Catalog=" & strDataBaseName & ";User ID=" & Pelvera.ReportServices.mGlob.strSQLServerUserName & ";Password=" & Pelvera.ReportServices.mGlob.strSQLServerUserPassword
             Else
                 strConnectionString = "Data Source=" & Pelvera.ReportServices.mGlob.strSQLServerName & ";Initial Catalog=" & strDataBaseName & ";Integrated Security=SSPI"
@@ -566,7 +566,9 @@ Module DirectoryHelper
             objPackagePart = objPackage.CreatePart(objPartUri, strContentType, CompressionOption.Normal)
             ' The whole file is read into memory before it is written to the part.
             bytContent = File.ReadAllBytes(strFilePath)
-            objPackagePart.GetStream().Write(bytContent, 0, bytContent.Length)
+            Using objPartStream As Stream = objPackagePart.GetStream()
+                objPartStream.Write(bytContent, 0, bytContent.Length)
+            End Using
         Catch ex As Exception
             WriteToLogFile(ModuleName, "AddFileToZip", ex.Message, strErrorLogFileName)
         End Try

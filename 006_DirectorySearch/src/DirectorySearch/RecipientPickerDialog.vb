@@ -7,7 +7,7 @@ Namespace DirectorySearch
 ''' This dialog lists directory objects found by a background LDAP search and returns the rows the
 ''' user selects through RecipientObjectsInfo.
 ''' </summary>
-Friend Class RecipientPickerDialog
+Public Class RecipientPickerDialog
 
 #Region " Private Variables "
 
