@@ -273,11 +273,11 @@ Partial Public Class ADConnectionManager
             End If
 
             If Not objEntry Is Nothing Then
-                ' Reading Guid forces the DirectoryEntry to bind, because binding is deferred
+                ' Reading Name forces the DirectoryEntry to bind, because binding is deferred
                 ' until first use. An unreachable server or bad credentials throw here and land in
                 ' the Catch.
-                If Not objEntry.Guid.ToString Is Nothing Then
-                    If Not String.IsNullOrEmpty(objEntry.Guid.ToString) Then
+                If Not objEntry.Name Is Nothing Then
+                    If Not String.IsNullOrEmpty(objEntry.Name) Then
                         Dim objConTest As DirectoryContext
                         If Not IsLocal Then
                             objConTest = New DirectoryContext(DirectoryContextType.DirectoryServer, strDCName, Username, Password)

@@ -69,11 +69,11 @@ Partial Public Class ADConnectionManager
                 End If
 
                 If Not obj Is Nothing Then
-                    ' DirectoryEntry binds lazily, and reading Guid forces the bind. Bad
+                    ' DirectoryEntry binds lazily, and reading Name forces the bind. Bad
                     ' credentials or an unreachable server therefore throw here and are handled by
                     ' the catch.
-                    If obj.Guid.ToString() IsNot Nothing Then
-                        If Not String.IsNullOrEmpty(obj.Guid.ToString) Then
+                    If obj.Name IsNot Nothing Then
+                        If Not String.IsNullOrEmpty(obj.Name) Then
                             Dim ctx As DirectoryContext
                             If Not (IsLocal) Then
                                 ctx = New DirectoryContext(DirectoryContextType.DirectoryServer, strPDCName, Username, Password)

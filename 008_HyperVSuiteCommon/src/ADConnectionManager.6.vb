@@ -544,12 +544,12 @@ Partial Public Class ADConnectionManager
             End If
 
             If Not objDe Is Nothing Then
-                ' Reading Guid is what makes the bind happen, because the DirectoryEntry
+                ' Reading Name is what makes the bind happen, because the DirectoryEntry
                 ' constructor does not contact the server. A failed bind throws here and goes to
-                ' the catch. Guid.ToString always returns text, so a True result just means the
+                ' the catch. A bound entry always has a name, so a True result just means the
                 ' bind did not throw.
-                If Not objDe.Guid.ToString() Is Nothing Then
-                    If Not String.IsNullOrEmpty(objDe.Guid.ToString()) Then
+                If Not objDe.Name Is Nothing Then
+                    If Not String.IsNullOrEmpty(objDe.Name) Then
                         blnSuccess = True
                     End If
                 End If

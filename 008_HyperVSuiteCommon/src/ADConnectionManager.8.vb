@@ -427,10 +427,10 @@ L1:
             End If
 
             If DomainController IsNot Nothing Then
-                ' DirectoryEntry binds lazily, so reading Guid is what forces the bind. A failed
+                ' DirectoryEntry binds lazily, so reading Name is what forces the bind. A failed
                 ' bind throws a COMException that the Catch handles.
-                If DomainController.Guid.ToString() IsNot Nothing Then
-                    If Not String.IsNullOrEmpty(DomainController.Guid.ToString()) Then blnIsConnected = True
+                If DomainController.Name IsNot Nothing Then
+                    If Not String.IsNullOrEmpty(DomainController.Name) Then blnIsConnected = True
                 End If
             End If
         Catch ex As Exception
@@ -475,8 +475,8 @@ L1:
             End If
 
             If RootDSE IsNot Nothing Then
-                If RootDSE.Guid.ToString() IsNot Nothing Then
-                    If Not String.IsNullOrEmpty(RootDSE.Guid.ToString()) Then blnIsConnected = True
+                If RootDSE.Name IsNot Nothing Then
+                    If Not String.IsNullOrEmpty(RootDSE.Name) Then blnIsConnected = True
                 End If
             End If
         Catch ex As Exception
