@@ -291,11 +291,12 @@ Public Class Mailer
     Private Function SendMailInNonInteractiveMode(ByVal ToAddress As String, ByVal MailSubject As String, ByVal MailBodyText As String, ByVal strExportQuery As String, ByVal AuthenticationMode As Pelvera.ReportServices.mGlob.AuthenticationMode, ByVal strDataBaseName As String, ByVal sqlServerName As String, ByVal sqluserName As String, ByVal sqluserPassword As String, Optional ByVal strAttachmentFormat As String = "", Optional ByVal blnIsZipNeeded As Boolean = False, Optional ByRef MailDeliveryStatus As String = "", Optional ByVal IsHighlightNeeded As Boolean = False, Optional ByVal ItemstoHighlightwithColor As Dictionary(Of String, String) = Nothing, Optional ByVal Columnkey As String = "", Optional ByVal ItemstoHiglight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccounttoHighlight As List(Of String) = Nothing, Optional ByVal IsCompareACLs As Boolean = False, Optional ByVal ItemstoHighlightwithBackColor As Dictionary(Of String, String) = Nothing, Optional ByVal ColumnName As String = "", Optional ByVal Legends As String = "") As EMailStaus
         Dim bRetVal As Boolean
         Dim ErrString As String = String.Empty
+        SendMailInNonInteractiveMode = EMailStaus.None
 
         Try
             ' If the server name or either address is empty, this only logs and falls through to
-            ' End Function. The caller then receives the default EMailStaus value, not Failure,
-            ' and MailDeliveryStatus is left empty.
+            ' End Function. The caller then receives None, not Failure, and MailDeliveryStatus
+            ' is left empty.
             If Not String.IsNullOrEmpty(_SMTPServerName) Then
                 If (Not String.IsNullOrEmpty(_FromAddress)) And (Not String.IsNullOrEmpty(ToAddress)) Then
                     ' _HasOptions is False only after the six-argument constructor. That path
@@ -402,6 +403,7 @@ Public Class Mailer
     Private Function SendMailInNonInteractiveModeUsingMDB(ByVal ToAddress As String, ByVal MailSubject As String, ByVal MailBodyText As String, ByVal strExportQuery As String, ByVal strMDBFileName As String, Optional ByVal strAttachmentFormat As String = "", Optional ByVal blnIsZipNeeded As Boolean = False, Optional ByRef MailDeliveryStatus As String = "", Optional ByVal IsHighlightNeeded As Boolean = False, Optional ByVal ItemstoHighlightwithColor As Dictionary(Of String, String) = Nothing, Optional ByVal Columnkey As String = "", Optional ByVal ItemstoHiglight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccounttoHighlight As List(Of String) = Nothing, Optional ByVal IsCompareACLs As Boolean = False, Optional ByVal ItemstoHighlightwithBackColor As Dictionary(Of String, String) = Nothing, Optional ByVal ColumnName As String = "", Optional ByVal Legends As String = "", Optional ByVal lstQuery As List(Of String) = Nothing) As EMailStaus
         Dim bRetVal As Boolean
         Dim ErrString As String = String.Empty
+        SendMailInNonInteractiveModeUsingMDB = EMailStaus.None
 
         Try
             If Not String.IsNullOrEmpty(_SMTPServerName) Then
@@ -473,6 +475,7 @@ Public Class Mailer
     Private Function SendMailInNonInteractiveModeUsingMDB(ByVal ToAddress As String, ByVal MailSubject As String, ByVal MailBodyText As String, ByVal strExportQuery As String, ByVal lstMDBFiles As List(Of String), Optional ByVal strAttachmentFormat As String = "", Optional ByVal blnIsZipNeeded As Boolean = False, Optional ByRef MailDeliveryStatus As String = "", Optional ByVal IsHighlightNeeded As Boolean = False, Optional ByVal ItemstoHighlightwithColor As Dictionary(Of String, String) = Nothing, Optional ByVal Columnkey As String = "", Optional ByVal ItemstoHiglight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccounttoHighlight As List(Of String) = Nothing, Optional ByVal IsCompareACLs As Boolean = False, Optional ByVal ItemstoHighlightwithBackColor As Dictionary(Of String, String) = Nothing, Optional ByVal ColumnName As String = "", Optional ByVal Legends As String = "", Optional ByVal lstQuery As List(Of String) = Nothing) As EMailStaus
         Dim bRetVal As Boolean
         Dim ErrString As String = String.Empty
+        SendMailInNonInteractiveModeUsingMDB = EMailStaus.None
 
         Try
             If Not String.IsNullOrEmpty(_SMTPServerName) Then
