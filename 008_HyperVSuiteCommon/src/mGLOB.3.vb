@@ -260,7 +260,6 @@ exit_Renamed:
                     strCQDataPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Pelvera\Hyper-V Management Suite")
                 Finally
                     If fs IsNot Nothing Then
-                        fs.Flush()
                         fs.Close()
                         fs = Nothing
                     End If
