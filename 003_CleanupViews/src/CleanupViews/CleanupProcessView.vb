@@ -695,7 +695,7 @@ Friend Class CleanupProcessView
         Dim strFilePath As String = String.Empty
 
         'TO COMBINE THE TWO PATHS TO GET THE DATABASE INFORMATION XML FROM THE CURRENT USER DATA PATH
-        strFilePath = IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentUserDataPath(), "Settings")
+        strFilePath = IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CommonUserDataPath, "Settings")
         strFilePath = IO.Path.Combine(strFilePath, "SQLServerDetails.xml")
         Dim blnSuccess As Boolean = False
         ' blnSuccess is always False at this point, so this block always runs.
@@ -711,7 +711,7 @@ Friend Class CleanupProcessView
                     'IF THE XML FILE IS AVALIABLE THEN FIND DATABASE AND SUBSEQUENT INFORMATION
                     isWindows = False
                     ' This reads the file from CurrentPath("Settings", True), while the existence
-                    ' check above uses CurrentUserDataPath. Both paths must lead to the same
+                    ' check above uses CommonUserDataPath. Both paths must lead to the same
                     ' settings file.
                     Dim strDB As String = FindDatabase(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), isWindows, _
                                                        Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName)
@@ -719,20 +719,20 @@ Friend Class CleanupProcessView
                     ' string FindDatabase returns when it finds no usable row.
                     Select Case strDB
                         Case "MDB"
-                            Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseBackEnd.MDB
+                            Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB
                         Case Else
-                            Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseBackEnd.SQL
+                            Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL
                     End Select
                     ' This is True once the file was read, even if no database row was found.
                     blnSuccess = True
                     'THIS BLOCK IS EXECUTED ONLY IF THE AUTHENTICATION MODE IS FOUND TO BE WINDOWS AUTHENTICATION (WINDOWS MODE),
                     'THIS WILL NOT SET THE SQL USERNAME AND PASSWORD.
                     If (isWindows = True) Then
-                        Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.FormAuthenticationMode.Windows
+                        Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication
                         'IF THE AUTHENTICATION MODE FOUND TO BE SQL SERVER AUTHENTICATION (MIXEDMODE),THIS WILL SET THE 
                         'SQL USERNAME AND PASSWORD INFORMATION.
                     Else
-                        Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.FormAuthenticationMode.Mixed
+                        Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.SQLAuthentication
                         ' In mixed mode the SQL password is looked up by the SQL user name. In
                         ' DoCleanup this runs before CleanStoredUserProfiles.
                         Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword = Hyper_V_Suite_Common.ProfileManagment.GetPasswordForProfile(Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName)
@@ -787,11 +787,11 @@ Friend Class CleanupProcessView
         Try
             ' If the auth mode is neither Mixed nor Windows, the connection string stays empty.
             ' The Open below then fails, and the failure is logged and returned as False.
-            If Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.FormAuthenticationMode.Mixed Then
+            If Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.SQLAuthentication Then
                 strConnectionString = "Data Source=" & Hyper_V_Suite_Common.ADConnectionManager.SQLServerName & ";" &
                                       "Initial Catalog=" & _
                                       strDatabaseName & ";User ID=" & Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName & ";Password=" & Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.FormAuthenticationMode.Windows Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication Then
                 strConnectionString = "Data Source=" & Hyper_V_Suite_Common.ADConnectionManager.SQLServerName & ";" & _
                                       "Initial Catalog=" & _
                                       strDatabaseName & ";Integrated Security=SSPI"
@@ -875,7 +875,7 @@ Friend Class CleanupProcessView
             ' connection is made and the result is False.
             If Not String.IsNullOrEmpty(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName) Then
 
-                If Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.FormAuthenticationMode.Mixed Then
+                If Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.SQLAuthentication Then
                     SQLCn = New SqlConnection("Data Source=" & _
                                               Hyper_V_Suite_Common.ADConnectionManager.SQLServerName & ";Initial catalog=" & _
                                               databaseName & ";MultipleActiveResultSets= TRUE;uid=" & _
@@ -883,7 +883,7 @@ Friend Class CleanupProcessView
                                               Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword)
                     SQLCn.Open()
                     blnResult = True
-                ElseIf Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.FormAuthenticationMode.Windows Then
+                ElseIf Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication Then
                     SQLCn = New SqlConnection("Data Source=" & _
                                               Hyper_V_Suite_Common.ADConnectionManager.SQLServerName & ";Initial catalog=" & _
                                               databaseName & ";MultipleActiveResultSets= TRUE;Integrated Security=True")

@@ -16,6 +16,15 @@ Partial Friend Class MyApplication
     ''' </summary>
     Friend _uninstallConfirmed As Boolean = False
 
+    ''' <summary>
+    ''' Set by the wizard when it finishes: whether the shutdown handler runs the uninstall.
+    ''' </summary>
+    Friend WriteOnly Property UninstallInvoke As Boolean
+        Set(ByVal value As Boolean)
+            _uninstallConfirmed = value
+        End Set
+    End Property
+
 #End Region
 
 #Region "Application Shutdown"
