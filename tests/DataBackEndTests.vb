@@ -73,4 +73,42 @@ Public Class DataBackEndTests
         Assert.False(mGlob.ZapTable("tblNoSuchTable", db))
         Assert.False(mGlob.HasData("Select * from [tblNoSuchTable]", db))
     End Sub
+
+    <Fact>
+    Public Sub CheckDbMakesEachDatabaseWithTheTablesTheReportsUse()
+        Dim handler As New Hyper_V_Suite_Reporter_Analyzer.DataHandler With {.GStr_Path = folder & "\"}
+        Assert.True(handler.CheckDb("Schedule"))
+        Assert.True(handler.CheckDb("CurrentStatus"))
+        For Each table In {"tblScheduleMain", "tblScheduledReports", "tblFilter", "tblCustomView"}
+            Assert.True(mGlob.Zap(table, handler.DbName("Schedule")), table)
+        Next
+        Assert.True(mGlob.Zap("tblCurrentStatus", handler.DbName("CurrentStatus")))
+        ' A settings database that is there already is kept, with its rows.
+        Dim cn As Object = Nothing
+        mGlob.OpenConnection(cn, handler.DbName("Schedule"))
+        cn.Execute("insert into tblScheduleMain values ('Nightly')", , 128)
+        mGlob.CloseConnection(cn)
+        Assert.True(handler.CheckDb("Schedule"))
+        Assert.True(mGlob.HasData("Select * from tblScheduleMain where TaskName='Nightly'", handler.DbName("Schedule")))
+    End Sub
+
+    <Fact>
+    Public Sub RequiredComponentsCheckFindsTheDataComponents()
+        ' A failed check shows a message box: it is closed and shows up as a failure.
+        Dim shown As New List(Of String)
+        Dim closer As New Windows.Forms.Timer With {.Interval = 500}
+        AddHandler closer.Tick, Sub()
+                                    For Each f As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+                                        shown.Add(f.Text)
+                                        f.Close()
+                                    Next
+                                End Sub
+        closer.Start()
+        Try
+            Assert.True(Pelvera.Hyper_V.UI.mGlob.CheckRequiredDlls())
+        Finally
+            closer.Dispose()
+        End Try
+        Assert.Empty(shown)
+    End Sub
 End Class
