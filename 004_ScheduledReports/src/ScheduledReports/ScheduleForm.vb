@@ -45,7 +45,7 @@ Partial Class ScheduleForm
 
         ' Cursor type 0 with lock type 1 gives a forward-only, read-only recordset, which is
         ' enough for the single pass in ExportReports.
-        If BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             'For MDB ...
             RSADO.open("Select * From tblScheduledReports Where lcase(TaskName) = " & Quotes(LCase(strTaskName)), objConnection, 0, 1)
         Else
@@ -250,7 +250,7 @@ ExitProcedure:
         LblStatus.Text = "Collecting report settings..."
         With gobj_DataHandler
 
-            If BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 .CheckDb(".")
                 objTempSQLDb = CreateObject("ADODB.Connection")
                 objTempSQLDb.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & .DbName(.GStr_Resource))
@@ -260,7 +260,7 @@ ExitProcedure:
             End If
 
             objManager = CreateObjectForHyperVManager(.GStr_Resource)
-            strDBName = IIf(BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule"))
+            strDBName = IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule"))
             ' ExportReport_Local reads RSADO("Report Name") directly, so it must run before
             ' MoveNext below moves the recordset to the next row.
             GetSelectedHosts(strDBName, RSADO("Report Name").Value, strTaskName, dict_VMHostSelections)
@@ -276,11 +276,11 @@ ExitProcedure:
 
                     .GStr_Host = strKeyValue
                     Dim strCurrentHostDomain As String = String.Empty
-                    GetHsotDomain(IIf(BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), RSADO("Report Name").Value, strTaskName, strKeyValue, strCurrentHostDomain)
+                    GetHsotDomain(IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), RSADO("Report Name").Value, strTaskName, strKeyValue, strCurrentHostDomain)
                     .GStr_Domain = strCurrentHostDomain
                     Dim strCurrentHostCredential As String = String.Empty
                     Dim strCurrentHostPassword As String = String.Empty
-                    GetDomainCredential(IIf(BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), strTaskName, strCurrentHostDomain, strCurrentHostCredential, strCurrentHostPassword)
+                    GetDomainCredential(IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), strTaskName, strCurrentHostDomain, strCurrentHostCredential, strCurrentHostPassword)
                     objManager.ConnectAsUserName = strCurrentHostCredential
                     objManager.ConnectAsUserPassword = strCurrentHostPassword
                     ' objManager is created once per report and shared by all of its hosts.
@@ -293,17 +293,17 @@ ExitProcedure:
                     .GStr_Host = strKeyValue
 
                     Dim strCurrentHostDomain As String = String.Empty
-                    GetHsotDomain(IIf(BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), RSADO("Report Name").Value, strTaskName, strKeyValue, strCurrentHostDomain)
+                    GetHsotDomain(IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), RSADO("Report Name").Value, strTaskName, strKeyValue, strCurrentHostDomain)
                     .GStr_Domain = strCurrentHostDomain
                     Dim strCurrentHostCredential As String = String.Empty
                     Dim strCurrentHostPassword As String = String.Empty
 
-                    GetDomainCredential(IIf(BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), strTaskName, strCurrentHostDomain, strCurrentHostCredential, strCurrentHostPassword)
+                    GetDomainCredential(IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), strTaskName, strCurrentHostDomain, strCurrentHostCredential, strCurrentHostPassword)
                     objManager.ConnectAsUserName = strCurrentHostCredential
                     objManager.ConnectAsUserPassword = strCurrentHostPassword
 
                     Dim collectvms As New List(Of String)
-                    GetSelectedHostVMS(IIf(BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), RSADO("Report Name").Value, strTaskName, strKeyValue, collectvms)
+                    GetSelectedHostVMS(IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), RSADO("Report Name").Value, strTaskName, strKeyValue, collectvms)
                     objManager.ScheduleVMCollection = collectvms
 
                 End If
@@ -333,7 +333,7 @@ ExitProcedure:
                 If bIsAttachmentNeeded = True Then
                     Dim strSourcedbname As String = String.Empty
 
-                    If BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB Then
+                    If BackEndDatabase = DatabaseOption.MDB Then
                         strSourcedbname = .DbName(".")
 
                     Else
@@ -363,7 +363,7 @@ ExitProcedure:
 
                     Dim strSourcedbname As String = String.Empty
 
-                    If BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB Then
+                    If BackEndDatabase = DatabaseOption.MDB Then
                         strSourcedbname = .DbName(".")
 
                     Else
@@ -447,7 +447,7 @@ ExitProcedure:
             ' This uses ADConnectionManager.BackEndDatabase, while SendEmailSchedule tests the
             ' module-level BackEndDatabase. The two agree only because the callers copy one into
             ' the other before each host.
-            If ADConnectionManager.BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 rdpExporter.ScheduleReportExportMDB(rdpResult, DBFullPath, strQuery, frmVmsetting, Nothing, "Attributes", Nothing, Nothing, Nothing, False, rdpvarious, "")
                 rdpExporter.EndCustomExportprocess(rdpResult, "")
             Else
@@ -588,7 +588,7 @@ ExitProcedure:
         Dim strQuery As String = String.Empty
 
         Try
-            If BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_SQLDB Then
+            If BackEndDatabase = DatabaseOption.SQL Then
                 If OpenDBConnectionEx(objSQLDb, strDatabase) Then
                     ' Every table whose name starts with the tables prefix followed by
                     ' Gstr_TableTimeStamp matches, and each one found is dropped below.
@@ -634,6 +634,12 @@ ExitProcedure:
             Return Nothing
         End Try
 
+    End Function
+
+    Private Function CreateTaskNeededDatabase() As Boolean
+        Dim objDataHandler As New DataHandler
+        objDataHandler.GStr_Path = CurrentPath("", True)
+        CreateTaskNeededDatabase = objDataHandler.CheckDb("Schedule")
     End Function
 
     Private Sub Form_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
@@ -689,12 +695,12 @@ ExitProcedure:
             If BackEndDatabase = 1 Then
 
                 ADConnectionManager.BackEndDatabase = 1
-                ' A task that supports a single database selects COLLECTEDANDHISTORY; otherwise
-                ' only COLLECTED is used.
+                ' IsSingleDatabaseSupported holds the schedule wizard's new-database choice: True
+                ' selects MultipleDB; otherwise SingleDB is used.
                 If bIsSingleDbSupported = True Then
-                    ADConnectionManager.SQLDatabaseCreation = SQLDatabaseCreation.COLLECTEDANDHISTORY
+                    ADConnectionManager.SQLDatabaseCreation = SQLDatabaseCreation.MultipleDB
                 Else
-                    ADConnectionManager.SQLDatabaseCreation = SQLDatabaseCreation.COLLECTED
+                    ADConnectionManager.SQLDatabaseCreation = SQLDatabaseCreation.SingleDB
                 End If
                 finalstring = FindDatabase(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), bhasdatabase, SQLServerName, SQLServerUserName)
                 If bhasdatabase = True Then
@@ -716,7 +722,7 @@ ExitProcedure:
 
         End If
 
-        If BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             If Len(Dir(CurrentPath("HyperVInfo.src", True), FileAttribute.Normal)) = 0 Then
                 Call WriteToLogFile(CurrentPath("HyperVSuiteErrorLog.Log", True), 0, "Could not find the Schedule information database.", "Schedule", "form_load", Nothing)
                 bTaskLoadSuccess = False
@@ -727,7 +733,7 @@ ExitProcedure:
         LblStatus.Text = "Initializing..."
         txtStatus.Text = "Initializing..."
 
-        If BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             ' When the task has no main row, End terminates the process without logging.
             If HasData("Select * from tblScheduleMain where lcase(TaskName) = " & Quotes(LCase(strTaskName)), CurrentPath("HyperVInfo.src", True)) = False Then
                 End
@@ -739,7 +745,7 @@ ExitProcedure:
         End If
 
 
-        If BackEndDatabase = DATABACKENDMODE.DATABACKENDMODE_MDB Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             objConnection = CreateObject("ADODB.Connection")
             RSADO = CreateObject("ADODB.Recordset")
             objConnection.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & CurrentPath("HyperVInfo.src", True))
@@ -767,6 +773,7 @@ ExitProcedure:
         txtFolderName.Visible = False
         vssProgBar.Visible = True
         LblStatus.Visible = True
+        bTaskLoadSuccess = True
 
 
     End Sub
