@@ -60,34 +60,36 @@ Public Class CleanupTests
     End Sub
 
     ' Chooses an option on the options page as the user does, then runs the Process view's cleanup.
-    Private Function RunCleanup(ByVal cleanUp As Boolean) As HyperVTaskCleaner.CleanupSettings
+    Private Sub RunCleanup(ByVal cleanUp As Boolean)
         Dim settings As New HyperVTaskCleaner.CleanupSettings
         Dim options As New CleanupOptionsView("CleanupOptions", settings)
         If cleanUp Then options.CleanupWorkerFilesOption.Checked = True Else options.UninstallNTFSAuditorOption.Checked = True
         Assert.True(options.Validate())
         options.Save()
+        Assert.True(settings.UninstallProduct)
         Dim finisher As New Finisher
         Call New CleanupProcessView("CleanupProcess", settings, finisher).DoCleanup()
         Assert.True(finisher.Finished)
-        Return settings
+    End Sub
+
+    ' What is left: the task, the credential, the Access file, the report file, the configuration folder.
+    Private Function Remaining() As Boolean()
+        Return {ScheduleTaskSettings.IsTaskExists("Nightly", False), ProfileManagment.IsProfileExists("HVLAB\hvance"),
+                IO.File.Exists(IO.Path.Combine(data, "HyperVInfo.src")), IO.File.Exists(IO.Path.Combine(data, "Reports", "Summary.csv")),
+                IO.Directory.Exists(mGlob.CommonAppDataPath)}
     End Function
 
     <Fact>
     Public Sub CleanupRemovesTasksCredentialsAndDataFiles()
-        Assert.True(RunCleanup(True).UninstallProduct)
-        Assert.False(ScheduleTaskSettings.IsTaskExists("Nightly", False))
-        Assert.False(ProfileManagment.IsProfileExists("HVLAB\hvance"))
+        RunCleanup(True)
+        Assert.Equal({False, False, False, False, False}, Remaining())
         Assert.False(IO.Directory.Exists(data))
-        Assert.False(IO.Directory.Exists(mGlob.CommonAppDataPath))
     End Sub
 
     <Fact>
     Public Sub UninstallOnlyKeepsEverything()
-        Assert.True(RunCleanup(False).UninstallProduct)
-        Assert.True(ScheduleTaskSettings.IsTaskExists("Nightly", False))
-        Assert.True(ProfileManagment.IsProfileExists("HVLAB\hvance"))
-        Assert.True(IO.File.Exists(IO.Path.Combine(data, "HyperVInfo.src")))
+        RunCleanup(False)
+        Assert.Equal({True, True, True, True, True}, Remaining())
         Assert.True(mGlob.HasData("Select * from tblScheduleMain where TaskName='Nightly'", IO.Path.Combine(data, "HyperVInfo.src")))
-        Assert.True(IO.File.Exists(IO.Path.Combine(data, "Reports", "Summary.csv")))
     End Sub
 End Class
