@@ -1,7 +1,7 @@
 Namespace HyperVMonitoring
 ''' <summary>
 ''' Progress window that runs the collection routine named in gProcessingInfo once, on first
-''' activation, and mirrors hidden text boxes into labels.
+''' activation or showing, and mirrors hidden text boxes into labels.
 ''' </summary>
 Friend Class ProgressDialog2
     Dim blnDialogShown As Boolean
@@ -16,7 +16,7 @@ Friend Class ProgressDialog2
         RaiseEvent OnCancelClicked()
     End Sub
 
-    Private Sub frmProgressDialog_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
+    Private Sub frmProgressDialog_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated, Me.Shown
 
         ' Activated fires whenever the form regains focus, so the flag limits the routine to one
         ' run. If gProcessingInfo is still Nothing, a later activation starts it.

@@ -323,7 +323,7 @@ Err_Handler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngProcRecCount, lngRecCount)
 
-            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnectionOpenForAdd = mGlob.OpenConnection(adoCNForAdd, strDatabaseName)
                 ' "where 1=2" returns no rows. This opens an empty, updatable recordset with the
                 ' table's columns, used only to add rows.
@@ -469,28 +469,28 @@ Err_Handler:
                                 adoRS.MoveNext()
                             End While
 
-                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 mGlob.CloseRecordset(adoRS, True)
                             Else
                                 mGlob.CloseRecordsetEx(adoRS)
                             End If
                         End If
 
-                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             mGlob.CloseConnection(adoCN)
                         Else
                             mGlob.CloseDBConnectionEx(adoCN)
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         mGlob.CloseRecordset(adoRSForAdd, True)
                     Else
                         mGlob.CloseRecordsetEx(adoRSForAdd)
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     mGlob.CloseConnection(adoCNForAdd)
                 Else
                     mGlob.CloseDBConnectionEx(adoCNForAdd)
@@ -576,7 +576,7 @@ Err_Handler:
             objProcessingDlg.SetMaxProgressBarValue(lngRecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngProcRecCount, lngRecCount)
-            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnectionOpenForAdd = mGlob.OpenConnection(adoCNForAdd, strDatabaseName)
                 blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2", _
                                                     adoCNForAdd, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
@@ -646,14 +646,14 @@ Err_Handler:
                                          mModuleName, "GetReplicationStatusReportForHost", "Replication", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         mGlob.CloseRecordset(adoRSForAdd, True)
                     Else
                         mGlob.CloseRecordsetEx(adoRSForAdd)
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     mGlob.CloseConnection(adoCNForAdd)
                 Else
                     mGlob.CloseDBConnectionEx(adoCNForAdd)
@@ -739,7 +739,7 @@ Err_Handler:
             objProcessingDlg.SetMaxProgressBarValue(lngRecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(lngProcRecCount, lngRecCount)
-            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnectionOpenForAdd = mGlob.OpenConnection(adoCNForAdd, strDatabaseName)
                 blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2", _
                                                     adoCNForAdd, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
@@ -808,14 +808,14 @@ Err_Handler:
                                          mModuleName, "GetReplicationStatusReportforVM", "Replication", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         mGlob.CloseRecordset(adoRSForAdd, True)
                     Else
                         mGlob.CloseRecordsetEx(adoRSForAdd)
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     mGlob.CloseConnection(adoCNForAdd)
                 Else
                     mGlob.CloseDBConnectionEx(adoCNForAdd)

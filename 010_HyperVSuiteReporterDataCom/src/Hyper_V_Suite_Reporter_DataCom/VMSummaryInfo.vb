@@ -455,11 +455,13 @@ Err_Handler:
 
                                             strOS = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
 
-                                            ' This collector always connects to
-                                            ' root\virtualization and does not choose a namespace
-                                            ' by Windows version. strOS is only passed on to
-                                            ' GetVMState.
-                                            objScope = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization")
+                                            ' Versions 6.0 and 6.1 use root\virtualization; any
+                                            ' other version string selects root\virtualization\v2.
+                                            If strOS.StartsWith("6.0") Or strOS.StartsWith("6.1") Then
+                                                objScope = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization")
+                                            Else
+                                                objScope = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization\v2")
+                                            End If
 
                                             ' Explicit credentials are applied only when both the
                                             ' user name and the password are given and the target

@@ -1,0 +1,152 @@
+Imports System.Windows.Forms
+Imports Hyper_V_Suite_Common
+Imports Hyper_V_Suite_Reporter_Analyzer
+Imports Xunit
+
+' Collection jobs of 007/010/009: a report category collected through 007's Collect from the Hyper-V host
+' stand-in (bin/HyperVInventory.xml: HV01 is 2008 R2, HV02 2012 R2, HV03 2012, OLDHV unreachable) into the
+' Access stand-in, in a report folder of its own, and read back through 007's queries.
+Public Class CollectionTests
+    Private ReadOnly folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "hvscol" & Guid.NewGuid.ToString("N")) & "/"
+    Private ReadOnly dh As New DataHandler
+
+    Private Shared Function Manager(ByVal resource As String) As Object
+        Select Case resource
+            Case "CurrentStatus" : Return New VMCurrentStatusInfo
+            Case "DVDDrive" : Return New VMDVDDriveInfo
+            Case "IntegrationServices" : Return New VMIntegerationServicesInfo
+            Case "HardDisk" : Return New VMHardDiskInfo
+            Case "Snapshots" : Return New VMSnapshotsInfo
+            Case "Replication" : Return New VMReplicationStatusInfo
+            Case "Networking" : Return New VMNetworkingStatusInfo
+            Case "Memory" : Return New VMMemoryStatusInfo
+            Case "Processor" : Return New VMProcessorInfo
+            Case "Summary" : Return New VMSummaryInfo
+            Case Else : Return New VMSettingsInfo
+        End Select
+    End Function
+
+    ' Sets up the report as the runner does (resource, tab, report database, resource level), then
+    ' collects. A domain's hosts come from its tblADServers rows ("HV01+OLDHV"); a VM is "HOST/VM".
+    Private Function Collect(ByVal report As Object, ByVal resource As String, ByVal tab As String, ByVal level As String,
+                             ByVal name As String, Optional ByVal hwnd As Integer = 0) As String
+        IO.Directory.CreateDirectory(folder)
+        ADConnectionManager.BackEndDatabase = 0
+        dh.GStr_Path = folder
+        dh.GStr_Resource = resource
+        dh.GStr_Tab = resource & "-" & tab
+        dh.GStr_Domain = "HVLAB"
+        dh.CheckDb(".")
+        mVariables.IS_RESOURCE_DOMAIN = (level = "D")
+        mVariables.IS_RESOURCE_HOST = (level = "H")
+        mVariables.IS_RESOURCE_VM = (level = "V")
+        If level = "D" Then
+            For Each host In name.Split("+"c)
+                Execute("insert into tblADServers values ('HVLAB','" & host & "','Member')")
+            Next
+            report.EnumMode = 1
+        Else
+            dh.GStr_Host = name.Split("/"c)(0)
+            If level = "V" Then dh.Gstr_VM = name.Split("/"c)(1)
+        End If
+        report.GObj_DataHandler = dh
+        Dim status As String = ""
+        report.Collect(status, True, hwnd)
+        Return status
+    End Function
+
+    Private Sub Execute(ByVal sql As String)
+        Dim cn As Object = CreateObject("ADODB.Connection")
+        cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dh.DbName("."))
+        cn.Execute(sql)
+        cn.Close()
+    End Sub
+
+    ' The rows of a query on the report database, each as its values joined by "|".
+    Private Function Rows(ByVal sql As String) As List(Of String)
+        Dim result As New List(Of String)
+        Dim cn As Object = CreateObject("ADODB.Connection")
+        cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dh.DbName("."))
+        Dim rs As Object = cn.Execute(sql)
+        Do While Not rs.EOF
+            Dim values As New List(Of String)
+            For i As Integer = 0 To rs.Fields.Count - 1
+                values.Add(Convert.ToString(rs.Fields(i).Value))
+            Next
+            result.Add(String.Join("|", values))
+            rs.MoveNext()
+        Loop
+        cn.Close()
+        Return result
+    End Function
+
+    ' One report a category, on each resource level; the VMs of the report and one value its collector read.
+    <Theory>
+    <InlineData("Summary", "Summary", "D", "HV01+HV02", "tblSummaryInfo", "WEB01,SQL01,APP01,FILE01,EXCH01,LAB01,BUILD01", "FILE01", "DNS Name", "file01.hvlab.test")>
+    <InlineData("Memory", "Summary", "H", "HV02", "tblMemoryStatus", "FILE01,EXCH01,LAB01,BUILD01", "FILE01", "Startup Memory (MB)", "2048")>
+    <InlineData("Networking", "Summary", "V", "HV02/FILE01", "tblVMNetworkingStatus", "FILE01", "FILE01", "Connection Type", "External")>
+    <InlineData("Processor", "Configuration", "H", "HV02", "tblConfiguration", "FILE01,EXCH01,LAB01,BUILD01", "EXCH01", "Number of Sockets", "2")>
+    <InlineData("Replication", "Summary", "H", "HV03", "tblReplicationInfo", "FILE01", "FILE01", "Replication Type", "Recovery")>
+    <InlineData("CurrentStatus", "Summary", "H", "HV01", "tblCurrentStatus", "WEB01,SQL01,APP01", "WEB01", "Currently Logged on User", "HVLAB\jsmith")>
+    <InlineData("Snapshots", "Summary", "D", "HV01+HV02", "tblSnapshotsInfo", "WEB01,FILE01", "FILE01", "Snapshot Path", "E:\Hyper-V\FILE01")>
+    <InlineData("HardDisk", "Summary", "V", "HV02/EXCH01", "tblHardDiskInfo", "EXCH01", "EXCH01", "Type", "FixedSize")>
+    <InlineData("IntegrationServices", "Summary", "D", "HV02", "tblIntegerationServices", "FILE01,EXCH01,LAB01,BUILD01", "FILE01", "Time synchronization", "Disabled")>
+    <InlineData("DVDDrive", "Summary", "H", "HV01", "tblVMDVDDriveInfo", "WEB01,SQL01,APP01", "WEB01", "Controller", "IDE Controller 1")>
+    Public Sub CategoryIsCollectedIntoItsTable(ByVal resource As String, ByVal tab As String, ByVal level As String, ByVal name As String,
+                                               ByVal table As String, ByVal vms As String, ByVal vm As String, ByVal column As String, ByVal expected As String)
+        Assert.Equal("Done", Collect(Manager(resource), resource, tab, level, name))
+        Assert.Equal(vms.Split(","c), Rows("select [VM Name] from [" & table & "]"))
+        Assert.Equal({expected}, Rows("select [" & column & "] from [" & table & "] where [VM Name]='" & vm & "'"))
+    End Sub
+
+    ' VM settings are stored one row an attribute, one column a VM, in a table named after the host.
+    <Fact>
+    Public Sub VMSettingsAreCollectedAsAttributeRowsOfTheHost()
+        Assert.Equal("Done", Collect(New VMSettingsInfo, "VMSettings", "All Settings", "H", "HV02"))
+        Assert.Equal({"2048|32768|1024|4096"}, Rows("select FILE01, EXCH01, LAB01, BUILD01 from [HV02-tblAllSettingInfo] where Attributes='Startup Memory (MB)'"))
+    End Sub
+
+    ' The report's query keeps the rows of the user's filter and shows the columns of the custom view.
+    <Fact>
+    Public Sub QueryAppliesTheFilterAndTheCustomView()
+        Dim report As New VMMemoryStatusInfo
+        Collect(report, "Memory", "Summary", "H", "HV02")
+        dh.CheckDb("Filter")
+        Dim cn As Object = CreateObject("ADODB.Connection")
+        cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dh.DbName("Filter"))
+        cn.Execute("insert into tblFilter values ('Memory','HVLAB','','Memory-Summary',1,'[State]=''Running''')")
+        cn.Execute("insert into tblCustomView values ('Memory','HVLAB','','Memory-Summary','[VM Name], [Dynamic Memory Enabled]')")
+        cn.Close()
+        Assert.True(report.IsFiltered)
+        Assert.True(report.IsCustomized)
+        Assert.Equal({"FILE01|True", "EXCH01|False"}, Rows(report.Query))
+    End Sub
+
+    ' Interactive collection: a host that does not answer is stored in tblError, which the error list
+    ' shows after the progress window has closed; the list is then cleared and the report is done.
+    <Fact>
+    Public Sub UnreachableHostIsListedAsErrorAfterInteractiveCollection()
+        Dim listed As New List(Of String)
+        Dim t As New Timer With {.Interval = 200}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms
+                                   If f.Name = "frmshowerror" AndAlso f.Visible Then
+                                       For Each item As ListViewItem In DirectCast(f.Controls("lvwErrors"), ListView).Items
+                                           listed.Add(item.Text & "|" & item.SubItems(3).Text)
+                                       Next
+                                       f.Close()
+                                       Return
+                                   End If
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            Assert.Equal("Done", Collect(New VMMemoryStatusInfo, "Memory", "Summary", "D", "OLDHV+HV01", 1))
+        Finally
+            t.Dispose()
+        End Try
+        Assert.Equal({"OLDHV|Unable to Bind to computer"}, listed)
+        Assert.Empty(Rows("select * from tblError"))
+        Assert.Equal({"WEB01", "SQL01", "APP01"}, Rows("select [VM Name] from tblMemoryStatus"))
+    End Sub
+End Class
