@@ -1,0 +1,159 @@
+Imports System.Text.RegularExpressions
+Imports System.Windows.Forms
+Imports Pelvera.ReportServices
+Imports Xunit
+
+' 012's exports over an Access file (the Jet stand-in): as the scheduled runner (004
+' ScheduleForm.ExportReportInSchedule) and the mailer (006 DirectoryHelper) call ScheduleExporter, and as the main
+' program calls Main with its ExportOptions dialog.
+Public Class ReportServicesTests
+    Private ReadOnly folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "hvsexp" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly db As String
+    Private Const SummaryQuery As String = "SELECT [VM Name], [State] FROM [tblVMSummary] ORDER BY [Sno]"
+
+    ' A Jet file with 15 VMs and the VM settings of one VM in two sections.
+    Public Sub New()
+        IO.Directory.CreateDirectory(folder)
+        db = folder & "\HyperVMain.mdb"
+        mGlob.ErrLogFilePath = folder & "\HyperVSuiteErrorLog.Log"
+        CreateObject("ADOX.Catalog").Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & db)
+        Dim cn As Object = Nothing, rs As Object = Nothing
+        mGlob.OpenConnection(cn, db)
+        cn.Execute("Create Table [tblVMSummary] ([VM Name] Text(65), [State] Text(25), [Sno] Integer)")
+        cn.Execute("Create Table [tblVMSettings] ([Attributes] Text(65), [Value] Text(65), [Sno] Integer)")
+        mGlob.OpenRecordSet(rs, "Select * from [tblVMSummary]", cn, mGlob.CursorTypeEnum.adOpenKeyset, mGlob.LockTypeEnum.adLockOptimistic)
+        For i = 1 To 15
+            rs.AddNew() : rs("VM Name") = "vm" & i : rs("State") = "Running" : rs("Sno") = i : rs.Update()
+        Next
+        mGlob.CloseRecordset(rs)
+        mGlob.OpenRecordSet(rs, "Select * from [tblVMSettings]", cn, mGlob.CursorTypeEnum.adOpenKeyset, mGlob.LockTypeEnum.adLockOptimistic)
+        Dim settings() As String = {"Memory", "", "Startup RAM", "2048 MB", "Processor", "", "Virtual processors", "2"}
+        For i = 0 To settings.Length - 1 Step 2
+            rs.AddNew() : rs("Attributes") = settings(i) : rs("Value") = settings(i + 1) : rs("Sno") = i : rs.Update()
+        Next
+        mGlob.CloseRecordset(rs)
+        mGlob.CloseConnection(cn)
+    End Sub
+
+    ' Exports a query as the runner does and returns the file's text (an XLSX file's first sheet).
+    Private Function ScheduledExport(ByVal format As String, ByVal isEval As Boolean, ByVal query As String, Optional ByVal vmSettingColours As Dictionary(Of String, String) = Nothing) As String
+        Dim result As Object = Nothing
+        Dim exporter As New ScheduleExporter("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", Now.ToString, format, result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}, {"Source", "HV01"}}, 10, 0)
+        exporter.ScheduleReportExportMDB(result, db, query, vmSettingColours IsNot Nothing, Nothing, "Attributes", Nothing, Nothing, Nothing, False, vmSettingColours, "")
+        exporter.EndCustomExportprocess(result, "")
+        Return FileText(IO.Path.Combine(folder, "Summary." & format))
+    End Function
+
+    Private Shared Function FileText(ByVal file As String) As String
+        If Not file.EndsWith(".XLSX") Then Return IO.File.ReadAllText(file)
+        ' ZipFile (System.IO.Compression.FileSystem) is called late bound: the test project does not reference the
+        ' assembly of its ZipArchive.
+        Dim book As Object = GetType(IO.Compression.ZipFile).GetMethod("OpenRead").Invoke(Nothing, {file})
+        Try
+            Return New IO.StreamReader(CType(book.GetEntry("xl/worksheets/sheet1.xml").Open(), IO.Stream)).ReadToEnd()
+        Finally
+            book.Dispose()
+        End Try
+    End Function
+
+    ' The VM names in the text of an exported file (a CSV field, an HTML or XLSX cell).
+    Private Shared Function VmRows(ByVal text As String) As Integer
+        Return Regex.Matches(text, "[>""]vm\d+[<""]").Count
+    End Function
+
+    <Theory>
+    <InlineData("HTML", False, 15)>
+    <InlineData("CSV", False, 15)>
+    <InlineData("XLSX", False, 15)>
+    <InlineData("HTML", True, 10)>
+    <InlineData("CSV", True, 10)>
+    <InlineData("XLSX", True, 10)>
+    Public Sub ScheduledExportWritesTheQueryRowsUpToTheEvaluationCount(ByVal format As String, ByVal isEval As Boolean, ByVal rows As Integer)
+        Dim text = ScheduledExport(format, isEval, SummaryQuery)
+        Assert.Equal(rows, VmRows(text))
+        Assert.Contains("vm" & rows, text)
+    End Sub
+
+    <Fact>
+    Public Sub VmSettingsSectionRowsGetTheBackColourInXlsx()
+        Dim text = ScheduledExport("XLSX", False, "SELECT [Attributes], [Value] FROM [tblVMSettings] ORDER BY [Sno]", New Dictionary(Of String, String) From {{"Memory", "Bisque"}, {"Processor", "Bisque"}})
+        ' Style 15 is the back colour; the key column is the first of two.
+        Assert.Equal({"Memory", "Processor"}, Regex.Matches(text, "<x:c s=""15"" t=""str""><x:v>(\w+)</x:v>").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
+    End Sub
+
+    ' Runs a call that opens modal forms, acting as the user: onForm may handle the topmost form; any other
+    ' form (the message boxes) is noted by its caption and closed.
+    Private Shared Function AsUser(ByVal call_ As Action, ByVal onForm As Func(Of Form, Boolean)) As List(Of String)
+        Dim captions As New List(Of String)
+        Dim t As New Timer With {.Interval = 300}
+        AddHandler t.Tick, Sub()
+                               If Application.OpenForms.Count = 0 Then Return
+                               Dim f As Form = Application.OpenForms(Application.OpenForms.Count - 1)
+                               If onForm(f) Then Return
+                               captions.Add(f.Text)
+                               f.Close()
+                           End Sub
+        t.Start()
+        Try
+            call_()
+        Finally
+            t.Dispose()
+        End Try
+        Return captions
+    End Function
+
+    ' The user's answers to the ExportOptions dialogs in turn: cancel (Nothing), or the format given with a
+    ' time-stamped folder.
+    Private Shared Function ExportOptionsAnswers(ByVal ParamArray formats() As String) As Func(Of Form, Boolean)
+        Dim answers As New Queue(Of String)(formats)
+        Return Function(f As Form) As Boolean
+                   If TypeOf f IsNot ExportOptions Then Return False
+                   If f.Tag IsNot Nothing Then Return True
+                   f.Tag = answers.Dequeue()
+                   If f.Tag Is Nothing Then Return False
+                   f.Controls.Find("cmbFileType", True)(0).Text = CStr(f.Tag)
+                   DirectCast(f.Controls.Find("chkExporttoTimeStampFolder", True)(0), CheckBox).Checked = True
+                   f.BeginInvoke(New MethodInvoker(AddressOf DirectCast(f.Controls.Find("cmdOk", True)(0), Button).PerformClick))
+                   Return True
+               End Function
+    End Function
+
+    ' The exported files under the Export folder's time-stamped subfolders.
+    Private Function Exported(ByVal pattern As String) As String()
+        Return IO.Directory.GetFiles(IO.Path.Combine(folder, "Export"), pattern, IO.SearchOption.AllDirectories)
+    End Function
+
+    <Fact>
+    Public Sub InteractiveExportWritesTheChosenFormatIntoATimeStampedFolder()
+        ' As the main program's ExportReportUsingReportServices calls it.
+        Dim result As Object = Nothing
+        Dim captions = AsUser(Sub()
+                                  Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, False, "Summary", "", result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}}, 10, "HTML", False, 0)
+                                  report.ExportReportsInteractivewithMDB(result, db, SummaryQuery, False, Nothing, "Attributes", Nothing, Nothing, Nothing, False, Nothing, "")
+                                  report.EndCustomExportprocess(result, "")
+                              End Sub, ExportOptionsAnswers("CSV"))
+        Assert.Equal({"HyperVManagementSuite"}, captions)
+        Dim file = Assert.Single(Exported("Summary.CSV"))
+        Assert.Matches("\d{4}-\d\d-\d\d \d\d\.\d\d\.\d\d$", IO.Path.GetDirectoryName(file))
+        Assert.Equal(15, VmRows(IO.File.ReadAllText(file)))
+    End Sub
+
+    <Fact>
+    Public Sub GridExportReportsSuccess()
+        Dim grid As New DataGridView With {.AllowUserToAddRows = False}
+        grid.Columns.Add("VM Name", "VM Name")
+        For i = 1 To 15 : grid.Rows.Add("vm" & i) : Next
+        Dim ok As Boolean
+        ' The dialog of Main's constructor is cancelled; the grid's is confirmed.
+        Dim captions = AsUser(Sub()
+                                  Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, False, "Grid", "", Nothing)
+                                  report.ApplicationDirectoryPath = folder
+                                  report.ReportName = "Grid"
+                                  report.Grd = grid
+                                  ok = report.ExportReportsUsingCustomExport()
+                              End Sub, ExportOptionsAnswers(Nothing, "XLSX"))
+        Assert.True(ok)
+        Assert.Equal({"Export", "HyperVManagementSuite"}, captions)
+        Assert.Equal(15, VmRows(FileText(Assert.Single(Exported("Grid.XLSX")))))
+    End Sub
+End Class
