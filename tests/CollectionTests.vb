@@ -122,6 +122,18 @@ Public Class CollectionTests
         Assert.Equal({"FILE01|True", "EXCH01|False"}, Rows(report.Query))
     End Sub
 
+    ' Showing a report again without refreshing: a collection that was canceled is left as it is.
+    <Fact>
+    Public Sub CanceledCollectionIsNotCollectedAgainWithoutRefresh()
+        Dim report As New VMMemoryStatusInfo
+        Collect(report, "Memory", "Summary", "D", "HV02")
+        Execute("update tblStatus set ReportStatus='C'")
+        Dim status As String = ""
+        report.Collect(status, False, 0)
+        Assert.Equal("Canceled", status)
+        Assert.Equal(4, Rows("select [VM Name] from tblMemoryStatus").Count)
+    End Sub
+
     ' Interactive collection: a host that does not answer is stored in tblError, which the error list
     ' shows after the progress window has closed; the list is then cleared and the report is done.
     <Fact>

@@ -348,7 +348,7 @@ HandleError:
 
             If strStatus = "Done" Then Exit Function
 
-            If strStatus = "Cancelled" Then
+            If strStatus = "Canceled" Then
                 ' Outside the application a cancelled collection is left as it is, with no prompt.
                 If blnReportRunningFromWithInApp = False Then Exit Function
                 ' OkCancel (1) plus AbortRetryIgnore (2) gives 3, which is YesNoCancel, so the

@@ -250,7 +250,7 @@ ErrHand:
                 Else
                     If strStatus = "Done" Then
                         Exit Function
-                    ElseIf strStatus = "Cancelled" Then
+                    ElseIf strStatus = "Canceled" Then
                         ' Without a GUI, a cancelled collection is left as is and nothing is
                         ' collected.
                         If blnInGUI = False Then

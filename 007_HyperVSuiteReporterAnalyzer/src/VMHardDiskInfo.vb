@@ -241,7 +241,7 @@ ErrLabel:
                 strStatus = LegacyStrings.GetReportStatus(.GStr_Domain, strResKey, strDBName, blnDispPrgs, .GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
                 If strStatus = "Error" Then Exit Function
                 If strStatus = "Done" Then Exit Function
-                If strStatus = "Cancelled" Then
+                If strStatus = "Canceled" Then
                     Dim rtn As MsgBoxResult
                     If blnDispPrgs = True Then
                         'Resume analysis requested

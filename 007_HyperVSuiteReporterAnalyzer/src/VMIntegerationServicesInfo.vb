@@ -273,7 +273,7 @@ ErrorHandler:
                     ' Stored data that is complete or failed is left as it is.
                     Case "Done"
                         Exit Function
-                    Case "Cancelled"
+                    Case "Canceled"
                         ' Without a window the cancelled data is kept and no prompt is shown.
                         If bln = False Then Exit Function
                         ' OkCancel (1) Or AbortRetryIgnore (2) gives 3, the Yes/No/Cancel style,

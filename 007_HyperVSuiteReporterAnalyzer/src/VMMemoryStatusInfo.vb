@@ -269,7 +269,7 @@ ErrorExit:
                     Exit Function
                 ElseIf strStatus = "Done" Then
                     Exit Function
-                ElseIf strStatus = "Cancelled" Then
+                ElseIf strStatus = "Canceled" Then
                     ' If not detached, a cancelled run returns True with no refresh and no new
                     ' collection.
                     If Not blnDetached Then Exit Function

@@ -260,7 +260,7 @@ Err_:     WriteToLog(Err.Number, Err.Description, mstrModuleName, "Tables")
                     Exit Function
                 Case "Done"
                     Exit Function
-                Case "Cancelled"
+                Case "Canceled"
                     Dim MsgReply As MsgBoxResult
                     ' With no window handle there is no one to ask, so cancelled data is left as
                     ' is and the call returns True.

@@ -268,7 +268,7 @@ Herr:
                 Exit Function
             ElseIf strStatus = "Done" Then
                 Exit Function
-            ElseIf strStatus = "Cancelled" Then
+            ElseIf strStatus = "Canceled" Then
                 ' Without a window there is no one to ask, so a cancelled run is left as it is.
                 If blnIsHwnd = False Then
                     Exit Function

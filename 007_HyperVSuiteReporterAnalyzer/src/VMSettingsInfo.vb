@@ -234,7 +234,7 @@ LocalError:
 					Case "Error", "Done"
 						Collect = True
 						Exit Function
-					Case "Cancelled"
+					Case "Canceled"
 						Collect = True
 						If Not blnShowMessage Then
 							Exit Function

@@ -388,7 +388,7 @@ HandlerErr:
         ' Cancelled falls through to collecting without clearing old rows.
         If strStatus = "Error" Then Exit Function
         If strStatus = "Done" Then Exit Function
-        If strStatus = "Cancelled" Then
+        If strStatus = "Canceled" Then
             ' Without a window, a cancelled collection is left as it is and nothing is collected.
             If blnTmpStatus = False Then
                 Exit Function

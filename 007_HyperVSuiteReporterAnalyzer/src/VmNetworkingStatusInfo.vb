@@ -244,7 +244,7 @@ ErrorHandler:
                     Exit Function
                 Case "Done"
                     Exit Function
-                Case "Cancelled"
+                Case "Canceled"
                     ' Without a window there is no one to ask, so a cancelled run is reported back
                     ' unchanged.
                     If Not BlnUi Then Exit Function

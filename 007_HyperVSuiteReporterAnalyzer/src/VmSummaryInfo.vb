@@ -215,14 +215,14 @@ Imports Hyper_V_Suite_Common
             If blnRefreshData Then
             Else 'Show existing data
                 ' Without a refresh, the stored status decides the outcome. "Error" and "Done"
-                ' return at once with the existing data. "Cancelled" may prompt the user. Any
+                ' return at once with the existing data. "Canceled" may prompt the user. Any
                 ' other status falls through to clearing the tables and collecting again.
                 strStatus = GetReportStatus(mObj_DataHandler.GStr_Domain, strCollectionKey, strDbName, blnSendMessage, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
                 If strStatus = "Error" Then
                     Exit Function
                 ElseIf strStatus = "Done" Then
                     Exit Function
-                ElseIf strStatus = "Cancelled" Then
+                ElseIf strStatus = "Canceled" Then
                     ' With no window to report to, a cancelled collection is left as it is rather
                     ' than prompting.
                     If blnSendMessage = False Then
