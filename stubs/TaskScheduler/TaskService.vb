@@ -96,7 +96,7 @@ Public Class RegisteredTask
             objDocument.LoadXml(m_Xml)
             Dim objCommand As XmlNode = objDocument.SelectSingleNode("//*[local-name()='Exec']/*[local-name()='Command']")
             Dim objArguments As XmlNode = objDocument.SelectSingleNode("//*[local-name()='Exec']/*[local-name()='Arguments']")
-            If objCommand Is Nothing Then Return TASK_STATE_READY
+            If objCommand Is Nothing OrElse objCommand.InnerText.Trim() = String.Empty Then Return TASK_STATE_READY
             Dim strProgram As String = Path.GetFileName(objCommand.InnerText.Replace("\", "/"))
             Dim strArguments As String = If(objArguments Is Nothing, String.Empty, objArguments.InnerText.Trim(""""c))
             For Each strProcess As String In Directory.GetDirectories("/proc")
