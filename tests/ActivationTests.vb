@@ -18,7 +18,7 @@ Public Class ActivationTests
 
     ' Runs a call that opens modal forms, acting as a user: onForm may handle the topmost form;
     ' any other form (the message boxes) is noted by its caption and closed.
-    Private Function AsUser(ByVal call_ As Action, Optional ByVal onForm As Func(Of Form, Boolean) = Nothing) As List(Of String)
+    Friend Shared Function AsUser(ByVal call_ As Action, Optional ByVal onForm As Func(Of Form, Boolean) = Nothing) As List(Of String)
         Dim captions As New List(Of String)
         Dim t As New Timer With {.Interval = 300}
         AddHandler t.Tick, Sub()

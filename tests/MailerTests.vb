@@ -39,41 +39,17 @@ Public Class MailerTests
         Return m
     End Function
 
-    ' One SMTP conversation: what the client sent after DATA, lines ending in CRLF.
-    Private Shared Function ReceiveOneMail(ByVal listener As TcpListener) As String
-        Dim data As New StringBuilder
-        Using client As TcpClient = listener.AcceptTcpClient()
-            Dim reader As New IO.StreamReader(client.GetStream(), Encoding.ASCII)
-            Dim writer As New IO.StreamWriter(client.GetStream(), Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
-            writer.WriteLine("220 localhost")
-            Dim line As String = reader.ReadLine()
-            Do Until line Is Nothing OrElse line.ToUpper.StartsWith("QUIT")
-                If line.ToUpper.StartsWith("DATA") Then
-                    writer.WriteLine("354 end with .")
-                    line = reader.ReadLine()
-                    Do Until line = "."
-                        data.Append(line).Append(vbCrLf)
-                        line = reader.ReadLine()
-                    Loop
-                End If
-                writer.WriteLine("250 ok")
-                line = reader.ReadLine()
-            Loop
-            writer.WriteLine("221 bye")
-        End Using
-        Return data.ToString
-    End Function
-
     ' The report goes out zipped, cut to the evaluation limit (10 of 15 rows), and its export folder is removed.
     <Fact>
     Public Sub ScheduledSendMailsTheZippedReport()
         Dim listener As New TcpListener(IPAddress.Loopback, 25)
         listener.Start()
         Try
-            Dim received = Threading.Tasks.Task.Run(Function() ReceiveOneMail(listener))
+            Dim received = Threading.Tasks.Task.Run(Function() ScheduledRunnerTests.ReceiveMails(listener))
             Assert.Equal(EMailStaus.Success, NewMailer().SendMailInScheduleModeUsingMDB("admin@hvlab.test", "VM Summary", "The report is attached.", "CSV", True, "SELECT * FROM tblVMSummary", db, "", False, Nothing, "Attributes", Nothing, Nothing, Nothing, False, Nothing, "", "", Nothing))
+            listener.Stop()
             Assert.True(received.Wait(30000))
-            Dim lines As String() = received.Result.Split({vbCrLf}, StringSplitOptions.None)
+            Dim lines As String() = Assert.Single(received.Result).Split({vbCrLf, vbLf}, StringSplitOptions.None)
             Assert.Contains("Subject: VM Summary", lines)
             ' The zip part's base64 body: after the blank line that ends its headers, up to the next boundary.
             Dim i As Integer = Array.FindIndex(lines, Function(l) l.Contains("VM Summary.zip"))

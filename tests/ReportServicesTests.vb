@@ -81,26 +81,6 @@ Public Class ReportServicesTests
         Assert.Equal({"Memory", "Processor"}, Regex.Matches(text, "<x:c s=""15"" t=""str""><x:v>(\w+)</x:v>").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
     End Sub
 
-    ' Runs a call that opens modal forms, acting as the user: onForm may handle the topmost form; any other
-    ' form (the message boxes) is noted by its caption and closed.
-    Private Shared Function AsUser(ByVal call_ As Action, ByVal onForm As Func(Of Form, Boolean)) As List(Of String)
-        Dim captions As New List(Of String)
-        Dim t As New Timer With {.Interval = 300}
-        AddHandler t.Tick, Sub()
-                               If Application.OpenForms.Count = 0 Then Return
-                               Dim f As Form = Application.OpenForms(Application.OpenForms.Count - 1)
-                               If onForm(f) Then Return
-                               captions.Add(f.Text)
-                               f.Close()
-                           End Sub
-        t.Start()
-        Try
-            call_()
-        Finally
-            t.Dispose()
-        End Try
-        Return captions
-    End Function
 
     ' The user's answers to the ExportOptions dialogs in turn: cancel (Nothing), or the format given with a
     ' time-stamped folder.
@@ -127,7 +107,7 @@ Public Class ReportServicesTests
     Public Sub InteractiveExportWritesTheChosenFormatIntoATimeStampedFolder()
         ' As the main program's ExportReportUsingReportServices calls it.
         Dim result As Object = Nothing
-        Dim captions = AsUser(Sub()
+        Dim captions = ActivationTests.AsUser(Sub()
                                   Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, False, "Summary", "", result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}}, 10, "HTML", False, 0)
                                   report.ExportReportsInteractivewithMDB(result, db, SummaryQuery, False, Nothing, "Attributes", Nothing, Nothing, Nothing, False, Nothing, "")
                                   report.EndCustomExportprocess(result, "")
@@ -145,7 +125,7 @@ Public Class ReportServicesTests
         For i = 1 To 15 : grid.Rows.Add("vm" & i) : Next
         Dim ok As Boolean
         ' The dialog of Main's constructor is cancelled; the grid's is confirmed.
-        Dim captions = AsUser(Sub()
+        Dim captions = ActivationTests.AsUser(Sub()
                                   Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, False, "Grid", "", Nothing)
                                   report.ApplicationDirectoryPath = folder
                                   report.ReportName = "Grid"

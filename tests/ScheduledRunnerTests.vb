@@ -67,7 +67,7 @@ Public Class ScheduledRunnerTests
     End Function
 
     ' The mails received until the listener is stopped, each as the text sent after DATA.
-    Private Shared Function ReceiveMails(ByVal listener As TcpListener) As List(Of String)
+    Friend Shared Function ReceiveMails(ByVal listener As TcpListener) As List(Of String)
         Dim mails As New List(Of String)
         Try
             Do
