@@ -82,7 +82,7 @@ Partial Public Class pgExport
     ''' </summary>
     Private Sub btncheckname(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Try
-            Dim objPicker As New Global.DirectorySearch.RecipientPickerDialog(System.Environment.UserDomainName, String.Empty, "user|group|contact", String.Empty, String.Empty, "AD", "Select Recipients", "Select the users, groups or contacts the report is mailed to.", 0)
+            Dim objPicker As New Global.DirectorySearch.RecipientPickerDialog(System.Environment.UserDomainName, String.Empty, "Recipients", String.Empty, String.Empty, String.Empty, "Select Recipients", "Select the mail recipients the report is mailed to.", 0)
             If objPicker.ShowDialog = System.Windows.Forms.DialogResult.OK AndAlso objPicker.RecipientObjectsInfo IsNot Nothing Then
                 For Each objRecipient In objPicker.RecipientObjectsInfo
                     ToAddressBox.Text = ToAddressBox.Text.Trim.TrimEnd(";"c) & IIf(ToAddressBox.Text.Trim = "", "", ";") & objRecipient.Name
