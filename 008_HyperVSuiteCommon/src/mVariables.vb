@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Values shared by every part: the message box caption, the kind of resource a report runs for,
-''' and the enums of the directory enumeration, the About dialog and the scan profile dialogs.
+''' and the enums of the directory enumeration and the About dialog.
 ''' </summary>
 Public Module mVariables
 
@@ -31,30 +31,6 @@ Public Module mVariables
     Public Enum DialogButtonStyleEnum
         BUTTON_ABOUT_ONLY = 0
         BUTTON_ABOUT_CANCEL = 1
-    End Enum
-
-    ''' <summary>
-    ''' The values are those of the scan profile library's ScanProfileDialogResultEnum.
-    ''' </summary>
-    Public Enum ScanProfileDialogResultEnum
-        ScanProfileDialogResultCancel = 0
-        SCAN_PROFILE_DIALOG_OK_RESULT = 1
-    End Enum
-
-    ''' <summary>
-    ''' The values are those of the scan profile library's ScanProfileDialogStyleEnum: from a
-    ''' report the manager applies a profile, from the menu it only closes.
-    ''' </summary>
-    Public Enum ScanProfileDialogStyleEnum
-        SCAN_MODE = 0
-        STYLE_MENU_ITEM = 2
-    End Enum
-
-    ''' <summary>
-    ''' The values are those of the scan profile library's ScanProfileTypeEnum.
-    ''' </summary>
-    Public Enum ScanProfileTypeEnum
-        ProfileTypeNone = 0
     End Enum
 
 End Module

@@ -213,8 +213,8 @@ Public Class MainForm
     End Sub
     Private Sub ribConfiguration_Discovery(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
-        Dim objST As mVariables.ScanProfileDialogStyleEnum = mVariables.ScanProfileDialogStyleEnum.STYLE_MENU_ITEM
-        Dim objDR As New mVariables.ScanProfileDialogResultEnum
+        Dim objST As ScanProfileDialogStyleEnum = ScanProfileDialogStyleEnum.spDialogStyleClose
+        Dim objDR As New ScanProfileDialogResultEnum
         Try
             InvokeScanProfileMgr(objST, objDR, Nothing, "IsMissing", "IsMissing")
         Catch ex As Exception

@@ -1934,11 +1934,11 @@ Namespace Pelvera.Hyper_V.UI
 
                 Case "Apply Profile"
                     Dim bResult As Boolean
-                    Dim dlgResult As mVariables.ScanProfileDialogResultEnum
-                    bResult = mGlob.InvokeScanProfileMgr(mVariables.ScanProfileDialogStyleEnum.SCAN_MODE, dlgResult, Nothing, ScanProfileName, sProfileName)
+                    Dim dlgResult As ScanProfileDialogResultEnum
+                    bResult = mGlob.InvokeScanProfileMgr(ScanProfileDialogStyleEnum.spDialogStyleApplyCancel, dlgResult, Nothing, ScanProfileName, sProfileName)
 
                     ' Either a dialog OK result or a True return applies the profile.
-                    If dlgResult = mVariables.ScanProfileDialogResultEnum.SCAN_PROFILE_DIALOG_OK_RESULT Or bResult = True Then
+                    If dlgResult = ScanProfileDialogResultEnum.spDialogResultApply Or bResult = True Then
                         mGlob.ApplyScanProfile(lsgV, sProfileName)
                         ScanProfileName = sProfileName
                         LoadScanProfile(lsgV)

@@ -618,7 +618,7 @@ Partial Public Class VMSettingsReport
 #End Region
     Private Sub ScanProfileButton_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim blnApplyProfileClickStatus As Boolean
-        Dim ProfileApplyResult As mVariables.ScanProfileDialogResultEnum
+        Dim ProfileApplyResult As ScanProfileDialogResultEnum
         Dim StrProfileName As String = ""
         Dim strProfilePath As String = ""
         Dim lstProfileHosts As New List(Of String)
@@ -626,11 +626,11 @@ Partial Public Class VMSettingsReport
         ' match these literals exactly. BtnRefresh_Click also resets the label.
         Select Case Me.ApplyScanText.Text
             Case "Apply Profile"
-                Dim Style As ScanProfileDialogStyleEnum = ScanProfileDialogStyleEnum.SCAN_MODE
+                Dim Style As ScanProfileDialogStyleEnum = ScanProfileDialogStyleEnum.spDialogStyleApplyCancel
                 blnApplyProfileClickStatus = InvokeScanProfileMgr(Style, ProfileApplyResult, Nothing, Me.ScanProfileName, StrProfileName)
-                ' The profile is applied when the dialog reports Only_Apply_Profile or when the
+                ' The profile is applied when the dialog reports spDialogResultApply or when the
                 ' call itself returns True.
-                If ProfileApplyResult = ScanProfileDialogResultEnum.SCAN_PROFILE_DIALOG_OK_RESULT Or blnApplyProfileClickStatus = True Then
+                If ProfileApplyResult = ScanProfileDialogResultEnum.spDialogResultApply Or blnApplyProfileClickStatus = True Then
                     ' ApplyScanProfile fills lstProfileHosts; if the profile yields no hosts,
                     ' CopyDomainsData1 leaves the tree as is while the label still switches to
                     ' "Clear Profile".

@@ -44,14 +44,14 @@ error_handler:
 
     ''' <summary>
     ''' Returns True only if the profile store initializes and reports a type; on any failure
-    ''' ProfileType stays ProfileTypeNone.
+    ''' ProfileType stays spTypeUnknown.
     ''' </summary>
     Public Function GetScanProfileType(strProfileName As String, ByRef ProfileType As ScanProfileTypeEnum) As Boolean
         On Error GoTo error_handler
 
         Dim objScanProfile As ScanProfile
 
-        ProfileType = mVariables.ScanProfileTypeEnum.ProfileTypeNone
+        ProfileType = ScanProfileTypeEnum.spTypeUnknown
         GetScanProfileType = False
 
         objScanProfile = New ScanProfile
@@ -237,7 +237,7 @@ error_handler:
 
         Dim objScanProfile As ScanProfile
 
-        ShowScanProfileDialog = mVariables.ScanProfileDialogResultEnum.ScanProfileDialogResultCancel
+        ShowScanProfileDialog = ScanProfileDialogResultEnum.spDialogResultCancel
 
         objScanProfile = New ScanProfile
 
@@ -258,14 +258,14 @@ error_handler:
     ''' <summary>
     ''' Shows the profile manager; Cancel is returned on any failure.
     ''' </summary>
-    Public Function ShowProfileManagerDialog(dialogButtons As mVariables.ScanProfileDialogStyleEnum, _
-        ByRef varProfileInfo As Object, Optional ByVal spFlags As Integer = 1) As mVariables.ScanProfileDialogResultEnum
+    Public Function ShowProfileManagerDialog(dialogButtons As ScanProfileDialogStyleEnum, _
+        ByRef varProfileInfo As Object, Optional ByVal spFlags As Integer = 1) As ScanProfileDialogResultEnum
 
         On Error GoTo error_handler
 
         Dim objScanProfile As ScanProfile
 
-        ShowProfileManagerDialog = mVariables.ScanProfileDialogResultEnum.ScanProfileDialogResultCancel
+        ShowProfileManagerDialog = ScanProfileDialogResultEnum.spDialogResultCancel
 
         objScanProfile = New ScanProfile
 
@@ -320,7 +320,7 @@ error_handler:
 
         dialogResult = ShowProfileManagerDialog(dialogButtons, objProfileInfo)
 
-        If dialogResult = ScanProfileDialogResultEnum.SCAN_PROFILE_DIALOG_OK_RESULT Then
+        If dialogResult = ScanProfileDialogResultEnum.spDialogResultApply Then
             If varNewlyAppliedProfileName <> "IsMissing" Then
                 varNewlyAppliedProfileName = objProfileInfo.ProfileName
             End If
@@ -396,7 +396,7 @@ error_handler:
             dialogResult = ShowScanProfileDialog(creationDisposition, strCurrentlyAppliedProfileName, objProfileInfo, spFlags)
         End If
 
-        If dialogResult = ScanProfileDialogResultEnum.SCAN_PROFILE_DIALOG_OK_RESULT Then
+        If dialogResult = ScanProfileDialogResultEnum.spDialogResultApply Then
             strNewlyAppliedProfileName = objProfileInfo.ProfileName    'Current applied Profile object property
             blnProfileApplied = True
         End If

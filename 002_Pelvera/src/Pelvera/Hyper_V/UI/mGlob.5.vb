@@ -113,7 +113,7 @@ Err:
     ''' step fails. The profile outputs are cleared first, so a miss leaves Nothing and 0 rather
     ''' than stale caller values.
     ''' </summary>
-    Public Function GetReportHostInputOption(ByVal strReportName As String, ByVal strTaskName As String, ByVal blnFromSchedule As Boolean, ByRef strProfileName As String, ByRef ProfileType As Hyper_V_Suite_Common.mVariables.ScanProfileTypeEnum) As Short
+    Public Function GetReportHostInputOption(ByVal strReportName As String, ByVal strTaskName As String, ByVal blnFromSchedule As Boolean, ByRef strProfileName As String, ByRef ProfileType As ScanProfileTypeEnum) As Short
         On Error GoTo Err 'Set Error Handler.
         Dim blnConnectionOpen, blnRecordsetOpen As Boolean
         Dim intReturn As Short

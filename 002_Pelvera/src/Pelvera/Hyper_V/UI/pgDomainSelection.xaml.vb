@@ -1094,8 +1094,8 @@ ErrorHandler:
         ' The button caption doubles as the state: Apply Profile opens the profile manager, and
         ' Clear Profile returns to live enumeration.
         If CStr(ApplyScanProfileTextBlock.Text) = "Apply Profile" Then
-            blnResult = InvokeScanProfileMgr(ScanProfileDialogStyleEnum.SCAN_MODE, dialgueResult, Nothing, ScanProfileName, profileName)
-            If dialgueResult = ScanProfileDialogResultEnum.SCAN_PROFILE_DIALOG_OK_RESULT Or blnResult Then
+            blnResult = InvokeScanProfileMgr(ScanProfileDialogStyleEnum.spDialogStyleApplyCancel, dialgueResult, Nothing, ScanProfileName, profileName)
+            If dialgueResult = ScanProfileDialogResultEnum.spDialogResultApply Or blnResult Then
                 ApplyScanProfile(serverList, profileName)
                 ' Set before LoadScanProfileNode because the root caption and ParentNode_Expanded
                 ' both read it.
