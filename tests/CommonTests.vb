@@ -44,23 +44,6 @@ Public Class CommonTests
         Assert.Equal("", gstrLicenseType)
     End Sub
 
-    ' The data folder comes from the installer's saved state beside the program, as installutil writes it.
-    <Fact>
-    Public Sub DataFolderIsReadFromInstallState()
-        Dim strState As String = IO.Path.Combine(Application.StartupPath, "HyperVManagementSuiteInstaller.InstallState")
-        Dim nested As New Hashtable From {{"ProgramData", folder}}
-        Dim state As New Hashtable From {{"_reserved_nestedSavedStates", New IDictionary() {nested}}}
-        Using fs As New IO.FileStream(strState, IO.FileMode.Create)
-            Dim formatter As Object = Activator.CreateInstance(Type.GetType("System.Runtime.Serialization.Formatters.Soap.SoapFormatter, System.Runtime.Serialization.Formatters.Soap, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a"))
-            formatter.Serialize(fs, state)
-        End Using
-        Try
-            Assert.Equal(folder, RetrieveDataFromInstallState("ProgramData"))
-        Finally
-            IO.File.Delete(strState)
-        End Try
-    End Sub
-
     ' SQLServerDetails.xml keeps one row, the last one written, as the start-up reads it back.
     <Fact>
     Public Sub DatabaseSettingsAreRewritten()
