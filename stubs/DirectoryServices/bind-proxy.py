@@ -1,6 +1,6 @@
 #!/usr/bin/env python3
 # Stand-in for Active Directory's simple-bind names: AD accepts DOMAIN\user, user@domain and a bare user name
-# where OpenLDAP wants a DN. Listens on 127.0.0.1:389, where the suite's LDAP clients connect, and hands every
+# where OpenLDAP wants a DN. Listens on port 389 of 127.0.0.1 and of the addresses given (the domain controllers'), where the suite's LDAP clients connect, and hands every
 # message on to slapd (127.0.0.1:3890) and back unchanged, except that such a bind name becomes the DN of the
 # account it names, looked up in the directory (the domain's crossRef by nETBIOSName or dnsRoot gives its
 # naming context, where sAMAccountName or userPrincipalName gives the account). An unknown account binds as a
@@ -9,8 +9,9 @@
 # Started by start-slapd.sh.
 import asyncio
 import subprocess
+import sys
 
-LISTEN, UPSTREAM = ('127.0.0.1', 389), ('127.0.0.1', 3890)
+LISTEN, UPSTREAM = (sys.argv[1:] or ['127.0.0.1'], 389), ('127.0.0.1', 3890)
 
 
 def encode_length(n):
