@@ -2,6 +2,7 @@ Imports CleanupViews
 Imports Hyper_V_Suite_Common
 Imports Pelvera.Windows.Application.Logging
 Imports Pelvera.Windows.Application.Schedule
+Imports System.Windows.Forms
 Imports Xunit
 
 ' The uninstall wizard's cleanup (003) on a prepared data folder: the options page's choice, then the
@@ -78,6 +79,26 @@ Public Class CleanupTests
                 IO.File.Exists(IO.Path.Combine(data, "HyperVInfo.src")), IO.File.Exists(IO.Path.Combine(data, "Reports", "Summary.csv")),
                 IO.Directory.Exists(mGlob.CommonAppDataPath)}
     End Function
+
+    ' The wizard's pages follow its Next and Back buttons: Welcome, Cleanup Options (Back returns to Welcome),
+    ' and, once an option is chosen, Cleanup Process, where Finish is offered.
+    <Fact>
+    Public Sub WizardPagesFollowNextAndBack()
+        Using wizard As New HyperVTaskCleaner.Wizards.CleanupUninstallWizard
+            wizard.Show()
+            Dim control = Function(name As String) wizard.Controls.Find(name, True)(0)
+            Dim titles As New List(Of String) From {control("BannerTitleLabel").Text}
+            For Each button In {"NextButton", "BackButton", "NextButton"}
+                CType(control(button), Button).PerformClick()
+                titles.Add(control("BannerTitleLabel").Text)
+            Next
+            CType(control("ContainerPanel").Controls(0), CleanupOptionsView).UninstallNTFSAuditorOption.Checked = True
+            CType(control("NextButton"), Button).PerformClick()
+            titles.Add(control("BannerTitleLabel").Text)
+            Assert.Equal({"Welcome to Hyper-V Management Suite Uninstall Wizard", "Cleanup Options", "Welcome to Hyper-V Management Suite Uninstall Wizard", "Cleanup Options", "Cleanup Process"}, titles)
+            Assert.True(control("FinishButton").Enabled)
+        End Using
+    End Sub
 
     <Fact>
     Public Sub CleanupRemovesTasksCredentialsAndDataFiles()
