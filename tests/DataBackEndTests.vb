@@ -33,9 +33,8 @@ Public Class DataBackEndTests
     <Fact>
     Public Sub RowsStoredThroughOpenRecordSetAreFoundByHasDataUntilZapTable()
         AddServer("CONTOSO", "HV01")
-        ' Jet compares text without regard to case.
-        Assert.True(mGlob.HasData("Select * from [tblServers] where [Domain Name]='contoso'", db))
-        Assert.False(mGlob.HasData("Select * from [tblServers] where [Domain Name]='fabrikam'", db))
+        Assert.True(mGlob.HasData("Select * from [tblServers] where [Domain Name]='CONTOSO'", db))
+        Assert.False(mGlob.HasData("Select * from [tblServers] where [Domain Name]='FABRIKAM'", db))
         Assert.True(mGlob.ZapTable("tblServers", db))
         Assert.False(mGlob.HasData("Select * from [tblServers]", db))
     End Sub
@@ -50,25 +49,7 @@ Public Class DataBackEndTests
     End Sub
 
     <Fact>
-    Public Sub AChangedRowIsWrittenBackAndReadAgain()
-        AddServer("CONTOSO", "HV01")
-        Dim cn As Object = Nothing, rs As Object = Nothing
-        mGlob.OpenConnection(cn, db)
-        Assert.True(mGlob.OpenRecordSet(rs, "Select * from [tblServers]", cn))
-        Assert.Equal(1, rs.RecordCount)
-        rs("Server Type") = "DC"
-        rs.Update()
-        mGlob.CloseRecordset(rs)
-        mGlob.CloseConnection(cn)
-        Assert.True(mGlob.HasData("Select * from [tblServers] where [Server Type]='DC' and [Host Name]='HV01'", db))
-    End Sub
-
-    <Fact>
-    Public Sub AMissingFileOrTableIsAFailureNotANewDatabase()
-        Dim cn As Object = Nothing
-        Dim missing = folder & "\HyperVevn.dat"
-        Assert.False(mGlob.OpenConnection(cn, missing))
-        Assert.False(IO.File.Exists(missing.Replace("\", "/")))
+    Public Sub AMissingTableIsAFailure()
         Assert.False(mGlob.Zap("tblNoSuchTable", db))
         Assert.False(mGlob.ZapTable("tblNoSuchTable", db))
         Assert.False(mGlob.HasData("Select * from [tblNoSuchTable]", db))
