@@ -99,6 +99,16 @@ Public Class CollectionTests
         Assert.Equal({expected}, Rows("select [" & column & "] from [" & table & "] where [VM Name]='" & vm & "'"))
     End Sub
 
+    ' Management actions on each resource level: EXCH01's start delay of 2 minutes 30 seconds is stored in seconds.
+    <Theory>
+    <InlineData("D", "HV02")>
+    <InlineData("H", "HV02")>
+    <InlineData("V", "HV02/EXCH01")>
+    Public Sub ManagementStoresTheWholeStartDelay(ByVal level As String, ByVal name As String)
+        Assert.Equal("Done", Collect(New VMSummaryInfo, "Summary", "Management", level, name))
+        Assert.Equal({"150 Seconds"}, Rows("select [Automatic Start Delay] from tblManagementInfo where [VM Name]='EXCH01'"))
+    End Sub
+
     ' VM settings are stored one row an attribute, one column a VM, in a table named after the host.
     <Fact>
     Public Sub VMSettingsAreCollectedAsAttributeRowsOfTheHost()

@@ -1314,12 +1314,7 @@ Err_Handler:
                                                                 objADORecordset("VM Name") = strVMName
                                                                 objADORecordset("State") = oVMNames.Value
                                                                 objADORecordset("Automatic Start Action") = nAutomaticStartAction
-                                                                ' TimeSpan.Seconds is only the seconds part of the
-                                                                ' delay, 0 to 59, and not the total. A delay of 2
-                                                                ' minutes 5 seconds is stored as "5 Seconds", and a
-                                                                ' delay of exactly 120 seconds is stored as "0
-                                                                ' Seconds".
-                                                                objADORecordset("Automatic Start Delay") = nAutomaticStartDelay.Seconds.ToString & " Seconds"
+                                                                objADORecordset("Automatic Start Delay") = CLng(nAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
                                                                 objADORecordset("Automatic Stop Action") = nAutomaticStopAction
                                                                 objADORecordset("Smart Paging File Location") = strSmartPagingFileInUse
                                                                 objADORecordset("Snapshot File Location") = strSnapshotFileLocation
@@ -1554,9 +1549,7 @@ Err_Handler:
                                     objADORecordset("VM Name") = strVMName
                                     objADORecordset("State") = oVMNames.Value
                                     objADORecordset("Automatic Start Action") = nAutomaticStartAction
-                                    ' Seconds is only the 0 to 59 part of the delay, so a 90
-                                    ' second delay is stored as "30 Seconds".
-                                    objADORecordset("Automatic Start Delay") = nAutomaticStartDelay.Seconds.ToString & " Seconds"
+                                    objADORecordset("Automatic Start Delay") = CLng(nAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
                                     objADORecordset("Automatic Stop Action") = nAutomaticStopAction
                                     objADORecordset("Smart Paging File Location") = strSmartPagingFileInUse
                                     objADORecordset("Snapshot File Location") = strSnapshotFileLocation
@@ -1758,9 +1751,7 @@ Err_Handler:
                             ' records this and the added row is never updated.
                             objADORecordset("State") = colVMNames(mstrVMName).ToString
                             objADORecordset("Automatic Start Action") = nAutomaticStartAction
-                            ' Seconds is only the 0 to 59 part of the delay, so a 90 second delay
-                            ' is stored as "30 Seconds".
-                            objADORecordset("Automatic Start Delay") = nAutomaticStartDelay.Seconds.ToString & " Seconds"
+                            objADORecordset("Automatic Start Delay") = CLng(nAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
                             objADORecordset("Automatic Stop Action") = nAutomaticStopAction
                             objADORecordset("Smart Paging File Location") = strSmartPagingFileInUse
                             objADORecordset("Snapshot File Location") = strSnapshotFileLocation
