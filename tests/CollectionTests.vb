@@ -2,29 +2,15 @@ Imports System.Windows.Forms
 Imports Hyper_V_Suite_Common
 Imports Hyper_V_Suite_Reporter_Analyzer
 Imports Xunit
+Imports UIGlob = Pelvera.Hyper_V.UI.mGlob
 
-' Collection jobs of 007/010/009: a report category collected through 007's Collect from the Hyper-V host
-' stand-in (bin/HyperVInventory.xml: HV01 is 2008 R2, HV02 2012 R2, HV03 2012, OLDHV unreachable) into the
-' Access stand-in, in a report folder of its own, and read back through 007's queries.
+' Collection jobs of 007/010/009: a report category, made as the main program's CreateObjectForHyperVManager
+' makes it, collected through 007's Collect from the Hyper-V host stand-in (bin/HyperVInventory.xml: HV01 is
+' 2008 R2, HV02 2012 R2, HV03 2012, OLDHV unreachable) into the Access stand-in, in a report folder of its
+' own, and read back through 007's queries.
 Public Class CollectionTests
     Private ReadOnly folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "hvscol" & Guid.NewGuid.ToString("N")) & "/"
     Private ReadOnly dh As New DataHandler
-
-    Private Shared Function Manager(ByVal resource As String) As Object
-        Select Case resource
-            Case "CurrentStatus" : Return New VMCurrentStatusInfo
-            Case "DVDDrive" : Return New VMDVDDriveInfo
-            Case "IntegrationServices" : Return New VMIntegerationServicesInfo
-            Case "HardDisk" : Return New VMHardDiskInfo
-            Case "Snapshots" : Return New VMSnapshotsInfo
-            Case "Replication" : Return New VMReplicationStatusInfo
-            Case "Networking" : Return New VMNetworkingStatusInfo
-            Case "Memory" : Return New VMMemoryStatusInfo
-            Case "Processor" : Return New VMProcessorInfo
-            Case "Summary" : Return New VMSummaryInfo
-            Case Else : Return New VMSettingsInfo
-        End Select
-    End Function
 
     ' Sets up the report as the runner does (resource, tab, report database, resource level), then
     ' collects. A domain's hosts come from its tblADServers rows ("HV01+OLDHV"); a VM is "HOST/VM".
@@ -94,7 +80,7 @@ Public Class CollectionTests
     <InlineData("DVDDrive", "Summary", "H", "HV01", "tblVMDVDDriveInfo", "WEB01,SQL01,APP01", "WEB01", "Controller", "IDE Controller 1")>
     Public Sub CategoryIsCollectedIntoItsTable(ByVal resource As String, ByVal tab As String, ByVal level As String, ByVal name As String,
                                                ByVal table As String, ByVal vms As String, ByVal vm As String, ByVal column As String, ByVal expected As String)
-        Assert.Equal("Done", Collect(Manager(resource), resource, tab, level, name))
+        Assert.Equal("Done", Collect(UIGlob.CreateObjectForHyperVManager(resource), resource, tab, level, name))
         Assert.Equal(vms.Split(","c), Rows("select [VM Name] from [" & table & "]"))
         Assert.Equal({expected}, Rows("select [" & column & "] from [" & table & "] where [VM Name]='" & vm & "'"))
     End Sub

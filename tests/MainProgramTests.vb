@@ -5,8 +5,8 @@ Imports Xunit
 Imports UIGlob = Pelvera.Hyper_V.UI.mGlob
 
 ''' <summary>
-''' The main program's non-WPF code: the schedule wizard's checks, the collector factory and the
-''' report dialogs that save filters and custom views.
+''' The main program's non-WPF code: the schedule wizard's checks and the report dialogs that save
+''' filters and custom views.
 ''' </summary>
 Public Class MainProgramTests
     Private ReadOnly folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "hvsmain" & Guid.NewGuid.ToString("N")) & "/"
@@ -73,14 +73,6 @@ Public Class MainProgramTests
         Assert.False(Answered(Function() UIGlob.IsTaskNameValid("Nightly")))
         Assert.True(UIGlob.IsTaskNameValid("Weekly"))
         Assert.True(UIGlob.IsTaskNameValid("Nightly", "Edit"))
-    End Sub
-
-    <Fact>
-    Public Sub EachReportGetsItsCollector()
-        Assert.IsType(Of Hyper_V_Suite_Reporter_Analyzer.VMMemoryStatusInfo)(UIGlob.CreateObjectForHyperVManager("Memory"))
-        Assert.IsType(Of Hyper_V_Suite_Reporter_Analyzer.VMSummaryInfo)(UIGlob.CreateObjectForHyperVManager("Summary"))
-        Assert.IsType(Of Hyper_V_Suite_Reporter_Analyzer.VMSettingsInfo)(UIGlob.CreateObjectForHyperVManager("VMSettings"))
-        Assert.Null(UIGlob.CreateObjectForHyperVManager("Discovery"))
     End Sub
 
     <Fact>
