@@ -224,11 +224,11 @@ Err_Handler:
         ' The status is keyed by the domain, host or VM name, using the same flag order as the
         ' dispatch above.
         If mVariables.IS_RESOURCE_DOMAIN Then
-            HyperVFunctions.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, "Replication", TimeStamp, strReportGenTime)
+            HyperVFunctions.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, CategoryType.Replication.ToString, TimeStamp, strReportGenTime)
         ElseIf mVariables.IS_RESOURCE_HOST Then
-            HyperVFunctions.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, "Replication", TimeStamp, strReportGenTime)
+            HyperVFunctions.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, CategoryType.Replication.ToString, TimeStamp, strReportGenTime)
         ElseIf mVariables.IS_RESOURCE_VM Then
-            HyperVFunctions.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, "Replication", TimeStamp, strReportGenTime)
+            HyperVFunctions.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, CategoryType.Replication.ToString, TimeStamp, strReportGenTime)
         End If
 
 ' Reached on both the normal path and the error path, so the cursor is set to WaitCursor either
@@ -297,19 +297,19 @@ Err_Handler:
                 ' GetComputersInDomain runs before the count and the query, so tblServers holds
                 ' this domain's computers when it is read.
                 If Me.EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
-                    HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, "Replication", TimeStamp)
+                    HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, CategoryType.Replication.ToString, TimeStamp)
                     strResouceName = strDatabaseName
-                    strReplicationSummaryTableName = GetSQLTablesPrefixName("Replication", TimeStamp) & "tblServers"
+                    strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblServers"
                 Else
                     strResouceName = strDatabaseName
-                    strReplicationSummaryTableName = GetSQLTablesPrefixName("Replication", TimeStamp) & "tblADServers"
+                    strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblADServers"
                 End If
             ElseIf iScanOption = 1 Then
                 strResouceName = strDatabaseName
-                strReplicationSummaryTableName = GetSQLTablesPrefixName("Replication", TimeStamp) & "tblDomainSummaryHostsList"
+                strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf iScanOption = 2 Then
                 strResouceName = strDatabaseName
-                strReplicationSummaryTableName = GetSQLTablesPrefixName("Replication", TimeStamp) & "tblProfileComputerList"
+                strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblProfileComputerList"
                 ' Quotes wraps the profile name for the SQL filter.
                 strFilterExp = strFilterExp & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
@@ -318,7 +318,7 @@ Err_Handler:
 
             ' The count uses the same table and filter as the query, so the progress bar maximum
             ' matches the number of hosts read.
-            lngRecCount = HyperVFunctions.GetRecordCount(strReplicationSummaryTableName, strDatabaseName, "Replication", strFilterExp)
+            lngRecCount = HyperVFunctions.GetRecordCount(strReplicationSummaryTableName, strDatabaseName, CategoryType.Replication.ToString, strFilterExp)
             objProcessingDlg.SetMaxProgressBarValue(lngRecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngProcRecCount, lngRecCount)
@@ -327,7 +327,7 @@ Err_Handler:
                 blnConnectionOpenForAdd = mGlob.OpenConnection(adoCNForAdd, strDatabaseName)
                 ' "where 1=2" returns no rows. This opens an empty, updatable recordset with the
                 ' table's columns, used only to add rows.
-                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2", _
+                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2", _
                                                     adoCNForAdd, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 ' A second connection holds the read-only host list, while the first one is used
                 ' for writes.
@@ -335,7 +335,7 @@ Err_Handler:
                 blnRecordsetOpen = mGlob.OpenRecordSet(adoRS, strSQLQuery, adoCN, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnConnectionOpenForAdd = mGlob.OpenDBConnectionEx(adoCNForAdd, strDatabaseName)
-                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2")
+                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2")
                 blnConnectionOpen = mGlob.OpenDBConnectionEx(adoCN, strDatabaseName)
                 blnRecordsetOpen = mGlob.OpenRecordsetEx(adoCN, adoRS, strSQLQuery)
             End If
@@ -451,7 +451,7 @@ Err_Handler:
                                         End If
                                     Else
                                         SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, intPingStatus, "Unable to Bind to computer", _
-                                                     mModuleName, "GetReplicationStatusReport", "Replication", TimeStamp)
+                                                     mModuleName, "GetReplicationStatusReport", CategoryType.Replication.ToString, TimeStamp)
                                     End If
 
                                 Catch ex As Exception
@@ -459,7 +459,7 @@ Err_Handler:
                                     ' The counter and MoveNext below still run, so one bad host
                                     ' does not end the scan.
                                     SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, _
-                                                     mModuleName, "GetReplicationStatusReport", "Replication", TimeStamp)
+                                                     mModuleName, "GetReplicationStatusReport", CategoryType.Replication.ToString, TimeStamp)
                                 End Try
 
                                 ' Counts every host read, including ones skipped or failed, so the
@@ -566,7 +566,7 @@ Err_Handler:
                 End If
             Else
                 SetErrorInfo(strDatabaseName, hostname, mstrTabName, mstrTabName, intPingStatus, "Unable to Bind to computer", _
-                                                    mModuleName, "GetReplicationStatusReportForHost", "Replication", TimeStamp)
+                                                    mModuleName, "GetReplicationStatusReportForHost", CategoryType.Replication.ToString, TimeStamp)
                 Exit Sub
             End If
 
@@ -578,11 +578,11 @@ Err_Handler:
             objProcessingDlg.SetProgress(lngProcRecCount, lngRecCount)
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnectionOpenForAdd = mGlob.OpenConnection(adoCNForAdd, strDatabaseName)
-                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2", _
+                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2", _
                                                     adoCNForAdd, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnConnectionOpenForAdd = mGlob.OpenDBConnectionEx(adoCNForAdd, strDatabaseName)
-                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2")
+                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2")
             End If
 
             If blnConnectionOpenForAdd Then
@@ -643,7 +643,7 @@ Err_Handler:
 
                     Catch ex As Exception
                         SetErrorInfo(strDatabaseName, hostname, mstrTabName, mstrTabName, Err.Number, Err.Description, _
-                                         mModuleName, "GetReplicationStatusReportForHost", "Replication", TimeStamp)
+                                         mModuleName, "GetReplicationStatusReportForHost", CategoryType.Replication.ToString, TimeStamp)
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
@@ -726,13 +726,13 @@ Err_Handler:
                     Else
                         ' Logs with the current Err values; no exception is caught at this point.
                         SetErrorInfo(strDatabaseName, hostname, mstrTabName, mstrTabName, Err.Number, Err.Description, _
-                                                                                mModuleName, "GetReplicationStatusReportforVM", "Replication", TimeStamp)
+                                                                                mModuleName, "GetReplicationStatusReportforVM", CategoryType.Replication.ToString, TimeStamp)
                         Exit Sub
                     End If
                 End If
             Else
                 SetErrorInfo(strDatabaseName, hostname, mstrTabName, mstrTabName, intPingStatus, "Unable to Bind to computer", _
-                                                    mModuleName, "GetReplicationStatusReportforVM", "Replication", TimeStamp)
+                                                    mModuleName, "GetReplicationStatusReportforVM", CategoryType.Replication.ToString, TimeStamp)
                 Exit Sub
             End If
 
@@ -741,11 +741,11 @@ Err_Handler:
             objProcessingDlg.SetProgress(lngProcRecCount, lngRecCount)
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnectionOpenForAdd = mGlob.OpenConnection(adoCNForAdd, strDatabaseName)
-                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2", _
+                blnRecordsetOpenForAdd = mGlob.OpenRecordSet(adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2", _
                                                     adoCNForAdd, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnConnectionOpenForAdd = mGlob.OpenDBConnectionEx(adoCNForAdd, strDatabaseName)
-                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName("Replication", TimeStamp) & "tblReplicationInfo where 1=2")
+                blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2")
             End If
 
             If blnConnectionOpenForAdd Then
@@ -805,7 +805,7 @@ Err_Handler:
 
                     Catch ex As Exception
                         SetErrorInfo(strDatabaseName, hostname, mstrTabName, mstrTabName, Err.Number, Err.Description, _
-                                         mModuleName, "GetReplicationStatusReportforVM", "Replication", TimeStamp)
+                                         mModuleName, "GetReplicationStatusReportforVM", CategoryType.Replication.ToString, TimeStamp)
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
