@@ -91,6 +91,11 @@ Namespace Pelvera.Windows.Application.Schedule
         Public Property StartTime() As String = Date.Now.ToString("HH:mm", CultureInfo.InvariantCulture)
         ''' <summary>Minutes.</summary>
         Public Property IdleInterval() As Integer = 10
+        ''' <summary>Last day the task runs; none when not set.</summary>
+        Public Property EndDate() As Date?
+        ''' <summary>Minutes between runs, 0 for no repetition, during RepeatDuration minutes.</summary>
+        Public Property RepeatInterval() As Integer
+        Public Property RepeatDuration() As Integer
 
         Public Sub SaveScheduleSettings()
             Dim objScheduler As Object = CreateObject(m_ScheduleManagerProgId)
@@ -119,6 +124,8 @@ Namespace Pelvera.Windows.Application.Schedule
             End Select
             objTrigger.StartDate = StartDate.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)
             objTrigger.StartTime = StartTime
+            If EndDate.HasValue Then objTrigger.EndDate = EndDate.Value.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)
+            objTrigger.SetRepeatTask(RepeatDuration, RepeatInterval, 0)
             objScheduler.SaveTask()
         End Sub
 

@@ -205,7 +205,7 @@ Partial Public Class Scheduler
             ' Checks if the selection index is valid and executes only then.
             If (ShedulerSettings.ScheduleTaskCombo.SelectedIndex = -1) Then
                 ' Load default schedule info
-                schedInfo = New ScheduleInfo
+                schedInfo = ShedulerSettings.m_ScheduleInfo
                 If gTaskSettings.Mode <> "Edit" Then
                     GetScheduleDetails(schedInfo)
                 Else
@@ -668,9 +668,15 @@ Partial Public Class Scheduler
             Select Case ShedulerSettings.ScheduleTaskCombo.SelectedIndex
                 Case ScheduleTaskRunType.Daily, ScheduleTaskRunType.WeeklyTask, ScheduleTaskRunType.MonthlyDateTask
                     CreateTask.StartTime = ShedulerSettings.StartTimePicker.Value.ToString("HH:mm")
+                    CreateTask.StartDate = schedInfo.m_strStartDate
                 Case ScheduleTaskRunType.MonthlyDayTask
                     CreateTask.StartTime = ShedulerSettings.StartTimePicker.Value.ToString("HH:mm")
             End Select
+            If schedInfo.m_blnEndDate Then CreateTask.EndDate = schedInfo.m_strEndDate
+            If schedInfo.m_blnRepeat Then
+                CreateTask.RepeatInterval = schedInfo.m_varRepeatCnt
+                CreateTask.RepeatDuration = schedInfo.m_varRepeatDur
+            End If
 
             CreateTask.SaveScheduleSettings()
         Catch ex As Exception

@@ -12,7 +12,7 @@ Public Class pgScheduleSettings
     ''' <summary>
     ''' Both dialogs receive this same field, so everything they edit is collected in one place.
     ''' </summary>
-    Private m_ScheduleInfo As New ScheduleInfo
+    Friend m_ScheduleInfo As New ScheduleInfo
     Private m_userpassword As String
 
     ''' <summary>
