@@ -29,13 +29,13 @@ Namespace Pelvera.Windows.Application.Schedule
     End Enum
 
     Public Enum ScheduleTaskWeekDays
+        Sunday
         Monday
         Tuesday
         Wednesday
         Thursday
         Friday
         Saturday
-        Sunday
     End Enum
 
     ''' <summary>
@@ -117,8 +117,7 @@ Namespace Pelvera.Windows.Application.Schedule
                 Case ScheduleTaskRunType.MonthlyByDay
                     objTrigger.SetMonthlyDateInfo(DayOfMonth, SelectedMonths)
                 Case ScheduleTaskRunType.MonthlyByWeek
-                    ' The schedule manager counts week days from Sunday.
-                    objTrigger.SetMonthlyDOWInfo((WeekDays + 1) Mod 7, WeekPart, SelectedMonths)
+                    objTrigger.SetMonthlyDOWInfo(WeekDays, WeekPart, SelectedMonths)
                 Case ScheduleTaskRunType.OnIdle
                     objJob.SetTaskIdleTime(IdleInterval, IdleInterval)
             End Select

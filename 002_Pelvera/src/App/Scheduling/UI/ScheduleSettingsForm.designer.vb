@@ -869,7 +869,7 @@ Namespace App.Scheduling.UI
         Me.cboday.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.cboday.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.cboday.ForeColor = System.Drawing.SystemColors.WindowText
-        Me.cboday.Items.AddRange(New Object() {"Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday", "Sunday"})
+        Me.cboday.Items.AddRange(New Object() {"Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday"})
         Me.cboday.Location = New System.Drawing.Point(146, 44)
         Me.cboday.Name = "cboday"
         Me.cboday.RightToLeft = System.Windows.Forms.RightToLeft.No

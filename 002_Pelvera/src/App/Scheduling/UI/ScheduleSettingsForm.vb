@@ -384,7 +384,7 @@ Friend Class ScheduleSettingsForm
 
                         objSchedule.ScheduleRunType = Pelvera.Windows.Application.Schedule.ScheduleTaskRunType.MonthlyByWeek
                         ' The combo index is cast straight to the enum, so the order of the
-                        ' designer items ("First" to "last", "Monday" to "Sunday") must match the
+                        ' designer items ("First" to "last", "Sunday" to "Saturday") must match the
                         ' enum order. No selection gives -1.
                         objSchedule.WeekPart = CType(cboWeek.SelectedIndex, Pelvera.Windows.Application.Schedule.ScheduleTaskWeekPart)
                         objSchedule.WeekDays = CType(cboday.SelectedIndex, Pelvera.Windows.Application.Schedule.ScheduleTaskWeekDays)
