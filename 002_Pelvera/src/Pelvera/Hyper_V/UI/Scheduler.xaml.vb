@@ -84,8 +84,10 @@ Partial Public Class Scheduler
                 'Save every selected report of the task
                 For Each strReport As String In lstReport
                     SaveScheduledReports(ShedulerSettings.TaskNameBox.Text.Trim, strReport, scanoption, strDomain, lstHostsDomain, blnIsHostResource, False)
-                    SaveReportExportSettings(ShedulerSettings.TaskNameBox.Text.Trim, strReport)
                 Next
+            Next
+            For Each strReport As String In lstReport
+                SaveReportExportSettings(ShedulerSettings.TaskNameBox.Text.Trim, strReport)
             Next
 
             Dim BackEndEditionOption As String = String.Empty
