@@ -1375,9 +1375,9 @@ Err_Proc:
 
             For Each strReportName As String In lstReport
                 strName = strReportName.Replace("-", "").Trim()
-                strName = strName.Replace(" ", "")
+                strName = strName.Replace(" ", "").Replace("NUMA", "Numa").Replace("DVD", "Dvd").Replace("ManagementActions", "Management").Replace("VMSettingsAllSettings", "AllSettingsSummary")
 
-                myccontrolObj = ReportSelection.FindName(strName)
+                myccontrolObj = ReportSelection.FindName(strName & "CheckBox")
 
                 If TypeOf myccontrolObj Is CheckBox Then
                     myccontrolObj.IsChecked = True
