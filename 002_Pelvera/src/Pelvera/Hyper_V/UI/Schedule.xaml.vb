@@ -384,11 +384,11 @@ Partial Public Class Schedule
             If Err.Number <> 0 Then
                 If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     Zap("tblScheduleMain", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(objRS("TaskName")))
-                    Zap("tblScheduleReports", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(objRS("TaskName")))
+                    Zap("tblScheduledReports", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(objRS("TaskName")))
                     Zap("tblSchedules", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(objRS("TaskName").Value))
                 ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "InfotblScheduleMain]", ADConnectionManager.GetSQLDBName(), "[TaskName]=" & Quotes(objRS("TaskName")))
-                    ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "InfotblScheduleReports]", ADConnectionManager.GetSQLDBName(), "[TaskName]=" & Quotes(objRS("TaskName")))
+                    ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "InfotblScheduledReports]", ADConnectionManager.GetSQLDBName(), "[TaskName]=" & Quotes(objRS("TaskName")))
                     ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "InfotblSchedules]", ADConnectionManager.GetSQLDBName(), "[TaskName]=" & Quotes(objRS("TaskName").Value))
                 End If
             Else
@@ -535,7 +535,6 @@ Err_Handler:
 
     Private Sub DeleteTaskButton_Click(sender As Object, e As RoutedEventArgs) Handles DeleteTaskButton.Click
         ' Check whether the User has selected a task
-        Dim strTaskHosts As String = ""
         If Not ISEmpty(strCurrentHostName) Then
             ' No is the default button, so pressing Enter does not delete.
             If MsgBox("Are you sure you want to delete the task '" & strCurrentHostName & "'?", vbQuestion + vbYesNo + vbDefaultButton2, GStr_MsgCap) = vbNo Then
@@ -547,7 +546,7 @@ Err_Handler:
             VerifyTask()
             TaskTree.Items(0).IsSelected = True
             'Delete Hosts in the respective deleted tasks which is present in the Schedules.XML file under Scheduler folder
-            RemoveFromTaskXML(CurrentPath("Schedules.XML", True), strTaskHosts)
+            RemoveFromTaskXML(CurrentPath("Schedules.XML", True), strCurrentHostName)
         End If
         ' The enabled state follows the tree's task count after the rebuild.
         EnableCommands(IIf(RootItem.Items.Count = 0, False, True))
