@@ -84,8 +84,10 @@ Partial Public Class Scheduler
                 'Save every selected report of the task
                 For Each strReport As String In lstReport
                     SaveScheduledReports(ShedulerSettings.TaskNameBox.Text.Trim, strReport, scanoption, strDomain, lstHostsDomain, blnIsHostResource, False)
-                    SaveReportExportSettings(ShedulerSettings.TaskNameBox.Text.Trim, strReport)
                 Next
+            Next
+            For Each strReport As String In lstReport
+                SaveReportExportSettings(ShedulerSettings.TaskNameBox.Text.Trim, strReport)
             Next
 
             Dim BackEndEditionOption As String = String.Empty
@@ -205,7 +207,7 @@ Partial Public Class Scheduler
             ' Checks if the selection index is valid and executes only then.
             If (ShedulerSettings.ScheduleTaskCombo.SelectedIndex = -1) Then
                 ' Load default schedule info
-                schedInfo = New ScheduleInfo
+                schedInfo = ShedulerSettings.m_ScheduleInfo
                 If gTaskSettings.Mode <> "Edit" Then
                     GetScheduleDetails(schedInfo)
                 Else
@@ -668,9 +670,15 @@ Partial Public Class Scheduler
             Select Case ShedulerSettings.ScheduleTaskCombo.SelectedIndex
                 Case ScheduleTaskRunType.Daily, ScheduleTaskRunType.WeeklyTask, ScheduleTaskRunType.MonthlyDateTask
                     CreateTask.StartTime = ShedulerSettings.StartTimePicker.Value.ToString("HH:mm")
+                    CreateTask.StartDate = schedInfo.m_strStartDate
                 Case ScheduleTaskRunType.MonthlyDayTask
                     CreateTask.StartTime = ShedulerSettings.StartTimePicker.Value.ToString("HH:mm")
             End Select
+            If schedInfo.m_blnEndDate Then CreateTask.EndDate = schedInfo.m_strEndDate
+            If schedInfo.m_blnRepeat Then
+                CreateTask.RepeatInterval = schedInfo.m_varRepeatCnt
+                CreateTask.RepeatDuration = schedInfo.m_varRepeatDur
+            End If
 
             CreateTask.SaveScheduleSettings()
         Catch ex As Exception
@@ -1367,9 +1375,9 @@ Err_Proc:
 
             For Each strReportName As String In lstReport
                 strName = strReportName.Replace("-", "").Trim()
-                strName = strName.Replace(" ", "")
+                strName = strName.Replace(" ", "").Replace("NUMA", "Numa").Replace("DVD", "Dvd").Replace("ManagementActions", "Management").Replace("VMSettingsAllSettings", "AllSettingsSummary")
 
-                myccontrolObj = ReportSelection.FindName(strName)
+                myccontrolObj = ReportSelection.FindName(strName & "CheckBox")
 
                 If TypeOf myccontrolObj Is CheckBox Then
                     myccontrolObj.IsChecked = True
