@@ -325,7 +325,7 @@ Partial Public Class CustomExcelExport
                         ExcelReportwriter.Close()
 
                         'create a new ExcelWriter instance based on a new WorksheetPart from the existing Items
-                        CreateSheet()
+                        InsertNewSheetAndUpdateSheetsIndex()
 
                         'set the internal WorksheetPartItem variable to the WorksheetPart at the given index
                         WorksheetPartItem = Items(CInt(StartIndex))

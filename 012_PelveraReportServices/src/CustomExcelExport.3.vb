@@ -349,7 +349,7 @@ Partial Public Class CustomExcelExport
                         ExcelReportwriter.WriteEndElement()
                         ExcelReportwriter.Close()
 
-                        CreateSheet()
+                        InsertNewSheetAndUpdateSheetsIndex()
                         WorksheetPartItem = Items(StartIndex)
                         ExcelReportwriter = DocumentFormat.OpenXml.OpenXmlWriter.Create(WorksheetPartItem)
 

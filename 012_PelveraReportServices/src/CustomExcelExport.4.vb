@@ -342,7 +342,7 @@ Partial Public Class CustomExcelExport
                         ExcelReportwriter.WriteEndElement()
                         ExcelReportwriter.WriteEndElement()
                         ExcelReportwriter.Close()
-                        CreateSheet()
+                        InsertNewSheetAndUpdateSheetsIndex()
                         WorksheetPartItem = Items.Item(CInt(StartIndex))
                         ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
                         ExcelReportwriter.WriteStartElement(New Worksheet())

@@ -281,7 +281,7 @@ ColumnScanCompleted:
                         ExcelReportwriter.WriteEndElement()
                         ExcelReportwriter.WriteEndElement()
                         ExcelReportwriter.Close()
-                        CreateSheet()
+                        InsertNewSheetAndUpdateSheetsIndex()
                         WorksheetPartItem = Items(CInt(StartIndex))
                         ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
                         ExcelReportwriter.WriteStartElement(New Worksheet)

@@ -259,7 +259,7 @@ Partial Public Class CustomExcelExport
 							ExcelReportwriter.WriteEndElement()
 							ExcelReportwriter.WriteEndElement()
 							ExcelReportwriter.Close()
-							CreateSheet()
+							InsertNewSheetAndUpdateSheetsIndex()
 							WorksheetPartItem = Items(StartIndex)
 							ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
 							ExcelReportwriter.WriteStartElement(New Worksheet())

@@ -132,7 +132,7 @@ Partial Public Class CustomExcelExport
                         ' This closes and reopens ReportDocument, which is why
                         ' CurrentWorkbookPart, Items and WorksheetPartItem are read
                         ' again afterwards.
-                        CreateSheet()
+                        InsertNewSheetAndUpdateSheetsIndex()
                         WorksheetPartItem = Items(CInt(StartIndex))
 
                         ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)

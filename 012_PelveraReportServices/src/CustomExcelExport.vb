@@ -316,23 +316,6 @@ Partial Public Class CustomExcelExport
 #End Region
 
     ''' <summary>
-    ''' Adds one more worksheet once a full sheet's writer is closed, so the next rollover still
-    ''' finds a sheet ahead: closes ReportDocument, inserts the sheet, reopens the file and reads
-    ''' Items again. The caller then opens the writer on Items(StartIndex).
-    ''' </summary>
-    Private Sub CreateSheet()
-        Try
-            ReportDocument.Close()
-            InsertNewWorksheets(InputFileName)
-            ReportDocument = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(InputFileName, True)
-            CurrentWorkbookPart = ReportDocument.WorkbookPart
-            Items = CurrentWorkbookPart.WorksheetParts.ToList()
-        Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CreateSheet")
-        End Try
-    End Sub
-
-    ''' <summary>
     ''' The cell formats at the StyleIndex values the Append methods set: 0 default, 1 red, 7 green,
     ''' 8 blue, 9 to 12 the compare-ACL colours (light gray or white back colour, black or blue
     ''' text), 13 column heading, 14 title and report headers, 15 back colour (Bisque). 2 to 6 are
