@@ -34,7 +34,7 @@ Public Class MailerTests
 
     Private Function NewMailer() As Mailer
         Dim server As String = "127.0.0.1", sender As String = "reports@hvlab.test"
-        Dim m As New Mailer("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", "VM Summary", folder, log, True, 10, server, sender)
+        Dim m As New Mailer("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", "VM Summary", folder, log, ReportServicesTests.EvaluationState(), 10, server, sender)
         m.AddReportHeader("Report Name", "VM Summary")
         Return m
     End Function

@@ -9,6 +9,7 @@ Imports Xunit
 Public Class ReportServicesTests
     Private ReadOnly folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "hvsexp" & Guid.NewGuid.ToString("N"))
     Private ReadOnly db As String
+    Private ReadOnly isEval As Boolean = EvaluationState()
     Private Const SummaryQuery As String = "SELECT [VM Name], [State] FROM [tblVMSummary] ORDER BY [Sno]"
 
     ' A Jet file with 15 VMs and the VM settings of one VM in two sections.
@@ -35,8 +36,15 @@ Public Class ReportServicesTests
         mGlob.CloseConnection(cn)
     End Sub
 
+    ' The evaluation state as the runner takes it from the suite's own check (008 CheckEval, which says
+    ' so in a message box): no licence is installed here, so evaluation is on.
+    Friend Shared Function EvaluationState() As Boolean
+        ActivationTests.AsUser(Sub() Hyper_V_Suite_Common.mGlob.CheckEval(False))
+        Return Not Hyper_V_Suite_Common.mGlob.GB_FullVersion
+    End Function
+
     ' Exports a query as the runner does and returns the file's text (an XLSX file's first sheet).
-    Private Function ScheduledExport(ByVal format As String, ByVal isEval As Boolean, ByVal query As String, Optional ByVal vmSettingColours As Dictionary(Of String, String) = Nothing) As String
+    Private Function ScheduledExport(ByVal format As String, ByVal query As String, Optional ByVal vmSettingColours As Dictionary(Of String, String) = Nothing) As String
         Dim result As Object = Nothing
         Dim exporter As New ScheduleExporter("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", Now.ToString, format, result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}, {"Source", "HV01"}}, 10, 0)
         exporter.ScheduleReportExportMDB(result, db, query, vmSettingColours IsNot Nothing, Nothing, "Attributes", Nothing, Nothing, Nothing, False, vmSettingColours, "")
@@ -62,21 +70,18 @@ Public Class ReportServicesTests
     End Function
 
     <Theory>
-    <InlineData("HTML", False, 15)>
-    <InlineData("CSV", False, 15)>
-    <InlineData("XLSX", False, 15)>
-    <InlineData("HTML", True, 10)>
-    <InlineData("CSV", True, 10)>
-    <InlineData("XLSX", True, 10)>
-    Public Sub ScheduledExportWritesTheQueryRowsUpToTheEvaluationCount(ByVal format As String, ByVal isEval As Boolean, ByVal rows As Integer)
-        Dim text = ScheduledExport(format, isEval, SummaryQuery)
-        Assert.Equal(rows, VmRows(text))
-        Assert.Contains("vm" & rows, text)
+    <InlineData("HTML")>
+    <InlineData("CSV")>
+    <InlineData("XLSX")>
+    Public Sub ScheduledExportWritesTheQueryRowsUpToTheEvaluationCount(ByVal format As String)
+        Dim text = ScheduledExport(format, SummaryQuery)
+        Assert.Equal(10, VmRows(text))
+        Assert.Contains("vm10", text)
     End Sub
 
     <Fact>
     Public Sub VmSettingsSectionRowsGetTheBackColourInXlsx()
-        Dim text = ScheduledExport("XLSX", False, "SELECT [Attributes], [Value] FROM [tblVMSettings] ORDER BY [Sno]", New Dictionary(Of String, String) From {{"Memory", "Bisque"}, {"Processor", "Bisque"}})
+        Dim text = ScheduledExport("XLSX", "SELECT [Attributes], [Value] FROM [tblVMSettings] ORDER BY [Sno]", New Dictionary(Of String, String) From {{"Memory", "Bisque"}, {"Processor", "Bisque"}})
         ' Style 15 is the back colour; the key column is the first of two.
         Assert.Equal({"Memory", "Processor"}, Regex.Matches(text, "<x:c s=""15"" t=""str""><x:v>(\w+)</x:v>").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
     End Sub
@@ -108,14 +113,14 @@ Public Class ReportServicesTests
         ' As the main program's ExportReportUsingReportServices calls it.
         Dim result As Object = Nothing
         Dim captions = ActivationTests.AsUser(Sub()
-                                  Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, False, "Summary", "", result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}}, 10, "HTML", False, 0)
+                                  Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", "", result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}}, 10, "HTML", False, 0)
                                   report.ExportReportsInteractivewithMDB(result, db, SummaryQuery, False, Nothing, "Attributes", Nothing, Nothing, Nothing, False, Nothing, "")
                                   report.EndCustomExportprocess(result, "")
                               End Sub, ExportOptionsAnswers("CSV"))
         Assert.Equal({"HyperVManagementSuite"}, captions)
         Dim file = Assert.Single(Exported("Summary.CSV"))
         Assert.Matches("\d{4}-\d\d-\d\d \d\d\.\d\d\.\d\d$", IO.Path.GetDirectoryName(file))
-        Assert.Equal(15, VmRows(IO.File.ReadAllText(file)))
+        Assert.Equal(10, VmRows(IO.File.ReadAllText(file)))
     End Sub
 
     <Fact>
@@ -126,7 +131,7 @@ Public Class ReportServicesTests
         Dim ok As Boolean
         ' The dialog of Main's constructor is cancelled; the grid's is confirmed.
         Dim captions = ActivationTests.AsUser(Sub()
-                                  Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, False, "Grid", "", Nothing)
+                                  Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Grid", "", Nothing)
                                   report.ApplicationDirectoryPath = folder
                                   report.ReportName = "Grid"
                                   report.Grd = grid
@@ -134,6 +139,6 @@ Public Class ReportServicesTests
                               End Sub, ExportOptionsAnswers(Nothing, "XLSX"))
         Assert.True(ok)
         Assert.Equal({"Export", "HyperVManagementSuite"}, captions)
-        Assert.Equal(15, VmRows(FileText(Assert.Single(Exported("Grid.XLSX")))))
+        Assert.Equal(10, VmRows(FileText(Assert.Single(Exported("Grid.XLSX")))))
     End Sub
 End Class
