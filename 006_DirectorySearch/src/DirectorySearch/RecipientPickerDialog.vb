@@ -12,7 +12,7 @@ Public Class RecipientPickerDialog
 #Region " Private Variables "
 
     Private ServerName As String
-    Private LogFilePath As String
+    Private LogFilePath As String = Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVSuiteErrorLog.Log", True)
     Private OrgName As String
     Private RecipientTypeName As String
     Private UserName As String
