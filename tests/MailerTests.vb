@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
+Imports System.Windows.Forms
 Imports Pelvera.DirectoryServices
 Imports Xunit
 
@@ -86,4 +87,45 @@ Public Class MailerTests
         Assert.Empty(IO.Directory.GetDirectories(folder))
         Assert.Contains("From/To address cannot be empty.", IO.File.ReadAllText(log))
     End Sub
+
+    ' 006's recipient picker as the main program's export page opens it (002 pgExport, Check Name): on the
+    ' directory stand-in (127.0.0.1:389, which .ci/run starts) the first recipient found is chosen and returned; a
+    ' server that cannot be searched (127.0.0.9) gets its error into the suite's log, with no message box.
+    <Fact>
+    Public Sub RecipientPickerReturnsTheChosenRecipientOrLogsTheSearchError()
+        Dim data As String = Hyper_V_Suite_Common.mGlob.RetrieveDataFromConfiguration()
+        Dim created As Boolean = Not IO.Directory.Exists(data)
+        IO.Directory.CreateDirectory(data)
+        Dim suiteLog As String = IO.Path.Combine(data, "HyperVSuiteErrorLog.Log")
+        Dim before As Integer = If(IO.File.Exists(suiteLog), IO.File.ReadAllText(suiteLog).Length, 0)
+        Try
+            Assert.Empty(PickRecipient("127.0.0.9"))
+            Assert.Contains("BrowseForReceipientsDialog-EnumerateRecipients", IO.File.ReadAllText(suiteLog).Substring(before))
+            Assert.Equal({"Administrator"}, PickRecipient("127.0.0.1"))
+        Finally
+            If created Then IO.Directory.Delete(data, True)
+        End Try
+    End Sub
+
+    ' Opens the picker on a server, waits for its search and confirms the row it selects; returns the names
+    ' chosen. A message box fails the test.
+    Private Shared Function PickRecipient(ByVal server As String) As String()
+        Dim picker As New DirectorySearch.RecipientPickerDialog(server, String.Empty, "Recipients", String.Empty, String.Empty, String.Empty, "Select Recipients", "", 0)
+        Assert.Empty(ActivationTests.AsUser(Sub()
+                                                picker.Show()
+                                                ' No window manager runs under Xvfb to activate it, so activation is raised as Windows would.
+                                                GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(picker, {EventArgs.Empty})
+                                                Dim until As Date = Now.AddSeconds(20)
+                                                Do While DirectCast(picker.Controls.Find("ToolStrip1", True)(0), ToolStrip).Items("ClearButton").Text = "Stop" AndAlso Now < until
+                                                    Application.DoEvents()
+                                                Loop
+                                                If DirectCast(picker.Controls.Find("RecipientsListview", True)(0), ListView).Items.Count = 0 Then
+                                                    picker.Close()
+                                                Else
+                                                    DirectCast(picker.Controls.Find("OK_Button", True)(0), Button).PerformClick()
+                                                End If
+                                            End Sub, Function(f) f Is picker))
+        If picker.RecipientObjectsInfo Is Nothing Then Return {}
+        Return picker.RecipientObjectsInfo.Select(Function(r) r.Name).ToArray()
+    End Function
 End Class
