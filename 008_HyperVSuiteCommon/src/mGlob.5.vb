@@ -12,8 +12,8 @@ Imports ZalvaVik
 
 Partial Public Module mGlob
 
-    Private appDataFolderChangeHandler As Fennodex_LicEvaluation.AppDataFolderChangeCallback
-    Private licenseActivatedHandler As Fennodex_LicEvaluation.LicenseActivatedCallback
+    Private appDataFolderChangeHandler As Vss_LicEvaluation.AppDataFolderChangeCallback
+    Private licenseActivatedHandler As Vss_LicEvaluation.LicenseActivatedCallback
 
     Public Function GetRecordCount(ByVal strTableName As String, ByVal strDatabase As String, ByVal strCondition As String) As Integer
 
@@ -222,7 +222,7 @@ L1:
 
     End Sub
 
-    Private Sub OnLicenseActivated(ByVal lflags As Fennodex_LicEvaluation.CReturn)
+    Private Sub OnLicenseActivated(ByVal lflags As Vss_LicEvaluation.CReturn)
 
         Try
 
@@ -348,11 +348,11 @@ L1:
     End Function
 
     Public Sub ShowAboutDialog(ByVal parent As Form, ByVal productLogo As Bitmap, Optional ByVal loadAtStartup As Boolean = False)
-        Dim vobjevaluation As Fennodex_LicEvaluation = Nothing
+        Dim vobjevaluation As Vss_LicEvaluation = Nothing
 
         Try
 
-            vobjevaluation = New Fennodex_LicEvaluation()
+            vobjevaluation = New Vss_LicEvaluation()
 
             If ((vobjevaluation IsNot Nothing)) Then
 

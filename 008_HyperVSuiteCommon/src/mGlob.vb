@@ -231,8 +231,8 @@ Partial Public Module mGlob
     ''' Held in module fields so the delegates live as long as the module and are not collected
     ''' while registered.
     ''' </summary>
-    Private _appDataFolderChangeCallback As Fennodex_LicEvaluation.AppDataFolderChangeCallback = New Fennodex_LicEvaluation.AppDataFolderChangeCallback(AddressOf onappdatafolderchange)
-    Private _licenseActivatedCallback As Fennodex_LicEvaluation.LicenseActivatedCallback = New Fennodex_LicEvaluation.LicenseActivatedCallback(AddressOf OnLicenseActivated)
+    Private _appDataFolderChangeCallback As Vss_LicEvaluation.AppDataFolderChangeCallback = New Vss_LicEvaluation.AppDataFolderChangeCallback(AddressOf onappdatafolderchange)
+    Private _licenseActivatedCallback As Vss_LicEvaluation.LicenseActivatedCallback = New Vss_LicEvaluation.LicenseActivatedCallback(AddressOf OnLicenseActivated)
     Private _statusText As String = String.Empty
 
     Public Function HasInvalidAccountNameChars(ByVal strAccountName As String) As Boolean
