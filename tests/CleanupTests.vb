@@ -2,6 +2,7 @@ Imports CleanupViews
 Imports Hyper_V_Suite_Common
 Imports Pelvera.Windows.Application.Logging
 Imports Pelvera.Windows.Application.Schedule
+Imports Pelvera.Windows.Management
 Imports System.Windows.Forms
 Imports Xunit
 
@@ -25,7 +26,7 @@ Public Class CleanupTests
 
     ' The folders as an installed suite leaves them: the configuration naming the data folder, the
     ' database settings (Access), HyperVInfo.src listing task Nightly, a report file, the task in the
-    ' job store and a profile's credential.
+    ' job store, a profile's credential and another program's credential.
     Public Sub New()
         Environment.SetEnvironmentVariable("HYPERV_SUITE_STUB_DATA", IO.Path.Combine(root, "stub"))
         mGlob.CommonAppDataPath = IO.Path.Combine(root, "app")
@@ -47,6 +48,7 @@ Public Class CleanupTests
         ScheduleTaskSettings.ScheduleTaskRunnerAbsolutePath = IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "HyperVSchedule.exe")
         Call New ScheduleTaskSettings With {.ScheduleTaskName = "Nightly"}.SaveScheduleSettings()
         ProfileManagment.AddProfile("HVLAB\hvance", "HvLab#2024")
+        StoredCredential.Save("git:https://hvlab.test", "Other#1", StoredCredentialType.Generic)
         ErrorLog.CreateErrorLogWriter(LogFileType.XMLFile).ErrorLogPath = root
         ' The wizard works from the user's desktop folder, which Windows always has.
         IO.Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.Desktop))
@@ -105,6 +107,7 @@ Public Class CleanupTests
         RunCleanup(True)
         Assert.Equal({False, False, False, False, False}, Remaining())
         Assert.False(IO.Directory.Exists(data))
+        Assert.True(StoredCredential.Exists("git:https://hvlab.test", StoredCredentialType.Generic))
     End Sub
 
     <Fact>

@@ -25,10 +25,14 @@ Public Class ProfileManagment
         End Try
     End Function
 
+    ''' <summary>
+    ''' The suite's profiles only: the stored credentials named "domain\user" as profiles are saved
+    ''' (frmNewUserProfile), not the user's other generic credentials.
+    ''' </summary>
     Public Shared Function GetProfiles() As List(Of String)
         GetProfiles = New List(Of String)
         Try
-            GetProfiles = StoredCredential.GetTargets(StoredCredentialType.Generic)
+            GetProfiles = StoredCredential.GetTargets(StoredCredentialType.Generic).FindAll(Function(strTarget) strTarget Like "?*\?*" AndAlso strTarget.IndexOfAny("/""[]:|<>+=;,?*".ToCharArray) = -1)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetProfiles")
         End Try
