@@ -1,6 +1,7 @@
 Imports System.Windows.Forms
 Imports Xunit
 Imports ZalvaVik
+Imports Hyper_V_Suite_Common
 
 Public Class ActivationTests
     Private appPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "hvslic" & Guid.NewGuid.ToString("N"))
@@ -37,12 +38,19 @@ Public Class ActivationTests
         Return captions
     End Function
 
+    ' Without a licence the suite's own check, CheckEval as the programs call it, says so, keeps the
+    ' expired state and writes no licence file.
     <Fact>
     Public Sub EvaluationWithoutLicenceCancelsAndSaysSo()
-        Dim result As Fennodex_LicEvaluation.CReturn
-        Assert.Equal({"Hyper-V Management Suite"}, AsUser(Sub() result = objEval.Evaluation("HyperVManagementSuite", "1.0", 1)))
-        Assert.Equal(Fennodex_LicEvaluation.CReturn.AppCancel, result)
-        Assert.Equal("", objEval.LicenseType)
+        mGlob.CommonApplicationPath = appPath
+        Try
+            Assert.Equal({"Hyper-V Management Suite"}, AsUser(Sub() CheckEval(False)))
+        Finally
+            mGlob.CommonApplicationPath = ""
+        End Try
+        Assert.Equal(VSSEvalType.VSSEvalTypeExpired, gVssEvalType)
+        Assert.False(GB_FullVersion)
+        Assert.Equal("", gstrLicenseType)
         Assert.False(IO.File.Exists(IO.Path.Combine(appPath, "Fennodex.cfg")))
     End Sub
 

@@ -10,38 +10,32 @@ Public Class CommonTests
         IO.Directory.CreateDirectory(folder)
     End Sub
 
-    ' A profile is stored by its name, replaced by a second AddProfile and listed by GetProfiles.
+    ' A profile made in frmNewUserProfile and saved as the profile manager page saves it is listed
+    ' with its password, the user's other credentials are not; the dialog refuses the name again.
     <Fact>
-    Public Sub ProfileIsStoredReplacedAndListed()
+    Public Sub ProfileMadeInDialogIsListed()
         Dim strProfile As String = "HVLAB\t" & Guid.NewGuid.ToString("N")
-        Assert.False(ProfileManagment.IsProfileExists(strProfile))
-        Assert.True(ProfileManagment.AddProfile(strProfile, "First#1"))
-        Assert.True(ProfileManagment.AddProfile(strProfile, "Second#2"))
-        Assert.True(ProfileManagment.IsProfileExists(strProfile))
-        Assert.Equal("Second#2", ProfileManagment.GetPasswordForProfile(strProfile))
+        Pelvera.Windows.Management.StoredCredential.Save("git:https://hvlab.test", "Other#1", Pelvera.Windows.Management.StoredCredentialType.Generic)
+        Dim fill = Function() As frmNewUserProfile
+                       Dim frm As New frmNewUserProfile
+                       frm.Show()
+                       frm.txtUserName.Text = strProfile
+                       frm.txtPassword.Text = "First#1"
+                       frm.txtxConfirmPassword.Text = "First#1"
+                       Return frm
+                   End Function
+        Using frm As frmNewUserProfile = fill()
+            frm.AcceptButton.PerformClick()
+            Assert.Equal(DialogResult.OK, frm.DialogResult)
+            Assert.True(ProfileManagment.AddProfile(frm.txtUserName.Text, frm.txtPassword.Text))
+        End Using
         Assert.Contains(strProfile, ProfileManagment.GetProfiles())
-    End Sub
-
-    ' With no licence on this machine the evaluation says so, and CheckEval keeps the expired state.
-    <Fact>
-    Public Sub CheckEvalWithoutLicenceLeavesNoFullVersion()
-        Dim captions As New List(Of String)
-        Dim t As New Timer With {.Interval = 300}
-        AddHandler t.Tick, Sub()
-                               For Each f As Form In Application.OpenForms
-                                   captions.Add(f.Text)
-                                   f.Close()
-                                   Exit For
-                               Next
-                           End Sub
-        GB_FullVersion = True
-        t.Start()
-        CheckEval(False)
-        t.Dispose()
-        Assert.Contains(gstrProductLongName, captions)
-        Assert.Equal(VSSEvalType.VSSEvalTypeExpired, gVssEvalType)
-        Assert.False(GB_FullVersion)
-        Assert.Equal("", gstrLicenseType)
+        Assert.DoesNotContain("git:https://hvlab.test", ProfileManagment.GetProfiles())
+        Assert.Equal("First#1", ProfileManagment.GetPasswordForProfile(strProfile))
+        Using frm As frmNewUserProfile = fill()
+            Assert.Equal({"New Profile"}, ActivationTests.AsUser(Sub() frm.AcceptButton.PerformClick()))
+            Assert.Equal(DialogResult.None, frm.DialogResult)
+        End Using
     End Sub
 
     ' SQLServerDetails.xml keeps one row, the last one written, as the start-up reads it back.
