@@ -44,22 +44,6 @@ End Class
 ''' The form behind ProcessingDlg: a description line over a marquee bar.
 ''' </summary>
 Public Class clsMultiProgressDlg
-    Inherits Form
-
-    Friend DescriptionLabel As New Label With {.Dock = DockStyle.Top, .Height = 40, .Padding = New Padding(8)}
-    Private ProgressIndicator As New ProgressBar With {.Dock = DockStyle.Top, .Style = ProgressBarStyle.Marquee}
-
-    Public Sub New()
-        Text = gstrProductLongName
-        FormBorderStyle = FormBorderStyle.FixedDialog
-        ControlBox = False
-        ShowInTaskbar = False
-        StartPosition = FormStartPosition.CenterScreen
-        ClientSize = New Size(400, 70)
-        Controls.Add(ProgressIndicator)
-        Controls.Add(DescriptionLabel)
-    End Sub
-
 End Class
 
 Namespace ProgressDialogWPFUI

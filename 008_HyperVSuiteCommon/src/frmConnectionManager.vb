@@ -4,22 +4,15 @@
 ''' and ServerEnumPassword), then closes with OK.
 ''' </summary>
 Public Class frmConnectionManager
-    Inherits Form
-
-    Private dgConnectEntries As New DataGridView
 
     Public Property DomainToProcess As String = String.Empty
 
-    Public Sub New()
-        Dim cmdAdd As New Button With {.Text = "Add..."}
-        Dim cmdConnect As New Button With {.Text = "Connect"}
-        Dim cmdOK As New Button With {.Text = "OK", .DialogResult = DialogResult.OK}
-        Dim cmdCancel As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel}
-        LayoutGrid(Me, "Domain connections", New Size(560, 300), dgConnectEntries, New String() {"DomainName", "UserName", "Password", "ConnectionStatus", "ForestName"}, cmdAdd, cmdConnect, cmdOK, cmdCancel)
-        AcceptButton = cmdOK
-        CancelButton = cmdCancel
-        AddHandler cmdAdd.Click, Sub() ADConnectionManager.MakeNewConnection(dgConnectEntries)
-        AddHandler cmdConnect.Click, Sub() ADConnectionManager.ShowProcessStatus("LDAPCONNECTION", dgConnectEntries)
+    Private Sub cmdAdd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdAdd.Click
+        ADConnectionManager.MakeNewConnection(dgConnectEntries)
+    End Sub
+
+    Private Sub cmdConnect_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdConnect.Click
+        ADConnectionManager.ShowProcessStatus("LDAPCONNECTION", dgConnectEntries)
     End Sub
 
     Private Sub frmConnectionManager_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load

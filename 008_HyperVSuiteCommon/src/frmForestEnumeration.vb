@@ -3,26 +3,9 @@
 ''' a stored user profile to bind to it with.
 ''' </summary>
 Public Class frmForestEnumeration
-    Inherits Form
-
-    Protected txtDCName As New TextBox With {.Width = 260}
-    Protected chkConnectas As New CheckBox With {.Text = "Log on using current user", .AutoSize = True, .Checked = True}
-    Protected cboUserName As New ComboBox With {.Width = 260}
-    Protected txtPassword As New TextBox With {.UseSystemPasswordChar = True, .Width = 260}
-    Protected chkStoreApplet As New CheckBox With {.Text = "Store the password in the Windows vault", .AutoSize = True, .Checked = True}
 
     Public Property OperationMode As Integer
     Public Property ConnectInfo As ForestConnectSelInfo
-
-    Public Sub New()
-        Dim cmdOK As Button = LayoutDialog(Me, "Add forest", New Size(300, 290), False,
-                                           New Label With {.Text = "Domain controller:", .AutoSize = True}, txtDCName, chkConnectas,
-                                           New Label With {.Text = "User name (domain\username):", .AutoSize = True}, cboUserName,
-                                           New Label With {.Text = "Password:", .AutoSize = True}, txtPassword, chkStoreApplet)
-        AddHandler cmdOK.Click, AddressOf cmdOK_Click
-        AddHandler chkConnectas.CheckedChanged, AddressOf chkConnectas_CheckedChanged
-        AddHandler cboUserName.SelectedIndexChanged, AddressOf cboUserName_SelectedIndexChanged
-    End Sub
 
     Private Sub frmForestEnumeration_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         LoadExistingProfiles(cboUserName)
@@ -37,17 +20,17 @@ Public Class frmForestEnumeration
         chkConnectas_CheckedChanged(sender, e)
     End Sub
 
-    Private Sub chkConnectas_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub chkConnectas_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles chkConnectas.CheckedChanged
         cboUserName.Enabled = Not chkConnectas.Checked
         txtPassword.Enabled = Not chkConnectas.Checked
         chkStoreApplet.Enabled = Not chkConnectas.Checked
     End Sub
 
-    Private Sub cboUserName_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub cboUserName_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cboUserName.SelectedIndexChanged
         If ProfileManagment.IsProfileExists(cboUserName.Text) Then txtPassword.Text = ProfileManagment.GetPasswordForProfile(cboUserName.Text)
     End Sub
 
-    Private Sub cmdOK_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub cmdOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdOK.Click
         Dim strDCName As String = txtDCName.Text.Trim()
         Dim strUserName As String = IIf(chkConnectas.Checked, My.User.Name, cboUserName.Text.Trim())
         Dim strPassword As String = IIf(chkConnectas.Checked, String.Empty, txtPassword.Text.Trim())

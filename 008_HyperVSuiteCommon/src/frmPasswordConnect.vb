@@ -3,19 +3,17 @@
 ''' is neither stored nor known yet. The caller reads txtPassword after OK.
 ''' </summary>
 Public Class frmPasswordConnect
-    Inherits Form
 
-    Friend txtPassword As New TextBox With {.UseSystemPasswordChar = True, .Width = 260}
-    Private lblPrompt As New Label With {.AutoSize = True}
     Private strServer As String
     Private strUser As String
 
     Public Property IsForestEnum As Boolean
 
     Public Sub New(ByVal strServerName As String, ByVal strUserName As String)
+        ' This call is required by the Windows Form Designer.
+        InitializeComponent()
         strServer = strServerName
         strUser = strUserName
-        LayoutDialog(Me, GStr_MsgCap, New Size(300, 130), True, lblPrompt, txtPassword)
     End Sub
 
     Private Sub frmPasswordConnect_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
