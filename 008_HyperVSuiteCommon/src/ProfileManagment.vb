@@ -7,6 +7,8 @@ Imports Pelvera.Windows.Management
 Public Class ProfileManagment
 
     Private Const MODULE_NAME As String = "HyperVManagementSuite-Common-ProfileManagment"
+    ' Marks the credentials saved as the suite's profiles among the user's other credentials.
+    Private Const PROFILE_COMMENT As String = "HyperVManagementSuite user profile"
 
     Public Shared Function IsProfileExists(ByVal strProfileName As String) As Boolean
         Try
@@ -25,14 +27,10 @@ Public Class ProfileManagment
         End Try
     End Function
 
-    ''' <summary>
-    ''' The suite's profiles only: the stored credentials named "domain\user" as profiles are saved
-    ''' (frmNewUserProfile), not the user's other generic credentials.
-    ''' </summary>
     Public Shared Function GetProfiles() As List(Of String)
         GetProfiles = New List(Of String)
         Try
-            GetProfiles = StoredCredential.GetTargets(StoredCredentialType.Generic).FindAll(Function(strTarget) strTarget Like "?*\?*" AndAlso strTarget.IndexOfAny("/""[]:|<>+=;,?*".ToCharArray) = -1)
+            GetProfiles = StoredCredential.GetTargets(StoredCredentialType.Generic, PROFILE_COMMENT)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetProfiles")
         End Try
@@ -43,7 +41,7 @@ Public Class ProfileManagment
     ''' </summary>
     Public Shared Function AddProfile(ByVal strProfileName As String, ByVal strPassword As String) As Boolean
         Try
-            StoredCredential.Save(strProfileName, strPassword, StoredCredentialType.Generic)
+            StoredCredential.Save(strProfileName, strPassword, StoredCredentialType.Generic, PROFILE_COMMENT)
             AddProfile = True
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "AddProfile")

@@ -33,11 +33,12 @@ Namespace Pelvera.Windows.Management
         Private Declare Unicode Function CredEnumerate Lib "advapi32.dll" Alias "CredEnumerateW" (ByVal filter As String, ByVal flags As Integer, ByRef count As Integer, ByRef credentials As IntPtr) As Boolean
         Private Declare Sub CredFree Lib "advapi32.dll" (ByVal buffer As IntPtr)
 
-        Friend Sub Write(ByVal target As String, ByVal type As Integer, ByVal secret As String)
+        Friend Sub Write(ByVal target As String, ByVal type As Integer, ByVal secret As String, ByVal comment As String)
             Dim objCredential As New CREDENTIAL
             objCredential.Type = type
             objCredential.TargetName = target
             objCredential.UserName = target
+            objCredential.Comment = comment
             objCredential.Persist = CRED_PERSIST_LOCAL_MACHINE
             objCredential.CredentialBlob = Marshal.StringToCoTaskMemUni(secret)
             objCredential.CredentialBlobSize = secret.Length * 2
@@ -63,7 +64,7 @@ Namespace Pelvera.Windows.Management
             If Not CredDelete(target, type, 0) AndAlso Marshal.GetLastWin32Error() <> ERROR_NOT_FOUND Then Throw New Win32Exception(Marshal.GetLastWin32Error())
         End Sub
 
-        Friend Function Enumerate(ByVal type As Integer) As List(Of String)
+        Friend Function Enumerate(ByVal type As Integer, ByVal comment As String) As List(Of String)
             Dim lstTargets As New List(Of String)
             Dim iCount As Integer
             Dim pCredentials As IntPtr
@@ -71,7 +72,7 @@ Namespace Pelvera.Windows.Management
             Try
                 For i As Integer = 0 To iCount - 1
                     Dim objCredential As CREDENTIAL = CType(Marshal.PtrToStructure(Marshal.ReadIntPtr(pCredentials, i * IntPtr.Size), GetType(CREDENTIAL)), CREDENTIAL)
-                    If objCredential.Type = type Then lstTargets.Add(objCredential.TargetName)
+                    If objCredential.Type = type AndAlso (comment Is Nothing OrElse objCredential.Comment = comment) Then lstTargets.Add(objCredential.TargetName)
                 Next
             Finally
                 CredFree(pCredentials)

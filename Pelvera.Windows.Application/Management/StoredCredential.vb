@@ -18,9 +18,9 @@ Namespace Pelvera.Windows.Management
             CredentialStore.Delete(target, type)
         End Sub
 
-        ''' <summary>Creates or replaces the credential.</summary>
-        Public Shared Sub Save(ByVal target As String, ByVal password As String, ByVal type As StoredCredentialType)
-            CredentialStore.Write(target, type, password)
+        ''' <summary>Creates or replaces the credential, with its comment.</summary>
+        Public Shared Sub Save(ByVal target As String, ByVal password As String, ByVal type As StoredCredentialType, Optional ByVal comment As String = Nothing)
+            CredentialStore.Write(target, type, password, comment)
         End Sub
 
         ''' <summary>The stored password, or Nothing when the target has none.</summary>
@@ -28,8 +28,9 @@ Namespace Pelvera.Windows.Management
             Return CredentialStore.Read(target, type)
         End Function
 
-        Public Shared Function GetTargets(ByVal type As StoredCredentialType) As List(Of String)
-            Return CredentialStore.Enumerate(type)
+        ''' <summary>The targets of the type; with a comment, only those saved with it.</summary>
+        Public Shared Function GetTargets(ByVal type As StoredCredentialType, Optional ByVal comment As String = Nothing) As List(Of String)
+            Return CredentialStore.Enumerate(type, comment)
         End Function
 
     End Class

@@ -33,7 +33,7 @@ Namespace Pelvera.Windows.Management
             Return Nothing
         End Function
 
-        Friend Sub Write(ByVal target As String, ByVal type As Integer, ByVal secret As String)
+        Friend Sub Write(ByVal target As String, ByVal type As Integer, ByVal secret As String, ByVal comment As String)
             Dim objDocument As XmlDocument = LoadStore()
             Dim objCredential As XmlElement = FindCredential(objDocument, target, type)
             If objCredential Is Nothing Then
@@ -42,6 +42,7 @@ Namespace Pelvera.Windows.Management
                 objCredential.SetAttribute("Type", CStr(type))
                 objDocument.DocumentElement.AppendChild(objCredential)
             End If
+            objCredential.SetAttribute("Comment", comment)
             objCredential.InnerText = secret
             objDocument.Save(StoreFile())
         End Sub
@@ -59,10 +60,10 @@ Namespace Pelvera.Windows.Management
             objDocument.Save(StoreFile())
         End Sub
 
-        Friend Function Enumerate(ByVal type As Integer) As List(Of String)
+        Friend Function Enumerate(ByVal type As Integer, ByVal comment As String) As List(Of String)
             Dim lstTargets As New List(Of String)
             For Each objCredential As XmlElement In LoadStore().DocumentElement.ChildNodes
-                If objCredential.GetAttribute("Type") = CStr(type) Then lstTargets.Add(objCredential.GetAttribute("Target"))
+                If objCredential.GetAttribute("Type") = CStr(type) AndAlso (comment Is Nothing OrElse objCredential.GetAttribute("Comment") = comment) Then lstTargets.Add(objCredential.GetAttribute("Target"))
             Next
             Return lstTargets
         End Function
