@@ -7,6 +7,8 @@ Imports Pelvera.Windows.Management
 Public Class ProfileManagment
 
     Private Const MODULE_NAME As String = "HyperVManagementSuite-Common-ProfileManagment"
+    ' Marks the credentials saved as the suite's profiles among the user's other credentials.
+    Private Const PROFILE_COMMENT As String = "HyperVManagementSuite user profile"
 
     Public Shared Function IsProfileExists(ByVal strProfileName As String) As Boolean
         Try
@@ -28,7 +30,7 @@ Public Class ProfileManagment
     Public Shared Function GetProfiles() As List(Of String)
         GetProfiles = New List(Of String)
         Try
-            GetProfiles = StoredCredential.GetTargets(StoredCredentialType.Generic)
+            GetProfiles = StoredCredential.GetTargets(StoredCredentialType.Generic, PROFILE_COMMENT)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetProfiles")
         End Try
@@ -39,7 +41,7 @@ Public Class ProfileManagment
     ''' </summary>
     Public Shared Function AddProfile(ByVal strProfileName As String, ByVal strPassword As String) As Boolean
         Try
-            StoredCredential.Save(strProfileName, strPassword, StoredCredentialType.Generic)
+            StoredCredential.Save(strProfileName, strPassword, StoredCredentialType.Generic, PROFILE_COMMENT)
             AddProfile = True
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "AddProfile")
