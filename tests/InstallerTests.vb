@@ -1,31 +1,29 @@
-Imports System.Collections
-Imports System.Configuration.Install
-Imports System.Runtime.Serialization.Formatters.Soap
 Imports System.Windows.Forms
 Imports Xunit
 
 Public Class InstallerTests
-    ' Install as installutil drives it (parameters in the Context; the installer's state kept, nested, in
-    ' HyperVManagementSuiteInstaller.InstallState beside the program); 008 then finds the data folder there.
+    ' Install as installutil drives it (the host in bin/, InstallUtil.exe, hands the installer its parameters
+    ' as given and keeps its state, nested, in HyperVManagementSuiteInstaller.InstallState beside the
+    ' installer, which is beside the programs; here the program is the test runner); 008 then finds the
+    ' folders there, their case kept.
     <Fact>
     Public Sub InstalledDataFolderIsFoundByTheSuite()
-        Dim dataDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "hvsinst" & Guid.NewGuid.ToString("N"))
+        Dim dataDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "HvsInst Data" & Guid.NewGuid.ToString("N"))
         IO.Directory.CreateDirectory(dataDir)
-        Dim installer As New Hyper_V_Suite_Installer.ProductInstaller()
-        installer.Context = New InstallContext(Nothing, {"target=/opt/suite", "appdata=" & dataDir})
-        Dim nested As New Hashtable()
-        installer.Install(nested)
-        Assert.Equal("/opt/suite", nested("ProgramFiles"))
-
-        Dim strState As String = IO.Path.Combine(Application.StartupPath, "HyperVManagementSuiteInstaller.InstallState")
-        Using fs As New IO.FileStream(strState, IO.FileMode.Create)
-            Dim saved As New Hashtable From {{"_reserved_nestedSavedStates", New IDictionary() {nested}}}
-            Call New SoapFormatter().Serialize(fs, saved)
+        Dim start As New ProcessStartInfo("mono", "InstallUtil.exe /target=/opt/Suite ""/appdata=" & dataDir & """ HyperVManagementSuiteInstaller.dll") With {
+            .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory, .UseShellExecute = False}
+        Using p As Process = Process.Start(start)
+            p.WaitForExit()
         End Using
+        Dim strState As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HyperVManagementSuiteInstaller.InstallState")
+        Dim strBeside As String = IO.Path.Combine(Application.StartupPath, "HyperVManagementSuiteInstaller.InstallState")
+        IO.File.Move(strState, strBeside)
         Try
+            Assert.Equal("/opt/Suite", Hyper_V_Suite_Common.mGlob.RetrieveDataFromInstallState("ProgramFiles"))
             Assert.Equal(dataDir, Hyper_V_Suite_Common.mGlob.RetrieveDataFromInstallState("ProgramData"))
         Finally
-            IO.File.Delete(strState)
+            IO.File.Delete(strBeside)
+            IO.Directory.Delete(dataDir)
         End Try
     End Sub
 End Class

@@ -34,6 +34,9 @@ static class InstallUtilHost
                 installers.Add((Installer)Activator.CreateInstance(type));
         }
         var context = new InstallContext(null, parameters.ToArray());
+        // Mono's InstallContext lower-cases each whole argument; the Windows host keeps the values as given.
+        foreach (string p in parameters)
+            if (p.IndexOf('=') > 0) context.Parameters[p.Substring(0, p.IndexOf('='))] = p.Substring(p.IndexOf('=') + 1);
         string statePath = Path.ChangeExtension(assemblyPath, ".InstallState");
         var formatter = new SoapFormatter();
 
