@@ -89,6 +89,7 @@ Public Class CollectionTests
     <InlineData("Replication", "Summary", "H", "HV03", "tblReplicationInfo", "FILE01", "FILE01", "Replication Type", "Recovery")>
     <InlineData("CurrentStatus", "Summary", "H", "HV01", "tblCurrentStatus", "WEB01,SQL01,APP01", "WEB01", "Currently Logged on User", "HVLAB\jsmith")>
     <InlineData("Snapshots", "Summary", "D", "HV01+HV02", "tblSnapshotsInfo", "WEB01,FILE01", "FILE01", "Snapshot Path", "E:\Hyper-V\FILE01")>
+    <InlineData("Snapshots", "Integration Services", "D", "HV01+HV02", "tblSnapshotIntegrationInfo", "WEB01,FILE01", "WEB01", "Operating system shutdown", "Enabled")>
     <InlineData("HardDisk", "Summary", "V", "HV02/EXCH01", "tblHardDiskInfo", "EXCH01", "EXCH01", "Type", "FixedSize")>
     <InlineData("IntegrationServices", "Summary", "D", "HV02", "tblIntegerationServices", "FILE01,EXCH01,LAB01,BUILD01", "FILE01", "Time synchronization", "Disabled")>
     <InlineData("DVDDrive", "Summary", "H", "HV01", "tblVMDVDDriveInfo", "WEB01,SQL01,APP01", "WEB01", "Controller", "IDE Controller 1")>
