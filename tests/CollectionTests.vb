@@ -83,6 +83,7 @@ Public Class CollectionTests
     ' One report a category, on each resource level; the VMs of the report and one value its collector read.
     <Theory>
     <InlineData("Summary", "Summary", "D", "HV01+HV02", "tblSummaryInfo", "WEB01,SQL01,APP01,FILE01,EXCH01,LAB01,BUILD01", "FILE01", "DNS Name", "file01.hvlab.test")>
+    <InlineData("Summary", "Summary", "H", "HV01", "tblSummaryInfo", "WEB01,SQL01,APP01", "SQL01", "Number of Processors", "4")>
     <InlineData("Memory", "Summary", "H", "HV02", "tblMemoryStatus", "FILE01,EXCH01,LAB01,BUILD01", "FILE01", "Startup Memory (MB)", "2048")>
     <InlineData("Networking", "Summary", "V", "HV02/FILE01", "tblVMNetworkingStatus", "FILE01", "FILE01", "Connection Type", "External")>
     <InlineData("Processor", "Configuration", "H", "HV02", "tblConfiguration", "FILE01,EXCH01,LAB01,BUILD01", "EXCH01", "Number of Sockets", "2")>

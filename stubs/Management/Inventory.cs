@@ -5,8 +5,9 @@
 // Format (see the sample): <Classes [Namespace]> <Class Name Super Keys Roles type="Prop,Prop"/> gives
 // the property types (boolean, uint8..uint64, sint8..sint64, real32, real64, string, datetime,
 // reference, object; "...Array" for arrays) and key properties; <Host Name> <Namespace Name> hold the
-// instances as elements named by their class, properties as attributes (arrays separated by '|'), or as
-// a child element holding <V> values or embedded instances. "@id" refers to the instance with _id="id";
+// instances as elements named by their class, properties as attributes (arrays separated by '|'; an empty
+// value is an empty string, an empty array, else null), or as a child element holding <V> values or
+// embedded instances. "@id" refers to the instance with _id="id";
 // a child instance with _via="Association" is associated with its parent through that class, whose
 // Roles name the parent's role first. %COMPUTERNAME% stands for this machine's name.
 using System.Collections.Generic;
@@ -159,7 +160,7 @@ namespace System.Management
             foreach (XAttribute a in e.Attributes())
             {
                 if (a.Name.LocalName.StartsWith("_")) continue;
-                Set(d, ns, inst, a.Name.LocalName, a.Value.Length == 0 && !IsArray(d, ns, inst.ClassName, a.Name.LocalName) ? null : a.Value.Split('|'));
+                Set(d, ns, inst, a.Name.LocalName, a.Value.Split('|'));
             }
             if (all != null) { ns.Instances.Add(inst); ns.Host.Ids[inst.Id] = inst; all.Add(inst); }
             foreach (XElement c in e.Elements())
@@ -221,19 +222,11 @@ namespace System.Management
             return def == null ? new string[0] : def.Roles;
         }
 
-        private static bool IsArray(Data d, Namespace ns, string className, string property)
-        {
-            foreach (ClassDef def in Chain(d, ns, className))
-                if (def.Types.Any(t => string.Equals(t.Key, property, StringComparison.OrdinalIgnoreCase))) return def.Arrays.Contains(property);
-            return false;
-        }
-
         private static void Set(Data d, Namespace ns, Instance inst, string name, string[] texts)
         {
             PropertyData p = inst.Find(name);
             if (p == null) inst.Properties.Add(p = new PropertyData(name, null, CimType.String, false));
-            if (texts == null) { p.Value = null; return; }
-            if (!p.IsArray) { p.Value = texts[0]; return; }
+            if (!p.IsArray) { p.Value = texts[0].Length == 0 && p.Type != CimType.String ? null : texts[0]; return; }
             p.Value = texts.Length == 1 && texts[0].Length == 0 ? new object[0] : texts.Cast<object>().ToArray();
         }
 
