@@ -69,12 +69,14 @@ Public Class CollectionTests
     ' One report a category, on each resource level; the VMs of the report and one value its collector read.
     <Theory>
     <InlineData("Summary", "Summary", "D", "HV01+HV02", "tblSummaryInfo", "WEB01,SQL01,APP01,FILE01,EXCH01,LAB01,BUILD01", "FILE01", "DNS Name", "file01.hvlab.test")>
+    <InlineData("Summary", "Summary", "H", "HV01", "tblSummaryInfo", "WEB01,SQL01,APP01", "SQL01", "Number of Processors", "4")>
     <InlineData("Memory", "Summary", "H", "HV02", "tblMemoryStatus", "FILE01,EXCH01,LAB01,BUILD01", "FILE01", "Startup Memory (MB)", "2048")>
     <InlineData("Networking", "Summary", "V", "HV02/FILE01", "tblVMNetworkingStatus", "FILE01", "FILE01", "Connection Type", "External")>
     <InlineData("Processor", "Configuration", "H", "HV02", "tblConfiguration", "FILE01,EXCH01,LAB01,BUILD01", "EXCH01", "Number of Sockets", "2")>
     <InlineData("Replication", "Summary", "H", "HV03", "tblReplicationInfo", "FILE01", "FILE01", "Replication Type", "Recovery")>
     <InlineData("CurrentStatus", "Summary", "H", "HV01", "tblCurrentStatus", "WEB01,SQL01,APP01", "WEB01", "Currently Logged on User", "HVLAB\jsmith")>
     <InlineData("Snapshots", "Summary", "D", "HV01+HV02", "tblSnapshotsInfo", "WEB01,FILE01", "FILE01", "Snapshot Path", "E:\Hyper-V\FILE01")>
+    <InlineData("Snapshots", "Integration Services", "D", "HV01+HV02", "tblSnapshotIntegrationInfo", "WEB01,FILE01", "WEB01", "Operating system shutdown", "Enabled")>
     <InlineData("HardDisk", "Summary", "V", "HV02/EXCH01", "tblHardDiskInfo", "EXCH01", "EXCH01", "Type", "FixedSize")>
     <InlineData("IntegrationServices", "Summary", "D", "HV02", "tblIntegerationServices", "FILE01,EXCH01,LAB01,BUILD01", "FILE01", "Time synchronization", "Disabled")>
     <InlineData("DVDDrive", "Summary", "H", "HV01", "tblVMDVDDriveInfo", "WEB01,SQL01,APP01", "WEB01", "Controller", "IDE Controller 1")>
