@@ -3307,8 +3307,6 @@ ErrHandler:
         Dim objComputerScanner As ComputerScanner
         Dim strDomainName, strErrorDescription, strHostName As String
         Dim strIPAddress As String = ""
-        strDomainName = ""
-        strHostName = ""
         Dim varError As Object = Nothing
         bSuccess = False
 
@@ -3325,6 +3323,8 @@ ErrHandler:
             While Not EOF(iFileNum)
                 Input(iFileNum, strIPAddress)
 
+                strDomainName = ""
+                strHostName = ""
                 lErrorNumber = 0
                 strErrorDescription = Nothing
 
