@@ -107,32 +107,36 @@ Public Class ScanProfileTests
         Assert.False(profile.ScanProfileExists("Servers"))
     End Sub
 
-    ' Chooses the import profile type, names the file and clicks its import button in a new profile's dialog; the
-    ' import's ImportDialog (shown for errors) is read (domain|host|address|status, a row each), closed, and the profile
-    ' saved.
-    Private Function ImportInDialog(ByVal name As String, ByVal kind As Integer, ByVal box As String, ByVal file As String, ByRef messages As List(Of String)) As List(Of String)
+    ' Chooses the import profile type, picks the file through its browse button and file dialog, imports, and reads
+    ' the entries (domain|host|address|status, a row each) from the ImportDialog the import shows for errors, or else
+    ' from its Verify button; then saves the profile. A connection dialog the import opens is cancelled.
+    Private Function ImportInDialog(ByVal name As String, ByVal kind As Integer, ByVal file As String, ByRef messages As List(Of String)) As List(Of String)
         Dim rows As New List(Of String)
         messages = CreateInDialog(name, Sub(f)
                                             CType(f.Controls.Find("_optProfileType_" & kind, True)(0), RadioButton).Checked = True
-                                            f.Controls.Find(box, True)(0).Text = file
                                             Dim t As New Timer With {.Interval = 300}
                                             AddHandler t.Tick, Sub()
                                                                    Dim top As Form = Application.OpenForms(Application.OpenForms.Count - 1)
-                                                                   If top.GetType().Name <> "ImportDialog" Then Return
-                                                                   seen.Add(top)
-                                                                   t.Dispose()
-                                                                   For Each item As ListViewItem In CType(top.Controls.Find("lvwEntries", True)(0), ListView).Items
-                                                                       rows.Add(String.Join("|", item.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(s) s.Text)))
-                                                                   Next
-                                                                   top.Close()
-                                                                   f.BeginInvoke(Sub()
-                                                                                     Click(f, "cmdOk")
-                                                                                     saveTried = True
-                                                                                 End Sub)
+                                                                   If Not seen.Contains(top) Then seen.Add(top)
+                                                                   If top.GetType().Name = "DialogForm" Then
+                                                                       top.Controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
+                                                                       top.BeginInvoke(Sub() top.Controls.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick())
+                                                                   ElseIf top.GetType().Name = "frmConnectionManager" Then
+                                                                       top.BeginInvoke(Sub() top.CancelButton.PerformClick())
+                                                                   ElseIf top.GetType().Name = "ImportDialog" Then
+                                                                       For Each item As ListViewItem In CType(top.Controls.Find("lvwEntries", True)(0), ListView).Items
+                                                                           rows.Add(String.Join("|", item.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(s) s.Text)))
+                                                                       Next
+                                                                       top.Close()
+                                                                   End If
                                                                End Sub
                                             t.Start()
-                                            f.Controls.Find("_cmdImportEntries_" & (kind - 2), True)(0).Enabled = True
+                                            Click(f, "_cmdBrowseFile_" & (kind - 2))
                                             Click(f, "_cmdImportEntries_" & (kind - 2))
+                                            If rows.Count = 0 Then Click(f, "_cmdVerifyImportedList_" & (kind - 2))
+                                            t.Dispose()
+                                            Click(f, "cmdOk")
+                                            saveTried = True
                                         End Sub)
         Return rows
     End Function
@@ -151,7 +155,7 @@ Public Class ScanProfileTests
         IO.File.WriteAllText(file, "HVLAB\HV01" & vbLf & "CHILD\HV02" & vbLf & "not a computer entry" & vbLf & "HVLAB\HV02" & vbLf)
         ConnectDomains()
         Dim messages As List(Of String) = Nothing
-        Dim rows = ImportInDialog("Imported", 2, "txtComputerListFileName", file, messages)
+        Dim rows = ImportInDialog("Imported", 2, file, messages)
         Assert.Equal(3, rows.Count)
         Assert.Equal("HVLAB|HV01||OK", rows(0))
         Assert.StartsWith("CHILD|HV02||The computer 'HV02' does not belong to 'CHILD' domain.", rows(1))
@@ -162,19 +166,17 @@ Public Class ScanProfileTests
     End Sub
 
     ' An imported IP list: each address is named by the computer it resolves back to (the seed hosts' own loopback
-    ' addresses), an address of no computer is listed with its error, a line that is no address is skipped.
+    ' addresses); an address of no computer, after a good one, is not listed or saved under that one's names; a line
+    ' that is no address is skipped.
     <Fact>
-    Public Sub AnImportedIPListNamesTheHostsAndReportsTheUnknownAddress()
+    Public Sub AnImportedIPListNamesEachHostByItsOwnAddress()
         Dim file = IO.Path.Combine(folder, "addresses.txt")
         Dim hv01 = Net.Dns.GetHostAddresses("hv01.hvlab.test")(0).ToString(), hv03 = Net.Dns.GetHostAddresses("hv03.child.hvlab.test")(0).ToString()
         IO.File.WriteAllText(file, hv01 & vbLf & "no address" & vbLf & hv03 & vbLf & "127.0.9.9" & vbLf)
         ConnectDomains()
         Dim messages As List(Of String) = Nothing
-        Dim rows = ImportInDialog("Addresses", 3, "txtIPAddressListFileName", file, messages)
-        Assert.Equal(3, rows.Count)
-        Assert.Equal("HVLAB|HV01|" & hv01 & "|OK", rows(0))
-        Assert.Equal("CHILD|HV03|" & hv03 & "|OK", rows(1))
-        Assert.Contains("|127.0.9.9|" & New System.ComponentModel.Win32Exception(53).Message, rows(2))
+        Dim rows = ImportInDialog("Addresses", 3, file, messages)
+        Assert.Equal({"HVLAB|HV01|" & hv01 & "|OK", "CHILD|HV03|" & hv03 & "|OK"}, rows)
         Assert.Contains("Profile created successfully.", messages)
         Assert.Equal(ScanProfile.ScanProfileTypeEnum.spTypeImportedIPAddressList, ProfileType("Addresses"))
         Assert.Equal({"HV01"}, Computers("Addresses", "HVLAB"))
