@@ -63,8 +63,8 @@ namespace HyperVCommonUtilities
 
                         // Each requested code is later cast back to InformationType and run
                         // through the switch below, so only codes that have a case there produce
-                        // output. ProcessorLoad is not in this list, so its case below never runs
-                        // and ProcessorLoad keeps its default of 0. The 0 entry is sent to the
+                        // output. ProcessorLoad is in this list, so its case below fills
+                        // ProcessorLoad when the service returns a value. The 0 entry is sent to the
                         // service in the same way as the others.
                         uint[] informationRequested = new uint[] 
                                 {
@@ -73,6 +73,7 @@ namespace HyperVCommonUtilities
                                     (uint)InformationType.CreationTime,
                                     (uint)InformationType.Notes,
                                     (uint)InformationType.NumberOfProcessors,
+                                    (uint)InformationType.ProcessorLoad,
                                     (uint)InformationType.MemoryUsage, 
                                     (uint)InformationType.MemoryAvailable, 
                                     (uint)InformationType.Uptime,
