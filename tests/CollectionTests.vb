@@ -75,6 +75,7 @@ Public Class CollectionTests
     <InlineData("Processor", "Configuration", "H", "HV02", "tblConfiguration", "FILE01,EXCH01,LAB01,BUILD01", "EXCH01", "Number of Sockets", "2")>
     <InlineData("Replication", "Summary", "H", "HV03", "tblReplicationInfo", "FILE01", "FILE01", "Replication Type", "Recovery")>
     <InlineData("CurrentStatus", "Summary", "H", "HV01", "tblCurrentStatus", "WEB01,SQL01,APP01", "WEB01", "Currently Logged on User", "HVLAB\jsmith")>
+    <InlineData("CurrentStatus", "Summary", "H", "HV01", "tblCurrentStatus", "WEB01,SQL01,APP01", "WEB01", "CPU Usage (%)", "15")>
     <InlineData("Snapshots", "Summary", "D", "HV01+HV02", "tblSnapshotsInfo", "WEB01,FILE01", "FILE01", "Snapshot Path", "E:\Hyper-V\FILE01")>
     <InlineData("Snapshots", "Integration Services", "D", "HV01+HV02", "tblSnapshotIntegrationInfo", "WEB01,FILE01", "WEB01", "Operating system shutdown", "Enabled")>
     <InlineData("HardDisk", "Summary", "V", "HV02/EXCH01", "tblHardDiskInfo", "EXCH01", "EXCH01", "Type", "FixedSize")>
