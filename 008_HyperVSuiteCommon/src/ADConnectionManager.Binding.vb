@@ -536,11 +536,11 @@ Partial Public Class ADConnectionManager
                         ' The prompt appears only when the domain is not already connected and no
                         ' password is known. Cancelling it leaves the password empty, so no
                         ' connection is attempted.
-                        Dim objIran As New frmPasswordConnect(strLoopServer, strLoopUName)
-                        Select Case objIran.ShowDialog(processupdater.UpdaterUI)
+                        Dim objPasswordForm As New frmPasswordConnect(strLoopServer, strLoopUName)
+                        Select Case objPasswordForm.ShowDialog(processupdater.UpdaterUI)
                             Case Windows.Forms.DialogResult.OK
                                 ServerEnumUserName = strLoopUName
-                                ServerEnumPassword = objIran.txtPassword.Text.Trim()
+                                ServerEnumPassword = objPasswordForm.txtPassword.Text.Trim()
                         End Select
                     End If
 
@@ -633,11 +633,11 @@ Partial Public Class ADConnectionManager
 
                 '--- If current log on context is exists means that no need to open popup to get the password, if still not connected, then open the popup
                 If Not blnLastStatus AndAlso String.IsNullOrEmpty(ServerEnumPassword) Then
-                    Dim objIran As New frmPasswordConnect(strLoopServer, strLoopUName)
-                    Select Case objIran.ShowDialog(processupdater.UpdaterUI)
+                    Dim objPasswordForm As New frmPasswordConnect(strLoopServer, strLoopUName)
+                    Select Case objPasswordForm.ShowDialog(processupdater.UpdaterUI)
                         Case DialogResult.OK
                             ServerEnumUserName = strLoopUName
-                            ServerEnumPassword = objIran.txtPassword.Text.Trim()
+                            ServerEnumPassword = objPasswordForm.txtPassword.Text.Trim()
                     End Select
                 End If
 

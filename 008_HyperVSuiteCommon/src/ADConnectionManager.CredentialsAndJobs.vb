@@ -15,13 +15,13 @@ Partial Public Class ADConnectionManager
     ''' Holds the last server list from EnumerateADComputersForDomain. The "AllDomains" job passes
     ''' this field ByRef, so that job's result ends up here.
     ''' </summary>
-    Private Shared z As Generic.Dictionary(Of String, String)
+    Private Shared lastServerList As Generic.Dictionary(Of String, String)
 
     ''' <summary>
     ''' Returns the domain's host names, each mapped to the domain name. If binding options are
     ''' found, cached tblADServers rows are used when any exist; otherwise the directory is
     ''' enumerated live. If binding fails, the domain's cached rows are deleted and an empty
-    ''' dictionary is returned. On any exception dctServerItems and z keep their previous values.
+    ''' dictionary is returned. On any exception dctServerItems and lastServerList keep their previous values.
     ''' </summary>
     Public Shared Sub EnumerateADComputersForDomain(ByVal strDomainName As String,
                                                     ByRef dctServerItems As Generic.Dictionary(Of String,
@@ -137,8 +137,8 @@ Partial Public Class ADConnectionManager
                                 "[Domain Name]=" & Quotes(strDomainName))
                 End If
             End If
-            ' z and the caller's dictionary refer to the same instance.
-            z = lstServers
+            ' lastServerList and the caller's dictionary refer to the same instance.
+            lastServerList = lstServers
             dctServerItems = lstServers
 
         Catch ex As Exception
@@ -304,7 +304,7 @@ Partial Public Class ADConnectionManager
 
     ''' <summary>
     ''' This follows the same cache-or-directory rules as EnumerateADComputersForDomain but does not
-    ''' update z. The Finally only drops the references; closing happens inside the Try.
+    ''' update lastServerList. The Finally only drops the references; closing happens inside the Try.
     ''' </summary>
     Public Shared Sub StoredADComputersForDomain(ByVal strDomainName As String, ByRef dctServerItems As Generic.Dictionary(Of String, String))
 
@@ -458,8 +458,8 @@ Partial Public Class ADConnectionManager
                     GetADComputersInDomainsEx(UserName, Password, LocalBinding, ATree, ANodeDomain, _
                                            ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
                 Case "AllDomains"
-                    ' z is passed ByRef, so the enumerated list is stored back into z.
-                    EnumerateADComputersForDomain(BuiltDomainName, z)
+                    ' lastServerList is passed ByRef, so the enumerated list is stored back into lastServerList.
+                    EnumerateADComputersForDomain(BuiltDomainName, lastServerList)
 
                 Case "LDAPCONNECTION"
                     EstablishLDAPConnection(CommonGrid)

@@ -27,7 +27,7 @@ Partial Public Class ADConnectionManager
         Dim ABADOpen As Boolean = False
         Dim ABEnum As Boolean = False
         Dim StrADFilter As String = String.Empty
-        Dim Part4rptConInfo As Object = Nothing
+        Dim objInfoConnection As Object = Nothing
         Dim StrTable1 As String
         Dim strComputerName As String = String.Empty
         Dim strSQLTable As String = String.Empty
@@ -79,10 +79,10 @@ Partial Public Class ADConnectionManager
             Call mGlob.ZapSQLTable("[" & GetSQLTablesName() & "InfotblDomainSummaryHostsList]", GetSQLDBName(), StrQuery)
         End If
         If BackEndDatabase = 0 Then
-            Part4rptConInfo = CreateObject("ADODB.Connection")
-            ABOpen = mGlob.OpenConnection(Part4rptConInfo, mGlob.CurrentPath("HyperVInfo.src", True))
+            objInfoConnection = CreateObject("ADODB.Connection")
+            ABOpen = mGlob.OpenConnection(objInfoConnection, mGlob.CurrentPath("HyperVInfo.src", True))
         ElseIf BackEndDatabase = 1 Then
-            ABOpen = mGlob.OpenDBConnectionEx(Part4rptConInfo, GetSQLDBName())
+            ABOpen = mGlob.OpenDBConnectionEx(objInfoConnection, GetSQLDBName())
         End If
         If ABOpen = True Then
             If BackEndDatabase = 0 Then
@@ -97,11 +97,11 @@ Partial Public Class ADConnectionManager
                     ' WHERE 1=2 opens an empty recordset that still carries the table's columns,
                     ' so AddNew can append without loading existing rows.
                     ABResult = mGlob.OpenRecordSet(rs, "SELECT * FROM " & StrTableName & " WHERE 1=2",
-                                                   Part4rptConInfo, mGlob.CursorTypeEnum.adOpenDynamic,
+                                                   objInfoConnection, mGlob.CursorTypeEnum.adOpenDynamic,
                                                    mGlob.LockTypeEnum.adLockPessimistic,
                                                    mGlob.CursorLocationEnum.adUseClient)
                 ElseIf BackEndDatabase = 1 Then
-                    ABResult = mGlob.OpenRecordsetEx(Part4rptConInfo, rs, "SELECT * FROM [" & GetSQLTablesName() & "InfotblDomainSummaryHostsList] WHERE 1=2")
+                    ABResult = mGlob.OpenRecordsetEx(objInfoConnection, rs, "SELECT * FROM [" & GetSQLTablesName() & "InfotblDomainSummaryHostsList] WHERE 1=2")
                 End If
                 If ABResult = True Then
                     ' Only the keys are used, each one a host name. Every host is written twice:
@@ -138,9 +138,9 @@ Partial Public Class ADConnectionManager
                 End If
             End If
             If BackEndDatabase = 0 Then
-                mGlob.CloseConnection(Part4rptConInfo)
+                mGlob.CloseConnection(objInfoConnection)
             Else
-                mGlob.CloseDBConnectionEx(Part4rptConInfo)
+                mGlob.CloseDBConnectionEx(objInfoConnection)
             End If
         End If
 ' Cleanup runs after normal completion and after an error. Objects already closed above reach the
@@ -157,9 +157,9 @@ L0:
             mGlob.CloseDBConnectionEx(rsAD)
         End If
         If BackEndDatabase = 0 Then
-            mGlob.CloseConnection(Part4rptConInfo)
+            mGlob.CloseConnection(objInfoConnection)
         Else
-            mGlob.CloseDBConnectionEx(Part4rptConInfo)
+            mGlob.CloseDBConnectionEx(objInfoConnection)
         End If
         Exit Sub
 ' Errors are logged and execution resumes at L0 so connections still get closed. The caller is

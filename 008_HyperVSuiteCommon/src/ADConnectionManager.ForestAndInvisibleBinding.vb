@@ -15,7 +15,7 @@ Imports System.Runtime.InteropServices
 
 Partial Public Class ADConnectionManager
 
-    Private Shared t As String
+    Private Shared logonContextPassword As String
 
     Public Shared Function EstablishLDAPForestConnection(ByVal dgConnectEntries As System.Windows.Forms.DataGridView) As Boolean
 
@@ -205,7 +205,7 @@ Partial Public Class ADConnectionManager
                         If bIsLocal Then
                             ' With IsLocal True, MakeBindingInvisibleMode ignores the password and
                             ' binds with the current logon context.
-                            MakeBindingInvisibleMode(strDomainName, strProfileUserName, t, True, processupdater.UpdaterUI)
+                            MakeBindingInvisibleMode(strDomainName, strProfileUserName, logonContextPassword, True, processupdater.UpdaterUI)
                         Else
                             If bIsCredentialsSaved Then
                                 strPassword = String.Empty
@@ -267,7 +267,7 @@ Partial Public Class ADConnectionManager
                         If Connect Then
                             ' With IsLocal True the forest bind uses no credentials, so the
                             ' password argument has no effect.
-                            MakeForestBindingInvisibleMode(strDCName, strProfileUserName, t, True, processupdater.UpdaterUI)
+                            MakeForestBindingInvisibleMode(strDCName, strProfileUserName, logonContextPassword, True, processupdater.UpdaterUI)
                         Else
                             If bIsCredentialsSaved Then
                                 strPassword = String.Empty
