@@ -679,7 +679,7 @@ Partial Public Class ADConnectionManager
                 Else
                     ' BackEndDatabase 1 selects the SQL Server table, which carries the
                     ' strSqlResName prefix. Any other value uses the unprefixed table.
-                    If Not (BackEndDatabase = 1) Then
+                    If Not (BackEndDatabase = DatabaseOption.SQL) Then
                         Zap("tblADServers", strDatabaseName, "[Domain Name]=" & Quotes(strDomainName))
                     Else
                         ZapSQLTable("[" & strSqlResName & "tblADServers]", strDatabaseName, "[Domain Name]=" & Quotes(strDomainName))
@@ -712,20 +712,20 @@ Partial Public Class ADConnectionManager
         Try
             ' BackEndDatabase 0 creates the ADO objects here, while 1 leaves creation to
             ' OpenDBConnectionEx. Any other value writes nothing.
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 objDBCon = CreateObject("ADODB.Connection")
                 objRsAD = CreateObject("ADODB.Recordset")
                 blnStatus = OpenConnection(objDBCon, strDatabaseName)
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 blnStatus = OpenDBConnectionEx(objDBCon, strDatabaseName)
             End If
 
             If blnStatus Then
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     ' The 1=2 filter returns no rows, so the recordset opens empty with the
                     ' table's columns and is used only for appending.
                     blnRetVal = OpenRecordSet(objRsAD, "Select * from [tblADServers] where 1=2", objDBCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = 1 Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     blnRetVal = OpenRecordsetEx(objDBCon, objRsAD, "Select * from [" & strSQLResName & "tblADServers] where 1=2")
                 End If
 
@@ -743,7 +743,7 @@ Partial Public Class ADConnectionManager
                     Next
                 End If
 
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRsAD, True)
                 Else
                     CloseRecordsetEx(objRsAD)
@@ -751,7 +751,7 @@ Partial Public Class ADConnectionManager
             End If
 
             ' The connection is closed even when the recordset could not be opened.
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objDBCon)
             Else
                 CloseDBConnectionEx(objDBCon)

@@ -34,10 +34,10 @@ Partial Public Class ADConnectionManager
         ' BackEndDatabase 0 is the Access file HyperVMain.lst and 1 is SQL Server. With any other
         ' value no table is cleared and no connection is opened.
         If ABForced = True Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 mGlob.Zap("tblADDomains", mGlob.CurrentPath("HyperVMain.lst"))
                 mGlob.Zap("tblADServers", mGlob.CurrentPath("HyperVMain.lst"))
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 ' SQL table names are the GetSQLTablesName prefix plus "MainDB" plus the Access
                 ' table name. For example, the prefix "P_" gives [P_MainDBtblADDomains].
                 mGlob.ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADDomains]", GetSQLDBName())
@@ -47,26 +47,26 @@ Partial Public Class ADConnectionManager
 
         Dim strDBNmae As String = String.Empty
 
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strDBNmae = "MainDB"
         End If
 
         LoadADDomainList()
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             AdoCn = CreateObject("ADODB.Connection")
             adors = CreateObject("ADODB.Recordset")
 
             blnOpenConnection = OpenConnection(AdoCn, CurrentPath("HyperVMain.lst"))
-        ElseIf BackEndDatabase = 1 Then
+        ElseIf BackEndDatabase = DatabaseOption.SQL Then
             blnOpenConnection = OpenDBConnectionEx(AdoCn, GetSQLDBName())
         End If
 
         If blnOpenConnection Then
 
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 blnOpenRecordset = OpenRecordSet(adors, "Select distinct * from tblADDomains", AdoCn)
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 blnOpenRecordset = OpenRecordsetEx(AdoCn, adors, "Select distinct * from [" & GetSQLTablesName() & strDBNmae & "tblADDomains]")
             End If
 
@@ -115,13 +115,13 @@ Partial Public Class ADConnectionManager
         End If
 
 L0:
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(adors)
         Else
             CloseRecordsetEx(adors)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(AdoCn)
         Else
             CloseDBConnectionEx(AdoCn)
@@ -179,7 +179,7 @@ L1:
 
             Dim strDBNmae As String = String.Empty
 
-            If BackEndDatabase = 1 Then
+            If BackEndDatabase = DatabaseOption.SQL Then
                 strDBNmae = "MainDB"
             End If
 
@@ -187,7 +187,7 @@ L1:
             ' Active Directory is not queried at all, and a forced GetADDomainsEX is what clears
             ' it. Single quotes are doubled so a name like O'Neil stays inside the SQL literal.
             If Not HasData("Select * from [" & GetSQLTablesName() & strDBNmae & "tblADServers] where [Domain Name]='" & Replace(strSelectedDomain, "'", "''") & "'", _
-                    IIf(BackEndDatabase = 0, mGlob.CurrentPath("HyperVMain.lst"), GetSQLDBName())) Then
+                    IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst"), GetSQLDBName())) Then
 
                 dcComputers = EnumerateComputersTreeNode(strSelectedDomain, UserName, Password, LocalBinding)
 
@@ -381,21 +381,21 @@ L1:
         Dim strComputerType As String
 
         Try
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 adoCN = CreateObject("ADODB.Connection")
                 adoRS = CreateObject("ADODB.Recordset")
 
                 blnOpenConnection = OpenConnection(adoCN, CurrentPath("HyperVMain.lst", True))
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 blnOpenConnection = OpenDBConnectionEx(adoCN, GetSQLDBName())
             End If
 
             If blnOpenConnection Then
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     ' The condition 1=2 returns no rows. The recordset is opened only for its
                     ' columns, so AddNew can append without reading the existing table.
                     blnOpenRecordset = OpenRecordSet(adoRS, "Select * from [tblADServers] where 1=2", adoCN, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = 1 Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     blnOpenRecordset = OpenRecordsetEx(adoCN, adoRS, "Select * from [" & GetSQLTablesName() & "MainDBtblADServers] where 1=2")
                 End If
 
@@ -422,7 +422,7 @@ L1:
                         End If
                     Next
                 End If
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(adoRS, True)
                 Else
                     CloseRecordsetEx(adoRS)
@@ -430,7 +430,7 @@ L1:
 
             End If
 
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(adoCN)
             Else
                 CloseDBConnectionEx(adoCN)
@@ -482,12 +482,12 @@ L1:
 
         Dim strDBNmae As String = String.Empty
 
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strDBNmae = "MainDB"
         End If
 
         If Not HasData("Select * from [" & GetSQLTablesName() & strDBNmae & "tblADServers] where [Domain Name]='" & Replace(strSelectedDomain, "'", "''") & "'", _
-            IIf(BackEndDatabase = 0, mGlob.CurrentPath("HyperVMain.lst"), GetSQLDBName())) Then
+            IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst"), GetSQLDBName())) Then
 
             dcComputers = EnumerateComputersTreeNode(strSelectedDomain, UserName, Password, LocalBinding)
 

@@ -33,7 +33,7 @@ Partial Public Class ADConnectionManager
         Dim strSQLTable As String = String.Empty
         ' BackEndDatabase 0 selects the Access files and 1 selects SQL Server, where table names
         ' get the GetSQLTablesName prefix plus a database tag such as MainDB.
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strSQLTable = GetSQLTablesName() & "MainDB"
         End If
         ' When binding options are found, the host list comes from stored tblADServers rows if the
@@ -44,16 +44,16 @@ Partial Public Class ADConnectionManager
             ' Single quotes are doubled so a name like O'Neil becomes O''Neil and does not end the
             ' literal early.
             StrADFilter = "Select * from [" & strSQLTable & "tblADServers] where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
-            If mGlob.HasData(StrADFilter, CStr(IIf(BackEndDatabase = 0, mGlob.CurrentPath("HyperVMain.lst", True), GetSQLDBName()))) = False Then
+            If mGlob.HasData(StrADFilter, CStr(IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst", True), GetSQLDBName()))) = False Then
                 ComputerList = EnumerateComputersTreeNode(strDomainName, ServerEnumUserName,
                                                           ServerEnumPassword, ABEnum)
             Else
                 StoredADComputersForDomain(strDomainName, ComputerList)
             End If
         Else
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 mGlob.Zap("tblADServers", strDatabaseName, "[Domain Name]=" & mGlob.Quotes(strDomainName))
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 mGlob.ZapSQLTable("[" & strSQLTable & "tblADServers]", strDatabaseName, "[Domain Name]=" & mGlob.Quotes(strDomainName))
             End If
         End If
@@ -61,14 +61,14 @@ Partial Public Class ADConnectionManager
         ' a rescan does not duplicate hosts. Both sides are lower-cased, so the match ignores
         ' case. In the Info copy only rows with a null TaskName are removed, so rows tied to a
         ' task survive.
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             StrTableName = "tblDomainSummaryHostsList"
             StrQuery = "lcase([Domain Name]) = " & LCase(mGlob.Quotes(strDomainName))
             Call mGlob.Zap("tblDomainSummaryHostsList", mGlob.CurrentPath("HyperVMain.lst", True), StrQuery)
             Call mGlob.Zap("tblDomainSummaryHostsList", strDatabaseName, StrQuery)
             StrQuery = StrQuery + " And TaskName is null"
             Call mGlob.Zap("tblDomainSummaryHostsList", mGlob.CurrentPath("HyperVInfo.src", True), StrQuery)
-        ElseIf BackEndDatabase = 1 Then
+        ElseIf BackEndDatabase = DatabaseOption.SQL Then
             ' StrTableName carries strResName only on SQL Server and is used here only for the
             ' delete. The Access branch ignores strResName.
             StrTableName = "[" & GetSQLTablesName() & strResName & "tblDomainSummaryHostsList]"
@@ -78,21 +78,21 @@ Partial Public Class ADConnectionManager
             StrQuery = StrQuery + " And TaskName is null"
             Call mGlob.ZapSQLTable("[" & GetSQLTablesName() & "InfotblDomainSummaryHostsList]", GetSQLDBName(), StrQuery)
         End If
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             objInfoConnection = CreateObject("ADODB.Connection")
             ABOpen = mGlob.OpenConnection(objInfoConnection, mGlob.CurrentPath("HyperVInfo.src", True))
-        ElseIf BackEndDatabase = 1 Then
+        ElseIf BackEndDatabase = DatabaseOption.SQL Then
             ABOpen = mGlob.OpenDBConnectionEx(objInfoConnection, GetSQLDBName())
         End If
         If ABOpen = True Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 rsAD = CreateObject("ADODB.Connection")
                 ABADOpen = mGlob.OpenConnection(rsAD, mGlob.CurrentPath("NTFSSADom.ark", True))
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 ABADOpen = mGlob.OpenDBConnectionEx(rsAD, GetSQLDBName())
             End If
             If ABADOpen = True Then
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     rs = CreateObject("ADODB.Recordset")
                     ' WHERE 1=2 opens an empty recordset that still carries the table's columns,
                     ' so AddNew can append without loading existing rows.
@@ -100,7 +100,7 @@ Partial Public Class ADConnectionManager
                                                    objInfoConnection, mGlob.CursorTypeEnum.adOpenDynamic,
                                                    mGlob.LockTypeEnum.adLockPessimistic,
                                                    mGlob.CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = 1 Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     ABResult = mGlob.OpenRecordsetEx(objInfoConnection, rs, "SELECT * FROM [" & GetSQLTablesName() & "InfotblDomainSummaryHostsList] WHERE 1=2")
                 End If
                 If ABResult = True Then
@@ -114,7 +114,7 @@ Partial Public Class ADConnectionManager
                         rs("Host Name").Value = strComputerName
                         rs.Update()
                         StrTable1 = String.Empty
-                        If BackEndDatabase = 1 Then
+                        If BackEndDatabase = DatabaseOption.SQL Then
                             StrTable1 = GetSQLTablesName() & "StandardDom"
                         End If
                         ' A nonzero ADO State means the connection is open.
@@ -125,19 +125,19 @@ Partial Public Class ADConnectionManager
                             rsAD.Execute("Insert into [" & StrTable1 & "tblDomainSummaryHostsList] ([Domain Name],[Host Name]) values (" & mGlob.Quotes(strDomainName) & "," & mGlob.Quotes(strComputerName) & ")", , 128S)
                         End If
                     Next
-                    If BackEndDatabase = 0 Then
+                    If BackEndDatabase = DatabaseOption.MDB Then
                         mGlob.CloseRecordset(rs, True)
                     Else
                         mGlob.CloseRecordsetEx(rs)
                     End If
                 End If
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     mGlob.CloseConnection(rsAD)
                 Else
                     mGlob.CloseDBConnectionEx(rsAD)
                 End If
             End If
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 mGlob.CloseConnection(objInfoConnection)
             Else
                 mGlob.CloseDBConnectionEx(objInfoConnection)
@@ -146,17 +146,17 @@ Partial Public Class ADConnectionManager
 ' Cleanup runs after normal completion and after an error. Objects already closed above reach the
 ' close helpers a second time here, and ones never opened arrive as Nothing.
 L0:
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             mGlob.CloseRecordset(rs, True)
         Else
             mGlob.CloseRecordsetEx(rs)
         End If
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             mGlob.CloseConnection(rsAD)
         Else
             mGlob.CloseDBConnectionEx(rsAD)
         End If
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             mGlob.CloseConnection(objInfoConnection)
         Else
             mGlob.CloseDBConnectionEx(objInfoConnection)
@@ -406,12 +406,12 @@ L1:
         Dim ABResult As Boolean = False
         Dim StrQuery As String = String.Empty
         Dim strTable As String = String.Empty
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strTable = GetSQLTablesName() & "MainDB"
         End If
         Try
             StrQuery = "Select [Domain Name] from [" & strTable & "tblADDomains] where [Domain Name]=" & mGlob.Quotes(DomainName)
-            If mGlob.HasData(StrQuery, CStr(IIf(BackEndDatabase = 0, mGlob.CurrentPath("HyperVMain.lst", True), GetSQLDBName()))) = True Then
+            If mGlob.HasData(StrQuery, CStr(IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst", True), GetSQLDBName()))) = True Then
                 ABResult = True
             End If
         Catch ex As Exception
@@ -428,12 +428,12 @@ L1:
         Dim ABResult As Boolean = False
         Dim StrQuery As String = String.Empty
         Dim strTable As String = String.Empty
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strTable = "MainDB"
         End If
         Try
             StrQuery = "Select [Domain Name] from [" & strTable & "tblADDomains] where [Domain Name]=" & mGlob.Quotes(DomainName)
-            If mGlob.HasData(StrQuery, CStr(IIf(BackEndDatabase = 0, mGlob.CurrentPath("HyperVMain.lst", True), GetSQLDBName()))) = True Then
+            If mGlob.HasData(StrQuery, CStr(IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst", True), GetSQLDBName()))) = True Then
                 ABResult = True
             End If
         Catch ex As Exception
@@ -460,32 +460,32 @@ L1:
         If ABForced = True Then
             ' A forced refresh empties both tables, with an empty filter meaning every row.
             ' Because tblADServers is then empty, the next domain scan enumerates computers live.
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 mGlob.Zap("tblADDomains", mGlob.CurrentPath("HyperVMain.lst", True), "")
                 mGlob.Zap("tblADServers", mGlob.CurrentPath("HyperVMain.lst", True), "")
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 mGlob.ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADDomains]", GetSQLDBName(), "")
                 mGlob.ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADServers]", GetSQLDBName(), "")
             End If
         End If
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             StrTable = GetSQLTablesName() & "MainDB"
         End If
         ' An empty tblADDomains is filled by LoadADDomainList before it is read.
-        If mGlob.HasData("Select * from [" & StrTable & "tblADDomains]", CStr(IIf(BackEndDatabase = 0, mGlob.CurrentPath("HyperVMain.lst", True), GetSQLDBName()))) = False Then
+        If mGlob.HasData("Select * from [" & StrTable & "tblADDomains]", CStr(IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst", True), GetSQLDBName()))) = False Then
             Call LoadADDomainList()
         End If
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CONN = CreateObject("ADODB.Connection")
             rs = CreateObject("ADODB.Recordset")
             ABOpen = mGlob.OpenConnection(CONN, mGlob.CurrentPath("HyperVMain.lst", True))
-        ElseIf BackEndDatabase = 1 Then
+        ElseIf BackEndDatabase = DatabaseOption.SQL Then
             ABOpen = mGlob.OpenDBConnectionEx(CONN, GetSQLDBName())
         End If
         If ABOpen = True Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 ABResult = mGlob.OpenRecordSet(rs, "Select distinct * from tblADDomains", CONN, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 ABResult = mGlob.OpenRecordsetEx(CONN, rs, "Select distinct * from [" & StrTable & "tblADDomains]")
             End If
             If ABResult = True Then
@@ -498,12 +498,12 @@ L1:
             End If
         End If
 L0:
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             mGlob.CloseRecordset(rs, True)
         Else
             mGlob.CloseRecordsetEx(rs)
         End If
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             mGlob.CloseConnection(CONN)
         Else
             mGlob.CloseDBConnectionEx(CONN)

@@ -128,9 +128,9 @@ Partial Public Class ADConnectionManager
                         strDomainList = String.Empty
                         strDomainList = GetNetBiosDomainName(objDomain.Name.ToString, String.Empty, String.Empty, String.Empty, Nothing)
 
-                        strSearchList = If(BackEndDatabase = 0, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strDomainList.ToUpper), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strDomainList.ToUpper))
+                        strSearchList = If(BackEndDatabase = DatabaseOption.MDB, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strDomainList.ToUpper), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strDomainList.ToUpper))
 
-                        strSQLDict = IIf(BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
+                        strSQLDict = IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
 
                         blnHasData = HasData(strSearchList, strSQLDict)
                         If blnHasData = False Then
@@ -162,8 +162,8 @@ Partial Public Class ADConnectionManager
 
                         For Each currentRow In SelectedRows
                             strKey = currentRow.Item("Domain Name")
-                            strSearchList = If(BackEndDatabase = 0, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strKey.ToUpper), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strKey.ToUpper))
-                            strSQLDict = IIf(BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
+                            strSearchList = If(BackEndDatabase = DatabaseOption.MDB, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strKey.ToUpper), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strKey.ToUpper))
+                            strSQLDict = IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
                             blnHasData = HasData(strSearchList, strSQLDict)
                             If blnHasData = False Then
                                 If Not String.IsNullOrEmpty(strKey) Then
@@ -242,8 +242,8 @@ Partial Public Class ADConnectionManager
                     For Each objDomain In objDomains
                         strDomainList = String.Empty
                         strDomainList = GetNetBiosDomainName(objDomain.Name.ToString, String.Empty, String.Empty, String.Empty, Nothing)
-                        strSearchList = If(BackEndDatabase = 0, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strDomainList), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strDomainList))
-                        blnSuccess = HasData(strSearchList, IIf(BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), GetSQLDBName()))
+                        strSearchList = If(BackEndDatabase = DatabaseOption.MDB, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strDomainList), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strDomainList))
+                        blnSuccess = HasData(strSearchList, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName()))
                         If blnSuccess = False Then
                             If Not String.IsNullOrEmpty(strDomainList) Then
                                 objRs.Addnew()

@@ -341,34 +341,34 @@ Partial Public Class ADConnectionManager
         ' A forced run empties both the domain table and the server table, so the HasData check
         ' below finds no data and reloads the list.
         If ABForced Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 mGlob.Zap("tblADDomains", mGlob.CurrentPath("HyperVMain.lst"))
                 mGlob.Zap("tblADServers", mGlob.CurrentPath("HyperVMain.lst"))
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 mGlob.ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADDomains]", GetSQLDBName())
                 mGlob.ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADServers]", GetSQLDBName())
             End If
         End If
         ' For the local database tname stays empty, so queries use the bare table name, e.g.
         ' "[tblADDomains]".
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             tname = GetSQLTablesName() & "MainDB"
         End If
         ' LoadADDomainList runs only when the domain table has no rows.
-        If Not mGlob.HasData("Select * from [" & tname & "tblADDomains]", IIf(BackEndDatabase = 0, mGlob.CurrentPath("HyperVMain.lst"), GetSQLDBName())) Then Call LoadADDomainList()
+        If Not mGlob.HasData("Select * from [" & tname & "tblADDomains]", IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst"), GetSQLDBName())) Then Call LoadADDomainList()
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CN = CreateObject("ADODB.Connection")
             RS = CreateObject("ADODB.Recordset")
             b_success = mGlob.OpenConnection(CN, mGlob.CurrentPath("HyperVMain.lst"))
-        ElseIf BackEndDatabase = 1 Then
+        ElseIf BackEndDatabase = DatabaseOption.SQL Then
             b_success = mGlob.OpenDBConnectionEx(CN, GetSQLDBName())
         End If
 
         If b_success Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 b_success = mGlob.OpenRecordSet(RS, "Select distinct * from tblADDomains", CN, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 b_success = mGlob.OpenRecordsetEx(CN, RS, "Select distinct * from [" & tname & "tblADDomains]")
             End If
             'check b_success 
@@ -384,13 +384,13 @@ Partial Public Class ADConnectionManager
             End If
         End If
 L0:
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             Call mGlob.CloseRecordset(RS)
         Else
             Call mGlob.CloseRecordsetEx(RS)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             Call mGlob.CloseConnection(CN)
         Else
             Call mGlob.CloseDBConnectionEx(CN)

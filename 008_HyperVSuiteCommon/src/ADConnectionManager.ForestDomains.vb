@@ -377,11 +377,11 @@ Partial Public Class ADConnectionManager
         ' A forced refresh empties the cached domain and server tables before the list is
         ' reloaded. BackEndDatabase 0 is the local list file and 1 is SQL Server.
         If ABForced Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 mGlob.Zap("tblADDomains", mGlob.CurrentPath("HyperVMain.lst", True), "")
                 mGlob.Zap("tblADServers", mGlob.CurrentPath("HyperVMain.lst", True), "")
 
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 mGlob.ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADDomains" & "]", GetSQLDBName(), "")
                 mGlob.ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADServers" & "]", GetSQLDBName(), "")
 
@@ -391,24 +391,24 @@ Partial Public Class ADConnectionManager
 
         ' With SQL Server the table name gets a prefix. In single-database mode on computer HOST1
         ' this gives "[HOST1MainDBtblADDomains]".
-        If BackEndDatabase = 1 Then BStr_Name2 = GetSQLTablesName() & "MainDB"
+        If BackEndDatabase = DatabaseOption.SQL Then BStr_Name2 = GetSQLTablesName() & "MainDB"
 
         LoadADDomainList()
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             BObj_DBConn = CreateObject("ADODB.Connection")
             BObj_RecSet = CreateObject("ADODB.Recordset")
 
             BOK = OpenConnection(BObj_DBConn, CurrentPath("HyperVMain.lst", True))
 
-        ElseIf BackEndDatabase = 1 Then
+        ElseIf BackEndDatabase = DatabaseOption.SQL Then
             BOK = OpenDBConnectionEx(BObj_DBConn, GetSQLDBName())
 
         End If
         If BOK Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 BTMP2 = OpenRecordSet(BObj_RecSet, "Select distinct * from tblADDomains", BObj_DBConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
 
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 BTMP2 = OpenRecordsetEx(BObj_DBConn, BObj_RecSet, "Select distinct * from [" & BStr_Name2 & "tblADDomains" & "]")
             End If
             If BTMP2 Then
@@ -474,13 +474,13 @@ Partial Public Class ADConnectionManager
 ' Cleanup runs on both the normal path and the error path, and uses the close routines that match
 ' the backend.
 L0:
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(BObj_RecSet, True)
         Else
             CloseRecordsetEx(BObj_RecSet)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(BObj_DBConn)
         Else
             CloseDBConnectionEx(BObj_DBConn)
@@ -503,7 +503,7 @@ L1:
         Try
             ' The computer name is a prefix only in single-database SQL mode. Otherwise the prefix
             ' is empty and table names are used as they are.
-            If BackEndDatabase = 1 Then
+            If BackEndDatabase = DatabaseOption.SQL Then
                 If SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB Then
                     strTablesName = My.Computer.Name
                 End If
@@ -522,7 +522,7 @@ L1:
         Try
             ' In per-computer mode on HOST1 the name is "HyperVManagementSuite-HOST1". With the
             ' local backend the result is empty.
-            If BackEndDatabase = 1 Then
+            If BackEndDatabase = DatabaseOption.SQL Then
                 If SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB Then
                     strDBName = "HyperVManagementSuite"
                 Else

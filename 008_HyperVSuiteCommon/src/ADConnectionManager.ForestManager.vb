@@ -339,20 +339,20 @@ Partial Public Class ADConnectionManager
         Try
             ' 0 selects the local list file through ADO and 1 selects the SQL database. Any other
             ' value opens nothing, so no rows are written.
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 objCon = CreateObject("ADODB.Connection")
                 objRs = CreateObject("ADODB.Recordset")
                 bIsConnectionSuccess = OpenConnection(objCon, CurrentPath("HyperVMain.lst", True))
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 bIsConnectionSuccess = OpenDBConnectionEx(objCon, GetSQLDBName())
             End If
 
             If bIsConnectionSuccess Then
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     ' "where 1=2" returns no rows. The recordset is opened only to get the table
                     ' layout for AddNew.
                     blnIsOpen = OpenRecordSet(objRs, "select * from [tblADDomains] where 1=2", objCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = 1 Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     blnIsOpen = OpenRecordsetEx(objCon, objRs, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
                 End If
 
@@ -369,14 +369,14 @@ Partial Public Class ADConnectionManager
                         ' The NetBIOS name is resolved with no server and no credentials, so the
                         ' current logon context is used.
                         strDomainNetbios = GetNetBiosDomainName(objDC.Name.ToString(), String.Empty, String.Empty, String.Empty, Nothing)
-                        If BackEndDatabase = 0 Then
+                        If BackEndDatabase = DatabaseOption.MDB Then
                             strFetchDetails = "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strDomainNetbios)
                         Else
                             strFetchDetails = "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strDomainNetbios)
                         End If
                         ' The existence check runs as a separate query through HasData, not
                         ' through objRs.
-                        bExists = HasData(strFetchDetails, IIf(BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), GetSQLDBName()))
+                        bExists = HasData(strFetchDetails, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName()))
 
                         ' Domains whose NetBIOS name could not be resolved are not stored.
                         If Not bExists AndAlso Not String.IsNullOrEmpty(strDomainNetbios) Then
@@ -390,13 +390,13 @@ Partial Public Class ADConnectionManager
                 End If
                 ' The recordset is closed only when the connection opened. Closing the connection
                 ' is always attempted.
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
             End If
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objCon)
             Else
                 CloseDBConnectionEx(objCon)
@@ -475,7 +475,7 @@ Partial Public Class ADConnectionManager
             ' Cleanup empties the domain table first, so the stored list then holds only the
             ' domains of this forest.
             If blnCleanUp = True Then
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     Zap("tblADDomains", CurrentPath("HyperVMain.lst", True), "")
                 Else
                     ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADDomains]", GetSQLDBName(), "")
@@ -483,18 +483,18 @@ Partial Public Class ADConnectionManager
             End If
 
 
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 objCon = CreateObject("ADODB.Connection")
                 objRs = CreateObject("ADODB.Recordset")
                 bIsConnectionSuccess = OpenConnection(objCon, CurrentPath("HyperVMain.lst", True))
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 bIsConnectionSuccess = OpenDBConnectionEx(objCon, GetSQLDBName())
             End If
 
             If bIsConnectionSuccess Then
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     blnIsOpen = OpenRecordSet(objRs, "Select * from [tblADDomains] where 1=2", objCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = 1 Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     blnIsOpen = OpenRecordsetEx(objCon, objRs, "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
                 End If
 
@@ -524,7 +524,7 @@ Partial Public Class ADConnectionManager
                         Dim bExists As Boolean
 
                         strDomainNetbios = GetNetBiosDomainName(objDC.Name.ToString(), strDcName, UserName, Password, Nothing)
-                        If BackEndDatabase = 0 Then
+                        If BackEndDatabase = DatabaseOption.MDB Then
                             TableName = "[tblADDomains]"
                             ' The existence check compares the upper-cased NetBIOS name. The value
                             ' written to the table keeps the case that GetNetBiosDomainName
@@ -536,7 +536,7 @@ Partial Public Class ADConnectionManager
                             DomainName = "Select distinct [Domain Name] from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strDomainNetbios.ToUpper)
                             whereClause = "[Domain Name]=" & Quotes(strDomainNetbios.ToUpper)
                         End If
-                        bExists = HasData(DomainName, IIf(BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), GetSQLDBName()))
+                        bExists = HasData(DomainName, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName()))
 
                         If Not bExists AndAlso Not String.IsNullOrEmpty(strDomainNetbios) Then
 
@@ -547,13 +547,13 @@ Partial Public Class ADConnectionManager
                         End If
                     Next
                 End If
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
             End If
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objCon)
             Else
                 CloseDBConnectionEx(objCon)

@@ -43,20 +43,20 @@ Partial Public Class ADConnectionManager
         Try
             ' BackEndDatabase 0 uses the local HyperVMain.lst file through ADODB, 1 uses the SQL
             ' Server database; any other value opens nothing and blnhasdata stays False.
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 objother = CreateObject("ADODB.Connection")
                 objOtherRS = CreateObject("ADODB.Recordset")
                 'originally open
                 blnhasdata = OpenConnection(objother, CurrentPath("HyperVMain.lst", True))
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 blnhasdata = OpenDBConnectionEx(objother, GetSQLDBName())
             End If
             If blnhasdata = True Then
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     ' "where 1=2" returns no rows but gives an updatable recordset with the
                     ' table's columns, used only for AddNew.
                     blnhasdata1 = OpenRecordSet(objOtherRS, "select * from [tblADDomains] where 1=2", objother, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = 1 Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     blnhasdata1 = OpenRecordsetEx(objother, objOtherRS, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
                 End If
                 If blnhasdata1 = True Then
@@ -68,14 +68,14 @@ Partial Public Class ADConnectionManager
                         Dim stradsdomain As String = String.Empty
                         stradsdomain = GetNetBiosDomainName(d.Name.ToString, String.Empty, String.Empty, String.Empty, Nothing)
 
-                        If BackEndDatabase = 0 Then
+                        If BackEndDatabase = DatabaseOption.MDB Then
                             strSelect = "Select * from [tblADDomains] where [Domain Name]=" & Quotes(stradsdomain)
                         Else
                             strSelect = "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(stradsdomain)
                         End If
                         ' Each domain is inserted only when no row with the same Domain Name is
                         ' stored yet, so repeated runs add no duplicates.
-                        If HasData(strSelect, IIf(BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), GetSQLDBName())) = False Then
+                        If HasData(strSelect, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())) = False Then
                             ' A domain whose NetBIOS name comes back empty is not stored.
                             If String.IsNullOrEmpty(stradsdomain) = False Then
                                 objOtherRS.Addnew()
@@ -94,13 +94,13 @@ Partial Public Class ADConnectionManager
                     Call GetConnectedForestEntries()
                 End If
 
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objOtherRS, True)
                 Else
                     CloseRecordsetEx(objOtherRS)
                 End If
             End If
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objother)
             Else
                 CloseDBConnectionEx(objother)
@@ -183,10 +183,10 @@ Partial Public Class ADConnectionManager
         ' Forcing clears both the domain and server tables, so the HasData check below finds
         ' nothing and the domain list is loaded again.
         If ABForced Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 Zap("tblADDomains", CurrentPath("HyperVMain.lst", True), "")
                 Zap("tblADServers", CurrentPath("HyperVMain.lst", True), "")
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADDomains]", GetSQLDBName(), "")
                 ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADServers]", GetSQLDBName(), "")
             End If
@@ -194,26 +194,26 @@ Partial Public Class ADConnectionManager
 
         ' strTblName stays empty for the local file, so the same text names [tblADDomains] there
         ' and the prefixed MainDB table on SQL Server.
-        If BackEndDatabase = 1 Then strTblName = GetSQLTablesName() & "MainDB"
+        If BackEndDatabase = DatabaseOption.SQL Then strTblName = GetSQLTablesName() & "MainDB"
         Dim strSelect As String = "Select * from [" & strTblName & "tblADDomains]"
 
-        If HasData(strSelect, IIf(BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), GetSQLDBName())) = False Then
+        If HasData(strSelect, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())) = False Then
             Call LoadADDomainList()
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             objother = CreateObject("ADODB.Connection")
             objOtherRS = CreateObject("ADODB.Recordset")
             'originally open
             blnhasdata = OpenConnection(objother, CurrentPath("HyperVMain.lst", True))
-        ElseIf BackEndDatabase = 1 Then
+        ElseIf BackEndDatabase = DatabaseOption.SQL Then
             blnhasdata = OpenDBConnectionEx(objother, GetSQLDBName())
         End If
 
         If blnhasdata = True Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 blnhasdata1 = OpenRecordSet(objOtherRS, "Select distinct * from tblADDomains", objother, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 blnhasdata1 = OpenRecordsetEx(objother, objOtherRS, "Select distinct * from [" & strTblName & "tblADDomains]")
             End If
             If blnhasdata1 = True Then
@@ -230,12 +230,12 @@ Partial Public Class ADConnectionManager
 ' Reached both on normal completion and from the error handler through Resume L0, so both the
 ' recordset and connection are closed on either path.
 L0:
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(objOtherRS, True)
         Else
             CloseRecordsetEx(objOtherRS)
         End If
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(objother)
         Else
             CloseDBConnectionEx(objother)
@@ -261,35 +261,35 @@ L1:
         GetDomainsForSelectedForestComboAD = True
 
         If ABForced Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 Zap("tblADDomains", CurrentPath("HyperVMain.lst", True), "")
                 Zap("tblADServers", CurrentPath("HyperVMain.lst", True), "")
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADDomains]", GetSQLDBName(), "")
                 ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADServers]", GetSQLDBName(), "")
             End If
         End If
 
-        If BackEndDatabase = 1 Then strTblName = GetSQLTablesName() & "MainDB"
+        If BackEndDatabase = DatabaseOption.SQL Then strTblName = GetSQLTablesName() & "MainDB"
         Dim strSelect As String = "Select * from [" & strTblName & "tblADDomains]"
 
-        If HasData(strSelect, IIf(BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), GetSQLDBName())) = False Then
+        If HasData(strSelect, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())) = False Then
             Call LoadADDomainList()
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             objother = CreateObject("ADODB.Connection")
             objOtherRS = CreateObject("ADODB.Recordset")
             'originally open
             blnhasdata = OpenConnection(objother, CurrentPath("HyperVMain.lst", True))
-        ElseIf BackEndDatabase = 1 Then
+        ElseIf BackEndDatabase = DatabaseOption.SQL Then
             blnhasdata = OpenDBConnectionEx(objother, GetSQLDBName())
         End If
 
         If blnhasdata = True Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 blnhasdata1 = OpenRecordSet(objOtherRS, "Select distinct * from tblADDomains where [Forest Name]=" & Quotes(strForestName), objother, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 blnhasdata1 = OpenRecordsetEx(objother, objOtherRS, "Select distinct * from [" & strTblName & "tblADDomains] where [Forest Name]=" & Quotes(strForestName))
             End If
             If blnhasdata1 = True Then
@@ -303,12 +303,12 @@ L1:
             End If
         End If
 L0:
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(objOtherRS, True)
         Else
             CloseRecordsetEx(objOtherRS)
         End If
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(objother)
         Else
             CloseDBConnectionEx(objother)
@@ -469,25 +469,25 @@ L1:
         Try
             'It will Clear the Connection Table. Because, In the Connection Settings Window this function is called always.
             If blnCleanUp Then
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     Zap("tblADDomains", CurrentPath("HyperVMain.lst", True), "")
                 Else
                     ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblADDomains]", GetSQLDBName(), "")
                 End If
             End If
 
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 objOther = CreateObject("ADODB.Connection")
                 objOtherRS = CreateObject("ADODB.Recordset")
                 'originally open
                 blnhasdata = OpenConnection(objOther, CurrentPath("HyperVMain.lst", True))
-            ElseIf BackEndDatabase = 1 Then
+            ElseIf BackEndDatabase = DatabaseOption.SQL Then
                 blnhasdata = OpenDBConnectionEx(objOther, GetSQLDBName())
             End If
             If blnhasdata = True Then
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     blnhasdata1 = OpenRecordSet(objOtherRS, "select * from [tblADDomains] where 1=2", objOther, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = 1 Then
+                ElseIf BackEndDatabase = DatabaseOption.SQL Then
                     blnhasdata1 = OpenRecordsetEx(objOther, objOtherRS, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
                 End If
                 If blnhasdata1 = True Then
@@ -525,13 +525,13 @@ L1:
                         End If
                     Next dm
                 End If
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objOtherRS, True)
                 Else
                     CloseRecordsetEx(objOtherRS)
                 End If
             End If
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objOther)
             Else
                 CloseDBConnectionEx(objOther)

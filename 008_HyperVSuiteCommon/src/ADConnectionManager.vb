@@ -458,7 +458,7 @@ L1:
     Public Shared Property TempProfileTable As New DataTable("ProfileTable")
 
     ''' <summary>
-    ''' This is compared with RepositoryType values. At the default of 0, GetDomainsAD and
+    ''' This is compared with mGlob.DatabaseOption values (MDB = 0, SQL = 1). At the default of 0, GetDomainsAD and
     ''' LoadADDomainList_temp close with the Ex calls.
     ''' </summary>
     Public Shared Property BackEndDatabase As Integer = 0

@@ -336,14 +336,14 @@ Public Class SQLExportInfo
             objConn = New SqlConnection
             ' Any other back end leaves the returned connection closed and without a connection
             ' string.
-            If ADConnectionManager.BackEndDatabase = 1 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
 
                 ' Mode 1 signs in with the stored SQL Server login and mode 0 with the Windows
                 ' account through SSPI. Any other mode leaves the string empty, and Open then
                 ' fails into the log.
-                If (ADConnectionManager.CurrentAuthMode = 1) Then
+                If (ADConnectionManager.CurrentAuthMode = AuthenticationMode.SQLAuthentication) Then
                     SqlConnectionString = "Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & ADConnectionManager.GetSQLDBName() & ";User ID=" & ADConnectionManager.SQLServerUserName & ";Password=" & ADConnectionManager.SQLServerUserPassword
-                ElseIf (ADConnectionManager.CurrentAuthMode = 0) Then
+                ElseIf (ADConnectionManager.CurrentAuthMode = AuthenticationMode.WindowsAuthentication) Then
                     SqlConnectionString = "Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & ADConnectionManager.GetSQLDBName() & ";Integrated Security=SSPI"
                 End If
 

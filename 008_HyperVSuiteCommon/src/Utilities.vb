@@ -889,14 +889,14 @@ Public Class Utilities
                     ' BackEndDatabase 0 opens the file at StrDatabasePath, and 1 opens the SQL
                     ' database and ignores the path. For any other value no recordset opens, so
                     ' the loop walks the buffer but writes nothing.
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         iret = OpenConnection(objcn, StrDatabasePath)
                         If iret = True Then
                             ' "where 1=2" matches no rows, so the recordset opens empty but with
                             ' the table's columns, ready for AddNew.
                             blnrs = OpenRecordSet(objrs, "Select * from tblDomains where 1=2", objcn, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
                         End If
-                    ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                    ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         iret = OpenDBConnectionEx(objcn, ADConnectionManager.GetSQLDBName)
                         If iret = True Then
                             blnrs = OpenRecordsetEx(objcn, objrs, "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblDomains" & "] where 1=2")
@@ -916,12 +916,12 @@ Public Class Utilities
                         ' Move the pointer forward
                         iptr = New System.IntPtr(iptr.ToInt32() + Marshal.SizeOf(DomainDetail))
                     Next
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         CloseRecordset(objrs, True)
                     Else
                         CloseRecordsetEx(objrs)
                     End If
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         CloseConnection(objcn)
                     Else
                         CloseDBConnectionEx(objcn)
@@ -1036,12 +1036,12 @@ Public Class Utilities
             If ResultCode = 0 Or ResultCode = Utilities.ERROR_MORE_DATA Then
                 Dim iptr As IntPtr = pBuf
                 Try
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         blncn = OpenConnection(objcn, StrDataBasePath)
                         If blncn = True Then
                             blnrs = OpenRecordSet(objrs, "Select * from tblServers where 1=2", objcn, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
                         End If
-                    ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                    ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         blncn = OpenDBConnectionEx(objcn, ADConnectionManager.GetSQLDBName)
                         If blncn = True Then
                             blnrs = OpenRecordsetEx(objcn, objrs, "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers" & "] where 1=2")
@@ -1100,12 +1100,12 @@ Public Class Utilities
         Finally
             ' Closes the recordset and connection pair that matches the backend, even when
             ' enumeration failed before anything was opened.
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseRecordset(objrs, True)
             Else
                 CloseRecordsetEx(objrs)
             End If
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objcn)
             Else
                 CloseDBConnectionEx(objcn)
@@ -1161,14 +1161,14 @@ Public Class Utilities
             If ResultCode = 0 Or ResultCode = Utilities.ERROR_MORE_DATA Then
                 Dim iptr As IntPtr = pBuf
                 Try
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         blncn = OpenConnection(objcn, StrDataBasePath)
                         If blncn = True Then
                             ' The appended clause makes the recordset open empty, ready for
                             ' AddNew.
                             blnrs = OpenRecordSet(objrs, strQuery & " where 1=2", objcn, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
                         End If
-                    ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                    ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         blncn = OpenDBConnectionEx(objcn, ADConnectionManager.GetSQLDBName)
                         If blncn = True Then
                             blnrs = OpenRecordsetEx(objcn, objrs, strQuery & " where 1=2")
@@ -1205,12 +1205,12 @@ Public Class Utilities
             retpuncode = Err.Number
             WriteToLog(Err.Number, Err.Description, kz, "GetComputersInDomain 3P")
         Finally
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseRecordset(objrs, True)
             Else
                 CloseRecordsetEx(objrs)
             End If
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(objcn)
             Else
                 CloseDBConnectionEx(objcn)

@@ -284,10 +284,10 @@ ErrorSection:
             End If
         End If
 ExitSection:
-        If ADConnectionManager.BackEndDatabase = 0 Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(objRS)
         End If
-        If ADConnectionManager.BackEndDatabase = 0 Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(objCN)
         End If
         Exit Function
@@ -336,10 +336,10 @@ ErrorSection:
         End If
 
 ExitSection:
-        If ADConnectionManager.BackEndDatabase = 0 Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(objRS)
         End If
-        If ADConnectionManager.BackEndDatabase = 0 Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(objCN)
         End If
         Exit Function

@@ -49,8 +49,8 @@ Partial Public Module mGlob
                 ' BackEndDatabase 0 uses unprefixed tables in the MDB file, and 1 uses SQL Server
                 ' tables named with the GetSQLTablesName prefix plus "MainDB". EnumerationMode 0
                 ' uses the tblDomains/tblServers pair, and any other value uses the tblAD pair.
-                If ADConnectionManager.BackEndDatabase = 0 Then ' Delimiting other than SQL DB.
-                    If ADConnectionManager.EnumerationMode = 0 Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then ' Delimiting other than SQL DB.
+                    If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                         ' Domains and servers are emptied together, so no server rows from the
                         ' previous list remain.
                         Call Zap("tblDomains", strDatabasePathName)
@@ -60,7 +60,7 @@ Partial Public Module mGlob
                         Call Zap("tblADServers", strDatabasePathName)
                     End If
                 Else
-                    If ADConnectionManager.EnumerationMode = 0 Then
+                    If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                         Call ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]", strDatabasePathName)
                         Call ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]", strDatabasePathName)
                     Else
@@ -71,14 +71,14 @@ Partial Public Module mGlob
             End If
 
 
-            If ADConnectionManager.BackEndDatabase = 0 Then ' Delimiting other than SQL DB.
-                If ADConnectionManager.EnumerationMode = 0 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then ' Delimiting other than SQL DB.
+                If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                     strQuery = NTFS_MDB_DOMAIN_QUERY
                 Else
                     strQuery = "Select * from [tblADDomains]"
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = 1 Then ' This is to check SQL restriction.
-                If ADConnectionManager.EnumerationMode = 0 Then
+            ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then ' This is to check SQL restriction.
+                If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                     strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
                 Else
                     strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADDomains]"
@@ -92,11 +92,11 @@ Partial Public Module mGlob
                 objDetectRoot = CreateObject("HyperVSuiteSupport.ARKInfo")
                 objDetectRoot.ErrorLogFileName = CurrentPath("HyperVSuiteErrorLog.Log", True)
 
-                If ADConnectionManager.BackEndDatabase = 0 Then ' Delimiting other than SQL DB.
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then ' Delimiting other than SQL DB.
                     objDetectRoot.IsMDB = True
-                ElseIf ADConnectionManager.BackEndDatabase = 1 Then ' This is to check SQL restriction.
+                ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then ' This is to check SQL restriction.
                     objDetectRoot.IsMDB = False
-                    If ADConnectionManager.EnumerationMode = 0 Then
+                    If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                         ' The "where 1=2" filter returns no rows but keeps the table's columns, so
                         ' the recordset handed to the support object as rsSQLConnct starts empty
                         ' with the right layout.
@@ -109,7 +109,7 @@ Partial Public Module mGlob
                         End If
                     End If
                 End If
-                If ADConnectionManager.EnumerationMode = 0 Then
+                If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                     objDetectRoot.GetDomainList(strDatabasePathName)
                 Else
                     ' In this mode no recordset is opened, so the SQL close below is skipped for
@@ -118,8 +118,8 @@ Partial Public Module mGlob
                 End If
 
                 ' Specific to SQL operation.
-                If ADConnectionManager.BackEndDatabase = 1 Then ' This is to check SQL restriction.
-                    If ADConnectionManager.EnumerationMode = 0 Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then ' This is to check SQL restriction.
+                    If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                         ' The recordset is closed before the connection it was opened on.
                         Call CloseRecordsetEx(domrs)
                         Call CloseDBConnectionEx(domdb)
@@ -291,7 +291,7 @@ exit_Renamed:
 
 
         Try
-            If ADConnectionManager.BackEndDatabase = 1 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 Select Case ReportName
                     Case "NetworkConfigurations"
                         strTablePrefix = "VMNetConfig"
@@ -333,7 +333,7 @@ exit_Renamed:
                     strTablePrefix = "Info"
                 End If
 
-                strTableSQlName = CStr(ADConnectionManager.GetSQLTablesName() & TimeStamp & IIf(ADConnectionManager.BackEndDatabase = 1, strTablePrefix, ""))
+                strTableSQlName = CStr(ADConnectionManager.GetSQLTablesName() & TimeStamp & IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, strTablePrefix, ""))
             End If
         Catch ex As Exception
             ' After an error the name built so far is returned, usually empty.
@@ -520,15 +520,15 @@ exit_Renamed:
         Try
 
             ' With any other back end this returns False and does not touch objConnectionObject.
-            If ADConnectionManager.BackEndDatabase = 1 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 ' This member is called to open No SQL database instance
-                If ADConnectionManager.CurrentAuthMode = 1 Then
+                If ADConnectionManager.CurrentAuthMode = AuthenticationMode.SQLAuthentication Then
                     ' Constructs the connection string to open SQL Server authentication based database
                     strConnectionString = "Data Source=" & ADConnectionManager.SQLServerName _
                                             & ";Initial Catalog=" & strDatabaseName _
                                             & ";User ID=" & ADConnectionManager.SQLServerUserName _
                                             & ";Password=" & ADConnectionManager.SQLServerUserPassword
-                ElseIf ADConnectionManager.CurrentAuthMode = 0 Then
+                ElseIf ADConnectionManager.CurrentAuthMode = AuthenticationMode.WindowsAuthentication Then
                     ' Constructs the connection string to open windows authentication based database
                     strConnectionString = "Data Source=" & ADConnectionManager.SQLServerName _
                                             & ";Initial Catalog=" & strDatabaseName _
@@ -647,14 +647,14 @@ exit_Renamed:
         Try
             ' Only the SQL Server back end opens a connection. For the MDB store this returns
             ' False, so ZapSQLTable does nothing there.
-            If ADConnectionManager.BackEndDatabase = 1 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                 objCnSrc = CreateObject("ADODB.Connection")
-                If ADConnectionManager.CurrentAuthMode = 1 Then
+                If ADConnectionManager.CurrentAuthMode = AuthenticationMode.SQLAuthentication Then
                     objCnSrc.ConnectionString = "Provider=sqloledb;Data Source=" & ADConnectionManager.SQLServerName _
                                                         & ";Initial Catalog=" & strDestDBId _
                                                         & ";User ID=" & ADConnectionManager.SQLServerUserName _
                                                         & ";Password=" & ADConnectionManager.SQLServerUserPassword
-                ElseIf ADConnectionManager.CurrentAuthMode = 0 Then
+                ElseIf ADConnectionManager.CurrentAuthMode = AuthenticationMode.WindowsAuthentication Then
                     objCnSrc.ConnectionString = "Provider=sqloledb;Data Source=" & ADConnectionManager.SQLServerName _
                                                     & ";Initial Catalog=" & strDestDBId & ";Integrated Security=SSPI"
                 End If
@@ -679,7 +679,7 @@ exit_Renamed:
     Public Sub CloseDBConnectionEx(ByRef objCnSrc As Object)
         On Error GoTo err_Renamed
         ' With any other back end the reference is left as it was.
-        If ADConnectionManager.BackEndDatabase = 1 Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             Err.Clear()
             If objCnSrc IsNot Nothing Then
                 Err.Clear()
