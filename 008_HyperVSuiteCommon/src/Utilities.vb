@@ -677,14 +677,14 @@ Public Class Utilities
     End Structure
 
     <DllImport("Mpr.dll", EntryPoint:="WNetUseConnection")> _
-    Private Shared Function WNetUseConnection(ByVal p0 As IntPtr, ByVal p1 As NETRESOURCE, ByVal p2 As String, ByVal p3 As String, ByVal p4 As Integer, ByVal p5 As String, ByVal p6 As String, ByVal p7 As String) As Integer
+    Private Shared Function WNetUseConnection(ByVal hwndOwner As IntPtr, ByVal lpNetResource As NETRESOURCE, ByVal lpPassword As String, ByVal lpUserID As String, ByVal dwFlags As Integer, ByVal lpAccessName As String, ByVal lpBufferSize As String, ByVal lpResult As String) As Integer
     End Function
 
     Public Declare Function WNetAddConnection2 Lib "Mpr.dll" Alias "WNetAddConnection2A" (ByRef lpNetResource As NETRESOURCE, ByVal lpPassword As String, ByVal lpUserName As String, ByVal dwFlags As Integer) As Integer
 
     Public Declare Function WNetAddConnection3 Lib "Mpr.dll" Alias "WNetAddConnection3A" (ByVal hwndOwner As Int32, ByRef lpNetResource As NETRESOURCE, ByVal lpPassword As String, ByVal lpUserName As String, ByVal dwFlags As Int32) As Integer
 
-    Private Declare Auto Function WNetCancelConnection2 Lib "mpr.dll" (ByVal p0 As String, ByVal p1 As Integer, ByVal p2 As Boolean) As Integer
+    Private Declare Auto Function WNetCancelConnection2 Lib "mpr.dll" (ByVal lpName As String, ByVal dwFlags As Integer, ByVal fForce As Boolean) As Integer
 
     Public Declare Unicode Function NetShareEnum Lib "netapi32.dll" (ByVal ServerName As String, ByVal level As Integer, _
      ByRef BufPtr As IntPtr, ByVal prefmaxbufferlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer, _
@@ -702,7 +702,7 @@ Public Class Utilities
     ''' NetApiBufferFree.
     ''' </summary>
     <DllImport("Netapi32.dll", EntryPoint:="NetGetDCName", CharSet:=CharSet.Unicode)> _
-    Private Shared Function NetGetDCName(ByVal p0 As String, ByVal p1 As String, ByRef p2 As IntPtr) As NetApiStatus
+    Private Shared Function NetGetDCName(ByVal servername As String, ByVal domainname As String, ByRef bufptr As IntPtr) As NetApiStatus
     End Function
 
     Public Declare Unicode Function NetServerGetInfo Lib "Netapi32" ( _
