@@ -128,7 +128,7 @@ Public Class Utilities
     ''' Combined with CONNECT_UPDATE_PROFILE as flag 9 in ShowWindowsConnectionDialog.
     ''' </summary>
     Public Const CONNECT_INTERACTIVE As Integer = &H8
-    Private Const kz As String = "ARKWECommon.Utilities"
+    Private Const MODULE_NAME As String = "ARKWECommon.Utilities"
     Public Const FORMAT_MESSAGE_FROM_SYSTEM As UInt32 = &H1000
     Public Const FORMAT_MESSAGE_FROM_HMODULE As Integer = &H800
     Public Const FILTER_TEMP_DUPLICATE_ACCOUNT As Integer = &H1
@@ -851,10 +851,10 @@ Public Class Utilities
                 End If
             ElseIf ErrCode = NetApiStatus.DCNotFound Then
                 'DC not found in the specifed domain
-                WriteToLog(Err.Number, Err.Description, kz, "GetDCName1")
+                WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetDCName1")
             End If
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, kz, "GetDCName2")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetDCName2")
         Finally
             ' Runs on every path, so the name buffer is released even after an exception.
             NetApiBufferFree(bufPtr)
@@ -928,14 +928,14 @@ Public Class Utilities
                     End If
                 Catch ex As Exception
                     retpuncode = Err.Number
-                    WriteToLog(Err.Number, Err.Description, kz, "GetDomainList1")
+                    WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetDomainList1")
                 End Try
             Else
                 retpuncode = ResultCode
             End If
         Catch ex As Exception
             retpuncode = Err.Number
-            WriteToLog(Err.Number, Err.Description, kz, "GetDomainList")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetDomainList")
         Finally
             ' Freed in Finally so the buffer is released whether or not the database work failed.
             If IntPtr.Zero <> pBuf Then
@@ -980,7 +980,7 @@ Public Class Utilities
 
                 Catch ex As Exception
                     retpuncode = Err.Number
-                    WriteToLog(Err.Number, Err.Description, kz, "GetDomainsCollections2")
+                    WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetDomainsCollections2")
                 End Try
             Else
                 retpuncode = ResultCode
@@ -992,7 +992,7 @@ Public Class Utilities
             End If
         Catch ex As Exception
             retpuncode = Err.Number
-            WriteToLog(Err.Number, Err.Description, kz, "GetDomainsCollections1")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetDomainsCollections1")
         Finally
             If IntPtr.Zero <> pBuf Then
                 NetApiBufferFree(pBuf)
@@ -1086,17 +1086,17 @@ Public Class Utilities
                     Next
                 Catch ex As Exception
                     retpuncode = Err.Number
-                    WriteToLog(Err.Number, Err.Description, kz, "GetComputersInDomain 2P1")
+                    WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetComputersInDomain 2P1")
                 End Try
             Else
                 retpuncode = ResultCode
                 ' This branch runs when NetServerEnum returned a code other than 0 or
                 ' ERROR_MORE_DATA. That code, not a Visual Basic error, is what retpuncode holds.
-                WriteToLog(Err.Number, Err.Description, kz, "GetComputersInDomain 2P2")
+                WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetComputersInDomain 2P2")
             End If
         Catch ex As Exception
             retpuncode = Err.Number
-            WriteToLog(Err.Number, Err.Description, kz, "GetComputersInDomain 2P")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetComputersInDomain 2P")
         Finally
             ' Closes the recordset and connection pair that matches the backend, even when
             ' enumeration failed before anything was opened.
@@ -1195,15 +1195,15 @@ Public Class Utilities
                     Next
                 Catch ex As Exception
                     retpuncode = Err.Number
-                    WriteToLog(Err.Number, Err.Description, kz, "GetComputersInDomain 3P1")
+                    WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetComputersInDomain 3P1")
                 End Try
             Else
                 retpuncode = ResultCode
-                WriteToLog(Err.Number, Err.Description, kz, "GetComputersInDomain 3P2")
+                WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetComputersInDomain 3P2")
             End If
         Catch ex As Exception
             retpuncode = Err.Number
-            WriteToLog(Err.Number, Err.Description, kz, "GetComputersInDomain 3P")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetComputersInDomain 3P")
         Finally
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseRecordset(objrs, True)
@@ -1282,16 +1282,16 @@ Public Class Utilities
                     Next
                 Catch ex As Exception
                     retpuncode = Err.Number
-                    WriteToLog(Err.Number, Err.Description, kz, "GetComputersCollectionsInDomain1")
+                    WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetComputersCollectionsInDomain1")
                 End Try
             Else
                 retpuncode = ResultCode
-                WriteToLog(Err.Number, Err.Description, kz, "GetComputersCollectionsInDomain2")
+                WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetComputersCollectionsInDomain2")
             End If
 
         Catch ex As Exception
             retpuncode = Err.Number
-            WriteToLog(Err.Number, Err.Description, kz, "GetComputersCollectionsInDomain")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetComputersCollectionsInDomain")
         Finally
             If IntPtr.Zero <> pBuf Then
                 NetApiBufferFree(pBuf)
@@ -1326,7 +1326,7 @@ Public Class Utilities
                 End If
             End If
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, kz, "CheckIsDC")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckIsDC")
         Finally
             If IntPtr.Zero <> objServerInfo Then
                 NetApiBufferFree(objServerInfo)
@@ -1360,7 +1360,7 @@ Public Class Utilities
             ' machine running this code.
             Return Date.FromFileTime(BitConverter.ToInt64(longTimeBytes, 0))
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, kz, "ConvertComObjectToDate")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ConvertComObjectToDate")
         Finally
             longTimeBytes = Nothing
             obj = Nothing
@@ -1453,7 +1453,7 @@ Public Class Utilities
                     End Select
             End Select
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, kz, "GetOSType")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetOSType")
         End Try
         Return CStr(intRet)
     End Function
@@ -1530,7 +1530,7 @@ Public Class Utilities
                 varErrorInfo = New Object(1) {}
                 varErrorInfo(0) = nRet
                 varErrorInfo(1) = strErrInfo
-                WriteToLog(Err.Number, "Error occurred while binding to the computer: " + ServerName + "-" + w32Err.Message, kz, "GetNetBiosName")
+                WriteToLog(Err.Number, "Error occurred while binding to the computer: " + ServerName + "-" + w32Err.Message, MODULE_NAME, "GetNetBiosName")
                 w32Err = Nothing
                 bnRet = False
             Else
@@ -1556,7 +1556,7 @@ Public Class Utilities
             varErrorInfo = New Object(1) {}
             varErrorInfo(0) = Err.Number
             varErrorInfo(1) = Err.Description
-            WriteToLog(Err.Number, Err.Description, kz, "GetNetBiosDomainName")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetNetBiosDomainName")
 
             GetNetBiosDomainName = False
         End Try
@@ -1588,7 +1588,7 @@ Public Class Utilities
                 pingStatus = True
             End If
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, kz, "PingIPAddress")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "PingIPAddress")
         End Try
         Return pingStatus
     End Function
@@ -1617,7 +1617,7 @@ Public Class Utilities
                 LookupIPAddress = False
             End If
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, kz, "LookupIPAddress")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LookupIPAddress")
             VarerrInfo = New Object(1) {}
             VarerrInfo(0) = Err.Number
             VarerrInfo(1) = Err.Description
@@ -1658,7 +1658,7 @@ Public Class Utilities
             ' returns an empty string when any step fails.
             objResultName = CStr(objPDC.GetDirectoryEntry.Properties("name").Value)
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, kz, "GetPDCName")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetPDCName")
         Finally
             ' Both objects are disposed even after an exception, and Nothing is checked because
             ' either may not have been created.
@@ -1707,7 +1707,7 @@ Public Class Utilities
                 dcHostName = String.Empty
             Next
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, kz, "GetDomainDCNames")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetDomainDCNames")
         End Try
         ' actualDCList receives every enumerated DC, and the return value holds only those BindDC
         ' accepted. After an exception, both hold whatever was gathered up to that point.
@@ -1735,7 +1735,7 @@ Public Class Utilities
             End If
             BindDC = True
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, kz, "BindDC")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "BindDC")
             BindDC = False
         End Try
     End Function
@@ -1772,7 +1772,7 @@ Public Class Utilities
                     updatedlastLogonValueList.Add(date1)
                 End If
             Catch ex As Exception
-                WriteToLog(Err.Number, Err.Description, kz, "GetUpdatedLastLogonValue")
+                WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetUpdatedLastLogonValue")
             End Try
         Next
         If updatedlastLogonValueList.Count > 0 Then
@@ -1938,7 +1938,7 @@ Public Class Utilities
             lsaString.Length = CType((value.Length * 2), Int16)
             lsaString.MaximumLength = CType(((value.Length + 1) * 2), Int16)
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, kz, "InitLsaString")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "InitLsaString")
         End Try
         Return lsaString
     End Function
