@@ -566,7 +566,7 @@ exit_Renamed:
             If objConnectionObject IsNot Nothing Then
                 ' State 1 is Open, so the result is True only when this call did the closing. An
                 ' already closed connection returns False.
-                If objConnectionObject.State = 1 Then
+                If objConnectionObject.State = ConnectionState.Open Then
                     objConnectionObject.Close()
                     CloseSQLConnection = True
                 End If
