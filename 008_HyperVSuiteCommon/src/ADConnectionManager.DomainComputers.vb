@@ -153,8 +153,6 @@ L1:
                                                  Optional ByRef ABWithRoot As Boolean = True) As Boolean
 
 
-        Dim adode1 As Object = Nothing
-        Dim ador1 As Object = Nothing
         Dim ANode As TreeNode
         Dim collComputers As Object = Nothing
 
