@@ -395,7 +395,7 @@ L1:
         Dim bMakeConnect As Boolean = False
         Dim strServerLogOnUserName As String = String.Empty
         Dim bStoremyapplet As Boolean = False
-        Dim tmplogorerName As String = String.Empty
+        Dim strConnectionStatus As String = String.Empty
         Dim strServerLogOnPassword As String = String.Empty
         Dim strUnUSed As String = String.Empty
 
@@ -419,7 +419,7 @@ L1:
             End If
             ' This status text goes into both the settings call and the connection table. It
             ' changes to "Connected" only after a successful binding.
-            tmplogorerName = "Not Connected"
+            strConnectionStatus = "Not Connected"
             If bMakeConnect Then
                 ' For the current logon, DefaultNetworkCredentials gives an empty password. Both
                 ' profile-saving branches below are then skipped.
@@ -430,7 +430,7 @@ L1:
             End If
             objProcessingDlg.SetReportDescription("Contacting domain:" & Space(1) & strDomainName)
             If ADConnectionManager.MakeBinding(strDomainName, strServerLogOnUserName, strServerLogOnPassword, bMakeConnect, Updater.UpdaterUI, strUnUSed) Then
-                tmplogorerName = "Connected"
+                strConnectionStatus = "Connected"
                 ' Stores the password when the box is checked. Otherwise, if a profile already
                 ' exists for this user, its password is replaced with the one that just worked. In
                 ' both cases the domain's temporary entry is removed.
@@ -450,7 +450,7 @@ L1:
                 End If
                 objProcessingDlg.SetReportDescription("Saving connection details....")
                 ' The file is Settings\ConnectionDetails.xml under CurrentPath.
-                If CheckandCreateConnectionSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, ProcessStat, bMakeConnect, strServerLogOnUserName, bStoremyapplet, tmplogorerName) Then
+                If CheckandCreateConnectionSettings(System.IO.Path.Combine(CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, ProcessStat, bMakeConnect, strServerLogOnUserName, bStoremyapplet, strConnectionStatus) Then
                     'CALLED TO ADD A ROW TO THE CONNECTION TABLE
                     Dim blnEdit As Boolean = False
                     If Not ConnectInfo Is Nothing Then
@@ -460,7 +460,7 @@ L1:
                     End If
 
                     ' blnEdit tells the save to treat this as an edit of an existing connection.
-                    If (ADConnectionManager.SaveInConnectionTable(Updater.UpdaterUI, strDomainName, strUnUSed, ProcessStat, bMakeConnect, strServerLogOnUserName, bStoremyapplet, tmplogorerName, strServerLogOnPassword, blnEdit)) Then
+                    If (ADConnectionManager.SaveInConnectionTable(Updater.UpdaterUI, strDomainName, strUnUSed, ProcessStat, bMakeConnect, strServerLogOnUserName, bStoremyapplet, strConnectionStatus, strServerLogOnPassword, blnEdit)) Then
                         ' The form closes with OK only when binding, file check and table save all
                         ' succeed. Otherwise it stays open for another try.
                         Me.DialogResult = System.Windows.Forms.DialogResult.OK
