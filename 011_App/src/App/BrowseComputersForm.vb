@@ -96,9 +96,9 @@ Friend Partial Class BrowseComputersForm
                             If (ADConnectionManager.EnumerationMode = 0) Then
                                 ' IIf evaluates both branches, so CurrentPath and GetSQLDBName are
                                 ' both called whatever the back end is.
-                                ReportState.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), dtt, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                                DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), dtt, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                             ElseIf (ADConnectionManager.EnumerationMode = 1) Then
-                                ReportState.LoadComputersToTreeForAD(dtt, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                                DomainScannerHelper.LoadComputersToTreeForAD(dtt, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                             End If
                             SetChildNodeState(dtt, True)
                         End If
@@ -269,9 +269,9 @@ Friend Partial Class BrowseComputersForm
                 System.Windows.Forms.Application.DoEvents()
                 mGlob.LockWindowUpdate(Me.Handle.ToInt32)
                 If (ADConnectionManager.EnumerationMode = 0) Then
-                    ReportState.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), tmpNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                    DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), tmpNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                 Else
-                    ReportState.LoadComputersToTreeForAD(tmpNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                    DomainScannerHelper.LoadComputersToTreeForAD(tmpNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                 End If
                 mGlob.LockWindowUpdate(0)
             End If
@@ -324,12 +324,12 @@ Friend Partial Class BrowseComputersForm
         Dim oNode1 As System.Windows.Forms.TreeNode
         Dim CloneNode As System.Windows.Forms.TreeNode = Nothing
         oNode1 = Nothing
-        ReportState.GetTreeNode(tn.Name, tvwHiddenSource, oNode)
+        DomainScannerHelper.GetTreeNode(tn.Name, tvwHiddenSource, oNode)
         If Not (oNode Is Nothing) Then
             If Not oNode.GetNodeCount(False) = 0 Then
                 oNode1 = oNode.FirstNode
                 While Not oNode1 Is Nothing
-                    ReportState.GetTreeNode(oNode1.Name, tvwEnterprise, CloneNode)
+                    DomainScannerHelper.GetTreeNode(oNode1.Name, tvwEnterprise, CloneNode)
                     If Not (CloneNode Is Nothing) Then
                         tvwEnterprise_NodeMouseClick(tvwEnterprise, New System.Windows.Forms.TreeNodeMouseClickEventArgs(CloneNode, System.Windows.Forms.MouseButtons.None, 0, 0, 0))
                     End If
@@ -364,7 +364,7 @@ Friend Partial Class BrowseComputersForm
                 iter = InStr(ServerPath, "\")
                 ServerDomain = Mid(ServerPath, 1, iter - 1)
                 ServerName = Mid(ServerPath, iter + 1)
-                Call ReportState.GetTreeNode(LCase(ServerDomain), tv, oServerNameNode)
+                Call DomainScannerHelper.GetTreeNode(LCase(ServerDomain), tv, oServerNameNode)
                 If ((oServerNameNode Is Nothing) = True) Then
                     ' The hidden tree mirrors the visible keys: the domain key is the lower-case
                     ' domain, the computer key is the lower-case full path. "CORP\HOST1" gives key
@@ -383,7 +383,7 @@ ExitProc:
 
 ErrorHandler:
         If mGlob.ISEmpty(mErrorLogFile) = False Then
-            ReportState.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "TransferSelectedServers", Nothing)
+            DomainScannerHelper.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "TransferSelectedServers", Nothing)
         End If
         Resume ExitProc
 
@@ -447,7 +447,7 @@ ExitProc:
 
 ErrorHandler:
         If mGlob.ISEmpty(mErrorLogFile) = False Then
-            ReportState.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "LoadDomainsToTree", Nothing)
+            DomainScannerHelper.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "LoadDomainsToTree", Nothing)
         End If
         Resume ExitProc
 
@@ -466,12 +466,12 @@ ErrorHandler:
                 ' Domain keys in both trees are the lower-case domain name, so a domain from the
                 ' caller's list matches only one still offered by the profile or directory. Its
                 ' computers are loaded at once so earlier choices exist as nodes.
-                ReportState.GetTreeNode(oNode.Name, tvwEnterprise, oDomainPathNode)
+                DomainScannerHelper.GetTreeNode(oNode.Name, tvwEnterprise, oDomainPathNode)
                 If Not oDomainPathNode Is Nothing Then
                     If (ADConnectionManager.EnumerationMode = 0) Then
-                        ReportState.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), oDomainPathNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                        DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), oDomainPathNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                     Else
-                        ReportState.LoadComputersToTreeForAD(oDomainPathNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                        DomainScannerHelper.LoadComputersToTreeForAD(oDomainPathNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                     End If
                 End If
                 oNode = oNode.NextNode
@@ -494,7 +494,7 @@ ErrorHandler:
 
         Catch exc As System.Exception
             If mGlob.ISEmpty(mErrorLogFile) = False Then
-                ReportState.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "cmdNewDirectoryContext_Click", Nothing)
+                DomainScannerHelper.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "cmdNewDirectoryContext_Click", Nothing)
             End If
         End Try
 
@@ -547,7 +547,7 @@ ExitProc:
 
 ErrorHandler:
         If mGlob.ISEmpty(mErrorLogFile) = False Then
-            ReportState.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "LoadDomainsToTreeForAD", Nothing)
+            DomainScannerHelper.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, FormName, "LoadDomainsToTreeForAD", Nothing)
         End If
         Resume ExitProc
 

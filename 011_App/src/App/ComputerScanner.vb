@@ -61,7 +61,7 @@ LocalError:
         ' Errors are logged only when a log file name has been set; otherwise they are dropped
         ' silently and only the return value shows the failure.
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "IsDomainMember", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "IsDomainMember", Nothing)
         End If
         IsDomainMember = False
         Resume exit_function
@@ -123,7 +123,7 @@ exit_function:
         Exit Function
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetRecordCount", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetRecordCount", Nothing)
         End If
         ' -1 marks a query error so callers can tell it apart from an empty table; the checks "=
         ' 0" and "> 0" both reject it.
@@ -155,7 +155,7 @@ exit_function:
         Exit Function
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "OpenConnection", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "OpenConnection", Nothing)
         End If
         blnIsSuccess = False
         Resume exit_function
@@ -186,7 +186,7 @@ exit_function:
         Exit Function
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseRecordset", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseRecordset", Nothing)
         End If
         blnIsOpen = False
         Resume exit_function
@@ -208,7 +208,7 @@ exit_sub:
         Exit Sub
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseRecordset", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseRecordset", Nothing)
         End If
         Resume exit_sub
     End Sub
@@ -225,7 +225,7 @@ exit_sub:
         Exit Sub
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseConnection", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CloseConnection", Nothing)
         End If
         Resume exit_sub
     End Sub
@@ -260,7 +260,7 @@ exit_function:
         Exit Function
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "DeleteRecords", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "DeleteRecords", Nothing)
         End If
         DeleteRecords = False
         Resume exit_function
@@ -305,7 +305,7 @@ exit_function:
         Exit Function
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetComputerList", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetComputerList", Nothing)
         End If
         GetComputerList = False
         Resume exit_function
@@ -381,7 +381,7 @@ exit_function:
         Exit Function
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "SaveComputerList", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "SaveComputerList", Nothing)
         End If
         blnIsComputerAdded = False
         Resume exit_function
@@ -482,7 +482,7 @@ exit_function:
         Exit Function
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "SaveDomainList", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "SaveDomainList", Nothing)
         End If
         blnIsDomainAdded = False
         Resume exit_function
@@ -516,7 +516,7 @@ LocalError:
         varErrorInfo(0) = intErrNumber
         varErrorInfo(1) = Err.Description
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, intErrNumber, strErrDescription, MODULE_NAME, "LookupIPAddress", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, intErrNumber, strErrDescription, MODULE_NAME, "LookupIPAddress", Nothing)
         End If
         blnIsComputerFound = False
         Resume exit_function
@@ -574,7 +574,7 @@ LocalError:
         varErrorInfo(0) = intErrNumber
         varErrorInfo(1) = Err.Description
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, intErrNumber, strErrDescription, MODULE_NAME, "GetComputerDomainName", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, intErrNumber, strErrDescription, MODULE_NAME, "GetComputerDomainName", Nothing)
         End If
         blnIsComputerFound = False
         Resume exit_function
@@ -613,7 +613,7 @@ exit_function:
         Exit Function
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetComputerList", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetComputerList", Nothing)
         End If
         GetComputerListForUserProfile = False
         Resume exit_function
@@ -644,7 +644,7 @@ exit_function:
         Exit Function
 LocalError:
         If Not mGlob.ISEmpty(strErrorLogFileName) Then
-            ReportState.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "EnumerateDomain", Nothing)
+            DomainScannerHelper.WriteToLogFile(strErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "EnumerateDomain", Nothing)
         End If
         blnIsSuccess = False
         Resume exit_function

@@ -155,7 +155,7 @@ CleanUp:
         Exit Sub
 ErrorHandler:
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
         End If
         Resume CleanUp
     End Sub
@@ -393,7 +393,7 @@ ErrorHandler:
         lErrNum = Err.Number
         sErrDes = Err.Description
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, lErrNum, sErrDes, MODULE_NAME, "cmdOK_Click", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, lErrNum, sErrDes, MODULE_NAME, "cmdOK_Click", Nothing)
         End If
         System.Windows.Forms.Cursor.Current = Cursors.Default
         MsgBox("The following error occurred saving the profile:" & vbNewLine & sErrDes, MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
@@ -468,7 +468,7 @@ CleanUp:
         Exit Function
 ErrorHandler:
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadAllDomains", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadAllDomains", Nothing)
         End If
         Resume CleanUp
     End Function
@@ -716,7 +716,7 @@ CleanUp:
 ErrorHandler:
         bIsProfileAvailable = False
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "PrepareProfileData", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "PrepareProfileData", Nothing)
         End If
         Resume CleanUp
     End Function
@@ -888,7 +888,7 @@ CleanUp:
         Exit Function
 ErrorHandler:
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "IsValidFile", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "IsValidFile", Nothing)
         End If
         bValid = False
         Resume CleanUp
@@ -915,7 +915,7 @@ ErrorHandler:
             Me.txtComputer.SelectionStart = 0
             Me.txtComputer.SelectionLength = Len(Me.txtComputer.Text)
             sComputer = UCase(Trim(txtComputer.Text))
-            If ReportState.IsValidHostName(sComputer) = False Then
+            If DomainScannerHelper.IsValidHostName(sComputer) = False Then
                 sMsg = "Enter a valid computer name in Domain\Computer format."
                 MsgBox(sMsg, MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                 If Me.txtComputer.Enabled Then
@@ -948,7 +948,7 @@ ErrorHandler:
                 ' from the number and text in v_AddressStatusInformation and the checks go on.
                 If Not bIsHostAvailable Then
                     If Not IsNothing(v_AddressStatusInformation) AndAlso Not mGlob.ISEmpty(mlLogFile) Then
-                        ReportState.WriteToLogFile(mlLogFile, CInt(v_AddressStatusInformation(0)), CStr(v_AddressStatusInformation(1)), MODULE_NAME, "cmdAdd_Click", "Ping: " & sHostName)
+                        DomainScannerHelper.WriteToLogFile(mlLogFile, CInt(v_AddressStatusInformation(0)), CStr(v_AddressStatusInformation(1)), MODULE_NAME, "cmdAdd_Click", "Ping: " & sHostName)
                     End If
                 Else
                     ' A non-zero WMI status is a failed ping. A second ping through
@@ -962,10 +962,10 @@ ErrorHandler:
                                     GoTo HostReachable
                                 End If
                             Catch exPing As Exception
-                                ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdAdd_Click", Nothing)
+                                DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdAdd_Click", Nothing)
                             End Try
                             sMsg = "The specified host was not found."
-                            ReportState.WriteToLogFile(mlLogFile, -1, sMsg, MODULE_NAME, "cmdAdd_Click", Nothing)
+                            DomainScannerHelper.WriteToLogFile(mlLogFile, -1, sMsg, MODULE_NAME, "cmdAdd_Click", Nothing)
                         End If
                         MsgBox(sMsg, MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                         If Me.txtComputer.Enabled Then
@@ -1038,7 +1038,7 @@ HostReachable:
             End If
         Catch ex As Exception
             If Not mGlob.ISEmpty(mlLogFile) Then
-                ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdAdd_Click", Nothing)
+                DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdAdd_Click", Nothing)
             End If
             Exit Sub
         Finally
@@ -1194,7 +1194,7 @@ ErrorHandler:
         lErrorNumber = Err.Number
         sDescription = Err.Description
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, lErrorNumber, sDescription, MODULE_NAME, "IsHostAvailable", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, lErrorNumber, sDescription, MODULE_NAME, "IsHostAvailable", Nothing)
         End If
         v_AddressStatusInformation = New Object(1) {}
         v_AddressStatusInformation(0) = lErrorNumber
@@ -1255,7 +1255,7 @@ CleanUp:
         Exit Function
 ErrorHandler:
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadProfileDetails", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadProfileDetails", Nothing)
         End If
         bIsProfileAvailable = False
         Resume CleanUp
@@ -1278,7 +1278,7 @@ ErrorHandler:
         Exit Sub
 ErrorHandler:
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadDomainList", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadDomainList", Nothing)
         End If
     End Sub
     Private Sub SetImportFileName(ByVal sFiles As Object, ByVal eProfileType As HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum)
@@ -1356,7 +1356,7 @@ CleanUp:
         Exit Function
 ErrorHandler:
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadAllDomainsForAD", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "LoadAllDomainsForAD", Nothing)
         End If
         Resume CleanUp
     End Function
@@ -1427,7 +1427,7 @@ CleanUp:
         Exit Sub
 ErrorHandler:
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
         End If
         Resume CleanUp
 
@@ -1495,7 +1495,7 @@ CleanUp:
         Exit Sub
 ErrorHandler:
         If Not mGlob.ISEmpty(mlLogFile) Then
-            ReportState.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
+            DomainScannerHelper.WriteToLogFile(mlLogFile, Err.Number, Err.Description, MODULE_NAME, "cmdImportEntries_Click", Nothing)
         End If
         Resume CleanUp
     End Sub

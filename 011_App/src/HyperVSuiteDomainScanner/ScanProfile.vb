@@ -393,7 +393,7 @@ ExitProc:
         Exit Function
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ShowProfileMgrDialog", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ShowProfileMgrDialog", Nothing)
         End If
         Resume ExitProc
     End Function
@@ -480,7 +480,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "InvokeDialog", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "InvokeDialog", Nothing)
         End If
         Resume EXITPROC
     End Function   ' InvokeDialog
@@ -517,7 +517,7 @@ ErrHandler:
                 bExists = True
             End If
         Else
-            bExists = ReportState.CheckProfileTableExistence(ADConnectionManager.GetSQLDBName(), m_strLogFilePathName, ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfiles")
+            bExists = DomainScannerHelper.CheckProfileTableExistence(ADConnectionManager.GetSQLDBName(), m_strLogFilePathName, ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfiles")
         End If
 
         If Not bExists Then
@@ -540,7 +540,7 @@ ErrHandler:
                 bHostListExists = True
             End If
         Else
-            bHostListExists = ReportState.CheckProfileTableExistence(ADConnectionManager.GetSQLDBName(), m_strLogFilePathName, ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblServers")
+            bHostListExists = DomainScannerHelper.CheckProfileTableExistence(ADConnectionManager.GetSQLDBName(), m_strLogFilePathName, ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblServers")
         End If
 
         If Not bHostListExists Then
@@ -1148,7 +1148,7 @@ EXITPROC:
 
 StdErrorHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileSettings", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileSettings", Nothing)
         End If
         Resume EXITPROC
     End Function  ' GetProfileSettings
@@ -1188,7 +1188,7 @@ EXITPROC:
         Exit Function
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "EnumerateDomain", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "EnumerateDomain", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -1220,7 +1220,7 @@ EXITPROC:
         Exit Function
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetDomains", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetDomains", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -1334,7 +1334,7 @@ EXITPROC:
 ErrHandler:
 
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileOSVersionMask", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileOSVersionMask", Nothing)
         End If
 
         Resume EXITPROC
@@ -1417,7 +1417,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileDataSourceName", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileDataSourceName", Nothing)
         End If
         Resume EXITPROC
     End Function
@@ -1553,7 +1553,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileSelectedComputerList", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileSelectedComputerList", Nothing)
         End If
 
         Resume EXITPROC
@@ -1609,7 +1609,7 @@ ExitProc:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "IsValidDomainList", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "IsValidDomainList", Nothing)
         End If
 
         bValid = False
@@ -1647,7 +1647,7 @@ ExitProc:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "IsValidComputerList", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "IsValidComputerList", Nothing)
         End If
 
         bValid = False
@@ -1894,7 +1894,7 @@ EXITPROC:
 ErrHandler:
 
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, _
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, _
                                Err.Number, _
                                Err.Description, _
                                m_strClassName, _
@@ -2017,7 +2017,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "DeleteProfileFromDB", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "DeleteProfileFromDB", Nothing)
         End If
         bLoopVar = False
         Resume EXITPROC
@@ -2111,7 +2111,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveProfileInDB", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveProfileInDB", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -2182,7 +2182,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveProfileDetailsInDB", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveProfileDetailsInDB", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -2263,7 +2263,7 @@ ErrHandler:
         If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             If Len(Dir(strDBName, FileAttribute.Hidden Or FileAttribute.ReadOnly)) = 0 Then
 
-                If ReportState.CreateMDB(strDBName, m_strLogFilePathName) Then
+                If DomainScannerHelper.CreateMDB(strDBName, m_strLogFilePathName) Then
 
                     If OpenConnection(db, strDBName) Then
                         db.Execute("Create table [tblSavedProfiles] ([Profile Name] Text(150), [Profile Type] Number, [Version] Text(20), [Obsolete] YesNo)")
@@ -2274,8 +2274,8 @@ ErrHandler:
                     End If
                 End If
             End If
-        ElseIf Not ReportState.CheckSQLExistence(strDBName, m_strLogFilePathName) Then
-            If ReportState.CreateSQLDatabase(strDBName, m_strLogFilePathName) Then
+        ElseIf Not DomainScannerHelper.CheckSQLExistence(strDBName, m_strLogFilePathName) Then
+            If DomainScannerHelper.CreateSQLDatabase(strDBName, m_strLogFilePathName) Then
                 If OpenDBConnectionEx(db, strDBName) Then
                     db.Execute("Create table [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfiles] ([Profile Name] nvarchar(150), [Profile Type] Integer, [Version] nvarchar(20), [Obsolete] bit)")
 
@@ -2286,7 +2286,7 @@ ErrHandler:
             End If
         ElseIf OpenDBConnectionEx(db, strDBName) Then
             strProfileTable = ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfiles"
-            If Not ReportState.ResourceTableExistsSQL(db, strProfileTable, m_strLogFilePathName) Then
+            If Not DomainScannerHelper.ResourceTableExistsSQL(db, strProfileTable, m_strLogFilePathName) Then
                 db.Execute("Create table [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfiles] ([Profile Name] nvarchar(150), [Profile Type] Integer, [Version] nvarchar(20), [Obsolete] bit)")
 
                 db.Execute("Create table [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfileDetails] ([Profile Name] nvarchar(150), [Profile Type] Integer, [OS Type Mask] Integer, [Domain Name] nvarchar(255), [Host Name] nvarchar(255), [IP Address] nvarchar(100), [Data Source] nvarchar(255))")
@@ -2309,7 +2309,7 @@ ErrHandler:
         strErrorDescription = Err.Description
 
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, lErrorNumber, strErrorDescription, m_strClassName, "CreateSavedProfilesDatabase", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, lErrorNumber, strErrorDescription, m_strClassName, "CreateSavedProfilesDatabase", Nothing)
         End If
 
         bResult = False
@@ -2330,7 +2330,7 @@ ErrHandler:
 
             If Len(Dir(strDBName, FileAttribute.Hidden Or FileAttribute.ReadOnly)) = 0 Then
 
-                If ReportState.CreateMDB(strDBName, m_strLogFilePathName) Then
+                If DomainScannerHelper.CreateMDB(strDBName, m_strLogFilePathName) Then
 
                     If OpenConnection(db, strDBName) Then
                         db.Execute("Create table [tblServers] ([Domain Name] Text(255), [Host Name] Text(255))")
@@ -2342,8 +2342,8 @@ ErrHandler:
                     End If
                 End If
             End If
-        ElseIf Not ReportState.CheckSQLExistence(strDBName, m_strLogFilePathName) Then
-            If ReportState.CreateSQLDatabase(strDBName, m_strLogFilePathName) Then
+        ElseIf Not DomainScannerHelper.CheckSQLExistence(strDBName, m_strLogFilePathName) Then
+            If DomainScannerHelper.CreateSQLDatabase(strDBName, m_strLogFilePathName) Then
                 If OpenDBConnectionEx(db, strDBName) Then
                     db.Execute("Create table [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblServers] ([Domain Name] nvarchar(255), [Host Name] nvarchar(255))")
 
@@ -2355,7 +2355,7 @@ ErrHandler:
             End If
         ElseIf OpenDBConnectionEx(db, strDBName) Then
             strProfileTable = ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblServers"
-            If Not ReportState.ResourceTableExistsSQL(db, strProfileTable, m_strLogFilePathName) Then
+            If Not DomainScannerHelper.ResourceTableExistsSQL(db, strProfileTable, m_strLogFilePathName) Then
                 db.Execute("Create table [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblServers] ([Domain Name] nvarchar(255), [Host Name] nvarchar(255))")
                 db.Execute("Create table [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblDomains] ([Domain Name] nvarchar(255))")
             End If
@@ -2379,7 +2379,7 @@ ErrHandler:
         strErrorDescription = Err.Description
 
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, lErrorNumber, strErrorDescription, m_strClassName, "CreateHostListDatabase", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, lErrorNumber, strErrorDescription, m_strClassName, "CreateHostListDatabase", Nothing)
         End If
 
         bResult = False
@@ -2498,7 +2498,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ImportComputerListFromFile", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ImportComputerListFromFile", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -2632,7 +2632,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveOSTypeProfile", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveOSTypeProfile", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -2736,7 +2736,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveSelectedComputerList", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveSelectedComputerList", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -2839,7 +2839,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetSavedProfileListFromDB", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetSavedProfileListFromDB", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -2938,7 +2938,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileSelectedDomainList", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "GetProfileSelectedDomainList", Nothing)
         End If
         Resume EXITPROC
     End Function
@@ -3094,7 +3094,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "IsDomainExistsInProfile", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "IsDomainExistsInProfile", Nothing)
         End If
         bExists = False
         Resume EXITPROC
@@ -3117,7 +3117,7 @@ ErrHandler:
             Else
                 bExists = True
             End If
-        ElseIf Not ReportState.CheckSQLExistence(strDBName, m_strLogFilePathName) Then
+        ElseIf Not DomainScannerHelper.CheckSQLExistence(strDBName, m_strLogFilePathName) Then
             bExists = False
         Else
             bExists = True
@@ -3216,7 +3216,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "LoadImportedListFromDB", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "LoadImportedListFromDB", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -3286,7 +3286,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "LoadComputerListFromDB", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "LoadComputerListFromDB", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -3366,7 +3366,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ImportIPAddressListFromFile", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ImportIPAddressListFromFile", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -3433,7 +3433,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ImportData", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "ImportData", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC
@@ -3529,7 +3529,7 @@ EXITPROC:
 
 ErrHandler:
         If Not mGlob.ISEmpty(m_strLogFilePathName) Then
-            ReportState.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveProfileFromHostInfoMgrObject", Nothing)
+            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, Err.Description, m_strClassName, "SaveProfileFromHostInfoMgrObject", Nothing)
         End If
         bSuccess = False
         Resume EXITPROC

@@ -6,7 +6,7 @@ Namespace App
 ''' profiles and of the host cache (an Access file, or tables in the SQL database) and the domain and
 ''' computer tree of the browse dialog.
 ''' </summary>
-Module ReportState
+Module DomainScannerHelper
 
     ''' <summary>
     ''' Appends one line to the given log: date, time, module-function, host, error number and
@@ -40,7 +40,7 @@ ErrHnd:
             objCatalog = Nothing
             CreateMDB = True
         Catch ex As Exception
-            WriteToLogFile(strLogFile, Err.Number, Err.Description, "ReportState", "CreateMDB", Nothing)
+            WriteToLogFile(strLogFile, Err.Number, Err.Description, "DomainScannerHelper", "CreateMDB", Nothing)
         End Try
     End Function
 
@@ -56,7 +56,7 @@ ErrHnd:
                 CheckSQLExistence = CInt(cmd.ExecuteScalar()) > 0
             End If
         Catch ex As Exception
-            WriteToLogFile(strLogFile, Err.Number, Err.Description, "ReportState", "CheckSQLExistence", Nothing)
+            WriteToLogFile(strLogFile, Err.Number, Err.Description, "DomainScannerHelper", "CheckSQLExistence", Nothing)
         Finally
             mGlob.CloseSQLConnection(cn, True)
         End Try
@@ -70,7 +70,7 @@ ErrHnd:
                 CreateSQLDatabase = True
             End If
         Catch ex As Exception
-            WriteToLogFile(strLogFile, Err.Number, Err.Description, "ReportState", "CreateSQLDatabase", Nothing)
+            WriteToLogFile(strLogFile, Err.Number, Err.Description, "DomainScannerHelper", "CreateSQLDatabase", Nothing)
         Finally
             mGlob.CloseDBConnectionEx(cn)
         End Try
@@ -91,7 +91,7 @@ ErrHnd:
             ResourceTableExistsSQL = CInt(rs(0).Value) > 0
             rs.Close()
         Catch ex As Exception
-            WriteToLogFile(strLogFile, Err.Number, Err.Description, "ReportState", "ResourceTableExistsSQL", Nothing)
+            WriteToLogFile(strLogFile, Err.Number, Err.Description, "DomainScannerHelper", "ResourceTableExistsSQL", Nothing)
         End Try
     End Function
 
@@ -150,7 +150,7 @@ ErrHnd:
                 rs.Close()
             End If
         Catch ex As Exception
-            WriteToLogFile(strLogFile, Err.Number, Err.Description, "ReportState", "LoadComputersToTree", oDomainNode.Text)
+            WriteToLogFile(strLogFile, Err.Number, Err.Description, "DomainScannerHelper", "LoadComputersToTree", oDomainNode.Text)
         Finally
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 objScanner.CloseConnection(cn)
