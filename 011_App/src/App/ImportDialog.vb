@@ -25,7 +25,7 @@ Friend Class ImportDialog
 
     Private Sub ImportDialog_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         Dim iHandle As Short
-        Dim hostInfo As m
+        Dim hostInfo As HostInfoItem
         If Not mGlob.ISEmpty(m_sProfileName) Then
             Me.Text = "Imported Entries - " & m_sProfileName
         End If

@@ -7,7 +7,7 @@ Namespace App
 ''' </summary>
 Public Class ImportResults
 
-    Private mItems As New List(Of m)
+    Private mItems As New List(Of HostInfoItem)
 
     Public ReadOnly Property TotalItemsCount() As Integer
         Get
@@ -30,7 +30,7 @@ Public Class ImportResults
     End Function
 
     Public Function AddIPAddress(ByVal strIPAddress As String, ByVal strDomainName As String, ByVal strHostName As String, ByVal lErrorNumber As Integer, ByVal strErrorDescription As String) As Boolean
-        mItems.Add(New m With {.IPAddress = strIPAddress, .DomainName = strDomainName, .HostName = strHostName, .ErrorNumber = lErrorNumber, .ErrorDescription = strErrorDescription})
+        mItems.Add(New HostInfoItem With {.IPAddress = strIPAddress, .DomainName = strDomainName, .HostName = strHostName, .ErrorNumber = lErrorNumber, .ErrorDescription = strErrorDescription})
         Return True
     End Function
 
@@ -39,7 +39,7 @@ Public Class ImportResults
         Return True
     End Function
 
-    Public Function GetNextHostInfoItem(ByRef iHandle As Short) As m
+    Public Function GetNextHostInfoItem(ByRef iHandle As Short) As HostInfoItem
         If iHandle < 0 Or iHandle >= mItems.Count Then
             iHandle = INVALID_HOSTINFO_HANDLE_VALUE
             Return Nothing
@@ -53,7 +53,7 @@ End Class
 ''' <summary>
 ''' One imported entry.
 ''' </summary>
-Public Class m
+Public Class HostInfoItem
     Public DomainName As String
     Public HostName As String
     Public IPAddress As String

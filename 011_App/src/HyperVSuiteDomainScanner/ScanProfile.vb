@@ -3456,7 +3456,7 @@ ErrHandler:
 
         Dim bConnectionSuccess As Boolean
         Dim db As Object = Nothing
-        Dim hostInfo As m
+        Dim hostInfo As HostInfoItem
         Dim rs As Object = Nothing
         bConnectionSuccess = False
         Dim bRecordsetSuccess As Boolean = False
