@@ -93,11 +93,11 @@ Friend Partial Class BrowseComputersForm
                         ' placeholder. Its computers are loaded here and all checked, so checking
                         ' a domain selects every computer in it.
                         If dtt.FirstNode.ImageKey = "torch" Then
-                            If (ADConnectionManager.EnumerationMode = 0) Then
+                            If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService) Then
                                 ' IIf evaluates both branches, so CurrentPath and GetSQLDBName are
                                 ' both called whatever the back end is.
-                                DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), dtt, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
-                            ElseIf (ADConnectionManager.EnumerationMode = 1) Then
+                                DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), dtt, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                            ElseIf (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
                                 DomainScannerHelper.LoadComputersToTreeForAD(dtt, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                             End If
                             SetChildNodeState(dtt, True)
@@ -200,7 +200,7 @@ Friend Partial Class BrowseComputersForm
         ' its check states, so it runs only once.
         If Not mTreeLoaded Then
             mTreeLoaded = True
-            If (ADConnectionManager.EnumerationMode = 1) Then
+            If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
                 LoadDomainsToTreeForAD(tvwEnterprise)
             Else
                 LoadDomainsToTree(tvwEnterprise)
@@ -227,7 +227,7 @@ Friend Partial Class BrowseComputersForm
         mScanner.ErrorLogFileName = ErrorLogFileName
         mScanner.ProfileObject = mProfile
 
-        If (ADConnectionManager.EnumerationMode = 1) Then
+        If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
             'Show Add Domain Button
             NewDirectoryButton.Visible = True
         Else
@@ -236,7 +236,7 @@ Friend Partial Class BrowseComputersForm
 
         ' Access uses the bare table; SQL tables carry the configured prefix plus "SCPRCOMP",
         ' matching the tag passed to the tree loaders.
-        If ADConnectionManager.BackEndDatabase = 0 Then
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             tmpStr = "[tblServers]"
         Else
             tmpStr = "[" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblServers]"
@@ -244,7 +244,7 @@ Friend Partial Class BrowseComputersForm
 
         ' Clears the stored server records each time the form loads, before any domain is
         ' expanded.
-        mScanner.DeleteRecords(tmpStr, (IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), "")
+        mScanner.DeleteRecords(tmpStr, (IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), "")
 
     End Sub
 
@@ -268,8 +268,8 @@ Friend Partial Class BrowseComputersForm
                 ' Lets pending paint messages run before the form's redraw is locked for the load.
                 System.Windows.Forms.Application.DoEvents()
                 mGlob.LockWindowUpdate(Me.Handle.ToInt32)
-                If (ADConnectionManager.EnumerationMode = 0) Then
-                    DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), tmpNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService) Then
+                    DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), tmpNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                 Else
                     DomainScannerHelper.LoadComputersToTreeForAD(tmpNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                 End If
@@ -468,8 +468,8 @@ ErrorHandler:
                 ' computers are loaded at once so earlier choices exist as nodes.
                 DomainScannerHelper.GetTreeNode(oNode.Name, tvwEnterprise, oDomainPathNode)
                 If Not oDomainPathNode Is Nothing Then
-                    If (ADConnectionManager.EnumerationMode = 0) Then
-                        DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), oDomainPathNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                    If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService) Then
+                        DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), oDomainPathNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                     Else
                         DomainScannerHelper.LoadComputersToTreeForAD(oDomainPathNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                     End If
@@ -483,7 +483,7 @@ ErrorHandler:
     Private Sub cmdNewDirectoryContext_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles NewDirectoryButton.Click
         Try
 
-            If (ADConnectionManager.EnumerationMode = 1) Then
+            If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
                 Dim strDomain As String = ""
                 Dim UsePresentCredentials As Boolean = False
                 ADConnectionManager.GetBindingOptions(strDomain, UsePresentCredentials, Nothing)

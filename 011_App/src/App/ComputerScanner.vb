@@ -46,7 +46,7 @@ Friend Class ComputerScanner
         strCondition = "[Domain Name]=" & mGlob.Quotes(strDomainName) & " AND [Host Name]=" & mGlob.Quotes(strHostName)
         ' The backend flag picks the table. 0 means the desktop database, and any other value
         ' means the server database with its table-name prefix.
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             strTableName = "[tblServers]"
         Else
             strTableName = "[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblServers]"
@@ -76,7 +76,7 @@ LocalError:
 
         blnIsConnectionOpen = False
         intRecordCount = 0
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             blnIsConnectionOpen = OpenConnection(varConnection, strDatabase)
         Else
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(varConnection, strDatabase)
@@ -89,14 +89,14 @@ LocalError:
             If Not objRecordSet Is Nothing Then
                 If objRecordSet.State Then
                     If Not objRecordSet.EOF Then intRecordCount = objRecordSet("Field1").Value
-                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(objRecordSet, True)
                     Else
                         Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordSet)
                     End If
                 End If
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseConnection(varConnection)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(varConnection)
@@ -107,14 +107,14 @@ LocalError:
 exit_function:
         GetRecordCount = intRecordCount
         If Not varConnection Is Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseRecordset(objRecordSet, True)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordSet)
             End If
         End If
         If Not varConnection Is Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseConnection(varConnection)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(varConnection)
@@ -235,7 +235,7 @@ LocalError:
         Dim varConnection As Object = Nothing
         Dim blnIsRecordDeleted As Boolean
         blnIsRecordDeleted = False
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             If OpenConnection(varConnection, strDatabaseName) = True Then
                 ' 128 is the ADO adExecuteNoRecords option, so no recordset is built for the
                 ' delete. Without a condition, every row of the table is deleted.
@@ -250,7 +250,7 @@ LocalError:
         End If
 exit_function:
         If Not varConnection Is Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseConnection(varConnection)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(varConnection)
@@ -283,7 +283,7 @@ LocalError:
         ' On the desktop database the prefix stays empty, so the table is "[tblServers]". On the
         ' server it gets the SQL prefix and "SCPRCOMP", so a prefix of "X_" gives
         ' "[X_SCPRCOMPtblServers]".
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
             strTableName = Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "SCPRCOMP"
         End If
         intRecordCount = GetRecordCount("[" & strTableName & "tblServers]", strDatabaseName, strCondition)
@@ -328,13 +328,13 @@ LocalError:
             ' The wait cursor is set only for a non-empty list, but cleanup always restores the
             ' default cursor.
             Windows.Forms.Cursor.Current = Cursors.WaitCursor
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnIsConnectionOpen = OpenConnection(varConnection, strDatbaseName)
             Else
                 blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(varConnection, strDatbaseName)
             End If
             If blnIsConnectionOpen = True Then
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     ' "WHERE 1=2" returns no rows but still carries the table's columns, so AddNew
                     ' can append without loading existing data.
                     blnIsRecordsetOpen = OpenRecordSet(objRecordSet, "SELECT * FROM [tblServers] WHERE 1=2", varConnection, ScanConstants.CursorType.adOpenForwardOnly, ScanConstants.LockType.adLockOptimistic, ScanConstants.CursorLocation.adUseServer)
@@ -361,14 +361,14 @@ LocalError:
 exit_function:
         SaveComputerList = blnIsComputerAdded
         If Not objRecordSet Is Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseRecordset(objRecordSet, True)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordSet)
             End If
         End If
         If Not varConnection Is Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseConnection(varConnection)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(varConnection)
@@ -396,7 +396,7 @@ LocalError:
         Dim intRecordCount As Integer
         Dim strTableName As String = String.Empty
         GetDomainList = True
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             strTableName = "[tblDomains]"
         Else
             strTableName = "[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblDomains]"
@@ -434,13 +434,13 @@ LocalError:
         blnIsDomainAdded = False
         If Not IsNothing(varDomainList) Then
             Windows.Forms.Cursor.Current = Cursors.WaitCursor
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnIsConnectionOpen = OpenConnection(varConnection, strDatbaseName)
             Else
                 blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(varConnection, strDatbaseName)
             End If
             If blnIsConnectionOpen = True Then
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     ' The empty result set is opened only to give AddNew the table's columns.
                     blnIsRecordsetOpen = OpenRecordSet(objRecordSet, "SELECT * FROM [tblDomains] WHERE 1=2", varConnection, ScanConstants.CursorType.adOpenForwardOnly, ScanConstants.LockType.adLockOptimistic, ScanConstants.CursorLocation.adUseServer)
                 Else
@@ -462,14 +462,14 @@ LocalError:
 exit_function:
         SaveDomainList = blnIsDomainAdded
         If Not objRecordSet Is Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseRecordset(objRecordSet, True)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordSet)
             End If
         End If
         If Not varConnection Is Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseConnection(varConnection)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(varConnection)
@@ -587,7 +587,7 @@ LocalError:
         Dim strCondition As String
         Dim intRecordCount As Integer
         Dim strTableName As String = String.Empty
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             strTableName = "[tblServers]"
         Else
             strTableName = "[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblServers]"

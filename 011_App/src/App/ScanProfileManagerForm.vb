@@ -589,7 +589,7 @@ ERR_SECTION:
 
             ' The copy runs only when BackEndDatabase is 1. For any other value nothing is read or
             ' written.
-            If ADConnectionManager.BackEndDatabase = 1 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 DBName = (ADConnectionManager.GetSQLDBName())
                 ' Both copy helpers read this same local file, one from tblSavedProfileDetails and
                 ' the other from tblSavedProfiles.
@@ -747,7 +747,7 @@ ERR_SECTION:
 
             ' The copy runs only when BackEndDatabase is 1. For any other value nothing is read or
             ' written.
-            If ADConnectionManager.BackEndDatabase = 1 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 DBName = (ADConnectionManager.GetSQLDBName())
                 DBPath = CurrentPath("SavedProfiles.dat", True)
                 '
