@@ -243,7 +243,7 @@ Module DirectoryHelper
         Try
             Dim ReportData As Dictionary(Of String, String) = Nothing
             Dim objReportExporter As Pelvera.ReportServices.ScheduleExporter = Nothing
-            Dim mergedObjects As Object = Nothing
+            Dim objCustomFormat As Object = Nothing
             Dim dsRetrieve As DataSet = New DataSet()
             Dim Container As String = ""
 
@@ -265,18 +265,18 @@ Module DirectoryHelper
                 ' auth-mode settings, so the server and credential arguments here do not affect
                 ' it. A failed count yields Nothing, which becomes 0.
                 Dim strNoOfColumnsinExportQuery As Integer = QueryExecuteNonQuerySQL(strExportQuery, strDataBaseName, sqlServerName, AuthenticationMode, sqluserName, sqluserPassword)
-                objReportExporter = New Pelvera.ReportServices.ScheduleExporter(strProductLongName, strProductShortName, strProductShortVersion, strTimeStampFolderPath, strErrorLogFileName, IsEval, strReportName, DateTime.Now.ToString, strExportFormat, mergedObjects, ReportData, EvalCount, strNoOfColumnsinExportQuery)
+                objReportExporter = New Pelvera.ReportServices.ScheduleExporter(strProductLongName, strProductShortName, strProductShortVersion, strTimeStampFolderPath, strErrorLogFileName, IsEval, strReportName, DateTime.Now.ToString, strExportFormat, objCustomFormat, ReportData, EvalCount, strNoOfColumnsinExportQuery)
             Catch ex As Exception
                 WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode-objReportExporter", ex.Message, strErrorLogFileName)
             End Try
             ' Each stage has its own Try, so a failed export still reaches EndCustomExportprocess.
             Try
-                objReportExporter.ScheduleReportExportSQL(mergedObjects, strExportQuery, strDataBaseName, sqlServerName, AuthenticationMode, sqluserName, sqluserPassword, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                objReportExporter.ScheduleReportExportSQL(objCustomFormat, strExportQuery, strDataBaseName, sqlServerName, AuthenticationMode, sqluserName, sqluserPassword, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
             Catch ex As Exception
                 WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
             End Try
             ' Runs after the export step whether or not that step threw.
-            objReportExporter.EndCustomExportprocess(mergedObjects, Legends)
+            objReportExporter.EndCustomExportprocess(objCustomFormat, Legends)
             blnReturn = False
             Windows.Forms.Cursor.Current = Cursors.WaitCursor
         Catch ex As Exception
@@ -289,7 +289,7 @@ Module DirectoryHelper
 
     ''' <summary>
     ''' Exports from a single Access file. With a non-empty lstQuery, every query feeds the same
-    ''' mergedObjects and only the first query's columns are counted. With an empty lstQuery,
+    ''' objCustomFormat and only the first query's columns are counted. With an empty lstQuery,
     ''' strExportQuery is used.
     ''' </summary>
     Public Function ShowReportViewerInNonInteractiveModeUsingMDB(ByVal strTimeStampFolderPath As String, ByVal strExportFormat As String, ByVal strProductLongName As String, ByVal strProductShortVersion As String, ByVal strProductShortName As String, ByVal strErrorLogFileName As String, ByVal strExportPath As String, ByVal strReportName As String, ByVal IsEval As Boolean, ByVal EvalCount As Integer, ByVal ReportHeaders As List(Of MailHeader), ByVal strExportQuery As String, ByVal strMDBFileName As String, Optional ByVal IsHighlightNeeded As Boolean = False, Optional ByVal ItemstoHighlightwithColor As Dictionary(Of String, String) = Nothing, Optional ByVal Columnkey As String = "", Optional ByVal ItemstoHiglight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccounttoHighlight As List(Of String) = Nothing, Optional ByVal IsCompareACLs As Boolean = False, Optional ByVal ItemstoHighlightwithBackColor As Dictionary(Of String, String) = Nothing, Optional ByVal ColumnName As String = "", Optional ByVal Legends As String = "", Optional ByVal lstQuery As List(Of String) = Nothing) As Boolean
@@ -297,7 +297,7 @@ Module DirectoryHelper
         Try
             Dim ReportData As Dictionary(Of String, String) = Nothing
             Dim objReportExporter As Pelvera.ReportServices.ScheduleExporter = Nothing
-            Dim mergedObjects As Object = Nothing
+            Dim objCustomFormat As Object = Nothing
             Dim dsRetrieve As DataSet = New DataSet()
 
             ReportData = New Dictionary(Of String, String)
@@ -321,7 +321,7 @@ Module DirectoryHelper
                         strNoOfColumnsinExportQuery = QueryExecuteNonQueryMDB(strMDBFileName, strExportQuery)
                     End If
                 End If
-                objReportExporter = New Pelvera.ReportServices.ScheduleExporter(strProductLongName, strProductShortName, strProductShortVersion, strTimeStampFolderPath, strErrorLogFileName, IsEval, strReportName, DateTime.Now.ToString, strExportFormat, mergedObjects, ReportData, EvalCount, strNoOfColumnsinExportQuery)
+                objReportExporter = New Pelvera.ReportServices.ScheduleExporter(strProductLongName, strProductShortName, strProductShortVersion, strTimeStampFolderPath, strErrorLogFileName, IsEval, strReportName, DateTime.Now.ToString, strExportFormat, objCustomFormat, ReportData, EvalCount, strNoOfColumnsinExportQuery)
             Catch ex As Exception
                 WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode-objReportExporter", ex.Message, strErrorLogFileName)
             End Try
@@ -329,20 +329,20 @@ Module DirectoryHelper
             Try
                 If Not lstQuery Is Nothing Then
                     If lstQuery.Count <> 0 Then
-                        ' Queries run in list order, all against the same mergedObjects.
+                        ' Queries run in list order, all against the same objCustomFormat.
                         For Each Query As String In lstQuery
-                            objReportExporter.ScheduleReportExportMDB(mergedObjects, strMDBFileName, Query, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                            objReportExporter.ScheduleReportExportMDB(objCustomFormat, strMDBFileName, Query, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                         Next
                     Else
-                        objReportExporter.ScheduleReportExportMDB(mergedObjects, strMDBFileName, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                        objReportExporter.ScheduleReportExportMDB(objCustomFormat, strMDBFileName, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                     End If
                 Else
-                    objReportExporter.ScheduleReportExportMDB(mergedObjects, strMDBFileName, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                    objReportExporter.ScheduleReportExportMDB(objCustomFormat, strMDBFileName, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                 End If
             Catch ex As Exception
                 WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
             End Try
-            objReportExporter.EndCustomExportprocess(mergedObjects, Legends)
+            objReportExporter.EndCustomExportprocess(objCustomFormat, Legends)
             blnReturn = False
             Windows.Forms.Cursor.Current = Cursors.WaitCursor
         Catch ex As Exception
@@ -362,7 +362,7 @@ Module DirectoryHelper
         Try
             Dim ReportData As Dictionary(Of String, String) = Nothing
             Dim objReportExporter As Pelvera.ReportServices.ScheduleExporter = Nothing
-            Dim mergedObjects As Object = Nothing
+            Dim objCustomFormat As Object = Nothing
             Dim dsRetrieve As DataSet = New DataSet()
 
             ReportData = New Dictionary(Of String, String)
@@ -383,7 +383,7 @@ Module DirectoryHelper
                 Else
                     strNoOfColumnsinExportQuery = QueryExecuteNonQueryMDB(lstMDBFiles(0), strExportQuery)
                 End If
-                objReportExporter = New Pelvera.ReportServices.ScheduleExporter(strProductLongName, strProductShortName, strProductShortVersion, strTimeStampFolderPath, strErrorLogFileName, IsEval, strReportName, DateTime.Now.ToString, strExportFormat, mergedObjects, ReportData, EvalCount, strNoOfColumnsinExportQuery)
+                objReportExporter = New Pelvera.ReportServices.ScheduleExporter(strProductLongName, strProductShortName, strProductShortVersion, strTimeStampFolderPath, strErrorLogFileName, IsEval, strReportName, DateTime.Now.ToString, strExportFormat, objCustomFormat, ReportData, EvalCount, strNoOfColumnsinExportQuery)
             Catch ex As Exception
                 WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode-objReportExporter", ex.Message, strErrorLogFileName)
             End Try
@@ -395,19 +395,19 @@ Module DirectoryHelper
                     If Not lstQuery Is Nothing Then
                         If lstQuery.Count <> 0 Then
                             For Each Query As String In lstQuery
-                                objReportExporter.ScheduleReportExportMDB(mergedObjects, MDBFile, Query, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                                objReportExporter.ScheduleReportExportMDB(objCustomFormat, MDBFile, Query, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                             Next
                         Else
-                            objReportExporter.ScheduleReportExportMDB(mergedObjects, MDBFile, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                            objReportExporter.ScheduleReportExportMDB(objCustomFormat, MDBFile, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                         End If
                     Else
-                        objReportExporter.ScheduleReportExportMDB(mergedObjects, MDBFile, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                        objReportExporter.ScheduleReportExportMDB(objCustomFormat, MDBFile, strExportQuery, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                     End If
                 Next
             Catch ex As Exception
                 WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
             End Try
-            objReportExporter.EndCustomExportprocess(mergedObjects, Legends)
+            objReportExporter.EndCustomExportprocess(objCustomFormat, Legends)
             blnReturn = False
             Windows.Forms.Cursor.Current = Cursors.WaitCursor
         Catch ex As Exception
