@@ -13,8 +13,8 @@ Imports System.Data.SqlClient
 Public Class Main
 
 #Region "Declarations"
-    Private ce As ExportSettingsInfo = Nothing
-    Private cf As String = "Pelvera.ReportServices - Main"
+    Private objExportSettingsInfo As ExportSettingsInfo = Nothing
+    Private MODULE_NAME As String = "Pelvera.ReportServices - Main"
     Private _EvalRecordInfo As Integer
     Private _ReportName As String
     Private _ApplicationName As String
@@ -199,26 +199,26 @@ Public Class Main
             ' Only this constructor resets the counter, so a new Main starts a new eval allowance.
             mGlob.EvalCounter = 0
             mGlob.ExcelColumnCount = ColumnCount
-            ce = New ExportSettingsInfo
+            objExportSettingsInfo = New ExportSettingsInfo
 
-            ce.ReportName = ReportName
-            ce.ReportGenerateDate = ReportGenerateDate
-            ce.ErrorLogFilePath = ErrorLogFilePath
-            ce.ApplicationName = ApplicationName
-            ce.ApplicationVersion = ApplicationVersion
-            ce.ApplicationDirectoryPath = ApplicationDirectoryPath
-            ce.IsEval = IsEval
-            ce.MaxEvalRecordCount = MaxEvalRecordCount
-            ce.CurrentDateTime = CurrentDateTime
-            ce.ReportHeadervalues = ReportHeaders
-            strInputFileName = ce.ReportName
-            ce.ExportFormat = strReportFormat
-            ce.IncludeSQLFormat = blnIncludeSqlFormat
+            objExportSettingsInfo.ReportName = ReportName
+            objExportSettingsInfo.ReportGenerateDate = ReportGenerateDate
+            objExportSettingsInfo.ErrorLogFilePath = ErrorLogFilePath
+            objExportSettingsInfo.ApplicationName = ApplicationName
+            objExportSettingsInfo.ApplicationVersion = ApplicationVersion
+            objExportSettingsInfo.ApplicationDirectoryPath = ApplicationDirectoryPath
+            objExportSettingsInfo.IsEval = IsEval
+            objExportSettingsInfo.MaxEvalRecordCount = MaxEvalRecordCount
+            objExportSettingsInfo.CurrentDateTime = CurrentDateTime
+            objExportSettingsInfo.ReportHeadervalues = ReportHeaders
+            strInputFileName = objExportSettingsInfo.ReportName
+            objExportSettingsInfo.ExportFormat = strReportFormat
+            objExportSettingsInfo.IncludeSQLFormat = blnIncludeSqlFormat
             Cursor.Current = Cursors.WaitCursor
 
 
             Dim objexportoptions As ExportOptions
-            objexportoptions = New ExportOptions(ce)
+            objexportoptions = New ExportOptions(objExportSettingsInfo)
             If objexportoptions.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 ' "Report Name" is added first so it leads the headers. Caller headers with the
                 ' same key are skipped rather than raising a duplicate-key error.
@@ -240,16 +240,16 @@ Public Class Main
                 End If
                 ' "XLS" is mapped to the Open XML exporter, so the file gets the ".XLSX"
                 ' extension.
-                If ce.ExportFormat = "XLS" Then
-                    ce.ExportFormat = "XLSX"
+                If objExportSettingsInfo.ExportFormat = "XLS" Then
+                    objExportSettingsInfo.ExportFormat = "XLSX"
                 End If
-                If ce.ExportFormat = "HTML" Then
+                If objExportSettingsInfo.ExportFormat = "HTML" Then
                     objCustomformat = New CustomHTMLExport()
-                ElseIf ce.ExportFormat = "CSV" Then
+                ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
                     objCustomformat = New CustomCSVExport()
-                ElseIf ce.ExportFormat = "XLSX" Then
+                ElseIf objExportSettingsInfo.ExportFormat = "XLSX" Then
                     objCustomformat = New CustomExcelExport()
-                ElseIf ce.ExportFormat = "SQL" Then
+                ElseIf objExportSettingsInfo.ExportFormat = "SQL" Then
                     IsSQLFormatSelected = True
                     ' A handle of 0 releases any window locked with LockWindowUpdate. This must
                     ' run before every exit that follows the dialog.
@@ -264,7 +264,7 @@ Public Class Main
                     .ProductVersion = ApplicationVersion
                     ' Example: directory "C:\Reports", report "Users" and format "CSV" give
                     ' "C:\Reports\Users.CSV".
-                    .InputFileName = Path.Combine(ce.ApplicationDirectoryPath, (ce.ReportName + "." + ce.ExportFormat))
+                    .InputFileName = Path.Combine(objExportSettingsInfo.ApplicationDirectoryPath, (objExportSettingsInfo.ReportName + "." + objExportSettingsInfo.ExportFormat))
                     .IsEval = IsEval
                     .StartReportProcessing()
                 End With
@@ -272,7 +272,7 @@ Public Class Main
             End If
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number.ToString(), ex.Message, cf, "New")
+            mGlob.WriteToLog(Err.Number.ToString(), ex.Message, MODULE_NAME, "New")
         End Try
     End Sub
 
@@ -377,7 +377,7 @@ ex:
             Cursor.Current = Cursors.WaitCursor
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number.ToString(), ex.Message, cf, "ExportReportsInteractivewithSQL")
+            mGlob.WriteToLog(Err.Number.ToString(), ex.Message, MODULE_NAME, "ExportReportsInteractivewithSQL")
         End Try
     End Sub
     'Export Reports from specific MDB file
@@ -438,7 +438,7 @@ ex:
 
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number.ToString(), ex.Message, cf, "ExportReportsInteractivewithMDB")
+            mGlob.WriteToLog(Err.Number.ToString(), ex.Message, MODULE_NAME, "ExportReportsInteractivewithMDB")
         End Try
     End Sub
     'Export the grid view through the export options
@@ -452,25 +452,25 @@ ex:
         Try
             ' A fresh settings object keeps choices from an earlier dialog from carrying over.
             ' Unlike the constructor, it carries the grid.
-            ce = New ExportSettingsInfo
-            ce.ReportName = ReportName
-            ce.ReportGenerateDate = ReportGenerateDate
-            ce.ErrorLogFilePath = ErrorLogFilePath
-            ce.ApplicationName = ApplicationName
-            ce.ApplicationVersion = ApplicationVersion
-            ce.ApplicationDirectoryPath = ApplicationDirectoryPath
-            ce.IsEval = IsEval
-            ce.MaxEvalRecordCount = MaxEvalRecordCount
-            ce.CurrentDateTime = CurrentDateTime
-            ce.Grd = Grd
-            ce.ReportHeadervalues = ReportHeaders
-            strInputFileName = ce.ReportName
+            objExportSettingsInfo = New ExportSettingsInfo
+            objExportSettingsInfo.ReportName = ReportName
+            objExportSettingsInfo.ReportGenerateDate = ReportGenerateDate
+            objExportSettingsInfo.ErrorLogFilePath = ErrorLogFilePath
+            objExportSettingsInfo.ApplicationName = ApplicationName
+            objExportSettingsInfo.ApplicationVersion = ApplicationVersion
+            objExportSettingsInfo.ApplicationDirectoryPath = ApplicationDirectoryPath
+            objExportSettingsInfo.IsEval = IsEval
+            objExportSettingsInfo.MaxEvalRecordCount = MaxEvalRecordCount
+            objExportSettingsInfo.CurrentDateTime = CurrentDateTime
+            objExportSettingsInfo.Grd = Grd
+            objExportSettingsInfo.ReportHeadervalues = ReportHeaders
+            strInputFileName = objExportSettingsInfo.ReportName
             Cursor.Current = Cursors.WaitCursor
             Dim objexportoptions As ExportOptions
-            objexportoptions = New ExportOptions(ce)
+            objexportoptions = New ExportOptions(objExportSettingsInfo)
             If objexportoptions.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 Dim exporthtml As New InteractiveExportProcess
-                exporthtml.objExportSettingsInfo = ce
+                exporthtml.objExportSettingsInfo = objExportSettingsInfo
                 exporthtml.ExportFromGridView()
                 exporthtml = Nothing
                 LockWindowUpdate(0)
@@ -482,7 +482,7 @@ ex:
             ' with AddReportHeader therefore last for one export. After an exception they stay.
             ReportHeaders.Clear()
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, cf, "ExportReportsUsingCustomExport")
+            mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportReportsUsingCustomExport")
             ExportReportsUsingCustomExport = False
         End Try
     End Function
@@ -494,7 +494,7 @@ ex:
             ' records it.
             System.Windows.Forms.MessageBox.Show("Report exported successfully.", mGlob.ProductShortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, cf, "EndCustomExportprocess")
+            mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EndCustomExportprocess")
         End Try
     End Sub
 

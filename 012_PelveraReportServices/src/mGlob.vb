@@ -1,6 +1,6 @@
 Public Module mGlob
     Public Const ERRLOG_PREFIX_NAME As String = "Pelvera.ReportServices - "
-    Private cg As String = "Pelvera.ReportServices - mGlob"
+    Private MODULE_NAME As String = "Pelvera.ReportServices - mGlob"
     Public Enum AuthenticationMode
         WindowsAuthentication = 0
         SQLAuthentication = 1
@@ -101,7 +101,7 @@ Public Module mGlob
         Catch ex As Exception
 
 
-            WriteToLog(Err.Number, Err.Description, cg, "OpenRecordsetEx_WithLocation")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "OpenRecordsetEx_WithLocation")
             blnRetVal = False
         End Try
 
@@ -143,7 +143,7 @@ Public Module mGlob
 
         Exit Sub
 ErrHndl:
-        WriteToLog(Err.Number, Err.Description, cg, "CloseConnection")
+        WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CloseConnection")
         Resume Next
 
     End Sub
@@ -171,7 +171,7 @@ ErrHndl:
 
         Exit Sub
 ErrHndl:
-        WriteToLog(Err.Number, Err.Description, cg, "CloseRecordset")
+        WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CloseRecordset")
         Resume Next
 
     End Sub
@@ -207,7 +207,7 @@ ErrHndl:
 
 ErrHndl:    ' error-handling routine
         OpenRecordSet = False
-        WriteToLog(Err.Number, Err.Description, cg, "OpenRecordset")
+        WriteToLog(Err.Number, Err.Description, MODULE_NAME, "OpenRecordset")
 
     End Function
 
@@ -242,7 +242,7 @@ ErrHndl:    ' error-handling routine
 
 ErrHndl:    ' error-handling routine
         OpenConnection = False
-        WriteToLog(Err.Number, Err.Description, cg, "OpenConnection")
+        WriteToLog(Err.Number, Err.Description, MODULE_NAME, "OpenConnection")
 
     End Function
     ' Procedure       :   OpenDBConnectionEx
@@ -296,7 +296,7 @@ ErrHndl:    ' error-handling routine
         Catch ex As Exception
 
             OpenDBConnectionEx = False
-            WriteToLog(Err.Number, Err.Description, cg, "OpenDBConnectionEx")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "OpenDBConnectionEx")
 
         End Try
 
@@ -322,7 +322,7 @@ ErrHndl:    ' error-handling routine
 
         Exit Sub
 ErrHndl:
-        WriteToLog(Err.Number, Err.Description, cg, "CloseDBConnectionEx")
+        WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CloseDBConnectionEx")
         Resume Next
     End Sub
     ' Procedure       :   ClosesRecordsetEx
@@ -344,7 +344,7 @@ ErrHndl:
 
         Exit Sub
 ErrHndl:
-        WriteToLog(Err.Number, Err.Description, cg, "CloseRecordsetEx")
+        WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CloseRecordsetEx")
         Resume Next
 
     End Sub
