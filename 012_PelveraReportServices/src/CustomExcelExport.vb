@@ -31,8 +31,8 @@ Partial Public Class CustomExcelExport
     Private _ExcelReportwriter As DocumentFormat.OpenXml.OpenXmlWriter
     Private _Items As List(Of DocumentFormat.OpenXml.Packaging.WorksheetPart)
     Private _worksheetPartItem As DocumentFormat.OpenXml.Packaging.WorksheetPart
-    Private _myDoc As DocumentFormat.OpenXml.Packaging.SpreadsheetDocument
-    Private _workbookPart As DocumentFormat.OpenXml.Packaging.WorkbookPart
+    Private _ReportDocument As DocumentFormat.OpenXml.Packaging.SpreadsheetDocument
+    Private _CurrentWorkbookPart As DocumentFormat.OpenXml.Packaging.WorkbookPart
     Private _StartIndex As Long
     Private _AddedRowIndex As Long
     Private _RemoveItems As List(Of DocumentFormat.OpenXml.Packaging.WorksheetPart)
@@ -275,18 +275,18 @@ Partial Public Class CustomExcelExport
     End Property
     Private Property ReportDocument As DocumentFormat.OpenXml.Packaging.SpreadsheetDocument
         Get
-            Return _myDoc
+            Return _ReportDocument
         End Get
         Set(value As DocumentFormat.OpenXml.Packaging.SpreadsheetDocument)
-            _myDoc = value
+            _ReportDocument = value
         End Set
     End Property
     Private Property CurrentWorkbookPart As DocumentFormat.OpenXml.Packaging.WorkbookPart
         Get
-            Return _workbookPart
+            Return _CurrentWorkbookPart
         End Get
         Set(value As DocumentFormat.OpenXml.Packaging.WorkbookPart)
-            _workbookPart = value
+            _CurrentWorkbookPart = value
         End Set
     End Property
     Private Property StartIndex As Long
