@@ -929,7 +929,7 @@ ErrHandler:
         Dim profileType As ScanProfileTypeEnum
         Dim strMsg As String
 
-        ' Fix for Defect HV-799
+        ' Without an initialized object (app path, log file, profile database) this raises spErrorObjectNotInitialized.
         If Not CheckObjectInitialized() Then
             strMsg = m_errorObjectNotInitialized
             Err.Raise(ScanProfileErrorConstants.spErrorObjectNotInitialized, m_strClassName, m_errorObjectNotInitialized)
