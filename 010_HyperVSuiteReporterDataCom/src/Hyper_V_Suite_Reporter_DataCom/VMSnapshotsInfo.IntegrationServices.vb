@@ -16,7 +16,7 @@ Partial Public Class VMSnapshotsInfo
     ''' Walks the host list selected by intCollectionMode and stores one row per VM snapshot, or one
     ''' placeholder row per VM, in tblSnapshotIntegrationInfo.
     ''' </summary>
-    Private Sub GetSnapshotsIntegrationReport(ByVal intCollectionMode As Short, ByVal strTargetBackEndDatabase As String)
+    Private Sub CollectSnapshotsIntegrationReport(ByVal intCollectionMode As Short, ByVal strTargetBackEndDatabase As String)
         Dim strTableName As String = ""
         Dim strCriteria As String
         Dim intRecordsCrossCount As Integer

@@ -12,7 +12,7 @@ Partial Public Class VMSnapshotsInfo
     ''' tblSnapshotManagementInfo. ByFilter picks the host list: 0 is the domain, 1 is the domain
     ''' summary and 2 is the saved profile.
     ''' </summary>
-    Private Sub CollectSnapshotsReport2(ByVal ByFilter As Short, ByVal DomainName As String)
+    Private Sub CollectSnapshotsManagementReport(ByVal ByFilter As Short, ByVal strDBName As String)
 
         Dim lngCtr As Integer
         Dim iRecCount As Integer
@@ -71,21 +71,21 @@ Partial Public Class VMSnapshotsInfo
                     If EnumMode = 0 Then
                         ' In EnumMode 0 the domain's computers are first written into tblServers,
                         ' and that table is then read as the host list.
-                        HyperVFunctions.GetComputersInDomain(mstrDomainName, DomainName, "Snapshots", TimeStamp)
-                        strSource = DomainName
+                        HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)
+                        strSource = strDBName
 
                         strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                     Else
-                        strSource = DomainName
+                        strSource = strDBName
 
                         strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                     End If
 
                 Case 1
-                    strSource = DomainName
+                    strSource = strDBName
                     strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
                 Case 2
-                    strSource = DomainName
+                    strSource = strDBName
                     strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                     ' Profile lists are filtered by both domain and profile name.
                     strSQLQuery = strSQLQuery & " AND [Profile Name] = " & Quotes(_profileName)
@@ -93,7 +93,7 @@ Partial Public Class VMSnapshotsInfo
             strSQLQueryVM = "SELECT * from " & strTableName & " WHERE " & strSQLQuery
             ' The count uses the same table and filter as strSQLQueryVM, so the progress maximum
             ' matches the number of rows the loop reads.
-            iRecCount = HyperVFunctions.GetRecordCount(strTableName, DomainName, "Snapshots", strSQLQuery)
+            iRecCount = HyperVFunctions.GetRecordCount(strTableName, strDBName, "Snapshots", strSQLQuery)
 
             objProcessingDlg.SetMaxProgressBarValue(iRecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
@@ -103,19 +103,19 @@ Partial Public Class VMSnapshotsInfo
             ' BackEndDatabase 0 uses the ADO helpers and any other value uses the Ex helpers, and
             ' every close below must use the helpers of the same branch.
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnected = OpenConnection(cnUpdate, DomainName)
+                blnConnected = OpenConnection(cnUpdate, strDBName)
                 ' The "where 1=2" filter returns no rows, so this recordset is opened only to get
                 ' the table's columns and append new snapshot rows.
                 blnRSHostsSRsJobDetails = OpenRecordSet(rsUpdate, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotManagementInfo where 1=2", cnUpdate, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
-                blnConnected1 = OpenConnection(cnData, DomainName)
+                blnConnected1 = OpenConnection(cnData, strDBName)
                 blnRSVMSRsSRs = OpenRecordSet(rsData, strSQLQueryVM, cnData, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
-                blnConnected = OpenDBConnectionEx(cnUpdate, DomainName)
+                blnConnected = OpenDBConnectionEx(cnUpdate, strDBName)
                 'Call the open recordset function
                 blnRSHostsSRsJobDetails = OpenRecordsetEx(cnUpdate, rsUpdate, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotManagementInfo where 1=2")
 
-                blnConnected1 = OpenDBConnectionEx(cnData, DomainName)
+                blnConnected1 = OpenDBConnectionEx(cnData, strDBName)
                 blnRSVMSRsSRs = OpenRecordsetEx(cnData, rsData, strSQLQueryVM)
             End If
             ' The checks are nested so each recordset and connection is closed only if it was
@@ -274,12 +274,12 @@ Partial Public Class VMSnapshotsInfo
                                             End If
                                         End If
                                     Else
-                                        HyperVFunctions.SetErrorInfo(DomainName, strHostName, mstrTabName, mstrTabName, CInt(lngerr), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, CInt(lngerr), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
                                     End If
 
                                 Catch exp As Exception
 
-                                    HyperVFunctions.SetErrorInfo(DomainName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
+                                    HyperVFunctions.SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
                                 End Try
 
                                 ' The counter advances even for hosts that failed or were skipped,

@@ -9,15 +9,15 @@ Partial Public Class VMSnapshotsInfo
 #Region "Declarations"
 #End Region
 
-#Region "CollectSnapshotMemory"
+#Region "CollectSnapshotsMemoryReport"
 
     ''' <summary>
     ''' Reads one host list, selected by intMode, and adds one tblSnapshotMemoryInfo row per
     ''' snapshot of each VM found. Mode 0 uses tblServers or tblADServers depending on EnumMode,
     ''' mode 1 uses tblDomainSummaryHostsList, and mode 2 uses tblProfileComputerList filtered by
-    ''' profile. objDomainConnection is a connection string, not an open connection.
+    ''' profile. strDBName is the report database name, not an open connection.
     ''' </summary>
-    Private Sub CollectSnapshotMemory(ByVal intMode As Short, ByVal objDomainConnection As String)
+    Private Sub CollectSnapshotsMemoryReport(ByVal intMode As Short, ByVal strDBName As String)
         Dim strSQL As String
         Dim blnConnOpen As Boolean = False
         Dim blnDomainConnOpen As Boolean = False
@@ -61,43 +61,43 @@ Partial Public Class VMSnapshotsInfo
                 If (EnumMode = 0) Then
                     ' In this mode the server table is filled first, so the record count and the
                     ' SELECT below see the freshly enumerated hosts.
-                    HyperVFunctions.GetComputersInDomain(mstrDomainName, objDomainConnection, "Snapshots", TimeStamp)
-                    strDomainName = objDomainConnection
+                    HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)
+                    strDomainName = strDBName
                     strTable = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                 Else
-                    strDomainName = objDomainConnection
+                    strDomainName = strDBName
                     strTable = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
             ElseIf (intMode = 1) Then
-                strDomainName = objDomainConnection
+                strDomainName = strDBName
                 strTable = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf (intMode = 2) Then
-                strDomainName = objDomainConnection
+                strDomainName = strDBName
                 strTable = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 strQuery = strQuery & " AND [Profile Name] = " & mGlob.Quotes(_profileName)
             End If
             strSQL = "SELECT * from " & strTable & " WHERE " & strQuery
             ' Despite its name, this holds the number of host rows and is used only as the
             ' progress maximum.
-            lngErrorNumber = HyperVFunctions.GetRecordCount(strTable, objDomainConnection, "Snapshots", strQuery)
+            lngErrorNumber = HyperVFunctions.GetRecordCount(strTable, strDBName, "Snapshots", strQuery)
             objProcessingDlg.SetMaxProgressBarValue(lngErrorNumber)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngHostsProcessed, lngErrorNumber)
             ' BackEndDatabase chooses between two helper families; each recordset and connection
             ' must be closed by the family that opened it.
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnOpen = mGlob.OpenConnection(objConn, objDomainConnection)
+                blnConnOpen = mGlob.OpenConnection(objConn, strDBName)
                 ' The "where 1=2" condition returns no rows, only the table's columns, so this
                 ' recordset serves purely as a target for AddNew and Update.
                 blnRecordSetOpen = mGlob.OpenRecordSet(objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2", objConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
-                blnDomainConnOpen = mGlob.OpenConnection(objDomainConnection1, objDomainConnection)
+                blnDomainConnOpen = mGlob.OpenConnection(objDomainConnection1, strDBName)
                 blnDomainRecordSetOpen = mGlob.OpenRecordSet(objDomainRecordSet, strSQL, objDomainConnection1, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
-                blnConnOpen = mGlob.OpenDBConnectionEx(objConn, objDomainConnection)
+                blnConnOpen = mGlob.OpenDBConnectionEx(objConn, strDBName)
                 blnRecordSetOpen = mGlob.OpenRecordsetEx(objConn, objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2")
 
-                blnDomainConnOpen = mGlob.OpenDBConnectionEx(objDomainConnection1, objDomainConnection)
+                blnDomainConnOpen = mGlob.OpenDBConnectionEx(objDomainConnection1, strDBName)
                 blnDomainRecordSetOpen = mGlob.OpenRecordsetEx(objDomainConnection1, objDomainRecordSet, strSQL)
             End If
             If blnConnOpen Then
@@ -229,12 +229,12 @@ Partial Public Class VMSnapshotsInfo
                                         ' Only unreachable hosts are recorded here, with the ping
                                         ' code. Hosts that answer but are not Hyper-V hosts are
                                         ' skipped without an error row.
-                                        Call HyperVFunctions.SetErrorInfo(objDomainConnection, strComputerName, mstrTabName, mstrTabName, lngPingCode, "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport", "Snapshots", TimeStamp)
+                                        Call HyperVFunctions.SetErrorInfo(strDBName, strComputerName, mstrTabName, mstrTabName, lngPingCode, "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport", "Snapshots", TimeStamp)
                                     End If
                                 Catch ex As Exception
                                     ' Err.Number and Err.Description reflect the caught exception.
                                     ' Logging it here lets the loop continue with the next host.
-                                    Call HyperVFunctions.SetErrorInfo(objDomainConnection, strComputerName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport", "Snapshots", TimeStamp)
+                                    Call HyperVFunctions.SetErrorInfo(strDBName, strComputerName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport", "Snapshots", TimeStamp)
                                 End Try
                                 ' The count advances for every host, whether it succeeded, failed
                                 ' or was skipped, so progress always reaches the record count when

@@ -16,10 +16,10 @@ Partial Public Class VMSnapshotsInfo
     ''' <summary>
     ''' Walks the host list for the domain, selected by Mode: 0 uses the server list, 1 the domain
     ''' summary list, 2 the profile list. For each host, one row per VM snapshot is written to
-    ''' tblSnapshotNetworkInfo. strTimeStamp identifies the report database that every connection
+    ''' tblSnapshotNetworkInfo. strDBName identifies the report database that every connection
     ''' opens.
     ''' </summary>
-    Private Sub CollectSnapshotsData(ByVal Mode As Short, ByVal strTimeStamp As String)
+    Private Sub CollectSnapshotsNetworkReport(ByVal Mode As Short, ByVal strDBName As String)
         Dim blnConnExists As Boolean = False
         Dim OSConn As Object = Nothing
         Dim blnRSExists As Boolean = False
@@ -43,18 +43,18 @@ Partial Public Class VMSnapshotsInfo
                 If EnumMode = 0 Then
                     ' In this mode the host list is first filled from the domain, then read back
                     ' from tblServers.
-                    HyperVFunctions.GetComputersInDomain(mstrDomainName, strTimeStamp, "Snapshots", TimeStamp)
-                    strTable = strTimeStamp
+                    HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)
+                    strTable = strDBName
                     strTempTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                 Else
-                    strTable = strTimeStamp
+                    strTable = strDBName
                     strTempTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
             ElseIf Mode = 1 Then
-                strTable = strTimeStamp
+                strTable = strDBName
                 strTempTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf Mode = 2 Then
-                strTable = strTimeStamp
+                strTable = strDBName
                 strTempTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 ' Profile mode narrows the host list to the current profile as well as the domain,
                 ' so _profileName must be set before this runs.
@@ -65,26 +65,26 @@ Partial Public Class VMSnapshotsInfo
 
             ' The count uses the same table and filter as strQuery2, so the progress maximum
             ' matches the number of rows the loop walks.
-            RecCount = HyperVFunctions.GetRecordCount(strTempTable, strTimeStamp, "Snapshots", strDomainQuery)
+            RecCount = HyperVFunctions.GetRecordCount(strTempTable, strDBName, "Snapshots", strDomainQuery)
             objProcessingDlg.SetMaxProgressBarValue(RecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
 
             objProcessingDlg.SetProgress(CurRecCount, RecCount)
 
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                blnConnExists = mGlob.OpenConnection(OSConn, strTimeStamp)
+                blnConnExists = mGlob.OpenConnection(OSConn, strDBName)
                 ' The "where 1=2" filter opens an empty recordset whose only job is to supply the
                 ' table's columns for AddNew. No existing rows are loaded.
                 blnRSExists = mGlob.OpenRecordSet(OSRS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2", OSConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 ' A second connection holds the read-only host list, while OSConn carries the
                 ' inserts into tblSnapshotNetworkInfo.
-                blnExConnExists = mGlob.OpenConnection(ExOSConn, strTimeStamp)
+                blnExConnExists = mGlob.OpenConnection(ExOSConn, strDBName)
                 blnExRSExists = mGlob.OpenRecordSet(ExOSRS, strQuery2, ExOSConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
-                blnConnExists = mGlob.OpenDBConnectionEx(OSConn, strTimeStamp)
+                blnConnExists = mGlob.OpenDBConnectionEx(OSConn, strDBName)
                 blnRSExists = mGlob.OpenRecordsetEx(OSConn, OSRS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2")
 
-                blnExConnExists = mGlob.OpenDBConnectionEx(ExOSConn, strTimeStamp)
+                blnExConnExists = mGlob.OpenDBConnectionEx(ExOSConn, strDBName)
                 blnExRSExists = mGlob.OpenRecordsetEx(ExOSConn, ExOSRS, strQuery2)
             End If
 
@@ -245,7 +245,7 @@ Partial Public Class VMSnapshotsInfo
                                                                             ' recorded against the VM. The row is still written
                                                                             ' below, with whatever values were filled before the
                                                                             ' failure.
-                                                                            HyperVFunctions.SetErrorInfo(strTimeStamp, strVirtualMachineName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetNetworkingStatusReport", "Networking", TimeStamp)
+                                                                            HyperVFunctions.SetErrorInfo(strDBName, strVirtualMachineName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetNetworkingStatusReport", "Networking", TimeStamp)
                                                                         End Try
                                                                     End If
 
@@ -291,13 +291,13 @@ Partial Public Class VMSnapshotsInfo
                                             End If
                                         End If
                                     Else
-                                        HyperVFunctions.SetErrorInfo(strTimeStamp, strHostName, mstrTabName, mstrTabName, CInt(intErrNum), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport", "Snapshots", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, CInt(intErrNum), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport", "Snapshots", TimeStamp)
                                     End If
                                 Catch ex As Exception
                                     ' Any other failure ends work on the current host only. The
                                     ' error is recorded against the host and the loop moves on to
                                     ' the next record.
-                                    HyperVFunctions.SetErrorInfo(strTimeStamp, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport", "Snapshots", TimeStamp)
+                                    HyperVFunctions.SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport", "Snapshots", TimeStamp)
                                 End Try
 
                                 ' Progress advances once per host record, whatever the outcome, so

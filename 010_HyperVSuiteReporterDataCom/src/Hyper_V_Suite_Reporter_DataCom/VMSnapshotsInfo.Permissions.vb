@@ -14,7 +14,7 @@ Partial Public Class VMSnapshotsInfo
     ''' Reads the host list chosen by reportLevel. For each reachable host it writes one row per
     ''' access rule on each VM's snapshot folder into tblSnapshotsACLInfo.
     ''' </summary>
-    Private Sub CollectSnapshots(ByVal reportLevel As Short, ByVal databaseName As String)
+    Private Sub CollectSnapshotsPermissionsReport(ByVal reportLevel As Short, ByVal databaseName As String)
         Try
             Dim status As ApplicationState.ConnectionStatus = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
             ' Every level reads only hosts of the current domain.

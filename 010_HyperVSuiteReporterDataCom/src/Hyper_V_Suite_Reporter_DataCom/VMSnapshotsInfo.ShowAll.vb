@@ -7,7 +7,7 @@ Partial Public Class VMSnapshotsInfo
     Inherits DataCollectionBase
 
     'This function collects the dynamic vmstate for Snapshots
-    Private Sub CollectSnapshotReport(ByVal iCollectionType As Short, ByVal sComputerName As String)
+    Private Sub CollectSnapshotsShowAllReport(ByVal iCollectionType As Short, ByVal strDBName As String)
 
         ' Walks the host list row by row. For each reachable host it reads every VM's state and
         ' checkpoints over WMI, and writes each checkpoint as a block of records whose rows list
@@ -126,19 +126,19 @@ Partial Public Class VMSnapshotsInfo
             ' before the table is counted and read.
             If iCollectionType = 0 Then
                 If EnumMode = 0 Then
-                    HyperVFunctions.GetComputersInDomain(mstrDomainName, sComputerName, "Snapshots", TimeStamp)
-                    sConditionValue = sComputerName
+                    HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)
+                    sConditionValue = strDBName
                     strCountTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
 
                 Else
-                    sConditionValue = sComputerName
+                    sConditionValue = strDBName
                     strCountTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
             ElseIf iCollectionType = 1 Then
-                sConditionValue = sComputerName
+                sConditionValue = strDBName
                 strCountTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf iCollectionType = 2 Then
-                sConditionValue = sComputerName
+                sConditionValue = strDBName
                 strCountTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 strConditionString = strConditionString & " AND [Profile Name] = " & Quotes(_profileName)
             End If
@@ -150,7 +150,7 @@ Partial Public Class VMSnapshotsInfo
 
             ' Given the same table and condition as the query above, so the progress maximum
             ' matches the host rows read.
-            lngRecCount = HyperVFunctions.GetRecordCount(strCountTableName, sComputerName, "Snapshots", strConditionString)
+            lngRecCount = HyperVFunctions.GetRecordCount(strCountTableName, strDBName, "Snapshots", strConditionString)
             objProcessingDlg.SetMaxProgressBarValue(lngRecCount)
 
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
@@ -158,21 +158,21 @@ Partial Public Class VMSnapshotsInfo
 
             'Open a Connection
             If ADConnectionManager.BackEndDatabase = 0 Then
-                OpenDBConnectionSuccess = OpenConnection(mobjConnectionDBVS, sComputerName)
+                OpenDBConnectionSuccess = OpenConnection(mobjConnectionDBVS, strDBName)
                 ' The condition 1=2 returns no rows, so this recordset only carries the table's
                 ' columns and serves as the target for AddNew. Optimistic locking lets it accept
                 ' updates.
                 OpenDBRecordsetSuccess = OpenRecordSet(mobjRecordsetVS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2", mobjConnectionDBVS, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
-                OpenDBConnectionSuccessInsert = OpenConnection(mobjConnectionInsert, sComputerName)
+                OpenDBConnectionSuccessInsert = OpenConnection(mobjConnectionInsert, strDBName)
                 ' The host list is read forward-only and read-only on a second connection, apart
                 ' from the one used for inserts. The loop below is driven by this recordset.
                 OpenDBRecordsetSuccessInsert = OpenRecordSet(mobjRecordsetInsert, strSQLQuery, mobjConnectionInsert, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                OpenDBConnectionSuccess = OpenDBConnectionEx(mobjConnectionDBVS, sComputerName)
+                OpenDBConnectionSuccess = OpenDBConnectionEx(mobjConnectionDBVS, strDBName)
                 OpenDBRecordsetSuccess = OpenRecordsetEx(mobjConnectionDBVS, mobjRecordsetVS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2")
 
-                OpenDBConnectionSuccessInsert = OpenDBConnectionEx(mobjConnectionInsert, sComputerName)
+                OpenDBConnectionSuccessInsert = OpenDBConnectionEx(mobjConnectionInsert, strDBName)
                 OpenDBRecordsetSuccessInsert = OpenRecordsetEx(mobjConnectionInsert, mobjRecordsetInsert, strSQLQuery)
             End If
 
@@ -579,14 +579,14 @@ Partial Public Class VMSnapshotsInfo
                                     Else
 
                                         'Machine is not pinging so we record the ping status as the error code
-                                        HyperVFunctions.SetErrorInfo(sComputerName, strComputerName, mstrTabName, mstrTabName, CInt(lngPingStatus), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strDBName, strComputerName, mstrTabName, mstrTabName, CInt(lngPingStatus), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
                                     End If
 
                                 Catch ex As Exception
                                     ' Any failure for a host, including a WMI connect or database
                                     ' write error, is logged with Err.Number and Err.Description,
                                     ' and the loop goes on with the next host.
-                                    HyperVFunctions.SetErrorInfo(sComputerName, strComputerName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
+                                    HyperVFunctions.SetErrorInfo(strDBName, strComputerName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
                                 End Try
 
                                 ' These steps stay outside the per-host handler so that a failing

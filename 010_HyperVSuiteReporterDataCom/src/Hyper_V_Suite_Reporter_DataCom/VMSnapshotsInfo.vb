@@ -188,21 +188,21 @@ CollectDataErr:
                 Case "Summary"
                     Call CollectSnapshotsReport(miScanOption, mstrReportDBName)
                 Case "Memory"
-                    Call CollectSnapshotMemory(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsMemoryReport(miScanOption, mstrReportDBName)
                 Case "Network"
-                    Call CollectSnapshotsData(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsNetworkReport(miScanOption, mstrReportDBName)
                 Case "Processor"
                     Call CollectSnapshotsProcessorReport(miScanOption, mstrReportDBName)
                 Case "Replication"
                     Call CollectSnapshotsReplicationReport(miScanOption, mstrReportDBName)
                 Case "Integration Services"
-                    Call GetSnapshotsIntegrationReport(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsIntegrationReport(miScanOption, mstrReportDBName)
                 Case "Management Actions"
-                    Call CollectSnapshotsReport2(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsManagementReport(miScanOption, mstrReportDBName)
                 Case "Show All"
-                    Call CollectSnapshotReport(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsShowAllReport(miScanOption, mstrReportDBName)
                 Case "Permissions"
-                    Call CollectSnapshots(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsPermissionsReport(miScanOption, mstrReportDBName)
             End Select
 
             'Close The Processing Form after Report Preparation is done
