@@ -69,49 +69,49 @@ Partial Public Class DataHandler
     ''' <summary>
     ''' Seeds default settings rows, but only into tables that have no rows at all.
     ''' </summary>
-    Private Sub ClearDb(ByRef AVar_ErrHandler As Object)
+    Private Sub SeedDefaultSettings(ByRef AObj_Conn As Object)
         Dim LObj_Rs As Object
         LObj_Rs = Nothing
         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             LObj_Rs = CreateObject("ADODB.Recordset")
-            LObj_Rs.Open("Select * from [tblTipSetting]", AVar_ErrHandler, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic)
+            LObj_Rs.Open("Select * from [tblTipSetting]", AObj_Conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic)
         Else
-            mGlob.OpenRecordsetEx(AVar_ErrHandler, LObj_Rs, "Select * from [tblTipSetting]")
+            mGlob.OpenRecordsetEx(AObj_Conn, LObj_Rs, "Select * from [tblTipSetting]")
         End If
 
         ' EOF and BOF together mean the table is empty; one existing row skips the seed.
         If LObj_Rs.EOF And LObj_Rs.bof Then
             ' 128 is ADO's adExecuteNoRecords, so no recordset is built for the insert.
-            AVar_ErrHandler.execute("insert into [tblTipSetting] values ('Y')", , 128S)
+            AObj_Conn.execute("insert into [tblTipSetting] values ('Y')", , 128S)
         End If
 
         LObj_Rs.Close()
 
         ' The same recordset object is reused after Close, which is why it must be closed first.
         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-            LObj_Rs.Open("Select * from [tblCustomPropertySettings]", AVar_ErrHandler, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic)
+            LObj_Rs.Open("Select * from [tblCustomPropertySettings]", AObj_Conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic)
         Else
-            mGlob.OpenRecordsetEx(AVar_ErrHandler, LObj_Rs, "Select * from tblCustomPropertySettings")
+            mGlob.OpenRecordsetEx(AObj_Conn, LObj_Rs, "Select * from tblCustomPropertySettings")
         End If
         ' The recordset is not reopened between these checks, so an empty table gets all five rows
         ' and a non-empty one gets none.
         If LObj_Rs.EOF And LObj_Rs.bof Then
-            AVar_ErrHandler.execute("insert into tblCustomPropertySettings values ('ShowActionPane','Y')", , 128S)
+            AObj_Conn.execute("insert into tblCustomPropertySettings values ('ShowActionPane','Y')", , 128S)
         End If
 
         If LObj_Rs.EOF And LObj_Rs.bof Then
-            AVar_ErrHandler.execute("insert into tblCustomPropertySettings values ('AutoHideMode','Y')", , 128S)
+            AObj_Conn.execute("insert into tblCustomPropertySettings values ('AutoHideMode','Y')", , 128S)
         End If
 
         If LObj_Rs.EOF And LObj_Rs.bof Then
-            AVar_ErrHandler.execute("insert into tblCustomPropertySettings values ('ActionPaneAlertMSG','Y')", , 128S)
+            AObj_Conn.execute("insert into tblCustomPropertySettings values ('ActionPaneAlertMSG','Y')", , 128S)
         End If
 
         If LObj_Rs.EOF And LObj_Rs.bof Then
-            AVar_ErrHandler.execute("insert into tblCustomPropertySettings values ('ShowConfigPane','Y')", , 128S)
+            AObj_Conn.execute("insert into tblCustomPropertySettings values ('ShowConfigPane','Y')", , 128S)
         End If
         If LObj_Rs.EOF And LObj_Rs.bof Then
-            AVar_ErrHandler.execute("insert into tblCustomPropertySettings values ('Startup','Y')", , 128S)
+            AObj_Conn.execute("insert into tblCustomPropertySettings values ('Startup','Y')", , 128S)
         End If
         LObj_Rs.Close()
         LObj_Rs = Nothing

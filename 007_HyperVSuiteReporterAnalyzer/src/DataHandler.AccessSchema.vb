@@ -5,7 +5,7 @@ Partial Public Class DataHandler
 	
 	''' <summary>
 	''' Makes sure the database for the named resource is ready. An existing settings database
-	''' (Filter, CustomView, CustomReport, Favorites or Schedule) is passed to ClearDb and kept. Any
+	''' (Filter, CustomView, CustomReport, Favorites or Schedule) is passed to SeedDefaultSettings and kept. Any
 	''' other name, or a missing file, gets a new file with the tables that name needs. Returns
 	''' False only when CreateMDB reports failure. Errors after that point are swallowed by the
 	''' handler, so True does not prove that every table exists.
@@ -44,10 +44,10 @@ Partial Public Class DataHandler
 					Select Case AStr_Resource
 						Case "Filter", "CustomView", "CustomReport", "Favorites", "Schedule"
 							If Len(Trim(Dir(DbName(AStr_Resource), FileAttribute.Normal))) Then
-								' An existing settings file is handed to ClearDb and the function
+								' An existing settings file is handed to SeedDefaultSettings and the function
 								' returns. None of the Create Table statements below run against
 								' it.
-								ClearDb(LObj_Conn)
+								SeedDefaultSettings(LObj_Conn)
 								
 								LObj_Conn.Close()
 								LObj_Conn = Nothing
@@ -103,10 +103,10 @@ Partial Public Class DataHandler
 				LObj_Conn.execute("Create Table [tblAccountsList]        ([TaskName] Text(255), ReportID Text(50), ServerName TEXT(255),  [Account Name] TEXT(255))", , &H80S)
 				LObj_Conn.execute("Create table [tblReportHostInputSettings] ([Domain Name] Text(255), [TaskName] Text(255), [Report Name] Text(55), [Host Input Option] Number, [Profile Name] Text(150), [Profile Type] Number)", , &H80S)
 				
-				' On a new file, ClearDb runs before the tables below exist, so whatever it does
+				' On a new file, SeedDefaultSettings runs before the tables below exist, so whatever it does
 				' cannot touch them. On the reuse path above it runs on the whole existing file
 				' instead.
-				ClearDb(LObj_Conn)
+				SeedDefaultSettings(LObj_Conn)
 				
 				LObj_Conn.execute("Create table [tblPrimaryKeyList] ([Report Name] Text(255),[Report Category] Text(255),[Key1] Text(255),[Key2] Text(255),[Key3] Text(255),[Key4] Text(255),[Key5] Text(255),[Key6] Text(255),[Key7] Text(255))", , &H80S)
 				LObj_Conn.execute("Create table [tblArchiveList] ([ArchiveName] Text(255),[ReportName] Text(255),[ServerReportName] Text(255),[ExportPath] Text(255),[ReportCategory] Text(255),[ArchivedDate] Text(255),[ArchivedTime] Text(255))", , &H80S)

@@ -58,7 +58,7 @@ Partial Public Class DataHandler
         GetTableResName = strTableResName
     End Function
     Public Sub MakeDefaultSQLTablesWithRes(ByRef ObjSqlConnection As Object, ByVal stDBName As String, ByVal strResourceName As String)
-        Dim Hex As Exception
+        Dim ex As Exception
         Try
             ' Option 128 runs each statement without returning records. If one Create fails, for
             ' example because tblError already exists, the remaining tables in this block are not
@@ -66,7 +66,7 @@ Partial Public Class DataHandler
             ObjSqlConnection.Execute("Create Table [" + ADConnectionManager.GetSQLTablesName + strResourceName + "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
             ObjSqlConnection.Execute("Create Table [" + ADConnectionManager.GetSQLTablesName + strResourceName + "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128S)
             ObjSqlConnection.Execute("Create Table [" + ADConnectionManager.GetSQLTablesName + strResourceName + "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
-        Catch Hex
+        Catch ex
             Call WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
         End Try
     End Sub
@@ -102,7 +102,7 @@ Partial Public Class DataHandler
         Dim rstTemp As Object = Nothing
         Dim strQry As String
         Dim blnRetVal As Boolean
-        Dim AderIt As Exception
+        Dim ex As Exception
         Try
             blnRetVal = False
             rstTemp = CreateObject("ADODB.Recordset")
@@ -120,7 +120,7 @@ Partial Public Class DataHandler
                     End If
                 End If
             End If
-        Catch AderIt
+        Catch ex
             ' On any error the result stays False and the failure is only logged.
             Call WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckSQLTablesEx")
         End Try
@@ -130,7 +130,7 @@ Partial Public Class DataHandler
     ''' Seeds default settings rows into the tip and custom property settings tables when they are
     ''' empty.
     ''' </summary>
-    Private Sub Add_New_Tables(ByRef ObjSqlConnection As Object, ByVal strResource As String)
+    Private Sub SeedDefaultSettingsWithRes(ByRef ObjSqlConnection As Object, ByVal strResource As String)
         Dim rsTemp As Object = Nothing
         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             rsTemp = CreateObject("ADODB.Recordset")
@@ -173,7 +173,7 @@ Partial Public Class DataHandler
     ''' <summary>
     ''' Reports whether an object named exactly strResource exists, then closes the recordset.
     ''' </summary>
-    Private Function check_table_fields(ByVal ObjSqlconnection As Object, ByRef strResource As String) As Boolean
+    Private Function SQLTableExists(ByVal ObjSqlconnection As Object, ByRef strResource As String) As Boolean
         Dim strQry As String
         Dim blnRetVal As Boolean
         Dim rstTemp As Object = Nothing
@@ -192,6 +192,6 @@ Partial Public Class DataHandler
             End If
         End If
         CloseRecordsetEx(rstTemp)
-        check_table_fields = blnRetVal
+        SQLTableExists = blnRetVal
     End Function
 End Class

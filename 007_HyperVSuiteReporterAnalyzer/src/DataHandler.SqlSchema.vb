@@ -43,19 +43,19 @@ Partial Public Class DataHandler
                         If OpenDBConnectionEx(LitmRS, LStr_DBName) = False Then
                         Else
                             ' REPORTS is not among the outer case labels, so only FILTER reaches
-                            ' check_table_fields from this point.
+                            ' SQLTableExists from this point.
                             If UCase(AStr_Resource) = "FILTER" Or UCase(AStr_Resource) = "REPORTS" Then
-                                check_table_fields(LitmRS, LStr_ResDBName)
+                                SQLTableExists(LitmRS, LStr_ResDBName)
                             End If
                             If UCase(AStr_Resource) = "FILTER" Or UCase(AStr_Resource) = "CUSTOMVIEW" Or UCase(AStr_Resource) = "CUSTOMREPORT" Or UCase(AStr_Resource) = "FAVORITES" Then
                                 If LBoolExists = True Then
                                     ' For these four resources, once the database exists,
-                                    ' Add_New_Tables runs on every call without the prefix check
+                                    ' SeedDefaultSettingsWithRes runs on every call without the prefix check
                                     ' used at the end of the schedule group. On this path the
                                     ' per-table creations in the schedule group are never reached.
                                     ' They run for these resources only when the database was
                                     ' created on this call or the first open failed.
-                                    Call Add_New_Tables(LitmRS, LStr_ResDBName)
+                                    Call SeedDefaultSettingsWithRes(LitmRS, LStr_ResDBName)
                                     ' The connection is closed here because Exit Function skips
                                     ' the CloseDBConnectionEx call at the end of the Try block.
                                     LitmRS.Close()
@@ -380,11 +380,11 @@ Partial Public Class DataHandler
                                            "[Host Name] nvarchar(255),[User Name] nvarchar(255),[Password] nvarchar(255))", , CShort(128))
                         End If
 
-                        ' Add_New_Tables runs here only when the prefix check, repeated after all
+                        ' SeedDefaultSettingsWithRes runs here only when the prefix check, repeated after all
                         ' the creations above, still reports no table. On the shortcut path for
                         ' existing databases it runs without this check.
                         If Not CheckSQLTablesEx(LitmRS, ADConnectionManager.GetSQLTablesName & LStr_ResDBName) Then
-                            Call Add_New_Tables(LitmRS, LStr_ResDBName)
+                            Call SeedDefaultSettingsWithRes(LitmRS, LStr_ResDBName)
                         End If
                     ' Unlike the report-area cases, this one calls the default-table routine
                     ' before creating its own tables, and it does not create tblADServers.
