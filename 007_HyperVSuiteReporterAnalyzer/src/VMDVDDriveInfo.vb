@@ -90,7 +90,7 @@ Imports AnalyzerCommon
             ' Only "Summary" is handled. Any other tab leaves FromClause empty.
             Select Case Selection
                 Case "Summary"
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         ' The clause always ends in a Where on the domain, so Query appends
                         ' further conditions with "And".
                         FromClause = "From tblVMDVDDriveInfo Where [Domain Name]=" & Quotes(m_DataHandler.GStr_Domain)
@@ -239,7 +239,7 @@ ErrHand:
             domain_name = m_DataHandler.CollectionKey
             ' The source database depends on the backend: DbName for backend 0, SingleSQLDbName
             ' otherwise.
-            src = IIf(ADConnectionManager.BackEndDatabase = 0, m_DataHandler.DbName(host_name), m_DataHandler.SingleSQLDbName(host_name))
+            src = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, m_DataHandler.DbName(host_name), m_DataHandler.SingleSQLDbName(host_name))
             Collect = True
             ' A forced refresh skips the status check and always clears and recollects.
             If blnRefreshData Then
@@ -274,7 +274,7 @@ ErrHand:
             ' so old and new results are not mixed.
             If blnRefreshData OrElse Resp = MsgBoxResult.Yes Then
                 For i = 0 To UBound(Tables)
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         If IS_RESOURCE_DOMAIN Then
                             ReportFunctions.Zap(Tables(i), .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                         ElseIf IS_RESOURCE_HOST Then
@@ -294,7 +294,7 @@ ErrHand:
                 Next
                 ' Clears this report's status rows for the same scope, so the status read after
                 ' collection reflects the new run.
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     If IS_RESOURCE_DOMAIN Then
                         ReportFunctions.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_HOST Then

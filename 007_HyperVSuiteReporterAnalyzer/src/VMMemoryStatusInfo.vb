@@ -95,7 +95,7 @@ Imports Hyper_V_Suite_Common
                     ' A BackEndDatabase of 0 means Access and uses the bare table name. SQL needs
                     ' the database, the dbo schema and the timestamp prefix. Both forms end in a
                     ' Where on Domain Name, which later clauses rely on.
-                    If (ADConnMgr.BackEndDatabase = 0) Then
+                    If (ADConnMgr.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                         [From] = "From tblMemoryStatus Where [Domain Name]=" & Quotes(gObjDataHandler.GStr_Domain)
                     Else
                         [From] = " From [" & ADConnMgr.GetSQLDBName() & "]" & "." & "dbo." & "[" & mGlob.GetSQLTablesPrefixName("Memory", gObjDataHandler.Gstr_TableTimeStamp) & "tblMemoryStatus] Where [Domain Name]=" & Quotes(gObjDataHandler.GStr_Domain)
@@ -257,7 +257,7 @@ ErrorExit:
         With gObjDataHandler
             IRptName = .GStr_Resource
             IsrcID = .CollectionKey
-            iDBName = IIf(ADConnMgr.BackEndDatabase = 0, .DbName(IRptName), .SingleSQLDbName(IRptName))
+            iDBName = IIf(ADConnMgr.BackEndDatabase = mGlob.DatabaseOption.MDB, .DbName(IRptName), .SingleSQLDbName(IRptName))
             ' True unless the user picks Cancel in the refresh prompt. A logged error does not
             ' clear it.
             Collect = True
@@ -288,7 +288,7 @@ ErrorExit:
                 ' The Tables property is read again on each pass. Its bounds come from the
                 ' "Summary" case.
                 For Idx = 0 To UBound(Tables)
-                    If BackEndDatabase = 0 Then
+                    If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         If IS_RESOURCE_DOMAIN Then
                             Zap(Tables(Idx), .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                         ElseIf IS_RESOURCE_HOST Then
@@ -307,7 +307,7 @@ ErrorExit:
                     End If
                 Next
                 '** Clear status object for this category
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     If IS_RESOURCE_DOMAIN Then
                         ' This removes the status row for this source and report, so the final
                         ' status check cannot read the previous run's row.

@@ -85,7 +85,7 @@ Public Class VMSettingsInfo
 			' leaves DbName empty.
 			Select Case Mid(m_DataHandler.GStr_Tab, InStr(m_DataHandler.GStr_Tab, "-") + 1).Trim
 				Case "VMSettings"
-					If ADConnectionManager.BackEndDatabase = 0 Then
+					If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 						' The source table is named per host, so host "HV01" reads from
 						' [HV01-tblAllSettingInfo]. m_HostName is only set in Collect, so calling
 						' this earlier gives "-tblAllSettingInfo".
@@ -98,7 +98,7 @@ Public Class VMSettingsInfo
 
 				'20-Dec-2008-Begin-Changes for Reports Grouping requirement- Replace Configuration by AllSettings
 				Case "All Settings"
-					If ADConnectionManager.BackEndDatabase = 0 Then
+					If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 						Dim SourceName As String = m_HostName & "-" & "tblAllSettingInfo"
 						DbName = "From [" & SourceName & "]"
 					Else
@@ -222,7 +222,7 @@ LocalError:
 			strCollectionKey = m_DataHandler.CollectionKey
 			' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called whatever
 			' the back end is.
-			strDbName = IIf(ADConnectionManager.BackEndDatabase = 0, m_DataHandler.DbName(strResource), m_DataHandler.SingleSQLDbName(strResource))
+			strDbName = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, m_DataHandler.DbName(strResource), m_DataHandler.SingleSQLDbName(strResource))
 			' Collect stays True once this line runs, even after a logged error. It is only False
 			' for an error before this line or a Cancel answer.
 			Collect = True
@@ -261,7 +261,7 @@ LocalError:
 				' Old rows for the chosen domain, host or virtual machine are deleted before
 				' collecting, so that the new run does not add to earlier results.
 				For iI = 0 To UBound(Tables)
-					If ADConnectionManager.BackEndDatabase = 0 Then
+					If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 						If IS_RESOURCE_DOMAIN Then
 							mReportFunctions.Zap(Tables(iI), .DbName("."), "[Domain Name]" & "=" & mReportFunctions.Quotes(.GStr_Domain))
 						ElseIf IS_RESOURCE_HOST Then
@@ -282,7 +282,7 @@ LocalError:
 
 				' The status row for this source and collection key is removed as well, so the
 				' status read at LocalExit comes from the new run.
-				If ADConnectionManager.BackEndDatabase = 0 Then
+				If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 					If IS_RESOURCE_DOMAIN Then
 						mReportFunctions.Zap("tblStatus", .DbName("."), "Src" & "=" & mReportFunctions.Quotes(.GStr_Domain) & " And " & "ReportName" & "=" & mReportFunctions.Quotes(.CollectionKey))
 					ElseIf IS_RESOURCE_HOST Then

@@ -109,55 +109,55 @@ Imports Hyper_V_Suite_Common
                 ' [database].dbo.[prefix + table], with the prefix built from the table time
                 ' stamp. Both forms end in a Where on [Domain Name], so later conditions are
                 ' joined with "And".
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     FromClause = "From " & "tblSnapshotsInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
                     FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotsInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Memory" Then
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     FromClause = "From " & "tblSnapshotMemoryInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
                     FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotMemoryInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Network" Then
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     FromClause = "From " & "tblSnapshotNetworkInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
                     FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotNetworkInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf Trim(strCat) = "Processor" Then
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     FromClause = "From " & "tblSnapshotProcessorInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
                     FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotProcessorInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Replication" Then
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     FromClause = "From " & "tblSnapshotReplicationInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
                     FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotReplicationInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Integration Services" Then
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     FromClause = "From " & "tblSnapshotIntegrationInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
                     FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotIntegrationInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Management Actions" Then
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     FromClause = "From " & "tblSnapshotManagementInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
                     FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotManagementInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Show All" Then
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     FromClause = "From " & "tblSnapshotAllInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
                     FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotAllInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Permissions" Then
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     FromClause = "From " & "tblSnapshotsACLInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
                     FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotsACLInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
@@ -375,7 +375,7 @@ HandlerErr:
         strCollectionKey = Me.mGobj_DataHandler.CollectionKey
         ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called whatever the
         ' backend is.
-        strReportDatabase = IIf(ADConnectionManager.BackEndDatabase = 0, Me.mGobj_DataHandler.DbName(strReportName), Me.mGobj_DataHandler.SingleSQLDbName(strReportName))
+        strReportDatabase = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Me.mGobj_DataHandler.DbName(strReportName), Me.mGobj_DataHandler.SingleSQLDbName(strReportName))
         ' Collect stays True on every later path except the user answering Cancel, including when
         ' an error is logged after this line.
         Collect = True
@@ -412,7 +412,7 @@ RefreshData:
         ' Deletes the rows of each category table for the current scope only. If no scope flag is
         ' set, nothing is deleted.
         For i = 0 To UBound(Tables)
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If mVariables.IS_RESOURCE_DOMAIN Then
                     mcodeGen.Zap(Tables(i), mdlDataHandler.DbName("."), "[Domain Name]=" & Quotes(mdlDataHandler.GStr_Domain))
                 ElseIf mVariables.IS_RESOURCE_HOST Then
@@ -432,7 +432,7 @@ RefreshData:
         Next
         ' The status row for this source and collection key is deleted too, so the old run's
         ' status is gone before the new collection starts.
-        If ADConnectionManager.BackEndDatabase = 0 Then
+        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             If mVariables.IS_RESOURCE_DOMAIN Then
                 'for case 1
                 mcodeGen.Zap("tblStatus", mdlDataHandler.DbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Domain) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))

@@ -290,7 +290,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(intProcessCount, lngComputers)
             'Retrieve Server(s) details from AD or Non-AD DB Tables...
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 blnADDBConnectionOpened = OpenConnection(adoCompNonAdDbConnection, mstrDBName)
                 ' "where 1=2" returns no rows and only the table's columns, giving an empty
                 ' recordset that AddNew can append to without loading existing data.
@@ -429,26 +429,26 @@ ErrHandler:
                                 objProcessingDlg.SetProgress(intProcessCount, lngComputers)
                                 adoCompADDbRecordset.MoveNext()
                             End While
-                            If BackEndDatabase = 0 Then
+                            If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                                 CloseRecordset(adoCompADDbRecordset, True)
                             Else
                                 CloseRecordsetEx(adoCompADDbRecordset)
                             End If
                         End If
-                        If BackEndDatabase = 0 Then
+                        If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                             CloseConnection(adoCompADDbConnection)
                         Else
                             CloseDBConnectionEx(adoCompADDbConnection)
                         End If
                     End If
-                    If BackEndDatabase = 0 Then
+                    If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         CloseRecordset(adoCompNonAdDbRecordset, True)
                     Else
                         CloseRecordsetEx(adoCompNonAdDbRecordset)
                     End If
 
                 End If
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     CloseConnection(adoCompNonAdDbConnection)
                 Else
                     CloseDBConnectionEx(adoCompNonAdDbConnection)
@@ -540,7 +540,7 @@ ErrHandler:
             objProcessingDlg.SetMaxProgressBarValue(intTotalCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(intProcessCount, intTotalCount)
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 blnADDBConnectionOpened = OpenConnection(adoCompNonAdDbConnection, mstrDBName)
                 blnADDBRecordsetOpened = OpenRecordSet(adoCompNonAdDbRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2", _
@@ -601,13 +601,13 @@ ErrHandler:
                               DATA_COLLECTION_MODULE, "GetIntegerationServicesReportForHost", "IntegrationServices", TimeStamp)
                     End Try
 
-                    If BackEndDatabase = 0 Then
+                    If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         CloseRecordset(adoCompNonAdDbRecordset, True)
                     Else
                         CloseRecordsetEx(adoCompNonAdDbRecordset)
                     End If
                 End If
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     CloseConnection(adoCompNonAdDbConnection)
                 Else
                     CloseDBConnectionEx(adoCompNonAdDbConnection)
@@ -701,7 +701,7 @@ ErrHandler:
             ' which quote the domain name.
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(intProcessCount, intTotalCount)
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 blnADDBConnectionOpened = OpenConnection(adoCompNonAdDbConnection, mstrDBName)
                 blnADDBRecordsetOpened = OpenRecordSet(adoCompNonAdDbRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2", _
@@ -757,13 +757,13 @@ ErrHandler:
                               DATA_COLLECTION_MODULE, "GetIntegerationServicesReportforVM", "IntegrationServices", TimeStamp)
                     End Try
 
-                    If BackEndDatabase = 0 Then
+                    If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         CloseRecordset(adoCompNonAdDbRecordset, True)
                     Else
                         CloseRecordsetEx(adoCompNonAdDbRecordset)
                     End If
                 End If
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     CloseConnection(adoCompNonAdDbConnection)
                 Else
                     CloseDBConnectionEx(adoCompNonAdDbConnection)

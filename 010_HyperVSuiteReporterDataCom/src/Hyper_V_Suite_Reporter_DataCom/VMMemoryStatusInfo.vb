@@ -324,7 +324,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngLoopCount, lngLoopMax)
             'Open the recordsets
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 'Open the connection to the database
                 blnOpenConnectionSucceeded = OpenConnection(conConnection, strDatabaseName)
                 ' The condition 1=2 returns no rows. The recordset only supplies the column layout
@@ -513,27 +513,27 @@ ErrHandler:
                                 rsTempData.MoveNext()
                             Loop
                             'Close the recordset and connection object
-                            If ADConnectionManager.BackEndDatabase = 0 Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 blnCloseRecordset = True
                                 CloseRecordset(rsTempData, blnCloseRecordset)
                             Else
                                 CloseRecordsetEx(rsTempData)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             CloseConnection(conTempConnection)
                         Else
                             CloseDBConnectionEx(conTempConnection)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         blnCloseRecordset = True
                         CloseRecordset(rsData, blnCloseRecordset)
                     Else
                         CloseRecordsetEx(rsData)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(conConnection)
                 Else
                     CloseDBConnectionEx(conConnection)
@@ -637,7 +637,7 @@ ErrHandler:
             objProcessingDlg.SetProgress(lngLoopCount, lngLoopMax)
 
             'Open the recordset
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 'Open the connection to the database
                 blnOpenConnectionSucceeded = OpenConnection(conConnection, strDatabaseName)
                 blnOpenRecordsetSucceeded = OpenRecordSet(rsData, "select * from " & GetSQLTablesPrefixName("Memory", TimeStamp) & "tblMemoryStatus where 1=2", conConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
@@ -742,14 +742,14 @@ ErrHandler:
                         HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
                     End Try
                     'Close the recordset and connection object
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         blnCloseRecordset = True
                         CloseRecordset(rsData, blnCloseRecordset)
                     Else
                         CloseRecordsetEx(rsData)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(conConnection)
                 Else
                     CloseDBConnectionEx(conConnection)
@@ -849,7 +849,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(lngLoopCount, lngLoopMax)
             'Open the recordset
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 'Open the connection to the database
                 blnOpenConnectionSucceeded = OpenConnection(conConnection, strDatabaseName)
                 blnOpenRecordsetSucceeded = OpenRecordSet(rsData, "select * from " & GetSQLTablesPrefixName("Memory", TimeStamp) & "tblMemoryStatus where 1=2", conConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
@@ -944,14 +944,14 @@ ErrHandler:
                         HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
                     End Try
                     'Close the recordset and connection object
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         blnCloseRecordset = True
                         CloseRecordset(rsData, blnCloseRecordset)
                     Else
                         CloseRecordsetEx(rsData)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(conConnection)
                 Else
                     CloseDBConnectionEx(conConnection)

@@ -519,7 +519,7 @@ ErrHandler:
             ' each object is released by the helper family that opened it. Two connections are
             ' used: one appends results, and the other reads the host list forward-only and
             ' read-only.
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnFlag = OpenConnection(oConn, str)
                 ' The WHERE 1=2 filter matches no rows. This opens an empty recordset that carries
@@ -733,7 +733,7 @@ ErrHandler:
                             ' Objects are closed in reverse order of opening: host recordset, host
                             ' connection, output recordset, output connection. Each close is
                             ' reached only when its own open and every earlier open returned True.
-                            If ADConnectionManager.BackEndDatabase = 0 Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                                 CloseRecordset(dtHostInfo, True)
                             Else
@@ -742,7 +742,7 @@ ErrHandler:
                             End If
                         End If
 
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                             CloseConnection(cmdHostInfo)
                         Else
@@ -752,7 +752,7 @@ ErrHandler:
 
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(rsSysInfo, True)
                     Else
@@ -761,7 +761,7 @@ ErrHandler:
                     End If
 
                 End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(oConn)
                 Else
@@ -877,7 +877,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(i, iRecordCount)
 
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnFlag = OpenConnection(oConn, strDatabaseName)
                 blnConnFlag = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", oConn, _
@@ -973,7 +973,7 @@ ErrHandler:
                                                                         cm, "GetNetworkingStatusReportForHost", "Networking", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(rsSysInfo, True)
                     Else
@@ -983,7 +983,7 @@ ErrHandler:
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(oConn)
                 Else
@@ -1099,7 +1099,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(i, iRecordCount)
 
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnFlag = OpenConnection(oConn, strDatabaseName)
                 blnConnFlag = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", oConn, _
@@ -1181,7 +1181,7 @@ ErrHandler:
                                                                      cm, "GetSummaryReportforVM", "Networking", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(rsSysInfo, True)
                     Else
@@ -1191,7 +1191,7 @@ ErrHandler:
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(oConn)
                 Else
@@ -1295,7 +1295,7 @@ ErrHandler:
             objProcessingDlg.SetMaxProgressBarValue(iRecordCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(i, iRecordCount)
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnFlag = OpenConnection(oConn, str)
                 ' Same empty-recordset approach as the Summary report, here on
@@ -1443,7 +1443,7 @@ ErrHandler:
 
                             Loop
 
-                            If ADConnectionManager.BackEndDatabase = 0 Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                                 CloseRecordset(dtHostInfo, True)
                             Else
@@ -1454,7 +1454,7 @@ ErrHandler:
 
                         End If
 
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                             CloseConnection(cmdHostInfo)
                         Else
@@ -1464,7 +1464,7 @@ ErrHandler:
 
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(rsSysInfo, True)
                     Else
@@ -1473,7 +1473,7 @@ ErrHandler:
                     End If
 
                 End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(oConn)
                 Else
@@ -1578,7 +1578,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(i, iRecordCount)
 
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnFlag = OpenConnection(oConn, strDatabaseName)
                 blnConnFlag = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", oConn, _
@@ -1658,7 +1658,7 @@ ErrHandler:
 
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(rsSysInfo, True)
                     Else
@@ -1668,7 +1668,7 @@ ErrHandler:
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(oConn)
                 Else
@@ -1778,7 +1778,7 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(i, iRecordCount)
 
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                 blnFlag = OpenConnection(oConn, strDatabaseName)
                 blnConnFlag = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", oConn, _
@@ -1844,7 +1844,7 @@ ErrHandler:
                                     cm, "GetManagementReportforVM", "Networking", TimeStamp)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                         CloseRecordset(rsSysInfo, True)
                     Else
@@ -1854,7 +1854,7 @@ ErrHandler:
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     CloseConnection(oConn)
                 Else

@@ -330,7 +330,7 @@ PrepareReport_Err:
                                 ' mstrHostName exactly is left out.
                                 If Not String.Equals(kvp.Key, strHostName) Then
                                     strFields = strFields + "[" & kvp.Key & "],"
-                                    If ADConnectionManager.BackEndDatabase = 0 Then
+                                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                         ' Every VM column is text limited to 255 characters in
                                         ' both back ends. Each cell is stored as a string,
                                         ' whatever the source type.
@@ -347,7 +347,7 @@ PrepareReport_Err:
                             ' Field lists the Attributes column followed by one bracketed column
                             ' per VM, in dictionary order. [S No] is not included.
                             Me.Field = "[Attributes]," & strFields
-                            If ADConnectionManager.BackEndDatabase = 0 Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 ' Table creation depends on BackEndDatabase: 0 selects Access
                                 ' (Jet) and any other value selects SQL Server. fillDataTableinDB
                                 ' makes the same test, so both must agree for rows to reach the
@@ -2337,7 +2337,7 @@ PrepareReport_Err:
             Dim i As Integer
             Try
                 'updates the record as we move through the recordset
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
                     If OpenConnection(DBCon, strPath) Then
                         ' The condition 1=2 never matches, so this opens an empty recordset. It is

@@ -82,7 +82,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetProgress(intCounter, intRecordsCrossCount)
             ' BackEndDatabase 0 uses the cursor-based open and close calls, and any other value
             ' uses the Ex variants. The close calls below branch the same way.
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnSnapshotIntegrationConnectionIsOpen = mGlob.OpenConnection(objSnapshotIntegrationConnection, strTargetBackEndDatabase)
                 ' The "where 1=2" filter opens an empty recordset that only carries the table's
                 ' columns, so AddNew can append rows without fetching existing data.
@@ -245,25 +245,25 @@ Partial Public Class VMSnapshotsInfo
                                 objProcessingDlg.SetProgress(intCounter, intRecordsCrossCount)
                                 objCollectionTypeRS.MoveNext()
                             End While
-                            If ADConnectionManager.BackEndDatabase = 0 Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 mGlob.CloseRecordset(objCollectionTypeRS, True)
                             Else
                                 mGlob.CloseRecordsetEx(objCollectionTypeRS)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             mGlob.CloseConnection(objCollectionTypeConnection)
                         Else
                             mGlob.CloseDBConnectionEx(objCollectionTypeConnection)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         mGlob.CloseRecordset(objSnapshotIntegrationRS, True)
                     Else
                         mGlob.CloseRecordsetEx(objSnapshotIntegrationRS)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     mGlob.CloseConnection(objSnapshotIntegrationConnection)
                 Else
                     mGlob.CloseDBConnectionEx(objSnapshotIntegrationConnection)

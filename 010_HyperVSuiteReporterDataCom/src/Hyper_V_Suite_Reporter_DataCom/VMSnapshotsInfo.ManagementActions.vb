@@ -102,7 +102,7 @@ Partial Public Class VMSnapshotsInfo
 
             ' BackEndDatabase 0 uses the ADO helpers and any other value uses the Ex helpers, and
             ' every close below must use the helpers of the same branch.
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnected = OpenConnection(cnUpdate, strDBName)
                 ' The "where 1=2" filter returns no rows, so this recordset is opened only to get
                 ' the table's columns and append new snapshot rows.
@@ -292,27 +292,27 @@ Partial Public Class VMSnapshotsInfo
 
                             Loop
 
-                            If ADConnectionManager.BackEndDatabase = 0 Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 CloseRecordset(rsData, True)
                             Else
                                 CloseRecordsetEx(rsData)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             CloseConnection(cnData)
                         Else
                             CloseDBConnectionEx(cnData)
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(rsUpdate, True)
                     Else
                         CloseRecordsetEx(rsUpdate)
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(cnUpdate)
                 Else
                     CloseDBConnectionEx(cnUpdate)

@@ -85,7 +85,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetProgress(lngHostsProcessed, lngErrorNumber)
             ' BackEndDatabase chooses between two helper families; each recordset and connection
             ' must be closed by the family that opened it.
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnOpen = mGlob.OpenConnection(objConn, strDBName)
                 ' The "where 1=2" condition returns no rows, only the table's columns, so this
                 ' recordset serves purely as a target for AddNew and Update.
@@ -246,25 +246,25 @@ Partial Public Class VMSnapshotsInfo
                             ' Resources close innermost first: the host recordset, then its
                             ' connection, then the output recordset and connection. Each is closed
                             ' only if its open flag was set.
-                            If ADConnectionManager.BackEndDatabase = 0 Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 mGlob.CloseRecordset(objDomainRecordSet, True)
                             Else
                                 mGlob.CloseRecordsetEx(objDomainRecordSet)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             mGlob.CloseConnection(objDomainConnection1)
                         Else
                             mGlob.CloseDBConnectionEx(objDomainConnection1)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         mGlob.CloseRecordset(objRecordSet, True)
                     Else
                         mGlob.CloseRecordsetEx(objRecordSet)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     mGlob.CloseConnection(objConn)
                 Else
                     mGlob.CloseDBConnectionEx(objConn)

@@ -100,7 +100,7 @@ Partial Public Class VMSnapshotsInfo
 
             ' A BackEndDatabase of 0 uses one set of open/close helpers and any other value uses
             ' the Ex helpers. The same choice is repeated when closing.
-            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
 
                 isWriteConnectionOpen = OpenConnection(writeConnection, databaseName)
 
@@ -309,25 +309,25 @@ Partial Public Class VMSnapshotsInfo
                             ' Resources are closed inside the same success checks that guarded
                             ' their use: read recordset, read connection, then write recordset and
                             ' write connection.
-                            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                                 CloseRecordset(readRecordset, True)
                             Else
                                 CloseRecordsetEx(readRecordset)
                             End If
                         End If
-                        If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                        If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                             CloseConnection(readConnection)
                         Else
                             CloseDBConnectionEx(readConnection)
                         End If
                     End If
-                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                         CloseRecordset(writeRecordset, True)
                     Else
                         CloseRecordsetEx(writeRecordset)
                     End If
                 End If
-                If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                     CloseConnection(writeConnection)
                 Else
                     CloseDBConnectionEx(writeConnection)

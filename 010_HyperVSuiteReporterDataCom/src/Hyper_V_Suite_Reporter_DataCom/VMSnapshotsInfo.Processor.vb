@@ -120,7 +120,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetProgress(lngPacketCount, lngRecordCount)
             ' The same BackEndDatabase test decides every open and close below, so each resource
             ' is closed by the helper family that opened it.
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 bConnRet = OpenConnection(objAppConnection1, strDataBaseName)
                 ' The "where 1=2" filter returns no rows, so this recordset holds only the table's
                 ' columns and serves purely as the target for AddNew inserts.
@@ -295,27 +295,27 @@ Partial Public Class VMSnapshotsInfo
                                 objRecordSet1.MoveNext()
                             Loop
 
-                            If ADConnectionManager.BackEndDatabase = 0 Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 CloseRecordset(objRecordSet1, True)
                             Else
                                 CloseRecordsetEx(objRecordSet1)
                             End If
 
                         End If
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             CloseConnection(objConnection1)
                         Else
                             CloseDBConnectionEx(objConnection1)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(objAppRecordSet1, True)
                     Else
                         CloseRecordsetEx(objAppRecordSet1)
                     End If
 
                 End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(objAppConnection1)
                 Else
                     CloseDBConnectionEx(objAppConnection1)

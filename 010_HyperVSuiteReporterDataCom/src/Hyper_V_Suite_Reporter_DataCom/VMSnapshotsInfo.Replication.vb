@@ -73,7 +73,7 @@ Namespace Hyper_V_Suite_Reporter_DataCom
 
                 ' BackEndDatabase 0 uses one set of open and close helpers and any other value
                 ' uses the Ex set. Each close below must use the same branch as its open.
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     blnInsertConnOpened = Hyper_V_Suite_Common.mGlob.OpenConnection(objInsertConn, strDatabasePath)
                     ' The "where 1=2" clause returns no rows. This gives an empty recordset with
                     ' the table's columns, used only for AddNew and Update. It sits on its own
@@ -263,25 +263,25 @@ Namespace Hyper_V_Suite_Reporter_DataCom
                                     objReadRs.MoveNext()
                                 Loop
 
-                                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                                     Hyper_V_Suite_Common.mGlob.CloseRecordset(objReadRs, True)
                                 Else
                                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objReadRs)
                                 End If
                             End If
-                            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                                 Hyper_V_Suite_Common.mGlob.CloseConnection(objReadConn)
                             Else
                                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objReadConn)
                             End If
                         End If
-                        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                             Hyper_V_Suite_Common.mGlob.CloseRecordset(objInsertRs, True)
                         Else
                             Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objInsertRs)
                         End If
                     End If
-                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         Hyper_V_Suite_Common.mGlob.CloseConnection(objInsertConn)
                     Else
                         Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objInsertConn)

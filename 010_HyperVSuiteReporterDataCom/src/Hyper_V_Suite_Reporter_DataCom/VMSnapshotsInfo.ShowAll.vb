@@ -157,7 +157,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetProgress(iCount, lngRecCount)
 
             'Open a Connection
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 OpenDBConnectionSuccess = OpenConnection(mobjConnectionDBVS, strDBName)
                 ' The condition 1=2 returns no rows, so this recordset only carries the table's
                 ' columns and serves as the target for AddNew. Optimistic locking lets it accept
@@ -602,28 +602,28 @@ Partial Public Class VMSnapshotsInfo
                             ' Closing runs inner to outer: the host recordset, its connection, the
                             ' insert recordset, then its connection. Each is closed only if its
                             ' own open succeeded.
-                            If ADConnectionManager.BackEndDatabase = 0 Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 CloseRecordset(mobjRecordsetInsert, True)
                             Else
                                 CloseRecordsetEx(mobjRecordsetInsert)
                             End If
 
                         End If
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             CloseConnection(mobjConnectionInsert)
                         Else
                             CloseDBConnectionEx(mobjConnectionInsert)
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(mobjRecordsetVS, True)
                     Else
                         CloseRecordsetEx(mobjRecordsetVS)
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     CloseConnection(mobjConnectionDBVS)
                 Else
                     CloseDBConnectionEx(mobjConnectionDBVS)
