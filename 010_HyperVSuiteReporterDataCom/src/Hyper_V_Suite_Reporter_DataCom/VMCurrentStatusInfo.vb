@@ -277,7 +277,7 @@ ErrHandler:
             ' stands.
             Select Case iEnumMode
                 Case Is = 0
-                    If (EnumMode = 0) Then
+                    If (EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY) Then
                         Call HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, "CurrentStatus", TimeStamp)
                         strTVRetrieveData = strDatabaseName
                         strTableName = GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblServers"

@@ -270,7 +270,7 @@ PrepareReport_Err:
 			DOMAIN_BASED = "[Domain Name] = " & Quotes(mstrDomainName)
 			Select Case iScanOption
 				Case 0 'Last scanned detail
-					If Me.EnumMode = 0 Then
+					If Me.EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
 						' EnumMode 0 first refreshes the domain computer list into tblServers and
 						' then reads it. Any other mode reads tblADServers as it stands.
 						HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, "DVDDrive", Me.TimeStamp)

@@ -294,7 +294,7 @@ ErrorLabel:
                 ' With EnumMode 0 the domain's computers are first written to tblServers by
                 ' GetComputersInDomain and then read. Any other EnumMode reads tblADServers as it
                 ' stands.
-                If EnumMode = 0 Then
+                If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, "HardDisk", TimeStamp)
                     strTimeStamp = strDatabaseName
                     strTableName = GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblServers"
@@ -950,7 +950,7 @@ ErrorLabel:
             ' Same host-list selection as in GetHardDiskInfo: 0 is the domain list (refreshed
             ' first when EnumMode is 0), 1 the summary host list, 2 the profile list.
             If iScanOption = 0 Then
-                If EnumMode = 0 Then
+                If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, "HardDisk", TimeStamp)
                     strTimeStamp = strDatabaseName
                     strTableName = GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblServers"

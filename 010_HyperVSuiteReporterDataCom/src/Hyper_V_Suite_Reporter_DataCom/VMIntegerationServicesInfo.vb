@@ -266,7 +266,7 @@ ErrHandler:
             ' is 0, or tblADServers otherwise. Mode 1 reads the domain summary host list. Mode 2
             ' reads the profile computer list, narrowed to the scan profile.
             If ienumMode = 0 Then
-                If EnumMode = 0 Then
+                If EnumMode = Hyper_V_Suite_Common.mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     Call GetComputersInDomain(mstrDomainName, mstrDBName, "IntegrationServices", TimeStamp)
                     CountTable = mstrDBName
                     strTableName = GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblServers"

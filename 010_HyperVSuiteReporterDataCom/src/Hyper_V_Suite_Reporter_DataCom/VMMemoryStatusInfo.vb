@@ -294,7 +294,7 @@ ErrHandler:
             ' restricted to the scan profile. All lists are filtered by domain name.
             Select Case iScanMode
                 Case 0
-                    If EnumMode = 0 Then
+                    If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                         Call HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, "Memory", TimeStamp)
                         strComputerFilter = strDatabaseName
                         strRecordSource = GetSQLTablesPrefixName("Memory", TimeStamp) & "tblServers"

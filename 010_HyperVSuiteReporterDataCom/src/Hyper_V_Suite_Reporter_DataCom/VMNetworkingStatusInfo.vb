@@ -471,7 +471,7 @@ ErrHandler:
                 ' tblServers is read only after GetComputersInDomain has been called for this
                 ' domain and TimeStamp. A nonzero EnumMode skips that call and reads tblADServers
                 ' as it stands.
-                If EnumMode = 0 Then
+                If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
 
                     HyperVMonitoring.HyperVFunctions.GetComputersInDomain(mstrDomainName, _
                                                     strDatabaseName, "Networking", TimeStamp)
@@ -1255,7 +1255,7 @@ ErrHandler:
 
             If iScanOption = 0 Then
 
-                If EnumMode = 0 Then
+                If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
 
                     HyperVMonitoring.HyperVFunctions.GetComputersInDomain(mstrDomainName, _
                                                     strDatabaseName, "Networking", TimeStamp)

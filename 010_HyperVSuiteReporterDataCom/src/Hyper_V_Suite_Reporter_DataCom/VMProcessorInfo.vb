@@ -426,7 +426,7 @@ ErrHandler:
                     ' In Active Directory mode (EnumMode 0), tblServers is refilled from the
                     ' domain before it is read. Any other EnumMode reads tblADServers as it
                     ' stands.
-                    If EnumMode = 0 Then 'Active Directory Mode
+                    If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then 'Active Directory Mode
 
                         'Retrieve the computers in the domain
                         HyperVFunctions.GetComputersInDomain(Me.mstrDomainName, strDatabaseName, "Processor", TimeStamp)
@@ -1364,7 +1364,7 @@ ErrHandler:
             strDomainNameProcessor = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
             Select Case iScanOption
                 Case 0 ' Entire Domain 
-                    If EnumMode = 0 Then 'Active Directory Mode
+                    If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then 'Active Directory Mode
                         'Retrieve the computers in the domain
                         HyperVFunctions.GetComputersInDomain(Me.mstrDomainName, strDatabaseName, "Processor", TimeStamp)
                         strWhereCondition = strDatabaseName
@@ -1978,7 +1978,7 @@ ErrHandler:
             strDomainNameProcessor = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
             Select Case iScanOption
                 Case 0 ' Entire Domain 
-                    If EnumMode = 0 Then 'Active Directory Mode
+                    If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then 'Active Directory Mode
                         'Retrieve the computers in the domain
                         HyperVFunctions.GetComputersInDomain(Me.mstrDomainName, strDatabaseName, "Processor", TimeStamp)
                         strWhereCondition = strDatabaseName

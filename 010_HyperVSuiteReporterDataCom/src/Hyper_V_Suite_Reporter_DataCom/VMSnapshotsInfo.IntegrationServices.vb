@@ -56,7 +56,7 @@ Partial Public Class VMSnapshotsInfo
             ' Mode 0 reads the domain's server list, mode 1 reads the domain summary host list,
             ' and mode 2 reads the profile computer list filtered by _profileName.
             If intCollectionMode = 0 Then
-                If EnumMode = 0 Then
+                If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     ' This is called before the count and SELECT below, which read tblServers.
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strTargetBackEndDatabase, "Snapshots", TimeStamp)
                     strComputerList = strTargetBackEndDatabase

@@ -68,7 +68,7 @@ Partial Public Class VMSnapshotsInfo
 
             Select Case ByFilter
                 Case 0
-                    If EnumMode = 0 Then
+                    If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                         ' In EnumMode 0 the domain's computers are first written into tblServers,
                         ' and that table is then read as the host list.
                         HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)

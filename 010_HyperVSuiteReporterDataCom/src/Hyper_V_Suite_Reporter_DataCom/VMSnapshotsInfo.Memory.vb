@@ -58,7 +58,7 @@ Partial Public Class VMSnapshotsInfo
             ' Every mode filters on the domain name; only mode 2 adds the profile condition below.
             strQuery = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
             If (intMode = 0) Then
-                If (EnumMode = 0) Then
+                If (EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY) Then
                     ' In this mode the server table is filled first, so the record count and the
                     ' SELECT below see the freshly enumerated hosts.
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)

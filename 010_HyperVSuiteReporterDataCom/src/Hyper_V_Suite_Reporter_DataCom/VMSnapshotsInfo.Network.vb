@@ -40,7 +40,7 @@ Partial Public Class VMSnapshotsInfo
             strDomainQuery = "[Domain Name] = " & Quotes(mstrDomainName)
 
             If Mode = 0 Then
-                If EnumMode = 0 Then
+                If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     ' In this mode the host list is first filled from the domain, then read back
                     ' from tblServers.
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)

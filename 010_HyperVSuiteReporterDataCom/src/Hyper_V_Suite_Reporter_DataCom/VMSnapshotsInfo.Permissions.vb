@@ -70,7 +70,7 @@ Partial Public Class VMSnapshotsInfo
             ' profile computer list. With EnumMode 0, level 0 first fills that server table from
             ' the domain before reading it.
             If (reportLevel = 0) Then
-                If EnumMode = 0 Then
+                If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, databaseName, "Snapshots", Me.TimeStamp)
                     sourceDatabase = databaseName
                     tableName = GetSQLTablesPrefixName("Snapshots", Me.TimeStamp) & "tblServers"

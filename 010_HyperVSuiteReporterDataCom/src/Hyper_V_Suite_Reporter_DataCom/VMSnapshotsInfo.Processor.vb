@@ -88,7 +88,7 @@ Partial Public Class VMSnapshotsInfo
             If (lType = 0) Then 'single domain
                 ' Mode 0 calls GetComputersInDomain before reading tblServers. Any other mode
                 ' reads tblADServers without that call.
-                If (EnumMode = 0) Then
+                If (EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY) Then
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strDataBaseName, "Snapshots", TimeStamp)
                     strServerName = strDataBaseName
                     ' Every table name is prefixed from "Snapshots" and TimeStamp, so the host

@@ -45,7 +45,7 @@ Namespace Hyper_V_Suite_Reporter_DataCom
                 ' Every source is restricted to rows for the current domain name.
                 strFilter = "[Domain Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(mstrDomainName)
                 If nSourceType = 0 Then
-                    If Me.EnumMode = 0 Then
+                    If Me.EnumMode = Hyper_V_Suite_Common.mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                         ' With EnumMode 0 the server table is refreshed from the domain before it
                         ' is read. Otherwise the stored AD server list is read as it is.
                         HyperVMonitoring.HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabasePath, "Snapshots", TimeStamp)

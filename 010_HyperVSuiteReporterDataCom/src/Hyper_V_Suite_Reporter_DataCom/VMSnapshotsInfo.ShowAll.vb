@@ -125,7 +125,7 @@ Partial Public Class VMSnapshotsInfo
             ' the profile computer list. Domain enumeration runs only for type 0 in EnumMode 0,
             ' before the table is counted and read.
             If iCollectionType = 0 Then
-                If EnumMode = 0 Then
+                If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)
                     sConditionValue = strDBName
                     strCountTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"

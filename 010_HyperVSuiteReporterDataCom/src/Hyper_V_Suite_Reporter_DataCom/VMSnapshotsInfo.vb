@@ -290,7 +290,7 @@ PrepareReportErr:
                 ' EnumMode is 0, and reads tblADServers without filling it otherwise. Option 1
                 ' reads tblDomainSummaryHostsList, and option 2 reads tblProfileComputerList.
                 If iScanOption = 0 Then
-                    If EnumMode = 0 Then
+                    If EnumMode = Hyper_V_Suite_Common.mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                         Call HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)
                         strSheetName = strDBName
                         strSheetName1 = (Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers")
