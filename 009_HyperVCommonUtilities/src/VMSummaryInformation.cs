@@ -1693,10 +1693,10 @@ namespace HyperVCommonUtilities
         /// SystemName, so a missing switch throws before any setting is read.
         /// </summary>
         public static void GetSnapShotNetworkAdvancedFeaturesV(string SnapShotName, ManagementScope scope,
-         out string MacSpooling, out string dhcpguard, out string Routerguard, out string Monitoring,
+         out string MacSpoofing, out string dhcpguard, out string Routerguard, out string Monitoring,
          out string NICTeaming)
         {
-            MacSpooling = String.Empty;
+            MacSpoofing = String.Empty;
             dhcpguard = String.Empty;
             NICTeaming = String.Empty;
             Monitoring = String.Empty;
@@ -1721,8 +1721,8 @@ namespace HyperVCommonUtilities
                         {
                             // this is the macaddress spoofing option
                             bool macspoofing = (bool)portallocsetting["AllowMacSpoofing"];
-                            if (macspoofing) { MacSpooling = "Enabled"; }
-                            else MacSpooling = "Disabled";
+                            if (macspoofing) { MacSpoofing = "Enabled"; }
+                            else MacSpoofing = "Disabled";
                             //this is the dhcp guard option
                             bool dhcpguards = (bool)portallocsetting["EnableDhcpGuard"];
                             if (dhcpguards) { dhcpguard = "Enabled"; }
@@ -1755,10 +1755,10 @@ namespace HyperVCommonUtilities
         /// none matches.
         /// </summary>
         public static void GetSnapShotNetworkAdvancedFeatures(string SnapShotName, ManagementScope scope,
-         out string MacSpooling, out string dhcpguard, out string Routerguard, out string Monitoring,
+         out string MacSpoofing, out string dhcpguard, out string Routerguard, out string Monitoring,
          out string NICTeaming)
         {
-            MacSpooling = String.Empty;
+            MacSpoofing = String.Empty;
             dhcpguard = String.Empty;
             NICTeaming = String.Empty;
             Monitoring = String.Empty;
@@ -1779,8 +1779,8 @@ namespace HyperVCommonUtilities
                         {
                             // this is the macaddress spoofing option
                             bool macspoofing = (bool)portallocsetting["AllowMacSpoofing"];
-                            if (macspoofing) { MacSpooling = "Enabled"; }
-                            else MacSpooling = "Disabled";
+                            if (macspoofing) { MacSpoofing = "Enabled"; }
+                            else MacSpoofing = "Disabled";
                             //this is the dhcp guard option
                             bool dhcpguards = (bool)portallocsetting["EnableDhcpGuard"];
                             if (dhcpguards) { dhcpguard = "Enabled"; }
@@ -2035,9 +2035,9 @@ namespace HyperVCommonUtilities
                 ManagementObject ComputerSystem = WmiUtilities.GetSnapShot(snapName, scope);
             
 
-                    ManagementObjectCollection oObjects = ComputerSystem.GetRelated("Msvm_ShutdownComponentSettingData");                   
+                    ManagementObjectCollection shutdownSettings = ComputerSystem.GetRelated("Msvm_ShutdownComponentSettingData");                   
                 ushort ShutdownState;
-                foreach (ManagementObject oBaseObject in oObjects)
+                foreach (ManagementObject oBaseObject in shutdownSettings)
                 {
                             // Check if the integration service is enabled 
                             ShutdownState = (ushort)oBaseObject["EnabledState"];
@@ -2048,10 +2048,10 @@ namespace HyperVCommonUtilities
                             else { OSshutdown = "Disabled"; }
                 }
                 // Get a list of integration serrvice for the specified vm
-                ManagementObjectCollection aObjects = ComputerSystem.GetRelated("Msvm_TimeSyncComponentSettingData");
+                ManagementObjectCollection timeSyncSettings = ComputerSystem.GetRelated("Msvm_TimeSyncComponentSettingData");
                 // Get the properties of the Settings
                 ushort TimeSyncState;
-                foreach (ManagementObject oBaseObject in aObjects)
+                foreach (ManagementObject oBaseObject in timeSyncSettings)
                 {
                         // Check if the integration service is enabled
                         TimeSyncState = (ushort)oBaseObject["EnabledState"];
@@ -2067,9 +2067,9 @@ namespace HyperVCommonUtilities
 
                 //Heartbeat
                 // Get a list of integration serrvice for the specified vm
-                ManagementObjectCollection cObjects = ComputerSystem.GetRelated("Msvm_HeartbeatComponentSettingData");
+                ManagementObjectCollection heartbeatSettings = ComputerSystem.GetRelated("Msvm_HeartbeatComponentSettingData");
                 // Get the properties of the Settings
-                foreach (ManagementObject oBaseObject in cObjects)
+                foreach (ManagementObject oBaseObject in heartbeatSettings)
                 {
                     // Check if the integration service is enabled 
                         ushort HeartbeatState = (ushort)oBaseObject["EnabledState"];
@@ -2085,9 +2085,9 @@ namespace HyperVCommonUtilities
                     }
                 //KVPExchange
                 // Get a list of integration serrvice for the specified vm
-                ManagementObjectCollection bObjects = ComputerSystem.GetRelated("Msvm_KvpExchangeComponentSettingData ");
+                ManagementObjectCollection kvpExchangeSettings = ComputerSystem.GetRelated("Msvm_KvpExchangeComponentSettingData ");
                 // Get the properties of the Settings
-                foreach (ManagementObject oBaseObject in bObjects)
+                foreach (ManagementObject oBaseObject in kvpExchangeSettings)
                 {
                     // Check if the integration service is enabled 
                         ushort DataExchangeState = (ushort)oBaseObject["EnabledState"];
@@ -2102,9 +2102,9 @@ namespace HyperVCommonUtilities
                     }
                 //VSSbackup
                 // Get a list of integration serrvice for the specified vm
-                ManagementObjectCollection dObjects = ComputerSystem.GetRelated("Msvm_VssComponentSettingData");
+                ManagementObjectCollection vssSettings = ComputerSystem.GetRelated("Msvm_VssComponentSettingData");
                 // Get the properties of the Settings
-                foreach (ManagementObject oBaseObject in dObjects)
+                foreach (ManagementObject oBaseObject in vssSettings)
                 {
                     // Check if the integration service is enabled 
                         ushort BackupState = (ushort)oBaseObject["EnabledState"];
