@@ -63,7 +63,7 @@ Partial Public Class DataHandler
 		CheckDb = False
 		
 		' Tables are only created after CreateMDB reports success for this path.
-		If Not dbCreator.CreateMDB(DbName(AStr_Resource)) Then Exit Function
+		If Not modGlob.CreateMDB(DbName(AStr_Resource)) Then Exit Function
 		
 		LObj_Conn = CreateObject("ADODB.Connection")
 		LObj_Conn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DbName(AStr_Resource))

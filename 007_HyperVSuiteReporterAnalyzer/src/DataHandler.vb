@@ -146,33 +146,33 @@ Partial Public Class DataHandler
     
     ''' <summary>
     ''' The path is not kept in this class; reading and writing go straight through to
-    ''' ArchiveHandler.GStr_AppPath, so any code that changes that member also changes what this
+    ''' modGlob.GStr_AppPath, so any code that changes that member also changes what this
     ''' property returns.
     ''' </summary>
     Public Property GStr_Path() As String
         Get
             'return the value of the file path
-            Return ArchiveHandler.GStr_AppPath
+            Return modGlob.GStr_AppPath
         End Get
         Set(ByVal value As String)
 
             'set the value of the active file path
-            ArchiveHandler.GStr_AppPath = value
+            modGlob.GStr_AppPath = value
         End Set
     End Property
 
     ''' <summary>
-    ''' Like GStr_Path, the resource name lives in ArchiveHandler.GStr_ResourceName rather than in a
+    ''' Like GStr_Path, the resource name lives in modGlob.GStr_ResourceName rather than in a
     ''' field of this class.
     ''' </summary>
     Public Property GStr_Resource() As String
         Get
-            Return ArchiveHandler.GStr_ResourceName
+            Return modGlob.GStr_ResourceName
         End Get
         Set(ByVal value As String)
             ' The value is stored as given, with no check for Nothing or an empty string, so
             ' callers must pass a usable name.
-            ArchiveHandler.GStr_ResourceName = value
+            modGlob.GStr_ResourceName = value
         End Set
     End Property
 

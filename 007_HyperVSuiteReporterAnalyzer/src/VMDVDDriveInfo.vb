@@ -151,13 +151,13 @@ ErrHand:
 
     Private ReadOnly Property GetCustom() As String
         Get
-            GetCustom = ReportFunctions.GetCustom(m_DataHandler)
+            GetCustom = modGlob.GetCustom(m_DataHandler)
         End Get
     End Property
 
     Private ReadOnly Property GetFilter() As String
         Get
-            GetFilter = ReportFunctions.GetFilter(m_DataHandler)
+            GetFilter = modGlob.GetFilter(m_DataHandler)
         End Get
     End Property
 
@@ -194,7 +194,7 @@ ErrHand:
     Public ReadOnly Property IsFiltered() As Boolean
         Get
             Dim Resp As String
-            Resp = ReportFunctions.GetFilter(m_DataHandler)
+            Resp = modGlob.GetFilter(m_DataHandler)
             ' A filter made only of spaces counts as not filtered.
             If Len(Trim(Resp)) <> 0 Then
                 IsFiltered = True
@@ -207,7 +207,7 @@ ErrHand:
     ReadOnly Property IsCustomized() As Boolean
         Get
             Dim Resp As String
-            Resp = ReportFunctions.GetCustom(m_DataHandler)
+            Resp = modGlob.GetCustom(m_DataHandler)
             If Len(Trim(Resp)) <> 0 Then
                 IsCustomized = True
             Else
@@ -276,19 +276,19 @@ ErrHand:
                 For i = 0 To UBound(Tables)
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         If IS_RESOURCE_DOMAIN Then
-                            ReportFunctions.Zap(Tables(i), .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
+                            modGlob.Zap(Tables(i), .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                         ElseIf IS_RESOURCE_HOST Then
-                            ReportFunctions.Zap(Tables(i), .DbName("."), "[Host Name]=" & Quotes(.GStr_Host))
+                            modGlob.Zap(Tables(i), .DbName("."), "[Host Name]=" & Quotes(.GStr_Host))
                         ElseIf IS_RESOURCE_VM Then
-                            ReportFunctions.Zap(Tables(i), .DbName("."), "[VM Name]=" & Quotes(.Gstr_VM))
+                            modGlob.Zap(Tables(i), .DbName("."), "[VM Name]=" & Quotes(.Gstr_VM))
                         End If
                     Else
                         If IS_RESOURCE_DOMAIN Then
-                            ReportFunctions.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
+                            modGlob.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                         ElseIf IS_RESOURCE_HOST Then
-                            ReportFunctions.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Host Name]=" & Quotes(.GStr_Host))
+                            modGlob.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Host Name]=" & Quotes(.GStr_Host))
                         ElseIf IS_RESOURCE_VM Then
-                            ReportFunctions.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[VM Name]=" & Quotes(.Gstr_VM))
+                            modGlob.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[VM Name]=" & Quotes(.Gstr_VM))
                         End If
                     End If
                 Next
@@ -296,19 +296,19 @@ ErrHand:
                 ' collection reflects the new run.
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     If IS_RESOURCE_DOMAIN Then
-                        ReportFunctions.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_HOST Then
-                        ReportFunctions.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_VM Then
-                        ReportFunctions.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey))
                     End If
                 Else
                     If IS_RESOURCE_DOMAIN Then
-                        ReportFunctions.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_HOST Then
-                        ReportFunctions.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_VM Then
-                        ReportFunctions.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey))
                     End If
                 End If
             End If

@@ -78,21 +78,21 @@ Public Class VMHardDiskInfo
             Select Case strTabName.Trim
                 Case "Summary"
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        [From] = "From " + "tblHardDiskInfo" + " Where [Domain Name]=" + LegacyStrings.Quotes(mobj_DataHandler.GStr_Domain)
+                        [From] = "From " + "tblHardDiskInfo" + " Where [Domain Name]=" + modGlob.Quotes(mobj_DataHandler.GStr_Domain)
                     Else
                         [From] = " From [" + ADConnectionManager.GetSQLDBName + "]" _
                                  + ".dbo." + "[" & GetSQLTablesPrefixName("HardDisk", mobj_DataHandler.Gstr_TableTimeStamp) & "tblHardDiskInfo]" _
                                  + " Where [Domain Name]=" _
-                                 & LegacyStrings.Quotes(mobj_DataHandler.GStr_Domain)
+                                 & modGlob.Quotes(mobj_DataHandler.GStr_Domain)
                     End If
                 Case "Permissions"
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        [From] = "From " + "tblHardDiskACL" + " Where [Domain Name]=" + LegacyStrings.Quotes(mobj_DataHandler.GStr_Domain)
+                        [From] = "From " + "tblHardDiskACL" + " Where [Domain Name]=" + modGlob.Quotes(mobj_DataHandler.GStr_Domain)
                     Else
                         [From] = " From [" + ADConnectionManager.GetSQLDBName + "]" _
                                  + ".dbo." + "[" & GetSQLTablesPrefixName("HardDisk", mobj_DataHandler.Gstr_TableTimeStamp) & "tblHardDiskACL]" _
                                  + " Where [Domain Name]=" _
-                                 & LegacyStrings.Quotes(mobj_DataHandler.GStr_Domain)
+                                 & modGlob.Quotes(mobj_DataHandler.GStr_Domain)
                     End If
             End Select
             Exit Property
@@ -143,12 +143,12 @@ ErrLabel:
 
     Private ReadOnly Property GetCustomScript() As String
         Get
-            Return LegacyStrings.GetCustom(mobj_DataHandler)
+            Return modGlob.GetCustom(mobj_DataHandler)
         End Get
     End Property
     Private ReadOnly Property GetWhereClauseForFilters() As String
         Get
-            Return LegacyStrings.GetFilter(mobj_DataHandler)
+            Return modGlob.GetFilter(mobj_DataHandler)
         End Get
     End Property
 
@@ -174,9 +174,9 @@ ErrLabel:
             If IS_RESOURCE_DOMAIN Then
                 Query = "Select  " + strCustom + [From]() + strWhereFilter
             ElseIf IS_RESOURCE_HOST Then
-                Query = "Select  " + strCustom + [From]() + strWhereFilter + "And [Host Name]=" + LegacyStrings.Quotes(mobj_DataHandler.GStrHost)
+                Query = "Select  " + strCustom + [From]() + strWhereFilter + "And [Host Name]=" + modGlob.Quotes(mobj_DataHandler.GStrHost)
             ElseIf IS_RESOURCE_VM Then
-                Query = "Select  " + strCustom + [From]() + strWhereFilter + "And [VM Name]=" + LegacyStrings.Quotes(mobj_DataHandler.GstrVM)
+                Query = "Select  " + strCustom + [From]() + strWhereFilter + "And [VM Name]=" + modGlob.Quotes(mobj_DataHandler.GstrVM)
             Else
                 Query = "Select  " + strCustom + [From]() + strWhereFilter
             End If
@@ -186,7 +186,7 @@ ErrLabel:
     ReadOnly Property IsFiltered() As Boolean
         Get
             Dim strTemp As String
-            strTemp = LegacyStrings.GetFilter(mobj_DataHandler)
+            strTemp = modGlob.GetFilter(mobj_DataHandler)
             If Len(Trim(strTemp)) Then
                 IsFiltered = True
             Else
@@ -199,7 +199,7 @@ ErrLabel:
     ReadOnly Property IsCustomized() As Boolean
         Get
             Dim strTemp As String
-            strTemp = LegacyStrings.GetCustom(mobj_DataHandler)
+            strTemp = modGlob.GetCustom(mobj_DataHandler)
             If Len(Trim(strTemp)) Then
                 IsCustomized = True
             Else
@@ -238,7 +238,7 @@ ErrLabel:
             strDBName = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mobj_DataHandler.DbName(strResName), mobj_DataHandler.SingleSQLDbName(strResName))
             Collect = True
             If blnRefreshData = False Then   ' result from previous snapshot display
-                strStatus = LegacyStrings.GetReportStatus(.GStr_Domain, strResKey, strDBName, blnDispPrgs, .GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
+                strStatus = modGlob.GetReportStatus(.GStr_Domain, strResKey, strDBName, blnDispPrgs, .GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
                 If strStatus = "Error" Then Exit Function
                 If strStatus = "Done" Then Exit Function
                 If strStatus = "Canceled" Then
@@ -267,37 +267,37 @@ ErrLabel:
             For i = 0 To UBound(Tables)
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     If IS_RESOURCE_DOMAIN Then
-                        LegacyStrings.Zap(Tables(i), .DbName("."), "[Domain Name]=" + LegacyStrings.Quotes(.GStr_Domain))
+                        modGlob.Zap(Tables(i), .DbName("."), "[Domain Name]=" + modGlob.Quotes(.GStr_Domain))
                     ElseIf IS_RESOURCE_HOST Then
-                        LegacyStrings.Zap(Tables(i), .DbName("."), "[Host Name]=" + LegacyStrings.Quotes(.GStr_Host))
+                        modGlob.Zap(Tables(i), .DbName("."), "[Host Name]=" + modGlob.Quotes(.GStr_Host))
                     ElseIf IS_RESOURCE_VM Then
-                        LegacyStrings.Zap(Tables(i), .DbName("."), "[VM Name]=" + LegacyStrings.Quotes(.Gstr_VM))
+                        modGlob.Zap(Tables(i), .DbName("."), "[VM Name]=" + modGlob.Quotes(.Gstr_VM))
                     End If
                 Else
                     If IS_RESOURCE_DOMAIN Then
-                        LegacyStrings.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Domain Name]=" + LegacyStrings.Quotes(.GStr_Domain))
+                        modGlob.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Domain Name]=" + modGlob.Quotes(.GStr_Domain))
                     ElseIf IS_RESOURCE_HOST Then
-                        LegacyStrings.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Host Name]=" + LegacyStrings.Quotes(.GStr_Host))
+                        modGlob.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Host Name]=" + modGlob.Quotes(.GStr_Host))
                     ElseIf IS_RESOURCE_VM Then
-                        LegacyStrings.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[VM Name]=" + LegacyStrings.Quotes(.Gstr_VM))
+                        modGlob.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[VM Name]=" + modGlob.Quotes(.Gstr_VM))
                     End If
                 End If
             Next i
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If IS_RESOURCE_DOMAIN Then
-                    LegacyStrings.Zap("tblStatus", .DbName("."), "Src=" & LegacyStrings.Quotes(.GStr_Domain) & " And ReportName=" & LegacyStrings.Quotes(.CollectionKey))
+                    modGlob.Zap("tblStatus", .DbName("."), "Src=" & modGlob.Quotes(.GStr_Domain) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
                 ElseIf IS_RESOURCE_HOST Then
-                    LegacyStrings.Zap("tblStatus", .DbName("."), "Src=" & LegacyStrings.Quotes(.GStr_Host) & " And ReportName=" & LegacyStrings.Quotes(.CollectionKey))
+                    modGlob.Zap("tblStatus", .DbName("."), "Src=" & modGlob.Quotes(.GStr_Host) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
                 ElseIf IS_RESOURCE_VM Then
-                    LegacyStrings.Zap("tblStatus", .DbName("."), "Src=" & LegacyStrings.Quotes(.Gstr_VM) & " And ReportName=" & LegacyStrings.Quotes(.CollectionKey))
+                    modGlob.Zap("tblStatus", .DbName("."), "Src=" & modGlob.Quotes(.Gstr_VM) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
                 End If
             Else
                 If IS_RESOURCE_DOMAIN Then
-                    LegacyStrings.ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & LegacyStrings.Quotes(.GStr_Domain) & " And ReportName=" & LegacyStrings.Quotes(.CollectionKey))
+                    modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & modGlob.Quotes(.GStr_Domain) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
                 ElseIf IS_RESOURCE_HOST Then
-                    LegacyStrings.ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & LegacyStrings.Quotes(.GStr_Host) & " And ReportName=" & LegacyStrings.Quotes(.CollectionKey))
+                    modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & modGlob.Quotes(.GStr_Host) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
                 ElseIf IS_RESOURCE_VM Then
-                    LegacyStrings.ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & LegacyStrings.Quotes(.Gstr_VM) & " And ReportName=" & LegacyStrings.Quotes(.CollectionKey))
+                    modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & modGlob.Quotes(.Gstr_VM) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
                 End If
             End If
 StartCollection:
@@ -319,11 +319,11 @@ StartCollection:
 Final:
         objVMHardDiskInfo = Nothing
         If IS_RESOURCE_DOMAIN Then
-            strStatus = LegacyStrings.GetReportStatus((mobj_DataHandler.GStr_Domain), strResKey, strDBName, blnDispPrgs, mobj_DataHandler.GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus((mobj_DataHandler.GStr_Domain), strResKey, strDBName, blnDispPrgs, mobj_DataHandler.GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = LegacyStrings.GetReportStatus((mobj_DataHandler.GStr_Host), strResKey, strDBName, blnDispPrgs, mobj_DataHandler.GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus((mobj_DataHandler.GStr_Host), strResKey, strDBName, blnDispPrgs, mobj_DataHandler.GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = LegacyStrings.GetReportStatus((mobj_DataHandler.Gstr_VM), strResKey, strDBName, blnDispPrgs, mobj_DataHandler.GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus((mobj_DataHandler.Gstr_VM), strResKey, strDBName, blnDispPrgs, mobj_DataHandler.GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
         End If
         Exit Function
 ErrLabel:

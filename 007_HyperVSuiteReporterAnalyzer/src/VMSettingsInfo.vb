@@ -154,13 +154,13 @@ LocalError:
 
 	Private ReadOnly Property Cust() As String
 		Get
-			Cust = mReportFunctions.GetCustom(m_DataHandler)
+			Cust = modGlob.GetCustom(m_DataHandler)
 		End Get
 	End Property
 
 	Private ReadOnly Property Filter() As String
 		Get
-			Filter = mReportFunctions.GetFilter(m_DataHandler)
+			Filter = modGlob.GetFilter(m_DataHandler)
 		End Get
 	End Property
 
@@ -190,7 +190,7 @@ LocalError:
 		Get
 			Dim strFilter As String
 
-			strFilter = mReportFunctions.GetFilter(m_DataHandler)
+			strFilter = modGlob.GetFilter(m_DataHandler)
 			' Any filter text other than blanks counts as filtered.
 			If Len(Trim$(strFilter)) Then
 				IsFiltered = True
@@ -227,7 +227,7 @@ LocalError:
 			' for an error before this line or a Cancel answer.
 			Collect = True
 			If blnRefreshData = False Then
-				strStatus = mReportFunctions.GetReportStatus(.GStr_Domain, strCollectionKey, strDbName, blnShowMessage, .GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
+				strStatus = modGlob.GetReportStatus(.GStr_Domain, strCollectionKey, strDbName, blnShowMessage, .GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
 				' Any other status, such as none yet, falls through and collects without clearing
 				' old rows.
 				Select Case strStatus
@@ -263,19 +263,19 @@ LocalError:
 				For iI = 0 To UBound(Tables)
 					If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 						If IS_RESOURCE_DOMAIN Then
-							mReportFunctions.Zap(Tables(iI), .DbName("."), "[Domain Name]" & "=" & mReportFunctions.Quotes(.GStr_Domain))
+							modGlob.Zap(Tables(iI), .DbName("."), "[Domain Name]" & "=" & modGlob.Quotes(.GStr_Domain))
 						ElseIf IS_RESOURCE_HOST Then
-							mReportFunctions.Zap(Tables(iI), .DbName("."), "[Host Name]" & "=" & mReportFunctions.Quotes(.GStr_Host))
+							modGlob.Zap(Tables(iI), .DbName("."), "[Host Name]" & "=" & modGlob.Quotes(.GStr_Host))
 						ElseIf IS_RESOURCE_VM Then
-							mReportFunctions.Zap(Tables(iI), .DbName("."), "[VM Name]" & "=" & mReportFunctions.Quotes(.Gstr_VM))
+							modGlob.Zap(Tables(iI), .DbName("."), "[VM Name]" & "=" & modGlob.Quotes(.Gstr_VM))
 						End If
 					Else
 						If IS_RESOURCE_DOMAIN Then
-							mReportFunctions.ZapSQLTable(Tables(iI), .SingleSQLDbName("."), "[Domain Name]" & "=" & mReportFunctions.Quotes(.GStr_Domain))
+							modGlob.ZapSQLTable(Tables(iI), .SingleSQLDbName("."), "[Domain Name]" & "=" & modGlob.Quotes(.GStr_Domain))
 						ElseIf IS_RESOURCE_HOST Then
-							mReportFunctions.ZapSQLTable(Tables(iI), .SingleSQLDbName("."), "[Host Name]" & "=" & mReportFunctions.Quotes(.GStr_Host))
+							modGlob.ZapSQLTable(Tables(iI), .SingleSQLDbName("."), "[Host Name]" & "=" & modGlob.Quotes(.GStr_Host))
 						ElseIf IS_RESOURCE_VM Then
-							mReportFunctions.ZapSQLTable(Tables(iI), .SingleSQLDbName("."), "[VM Name]" & "=" & mReportFunctions.Quotes(.Gstr_VM))
+							modGlob.ZapSQLTable(Tables(iI), .SingleSQLDbName("."), "[VM Name]" & "=" & modGlob.Quotes(.Gstr_VM))
 						End If
 					End If
 				Next
@@ -284,19 +284,19 @@ LocalError:
 				' status read at LocalExit comes from the new run.
 				If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 					If IS_RESOURCE_DOMAIN Then
-						mReportFunctions.Zap("tblStatus", .DbName("."), "Src" & "=" & mReportFunctions.Quotes(.GStr_Domain) & " And " & "ReportName" & "=" & mReportFunctions.Quotes(.CollectionKey))
+						modGlob.Zap("tblStatus", .DbName("."), "Src" & "=" & modGlob.Quotes(.GStr_Domain) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
 					ElseIf IS_RESOURCE_HOST Then
-						mReportFunctions.Zap("tblStatus", .DbName("."), "Src" & "=" & mReportFunctions.Quotes(.GStr_Host) & " And " & "ReportName" & "=" & mReportFunctions.Quotes(.CollectionKey))
+						modGlob.Zap("tblStatus", .DbName("."), "Src" & "=" & modGlob.Quotes(.GStr_Host) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
 					ElseIf IS_RESOURCE_VM Then
-						mReportFunctions.Zap("tblStatus", .DbName("."), "Src" & "=" & mReportFunctions.Quotes(.Gstr_VM) & " And " & "ReportName" & "=" & mReportFunctions.Quotes(.CollectionKey))
+						modGlob.Zap("tblStatus", .DbName("."), "Src" & "=" & modGlob.Quotes(.Gstr_VM) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
 					End If
 				Else
 					If IS_RESOURCE_DOMAIN Then
-						mReportFunctions.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & mReportFunctions.Quotes(.GStr_Domain) & " And " & "ReportName" & "=" & mReportFunctions.Quotes(.CollectionKey))
+						modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & modGlob.Quotes(.GStr_Domain) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
 					ElseIf IS_RESOURCE_HOST Then
-						mReportFunctions.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & mReportFunctions.Quotes(.GStr_Host) & " And " & "ReportName" & "=" & mReportFunctions.Quotes(.CollectionKey))
+						modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & modGlob.Quotes(.GStr_Host) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
 					ElseIf IS_RESOURCE_VM Then
-						mReportFunctions.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & mReportFunctions.Quotes(.Gstr_VM) & " And " & "ReportName" & "=" & mReportFunctions.Quotes(.CollectionKey))
+						modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & modGlob.Quotes(.Gstr_VM) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
 					End If
 				End If
 			End If
@@ -329,11 +329,11 @@ LocalError:
 LocalExit:
 		objVMSettings = Nothing
 		If IS_RESOURCE_DOMAIN Then
-			strStatus = mReportFunctions.GetReportStatus((m_DataHandler.GStr_Domain), strCollectionKey, strDbName, blnShowMessage, m_DataHandler.GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
+			strStatus = modGlob.GetReportStatus((m_DataHandler.GStr_Domain), strCollectionKey, strDbName, blnShowMessage, m_DataHandler.GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
 		ElseIf IS_RESOURCE_HOST Then
-			strStatus = mReportFunctions.GetReportStatus((m_DataHandler.GStr_Host), strCollectionKey, strDbName, blnShowMessage, m_DataHandler.GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
+			strStatus = modGlob.GetReportStatus((m_DataHandler.GStr_Host), strCollectionKey, strDbName, blnShowMessage, m_DataHandler.GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
 		ElseIf IS_RESOURCE_VM Then
-			strStatus = mReportFunctions.GetReportStatus((m_DataHandler.Gstr_VM), strCollectionKey, strDbName, blnShowMessage, m_DataHandler.GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
+			strStatus = modGlob.GetReportStatus((m_DataHandler.Gstr_VM), strCollectionKey, strDbName, blnShowMessage, m_DataHandler.GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
 		End If
 		Exit Function
 LocalError:

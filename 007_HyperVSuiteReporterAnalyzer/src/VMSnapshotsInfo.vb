@@ -110,57 +110,57 @@ Imports Hyper_V_Suite_Common
                 ' stamp. Both forms end in a Where on [Domain Name], so later conditions are
                 ' joined with "And".
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    FromClause = "From " & "tblSnapshotsInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = "From " & "tblSnapshotsInfo" & " Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
-                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotsInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotsInfo" & "] Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Memory" Then
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    FromClause = "From " & "tblSnapshotMemoryInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = "From " & "tblSnapshotMemoryInfo" & " Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
-                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotMemoryInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotMemoryInfo" & "] Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Network" Then
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    FromClause = "From " & "tblSnapshotNetworkInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = "From " & "tblSnapshotNetworkInfo" & " Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
-                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotNetworkInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotNetworkInfo" & "] Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf Trim(strCat) = "Processor" Then
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    FromClause = "From " & "tblSnapshotProcessorInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = "From " & "tblSnapshotProcessorInfo" & " Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
-                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotProcessorInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotProcessorInfo" & "] Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Replication" Then
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    FromClause = "From " & "tblSnapshotReplicationInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = "From " & "tblSnapshotReplicationInfo" & " Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
-                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotReplicationInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotReplicationInfo" & "] Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Integration Services" Then
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    FromClause = "From " & "tblSnapshotIntegrationInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = "From " & "tblSnapshotIntegrationInfo" & " Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
-                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotIntegrationInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotIntegrationInfo" & "] Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Management Actions" Then
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    FromClause = "From " & "tblSnapshotManagementInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = "From " & "tblSnapshotManagementInfo" & " Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
-                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotManagementInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotManagementInfo" & "] Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Show All" Then
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    FromClause = "From " & "tblSnapshotAllInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = "From " & "tblSnapshotAllInfo" & " Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
-                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotAllInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotAllInfo" & "] Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             ElseIf strCat = "Permissions" Then
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    FromClause = "From " & "tblSnapshotsACLInfo" & " Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = "From " & "tblSnapshotsACLInfo" & " Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 Else
-                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotsACLInfo" & "] Where [Domain Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStr_Domain)
+                    FromClause = " From [" & ADConnectionManager.GetSQLDBName & "]" & "." & "dbo" & "." & "[" & mGlob.GetSQLTablesPrefixName("Snapshots", mGobj_DataHandler.Gstr_TableTimeStamp) & "tblSnapshotsACLInfo" & "] Where [Domain Name]=" & modGlob.Quotes(mGobj_DataHandler.GStr_Domain)
                 End If
             Else
                 ' An unknown category yields an empty clause, so its queries have no From part.
@@ -275,12 +275,12 @@ HandlerErr:
     End Property
     Private ReadOnly Property Custom() As String
         Get
-            Custom = mcodeGen.GetCustom(mGobj_DataHandler)
+            Custom = modGlob.GetCustom(mGobj_DataHandler)
         End Get
     End Property
     Private ReadOnly Property Filter() As String
         Get
-            Filter = mcodeGen.GetFilter(mGobj_DataHandler)
+            Filter = modGlob.GetFilter(mGobj_DataHandler)
         End Get
     End Property
     ''' <summary>
@@ -314,11 +314,11 @@ HandlerErr:
                 strTmpQuery = "Select " & " " & strTmpCustom & FromClause & strTmpFilter
                 Query = strTmpQuery
             ElseIf IS_RESOURCE_HOST Then
-                strTmpQuery = "Select " & " " & strTmpCustom & FromClause & strTmpFilter & "And [Host Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GStrHost)
+                strTmpQuery = "Select " & " " & strTmpCustom & FromClause & strTmpFilter & "And [Host Name]=" & modGlob.Quotes(mGobj_DataHandler.GStrHost)
                 Query = strTmpQuery
 
             ElseIf IS_RESOURCE_VM Then
-                strTmpQuery = "Select " & " " & strTmpCustom & FromClause & strTmpFilter & "And [VM Name]=" & mcodeGen.Quotes(mGobj_DataHandler.GstrVM)
+                strTmpQuery = "Select " & " " & strTmpCustom & FromClause & strTmpFilter & "And [VM Name]=" & modGlob.Quotes(mGobj_DataHandler.GstrVM)
                 Query = strTmpQuery
             Else
                 strTmpQuery = "Select " & " " & strTmpCustom & FromClause & strTmpFilter
@@ -329,7 +329,7 @@ HandlerErr:
     Public ReadOnly Property IsFiltered() As Boolean
         Get
             Dim strTmpFilter As String
-            strTmpFilter = mcodeGen.GetFilter(mGobj_DataHandler)
+            strTmpFilter = modGlob.GetFilter(mGobj_DataHandler)
             ' Trims first, so a filter of only spaces counts as not filtered here, although Query
             ' would still append it.
             If Len(Trim(strTmpFilter)) <> 0 Then
@@ -342,7 +342,7 @@ HandlerErr:
     Public ReadOnly Property IsCustomized() As Boolean
         Get
             Dim strTmpCustom As String
-            strTmpCustom = mcodeGen.GetCustom(mGobj_DataHandler)
+            strTmpCustom = modGlob.GetCustom(mGobj_DataHandler)
             ' Trims first, so custom text of only spaces counts as not customized here, although
             ' Query would still use it.
             If Len(Trim(strTmpCustom)) <> 0 Then
@@ -383,7 +383,7 @@ HandlerErr:
             GoTo RefreshData
         End If
         ' This first check always keys the status on the domain, whatever the scope.
-        strStatus = mcodeGen.GetReportStatus(mdlDataHandler.GStr_Domain, strCollectionKey, strReportDatabase, blnTmpStatus, mdlDataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
+        strStatus = modGlob.GetReportStatus(mdlDataHandler.GStr_Domain, strCollectionKey, strReportDatabase, blnTmpStatus, mdlDataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
         ' An Error or Done status returns without collecting. Any status other than these and
         ' Cancelled falls through to collecting without clearing old rows.
         If strStatus = "Error" Then Exit Function
@@ -414,19 +414,19 @@ RefreshData:
         For i = 0 To UBound(Tables)
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If mVariables.IS_RESOURCE_DOMAIN Then
-                    mcodeGen.Zap(Tables(i), mdlDataHandler.DbName("."), "[Domain Name]=" & Quotes(mdlDataHandler.GStr_Domain))
+                    modGlob.Zap(Tables(i), mdlDataHandler.DbName("."), "[Domain Name]=" & Quotes(mdlDataHandler.GStr_Domain))
                 ElseIf mVariables.IS_RESOURCE_HOST Then
-                    mcodeGen.Zap(Tables(i), mdlDataHandler.DbName("."), "[Host Name]=" & Quotes(mdlDataHandler.GStr_Host))
+                    modGlob.Zap(Tables(i), mdlDataHandler.DbName("."), "[Host Name]=" & Quotes(mdlDataHandler.GStr_Host))
                 ElseIf mVariables.IS_RESOURCE_VM Then
-                    mcodeGen.Zap(Tables(i), mdlDataHandler.DbName("."), "[VM Name]=" & Quotes(mdlDataHandler.Gstr_VM))
+                    modGlob.Zap(Tables(i), mdlDataHandler.DbName("."), "[VM Name]=" & Quotes(mdlDataHandler.Gstr_VM))
                 End If
             Else
                 If mVariables.IS_RESOURCE_DOMAIN Then
-                    mcodeGen.ZapSQLTable(Tables(i), mdlDataHandler.SingleSQLDbName("."), "[Domain Name]=" & Quotes(mdlDataHandler.GStr_Domain))
+                    modGlob.ZapSQLTable(Tables(i), mdlDataHandler.SingleSQLDbName("."), "[Domain Name]=" & Quotes(mdlDataHandler.GStr_Domain))
                 ElseIf mVariables.IS_RESOURCE_HOST Then
-                    mcodeGen.ZapSQLTable(Tables(i), mdlDataHandler.SingleSQLDbName("."), "[Host Name]=" & Quotes(mdlDataHandler.GStr_Host))
+                    modGlob.ZapSQLTable(Tables(i), mdlDataHandler.SingleSQLDbName("."), "[Host Name]=" & Quotes(mdlDataHandler.GStr_Host))
                 ElseIf mVariables.IS_RESOURCE_VM Then
-                    mcodeGen.ZapSQLTable(Tables(i), mdlDataHandler.SingleSQLDbName("."), "[VM Name]=" & Quotes(mdlDataHandler.Gstr_VM))
+                    modGlob.ZapSQLTable(Tables(i), mdlDataHandler.SingleSQLDbName("."), "[VM Name]=" & Quotes(mdlDataHandler.Gstr_VM))
                 End If
             End If
         Next
@@ -435,13 +435,13 @@ RefreshData:
         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             If mVariables.IS_RESOURCE_DOMAIN Then
                 'for case 1
-                mcodeGen.Zap("tblStatus", mdlDataHandler.DbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Domain) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
+                modGlob.Zap("tblStatus", mdlDataHandler.DbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Domain) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
             ElseIf mVariables.IS_RESOURCE_HOST Then
                 'for case 2
-                mcodeGen.Zap("tblStatus", mdlDataHandler.DbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Host) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
+                modGlob.Zap("tblStatus", mdlDataHandler.DbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Host) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
             ElseIf mVariables.IS_RESOURCE_VM Then
                 'for case 2
-                mcodeGen.Zap("tblStatus", mdlDataHandler.DbName("."), "Src=" & Quotes(mdlDataHandler.Gstr_VM) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
+                modGlob.Zap("tblStatus", mdlDataHandler.DbName("."), "Src=" & Quotes(mdlDataHandler.Gstr_VM) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
 
             End If
         Else
@@ -449,11 +449,11 @@ RefreshData:
             ' "Snapshots".
             If mVariables.IS_RESOURCE_DOMAIN Then
                 'for case 1
-                mcodeGen.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Domain) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
+                modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Domain) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
             ElseIf mVariables.IS_RESOURCE_HOST Then
-                mcodeGen.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Host) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
+                modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Host) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
             ElseIf mVariables.IS_RESOURCE_VM Then
-                mcodeGen.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.Gstr_VM) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
+                modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.Gstr_VM) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
 
             End If
         End If
@@ -483,11 +483,11 @@ CollectData:
         ' Unlike the first check, the status source here follows the scope: domain, host or VM
         ' name. With no scope flag set, strStatus keeps its earlier value.
         If IS_RESOURCE_DOMAIN Then
-            strStatus = mcodeGen.GetReportStatus(mGobj_DataHandler.GStr_Domain, strCollectionKey, strReportDatabase, blnTmpStatus, mGobj_DataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(mGobj_DataHandler.GStr_Domain, strCollectionKey, strReportDatabase, blnTmpStatus, mGobj_DataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = mcodeGen.GetReportStatus(mGobj_DataHandler.GStr_Host, strCollectionKey, strReportDatabase, blnTmpStatus, mGobj_DataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(mGobj_DataHandler.GStr_Host, strCollectionKey, strReportDatabase, blnTmpStatus, mGobj_DataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = mcodeGen.GetReportStatus(mGobj_DataHandler.Gstr_VM, strCollectionKey, strReportDatabase, blnTmpStatus, mGobj_DataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(mGobj_DataHandler.Gstr_VM, strCollectionKey, strReportDatabase, blnTmpStatus, mGobj_DataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
         End If
         Exit Function
 HandlerErr:

@@ -69,23 +69,23 @@ Public Class VMNetworkingStatusInfo
             Select Case tmpvalue.Trim
                 Case "Summary"
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        [From] = "From tblVMNetworkingStatus Where [Domain Name]=" & ReportHelper.Quotes(obj_DataHandler.GStr_Domain)
+                        [From] = "From tblVMNetworkingStatus Where [Domain Name]=" & modGlob.Quotes(obj_DataHandler.GStr_Domain)
                     Else
                         [From] = " From [" & _
                         ADConnectionManager.GetSQLDBName & "]" & ".dbo." & _
                         "[" & mGlob.GetSQLTablesPrefixName("Networking", obj_DataHandler.Gstr_TableTimeStamp) & _
                         "tblVMNetworkingStatus] Where [Domain Name]=" & _
-                         ReportHelper.Quotes(obj_DataHandler.GStr_Domain)
+                         modGlob.Quotes(obj_DataHandler.GStr_Domain)
                     End If
                 Case "Advanced Features"
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        [From] = "From tblAdvancedFeatures Where [Domain Name]=" & ReportHelper.Quotes(obj_DataHandler.GStr_Domain)
+                        [From] = "From tblAdvancedFeatures Where [Domain Name]=" & modGlob.Quotes(obj_DataHandler.GStr_Domain)
                     Else
                         [From] = " From [" & _
                         ADConnectionManager.GetSQLDBName & "]" & ".dbo." & _
                         "[" & mGlob.GetSQLTablesPrefixName("Networking", obj_DataHandler.Gstr_TableTimeStamp) & _
                         "tblAdvancedFeatures] Where [Domain Name]=" & _
-                         ReportHelper.Quotes(obj_DataHandler.GStr_Domain)
+                         modGlob.Quotes(obj_DataHandler.GStr_Domain)
                     End If
                 Case Else
                     ' An unknown tab gives an empty From, so queries built from it have no table.
@@ -142,12 +142,12 @@ ErrorHandler:
     End Property
     Private ReadOnly Property GetCustom() As String
         Get
-            GetCustom = ReportHelper.GetCustom(obj_DataHandler)
+            GetCustom = modGlob.GetCustom(obj_DataHandler)
         End Get
     End Property
     Private ReadOnly Property GetFilter() As String
         Get
-            GetFilter = ReportHelper.GetFilter(obj_DataHandler)
+            GetFilter = modGlob.GetFilter(obj_DataHandler)
         End Get
     End Property
     Public ReadOnly Property DefaultQuery() As String
@@ -174,9 +174,9 @@ ErrorHandler:
             If IS_RESOURCE_DOMAIN Then
                 Query = "Select  " & Fld & Me.From & Fltr
             ElseIf IS_RESOURCE_HOST Then
-                Query = "Select  " & Fld & Me.From & Fltr & "And [Host Name]=" & ReportHelper.Quotes(obj_DataHandler.GStrHost)
+                Query = "Select  " & Fld & Me.From & Fltr & "And [Host Name]=" & modGlob.Quotes(obj_DataHandler.GStrHost)
             ElseIf IS_RESOURCE_VM Then
-                Query = "Select  " & Fld & Me.From & Fltr & "And [VM Name]=" & ReportHelper.Quotes(obj_DataHandler.GstrVM)
+                Query = "Select  " & Fld & Me.From & Fltr & "And [VM Name]=" & modGlob.Quotes(obj_DataHandler.GstrVM)
             Else
                 Query = "Select  " & Fld & Me.From & Fltr
             End If
@@ -185,7 +185,7 @@ ErrorHandler:
     Public ReadOnly Property IsFiltered() As Boolean
         Get
             Dim strFilter As String
-            strFilter = ReportHelper.GetFilter(obj_DataHandler)
+            strFilter = modGlob.GetFilter(obj_DataHandler)
             ' A nonzero length converts to True. A filter of only spaces counts as no filter.
             If Len(Trim(strFilter)) Then
                 IsFiltered = True
@@ -197,7 +197,7 @@ ErrorHandler:
     Public ReadOnly Property IsCustomized() As Boolean
         Get
             Dim strCustom As String
-            strCustom = ReportHelper.GetCustom(obj_DataHandler)
+            strCustom = modGlob.GetCustom(obj_DataHandler)
             If Len(Trim(strCustom)) Then
                 IsCustomized = True
             Else
@@ -238,7 +238,7 @@ ErrorHandler:
         ' When data is not refreshed, an existing "Done" or "Error" result is returned as is, with
         ' no new collection.
         If Not blnRefreshData Then
-            strStatus = ReportHelper.GetReportStatus(obj_DataHandler.GStr_Domain, l_collection_key, l_str_database, BlnUi, obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(obj_DataHandler.GStr_Domain, l_collection_key, l_str_database, BlnUi, obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
             Select Case strStatus
                 Case "Error"
                     Exit Function
@@ -277,19 +277,19 @@ ErrorHandler:
         For l_int_Tables = 0 To UBound(Tables)
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 If IS_RESOURCE_DOMAIN Then
-                    Call ReportHelper.Zap(Tables(l_int_Tables), obj_DataHandler.DbName("."), "[Domain Name]=" & ReportHelper.Quotes(obj_DataHandler.GStr_Domain))
+                    Call modGlob.Zap(Tables(l_int_Tables), obj_DataHandler.DbName("."), "[Domain Name]=" & modGlob.Quotes(obj_DataHandler.GStr_Domain))
                 ElseIf IS_RESOURCE_HOST Then
-                    Call ReportHelper.Zap(Tables(l_int_Tables), obj_DataHandler.DbName("."), "[Host Name]=" & ReportHelper.Quotes(obj_DataHandler.GStr_Host))
+                    Call modGlob.Zap(Tables(l_int_Tables), obj_DataHandler.DbName("."), "[Host Name]=" & modGlob.Quotes(obj_DataHandler.GStr_Host))
                 ElseIf IS_RESOURCE_VM Then
-                    Call ReportHelper.Zap(Tables(l_int_Tables), obj_DataHandler.DbName("."), "[VM Name]=" & ReportHelper.Quotes(obj_DataHandler.Gstr_VM))
+                    Call modGlob.Zap(Tables(l_int_Tables), obj_DataHandler.DbName("."), "[VM Name]=" & modGlob.Quotes(obj_DataHandler.Gstr_VM))
                 End If
             Else
                 If IS_RESOURCE_DOMAIN Then
-                    Call ReportHelper.ZapSQLTable(Tables(l_int_Tables), obj_DataHandler.SingleSQLDbName("."), "[Domain Name]=" & ReportHelper.Quotes(obj_DataHandler.GStr_Domain))
+                    Call modGlob.ZapSQLTable(Tables(l_int_Tables), obj_DataHandler.SingleSQLDbName("."), "[Domain Name]=" & modGlob.Quotes(obj_DataHandler.GStr_Domain))
                 ElseIf IS_RESOURCE_HOST Then
-                    Call ReportHelper.ZapSQLTable(Tables(l_int_Tables), obj_DataHandler.SingleSQLDbName("."), "[Host Name]=" & ReportHelper.Quotes(obj_DataHandler.GStr_Host))
+                    Call modGlob.ZapSQLTable(Tables(l_int_Tables), obj_DataHandler.SingleSQLDbName("."), "[Host Name]=" & modGlob.Quotes(obj_DataHandler.GStr_Host))
                 ElseIf IS_RESOURCE_VM Then
-                    Call ReportHelper.ZapSQLTable(Tables(l_int_Tables), obj_DataHandler.SingleSQLDbName("."), "[VM Name]=" & ReportHelper.Quotes(obj_DataHandler.Gstr_VM))
+                    Call modGlob.ZapSQLTable(Tables(l_int_Tables), obj_DataHandler.SingleSQLDbName("."), "[VM Name]=" & modGlob.Quotes(obj_DataHandler.Gstr_VM))
                 End If
             End If
         Next
@@ -297,19 +297,19 @@ ErrorHandler:
         ' reflects the new run.
         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             If IS_RESOURCE_DOMAIN Then
-                Call ReportHelper.Zap("tblStatus", obj_DataHandler.DbName("."), "Src=" & ReportHelper.Quotes(obj_DataHandler.GStr_Domain) & " And ReportName=" & ReportHelper.Quotes(obj_DataHandler.CollectionKey()))
+                Call modGlob.Zap("tblStatus", obj_DataHandler.DbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.GStr_Domain) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
             ElseIf IS_RESOURCE_HOST Then
-                Call ReportHelper.Zap("tblStatus", obj_DataHandler.DbName("."), "Src=" & ReportHelper.Quotes(obj_DataHandler.GStr_Host) & " And ReportName=" & ReportHelper.Quotes(obj_DataHandler.CollectionKey()))
+                Call modGlob.Zap("tblStatus", obj_DataHandler.DbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.GStr_Host) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
             ElseIf IS_RESOURCE_VM Then
-                Call ReportHelper.Zap("tblStatus", obj_DataHandler.DbName("."), "Src=" & ReportHelper.Quotes(obj_DataHandler.Gstr_VM) & " And ReportName=" & ReportHelper.Quotes(obj_DataHandler.CollectionKey()))
+                Call modGlob.Zap("tblStatus", obj_DataHandler.DbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.Gstr_VM) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
             End If
         Else
             If IS_RESOURCE_DOMAIN Then
-                Call ReportHelper.ZapSQLTable(GetSQLTablesPrefixName("Memory", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & ReportHelper.Quotes(obj_DataHandler.GStr_Domain) & " And ReportName=" & ReportHelper.Quotes(obj_DataHandler.CollectionKey()))
+                Call modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.GStr_Domain) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
             ElseIf IS_RESOURCE_HOST Then
-                Call ReportHelper.ZapSQLTable(GetSQLTablesPrefixName("Memory", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & ReportHelper.Quotes(obj_DataHandler.GStr_Host) & " And ReportName=" & ReportHelper.Quotes(obj_DataHandler.CollectionKey()))
+                Call modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.GStr_Host) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
             ElseIf IS_RESOURCE_VM Then
-                Call ReportHelper.ZapSQLTable(GetSQLTablesPrefixName("Memory", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & ReportHelper.Quotes(obj_DataHandler.Gstr_VM) & " And ReportName=" & ReportHelper.Quotes(obj_DataHandler.CollectionKey()))
+                Call modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.Gstr_VM) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
             End If
         End If
 StartCollection:
@@ -341,11 +341,11 @@ CleanUp:
         ' Here the status is keyed by the name of the current scope (domain, host or VM). The read
         ' before collection always uses the domain.
         If IS_RESOURCE_DOMAIN Then
-            strStatus = ReportHelper.GetReportStatus(Me.obj_DataHandler.GStr_Domain, l_collection_key, l_str_database, BlnUi, Me.obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(Me.obj_DataHandler.GStr_Domain, l_collection_key, l_str_database, BlnUi, Me.obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = ReportHelper.GetReportStatus(Me.obj_DataHandler.GStr_Host, l_collection_key, l_str_database, BlnUi, Me.obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(Me.obj_DataHandler.GStr_Host, l_collection_key, l_str_database, BlnUi, Me.obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = ReportHelper.GetReportStatus(Me.obj_DataHandler.Gstr_VM, l_collection_key, l_str_database, BlnUi, Me.obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(Me.obj_DataHandler.Gstr_VM, l_collection_key, l_str_database, BlnUi, Me.obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
         End If
         Exit Function
 ErrorHandler:
