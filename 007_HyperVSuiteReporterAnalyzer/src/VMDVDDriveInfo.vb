@@ -90,7 +90,7 @@ Imports AnalyzerCommon
             ' Only "Summary" is handled. Any other tab leaves FromClause empty.
             Select Case Selection
                 Case "Summary"
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         ' The clause always ends in a Where on the domain, so Query appends
                         ' further conditions with "And".
                         FromClause = "From tblVMDVDDriveInfo Where [Domain Name]=" & Quotes(m_DataHandler.GStr_Domain)
@@ -151,13 +151,13 @@ ErrHand:
 
     Private ReadOnly Property GetCustom() As String
         Get
-            GetCustom = ReportFunctions.GetCustom(m_DataHandler)
+            GetCustom = modGlob.GetCustom(m_DataHandler)
         End Get
     End Property
 
     Private ReadOnly Property GetFilter() As String
         Get
-            GetFilter = ReportFunctions.GetFilter(m_DataHandler)
+            GetFilter = modGlob.GetFilter(m_DataHandler)
         End Get
     End Property
 
@@ -194,7 +194,7 @@ ErrHand:
     Public ReadOnly Property IsFiltered() As Boolean
         Get
             Dim Resp As String
-            Resp = ReportFunctions.GetFilter(m_DataHandler)
+            Resp = modGlob.GetFilter(m_DataHandler)
             ' A filter made only of spaces counts as not filtered.
             If Len(Trim(Resp)) <> 0 Then
                 IsFiltered = True
@@ -207,7 +207,7 @@ ErrHand:
     ReadOnly Property IsCustomized() As Boolean
         Get
             Dim Resp As String
-            Resp = ReportFunctions.GetCustom(m_DataHandler)
+            Resp = modGlob.GetCustom(m_DataHandler)
             If Len(Trim(Resp)) <> 0 Then
                 IsCustomized = True
             Else
@@ -239,7 +239,7 @@ ErrHand:
             domain_name = m_DataHandler.CollectionKey
             ' The source database depends on the backend: DbName for backend 0, SingleSQLDbName
             ' otherwise.
-            src = IIf(ADConnectionManager.BackEndDatabase = 0, m_DataHandler.DbName(host_name), m_DataHandler.SingleSQLDbName(host_name))
+            src = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, m_DataHandler.DbName(host_name), m_DataHandler.SingleSQLDbName(host_name))
             Collect = True
             ' A forced refresh skips the status check and always clears and recollects.
             If blnRefreshData Then
@@ -274,41 +274,41 @@ ErrHand:
             ' so old and new results are not mixed.
             If blnRefreshData OrElse Resp = MsgBoxResult.Yes Then
                 For i = 0 To UBound(Tables)
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         If IS_RESOURCE_DOMAIN Then
-                            ReportFunctions.Zap(Tables(i), .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
+                            modGlob.Zap(Tables(i), .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                         ElseIf IS_RESOURCE_HOST Then
-                            ReportFunctions.Zap(Tables(i), .DbName("."), "[Host Name]=" & Quotes(.GStr_Host))
+                            modGlob.Zap(Tables(i), .DbName("."), "[Host Name]=" & Quotes(.GStr_Host))
                         ElseIf IS_RESOURCE_VM Then
-                            ReportFunctions.Zap(Tables(i), .DbName("."), "[VM Name]=" & Quotes(.Gstr_VM))
+                            modGlob.Zap(Tables(i), .DbName("."), "[VM Name]=" & Quotes(.Gstr_VM))
                         End If
                     Else
                         If IS_RESOURCE_DOMAIN Then
-                            ReportFunctions.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
+                            modGlob.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                         ElseIf IS_RESOURCE_HOST Then
-                            ReportFunctions.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Host Name]=" & Quotes(.GStr_Host))
+                            modGlob.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Host Name]=" & Quotes(.GStr_Host))
                         ElseIf IS_RESOURCE_VM Then
-                            ReportFunctions.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[VM Name]=" & Quotes(.Gstr_VM))
+                            modGlob.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[VM Name]=" & Quotes(.Gstr_VM))
                         End If
                     End If
                 Next
                 ' Clears this report's status rows for the same scope, so the status read after
                 ' collection reflects the new run.
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     If IS_RESOURCE_DOMAIN Then
-                        ReportFunctions.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_HOST Then
-                        ReportFunctions.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_VM Then
-                        ReportFunctions.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.Zap("tblStatus", .DbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey))
                     End If
                 Else
                     If IS_RESOURCE_DOMAIN Then
-                        ReportFunctions.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_HOST Then
-                        ReportFunctions.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_VM Then
-                        ReportFunctions.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey))
                     End If
                 End If
             End If

@@ -188,21 +188,21 @@ CollectDataErr:
                 Case "Summary"
                     Call CollectSnapshotsReport(miScanOption, mstrReportDBName)
                 Case "Memory"
-                    Call CollectSnapshotMemory(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsMemoryReport(miScanOption, mstrReportDBName)
                 Case "Network"
-                    Call CollectSnapshotsData(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsNetworkReport(miScanOption, mstrReportDBName)
                 Case "Processor"
                     Call CollectSnapshotsProcessorReport(miScanOption, mstrReportDBName)
                 Case "Replication"
                     Call CollectSnapshotsReplicationReport(miScanOption, mstrReportDBName)
                 Case "Integration Services"
-                    Call GetSnapshotsIntegrationReport(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsIntegrationReport(miScanOption, mstrReportDBName)
                 Case "Management Actions"
-                    Call CollectSnapshotsReport2(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsManagementReport(miScanOption, mstrReportDBName)
                 Case "Show All"
-                    Call CollectSnapshotReport(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsShowAllReport(miScanOption, mstrReportDBName)
                 Case "Permissions"
-                    Call CollectSnapshots(miScanOption, mstrReportDBName)
+                    Call CollectSnapshotsPermissionsReport(miScanOption, mstrReportDBName)
             End Select
 
             'Close The Processing Form after Report Preparation is done
@@ -290,7 +290,7 @@ PrepareReportErr:
                 ' EnumMode is 0, and reads tblADServers without filling it otherwise. Option 1
                 ' reads tblDomainSummaryHostsList, and option 2 reads tblProfileComputerList.
                 If iScanOption = 0 Then
-                    If EnumMode = 0 Then
+                    If EnumMode = Hyper_V_Suite_Common.mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                         Call HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)
                         strSheetName = strDBName
                         strSheetName1 = (Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers")

@@ -16,7 +16,7 @@ Partial Public Class VMSnapshotsInfo
     ''' Walks the host list selected by intCollectionMode and stores one row per VM snapshot, or one
     ''' placeholder row per VM, in tblSnapshotIntegrationInfo.
     ''' </summary>
-    Private Sub GetSnapshotsIntegrationReport(ByVal intCollectionMode As Short, ByVal strTargetBackEndDatabase As String)
+    Private Sub CollectSnapshotsIntegrationReport(ByVal intCollectionMode As Short, ByVal strTargetBackEndDatabase As String)
         Dim strTableName As String = ""
         Dim strCriteria As String
         Dim intRecordsCrossCount As Integer
@@ -56,7 +56,7 @@ Partial Public Class VMSnapshotsInfo
             ' Mode 0 reads the domain's server list, mode 1 reads the domain summary host list,
             ' and mode 2 reads the profile computer list filtered by _profileName.
             If intCollectionMode = 0 Then
-                If EnumMode = 0 Then
+                If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     ' This is called before the count and SELECT below, which read tblServers.
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strTargetBackEndDatabase, "Snapshots", TimeStamp)
                     strComputerList = strTargetBackEndDatabase
@@ -82,7 +82,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetProgress(intCounter, intRecordsCrossCount)
             ' BackEndDatabase 0 uses the cursor-based open and close calls, and any other value
             ' uses the Ex variants. The close calls below branch the same way.
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnSnapshotIntegrationConnectionIsOpen = mGlob.OpenConnection(objSnapshotIntegrationConnection, strTargetBackEndDatabase)
                 ' The "where 1=2" filter opens an empty recordset that only carries the table's
                 ' columns, so AddNew can append rows without fetching existing data.
@@ -245,25 +245,25 @@ Partial Public Class VMSnapshotsInfo
                                 objProcessingDlg.SetProgress(intCounter, intRecordsCrossCount)
                                 objCollectionTypeRS.MoveNext()
                             End While
-                            If ADConnectionManager.BackEndDatabase = 0 Then
+                            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 mGlob.CloseRecordset(objCollectionTypeRS, True)
                             Else
                                 mGlob.CloseRecordsetEx(objCollectionTypeRS)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                             mGlob.CloseConnection(objCollectionTypeConnection)
                         Else
                             mGlob.CloseDBConnectionEx(objCollectionTypeConnection)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         mGlob.CloseRecordset(objSnapshotIntegrationRS, True)
                     Else
                         mGlob.CloseRecordsetEx(objSnapshotIntegrationRS)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     mGlob.CloseConnection(objSnapshotIntegrationConnection)
                 Else
                     mGlob.CloseDBConnectionEx(objSnapshotIntegrationConnection)

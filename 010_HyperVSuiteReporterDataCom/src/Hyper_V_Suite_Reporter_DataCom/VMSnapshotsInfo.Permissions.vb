@@ -14,7 +14,7 @@ Partial Public Class VMSnapshotsInfo
     ''' Reads the host list chosen by reportLevel. For each reachable host it writes one row per
     ''' access rule on each VM's snapshot folder into tblSnapshotsACLInfo.
     ''' </summary>
-    Private Sub CollectSnapshots(ByVal reportLevel As Short, ByVal databaseName As String)
+    Private Sub CollectSnapshotsPermissionsReport(ByVal reportLevel As Short, ByVal databaseName As String)
         Try
             Dim status As ApplicationState.ConnectionStatus = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
             ' Every level reads only hosts of the current domain.
@@ -70,7 +70,7 @@ Partial Public Class VMSnapshotsInfo
             ' profile computer list. With EnumMode 0, level 0 first fills that server table from
             ' the domain before reading it.
             If (reportLevel = 0) Then
-                If EnumMode = 0 Then
+                If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, databaseName, "Snapshots", Me.TimeStamp)
                     sourceDatabase = databaseName
                     tableName = GetSQLTablesPrefixName("Snapshots", Me.TimeStamp) & "tblServers"
@@ -100,7 +100,7 @@ Partial Public Class VMSnapshotsInfo
 
             ' A BackEndDatabase of 0 uses one set of open/close helpers and any other value uses
             ' the Ex helpers. The same choice is repeated when closing.
-            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
 
                 isWriteConnectionOpen = OpenConnection(writeConnection, databaseName)
 
@@ -309,25 +309,25 @@ Partial Public Class VMSnapshotsInfo
                             ' Resources are closed inside the same success checks that guarded
                             ' their use: read recordset, read connection, then write recordset and
                             ' write connection.
-                            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                                 CloseRecordset(readRecordset, True)
                             Else
                                 CloseRecordsetEx(readRecordset)
                             End If
                         End If
-                        If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                        If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                             CloseConnection(readConnection)
                         Else
                             CloseDBConnectionEx(readConnection)
                         End If
                     End If
-                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                         CloseRecordset(writeRecordset, True)
                     Else
                         CloseRecordsetEx(writeRecordset)
                     End If
                 End If
-                If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                     CloseConnection(writeConnection)
                 Else
                     CloseDBConnectionEx(writeConnection)
