@@ -22,10 +22,9 @@ Partial Public Module mGlob
         Dim StrComputer As String
 
         Dim Temp As String
-        Dim TargetTura As String
+        Dim TargetName As String
         Dim TargetDb As String
         Dim ComputerName As String
-        Dim HoldTura As String
         Dim GenerationTime As Integer
         Dim ComputerObject As Object
         Dim CollectionExist As String
@@ -101,7 +100,7 @@ Partial Public Module mGlob
                 mBITerminateConsole = False
                 System.Windows.Forms.Application.DoEvents()
                 If mBITerminateConsole Then GoTo ReleaseWindow
-                TargetTura = IIf(Len(.GStr_Domain) = 0, .GStr_Host, .GStr_Domain)
+                TargetName = IIf(Len(.GStr_Domain) = 0, .GStr_Host, .GStr_Domain)
                 TargetDb = .GStr_Resource
 
                 ' Earlier cancel, customized and filtered flags are removed, so the tag reflects

@@ -145,11 +145,11 @@ Partial Public Module mGlob
                 If HasData(BStr_SQLQuery, BStr_DBPath) = False Then 'Added to Avoid Duplicate
 
 
-                    Dim BMAPADC2 As Dictionary(Of String, String) = EnumerateComputersTreeNode(StrDOMName, UserName, Password, LocalBinding)
+                    Dim ADComputerMap As Dictionary(Of String, String) = EnumerateComputersTreeNode(StrDOMName, UserName, Password, LocalBinding)
                     ' After a cancelled scan nothing is saved. The domain then still has no rows,
                     ' so it is scanned again next time.
                     If ADConnectionManager.isCancelled = False Then
-                        Call SaveADComputerListToDB(StrDOMName, BMAPADC2)
+                        Call SaveADComputerListToDB(StrDOMName, ADComputerMap)
                     End If
 
                 End If
@@ -167,24 +167,24 @@ Partial Public Module mGlob
         Public Sub SaveADComputerListToDB(ByVal strDomainName As String, ByVal dcComputerItems As Dictionary(Of String, String))
             Dim BB As Boolean = False
             Dim BB_Insert As Boolean = False
-            Dim conBAD As Object = Nothing
-            Dim rsBAD As Object = Nothing
+            Dim conADServers As Object = Nothing
+            Dim rsADServers As Object = Nothing
             Try
                 If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                    conBAD = CreateObject("ADODB.Connection")
-                    rsBAD = CreateObject("ADODB.Recordset")
-                    BB = OpenConnection(conBAD, CurrentPath("HyperVMain.lst", True))
+                    conADServers = CreateObject("ADODB.Connection")
+                    rsADServers = CreateObject("ADODB.Recordset")
+                    BB = OpenConnection(conADServers, CurrentPath("HyperVMain.lst", True))
                 ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
-                    BB = OpenDBConnectionEx(conBAD, ADConnectionManager.GetSQLDBName())
+                    BB = OpenDBConnectionEx(conADServers, ADConnectionManager.GetSQLDBName())
                 End If
 
                 If BB = True Then
                     If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         ' "where 1=2" returns no rows. It opens an empty, updatable recordset that
                         ' only supplies the column layout for AddNew.
-                        BB_Insert = OpenRecordSet(rsBAD, "Select * from [tblADServers] where 1=2", conBAD, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                        BB_Insert = OpenRecordSet(rsADServers, "Select * from [tblADServers] where 1=2", conADServers, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                     ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
-                        BB_Insert = OpenRecordsetEx(conBAD, rsBAD, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers] where 1=2")
+                        BB_Insert = OpenRecordsetEx(conADServers, rsADServers, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers] where 1=2")
                     End If
                     If BB_Insert Then
                         'Now Add the details to DB 
@@ -196,38 +196,38 @@ Partial Public Module mGlob
                             dcComputerItems.TryGetValue(BKeyName, BStrHostType)
                             ' Entries with an empty host name are not stored.
                             If Not String.IsNullOrEmpty(BStrHostName) Then
-                                rsBAD.Addnew()
-                                rsBAD("Domain Name") = strDomainName
-                                rsBAD("Host Name") = BStrHostName
-                                rsBAD("Server Type") = BStrHostType
+                                rsADServers.Addnew()
+                                rsADServers("Domain Name") = strDomainName
+                                rsADServers("Host Name") = BStrHostName
+                                rsADServers("Server Type") = BStrHostType
                                 ' Each row is written on its own. If a later row fails, the rows
                                 ' already updated stay in the table.
-                                rsBAD.Update()
+                                rsADServers.Update()
                             End If
                         Next
                     End If
 
                     If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                        CloseRecordset(rsBAD, True)
+                        CloseRecordset(rsADServers, True)
                     Else
-                        CloseRecordsetEx(rsBAD)
+                        CloseRecordsetEx(rsADServers)
                     End If
 
                 End If
                 If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                    CloseConnection(conBAD)
+                    CloseConnection(conADServers)
                 Else
-                    CloseDBConnectionEx(conBAD)
+                    CloseDBConnectionEx(conADServers)
                 End If
 
             Catch ex As Exception
                 WriteToLog(Err.Number, Err.Description, "HyperVManagementSuite-mMain", "SaveADComputerListToDB")
             Finally
-                If Not conBAD Is Nothing Then
-                    conBAD = Nothing
+                If Not conADServers Is Nothing Then
+                    conADServers = Nothing
                 End If
-                If Not rsBAD Is Nothing Then
-                    rsBAD = Nothing
+                If Not rsADServers Is Nothing Then
+                    rsADServers = Nothing
                 End If
             End Try
         End Sub
@@ -246,7 +246,7 @@ Partial Public Module mGlob
             Dim domCtx As System.DirectoryServices.ActiveDirectory.DirectoryContext
 
             Dim dom As System.DirectoryServices.ActiveDirectory.Domain
-            Dim ACControlNom As Integer = 0
+            Dim AccountControl As Integer = 0
             Dim DcSearch As System.DirectoryServices.DirectorySearcher
             Dim DtDomain As System.DirectoryServices.DirectoryEntry
 
@@ -257,7 +257,7 @@ Partial Public Module mGlob
 
             Try
                 'Check the Domain scope and if the connection is established successfully then enumerate the computers
-                Dim StarrADProperties() As String
+                Dim ADProperties() As String
                 Dim BB_AddToMap As Boolean = False
                 Try
                     StrPDCName = GetPDCName(strDomainName, BB_AddToMap)
@@ -290,20 +290,20 @@ Partial Public Module mGlob
                     If Not DtDomain Is Nothing AndAlso Not String.IsNullOrEmpty(DtDomain.Path) Then
                         'Find if there are any computers in the domain
 
-                        StarrADProperties = {"useraccountcontrol", "name", "lastlogon", "pwdlastset"}
+                        ADProperties = {"useraccountcontrol", "name", "lastlogon", "pwdlastset"}
                         ' Only the four listed attributes are loaded for each computer object.
-                        DcSearch = New System.DirectoryServices.DirectorySearcher(DtDomain, "(&(objectcategory=computer))", StarrADProperties)
+                        DcSearch = New System.DirectoryServices.DirectorySearcher(DtDomain, "(&(objectcategory=computer))", ADProperties)
 
-                        Dim dirsr As System.DirectoryServices.SearchResultCollection = DcSearch.FindAll()
+                        Dim SearchResults As System.DirectoryServices.SearchResultCollection = DcSearch.FindAll()
                         Dim trNodes As System.DirectoryServices.SearchResult
-                        IntNumComputers = dirsr.Count
-                        For Each trNodes In dirsr
+                        IntNumComputers = SearchResults.Count
+                        For Each trNodes In SearchResults
 
                             StrTypeNew = String.Empty
                             StrComputerName = String.Empty
-                            Dim dpro As System.DirectoryServices.ResultPropertyCollection = trNodes.Properties()
-                            For Each BIntAccountControl As Integer In dpro("useraccountcontrol")
-                                ACControlNom = BIntAccountControl
+                            Dim ResultProperties As System.DirectoryServices.ResultPropertyCollection = trNodes.Properties()
+                            For Each BIntAccountControl As Integer In ResultProperties("useraccountcontrol")
+                                AccountControl = BIntAccountControl
                             Next
 
                             ' Bit 2 is the ACCOUNTDISABLE flag, so disabled computer accounts are
@@ -313,18 +313,18 @@ Partial Public Module mGlob
                             ' skipped. Because 4096 is tested first, an account with both bits
                             ' counts as Member. A value matching none of the tests leaves the type
                             ' empty.
-                            If (ACControlNom And 2) <> 2 Then
-                                If (ACControlNom And 4096) = 4096 Then
+                            If (AccountControl And 2) <> 2 Then
+                                If (AccountControl And 4096) = 4096 Then
                                     StrTypeNew = "Member"
-                                ElseIf (ACControlNom And 532480) = 532480 Then
+                                ElseIf (AccountControl And 532480) = 532480 Then
                                     StrTypeNew = "DC"
-                                ElseIf (ACControlNom And 8192) = 8192 Then
+                                ElseIf (AccountControl And 8192) = 8192 Then
                                     StrTypeNew = "DC"
-                                ElseIf (ACControlNom And 67112960) = 67112960 Then
+                                ElseIf (AccountControl And 67112960) = 67112960 Then
                                     StrTypeNew = "DC"
                                 End If
 
-                                For Each BStrNameValue As String In dpro("name")
+                                For Each BStrNameValue As String In ResultProperties("name")
                                     StrComputerName = BStrNameValue.ToString
                                 Next
 
@@ -367,7 +367,7 @@ Partial Public Module mGlob
                             BIntCount = BIntCount + 1
                         Next
 
-                        StarrADProperties = Nothing
+                        ADProperties = Nothing
 
                     End If
 

@@ -11,7 +11,7 @@ Partial Public Module mGlob
         ' failed.
         On Error Resume Next
 
-        Dim okRay As Boolean, okAll As Boolean
+        Dim blnCollected As Boolean, blnBindingFound As Boolean
         Dim lHndl As Integer, lngStyle As Int16
         Dim DomainA As String, ResourceA As String, QueryA As String
         Dim LastReportGeneratedDateObject As Object
@@ -33,7 +33,7 @@ Partial Public Module mGlob
         Dim NewT As String, NewT1 As String
         Dim ReportStateSaved As Boolean
         Dim ReturnValue As Boolean
-        Dim UnReg_sCtrlW As String
+        Dim CustomDomainName As String
         Dim Report_Status As String
         Dim ADCs() As String
         Dim gDSN As String
@@ -90,12 +90,12 @@ Partial Public Module mGlob
                     End If
                 End If
             End If
-            UnReg_sCtrlW = GObj_DataHandler.GstrCustomDomainName
-            ' Collection runs only when binding options are found. Otherwise okRay stays False and
+            CustomDomainName = GObj_DataHandler.GstrCustomDomainName
+            ' Collection runs only when binding options are found. Otherwise blnCollected stays False and
             ' the report window is not updated.
-            If ADConnectionManager.GetBindingOptions(UnReg_sCtrlW, bForceBind, Nothing) Then
+            If ADConnectionManager.GetBindingOptions(CustomDomainName, bForceBind, Nothing) Then
                 .GFrm.Refresh()
-                okAll = True
+                blnBindingFound = True
                 ' ABForced is ByVal, so forcing collection here does not reach the caller.
                 ABForced = True
                 ' Repainting stays locked until it is released below. Finish releases it again, so
@@ -165,15 +165,15 @@ Partial Public Module mGlob
                     End If
                     ' The collector connects with the credentials stored for this domain.
                     ADConnectionManager.GetUserNamePasswordForDomain(TableName, objTempFE.ConnectAsUserName, objTempFE.ConnectAsUserPassword)
-                    okRay = True
-                    ' okAll was set True above, so Collect runs here and fills FilterA with the
+                    blnCollected = True
+                    ' blnBindingFound was set True above, so Collect runs here and fills FilterA with the
                     ' outcome.
-                    If okAll Then
-                        okRay = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
+                    If blnBindingFound Then
+                        blnCollected = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
                     Else
                         FilterA = ReportStatus
                     End If
-                    If Not okAll AndAlso .GFrm.IsCancelled Then
+                    If Not blnBindingFound AndAlso .GFrm.IsCancelled Then
                         If (ADConnectionManager.EnumerationMode = 1) Then
                             EnumCols = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & TableName & "'"
                             If Not HasData(EnumCols, IIf(ADConnectionManager.BackEndDatabase = 1, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))) Then
@@ -197,9 +197,9 @@ Partial Public Module mGlob
                     TableName = GObj_DataHandler.GStr_Domain
                     objTempFE.EnumMode = ADConnectionManager.EnumerationMode
                     ADConnectionManager.GetUserNamePasswordForDomain(TableName, objTempFE.ConnectAsUserName, objTempFE.ConnectAsUserPassword)
-                    okRay = True
-                    If okAll Then
-                        okRay = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
+                    blnCollected = True
+                    If blnBindingFound Then
+                        blnCollected = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
                     Else
                         FilterA = ReportStatus
                     End If
@@ -207,7 +207,7 @@ Partial Public Module mGlob
                 Else
 
                     ' This call passes no window handle, style or table.
-                    okRay = objTempFE.Collect(FilterA, ABForced, ReportGenerated)
+                    blnCollected = objTempFE.Collect(FilterA, ABForced, ReportGenerated)
 
                 End If
             End If
@@ -215,7 +215,7 @@ Partial Public Module mGlob
             System.Windows.Forms.Application.DoEvents()
             ' When collection fails, the Tag flags and the window's query, database and date keep
             ' their previous values.
-            If okRay Then
+            If blnCollected Then
                 ' For these resources a canceled run never adds "C". Only other resources,
                 ' including VMSettings, mark cancellation.
                 If (.GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "Memory" Or .GStr_Resource = "IntegrationServices" Or .GStr_Resource = "CurrentStatus" Or .GStr_Resource = "HardDisk" Or .GStr_Resource = "Snapshots" Or .GStr_Resource = "Replication" Or .GStr_Resource = "Summary" Or .GStr_Resource = "Processor" Or .GStr_Resource = "Networking") Then
