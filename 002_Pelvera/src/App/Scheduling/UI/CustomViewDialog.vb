@@ -16,7 +16,7 @@ Friend Class CustomViewDialog
     Dim GObj_Conn As Object = Nothing
     Dim GObj_RC1 As Object = Nothing
 
-    Dim CFName As String
+    Dim FirstFieldName As String
     Dim objRes As String
 
     ''' <summary>
@@ -50,11 +50,11 @@ Friend Class CustomViewDialog
         Dim StrSFields As String = ""
         Dim I As Short
         Dim [CStr] As String
-        Dim RPBFlg As Boolean
+        Dim blnConnected As Boolean
         Dim DSFlg As Boolean
 
         Dim objDBName As String = String.Empty
-        RPBFlg = False
+        blnConnected = False
         DSFlg = False
 
         ' When every item is checked, StrSFields stays empty. The old row is then deleted and no
@@ -62,25 +62,24 @@ Friend Class CustomViewDialog
         If LstFields.CheckedIndices.Count <> LstFields.Items.Count Then
             For I = 0 To LstFields.Items.Count - 1 Step 1
                 If LstFields.GetItemChecked(I) = True Then
-                    Dim XStr = LstFields.GetItemText(LstFields.Items(I))
                     StrSFields = StrSFields & "[" & LstFields.GetItemText(LstFields.Items(I)) & "], "
                 End If
             Next
-            ' The first column of the default query, CFName, is always kept in a saved list, even
+            ' The first column of the default query, FirstFieldName, is always kept in a saved list, even
             ' if the user unchecked it.
-            If Not StrSFields.Contains(CFName) Then
-                StrSFields = "[" & CFName & "], " & StrSFields
+            If Not StrSFields.Contains(FirstFieldName) Then
+                StrSFields = "[" & FirstFieldName & "], " & StrSFields
             End If
         End If
 
         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-            RPBFlg = Hyper_V_Suite_Common.mGlob.OpenConnection(GObj_Conn, GObj_DataHandler.DbName("CustomView"))
+            blnConnected = Hyper_V_Suite_Common.mGlob.OpenConnection(GObj_Conn, GObj_DataHandler.DbName("CustomView"))
         ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
-            RPBFlg = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(GObj_Conn, GObj_DataHandler.SingleSQLDbName("CustomView"))
+            blnConnected = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(GObj_Conn, GObj_DataHandler.SingleSQLDbName("CustomView"))
             objDBName = GObj_DataHandler.GetTableResName("CustomView")
         End If
 
-        If RPBFlg Then
+        If blnConnected Then
             [CStr] = "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & objDBName & "tblCustomView] Where RLevel=" & Hyper_V_Suite_Common.mGlob.Quotes(GStr_RLevel) & " And STab=" & Hyper_V_Suite_Common.mGlob.Quotes(GStr_SelDB)
             ' An empty domain or host name adds no filter, so rows for any domain or host match
             ' that part.
@@ -215,7 +214,7 @@ ErrRoutine:
         Dim lCnt As Short
         LstFields.Items.Clear()
         ' The first column's name is kept so that saving can always include it.
-        CFName = GObj_RC1.Fields(0).Name
+        FirstFieldName = GObj_RC1.Fields(0).Name
         While lCnt < GObj_RC1.Fields.Count
             LstFields.Items.Add(GObj_RC1.Fields(lCnt).Name)
             LstFields.SetItemChecked(LstFields.Items.Count - 1, True)

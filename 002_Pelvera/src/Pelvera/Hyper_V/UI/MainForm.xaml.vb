@@ -33,11 +33,10 @@ Public Class MainForm
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        Dim CurProcId As Integer = Process.GetCurrentProcess.SessionId
         ' Counts same-named processes in this user session, including this one. Any count other
         ' than 1 means another copy runs here; copies in other sessions are ignored.
-        Dim Pname As Integer = Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName).Where(Function(proName) proName.SessionId = Process.GetCurrentProcess.SessionId).Count
-        If Pname <> 1 Then
+        Dim SessionCopies As Integer = Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName).Where(Function(proName) proName.SessionId = Process.GetCurrentProcess.SessionId).Count
+        If SessionCopies <> 1 Then
             Me.Close()
         End If
     End Sub

@@ -53,7 +53,7 @@ Namespace Pelvera.Hyper_V.UI
 
         Private bReportInProgress As Boolean
 
-        Private dlg02 As New mGlob.GetDomainsData
+        Private DomainsData As New mGlob.GetDomainsData
         Private dicServers As New Dictionary(Of String, String)
 
         Private _Username As String
@@ -526,11 +526,11 @@ Namespace Pelvera.Hyper_V.UI
                         If ADConnectionManager.EnumerationMode = 0 Then
                             objStatusUpdater.StartProcess(Nothing, "ConnectDomain", Nothing)
                             Mouse.OverrideCursor = Cursors.Wait
-                            dlg02.GetHostsinDomainForBrowserService(SelectedDomain, CType(Node.SelectedItem, TreeViewItem), Username, Password, CBool(IsLocalCredential))
+                            DomainsData.GetHostsinDomainForBrowserService(SelectedDomain, CType(Node.SelectedItem, TreeViewItem), Username, Password, CBool(IsLocalCredential))
                         ElseIf ADConnectionManager.EnumerationMode = 1 Then
                             objStatusUpdater.StartProcess(Nothing, "LoadServers", Nothing)
                             Mouse.OverrideCursor = Cursors.Wait
-                            dlg02.AddNodesForAD(CType(Node.SelectedItem, TreeViewItem), SelectedDomain, "Computers", False)
+                            DomainsData.AddNodesForAD(CType(Node.SelectedItem, TreeViewItem), SelectedDomain, "Computers", False)
                         End If
                     Else
                         Mouse.OverrideCursor = Cursors.Wait
@@ -852,12 +852,12 @@ Namespace Pelvera.Hyper_V.UI
                                 objStatusUpdater.StartProcess(Nothing, "ConnectDomain", Nothing)
 
                                 Mouse.OverrideCursor = Cursors.Wait
-                                dlg02.GetHostsinDomainForBrowserService(SelectedDomain, ReportNode, Username, Password, CBool(IsLocalCredential))
+                                DomainsData.GetHostsinDomainForBrowserService(SelectedDomain, ReportNode, Username, Password, CBool(IsLocalCredential))
                             ElseIf ADConnectionManager.EnumerationMode = 1 Then
                                 objStatusUpdater.StartProcess(Nothing, "LoadServers", Nothing)
 
                                 Mouse.OverrideCursor = Cursors.Wait
-                                dlg02.AddNodesForAD(ReportNode, SelectedDomain, "Computers", False)
+                                DomainsData.AddNodesForAD(ReportNode, SelectedDomain, "Computers", False)
                             End If
                         Else
                             mGlob.LoadHostComputersForScanProfile(ReportNode, ScanProfileName, SelectedDomain)
@@ -1498,7 +1498,7 @@ Namespace Pelvera.Hyper_V.UI
                                                     objStatusUpdater.OnProcessStatusUpdate("Collecting host list for '" & SelectedDomain & "' Domain...")
                                                 End Sub))
                 ' The domain node used is ReportNode, the one last expanded.
-                dlg02.GetComputerinDomainAD(ReportNode, SelectedDomain, "Computers", False)
+                DomainsData.GetComputerinDomainAD(ReportNode, SelectedDomain, "Computers", False)
                 LoadServers = dicServers
             Catch ex As Exception
                 Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingReport", "LoadServers")
@@ -1926,7 +1926,7 @@ Namespace Pelvera.Hyper_V.UI
 
             Dim sProfileName As String = ""
             Dim sColProfile As String = ""
-            Dim lsgV As New List(Of String)
+            Dim ProfileDomains As New List(Of String)
 
             ' The button text holds the profile state: "Apply Profile" means none is applied,
             ' "Clear Profile" means one is. btnRefreshDomain_Click also resets the text.
@@ -1939,9 +1939,9 @@ Namespace Pelvera.Hyper_V.UI
 
                     ' Either a dialog OK result or a True return applies the profile.
                     If dlgResult = ScanProfileDialogResultEnum.spDialogResultApply Or bResult = True Then
-                        mGlob.ApplyScanProfile(lsgV, sProfileName)
+                        mGlob.ApplyScanProfile(ProfileDomains, sProfileName)
                         ScanProfileName = sProfileName
-                        LoadScanProfile(lsgV)
+                        LoadScanProfile(ProfileDomains)
                         ApplyScanText.Text = "Clear Profile"
                     End If
 

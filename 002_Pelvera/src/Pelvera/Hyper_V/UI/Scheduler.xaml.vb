@@ -803,7 +803,7 @@ Partial Public Class Scheduler
     Private Sub SaveScheduledReports(ByVal strTaskname As String, ByVal strReportName As String, ByVal strDomainName As String, ByVal strHostname As String, ByVal lsthosts As List(Of String), ByVal blnIsHostResource As Boolean, ByVal blnIsScanProfile As Boolean)
         Dim blnOpen As Boolean
         Dim cnnAppDB As Object = Nothing
-        Dim rsvMDB As Object = Nothing
+        Dim rsTaskDetails As Object = Nothing
         blnOpen = False
         Dim rsObj As Boolean = False
         Dim tableName As String = String.Empty
@@ -816,46 +816,46 @@ Partial Public Class Scheduler
         End If
         If blnOpen Then
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                rsvMDB = CreateObject("ADODB.Recordset")
-                rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsvMDB, "Select * from tblScheduleTaskDetails where 1=2", cnnAppDB, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                rsTaskDetails = CreateObject("ADODB.Recordset")
+                rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsTaskDetails, "Select * from tblScheduleTaskDetails where 1=2", cnnAppDB, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
-                rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(cnnAppDB, rsvMDB, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & tableName & "tblScheduleTaskDetails] where 1=2")
+                rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(cnnAppDB, rsTaskDetails, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & tableName & "tblScheduleTaskDetails] where 1=2")
             End If
             If rsObj Then
                 Dim lstAddress As New List(Of String)
                 Dim strToAddress As String = String.Empty
 
                 If blnIsHostResource Then
-                    rsvMDB.AddNew()
-                    rsvMDB("TaskName") = strTaskname
-                    rsvMDB("Report Name") = strReportName
-                    rsvMDB("Host Name") = strHostname
-                    rsvMDB("Domain Name") = strDomainName
-                    rsvMDB("VM Name") = ""
-                    rsvMDB("IsHostResource") = IIf(blnIsHostResource, "Y", "N")
-                    rsvMDB("IsScanProfile") = IIf(blnIsScanProfile, "Y", "N")
-                    rsvMDB.Update()
+                    rsTaskDetails.AddNew()
+                    rsTaskDetails("TaskName") = strTaskname
+                    rsTaskDetails("Report Name") = strReportName
+                    rsTaskDetails("Host Name") = strHostname
+                    rsTaskDetails("Domain Name") = strDomainName
+                    rsTaskDetails("VM Name") = ""
+                    rsTaskDetails("IsHostResource") = IIf(blnIsHostResource, "Y", "N")
+                    rsTaskDetails("IsScanProfile") = IIf(blnIsScanProfile, "Y", "N")
+                    rsTaskDetails.Update()
 
                 Else
                     For Each strVMname As String In lsthosts
-                        rsvMDB.AddNew()
+                        rsTaskDetails.AddNew()
 
-                        rsvMDB("TaskName") = strTaskname
-                        rsvMDB("Report Name") = strReportName
-                        rsvMDB("Domain Name") = strDomainName
-                        rsvMDB("Host Name") = strHostname
-                        rsvMDB("VM Name") = strVMname
-                        rsvMDB("IsHostResource") = IIf(blnIsHostResource, "Y", "N")
-                        rsvMDB("IsScanProfile") = IIf(blnIsScanProfile, "Y", "N")
-                        rsvMDB.Update()
+                        rsTaskDetails("TaskName") = strTaskname
+                        rsTaskDetails("Report Name") = strReportName
+                        rsTaskDetails("Domain Name") = strDomainName
+                        rsTaskDetails("Host Name") = strHostname
+                        rsTaskDetails("VM Name") = strVMname
+                        rsTaskDetails("IsHostResource") = IIf(blnIsHostResource, "Y", "N")
+                        rsTaskDetails("IsScanProfile") = IIf(blnIsScanProfile, "Y", "N")
+                        rsTaskDetails.Update()
                     Next
 
                 End If
                 m_clsExportSettings.IsDirty = False
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                    Hyper_V_Suite_Common.mGlob.CloseRecordset(rsvMDB)
+                    Hyper_V_Suite_Common.mGlob.CloseRecordset(rsTaskDetails)
                 Else
-                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsvMDB)
+                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsTaskDetails)
                 End If
 
             End If
@@ -1390,7 +1390,7 @@ Err_Proc:
     Private Sub SELECTPREVIOUSEXPORTSETTINGS(ByRef StrTaskName As String)
         Dim blnOpen As Boolean
         Dim cnnAppDB As Object = Nothing
-        Dim rsvMDB As Object = Nothing
+        Dim rsTaskDetails As Object = Nothing
         blnOpen = False
         Dim rsObj As Boolean = False
         Dim strResSuffix As String = String.Empty
@@ -1406,34 +1406,34 @@ Err_Proc:
         End If
         If blnOpen Then
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                rsvMDB = CreateObject("ADODB.Recordset")
-                rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsvMDB, "select Distinct [Export], [Export Path], [Export Format], [Email], [Email Format], [To Address], [From Address],[Mail Subject], [Mail Body], [SMTP Server], [Is Zip], [Display Name] from tblscheduledreports Where [TaskName] =  " & Hyper_V_Suite_Common.mGlob.Quotes(StrTaskName), cnnAppDB, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                rsTaskDetails = CreateObject("ADODB.Recordset")
+                rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsTaskDetails, "select Distinct [Export], [Export Path], [Export Format], [Email], [Email Format], [To Address], [From Address],[Mail Subject], [Mail Body], [SMTP Server], [Is Zip], [Display Name] from tblscheduledreports Where [TaskName] =  " & Hyper_V_Suite_Common.mGlob.Quotes(StrTaskName), cnnAppDB, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
-                rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(cnnAppDB, rsvMDB, "select Distinct [Export], [Export Path], [Export Format], [Email], [Email Format], [To Address], [From Address],[Mail Subject], [Mail Body], [SMTP Server], [Is Zip], [Display Name] from " & "[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblscheduledreports]" & " Where [TaskName] =  " & Hyper_V_Suite_Common.mGlob.Quotes(StrTaskName))
+                rsObj = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(cnnAppDB, rsTaskDetails, "select Distinct [Export], [Export Path], [Export Format], [Email], [Email Format], [To Address], [From Address],[Mail Subject], [Mail Body], [SMTP Server], [Is Zip], [Display Name] from " & "[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblscheduledreports]" & " Where [TaskName] =  " & Hyper_V_Suite_Common.mGlob.Quotes(StrTaskName))
             End If
             If rsObj Then
-                If Not rsvMDB.EOF Then
-                    m_clsExportSettings.ExportReport = (rsvMDB("Export").Value = "Y")
-                    m_clsExportSettings.ExportPath = rsvMDB("Export Path").Value
-                    m_clsExportSettings.ExportFormat = rsvMDB("Export Format").Value
-                    m_clsExportSettings.EmailReport = (rsvMDB("Email").Value = "Y")
-                    m_clsExportSettings.SentAddress = rsvMDB("To Address").value
-                    m_clsExportSettings.FromAddress = rsvMDB("From Address").value
-                    m_clsExportSettings.MailSubject = rsvMDB("Mail Subject").value
-                    m_clsExportSettings.MailBody = rsvMDB("Mail Body").value
-                    m_clsExportSettings.SMTPServer = rsvMDB("SMTP Server").value
-                    m_clsExportSettings.ISZIP = (rsvMDB("Is Zip").Value = "Y")
-                    m_clsExportSettings.DisplayName = rsvMDB("Display Name").value
-                    Hyper_V_Suite_Common.mGlob.strfromaddress = rsvMDB("From Address").value
-                    Hyper_V_Suite_Common.mGlob.strmailsubject = rsvMDB("Mail Subject").value
-                    Hyper_V_Suite_Common.mGlob.strmailbody = rsvMDB("Mail Body").value
-                    Hyper_V_Suite_Common.mGlob.strmailserver = rsvMDB("SMTP Server").value
+                If Not rsTaskDetails.EOF Then
+                    m_clsExportSettings.ExportReport = (rsTaskDetails("Export").Value = "Y")
+                    m_clsExportSettings.ExportPath = rsTaskDetails("Export Path").Value
+                    m_clsExportSettings.ExportFormat = rsTaskDetails("Export Format").Value
+                    m_clsExportSettings.EmailReport = (rsTaskDetails("Email").Value = "Y")
+                    m_clsExportSettings.SentAddress = rsTaskDetails("To Address").value
+                    m_clsExportSettings.FromAddress = rsTaskDetails("From Address").value
+                    m_clsExportSettings.MailSubject = rsTaskDetails("Mail Subject").value
+                    m_clsExportSettings.MailBody = rsTaskDetails("Mail Body").value
+                    m_clsExportSettings.SMTPServer = rsTaskDetails("SMTP Server").value
+                    m_clsExportSettings.ISZIP = (rsTaskDetails("Is Zip").Value = "Y")
+                    m_clsExportSettings.DisplayName = rsTaskDetails("Display Name").value
+                    Hyper_V_Suite_Common.mGlob.strfromaddress = rsTaskDetails("From Address").value
+                    Hyper_V_Suite_Common.mGlob.strmailsubject = rsTaskDetails("Mail Subject").value
+                    Hyper_V_Suite_Common.mGlob.strmailbody = rsTaskDetails("Mail Body").value
+                    Hyper_V_Suite_Common.mGlob.strmailserver = rsTaskDetails("SMTP Server").value
                 End If
 
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                    Hyper_V_Suite_Common.mGlob.CloseRecordset(rsvMDB)
+                    Hyper_V_Suite_Common.mGlob.CloseRecordset(rsTaskDetails)
                 Else
-                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsvMDB)
+                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsTaskDetails)
                 End If
             End If
         End If

@@ -62,7 +62,7 @@ Partial Public Class VMSettingsReport
 
     Private WithEvents mBackgroundWorker As System.ComponentModel.BackgroundWorker
     Private WithEvents objProcessingDlg As ProgressDialog
-    Private dlg02 As New GetDomainsData
+    Private DomainsData As New GetDomainsData
     Private LstServers As New Dictionary(Of String, String)
     Private WithEvents objStatusUpdater As New ProcessStatusUpdater(False)
     Public AlreadyExpandedList As New List(Of TreeViewItem)
@@ -267,11 +267,11 @@ Partial Public Class VMSettingsReport
                         ' which the next call passes on, so it has to run first.
                         Me.objStatusUpdater.StartProcess(Nothing, "ConnectDomain", Nothing)
 
-                        dlg02.GetHostsinDomainForBrowserService(SelectedDomain, tvwSenderNode, Username, Password, IsLocalCredential)
+                        DomainsData.GetHostsinDomainForBrowserService(SelectedDomain, tvwSenderNode, Username, Password, IsLocalCredential)
 
                     ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                         Me.objStatusUpdater.StartProcess(Nothing, "LoadServers", Nothing)
-                        dlg02.AddNodesForAD(tvwSenderNode, SelectedDomain, "Computers", False)
+                        DomainsData.AddNodesForAD(tvwSenderNode, SelectedDomain, "Computers", False)
                     End If
                 Else
 
@@ -538,9 +538,9 @@ Partial Public Class VMSettingsReport
         End If
         LstDomains.Clear()
         If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
-            dlg02.GetDomainsForBrowserService(LstDomains, "computers", False)
+            DomainsData.GetDomainsForBrowserService(LstDomains, "computers", False)
         ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
-            dlg02.GetDomainsAD(LstDomains, "computers", False)
+            DomainsData.GetDomainsAD(LstDomains, "computers", False)
         End If
         CopyDomainsData(LstDomains)
         ' The old nodes were replaced, so their entries are cleared here; otherwise nothing would
@@ -594,7 +594,7 @@ Partial Public Class VMSettingsReport
             Me.Dispatcher.Invoke(DirectCast(Sub()
                                                 objStatusUpdater.OnProcessStatusUpdate("Collecting server list for '" & SelectedDomain & "' Domain...")
                                             End Sub, Action))
-            dlg02.GetComputerinDomainAD(tvwSenderNode, SelectedDomain, "Computers", False)
+            DomainsData.GetComputerinDomainAD(tvwSenderNode, SelectedDomain, "Computers", False)
             Return LstServers
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingReport", "LoadServers")

@@ -125,7 +125,7 @@ Public Class frmAdditionalMailSettings
     ''-------------------------------------------------------------
     Public Function IsValidMailAddress(ByVal EmailAddress As String) As Boolean
         Dim blnMailAddressValidationFlag As Boolean = False
-        Dim EamilDomainName() As String = {}
+        Dim EmailAddressParts() As String = {}
         Try
             ' Nothing or an empty string leaves the flag False.
             If Not String.IsNullOrEmpty(EmailAddress) Then
@@ -146,17 +146,17 @@ Public Class frmAdditionalMailSettings
                     If EmailAddress.EndsWith("@") = True Then
                         Exit Function
                     End If
-                    EamilDomainName = EmailAddress.Split("@"c)
-                    If EamilDomainName.GetUpperBound(0) > 1 Then
+                    EmailAddressParts = EmailAddress.Split("@"c)
+                    If EmailAddressParts.GetUpperBound(0) > 1 Then
                         Exit Function
                     Else
                         ' With exactly one "@" and none at either end, index 1 is the non-empty
                         ' domain. It must contain a dot, so "user@host" is rejected.
-                        If EamilDomainName(1).Contains(".") = True Then
-                            If EamilDomainName(1).StartsWith("-") = True Then
+                        If EmailAddressParts(1).Contains(".") = True Then
+                            If EmailAddressParts(1).StartsWith("-") = True Then
                                 Exit Function
                             End If
-                            If EamilDomainName(0).EndsWith(".") = True Then
+                            If EmailAddressParts(0).EndsWith(".") = True Then
                                 Exit Function
                             End If
                             blnMailAddressValidationFlag = True

@@ -66,14 +66,14 @@ Partial Public Class pgDomainSelection
 
             ' IIf evaluates both arguments, so CurrentPath and SingleSQLDbName are both called
             ' whichever backend is chosen.
-            Call GetHsotDomain(IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src"), GObj_DataHandler.SingleSQLDbName("Schedule")), TaskName, DomainHost)
+            Call GetHostDomain(IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src"), GObj_DataHandler.SingleSQLDbName("Schedule")), TaskName, DomainHost)
             FillDomainsOnLoad(DomainHost, TaskName)
         End If
 
     End Sub
 
     ''' <summary>
-    ''' hostDomainMap maps a host name to a domain name, as read by GetHsotDomain.
+    ''' hostDomainMap maps a host name to a domain name, as read by GetHostDomain.
     ''' </summary>
     Private Sub FillDomainsOnLoad(hostDomainMap As Dictionary(Of String, String), ByVal taskName As String)
         Dim tmpDomain = New List(Of String)
@@ -204,16 +204,16 @@ Partial Public Class pgDomainSelection
     ''' <summary>
     ''' Reads the host and domain pairs saved for strTaskName into DomainHost, keyed by host name.
     ''' </summary>
-    Public Sub GetHsotDomain(ByVal strDatabaseName As String, ByVal strTaskName As String, ByRef DomainHost As Dictionary(Of String, String))
+    Public Sub GetHostDomain(ByVal strDatabaseName As String, ByVal strTaskName As String, ByRef DomainHost As Dictionary(Of String, String))
         On Error GoTo ErrorHandler
         Dim blnFlag As Boolean
         Dim cn As Object = Nothing
         Dim rs As Object = Nothing
-        Dim grswin As Boolean
+        Dim blnOpened As Boolean
         Dim strTable As String
         Dim strCriteria As String
         blnFlag = False
-        grswin = False
+        blnOpened = False
 
         Dim UI As String = String.Empty
         ' The SQL Server table name has an extra "Info" part. With a table prefix "P" it is
@@ -234,11 +234,11 @@ Partial Public Class pgDomainSelection
         If blnFlag Then
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 rs = CreateObject("ADODB.Recordset")
-                grswin = OpenRecordSet(rs, "SELECT [Domain Name], [Host Name] FROM " & strTable & strCriteria, cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                blnOpened = OpenRecordSet(rs, "SELECT [Domain Name], [Host Name] FROM " & strTable & strCriteria, cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                grswin = OpenRecordsetEx(cn, rs, "SELECT [Domain Name], [Host Name] FROM " & strTable & strCriteria)
+                blnOpened = OpenRecordsetEx(cn, rs, "SELECT [Domain Name], [Host Name] FROM " & strTable & strCriteria)
             End If
-            If grswin Then
+            If blnOpened Then
                 Do While Not rs.eof
                     ' A host can appear on several saved rows; only the domain from its first row
                     ' is kept.
@@ -286,11 +286,11 @@ ErrorHandler:
         Dim blnFlag As Boolean
         Dim cn As Object = Nothing
         Dim rs As Object = Nothing
-        Dim grswin As Boolean
+        Dim blnOpened As Boolean
         Dim strTable As String
         Dim strCriteria As String
         blnFlag = False
-        grswin = False
+        blnOpened = False
 
         Dim UI As String = String.Empty
         If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
@@ -309,11 +309,11 @@ ErrorHandler:
         If blnFlag Then
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 rs = CreateObject("ADODB.Recordset")
-                grswin = OpenRecordSet(rs, "SELECT [VM Name] FROM " & strTable & strCriteria, cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                blnOpened = OpenRecordSet(rs, "SELECT [VM Name] FROM " & strTable & strCriteria, cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                grswin = OpenRecordsetEx(cn, rs, "SELECT [VM Name] FROM " & strTable & strCriteria)
+                blnOpened = OpenRecordsetEx(cn, rs, "SELECT [VM Name] FROM " & strTable & strCriteria)
             End If
-            If grswin Then
+            If blnOpened Then
                 Do While Not rs.eof
                     ' lstVMs is appended to, not cleared, and a repeated VM name is added only
                     ' once.
@@ -441,7 +441,6 @@ ErrorHandler:
                     ' nodes added so far remain.
                     StkPnlNode = aTreeView.Header
                     For Each v In StkPnlNode.Children
-                        Dim vtypr As String = v.GetType.ToString
                         If v.GetType.ToString = "System.Windows.Controls.CheckBox" Then
                             ' The host checkbox's Content is the host name; it is copied to the VM
                             ' checkbox's Tag for the VM handlers.
@@ -720,7 +719,7 @@ ErrorHandler:
         Dim cnn As Object = Nothing
         Dim rst As Object = Nothing
         Dim strQuery As String = String.Empty
-        Dim grswin As Boolean = False
+        Dim blnOpened As Boolean = False
         Dim hostNode As New TreeViewItem
         Dim cb As New CheckBox
         Dim strDomain As String
@@ -968,8 +967,8 @@ ErrorHandler:
         Dim cn As Object = Nothing
         Dim rs As Object = Nothing
         Dim strComp As String = String.Empty
-        Dim grswin As Boolean = False
-        Dim grs As Boolean = False
+        Dim blnOpened As Boolean = False
+        Dim blnRsOpened As Boolean = False
         Dim chkList = New TreeViewItem
         Dim cb As New CheckBox
         Dim vmListNestedStack As StackPanel
@@ -982,18 +981,18 @@ ErrorHandler:
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 cn = CreateObject("ADODB.Connection")
                 rs = CreateObject("ADODB.Recordset")
-                grswin = OpenConnection(cn, CurrentPath("HyperVMain.lst"))
+                blnOpened = OpenConnection(cn, CurrentPath("HyperVMain.lst"))
             Else
-                grswin = OpenDBConnectionEx(cn, ADConnectionManager.GetSQLDBName)
+                blnOpened = OpenDBConnectionEx(cn, ADConnectionManager.GetSQLDBName)
             End If
-            If grswin Then
+            If blnOpened Then
                 If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                    grs = OpenRecordSet(rs, "Select distinct * from tblADServers where [Domain Name]='" & Replace(strDomain, "'", "''") & "'", cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    blnRsOpened = OpenRecordSet(rs, "Select distinct * from tblADServers where [Domain Name]='" & Replace(strDomain, "'", "''") & "'", cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 Else
-                    grs = OpenRecordsetEx(cn, rs, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblADServers] where [Domain Name]='" & Replace(strDomain, "'", "''") & "'")
+                    blnRsOpened = OpenRecordsetEx(cn, rs, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblADServers] where [Domain Name]='" & Replace(strDomain, "'", "''") & "'")
                 End If
 
-                If grs Then
+                If blnRsOpened Then
                     Do While Not rs.EOF
                         vmListNestedStack = New StackPanel
                         vmListNestedStack.Orientation = Controls.Orientation.Horizontal
