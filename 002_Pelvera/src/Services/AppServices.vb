@@ -11,10 +11,10 @@ Namespace Services
         ''' Each thread gets its own instance of these objects. ThisComputer on a worker thread is
         ''' therefore a different object from the one on the UI thread.
         ''' </summary>
-        Private s_Computer As New ThreadStatics.ThreadStaticInstance(Of Global.Microsoft.VisualBasic.Devices.Computer)
-        Private s_User As New ThreadStatics.ThreadStaticInstance(Of Global.Microsoft.VisualBasic.ApplicationServices.User)
-        Private s_Windows As New ThreadStatics.ThreadStaticInstance(Of MyForms)
-        Private s_Log As New ThreadStatics.ThreadStaticInstance(Of Global.Microsoft.VisualBasic.Logging.Log)
+        Private s_Computer As New Global.My.MyProject.ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.Devices.Computer)
+        Private s_User As New Global.My.MyProject.ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.ApplicationServices.User)
+        Private s_Windows As New Global.My.MyProject.ThreadSafeObjectProvider(Of MyForms)
+        Private s_Log As New Global.My.MyProject.ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.Logging.Log)
 
         ''' <summary>
         ''' Returns the Global.Pelvera.Hyper_V.UI.Application object for this application
