@@ -4,8 +4,8 @@ Imports HyperVSuiteDomainScanner
 Imports Xunit
 
 ' 011's scan profiles over the Access stand-in (SavedProfiles.dat and Hosts.lst in a new data folder), called as the
-' main program calls ScanProfile (002 mGlob.3: Initialize, InvokeDialog, GetSavedProfiles, GetProfileType,
-' GetProfileDomainList, GetProfileComputerList; mGlob.6: CreateProfileFromComputerList). The imports resolve the
+' main program calls ScanProfile (002 mGlob.ScanProfiles: Initialize, InvokeDialog, GetSavedProfiles, GetProfileType,
+' GetProfileDomainList, GetProfileComputerList; mGlob.Email: CreateProfileFromComputerList). The imports resolve the
 ' seed hosts through the directory stand-in (stubs/DirectoryServices), which .ci/run starts.
 Public Class ScanProfileTests
     Private ReadOnly folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "hvsscan" & Guid.NewGuid.ToString("N"))
