@@ -85,7 +85,7 @@ Friend Class CustomViewDialog
             ' that part.
             [CStr] = [CStr] & IIf(Len(GStr_DName) = 0, "", " And [Domain Name]=" & Hyper_V_Suite_Common.mGlob.Quotes(GStr_DName))
             [CStr] = [CStr] & IIf(Len(GStr_HName) = 0, "", " And [Host Name]=" & Hyper_V_Suite_Common.mGlob.Quotes(GStr_HName))
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 DSFlg = Hyper_V_Suite_Common.mGlob.OpenRecordSet(GObj_RC1, [CStr], GObj_Conn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             Else
                 DSFlg = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(GObj_Conn, GObj_RC1, [CStr])
@@ -112,13 +112,13 @@ Friend Class CustomViewDialog
                         GObj_RC1.CancelUpdate()
                     End If
                 End If
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(GObj_RC1, False)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(GObj_RC1)
                 End If
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(GObj_Conn)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(GObj_Conn)
@@ -132,7 +132,7 @@ Friend Class CustomViewDialog
 ' recordset or connection is still held and sets both to Nothing.
 ExitRoutine:
         If Not GObj_RC1 Is Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseRecordset(GObj_RC1, False)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(GObj_RC1)
@@ -140,7 +140,7 @@ ExitRoutine:
             GObj_RC1 = Nothing
         End If
         If Not GObj_Conn Is Nothing Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(GObj_Conn)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(GObj_Conn)
@@ -220,7 +220,7 @@ ErrRoutine:
             LstFields.SetItemChecked(LstFields.Items.Count - 1, True)
             lCnt = lCnt + 1
         End While
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Hyper_V_Suite_Common.mGlob.CloseRecordset(GObj_RC1, False)
         Else
             Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(GObj_RC1)
@@ -237,17 +237,17 @@ ErrRoutine:
         Dim [CStr] As String
         Dim objDBName As String = String.Empty
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             objDBName = GObj_DataHandler.GetTableResName("CustomView")
         End If
         [CStr] = "Select SFields from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & objDBName & "tblCustomView] Where RLevel=" & Hyper_V_Suite_Common.mGlob.Quotes(GStr_RLevel) & " And STab=" & Hyper_V_Suite_Common.mGlob.Quotes(GStr_SelDB)
         [CStr] = [CStr] & IIf(Len(GStr_DName) = 0, "", " And [Domain Name]=" & Hyper_V_Suite_Common.mGlob.Quotes(GStr_DName))
         [CStr] = [CStr] & IIf(Len(GStr_HName) = 0, "", " And [Host Name]=" & Hyper_V_Suite_Common.mGlob.Quotes(GStr_HName))
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Call Hyper_V_Suite_Common.mGlob.OpenConnection(GObj_Conn, GObj_DataHandler.DbName("CustomView"))
             Call Hyper_V_Suite_Common.mGlob.OpenRecordSet(GObj_RC1, [CStr], GObj_Conn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(GObj_Conn, GObj_DataHandler.SingleSQLDbName("CustomView")) Then
                 Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(GObj_Conn, GObj_RC1, [CStr])
             End If
@@ -264,7 +264,7 @@ ErrRoutine:
             Next
             GObj_RC1.MoveNext()
         End While
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Hyper_V_Suite_Common.mGlob.CloseRecordset(GObj_RC1, False)
         Else
             Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(GObj_RC1)

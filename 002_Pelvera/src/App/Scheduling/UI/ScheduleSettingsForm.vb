@@ -54,9 +54,9 @@ Friend Class ScheduleSettingsForm
             blnSQLDBCreation = False
             ' 0 selects Access ("MDB") and 1 selects SQL Server ("SQL"). Any other value leaves
             ' the name empty and the flag False.
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 mTmpDBName = "MDB"
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 mTmpDBName = "SQL"
                 If Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.MultipleDB Then
                     blnSQLDBCreation = True
@@ -71,7 +71,7 @@ Friend Class ScheduleSettingsForm
             ' This is only the file name. CurrentPath resolves it to the full Schedules.XML path.
             strPath = "Schedules.XML"
             'Check and create Task Settings
-            Call Hyper_V_Suite_Common.mGlob.CheckandCreateTaskSettings(Hyper_V_Suite_Common.mGlob.CurrentPath(strPath, True), Trim(TxtTaskName.Text.Trim), mTmpDBName, blnSQLDBCreation, CShort(IIf(Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = 0, 0, 1)))
+            Call Hyper_V_Suite_Common.mGlob.CheckandCreateTaskSettings(Hyper_V_Suite_Common.mGlob.CurrentPath(strPath, True), Trim(TxtTaskName.Text.Trim), mTmpDBName, blnSQLDBCreation, CShort(IIf(Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService, 0, 1)))
 
             'Get and Save Schedule Settings
 
@@ -129,7 +129,7 @@ Friend Class ScheduleSettingsForm
 
         ' This methods loads the form and set the form title.
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.CheckDb("Schedule")
         Else
             Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.CheckSQLDBTables("Schedule")
@@ -470,23 +470,23 @@ Friend Class ScheduleSettingsForm
         Dim blnOpen As Boolean = False
 
         Dim tmpSQLTableName As String = String.Empty
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             oConnObj = CreateObject("ADODB.Connection")
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenConnection(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.DbName("Schedule"))
 
-        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1) Then
+        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             tmpSQLTableName = Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
 
         If blnOpenConnect Then
 
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 oRecsetObj = CreateObject("ADODB.Recordset")
                 ' "where 1=2" returns no rows. It only supplies the column layout needed for
                 ' AddNew.
                 blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(oRecsetObj, "Select * from tblScheduledReports where 1=2", oConnObj, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(oConnObj, oRecsetObj, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & tmpSQLTableName & "tblScheduledReports] where 1=2")
             End If
 
@@ -558,14 +558,14 @@ Friend Class ScheduleSettingsForm
                 oRecsetObj.Update()
                 g_objExportSetting.IsDirty = False
 
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(oRecsetObj, True)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(oRecsetObj)
                 End If
 
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(oConnObj)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(oConnObj)
@@ -586,22 +586,22 @@ Friend Class ScheduleSettingsForm
         Dim blnOpen As Boolean = False
 
         Dim tmpSQLTableName As String = String.Empty
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
 
             oConnObj = CreateObject("ADODB.Connection")
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenConnection(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.DbName("Schedule"))
 
-        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1) Then
+        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             tmpSQLTableName = Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
 
 
         If blnOpenConnect Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 oRecsetObj = CreateObject("ADODB.Recordset")
                 blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(oRecsetObj, "Select * from tblScheduleTaskDetails where 1=2", oConnObj, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(oConnObj, oRecsetObj, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & tmpSQLTableName & "tblScheduleTaskDetails] where 1=2")
             End If
             If blnOpen Then
@@ -627,7 +627,7 @@ Friend Class ScheduleSettingsForm
                 g_objExportSetting.IsDirty = False
 
                 ' Close the RecordSet
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(oRecsetObj, True)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(oRecsetObj)
@@ -635,7 +635,7 @@ Friend Class ScheduleSettingsForm
 
             End If
 
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(oConnObj)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(oConnObj)
@@ -653,22 +653,22 @@ Friend Class ScheduleSettingsForm
         Dim blnOpen As Boolean = False
 
         Dim tmpSQLTableName As String = String.Empty
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
 
             oConnObj = CreateObject("ADODB.Connection")
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenConnection(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.DbName("Schedule"))
 
-        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1) Then
+        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             tmpSQLTableName = Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
 
 
         If blnOpenConnect Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 oRecsetObj = CreateObject("ADODB.Recordset")
                 blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(oRecsetObj, "Select * from tblSelectedHosts where 1=2", oConnObj, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(oConnObj, oRecsetObj, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & tmpSQLTableName & "tblSelectedHosts] where 1=2")
             End If
             If blnOpen Then
@@ -692,7 +692,7 @@ Friend Class ScheduleSettingsForm
                 g_objExportSetting.IsDirty = False
 
                 ' Close the RecordSet
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(oRecsetObj, True)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(oRecsetObj)
@@ -700,7 +700,7 @@ Friend Class ScheduleSettingsForm
 
             End If
 
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(oConnObj)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(oConnObj)
@@ -718,22 +718,22 @@ Friend Class ScheduleSettingsForm
         Dim blnOpen As Boolean = False
 
         Dim tmpSQLTableName As String = String.Empty
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
 
             oConnObj = CreateObject("ADODB.Connection")
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenConnection(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.DbName("Schedule"))
 
-        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1) Then
+        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             tmpSQLTableName = Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
 
 
         If blnOpenConnect Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 oRecsetObj = CreateObject("ADODB.Recordset")
                 blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(oRecsetObj, "Select * from tblScanProfile where 1=2", oConnObj, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(oConnObj, oRecsetObj, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & tmpSQLTableName & "tblScanProfile] where 1=2")
             End If
             If blnOpen Then
@@ -757,7 +757,7 @@ Friend Class ScheduleSettingsForm
                 g_objExportSetting.IsDirty = False
 
                 ' Close the RecordSet
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(oRecsetObj, True)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(oRecsetObj)
@@ -765,7 +765,7 @@ Friend Class ScheduleSettingsForm
 
             End If
 
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(oConnObj)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(oConnObj)
@@ -789,11 +789,11 @@ Friend Class ScheduleSettingsForm
 
         blnOpenConnect = False
         strSQLTableName = String.Empty
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             oConnObj = CreateObject("ADODB.Connection")
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenConnection(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.DbName("Schedule"))
 
-        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1) Then
+        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             strSQLTableName = Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
@@ -804,7 +804,7 @@ Friend Class ScheduleSettingsForm
             ' 128 is ADO's adExecuteNoRecords. The insert supplies a single value, so
             ' tblScheduleMain is expected to have exactly one column.
             oConnObj.Execute("Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & strSQLTableName & "tblScheduleMain] Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName) & ")", , CShort(128))
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(oConnObj)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(oConnObj)
@@ -812,7 +812,7 @@ Friend Class ScheduleSettingsForm
         End If
 
 CleanUp:
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Hyper_V_Suite_Common.mGlob.CloseConnection(oConnObj)
         Else
             Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(oConnObj)

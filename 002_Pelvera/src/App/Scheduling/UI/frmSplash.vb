@@ -141,7 +141,7 @@ Friend Class frmSplash
         ' Value 1 is the SQL back end, matching the SQL branch in Initialize. SQL tables are
         ' checked only when the connection inputs pass validation; otherwise only the local
         ' databases are checked.
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
 
                 Call lObj_DataHandler.CheckSQLDBTables("DomainList")
@@ -188,7 +188,7 @@ Friend Class frmSplash
         Call Zap("tblADDomains", CurrentPath("HyperVMain.lst", True), "")
         Call Zap("tblADServers", CurrentPath("HyperVMain.lst", True), "")
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
                 Call UpdateProcess("Creating SQL databases...")
                 Call GObj_DataHandler.CheckSQLDBTables("DomainList")
@@ -204,12 +204,12 @@ Friend Class frmSplash
         lObj_ARK = CreateObject("HyperVSuiteSupport.ARKInfo")
         lObj_ARK.ErrorLogFileName = CurrentPath("HyperVSuiteErrorLog.Log", True)
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
 
             lObj_ARK.IsMDB = True
             lObj_ARK.GetDomainList(CurrentPath("HyperVMain.lst", True))
 
-        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then 'SQL db.
+        ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then 'SQL db.
 
             If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
                 lObj_ARK.IsMDB = False
@@ -228,7 +228,7 @@ Friend Class frmSplash
 
         End If
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Call CloseRecordsetEx(lrs_BackEndrecordSet)
             Call CloseDBConnectionEx(lCon_BackEndConnection)
         End If
@@ -248,7 +248,7 @@ Friend Class frmSplash
         Call GObj_DataHandler.CheckDb("Schedule")
 
         'ZAp SQL DB...
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
 
                 ' Table names are formed as "[" & prefix & "MainDBtbl…]". For example, prefix

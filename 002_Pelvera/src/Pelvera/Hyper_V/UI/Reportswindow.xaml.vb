@@ -282,7 +282,7 @@ Namespace Pelvera.Hyper_V.UI
                 mGlob.SetDataHandler(Me, ResourceCategoryName)
                 ' BackEndDatabase 0 means the Jet database through OleDb and 1 means SQL Server,
                 ' as LoadHost and FillChart show.
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     mGlob.GObj_DataHandler.CheckDb(ResourceCategoryName)
                 Else
                     mGlob.GObj_DataHandler.CheckSQLDBTables(ResourceCategoryName)
@@ -302,7 +302,7 @@ Namespace Pelvera.Hyper_V.UI
                 isLoaded = True
 
                 ' Hidden, rather than Collapsed, keeps the panel layout the same in both modes.
-                If ADConnectionManager.EnumerationMode = 1 Then
+                If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                     AddDomainButton.Visibility = System.Windows.Visibility.Visible
                 Else
                     AddDomainButton.Visibility = System.Windows.Visibility.Hidden
@@ -362,7 +362,7 @@ Namespace Pelvera.Hyper_V.UI
         End Sub
 
         Private Sub btnAddDomain_Click(sender As Object, e As RoutedEventArgs)
-            If ADConnectionManager.EnumerationMode = 1 Then
+            If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                 ADConnectionManager.GetBindingOptions("", False, Nothing)
                 RefreshDomain()
             Else
@@ -523,11 +523,11 @@ Namespace Pelvera.Hyper_V.UI
                     ' service in mode 0, Active Directory in mode 1. With a profile, they come
                     ' from the profile.
                     If IsNothing(ScanProfileName) Then
-                        If ADConnectionManager.EnumerationMode = 0 Then
+                        If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                             objStatusUpdater.StartProcess(Nothing, "ConnectDomain", Nothing)
                             Mouse.OverrideCursor = Cursors.Wait
                             DomainsData.GetHostsinDomainForBrowserService(SelectedDomain, CType(Node.SelectedItem, TreeViewItem), Username, Password, CBool(IsLocalCredential))
-                        ElseIf ADConnectionManager.EnumerationMode = 1 Then
+                        ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                             objStatusUpdater.StartProcess(Nothing, "LoadServers", Nothing)
                             Mouse.OverrideCursor = Cursors.Wait
                             DomainsData.AddNodesForAD(CType(Node.SelectedItem, TreeViewItem), SelectedDomain, "Computers", False)
@@ -848,12 +848,12 @@ Namespace Pelvera.Hyper_V.UI
                         Next
 
                         If IsNothing(ScanProfileName) Then
-                            If ADConnectionManager.EnumerationMode = 0 Then
+                            If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                                 objStatusUpdater.StartProcess(Nothing, "ConnectDomain", Nothing)
 
                                 Mouse.OverrideCursor = Cursors.Wait
                                 DomainsData.GetHostsinDomainForBrowserService(SelectedDomain, ReportNode, Username, Password, CBool(IsLocalCredential))
-                            ElseIf ADConnectionManager.EnumerationMode = 1 Then
+                            ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                                 objStatusUpdater.StartProcess(Nothing, "LoadServers", Nothing)
 
                                 Mouse.OverrideCursor = Cursors.Wait
@@ -1189,9 +1189,9 @@ Namespace Pelvera.Hyper_V.UI
                             mGlob.GObj_DataHandler.GstrCustomDomainName = SelectedDomain
                             ReportContext.RDomainName = SelectedDomain
                         End If
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                             mGlob.GObj_DataHandler.CheckDb(".")
-                        ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                             mGlob.GObj_DataHandler.CheckSQLDBTables(".")
                         End If
                         ' The tab header must reach the data handler before the report is
@@ -1233,7 +1233,7 @@ Namespace Pelvera.Hyper_V.UI
                             mGlob.GenerateReportForVM(ABForced, ABShowDialog, ReportGenerated, ReportStatus)
                         End If
 
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                             'Fills the list view used in the report
                             mGlob.FillDGridEx(lview, gview, ReportViewerSQLQuery, ReportDBName, "", False, True, False)
                         Else
@@ -1291,9 +1291,9 @@ Namespace Pelvera.Hyper_V.UI
                     If Not String.IsNullOrEmpty(SelectedDomain) Then
                         mGlob.GObj_DataHandler.GstrCustomDomainName = SelectedDomain
                     End If
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         mGlob.GObj_DataHandler.CheckDb(".")
-                    ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                    ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         mGlob.GObj_DataHandler.CheckSQLDBTables(".")
                     End If
                     mGlob.GObj_DataHandler.GStr_Tab = ReportTabControl.SelectedItem.Header.Trim
@@ -1331,7 +1331,7 @@ Namespace Pelvera.Hyper_V.UI
                         mGlob.GenerateReportForVM(ABForced, ABShowDialog, ReportGenerated, ReportStatus)
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         'Fills the list view used in the report
                         mGlob.FillDGridEx(lview, gview, mGlob.GObj_DataHandler.GFrm.ReportViewerSQLQuery, mGlob.GObj_DataHandler.GFrm.ReportDBName, "", False, True, False)
                     Else
@@ -1658,11 +1658,11 @@ Namespace Pelvera.Hyper_V.UI
 
             Try
                 HostComboBox.Items.Clear()
-                strDBName = IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.GObj_DataHandler.DbName(ResourceCategoryName), mGlob.GObj_DataHandler.SingleSQLDbName(ResourceCategoryName))
+                strDBName = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, mGlob.GObj_DataHandler.DbName(ResourceCategoryName), mGlob.GObj_DataHandler.SingleSQLDbName(ResourceCategoryName))
 
                 Dim scmd = ReportViewerSQLQuery
 
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     ' The Jet 4.0 OLE DB provider exists only in 32-bit form, so this path works
                     ' only in a 32-bit process.
                     Dim strConnectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strDBName
@@ -1670,7 +1670,7 @@ Namespace Pelvera.Hyper_V.UI
                     Dim cb As OleDbCommandBuilder = New OleDbCommandBuilder(sda)
                     dt = New DataTable()
                     sda.Fill(dt)
-                ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     Hyper_V_Suite_Common.mGlob.OpenSQLConnection(m_Connection, "Master")
                     Dim scommand As SqlCommand = New SqlCommand(scmd, m_Connection)
                     Dim oda As New SqlDataAdapter(scommand)
@@ -1786,17 +1786,17 @@ Namespace Pelvera.Hyper_V.UI
             Dim lsrchartPoints As New List(Of KeyValuePair(Of String, Double))
 
             Try
-                strDBName = IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.GObj_DataHandler.DbName(ResourceCategoryName), mGlob.GObj_DataHandler.SingleSQLDbName(ResourceCategoryName))
+                strDBName = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, mGlob.GObj_DataHandler.DbName(ResourceCategoryName), mGlob.GObj_DataHandler.SingleSQLDbName(ResourceCategoryName))
 
                 Dim scmd = ReportViewerSQLQuery
 
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     Dim strConnectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strDBName
                     Dim sda As OleDbDataAdapter = New OleDbDataAdapter(scmd, strConnectionString)
                     Dim cb As OleDbCommandBuilder = New OleDbCommandBuilder(sda)
                     dt = New DataTable()
                     sda.Fill(dt)
-                ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     Hyper_V_Suite_Common.mGlob.OpenSQLConnection(m_Connection, strDBName)
                     Dim scommand As SqlCommand = New SqlCommand(scmd, m_Connection)
                     Dim oda As New SqlDataAdapter(scommand)

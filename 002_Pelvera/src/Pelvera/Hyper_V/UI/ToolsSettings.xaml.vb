@@ -180,7 +180,7 @@ Public Class ToolsSettings
             LoadUserCreatedProfiles(sqlCredentialsPage.UserNameComboBox, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName)
             ' BackEndDatabase 1 means SQL Server. Any other value selects the Access option and
             ' leaves the SQL fields unset on the page.
-            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1) Then
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
                 sqlCredentialsPage.SqlDatabaseOption.IsChecked = True
                 sqlCredentialsPage.ServerNameTextBox.Text = Hyper_V_Suite_Common.ADConnectionManager.SQLServerName
                 ' Auth mode 0 is Windows and 1 is SQL. Any other value leaves neither option
@@ -307,9 +307,9 @@ Public Class ToolsSettings
             End If
             ' If neither option is checked, EnumerationMode keeps its current value.
             If (configSettingsPage.OptNetBrowser.IsChecked = True) Then
-                Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = 0
+                Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService
             ElseIf (configSettingsPage.OptAD.IsChecked = True) Then
-                Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = 1
+                Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.ActiveDirectory
             End If
 
             Dim databaseType As String = String.Empty
@@ -322,7 +322,7 @@ Public Class ToolsSettings
                 ' and the tab still closes.
                 If ValidateSQLSettings() Then
                     dbProcessed = False
-                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1) Then
+                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
                         ' ValidateSQLSettings has already started the "SQLDB" process for SQL
                         ' auth. This call can start it again on the first OK.
                         If Not databasesCreated Then
@@ -384,7 +384,7 @@ Public Class ToolsSettings
         Try
             Dim strPath As String = "Settings"
 
-            Hyper_V_Suite_Common.mGlob.CheckandCreateDatabaseSettings(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath(strPath, True), "SQLServerDetails.xml"), IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, "MDB", "SQL"), IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False), Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode, IIf(Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = 0, False, True), IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = 0, "ShowAll", "LicensedOnly"))
+            Hyper_V_Suite_Common.mGlob.CheckandCreateDatabaseSettings(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath(strPath, True), "SQLServerDetails.xml"), IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, "MDB", "SQL"), IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False), Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode, IIf(Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = 0, False, True), IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = 0, "ShowAll", "LicensedOnly"))
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "SetDisplaySettings")
         End Try
@@ -513,7 +513,7 @@ Public Class ToolsSettings
 
         ' SQL Server checks DomainList, Filter and Schedule through a new DataHandler, and
         ' SavedProfiles through mGlob's shared one. Access has no SavedProfiles check.
-        If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1) Then
+        If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
             GObj_DataHandler.CheckSQLDBTables("DomainList")
             GObj_DataHandler.CheckSQLDBTables("DomainList")
             GObj_DataHandler.CheckSQLDBTables("Filter")
@@ -522,7 +522,7 @@ Public Class ToolsSettings
             Dispatcher.Invoke(New Action(Sub()
                                              statusupdater.OnProcessStatusUpdate("Finishing database creation.....")
                                          End Sub))
-        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+        ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB) Then
             ' The Access path must be set before CheckDb, which works from GStr_Path. An empty
             ' subfolder is passed so the application folder itself is used.
             GObj_DataHandler.GStr_Path = Hyper_V_Suite_Common.mGlob.CurrentPath("", True)
@@ -567,7 +567,7 @@ Public Class ToolsSettings
         Dim WindowsAuth As Boolean = False
 
         Try
-            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1) Then
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
                 strSQLServerName = sqlCredentialsPage.ServerNameTextBox.Text.Trim
                 strSQLUserName = sqlCredentialsPage.UserNameComboBox.Text.Trim
                 ' Reads the password box trimmed, while ValidateSQLSettings uses userPassword. The
@@ -595,7 +595,7 @@ Public Class ToolsSettings
                 ' Read back from the profile store after AddProfile, not taken from strSQLPassword
                 ' directly.
                 Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword = Hyper_V_Suite_Common.ProfileManagment.GetPasswordForProfile(strSQLUserName)
-                Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1  'SQL
+                Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL  'SQL
                 statusupdater.StartProcess(Nothing, "SQLDB", Nothing)
                 ' Not reached if any step above throws, so a later OK tries again.
                 databasesCreated = True
@@ -739,7 +739,7 @@ Public Class ToolsSettings
                                     Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName = strSQLUserName
                                     Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword = Hyper_V_Suite_Common.ProfileManagment.GetPasswordForProfile(strSQLUserName)
                                     Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 1
-                                    Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1  'SQL
+                                    Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL  'SQL
                                     isValid = True
                                     ' Only the SQL-auth path starts the table check here. The
                                     ' Windows-auth path leaves it to
@@ -763,7 +763,7 @@ Public Class ToolsSettings
                             Hyper_V_Suite_Common.mGlob.CheckandCreateDatabaseSettings(SettingsFilePath, "SQL", WindowsAuth, strSQLServerName, strSQLUserName, Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode, multipleDatabases, IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = 0, "ShowAll", "LicensedOnly"))
                             Hyper_V_Suite_Common.ADConnectionManager.SQLServerName = strSQLServerName
                             Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0
-                            Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1  'SQL
+                            Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL  'SQL
                             isValid = True
                         End If
                     End If
@@ -787,7 +787,7 @@ Public Class ToolsSettings
                 ' The server, user and auth choices are written even for Access, so they are still
                 ' on file if SQL Server is picked later.
                 Hyper_V_Suite_Common.mGlob.CheckandCreateDatabaseSettings(SettingsFilePath, "MDB", WindowsAuth, strSQLServerName, strSQLUserName, Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode, multipleDatabases, IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = 0, "ShowAll", "LicensedOnly"))
-                Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0
+                Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB
                 isValid = True
             End If
         Catch ex As Exception

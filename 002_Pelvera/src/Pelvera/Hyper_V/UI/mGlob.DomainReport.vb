@@ -68,24 +68,24 @@ Partial Public Module mGlob
                     Dim strTableExistanceCheck_Status As String = String.Empty
                     ' Only BackEndDatabase 0 and 1 build a query. Any other value leaves both
                     ' queries empty.
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         strTableExistanceCheck = "Select ReportStatus from tblStatus Where Src=" & Quotes(.GStr_Domain) & " And ReportName = " & Quotes(SourceTab)
                         strTableExistanceCheck_Status = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(.GStr_Domain) & " And ReportName = " & Quotes(SourceTab)
-                    ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                    ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         strTableExistanceCheck = "Select ReportStatus from [tblStatus] Where Src=" & Quotes(.GStr_Domain) & " And ReportName = " & Quotes(SourceTab)
                         strTableExistanceCheck_Status = "Select ReportStatus,ReportDate from [tblStatus] Where Src=" & Quotes(.GStr_Domain) & " And ReportName = " & Quotes(SourceTab)
                     End If
 
                     ' ShowDialog becomes True only when tblStatus has no row for this domain and
                     ' report. ShowDialog is ByVal, so the change stays local.
-                    ShowDialog = Not (HasData(strTableExistanceCheck, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource))))
+                    ShowDialog = Not (HasData(strTableExistanceCheck, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource))))
                     If ShowDialog = False Then
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                             ' Both branches make the same call. IIf picks DbName for backend 0 and
                             ' SingleSQLDbName otherwise.
-                            GetReportStatusWithTableName(strTableExistanceCheck_Status, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                            GetReportStatusWithTableName(strTableExistanceCheck_Status, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         Else
-                            GetReportStatusWithTableName(strTableExistanceCheck_Status, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                            GetReportStatusWithTableName(strTableExistanceCheck_Status, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         End If
                     End If
                 End If
@@ -129,25 +129,25 @@ Partial Public Module mGlob
                     ' Enumeration mode 1 first stores the domain's AD computers. If that fails and
                     ' no server rows exist for the domain, the resource's stored rows and its
                     ' tblStatus entry are deleted.
-                    If ADConnectionManager.EnumerationMode = 1 Then
+                    If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                         If (Not (.GFrm.IsCancelled)) Then
                             EnumCols = String.Empty
-                            If ADConnectionManager.BackEndDatabase = 1 Then
+                            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                                 ' On backend 1 the table prefix comes from the resource and
                                 ' timestamp. Otherwise it stays empty and the query reads plain
                                 ' tblADServers.
                                 EnumCols = GetSQLTablesPrefixName(.GStr_Resource, .Gstr_TableTimeStamp)
                             End If
-                            ReportEnumResult = ADConnectionManager.CollectADComputersInDomain(TableName, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), EnumCols)
+                            ReportEnumResult = ADConnectionManager.CollectADComputersInDomain(TableName, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), EnumCols)
                             If ReportEnumResult = False Then
-                                If ADConnectionManager.EnumerationMode = 1 Then
+                                If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                                     QueryString = "Select * from [" & EnumCols & "tblADServers] where [Domain Name]='" & TableName & "'"
                                     ' Backend 0 checks the HyperVMain.lst store; any other backend
                                     ' checks the SQL database.
-                                    If Not HasData(QueryString, IIf(ADConnectionManager.BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
+                                    If Not HasData(QueryString, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
 
                                         ADCs = GetWMITables(.GStr_Resource, .GStr_Tab, "")
-                                        If (ADConnectionManager.BackEndDatabase = 1) Then
+                                        If (ADConnectionManager.BackEndDatabase = DatabaseOption.SQL) Then
                                             For Each ADComputerTableName In ADCs
                                                 ZapSQLTable(ADComputerTableName, .SingleSQLDbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                                             Next
@@ -174,11 +174,11 @@ Partial Public Module mGlob
                         FilterA = ReportStatus
                     End If
                     If Not blnBindingFound AndAlso .GFrm.IsCancelled Then
-                        If (ADConnectionManager.EnumerationMode = 1) Then
+                        If (ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory) Then
                             EnumCols = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & TableName & "'"
-                            If Not HasData(EnumCols, IIf(ADConnectionManager.BackEndDatabase = 1, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))) Then
+                            If Not HasData(EnumCols, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))) Then
                                 ADCs1 = GetWMITables(.GStr_Resource, .GStr_Tab, "")
-                                If (ADConnectionManager.BackEndDatabase = 0) Then
+                                If (ADConnectionManager.BackEndDatabase = DatabaseOption.MDB) Then
                                     For Each ADComputerTableName In ADCs1
                                         Zap(ADComputerTableName, .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                                     Next
@@ -250,7 +250,7 @@ Partial Public Module mGlob
                     ReportContext.IsFiltered = False
                 End If
                 .GFrm.ReportViewerSQLQuery = objTempFE.Query
-                .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
+                .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
                 ' ReportGenerated was filled either from tblStatus above or by Collect.
                 .GFrm.ReportDate = ReportGenerated
             End If

@@ -20,7 +20,7 @@ Partial Module mGlob
         Try
             ' BackEndDatabase 0 opens Astr_DbName as an Access file through Jet. Any other value
             ' treats it as a SQL Server database name.
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 vntConnection = CreateObject("ADODB.Connection")
                 vntRecordSet = CreateObject("ADODB.Recordset")
                 vntConnection.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Astr_DbName)
@@ -30,10 +30,10 @@ Partial Module mGlob
             ' An ADO State of 0 means closed, so the late-bound test is True only for an open
             ' connection.
             If vntConnection.State Then
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     vntRecordSet.Open(strQuery, vntConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
                 Else
-                    If ADConnectionManager.BackEndDatabase = 1 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         OpenRecordsetEx(vntConnection, vntRecordSet, strQuery)
                     End If
                 End If
@@ -128,7 +128,7 @@ Err:
         blnRecordsetOpen = False
         strProfileName = Nothing
         ProfileType = 0
-        If ADConnectionManager.BackEndDatabase = 0 Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             If blnFromSchedule = True Then
                 strDbPath = GObj_DataHandler.DbName("Schedule")
             Else
@@ -153,7 +153,7 @@ Err:
         If Not ISEmpty(strTaskName) Then
             strCrit = strCrit & " And [TaskName] = " & Quotes(strTaskName)
         End If
-        If ADConnectionManager.BackEndDatabase = 0 Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             vntConnection = CreateObject("ADODB.Connection")
             blnConnectionOpen = OpenConnection(vntConnection, strDbPath)
             If blnConnectionOpen = True Then
@@ -177,13 +177,13 @@ Err:
                     strProfileName = vntRecordset("Profile Name").Value
                     ProfileType = vntRecordset("Profile Type").Value
                 End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(vntRecordset, True)
                 Else
                     CloseRecordsetEx(vntRecordset)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(vntConnection)
             Else
                 CloseDBConnectionEx(vntConnection)
@@ -194,7 +194,7 @@ Err:
 ' successful read. The close helpers must accept objects that are already closed or Nothing.
 Bye:
         GetReportHostInputOption = intReturn
-        If ADConnectionManager.BackEndDatabase = 0 Then
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
             CloseRecordset(vntRecordset, True)
             CloseConnection(vntConnection)
         Else
@@ -307,7 +307,7 @@ Err:
             ' The same objReportHandleNew is passed to every export call and to
             ' EndCustomExportprocess, so all exports from this call share it.
             objReportHandle = New Global.Pelvera.ReportServices.Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", CurrentPath("", True), CurrentPath("HyperVSuiteErrorLog.Log", True), blnEvalType, objExportSettings.ReportName, "", objReportHandleNew, objHeaderInfo, 10, "HTML", False, 0)
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 ' A non-empty SQLQueryListExpEmail replaces strQuery, which is used only when that
                 ' list is empty.
                 If objExportSettings.SQLQueryListExpEmail.Count > 0 Then

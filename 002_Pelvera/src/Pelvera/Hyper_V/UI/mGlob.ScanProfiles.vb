@@ -276,11 +276,11 @@ error_handler:
             ' The ScanProfile only reads the back end at Initialize, so this second Initialize
             ' must run while the value is 0, and the value must be set back to 1 before the dialog
             ' opens; the dialog then keeps the state taken while it was 0.
-            If ADConnectionManager.BackEndDatabase = 1 Then
-                ADConnectionManager.BackEndDatabase = 0
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
+                ADConnectionManager.BackEndDatabase = DatabaseOption.MDB
                 'Firing Initialize of ScanProfile class just to refresh the DBType variable of ScanProfile class
                 objScanProfile.Initialize(CurrentPath(Nothing, True), CurrentPath("HyperVSuiteErrorLog.Log", True), "1.0")
-                ADConnectionManager.BackEndDatabase = 1
+                ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
             End If
 
             ShowProfileManagerDialog = objScanProfile.ShowProfileMgrDialog(varProfileInfo)

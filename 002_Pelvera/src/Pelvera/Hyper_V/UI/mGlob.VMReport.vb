@@ -56,21 +56,21 @@ Partial Public Module mGlob
                     TableInfo = ""
                     ' Backend 0 uses the file database from DbName. Backend 1 uses SingleSQLDbName
                     ' with bracketed table names. The same choice is repeated throughout.
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         StrInfo = "Select ReportStatus from tblStatus Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(CollectionExist)
                         TableInfo = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(CollectionExist)
-                    ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                    ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         StrInfo = "Select ReportStatus from [tblStatus] Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(CollectionExist)
                         TableInfo = "Select ReportStatus,ReportDate from [tblStatus] Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(CollectionExist)
                     End If
                     ' ShowDialog becomes True when there is no stored status row for this VM and
                     ' collection. That later forces a fresh collection.
-                    ShowDialog = Not HasData(StrInfo, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)))
+                    ShowDialog = Not HasData(StrInfo, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)))
                     If Not ShowDialog Then
-                        If ADConnectionManager.BackEndDatabase = 0 Then
-                            GetReportStatusWithTableName(TableInfo, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
+                            GetReportStatusWithTableName(TableInfo, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         Else
-                            GetReportStatusWithTableName(TableInfo, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                            GetReportStatusWithTableName(TableInfo, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         End If
                     End If
                 End If
@@ -122,22 +122,22 @@ Partial Public Module mGlob
 
                     ' Snapshots in enumeration mode 1 first refreshes the domain's computer list,
                     ' unless the viewer was cancelled.
-                    If ADConnectionManager.EnumerationMode = 1 And .GStr_Resource = "Snapshots" Then
+                    If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory And .GStr_Resource = "Snapshots" Then
                         If Not .GFrm.IsCancelled Then
                             Dim strInfo2 As String
                             strInfo2 = ""
 
-                            If ADConnectionManager.BackEndDatabase = 1 Then
+                            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                                 ' Only the SQL backend uses a table prefix. For the file backend,
                                 ' strInfo2 stays empty.
                                 strInfo2 = CStr(GetSQLTablesPrefixName(.GStr_Resource, .Gstr_TableTimeStamp))
                             End If
 
                             Dim computersExist As Boolean
-                            computersExist = ADConnectionManager.CollectADComputersInDomain(strDomain1, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), strInfo2)
+                            computersExist = ADConnectionManager.CollectADComputersInDomain(strDomain1, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), strInfo2)
 
                             If computersExist = False Then
-                                If ADConnectionManager.EnumerationMode = 1 Then
+                                If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                                     Dim strDomainName As String
                                     ' Single quotes in the domain name are doubled so they stay
                                     ' inside the SQL literal.
@@ -145,11 +145,11 @@ Partial Public Module mGlob
                                     ' The domain has no collected computers and no server rows.
                                     ' Its section tables and status row are deleted, so no stale
                                     ' rows remain for it.
-                                    If Not HasData(strDomainName, IIf(ADConnectionManager.BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
+                                    If Not HasData(strDomainName, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
                                         Dim arrJunkTables() As String
                                         arrJunkTables = GetWMITables(.GStr_Resource, .GStr_Tab, "")
 
-                                        If ADConnectionManager.BackEndDatabase = 1 Then
+                                        If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                                             Dim tableName As String
 
                                             For Each tableName In arrJunkTables
@@ -198,16 +198,16 @@ Partial Public Module mGlob
                     ' This is true only when the run was not forced and the viewer is cancelled.
                     ' In that case, domain data is cleared if the domain has no server rows.
                     If Not (IsForced OrElse Not .GFrm.IsCancelled) Then
-                        If ADConnectionManager.EnumerationMode = 1 Then
+                        If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                             Dim strDomainName As String
                             ' An empty time stamp is passed for the prefix here. The
                             ' pre-collection check above passes Gstr_TableTimeStamp instead.
                             strDomainName = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & Replace(strDomain1, "'", "''") & "'"
-                            Dim strFile As String = IIf(ADConnectionManager.BackEndDatabase = 1, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))
+                            Dim strFile As String = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))
                             If Not HasData(strDomainName, strFile) Then
                                 Dim arrJunktables() As String
                                 arrJunktables = GetWMITables(.GStr_Resource, .GStr_Tab, "")
-                                If ADConnectionManager.BackEndDatabase = 0 Then
+                                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                                     Dim tableName As String
                                     For Each tableName In arrJunktables
                                         Zap(tableName, .DbName("."), "[Domain Name]=" + Quotes(.GStr_Domain))
@@ -296,7 +296,7 @@ Partial Public Module mGlob
                 ' The viewer reads its query, database and date from this run. It is left
                 ' unchanged when collection reported an error.
                 .GFrm.ReportViewerSQLQuery = ComputerObject.Query
-                .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
+                .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
                 .GFrm.ReportDate = (ReportGenerated)
             End If
 

@@ -53,9 +53,9 @@ Partial Public Class pgDomainSelection
             DomainList.Clear()
             ' Any other EnumerationMode leaves DomainList empty, so FillDomains leaves the tree as
             ' it is.
-            If ADConnectionManager.EnumerationMode = 0 Then
+            If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
                 GetDomainsForBrowserService(DomainList, "computers", False)
-            ElseIf ADConnectionManager.EnumerationMode = 1 Then
+            ElseIf ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                 GetDomainsAD(DomainList, "computers", False)
             End If
 
