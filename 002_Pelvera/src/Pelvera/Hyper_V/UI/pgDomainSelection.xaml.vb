@@ -150,7 +150,6 @@ Partial Public Class pgDomainSelection
             DomainItem.Items.Clear()
             For Each lstValue As String In lstHosts
                 If Not String.IsNullOrWhiteSpace(lstValue) Then
-                    Dim HosttName As String = DomainName
                     Dim cb As New CheckBox
 
                     AddHandler cb.Checked, AddressOf cboHostMapped_Checked
@@ -165,7 +164,7 @@ Partial Public Class pgDomainSelection
                         cb.Content = lstValue
                         cb.Margin = New Thickness(5, 0, 0, 0)
                         ' The Tag carries the domain name that the host handlers record.
-                        cb.Tag = HosttName
+                        cb.Tag = DomainName
                         stkHost.Children.Add(cb)
                         chkList = New TreeViewItem
                         chkList.Header = stkHost
