@@ -803,7 +803,7 @@ Friend Class ScheduleSettingsForm
             strSqlQuery = "Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & strSQLTableName & "tblScheduleMain] Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName) & ")"
             ' 128 is ADO's adExecuteNoRecords. The insert supplies a single value, so
             ' tblScheduleMain is expected to have exactly one column.
-            oConnObj.Execute("Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & strSQLTableName & "tblScheduleMain] Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName) & ")", , CShort(128))
+            oConnObj.Execute("Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & strSQLTableName & "tblScheduleMain] Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName) & ")", , Hyper_V_Suite_Common.mGlob.adExecuteNoRecords)
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(oConnObj)
             Else

@@ -139,7 +139,7 @@ Partial Public Class Schedule
             End If
             ' Flags are compared after upper-casing, so "y" and "Y" both turn the option on. Any
             ' other value leaves the folder, format or address empty.
-            If UCase(objRS("export").value) = CStr("Y") Then
+            If UCase(objRS("export").value) = "Y" Then
                 oTaskSummary.ExportAs = objRS("export format").value
                 ' The folder is the export path plus the task name, with one backslash between.
                 ' "D:\Reports" and "D:\Reports\" with task "Nightly" both give
@@ -156,7 +156,7 @@ Partial Public Class Schedule
                 oTaskSummary.ExportAs = ""
             End If
 
-            If UCase(objRS("Email").value) = CStr("Y") Then
+            If UCase(objRS("Email").value) = "Y" Then
                 oTaskSummary.Email = Nvl(objRS("To Address").value, "")
             Else
                 oTaskSummary.Email = ""

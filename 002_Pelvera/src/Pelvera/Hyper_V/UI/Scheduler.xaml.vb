@@ -900,7 +900,7 @@ Partial Public Class Scheduler
                 Hyper_V_Suite_Common.mGlob.CloseRecordset(rsTemp)
             Else
                 Dim sbsqlinsert As String = "Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduleMain] " & "Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskname) & ")"
-                cnTemp.Execute("Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduleMain] " & "Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskname) & ")", System.Reflection.Missing.Value, CShort(128))
+                cnTemp.Execute("Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduleMain] " & "Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskname) & ")", System.Reflection.Missing.Value, Hyper_V_Suite_Common.mGlob.adExecuteNoRecords)
             End If
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(cnTemp)

@@ -221,14 +221,14 @@ Partial Public Module mGlob
                 If OpenConnection(objADOConnection, GObj_DataHandler.DbName("Filter")) = True Then
                     ' The value written is only "Y" or "N"; 128 is the ADO flag for running
                     ' without returning records. With no 'Startup' row nothing is updated.
-                    objADOConnection.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnActionPaneAlertSetting = True, "Y", "N") & "' WHERE [Property Name] = 'Startup'", , 128S)
+                    objADOConnection.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnActionPaneAlertSetting = True, "Y", "N") & "' WHERE [Property Name] = 'Startup'", , Hyper_V_Suite_Common.mGlob.adExecuteNoRecords)
                     CloseConnection(objADOConnection)
                 End If
             Else
                 If OpenDBConnectionEx(objADOConnection, GObj_DataHandler.SingleSQLDbName("Filter")) = True Then
                     ' The SQL table name is the shared table prefix plus the Filter resource name,
                     ' in brackets.
-                    objADOConnection.Execute("Update [" & ADConnectionManager.GetSQLTablesName & GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnActionPaneAlertSetting = True, "Y", "N") & "' WHERE [Property Name] = 'Startup'", , 128S)
+                    objADOConnection.Execute("Update [" & ADConnectionManager.GetSQLTablesName & GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnActionPaneAlertSetting = True, "Y", "N") & "' WHERE [Property Name] = 'Startup'", , Hyper_V_Suite_Common.mGlob.adExecuteNoRecords)
                     CloseDBConnectionEx(objADOConnection)
                 End If
             End If

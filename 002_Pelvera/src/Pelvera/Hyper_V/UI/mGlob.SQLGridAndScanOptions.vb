@@ -229,7 +229,7 @@ ERR_:
             ' Option 128 is ADO's adExecuteNoRecords, so the DELETE builds no recordset. It runs
             ' before the new row is written, which makes the save a replace. If the empty
             ' recordset failed to open, the old row is still deleted and nothing is added.
-            objConn.Execute(strSql, , CShort(128))
+            objConn.Execute(strSql, , Hyper_V_Suite_Common.mGlob.adExecuteNoRecords)
 
             If blnOpenTableRS Then
 
@@ -448,7 +448,7 @@ ERR_:
 
         If blnOK Then
 
-            objConn.Execute(strSql, , CShort(128))
+            objConn.Execute(strSql, , Hyper_V_Suite_Common.mGlob.adExecuteNoRecords)
 
             If blnOpenTableRS Then
                 objRs.AddNew()
