@@ -16,7 +16,7 @@ Public Class ConnectionManagerPage
         Try
             Dim Ofrm As New Hyper_V_Suite_Common.frmEnumeration
             Ofrm.Text = "Add domain"
-            Ofrm.OperationMode = 0
+            Ofrm.OperationMode = Hyper_V_Suite_Common.frmEnumeration.Mode.Create
             ' The list is reloaded only when the dialog returns OK.
             If Ofrm.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 LoadConnection(ADConnectionManager.ConnectionTable)
