@@ -323,7 +323,7 @@ L1:
     If Not blnAllowCont Then Exit Sub
     Cursor.Current = Cursors.WaitCursor
     If enuRptHostInputOpt = ReportHostInputOptionEnum.DomainLevelScanOption Then
-      If GS_ScanOption = 1 Then
+      If GS_ScanOption = ScanProfileEnum.scanSelectedHosts Then
         If lstFavourites.Items.Count <= 0 Then
           System.Windows.MessageBox.Show("Select atleast one server.", GStr_MsgCap, System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Information)
           Exit Sub
@@ -635,9 +635,9 @@ L1:
 
 
       Select Case eventSender.TabIndex
-        Case 1 : GS_ScanOption = 0
-        Case 3 : GS_ScanOption = 1
-        Case 10 : GS_ScanOption = 2
+        Case 1 : GS_ScanOption = ScanProfileEnum.scanEntireDomain
+        Case 3 : GS_ScanOption = ScanProfileEnum.scanSelectedHosts
+        Case 10 : GS_ScanOption = ScanProfileEnum.scanSelectedScanProfile
       End Select
       If eventSender.TabIndex = 10 Then
         enuRptHostInputOpt = ReportHostInputOptionEnum.ScanProfile
