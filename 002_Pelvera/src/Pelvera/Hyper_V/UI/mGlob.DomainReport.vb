@@ -11,7 +11,7 @@ Partial Public Module mGlob
         ' failed.
         On Error Resume Next
 
-        Dim okRay As Boolean, okAll As Boolean
+        Dim blnCollected As Boolean, blnBindingFound As Boolean
         Dim lHndl As Integer, lngStyle As Int16
         Dim DomainA As String, ResourceA As String, QueryA As String
         Dim LastReportGeneratedDateObject As Object
@@ -33,7 +33,7 @@ Partial Public Module mGlob
         Dim NewT As String, NewT1 As String
         Dim ReportStateSaved As Boolean
         Dim ReturnValue As Boolean
-        Dim UnReg_sCtrlW As String
+        Dim CustomDomainName As String
         Dim Report_Status As String
         Dim ADCs() As String
         Dim gDSN As String
@@ -68,34 +68,34 @@ Partial Public Module mGlob
                     Dim strTableExistanceCheck_Status As String = String.Empty
                     ' Only BackEndDatabase 0 and 1 build a query. Any other value leaves both
                     ' queries empty.
-                    If ADConnectionManager.BackEndDatabase = 0 Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         strTableExistanceCheck = "Select ReportStatus from tblStatus Where Src=" & Quotes(.GStr_Domain) & " And ReportName = " & Quotes(SourceTab)
                         strTableExistanceCheck_Status = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(.GStr_Domain) & " And ReportName = " & Quotes(SourceTab)
-                    ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                    ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                         strTableExistanceCheck = "Select ReportStatus from [tblStatus] Where Src=" & Quotes(.GStr_Domain) & " And ReportName = " & Quotes(SourceTab)
                         strTableExistanceCheck_Status = "Select ReportStatus,ReportDate from [tblStatus] Where Src=" & Quotes(.GStr_Domain) & " And ReportName = " & Quotes(SourceTab)
                     End If
 
                     ' ShowDialog becomes True only when tblStatus has no row for this domain and
                     ' report. ShowDialog is ByVal, so the change stays local.
-                    ShowDialog = Not (HasData(strTableExistanceCheck, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource))))
+                    ShowDialog = Not (HasData(strTableExistanceCheck, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource))))
                     If ShowDialog = False Then
-                        If ADConnectionManager.BackEndDatabase = 0 Then
+                        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                             ' Both branches make the same call. IIf picks DbName for backend 0 and
                             ' SingleSQLDbName otherwise.
-                            GetReportStatusWithTableName(strTableExistanceCheck_Status, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                            GetReportStatusWithTableName(strTableExistanceCheck_Status, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         Else
-                            GetReportStatusWithTableName(strTableExistanceCheck_Status, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                            GetReportStatusWithTableName(strTableExistanceCheck_Status, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         End If
                     End If
                 End If
             End If
-            UnReg_sCtrlW = GObj_DataHandler.GstrCustomDomainName
-            ' Collection runs only when binding options are found. Otherwise okRay stays False and
+            CustomDomainName = GObj_DataHandler.GstrCustomDomainName
+            ' Collection runs only when binding options are found. Otherwise blnCollected stays False and
             ' the report window is not updated.
-            If ADConnectionManager.GetBindingOptions(UnReg_sCtrlW, bForceBind, Nothing) Then
+            If ADConnectionManager.GetBindingOptions(CustomDomainName, bForceBind, Nothing) Then
                 .GFrm.Refresh()
-                okAll = True
+                blnBindingFound = True
                 ' ABForced is ByVal, so forcing collection here does not reach the caller.
                 ABForced = True
                 ' Repainting stays locked until it is released below. Finish releases it again, so
@@ -129,25 +129,25 @@ Partial Public Module mGlob
                     ' Enumeration mode 1 first stores the domain's AD computers. If that fails and
                     ' no server rows exist for the domain, the resource's stored rows and its
                     ' tblStatus entry are deleted.
-                    If ADConnectionManager.EnumerationMode = 1 Then
+                    If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                         If (Not (.GFrm.IsCancelled)) Then
                             EnumCols = String.Empty
-                            If ADConnectionManager.BackEndDatabase = 1 Then
+                            If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                                 ' On backend 1 the table prefix comes from the resource and
                                 ' timestamp. Otherwise it stays empty and the query reads plain
                                 ' tblADServers.
                                 EnumCols = GetSQLTablesPrefixName(.GStr_Resource, .Gstr_TableTimeStamp)
                             End If
-                            ReportEnumResult = ADConnectionManager.CollectADComputersInDomain(TableName, IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), EnumCols)
+                            ReportEnumResult = ADConnectionManager.CollectADComputersInDomain(TableName, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), EnumCols)
                             If ReportEnumResult = False Then
-                                If ADConnectionManager.EnumerationMode = 1 Then
+                                If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
                                     QueryString = "Select * from [" & EnumCols & "tblADServers] where [Domain Name]='" & TableName & "'"
                                     ' Backend 0 checks the HyperVMain.lst store; any other backend
                                     ' checks the SQL database.
-                                    If Not HasData(QueryString, IIf(ADConnectionManager.BackEndDatabase = 0, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
+                                    If Not HasData(QueryString, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
 
                                         ADCs = GetWMITables(.GStr_Resource, .GStr_Tab, "")
-                                        If (ADConnectionManager.BackEndDatabase = 1) Then
+                                        If (ADConnectionManager.BackEndDatabase = DatabaseOption.SQL) Then
                                             For Each ADComputerTableName In ADCs
                                                 ZapSQLTable(ADComputerTableName, .SingleSQLDbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                                             Next
@@ -165,20 +165,20 @@ Partial Public Module mGlob
                     End If
                     ' The collector connects with the credentials stored for this domain.
                     ADConnectionManager.GetUserNamePasswordForDomain(TableName, objTempFE.ConnectAsUserName, objTempFE.ConnectAsUserPassword)
-                    okRay = True
-                    ' okAll was set True above, so Collect runs here and fills FilterA with the
+                    blnCollected = True
+                    ' blnBindingFound was set True above, so Collect runs here and fills FilterA with the
                     ' outcome.
-                    If okAll Then
-                        okRay = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
+                    If blnBindingFound Then
+                        blnCollected = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
                     Else
                         FilterA = ReportStatus
                     End If
-                    If Not okAll AndAlso .GFrm.IsCancelled Then
-                        If (ADConnectionManager.EnumerationMode = 1) Then
+                    If Not blnBindingFound AndAlso .GFrm.IsCancelled Then
+                        If (ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory) Then
                             EnumCols = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & TableName & "'"
-                            If Not HasData(EnumCols, IIf(ADConnectionManager.BackEndDatabase = 1, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))) Then
+                            If Not HasData(EnumCols, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))) Then
                                 ADCs1 = GetWMITables(.GStr_Resource, .GStr_Tab, "")
-                                If (ADConnectionManager.BackEndDatabase = 0) Then
+                                If (ADConnectionManager.BackEndDatabase = DatabaseOption.MDB) Then
                                     For Each ADComputerTableName In ADCs1
                                         Zap(ADComputerTableName, .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                                     Next
@@ -197,9 +197,9 @@ Partial Public Module mGlob
                     TableName = GObj_DataHandler.GStr_Domain
                     objTempFE.EnumMode = ADConnectionManager.EnumerationMode
                     ADConnectionManager.GetUserNamePasswordForDomain(TableName, objTempFE.ConnectAsUserName, objTempFE.ConnectAsUserPassword)
-                    okRay = True
-                    If okAll Then
-                        okRay = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
+                    blnCollected = True
+                    If blnBindingFound Then
+                        blnCollected = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
                     Else
                         FilterA = ReportStatus
                     End If
@@ -207,7 +207,7 @@ Partial Public Module mGlob
                 Else
 
                     ' This call passes no window handle, style or table.
-                    okRay = objTempFE.Collect(FilterA, ABForced, ReportGenerated)
+                    blnCollected = objTempFE.Collect(FilterA, ABForced, ReportGenerated)
 
                 End If
             End If
@@ -215,7 +215,7 @@ Partial Public Module mGlob
             System.Windows.Forms.Application.DoEvents()
             ' When collection fails, the Tag flags and the window's query, database and date keep
             ' their previous values.
-            If okRay Then
+            If blnCollected Then
                 ' For these resources a canceled run never adds "C". Only other resources,
                 ' including VMSettings, mark cancellation.
                 If (.GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "Memory" Or .GStr_Resource = "IntegrationServices" Or .GStr_Resource = "CurrentStatus" Or .GStr_Resource = "HardDisk" Or .GStr_Resource = "Snapshots" Or .GStr_Resource = "Replication" Or .GStr_Resource = "Summary" Or .GStr_Resource = "Processor" Or .GStr_Resource = "Networking") Then
@@ -250,7 +250,7 @@ Partial Public Module mGlob
                     ReportContext.IsFiltered = False
                 End If
                 .GFrm.ReportViewerSQLQuery = objTempFE.Query
-                .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
+                .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
                 ' ReportGenerated was filled either from tblStatus above or by Collect.
                 .GFrm.ReportDate = ReportGenerated
             End If
