@@ -11,7 +11,7 @@ Partial Public Class pgDomainSelection
     Inherits System.Windows.Controls.Page
     Dim DomainList As New List(Of String)
     Private WithEvents objStatusUpdater As Global.Pelvera.Windows.Application.UI.ProcessStatusUpdater = New Global.Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
-    Dim dlg02 As New GetDomainsData
+    Dim DomainsData As New GetDomainsData
 
     Private _isLocalCredential As Boolean
 
@@ -944,7 +944,7 @@ ErrorHandler:
                     HostsCredentials.Add(strDomain, ADConnectionManager.ServerEnumUserName & "|" & ADConnectionManager.ServerEnumPassword & "|" & bIsLocal.ToString())
                 End If
 
-                dlg02.GetADComputersInDomain(ADConnectionManager.ServerEnumUserName, ADConnectionManager.ServerEnumPassword, bIsLocal, TV, tNode, False, strComputers, strDomainName, True)
+                DomainsData.GetADComputersInDomain(ADConnectionManager.ServerEnumUserName, ADConnectionManager.ServerEnumPassword, bIsLocal, TV, tNode, False, strComputers, strDomainName, True)
             Else
                 ' Without binding options, the cached tblADServers rows for this domain are
                 ' deleted before AddNodesADHosts reads that table.
