@@ -161,7 +161,7 @@ Friend Class CleanupProcessView
 
         'Create the Function Return Value & Initializes it as "True" by Default
         Dim blnReturnValue As Boolean = True
-        Dim RetVal As Object
+        Dim objJobScheduler As Object
         Dim dtTempDataTable As DataTable = Nothing
         Dim objDataRow As DataRow = Nothing
         Dim strTaskName As String = String.Empty
@@ -190,8 +190,8 @@ Friend Class CleanupProcessView
                         dtTempDataTable = DS.Tables("ResultTable")
                         ' The late-bound scheduler object is created only when there are rows, and
                         ' its ScheduleHandle is set before any DeleteTask call.
-                        RetVal = CreateObject("HyperVSuiteScheduleMgr.JobScheduler")
-                        RetVal.ScheduleHandle = "HyperVSuiteScheduleMgrLIB_1286"
+                        objJobScheduler = CreateObject("HyperVSuiteScheduleMgr.JobScheduler")
+                        objJobScheduler.ScheduleHandle = "HyperVSuiteScheduleMgrLIB_1286"
 
                         ' Each row has its own Try, so one failed deletion is logged, the result
                         ' is set to False, and the loop continues. Tasks that are missing or
@@ -210,7 +210,7 @@ Friend Class CleanupProcessView
 
                                     'Delete The Scheduled Task if Task Does not Currently Running
                                     OnProcessStatusUpdate(String.Format("Deleting scheduled task '{0}'", strTaskName))
-                                    RetVal.DeleteTask(strTaskName)
+                                    objJobScheduler.DeleteTask(strTaskName)
                                 End If
                             Catch ex As Exception
                                 blnReturnValue = False
@@ -467,7 +467,7 @@ Friend Class CleanupProcessView
 
         'Create the Function Return Value & Initializes it as "True" by Default
         Dim blnReturnValue As Boolean = True
-        Dim RetVal As Object
+        Dim objJobScheduler As Object
         'Create & Initialize the Variables that will be used in the Function
         Dim OleDbAdapter As OleDbDataAdapter
 
@@ -501,8 +501,8 @@ Friend Class CleanupProcessView
 
                     If DS.Tables("ResultTable").Rows.Count > 0 Then
                         dtTempDataTable = DS.Tables("ResultTable")
-                        RetVal = CreateObject("HyperVSuiteScheduleMgr.JobScheduler")
-                        RetVal.ScheduleHandle = "HyperVSuiteScheduleMgrLIB_1286"
+                        objJobScheduler = CreateObject("HyperVSuiteScheduleMgr.JobScheduler")
+                        objJobScheduler.ScheduleHandle = "HyperVSuiteScheduleMgrLIB_1286"
 
                         For Each dtrDatarow In dtTempDataTable.Rows
                             Try
@@ -513,7 +513,7 @@ Friend Class CleanupProcessView
                                    ScheduleTaskSettings.IsTaskRunning(strTaskName) = False Then
                                     'Delete The Scheduled Task
                                     OnProcessStatusUpdate(String.Format("Deleting scheduled task '{0}'", strTaskName))
-                                    RetVal.DeleteTask(strTaskName)
+                                    objJobScheduler.DeleteTask(strTaskName)
                                 End If
                             Catch ex As Exception
                                 blnReturnValue = False

@@ -29,7 +29,7 @@ Partial Friend Class MyApplication
 
 #Region "Application Shutdown"
 
-    Private Sub OpenMainForm(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shutdown
+    Private Sub HandleShutdown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shutdown
 
         If _uninstallConfirmed Then
             Try
