@@ -559,8 +559,8 @@ ExitProcedure:
 
             emailer.AddReportHeader("Report Name", mailheader)
 
-            ' 0 is the MDB backend, as set by Form_Load when the backend is "MDB".
-            If BackEndDatabase = 0 Then
+            ' BackEndDatabase is MDB when Form_Load found the backend "MDB".
+            If BackEndDatabase = DatabaseOption.MDB Then
 
                 emailer.SendMailInScheduleModeUsingMDB(ToAddress, Subject, body, strExportFormat, IsZipNeed, strQuery, _
                                          strDBFullPath, "", FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, dict_VMHostSelections, "", "", Nothing)
@@ -686,15 +686,15 @@ ExitProcedure:
 
             ' Any backend value other than exactly "MDB" is treated as SQL.
             If strBackEnd = "MDB" Then
-                BackEndDatabase = 0
+                BackEndDatabase = DatabaseOption.MDB
             Else
-                BackEndDatabase = 1
+                BackEndDatabase = DatabaseOption.SQL
             End If
 
             Dim finalstring As String
-            If BackEndDatabase = 1 Then
+            If BackEndDatabase = DatabaseOption.SQL Then
 
-                ADConnectionManager.BackEndDatabase = 1
+                ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
                 ' IsSingleDatabaseSupported holds the schedule wizard's new-database choice: True
                 ' selects MultipleDB; otherwise SingleDB is used.
                 If bIsSingleDbSupported = True Then
@@ -704,14 +704,14 @@ ExitProcedure:
                 End If
                 finalstring = FindDatabase(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), bhasdatabase, SQLServerName, SQLServerUserName)
                 If bhasdatabase = True Then
-                    CurrentAuthMode = 0
-                    ADConnectionManager.CurrentAuthMode = 1
+                    CurrentAuthMode = AuthenticationMode.WindowsAuthentication
+                    ADConnectionManager.CurrentAuthMode = AuthenticationMode.SQLAuthentication
                 Else
                     ' Without a found database, the password is read from the stored profile for
                     ' the SQL user name.
-                    CurrentAuthMode = 1
+                    CurrentAuthMode = AuthenticationMode.SQLAuthentication
                     SQLServerUserPassword = ProfileManagment.GetPasswordForProfile(SQLServerUserName)
-                    ADConnectionManager.CurrentAuthMode = 1
+                    ADConnectionManager.CurrentAuthMode = AuthenticationMode.SQLAuthentication
 
                     ADConnectionManager.SQLServerUserPassword = ProfileManagment.GetPasswordForProfile(SQLServerUserName)
                     ADConnectionManager.SQLServerUserName = SQLServerUserName
