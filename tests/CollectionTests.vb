@@ -17,7 +17,7 @@ Public Class CollectionTests
     Private Function Collect(ByVal report As Object, ByVal resource As String, ByVal tab As String, ByVal level As String,
                              ByVal name As String, Optional ByVal hwnd As Integer = 0) As String
         IO.Directory.CreateDirectory(folder)
-        ADConnectionManager.BackEndDatabase = 0
+        ADConnectionManager.BackEndDatabase = DatabaseOption.MDB
         dh.GStr_Path = folder
         dh.GStr_Resource = resource
         dh.GStr_Tab = resource & "-" & tab

@@ -45,7 +45,7 @@ Public Class ScheduleWizardTests
         ScheduleTaskSettings.ScheduleTaskRunnerAbsolutePath = System.Windows.Forms.Application.StartupPath & "\HyperVSchedule.exe"
         ScheduleTaskSettings.AssociateProductScheduleHandle("HyperVSuiteScheduleMgr.JobScheduler", "HyperVSuiteScheduleMgrLIB_1286")
         Dim task As New ScheduleTaskSettings With {.ScheduleTaskName = "Quarterly", .UserName = "HVLAB\Administrator", .Password = "HvLab#2024",
-            .ScheduleRunType = ScheduleTaskRunType.MonthlyDayTask, .WeekPart = 1, .WeekDays = 0, .SelectedMonths = info.m_varMonthsSel,
+            .ScheduleRunType = ScheduleTaskRunType.MonthlyDayTask, .WeekPart = ScheduleTaskWeekPart.Second, .WeekDays = ScheduleTaskWeekDays.Sunday, .SelectedMonths = info.m_varMonthsSel,
             .StartTime = "06:30", .StartDate = info.m_strStartDate, .EndDate = info.m_strEndDate,
             .RepeatInterval = info.m_varRepeatCnt, .RepeatDuration = info.m_varRepeatDur}
         task.SaveScheduleSettings()

@@ -22,7 +22,7 @@ Public Class ScheduledRunnerTests
         CheckandCreateDatabaseSettings(IO.Path.Combine(data, "Settings", SQL_SERVER_SETTINGS), MDB_DATABASE, True, "", "", 0, False)
         CheckandCreateTaskSettings(IO.Path.Combine(data, SCHEDULE_DETAILS), "Nightly", MDB_DATABASE, False, 1)
         Dim dh As New DataHandler With {.GStr_Path = data & "/"}
-        ADConnectionManager.BackEndDatabase = 0
+        ADConnectionManager.BackEndDatabase = DatabaseOption.MDB
         dh.CheckDb("Schedule")
         Dim cn As Object = CreateObject("ADODB.Connection")
         OpenConnection(cn, dh.DbName("Schedule"))
