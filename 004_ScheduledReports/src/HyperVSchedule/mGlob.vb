@@ -267,16 +267,16 @@ WriteToLogFile_Error:
         Try
 
             ' what kind of DB are we working with?
-            If BackEndDatabase = 1 Then
+            If BackEndDatabase = DatabaseOption.SQL Then
                 objCnSrc = CreateObject("ADODB.Connection")
                 ' If CurrentAuthMode is neither 0 nor 1, no connection string is set. The open
                 ' below then fails, and the failure is logged and returned as False.
-                If CurrentAuthMode = 1 Then
+                If CurrentAuthMode = AuthenticationMode.SQLAuthentication Then
                     objCnSrc.ConnectionString = "Provider=sqloledb;" & "Data Source=" & SQLServerName & ";" & _
                                              "Initial Catalog=" & strDestDBId & ";" & _
                                              "User ID=" & SQLServerUserName & ";" & _
                                              "Password=" & SQLServerUserPassword
-                ElseIf CurrentAuthMode = 0 Then
+                ElseIf CurrentAuthMode = AuthenticationMode.WindowsAuthentication Then
                     objCnSrc.ConnectionString = "Provider=sqloledb;" & "Data Source=" & SQLServerName & ";" & _
                                              "Initial Catalog=" & strDestDBId & ";" & _
                                              "Integrated Security=SSPI"
@@ -320,7 +320,7 @@ WriteToLogFile_Error:
 
         ' what kind of DB are we working with?
 
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
 
             Err.Clear()
 
@@ -378,7 +378,7 @@ CleanUp:
         On Error GoTo ErrorHandler
 
         ' what kind of DB are we working with?
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             Err.Clear()
 
             If objRsSrc Is Nothing = False Then
@@ -435,7 +435,7 @@ CleanUp:
 
         Try
             ' what kind of DB are we working with?
-            If BackEndDatabase = 1 Then
+            If BackEndDatabase = DatabaseOption.SQL Then
                 ' create the new recordset object if necessary
                 If objRsSrc Is Nothing Then
                     objRsSrc = CreateObject("ADODB.Recordset")
@@ -473,7 +473,7 @@ CleanUp:
 
         Try
             ' what kind of DB are we working with?
-            If BackEndDatabase = 1 Then
+            If BackEndDatabase = DatabaseOption.SQL Then
                 ' create the new recordset object if necessary
                 If objRsSrc Is Nothing Then
                     objRsSrc = CreateObject("ADODB.Recordset")
@@ -677,7 +677,7 @@ ErrorHandler:
 
         strInfo = String.Empty
 
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strInfo = "Info"
         End If
 
@@ -697,7 +697,7 @@ ErrorHandler:
             lstParams.Add(strHostName)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             cnSrc = CreateObject("ADODB.Connection")
             bIsOpen = OpenConnection(cnSrc, strDatabaseName)
         Else
@@ -705,7 +705,7 @@ ErrorHandler:
         End If
 
         If bIsOpen Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 ' The non-SQL branch reads forward-only and read-only. The SQL branch uses keyset
                 ' and optimistic instead.
                 rsSrc = CreateObject("ADODB.Recordset")
@@ -723,7 +723,7 @@ ErrorHandler:
                     lstVMs.Add(rsSrc("VM Name").Value)
                     rsSrc.MoveNext()
                 Loop
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     bIsClose = True
                     CloseRecordset(rsSrc, bIsClose)
                 Else
@@ -732,7 +732,7 @@ ErrorHandler:
                 End If
             End If
 
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(cnSrc)
             Else
 
@@ -746,7 +746,7 @@ ErrorHandler:
 ' connection are closed on every path.
 CleanUp:
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             bIsClose = True
             CloseRecordset(rsSrc, bIsClose)
         Else
@@ -754,7 +754,7 @@ CleanUp:
             CloseRecordsetEx(rsSrc)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(cnSrc)
         Else
 
@@ -782,7 +782,7 @@ ErrorHandler:
 
         strInfo = String.Empty
 
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strInfo = "Info"
         End If
 
@@ -795,7 +795,7 @@ ErrorHandler:
             lstParams.Add(strTaskName)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             cnSrc = CreateObject("ADODB.Connection")
             bIsOpen = OpenConnection(cnSrc, strDatabaseName)
         Else
@@ -803,7 +803,7 @@ ErrorHandler:
         End If
 
         If bIsOpen Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
                 ' 1 = adLockReadOnly
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Host Name], [IsHostResource] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
@@ -821,7 +821,7 @@ ErrorHandler:
                     End If
                     rsSrc.MoveNext()
                 Loop
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     bIsClose = True
                     CloseRecordset(rsSrc, bIsClose)
                 Else
@@ -830,7 +830,7 @@ ErrorHandler:
                 End If
             End If
 
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(cnSrc)
             Else
 
@@ -842,7 +842,7 @@ ErrorHandler:
 
 CleanUp:
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             bIsClose = True
             CloseRecordset(rsSrc, bIsClose)
         Else
@@ -850,7 +850,7 @@ CleanUp:
             CloseRecordsetEx(rsSrc)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(cnSrc)
         Else
 
@@ -879,7 +879,7 @@ ErrorHandler:
 
         strInfo = String.Empty
 
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strInfo = "Info"
         End If
 
@@ -893,7 +893,7 @@ ErrorHandler:
             lstParams.Add(strHostName)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             cnSrc = CreateObject("ADODB.Connection")
             bIsOpen = OpenConnection(cnSrc, strDatabaseName)
         Else
@@ -901,7 +901,7 @@ ErrorHandler:
         End If
 
         If bIsOpen Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
                 ' 1 = adLockReadOnly
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Domain Name] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
@@ -922,7 +922,7 @@ ErrorHandler:
 
             ' This close sits outside the bIsOpen check, so it also runs when opening the
             ' recordset failed.
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 bIsClose = True
                 CloseRecordset(rsSrc, bIsClose)
             Else
@@ -932,7 +932,7 @@ ErrorHandler:
 
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(cnSrc)
         Else
 
@@ -940,7 +940,7 @@ ErrorHandler:
         End If
 CleanUp:
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             bIsClose = True
             CloseRecordset(rsSrc, bIsClose)
         Else
@@ -948,7 +948,7 @@ CleanUp:
             CloseRecordsetEx(rsSrc)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(cnSrc)
         Else
 
@@ -972,7 +972,7 @@ ErrorHandler:
 
         strInfo = String.Empty
 
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strInfo = "Info"
         End If
 
@@ -987,7 +987,7 @@ ErrorHandler:
             lstParams.Add(strDomainName)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             cnSrc = CreateObject("ADODB.Connection")
             bIsOpen = OpenConnection(cnSrc, strDatabaseName)
         Else
@@ -995,7 +995,7 @@ ErrorHandler:
         End If
 
         If bIsOpen Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
                 ' 1 = adLockReadOnly
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [User Name],[Password], [IsLocal] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
@@ -1012,7 +1012,7 @@ ErrorHandler:
                     strPassword = rsSrc("Password").Value
                     rsSrc.MoveNext()
                 Loop
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     bIsClose = True
                     CloseRecordset(rsSrc, bIsClose)
                 Else
@@ -1021,7 +1021,7 @@ ErrorHandler:
                 End If
             End If
 
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(cnSrc)
             Else
 
@@ -1031,7 +1031,7 @@ ErrorHandler:
         End If
 CleanUp:
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             bIsClose = True
             CloseRecordset(rsSrc, bIsClose)
         Else
@@ -1039,7 +1039,7 @@ CleanUp:
             CloseRecordsetEx(rsSrc)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(cnSrc)
         Else
 
@@ -1063,7 +1063,7 @@ ErrorHandler:
 
         strInfo = String.Empty
 
-        If BackEndDatabase = 1 Then
+        If BackEndDatabase = DatabaseOption.SQL Then
             strInfo = "Info"
         End If
 
@@ -1076,7 +1076,7 @@ ErrorHandler:
             lstParams.Add(strTaskName)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             cnSrc = CreateObject("ADODB.Connection")
             bIsOpen = OpenConnection(cnSrc, strDatabaseName)
         Else
@@ -1084,7 +1084,7 @@ ErrorHandler:
         End If
 
         If bIsOpen Then
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
                 ' 1 = adLockReadOnly
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [ScanProfileName] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
@@ -1099,7 +1099,7 @@ ErrorHandler:
                 If Not rsSrc.EOF Then
                     strProfileName = rsSrc("ScanProfileName").Value
                 End If
-                If BackEndDatabase = 0 Then
+                If BackEndDatabase = DatabaseOption.MDB Then
                     bIsClose = True
                     CloseRecordset(rsSrc, bIsClose)
                 Else
@@ -1108,7 +1108,7 @@ ErrorHandler:
                 End If
             End If
 
-            If BackEndDatabase = 0 Then
+            If BackEndDatabase = DatabaseOption.MDB Then
                 CloseConnection(cnSrc)
             Else
 
@@ -1118,7 +1118,7 @@ ErrorHandler:
         End If
 CleanUp:
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             bIsClose = True
             CloseRecordset(rsSrc, bIsClose)
         Else
@@ -1126,7 +1126,7 @@ CleanUp:
             CloseRecordsetEx(rsSrc)
         End If
 
-        If BackEndDatabase = 0 Then
+        If BackEndDatabase = DatabaseOption.MDB Then
             CloseConnection(cnSrc)
         Else
 
