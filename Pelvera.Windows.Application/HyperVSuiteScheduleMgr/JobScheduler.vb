@@ -195,7 +195,7 @@ Namespace HyperVSuiteScheduleMgr
         Public Property EndDate() As String = String.Empty
 
         Public Sub SetDaysInterval(ByVal daysInterval As Integer)
-            ScheduleType = 0
+            ScheduleType = ScheduleTaskRunType.Daily
             m_DaysInterval = daysInterval
         End Sub
 
@@ -204,7 +204,7 @@ Namespace HyperVSuiteScheduleMgr
         End Sub
 
         Public Sub SetWeekInfo(ByVal weeksInterval As Integer, ByVal weekDays As String)
-            ScheduleType = 1
+            ScheduleType = ScheduleTaskRunType.Weekly
             m_WeeksInterval = weeksInterval
             m_WeekDays = weekDays
         End Sub
@@ -215,7 +215,7 @@ Namespace HyperVSuiteScheduleMgr
         End Sub
 
         Public Sub SetMonthlyDateInfo(ByVal dayOfMonth As Integer, ByVal months As String)
-            ScheduleType = 2
+            ScheduleType = ScheduleTaskRunType.MonthlyByDay
             m_DayOfMonth = dayOfMonth
             m_Months = months
         End Sub
@@ -226,7 +226,7 @@ Namespace HyperVSuiteScheduleMgr
         End Sub
 
         Public Sub SetMonthlyDOWInfo(ByVal weekDay As Integer, ByVal week As Integer, ByVal months As String)
-            ScheduleType = 3
+            ScheduleType = ScheduleTaskRunType.MonthlyByWeek
             m_DayOfWeek = weekDay
             m_Week = week
             m_Months = months
@@ -275,13 +275,13 @@ Namespace HyperVSuiteScheduleMgr
             Dim objTrigger As XmlElement
             Dim objSchedule As XmlElement
             Select Case ScheduleType
-                Case 4 : objTrigger = Job.AddElement(triggers, "TimeTrigger")
-                Case 5 : objTrigger = Job.AddElement(triggers, "BootTrigger")
-                Case 6 : objTrigger = Job.AddElement(triggers, "LogonTrigger")
-                Case 7 : objTrigger = Job.AddElement(triggers, "IdleTrigger")
+                Case ScheduleTaskRunType.Once : objTrigger = Job.AddElement(triggers, "TimeTrigger")
+                Case ScheduleTaskRunType.OnSystemStart : objTrigger = Job.AddElement(triggers, "BootTrigger")
+                Case ScheduleTaskRunType.OnLogon : objTrigger = Job.AddElement(triggers, "LogonTrigger")
+                Case ScheduleTaskRunType.OnIdle : objTrigger = Job.AddElement(triggers, "IdleTrigger")
                 Case Else : objTrigger = Job.AddElement(triggers, "CalendarTrigger")
             End Select
-            If ScheduleType > 4 Then Exit Sub
+            If ScheduleType > ScheduleTaskRunType.Once Then Exit Sub
             If m_RepeatInterval > 0 Then
                 Dim objRepetition As XmlElement = Job.AddElement(objTrigger, "Repetition")
                 Job.AddElement(objRepetition, "Interval", XmlConvert.ToString(TimeSpan.FromMinutes(m_RepeatInterval)))
@@ -291,24 +291,24 @@ Namespace HyperVSuiteScheduleMgr
             Job.AddElement(objTrigger, "StartBoundary", StartBoundary().ToString("s"))
             If EndDate <> "" Then Job.AddElement(objTrigger, "EndBoundary", Date.Parse(EndDate, CultureInfo.InvariantCulture).Date.AddDays(1).AddSeconds(-1).ToString("s"))
             Select Case ScheduleType
-                Case 0
+                Case ScheduleTaskRunType.Daily
                     Job.AddElement(Job.AddElement(objTrigger, "ScheduleByDay"), "DaysInterval", CStr(m_DaysInterval))
-                Case 1
+                Case ScheduleTaskRunType.Weekly
                     objSchedule = Job.AddElement(objTrigger, "ScheduleByWeek")
                     Job.AddElement(objSchedule, "WeeksInterval", CStr(m_WeeksInterval))
                     Dim objDays As XmlElement = Job.AddElement(objSchedule, "DaysOfWeek")
                     For Each strDay As String In SplitNames(m_WeekDays)
                         Job.AddElement(objDays, strDay)
                     Next
-                Case 2
+                Case ScheduleTaskRunType.MonthlyByDay
                     objSchedule = Job.AddElement(objTrigger, "ScheduleByMonth")
                     Job.AddElement(Job.AddElement(objSchedule, "DaysOfMonth"), "Day", CStr(m_DayOfMonth))
-                Case 3
+                Case ScheduleTaskRunType.MonthlyByWeek
                     objSchedule = Job.AddElement(objTrigger, "ScheduleByMonthDayOfWeek")
-                    Job.AddElement(Job.AddElement(objSchedule, "Weeks"), "Week", If(m_Week = 4, "Last", CStr(m_Week + 1)))
+                    Job.AddElement(Job.AddElement(objSchedule, "Weeks"), "Week", If(m_Week = ScheduleTaskWeekPart.Last, "Last", CStr(m_Week + 1)))
                     Job.AddElement(Job.AddElement(objSchedule, "DaysOfWeek"), DayName(m_DayOfWeek))
             End Select
-            If ScheduleType = 2 OrElse ScheduleType = 3 Then
+            If ScheduleType = ScheduleTaskRunType.MonthlyByDay OrElse ScheduleType = ScheduleTaskRunType.MonthlyByWeek Then
                 Dim objMonths As XmlElement = Job.AddElement(objSchedule, "Months")
                 For Each strMonth As String In SplitNames(m_Months)
                     Job.AddElement(objMonths, strMonth)
@@ -318,10 +318,10 @@ Namespace HyperVSuiteScheduleMgr
 
         Friend Sub ReadFrom(ByVal trigger As XmlNode)
             Select Case trigger.LocalName
-                Case "TimeTrigger" : ScheduleType = 4
-                Case "BootTrigger" : ScheduleType = 5
-                Case "LogonTrigger" : ScheduleType = 6
-                Case "IdleTrigger" : ScheduleType = 7
+                Case "TimeTrigger" : ScheduleType = ScheduleTaskRunType.Once
+                Case "BootTrigger" : ScheduleType = ScheduleTaskRunType.OnSystemStart
+                Case "LogonTrigger" : ScheduleType = ScheduleTaskRunType.OnLogon
+                Case "IdleTrigger" : ScheduleType = ScheduleTaskRunType.OnIdle
             End Select
             If Job.ElementText(trigger, "StartBoundary") <> "" Then
                 Dim dtStart As Date = XmlConvert.ToDateTime(Job.ElementText(trigger, "StartBoundary"), XmlDateTimeSerializationMode.Unspecified)
@@ -343,7 +343,7 @@ Namespace HyperVSuiteScheduleMgr
             ElseIf Job.SelectElement(trigger, "ScheduleByMonthDayOfWeek") IsNot Nothing Then
                 Dim strWeek As String = Job.ElementText(trigger, "ScheduleByMonthDayOfWeek/Weeks/Week")
                 Dim strDay As String = Job.SelectElement(trigger, "ScheduleByMonthDayOfWeek/DaysOfWeek").FirstChild.LocalName
-                SetMonthlyDOWInfo(Array.IndexOf(CultureInfo.InvariantCulture.DateTimeFormat.DayNames, strDay), If(strWeek = "Last", 4, CInt(strWeek) - 1), _
+                SetMonthlyDOWInfo(Array.IndexOf(CultureInfo.InvariantCulture.DateTimeFormat.DayNames, strDay), If(strWeek = "Last", ScheduleTaskWeekPart.Last, CInt(strWeek) - 1), _
                                   JoinNames(trigger, "ScheduleByMonthDayOfWeek/Months"))
             End If
         End Sub
@@ -352,13 +352,13 @@ Namespace HyperVSuiteScheduleMgr
         Friend Function Describe(ByVal idleMinutes As Integer) As String
             Dim strStarting As String = ", starting " & StartDate & If(EndDate = "", "", " until " & EndDate)
             Select Case ScheduleType
-                Case 0 : Return "At " & StartTime & " every " & m_DaysInterval & " day(s)" & strStarting
-                Case 1 : Return "At " & StartTime & " every " & m_WeekDays & " of every " & m_WeeksInterval & " week(s)" & strStarting
-                Case 2 : Return "At " & StartTime & " on day " & m_DayOfMonth & " of " & m_Months & strStarting
-                Case 3 : Return "At " & StartTime & " on the " & Choose(m_Week + 1, "first", "second", "third", "fourth", "last") & " " & DayName(m_DayOfWeek) & " of " & m_Months & strStarting
-                Case 4 : Return "At " & StartTime & " on " & StartDate
-                Case 5 : Return "At system startup"
-                Case 6 : Return "At logon"
+                Case ScheduleTaskRunType.Daily : Return "At " & StartTime & " every " & m_DaysInterval & " day(s)" & strStarting
+                Case ScheduleTaskRunType.Weekly : Return "At " & StartTime & " every " & m_WeekDays & " of every " & m_WeeksInterval & " week(s)" & strStarting
+                Case ScheduleTaskRunType.MonthlyByDay : Return "At " & StartTime & " on day " & m_DayOfMonth & " of " & m_Months & strStarting
+                Case ScheduleTaskRunType.MonthlyByWeek : Return "At " & StartTime & " on the " & Choose(m_Week + 1, "first", "second", "third", "fourth", "last") & " " & DayName(m_DayOfWeek) & " of " & m_Months & strStarting
+                Case ScheduleTaskRunType.Once : Return "At " & StartTime & " on " & StartDate
+                Case ScheduleTaskRunType.OnSystemStart : Return "At system startup"
+                Case ScheduleTaskRunType.OnLogon : Return "At logon"
                 Case Else : Return "When the computer has been idle for " & idleMinutes & " minute(s)"
             End Select
         End Function
