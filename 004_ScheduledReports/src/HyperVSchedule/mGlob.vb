@@ -868,7 +868,7 @@ ErrorHandler:
     ''' With no task name, the query filters on report name alone. Otherwise it also filters on task
     ''' name and host name.
     ''' </summary>
-    Public Shared Sub GetHsotDomain(ByVal strDatabaseName As String, ByVal strReportName As String, ByVal strTaskName As String, ByVal strHostName As String, ByRef strDomainName As String)
+    Public Shared Sub GetHostDomain(ByVal strDatabaseName As String, ByVal strReportName As String, ByVal strTaskName As String, ByVal strHostName As String, ByRef strDomainName As String)
         On Error GoTo ErrorHandler
         Dim cnSrc As Object
         Dim rsSrc As Object

@@ -276,7 +276,7 @@ ExitProcedure:
 
                     .GStr_Host = strKeyValue
                     Dim strCurrentHostDomain As String = String.Empty
-                    GetHsotDomain(IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), RSADO("Report Name").Value, strTaskName, strKeyValue, strCurrentHostDomain)
+                    GetHostDomain(IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), RSADO("Report Name").Value, strTaskName, strKeyValue, strCurrentHostDomain)
                     .GStr_Domain = strCurrentHostDomain
                     Dim strCurrentHostCredential As String = String.Empty
                     Dim strCurrentHostPassword As String = String.Empty
@@ -293,7 +293,7 @@ ExitProcedure:
                     .GStr_Host = strKeyValue
 
                     Dim strCurrentHostDomain As String = String.Empty
-                    GetHsotDomain(IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), RSADO("Report Name").Value, strTaskName, strKeyValue, strCurrentHostDomain)
+                    GetHostDomain(IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVInfo.src", True), .SingleSQLDbName("Schedule")), RSADO("Report Name").Value, strTaskName, strKeyValue, strCurrentHostDomain)
                     .GStr_Domain = strCurrentHostDomain
                     Dim strCurrentHostCredential As String = String.Empty
                     Dim strCurrentHostPassword As String = String.Empty
