@@ -122,7 +122,7 @@ Partial Public Class ADConnectionManager
                             ' 128 is ADO's adExecuteNoRecords, so no recordset is built for the
                             ' INSERT. With Access, StrTable1 is empty and the plain table name is
                             ' used.
-                            rsAD.Execute("Insert into [" & StrTable1 & "tblDomainSummaryHostsList] ([Domain Name],[Host Name]) values (" & mGlob.Quotes(strDomainName) & "," & mGlob.Quotes(strComputerName) & ")", , 128S)
+                            rsAD.Execute("Insert into [" & StrTable1 & "tblDomainSummaryHostsList] ([Domain Name],[Host Name]) values (" & mGlob.Quotes(strDomainName) & "," & mGlob.Quotes(strComputerName) & ")", , adExecuteNoRecords)
                         End If
                     Next
                     If BackEndDatabase = DatabaseOption.MDB Then

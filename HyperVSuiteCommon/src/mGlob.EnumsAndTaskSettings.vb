@@ -428,7 +428,7 @@ ErrorHandler:
         ' The name is wrapped in brackets with each "]" doubled, so it is sent as one quoted
         ' identifier. 128 is ADO's adExecuteNoRecords, which tells the provider not to build a
         ' recordset.
-        lobj_DB.Execute("DROP TABLE[" & Replace(Astr_TableName, "]", "]]") & "]", , 128S)
+        lobj_DB.Execute("DROP TABLE[" & Replace(Astr_TableName, "]", "]]") & "]", , adExecuteNoRecords)
 
         CloseConnection(lobj_DB)
 
@@ -445,7 +445,7 @@ CleanUp:
         Try
             If InStr(Astr_TableName, ";") = 0 AndAlso InStr(Astr_TableName, "'") = 0 AndAlso InStr(Astr_TableName, "--") = 0 AndAlso InStr(Astr_TableName, "/*") = 0 Then
                 If OpenDBConnectionEx(lObjdbcon, Astr_DbName) Then
-                    lObjdbcon.Execute("DROP TABLE " & Astr_TableName, , 128S)
+                    lObjdbcon.Execute("DROP TABLE " & Astr_TableName, , adExecuteNoRecords)
                     _Result = True
                 End If
             End If

@@ -609,7 +609,7 @@ exit_Renamed:
                 ' adExecuteNoRecords, so no recordset is built.
                 objDBSrc.Execute("Delete from " & Astr_TableName _
                                     & IIf(Len(astrCondition) > 0, " Where " & astrCondition, "") _
-                                    , , CShort(128))
+                                    , , adExecuteNoRecords)
                 ' True means the delete ran, not that any rows were removed.
                 ZapSQLTable = True
             End If

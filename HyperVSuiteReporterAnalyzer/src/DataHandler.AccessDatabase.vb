@@ -82,7 +82,7 @@ Partial Public Class DataHandler
         ' EOF and BOF together mean the table is empty; one existing row skips the seed.
         If LObj_Rs.EOF And LObj_Rs.bof Then
             ' 128 is ADO's adExecuteNoRecords, so no recordset is built for the insert.
-            AObj_Conn.execute("insert into [tblTipSetting] values ('Y')", , 128S)
+            AObj_Conn.execute("insert into [tblTipSetting] values ('Y')", , adExecuteNoRecords)
         End If
 
         LObj_Rs.Close()
@@ -96,22 +96,22 @@ Partial Public Class DataHandler
         ' The recordset is not reopened between these checks, so an empty table gets all five rows
         ' and a non-empty one gets none.
         If LObj_Rs.EOF And LObj_Rs.bof Then
-            AObj_Conn.execute("insert into tblCustomPropertySettings values ('ShowActionPane','Y')", , 128S)
+            AObj_Conn.execute("insert into tblCustomPropertySettings values ('ShowActionPane','Y')", , adExecuteNoRecords)
         End If
 
         If LObj_Rs.EOF And LObj_Rs.bof Then
-            AObj_Conn.execute("insert into tblCustomPropertySettings values ('AutoHideMode','Y')", , 128S)
+            AObj_Conn.execute("insert into tblCustomPropertySettings values ('AutoHideMode','Y')", , adExecuteNoRecords)
         End If
 
         If LObj_Rs.EOF And LObj_Rs.bof Then
-            AObj_Conn.execute("insert into tblCustomPropertySettings values ('ActionPaneAlertMSG','Y')", , 128S)
+            AObj_Conn.execute("insert into tblCustomPropertySettings values ('ActionPaneAlertMSG','Y')", , adExecuteNoRecords)
         End If
 
         If LObj_Rs.EOF And LObj_Rs.bof Then
-            AObj_Conn.execute("insert into tblCustomPropertySettings values ('ShowConfigPane','Y')", , 128S)
+            AObj_Conn.execute("insert into tblCustomPropertySettings values ('ShowConfigPane','Y')", , adExecuteNoRecords)
         End If
         If LObj_Rs.EOF And LObj_Rs.bof Then
-            AObj_Conn.execute("insert into tblCustomPropertySettings values ('Startup','Y')", , 128S)
+            AObj_Conn.execute("insert into tblCustomPropertySettings values ('Startup','Y')", , adExecuteNoRecords)
         End If
         LObj_Rs.Close()
         LObj_Rs = Nothing
@@ -123,11 +123,11 @@ Partial Public Class DataHandler
     Public Sub MakeDefaultTables(ByRef AObj_Cn As Object)
         AObj_Cn.execute("Create Table [tblError] " & _
                     " (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName " & _
-                    "Text(255), ErrorMessage Memo)", , 128S)
+                    "Text(255), ErrorMessage Memo)", , adExecuteNoRecords)
         AObj_Cn.execute("Create Table [tblStatus]" & _
-                   " (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , 128S)
+                   " (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , adExecuteNoRecords)
         AObj_Cn.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), " & _
-            "Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , 128S)
+            "Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , adExecuteNoRecords)
 
     End Sub
     Public Function CollectionKey() As String

@@ -63,9 +63,9 @@ Partial Public Class DataHandler
             ' Option 128 runs each statement without returning records. If one Create fails, for
             ' example because tblError already exists, the remaining tables in this block are not
             ' created.
-            ObjSqlConnection.Execute("Create Table [" + ADConnectionManager.GetSQLTablesName + strResourceName + "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
-            ObjSqlConnection.Execute("Create Table [" + ADConnectionManager.GetSQLTablesName + strResourceName + "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128S)
-            ObjSqlConnection.Execute("Create Table [" + ADConnectionManager.GetSQLTablesName + strResourceName + "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
+            ObjSqlConnection.Execute("Create Table [" + ADConnectionManager.GetSQLTablesName + strResourceName + "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , adExecuteNoRecords)
+            ObjSqlConnection.Execute("Create Table [" + ADConnectionManager.GetSQLTablesName + strResourceName + "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , adExecuteNoRecords)
+            ObjSqlConnection.Execute("Create Table [" + ADConnectionManager.GetSQLTablesName + strResourceName + "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , adExecuteNoRecords)
         Catch ex
             Call WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
         End Try
@@ -140,7 +140,7 @@ Partial Public Class DataHandler
         End If
         ' EOF and BOF both true means the table has no rows.
         If rsTemp.EOF And rsTemp.bof Then
-            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblTipSetting] values ('Y')", , 128S)
+            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblTipSetting] values ('Y')", , adExecuteNoRecords)
         End If
         rsTemp.Close()
         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
@@ -152,20 +152,20 @@ Partial Public Class DataHandler
         ' not reopened after the first insert, so EOF and BOF stay true and every later check
         ' passes too.
         If rsTemp.EOF And rsTemp.bof Then
-            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings] values ('ShowActionPane','Y')", , 128S)
+            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings] values ('ShowActionPane','Y')", , adExecuteNoRecords)
         End If
         If rsTemp.EOF And rsTemp.bof Then
-            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings] values ('AutoHideMode','Y')", , 128S)
+            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings] values ('AutoHideMode','Y')", , adExecuteNoRecords)
         End If
         If rsTemp.EOF And rsTemp.bof Then
-            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings] values ('ActionPaneAlertMSG','Y')", , 128S)
+            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings] values ('ActionPaneAlertMSG','Y')", , adExecuteNoRecords)
         End If
         If rsTemp.EOF And rsTemp.bof Then
-            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings] values ('ShowConfigPane','Y')", , 128S)
+            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings] values ('ShowConfigPane','Y')", , adExecuteNoRecords)
         End If
 
         If rsTemp.EOF And rsTemp.bof Then
-            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings] values ('Startup','Y')", , 128S)
+            Call ObjSqlConnection.execute("insert into [" & ADConnectionManager.GetSQLTablesName & strResource & "tblCustomPropertySettings] values ('Startup','Y')", , adExecuteNoRecords)
         End If
         rsTemp.Close()
         rsTemp = Nothing

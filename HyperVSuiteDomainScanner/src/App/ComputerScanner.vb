@@ -239,12 +239,12 @@ LocalError:
             If OpenConnection(varConnection, strDatabaseName) = True Then
                 ' 128 is the ADO adExecuteNoRecords option, so no recordset is built for the
                 ' delete. Without a condition, every row of the table is deleted.
-                varConnection.Execute("Delete from " & strTableName & IIf(Len(strCondition) > 0, " WHERE " & strCondition, ""), , 128S)
+                varConnection.Execute("Delete from " & strTableName & IIf(Len(strCondition) > 0, " WHERE " & strCondition, ""), , adExecuteNoRecords)
                 blnIsRecordDeleted = True
             End If
         Else
             If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(varConnection, strDatabaseName) = True Then
-                varConnection.Execute("Delete from " & strTableName & IIf(Len(strCondition) > 0, " WHERE " & strCondition, ""), , 128S)
+                varConnection.Execute("Delete from " & strTableName & IIf(Len(strCondition) > 0, " WHERE " & strCondition, ""), , adExecuteNoRecords)
                 blnIsRecordDeleted = True
             End If
         End If

@@ -1989,9 +1989,9 @@ ErrHandler:
         End If
 
         If bOpen Then
-            db.Execute("DELETE FROM " & strProfileTable & " WHERE [Profile Name]=" & mGlob.Quotes(strProfileName), , 128)
+            db.Execute("DELETE FROM " & strProfileTable & " WHERE [Profile Name]=" & mGlob.Quotes(strProfileName), , mGlob.adExecuteNoRecords)
 
-            db.Execute("DELETE FROM " & strProfileDetailsTable & " WHERE [Profile Name]=" & mGlob.Quotes(strProfileName), , 128)
+            db.Execute("DELETE FROM " & strProfileDetailsTable & " WHERE [Profile Name]=" & mGlob.Quotes(strProfileName), , mGlob.adExecuteNoRecords)
 
             bLoopVar = True
 
@@ -3472,7 +3472,7 @@ ErrHandler:
             End If
 
             If bConnectionSuccess Then
-                db.Execute("DELETE FROM " & strTableName & "  WHERE [Profile Name] = " & mGlob.Quotes(strProfileName), , CShort(128))
+                db.Execute("DELETE FROM " & strTableName & "  WHERE [Profile Name] = " & mGlob.Quotes(strProfileName), , mGlob.adExecuteNoRecords)
 
                 If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     bRecordsetSuccess = OpenRecordSet(rs, "SELECT * FROM " & strTableName & " WHERE 1=2", db, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)

@@ -55,7 +55,7 @@ Module HyperVFunctions
                     strConnection.Execute("Insert into tblStatus ([Src], [ReportName], [ReportStatus],[ReportDate]) " & _
                                         "Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," _
                                         & Quotes(strStatus) & "," & Quotes(strReportDate) & ")", ,
-                                        &H80S)
+                                        adExecuteNoRecords)
                     CloseConnection(strConnection)
                 End If
             Case Else
@@ -66,7 +66,7 @@ Module HyperVFunctions
                     strConnection.Execute("Insert into [" & GetSQLTablesPrefixName(ReportName, TimeStamp) & "tblStatus] ([Src], [ReportName], [ReportStatus],[ReportDate])" & _
                                                            " Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," _
                                                 & Quotes(strStatus) & "," & Quotes(strReportDate) & ")", , _
-                                                &H80S)
+                                                adExecuteNoRecords)
                     CloseDBConnectionEx(strConnection)
                 End If
         End Select

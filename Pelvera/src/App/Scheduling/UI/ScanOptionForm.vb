@@ -156,7 +156,7 @@ Partial Friend Class ScanOptionForm
             rs("Host Name").Value = strHostName
             rs.Update()
             If GB_SelectedSQL = False Then
-              If cn1.state Then cn1.Execute("Insert into tblDomainSummaryHostsList ([Domain Name],[Host Name]) values (" & Quotes(strDomainName) & "," & Quotes(strHostName) & ")", , 128S)
+              If cn1.state Then cn1.Execute("Insert into tblDomainSummaryHostsList ([Domain Name],[Host Name]) values (" & Quotes(strDomainName) & "," & Quotes(strHostName) & ")", , adExecuteNoRecords)
             End If
 
           Next
@@ -718,7 +718,7 @@ L1:
             rs("Host Name").Value = strHostName
             rs.Update()
             If GB_SelectedSQL = False Then
-              If cn1.state Then cn1.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & strTableName & "tblDomainSummaryHostsList] ([Domain Name],[Host Name]) values (" & Quotes(strDomainName) & "," & Quotes(strHostName) & ")", , 128S)
+              If cn1.state Then cn1.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & strTableName & "tblDomainSummaryHostsList] ([Domain Name],[Host Name]) values (" & Quotes(strDomainName) & "," & Quotes(strHostName) & ")", , adExecuteNoRecords)
             End If
 
           Next
