@@ -326,7 +326,7 @@ L1:
                                                             dcComputerItems.Add(strComputerName, strComputertype)
                                                         End If
                                                     ElseIf strComputertype = "DC" Then
-                                                        'bug#1834 splitting of located computers
+                                                        ' Splitting of located computers
                                                         'my.Computer.Network.Ping is used to improve performance(DC is any way pingable) 
                                                         If mGlob.IsHostingComputerSystem(strComputerName, UserName, Password, strDomainName) Then
                                                             dcComputerItems.Add(strComputerName, strComputertype)

@@ -510,7 +510,6 @@ exit_Renamed:
         ' ** Calls    :- WriteToLog
         ' ** Remarks  :- This function opens data connection object that would be used for data 
         ' **             manipulation and extraction in SQL database.
-        ' ** Histroy  :- This member has been modified as part of review bug # 63041. 6/2/06 .
 
         Dim strConnectionString As String = String.Empty ' Retains the connection string information.
 

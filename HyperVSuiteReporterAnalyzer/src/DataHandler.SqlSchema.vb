@@ -425,7 +425,6 @@ Partial Public Class DataHandler
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, " & _
                                     "[Domain Name] nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
 
@@ -439,7 +438,6 @@ Partial Public Class DataHandler
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, " & _
                                     "[Domain Name] nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
 
                         End If
@@ -455,7 +453,6 @@ Partial Public Class DataHandler
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, " & _
                                     "[Domain Name] nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
 
@@ -473,7 +470,6 @@ Partial Public Class DataHandler
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, " & _
                                     "[Domain Name] nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
                     ' In this case the recording time of tblSnapshotsACLInfo is DateTime. The
@@ -513,7 +509,6 @@ Partial Public Class DataHandler
                             "[Memory] nvarchar(max), [Processor] nvarchar(max), [Integration Services] nvarchar(max), [Management Actions] nvarchar(max), [Status Recorded as on] DateTime)", , adExecuteNoRecords)
 
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
 
@@ -528,7 +523,6 @@ Partial Public Class DataHandler
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, " & _
                                     "[Domain Name] nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
 
@@ -546,7 +540,6 @@ Partial Public Class DataHandler
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, " & _
                                     "[Domain Name] nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
                     ' Memory figures are FLOAT values in megabytes, and Memory Buffer is a FLOAT
@@ -561,7 +554,6 @@ Partial Public Class DataHandler
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, " & _
                                     "[Domain Name] nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
 
@@ -579,7 +571,6 @@ Partial Public Class DataHandler
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, " & _
                                     "[Domain Name] nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
 
@@ -602,7 +593,6 @@ Partial Public Class DataHandler
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, " & _
                                     "[Domain Name] nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
                     ' This case has no data tables of its own. Only the shared host-list tables,
@@ -614,7 +604,6 @@ Partial Public Class DataHandler
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, " & _
                                     "[Domain Name] nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             Call MakeDefaultSQLTablesWithRes(LitmRS, LStr_DBName, LStr_ResDBName)
-                            'Bug# 190383 
                             LitmRS.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & LStr_ResDBName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
 
