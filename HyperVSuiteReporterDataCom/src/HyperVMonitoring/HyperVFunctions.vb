@@ -50,7 +50,7 @@ Module HyperVFunctions
         strConnection = CreateObject("ADODB.Connection")
         strHostName = strResourceName
         Select Case ADConnectionManager.BackEndDatabase
-            Case 0
+            Case mGlob.DatabaseOption.MDB
                 If OpenConnection(strConnection, strReportDBName) = True Then
                     strConnection.Execute("Insert into tblStatus ([Src], [ReportName], [ReportStatus],[ReportDate]) " & _
                                         "Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," _
