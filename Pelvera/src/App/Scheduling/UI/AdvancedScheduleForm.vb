@@ -52,7 +52,7 @@ Friend Class AdvancedScheduleForm
         On Error Resume Next
 
         'Validate the Duration Time and Repetition Interval
-        If ((UpDownHour.Value * 60) + UpDownMinute.Value) <= (UpDownEvery.Value * (IIf(cboEvery.SelectedIndex = 1, 60, 1))) Then
+        If ChkRepeatTask.CheckState = CheckState.Checked AndAlso ((UpDownHour.Value * 60) + UpDownMinute.Value) <= (UpDownEvery.Value * (IIf(cboEvery.SelectedIndex = 1, 60, 1))) Then
             MsgBox("The duration must be greater than the repetition interval.", MsgBoxStyle.Exclamation, Hyper_V_Suite_Common.mVariables.GStr_MsgCap)
             Exit Sub
         End If
