@@ -79,17 +79,20 @@ Partial Class ChooseComputersForm
 
         Select Case GStr_SrcFrmName
             Case "frmSchedule"
-                FillTreeWithDomains(tvwEnterprise, False, img16, True, "computers", "unchecked")
+                FillTreeWithDomains(tvwEnterprise, False, img16, True, "uncheckednew")
                 Me.Text = "Select Domains/Servers for " & Quotes(gstrTaskName)
 
                 If GStr_DomLst <> "" Then
                     ' GStr_DomLst is comma-separated. Only entries without a backslash, which are
-                    ' domains, get the "checked" image here.
+                    ' domains, get the "checkednew" image here. The domain nodes sit under the
+                    ' Enterprise root, so the whole tree is searched.
                     arrDomSel = Split(GStr_DomLst, ",")
                     For intCount = 0 To UBound(arrDomSel)
                         tvSel.Nodes.Add("D" & arrDomSel(intCount), "")
                         If InStr(arrDomSel(intCount), "\") = 0 Then
-                            tvwEnterprise.Nodes.Item("D" & arrDomSel(intCount)).ImageKey = "checked"
+                            For Each tvwFound As System.Windows.Forms.TreeNode In tvwEnterprise.Nodes.Find("D" & arrDomSel(intCount), True)
+                                tvwFound.ImageKey = "checkednew"
+                            Next
 
                         End If
                     Next intCount
@@ -265,7 +268,9 @@ Partial Class ChooseComputersForm
         Do
             ' InStr returns a position, so any match counts as true.
             If InStr(n.Name, tvwOValue.Text & "\") Then
-                tvwEnterprise.Nodes.Item(n.Name).ImageKey = "checkednew"
+                For Each tvwFound As System.Windows.Forms.TreeNode In tvwEnterprise.Nodes.Find(n.Name, True)
+                    tvwFound.ImageKey = "checkednew"
+                Next
 
             End If
 
