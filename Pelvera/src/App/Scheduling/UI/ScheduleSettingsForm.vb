@@ -13,6 +13,7 @@ Friend Class ScheduleSettingsForm
     ''' </summary>
     Dim m_objSchedule As Pelvera.Hyper_V.UI.ScheduleInfo = New Pelvera.Hyper_V.UI.ScheduleInfo
     Dim g_blnInLoad As Boolean
+    Dim m_blnTaskSaved As Boolean
     Dim g_objExportSetting As ExportSettings = New ExportSettings
     Public gTaskSettings As Pelvera.Hyper_V.UI.ScheduledTask = New Pelvera.Hyper_V.UI.ScheduledTask()
     Dim g_frmAdditionalMailSettings As Pelvera.Hyper_V.UI.frmAdditionalMailSettings = New Pelvera.Hyper_V.UI.frmAdditionalMailSettings()
@@ -48,8 +49,8 @@ Friend Class ScheduleSettingsForm
         Dim strPath As String
 
         strTaskName = TxtTaskName.Text.Trim
-        ' Only the name is checked here. The form closes below whichever way this goes.
-        If Pelvera.Hyper_V.UI.mGlob.IsTaskNameValid(strTaskName, "Create") Then
+        ' The name and the schedule are checked here. The form stays open if either is invalid.
+        If IsValid(strTaskName, "Create") Then
             mTmpDBName = String.Empty
             blnSQLDBCreation = False
             ' 0 selects Access ("MDB") and 1 selects SQL Server ("SQL"). Any other value leaves
@@ -65,9 +66,15 @@ Friend Class ScheduleSettingsForm
             End If
 
             'Create the schedule
-            Call CreateSchedule(TxtTaskName.Text.Trim, txtRunas.Text, m_objSchedule.m_strPassword)
+            If CreateSchedule(TxtTaskName.Text.Trim, txtRunas.Text, m_objSchedule.m_strPassword) Is Nothing Then
+                Exit Sub
+            End If
             'Save the task name
             Call SaveTask(TxtTaskName.Text.Trim)
+            If Not m_blnTaskSaved Then
+                MsgBox("The task could not be saved.", MsgBoxStyle.Exclamation, Hyper_V_Suite_Common.mVariables.GStr_MsgCap)
+                Exit Sub
+            End If
             ' This is only the file name. CurrentPath resolves it to the full Schedules.XML path.
             strPath = "Schedules.XML"
             'Check and create Task Settings
@@ -91,8 +98,8 @@ Friend Class ScheduleSettingsForm
                 SaveTaskScanProfileInDB(TxtTaskName.Text.Trim, strReportName, strScanPrileName)
             End If
             MsgBox("Task created successfully.", MsgBoxStyle.Information, Hyper_V_Suite_Common.mVariables.GStr_MsgCap)
+            Me.Close()
         End If
-        Me.Close()
 
     End Sub
 
@@ -191,8 +198,9 @@ Friend Class ScheduleSettingsForm
                     ' The up-down range of 1 to 31 keeps this within Int16. The value is written
                     ' back to the control whether or not the check fails.
                     iDayOfMonth = Convert.ToInt16(UDMonthDay.Value)
-                    '
-                    If Not Pelvera.Hyper_V.UI.mGlob.ValidDayofMonth(strDayOfMonth, iDayOfMonth) Then
+                    ' No months chosen is the month dialog's default of every month, in which
+                    ' every day occurs, so only a chosen list is checked.
+                    If Len(Trim(strDayOfMonth)) > 0 AndAlso Not Pelvera.Hyper_V.UI.mGlob.ValidDayofMonth(strDayOfMonth, iDayOfMonth) Then
                         UDMonthDay.Value = iDayOfMonth
                         Exit Function
                     End If
@@ -258,8 +266,8 @@ Friend Class ScheduleSettingsForm
     End Sub
 
     ''' <summary>
-    ''' This registers the job with the scheduler and returns the settings object, whether or not
-    ''' the save succeeded.
+    ''' This registers the job with the scheduler and returns the settings object, or Nothing if
+    ''' the save failed.
     ''' </summary>
     Private Function CreateSchedule(ByVal sTask As String, ByVal sUserName As String, ByVal sPassword As String) As Pelvera.Windows.Application.Schedule.ScheduleTaskSettings
 
@@ -426,14 +434,15 @@ Friend Class ScheduleSettingsForm
                 Case 3
                     objSchedule.StartTime = dtpStartTime.Value.ToString("HH:mm")
             End Select
-            ' A failure here skips the save, is caught below, and the partly filled object is
-            ' still returned.
+            ' A failure here skips the save and is caught below.
             objSchedule.SaveScheduleSettings()
 
         Catch ex As Exception
-            ' A failure is only logged. The caller ignores the result and still goes on to write
-            ' the database rows.
+            ' A failure is logged and shown, and Nothing is returned so the caller writes no
+            ' database rows.
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "ScheduleCreation", "CreateSchedule")
+            MsgBox("The task could not be created. " & ex.Message, MsgBoxStyle.Exclamation, Hyper_V_Suite_Common.mVariables.GStr_MsgCap)
+            Return Nothing
         End Try
 
         Return objSchedule
@@ -782,6 +791,7 @@ Friend Class ScheduleSettingsForm
 
         ' This method saves the Task in the database 
         On Error GoTo ErrorHandler
+        m_blnTaskSaved = True
         Dim blnOpenConnect As Boolean
         Dim oConnObj As Object = Nothing
         Dim strSqlQuery As String
@@ -822,6 +832,7 @@ CleanUp:
 ' Errors such as a rejected insert are logged, and control goes to CleanUp so the connection is
 ' still closed.
 ErrorHandler:
+        m_blnTaskSaved = False
         Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmPowerExport", "SaveTaskInDB")
         Resume CleanUp
 
