@@ -75,8 +75,8 @@ Public Class ConnectionManagerPage
         Try
             ' An empty table clears the list instead of keeping stale rows.
             If ConnectionTable.Rows.Count > 0 Then
-                ' Each load binds a new collection, so a sort applied by ApplySort does not carry
-                ' over to the reloaded list.
+                ' Each load binds a new collection, so the last sort chosen from the headers is
+                ' applied again to the reloaded list.
                 ConnectionsList.ItemsSource = Nothing
                 ' Rows whose Domain Name equals the value Hyper_V_Suite_Common.mGlob.Quotes returns for an empty string
                 ' are left out of the list.
@@ -97,6 +97,9 @@ Public Class ConnectionManagerPage
                     iI += 1
                 Next
                 ConnectionsList.ItemsSource = data
+                If lastHeaderClicked IsNot Nothing Then
+                    ApplySort(TryCast(lastHeaderClicked.Column.Header, String), lastDirection)
+                End If
             Else
                 ConnectionsList.ItemsSource = Nothing
             End If
