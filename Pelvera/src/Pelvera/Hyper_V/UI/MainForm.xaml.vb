@@ -35,7 +35,14 @@ Public Class MainForm
         ' Add any initialization after the InitializeComponent() call.
         ' Counts same-named processes in this user session, including this one. Any count other
         ' than 1 means another copy runs here; copies in other sessions are ignored.
-        Dim SessionCopies As Integer = Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName).Where(Function(proName) proName.SessionId = Process.GetCurrentProcess.SessionId).Count
+        Dim SessionCopies As Integer
+        Using curProc As Process = Process.GetCurrentProcess
+            Dim procs() As Process = Process.GetProcessesByName(curProc.ProcessName)
+            SessionCopies = procs.Where(Function(proName) proName.SessionId = curProc.SessionId).Count
+            For Each p As Process In procs
+                p.Dispose()
+            Next
+        End Using
         If SessionCopies <> 1 Then
             Me.Close()
         End If
@@ -104,6 +111,7 @@ Public Class MainForm
             HelpPanel.Visibility = System.Windows.Visibility.Collapsed
             Dim frm As New frmSplash
             ShowAboutDialog(Nothing, frm.LogoImageList.Images(0), False)
+            frm.Dispose()
 
             ' Re-initialises only after the dialog reports a path change, then clears the flag so
             ' the work is not repeated.
