@@ -18,9 +18,16 @@ Class App
         Dim vdLic As New Vss_LicEvaluation
         Try
             'Do not remove the code!
-            Dim i As Integer = (From proName In Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName)
-                                Where proName.SessionId = Process.GetCurrentProcess.SessionId
-                                Select proName).Count
+            Dim i As Integer
+            Using curProc As Process = Process.GetCurrentProcess
+                Dim procs() As Process = Process.GetProcessesByName(curProc.ProcessName)
+                i = (From proName In procs
+                     Where proName.SessionId = curProc.SessionId
+                     Select proName).Count
+                For Each p As Process In procs
+                    p.Dispose()
+                Next
+            End Using
             'Prevent other application from running same application at a time.
             If i = 1 Then
 
@@ -99,6 +106,8 @@ Class App
 
                 fLogo.Close()
                 fLogo = Nothing
+            Else
+                End
             End If
         Catch ex As Exception
             ' Any startup failure is logged and the process ends.
