@@ -339,16 +339,27 @@ Namespace Pelvera.Hyper_V.UI
                 End With
                 If SaveFileDialog.ShowDialog() = True Then
                     'save the chart as an image
-                    Dim rtb2 As RenderTargetBitmap = New RenderTargetBitmap(CInt(ReportViewerChart.ActualWidth), CInt(ReportViewerChart.ActualHeight), 80, 80, PixelFormats.Pbgra32)
-                    ' The bitmap is ActualWidth by ActualHeight pixels, but at 80 DPI the content
-                    ' is drawn at 80/96 scale. A chart 600 units wide covers 600 × 80 / 96 = 500
-                    ' of the 600 pixels. A chart that was never laid out has zero size, which
-                    ' RenderTargetBitmap rejects; that exception is only logged below.
+                    Dim rtb2 As RenderTargetBitmap = New RenderTargetBitmap(CInt(ReportViewerChart.ActualWidth), CInt(ReportViewerChart.ActualHeight), 96, 96, PixelFormats.Pbgra32)
+                    ' The bitmap is ActualWidth by ActualHeight pixels, and at 96 DPI the content
+                    ' fills it one unit per pixel. A chart that was never laid out has zero size,
+                    ' which RenderTargetBitmap rejects; that exception is only logged below.
                     rtb2.Render(ReportViewerChart)
-                    Dim pngEncoder2 As PngBitmapEncoder = New PngBitmapEncoder()
+                    Dim pngEncoder2 As BitmapEncoder
+                    Select Case Path.GetExtension(SaveFileDialog.FileName).ToUpperInvariant()
+                        Case ".BMP"
+                            pngEncoder2 = New BmpBitmapEncoder()
+                        Case ".JPG", ".JPEG"
+                            pngEncoder2 = New JpegBitmapEncoder()
+                        Case ".GIF"
+                            pngEncoder2 = New GifBitmapEncoder()
+                        Case ".TIF", ".TIFF"
+                            pngEncoder2 = New TiffBitmapEncoder()
+                        Case Else
+                            pngEncoder2 = New PngBitmapEncoder()
+                    End Select
                     pngEncoder2.Frames.Add(BitmapFrame.Create(rtb2))
-                    ' The file always receives PNG data, whatever extension or filter the user
-                    ' picks.
+                    ' The encoder follows the file's extension; any other extension receives PNG
+                    ' data.
                     Using fs As FileStream = New FileStream(SaveFileDialog.FileName, FileMode.Create)
                         pngEncoder2.Save(fs)
                     End Using
@@ -1015,6 +1026,7 @@ Namespace Pelvera.Hyper_V.UI
         Private Sub btnRefreshDomain_Click(sender As Object, e As RoutedEventArgs)
             If ApplyScanText.Text = "Clear Profile" Then
                 ApplyScanText.Text = "Apply Profile"
+                ScanProfileName = Nothing
             End If
             RefreshDomain()
         End Sub
@@ -1182,7 +1194,7 @@ Namespace Pelvera.Hyper_V.UI
                 If Not IsNothing(Node) Then
 
                     SelectReportDomainthroughTree(Node)
-                    If Not (Node.SelectedItem.Tag = "Domain") Then
+                    If Not (Node.SelectedItem.Tag = "Domain" Or Node.SelectedItem.Tag = "NoHost" Or Node.SelectedItem.Tag = "ScanProfiles") Then
 
                         bReportInProgress = True
                         If Not String.IsNullOrEmpty(SelectedDomain) Then
@@ -1285,7 +1297,7 @@ Namespace Pelvera.Hyper_V.UI
                 Node = EnterpriseTree
                 SelectReportDomainthroughTree(Node)
 
-                If Not (Node.SelectedItem.Tag = "Domain") Then
+                If Not (Node.SelectedItem.Tag = "Domain" Or Node.SelectedItem.Tag = "NoHost" Or Node.SelectedItem.Tag = "ScanProfiles") Then
 
                     bReportInProgress = True
                     If Not String.IsNullOrEmpty(SelectedDomain) Then
@@ -1671,7 +1683,7 @@ Namespace Pelvera.Hyper_V.UI
                     dt = New DataTable()
                     sda.Fill(dt)
                 ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
-                    Hyper_V_Suite_Common.mGlob.OpenSQLConnection(m_Connection, "Master")
+                    Hyper_V_Suite_Common.mGlob.OpenSQLConnection(m_Connection, strDBName)
                     Dim scommand As SqlCommand = New SqlCommand(scmd, m_Connection)
                     Dim oda As New SqlDataAdapter(scommand)
                     dt = New DataTable
@@ -1696,6 +1708,7 @@ Namespace Pelvera.Hyper_V.UI
             Catch ex As Exception
                 Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "LoadHost")
             Finally
+                If TypeOf m_Connection Is IDisposable Then CType(m_Connection, IDisposable).Dispose()
                 m_Connection = Nothing
                 m_Connection2 = Nothing
                 bOutlookConnectionOpen = False
@@ -1878,6 +1891,7 @@ Namespace Pelvera.Hyper_V.UI
             Catch ex As Exception
                 Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "FillChart")
             Finally
+                If TypeOf m_Connection Is IDisposable Then CType(m_Connection, IDisposable).Dispose()
                 m_Connection = Nothing
                 m_Connection2 = Nothing
                 bOutlookConnectionOpen = False
