@@ -90,8 +90,8 @@ Public Class ToolsSettings
         ' server and From address empty counts as valid.
         If (Not ValidateEmailSettings()) Then
             PageFrame.Navigate(emailSettingsPage)
-            HeaderLabel.Content = "User Connection Profiles"
-            HeaderDescription.Text = "Hyper-V Management Suite can store user credential information as user profiles for Directory Servers using Windows Stored User Name and Passwords applet. To add a user profile, click Add. To delete a user profile, click Remove."
+            HeaderLabel.Content = "E-mail Settings"
+            HeaderDescription.Text = "Specify the SMTP Server name and Sender (From) e-mail address to send the generated reports through e-mail."
             Exit Sub
         End If
 
@@ -219,8 +219,8 @@ Public Class ToolsSettings
 
         If (Not ValidateEmailSettings()) Then
             PageFrame.Navigate(emailSettingsPage)
-            HeaderLabel.Content = "User Connection Profiles"
-            HeaderDescription.Text = "Hyper-V Management Suite can store user credential information as user profiles for Directory Servers using Windows Stored User Name and Passwords applet. To add a user profile, click Add. To delete a user profile, click Remove."
+            HeaderLabel.Content = "E-mail Settings"
+            HeaderDescription.Text = "Specify the SMTP Server name and Sender (From) e-mail address to send the generated reports through e-mail."
             Exit Sub
         End If
         Dim selectedItem As Object = SettingsList.SelectedItem
@@ -258,8 +258,8 @@ Public Class ToolsSettings
 
         If (Not ValidateEmailSettings()) Then
             PageFrame.Navigate(emailSettingsPage)
-            HeaderLabel.Content = "User Connection Profiles"
-            HeaderDescription.Text = "Hyper-V Management Suite can store user credential information as user profiles for Directory Servers using Windows Stored User Name and Passwords applet. To add a user profile, click Add. To delete a user profile, click Remove."
+            HeaderLabel.Content = "E-mail Settings"
+            HeaderDescription.Text = "Specify the SMTP Server name and Sender (From) e-mail address to send the generated reports through e-mail."
             Exit Sub
         End If
 
@@ -301,8 +301,8 @@ Public Class ToolsSettings
         Try
             If (Not ValidateEmailSettings()) Then
                 PageFrame.Navigate(emailSettingsPage)
-                HeaderLabel.Content = "User Connection Profiles"
-                HeaderDescription.Text = "Hyper-V Management Suite can store user credential information as user profiles for Directory Servers using Windows Stored User Name and Passwords applet. To add a user profile, click Add. To delete a user profile, click Remove."
+                HeaderLabel.Content = "E-mail Settings"
+                HeaderDescription.Text = "Specify the SMTP Server name and Sender (From) e-mail address to send the generated reports through e-mail."
                 Exit Sub
             End If
             ' If neither option is checked, EnumerationMode keeps its current value.
@@ -318,8 +318,8 @@ Public Class ToolsSettings
                 databaseType = "MDB"
             Else
                 databaseType = "SQL"
-                ' A failed SQL validation shows its own message. The save steps below still run
-                ' and the tab still closes.
+                ' A failed SQL validation shows its own message. The steps below are skipped
+                ' and the tab stays open.
                 If ValidateSQLSettings() Then
                     dbProcessed = False
                     If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
@@ -329,6 +329,8 @@ Public Class ToolsSettings
                             CreatePreliminarySQLDatabases()
                         End If
                     End If
+                Else
+                    Exit Sub
                 End If
 
 
@@ -409,6 +411,9 @@ Public Class ToolsSettings
             ' ItemsSource is only set for a non-empty list. With no stored profiles, Items stays
             ' unbound and the direct Add below works.
             If (profileList.Count <> 0) Then
+                If (Not profileList.Contains(strUserNameToFind)) Then
+                    profileList.Add(strUserNameToFind)
+                End If
                 cboUserName.ItemsSource = profileList.ToArray()
             End If
             If (cboUserName.Items.Count > 0) Then
@@ -570,9 +575,8 @@ Public Class ToolsSettings
             If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
                 strSQLServerName = sqlCredentialsPage.ServerNameTextBox.Text.Trim
                 strSQLUserName = sqlCredentialsPage.UserNameComboBox.Text.Trim
-                ' Reads the password box trimmed, while ValidateSQLSettings uses userPassword. The
-                ' two can differ when the box was edited.
-                strSQLPassword = sqlCredentialsPage.PasswordInput.Password.Trim
+                ' Uses userPassword, the same value ValidateSQLSettings reads.
+                strSQLPassword = sqlCredentialsPage.userPassword
 
                 If (sqlCredentialsPage.WindowsAuthOption.IsChecked = True) Then
                     Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0
