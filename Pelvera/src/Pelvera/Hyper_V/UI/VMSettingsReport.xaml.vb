@@ -127,6 +127,7 @@ Partial Public Class VMSettingsReport
         ' Refreshing rebuilds the tree from all domains, so the profile view goes away and the
         ' label returns to "Apply Profile".
         If Me.ApplyScanText.Text = "Clear Profile" Then
+            Me.ScanProfileName = Nothing
             Me.ApplyScanText.Text = "Apply Profile"
         End If
         Me.RefreshDomain()
