@@ -58,6 +58,7 @@ Partial Public Module mGlob
         With GObj_DataHandler
             ' Without a form there is no handle or tag to work with, so nothing is done.
             If .GFrm Is Nothing Then Exit Sub
+            sHost = .GStr_Host
 
             ' The form handle is passed to Collect as a 32-bit value.
             lHdc = .GFrm.Handle.ToInt32
@@ -189,6 +190,7 @@ Partial Public Module mGlob
                     ' When collection does not proceed, sOut takes the stored status, so the tag
                     ' flags below reflect the saved report.
                     If fProceed = True Then
+                        fSucceed = False
                         fSucceed = sResourceObjName.Collect(sOut, ABForced, lHdc, sDone, sResourceReportName, ReportGenerated)
                     Else
                         sOut = ReportStatus
@@ -227,6 +229,7 @@ Partial Public Module mGlob
                     ADConnectionManager.GetUserNamePasswordForDomain(sSrcForSearch, sResourceObjName.ConnectAsUserName, sResourceObjName.ConnectAsUserPassword)
                     fSucceed = True
                     If fProceed = True Then
+                        fSucceed = False
                         fSucceed = sResourceObjName.Collect(sOut, ABForced, lHdc, sDone, sResourceReportName, ReportGenerated)
                     Else
                         sOut = ReportStatus
