@@ -39,8 +39,8 @@ Partial Module mGlob
             ADptr.Fill(ADS, "ResultTable")
 
             ' When blnClearGrid is False, the previous items stay until a non-empty result
-            ' replaces them. Columns are appended to objGrd on every non-empty result, and
-            ' existing columns are not removed here.
+            ' replaces them. On every non-empty result the existing columns of objGrd are
+            ' removed, then rebuilt from the result.
             If (blnClearGrid) Then
 
                 objListView.ItemsSource = Nothing
@@ -51,6 +51,7 @@ Partial Module mGlob
             If ADS.Tables("ResultTable").Rows.Count > 0 Then
                 Dim objColumnHeader As System.Windows.Controls.GridViewColumn
                 Dim DCol As DataColumn
+                objGrd.Columns.Clear()
                 For Each DCol In ADS.Tables("ResultTable").Columns
                     objColumnHeader = New System.Windows.Controls.GridViewColumn
                     objColumnHeader.Header = DCol.Caption
@@ -416,14 +417,16 @@ ERR_:
         strOptionTable = "[" & ADConnectionManager.GetSQLTablesName() & strReportTableResName & "tblReportHostInputSettings]"
 
 
-        ' An empty task name adds no TaskName condition here, so every row for the report,
-        ' scheduled or not, is deleted before the insert.
+        ' An empty task name on a scheduled save adds no TaskName condition here, so every row for
+        ' the report is deleted before the insert. A direct save deletes only rows with a null TaskName.
         strSql = "Delete from " & strOptionTable & " WHERE [Report Name] = " & Quotes(strReportName)
 
         If Not ISEmpty(strTaskName) Then
 
             strSql = strSql & " And [TaskName] = " & Quotes(strTaskName)
 
+        ElseIf Not blnFromSchedule Then
+            strSql = strSql & " AND [TaskName] IS NULL"
         End If
 
         If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
@@ -574,6 +577,7 @@ ERR_:
         ' is not repainted node by node.
         LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
         Processing = True
+        Try
 
         If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
 
@@ -627,7 +631,7 @@ ERR_:
                 AddNodes(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
                 ' When AddNodes leaves the domain marked domainerror, the node must already have a
                 ' child, since FirstNode is used without a null check.
-                If ANodeDomain.ImageKey = "domainerror" Then
+                If ANodeDomain IsNot Nothing AndAlso ANodeDomain.ImageKey = "domainerror" Then
                     ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                     ANodeDomain.ImageKey = "domainerror"
                     ANodeDomain.FirstNode.ImageKey = "computererror"
@@ -653,10 +657,12 @@ ERR_:
         ' The form is enabled here on every path through the enumeration branches.
         ATTreeView.FindForm.Enabled = True
 
+        Finally
         Processing = False
         LockWindowUpdate(0)
 
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
+        End Try
 
     End Sub
 
