@@ -34,8 +34,9 @@ Partial Public Module mGlob
             End If
             If objDataset.Tables("ResultTable").Rows.Count > 0 Then
 
-                ' Columns are appended to objGrd and never removed here. The binding path is the
-                ' column caption.
+                ' Existing columns of objGrd are removed, then rebuilt from the result. The binding
+                ' path is the column caption.
+                objGrd.Columns.Clear()
                 For Each col As DataColumn In objDataset.Tables("ResultTable").Columns
                     Dim gridCol As New System.Windows.Controls.GridViewColumn
                     gridCol.Header = col.Caption
