@@ -328,6 +328,7 @@ ExitPoint:
             varScanProfileList = Nothing
         End If
         objScanProfile = Nothing
+        LoadProfileDomainsIntoTree = blnReturn
         Exit Function
 
 RTE:
