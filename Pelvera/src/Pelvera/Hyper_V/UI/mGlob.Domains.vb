@@ -302,7 +302,7 @@ errHandler:
                             End If
                         Else
                             If Not ATree.Nodes.ContainsKey(ADORs("Domain Name").Value) Then
-                                oNewNode = ATree.Nodes.Add("", ADORs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
+                                oNewNode = ATree.Nodes.Add(ADORs("Domain Name").Value, ADORs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
                             End If
                         End If
                         ' Unless only domains are wanted, each domain node gets a "Searching
