@@ -56,13 +56,15 @@ Partial Module mGlob
                 End If
             End If
         Catch ex As Exception
+            lngError = Err.Number
+            strResources = ex.Message
             WriteToLog(lngError, strResources, "modGlob", "GetReportStatusWithTableName")
             If Not lngError = -2147467259 Then
                 WriteToLog(lngError, strResources, "modGlob", "GetReportStatusWithTableName")
             End If
             ReportStatus = "Error"
         Finally
-            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
+            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
             ' Both objects are closed only when open, so this cleanup also runs after a failed
             ' open.
             If Not vntRecordSet Is Nothing Then
