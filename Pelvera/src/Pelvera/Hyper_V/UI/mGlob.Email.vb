@@ -53,12 +53,13 @@ Partial Public Module mGlob
             ' default of False.
             If ISEmpty(strQuery) Then Exit Function
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
-            ' Only the two-character sequence "<>" is matched here, not a lone "<" or ">".
-            If temp_Report_Name.Contains("/") Or temp_Report_Name.Contains("\") Or temp_Report_Name.Contains("|") Or temp_Report_Name.Contains("<>") Or temp_Report_Name.Contains("*") Or temp_Report_Name.Contains("?") Or temp_Report_Name.Contains(":") Or temp_Report_Name.Contains("""") Then
+            ' Characters that a file name cannot hold are replaced by "_".
+            If temp_Report_Name.Contains("/") Or temp_Report_Name.Contains("\") Or temp_Report_Name.Contains("|") Or temp_Report_Name.Contains("<") Or temp_Report_Name.Contains(">") Or temp_Report_Name.Contains("*") Or temp_Report_Name.Contains("?") Or temp_Report_Name.Contains(":") Or temp_Report_Name.Contains("""") Then
                 temp_Report_Name = temp_Report_Name.Replace("/", "_")
                 temp_Report_Name = temp_Report_Name.Replace("\", "_")
                 temp_Report_Name = temp_Report_Name.Replace("|", "_")
-                temp_Report_Name = temp_Report_Name.Replace("<>", "_")
+                temp_Report_Name = temp_Report_Name.Replace("<", "_")
+                temp_Report_Name = temp_Report_Name.Replace(">", "_")
                 temp_Report_Name = temp_Report_Name.Replace("*", "_")
                 temp_Report_Name = temp_Report_Name.Replace("?", "_")
                 temp_Report_Name = temp_Report_Name.Replace(":", "_")
@@ -111,6 +112,7 @@ Partial Public Module mGlob
             If (shtMailOption = 2 Or shtMailOption = 0) AndAlso Not (String.IsNullOrEmpty(m_Mailer.FromAddress)) Then
                 StoreConfigSettings(m_Mailer.SMTPServerName, m_Mailer.FromAddress)
             End If
+            blnValue = True
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "HyperVManagementSuite-mMain", "EmailReportViewerDataExUpdated")
@@ -316,8 +318,8 @@ Proc_Err:
                 ' is left in result.
                 result = ScanProfile.CreateProfileFromComputerList("Favorites", HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum.spTypeSelectedComputerList, HyperVSuiteDomainScanner.ScanProfile.ScanProfileCreationDispositionEnum.spDispositionCreateNew, arrScanProfile)
             End If
-            ' Zap runs even when Initialize or profile creation fails.
-            Zap("tblFavorites", strDBFullPath)
+            ' Zap runs only when the profile was created.
+            If result Then Zap("tblFavorites", strDBFullPath)
 
         End If
 
