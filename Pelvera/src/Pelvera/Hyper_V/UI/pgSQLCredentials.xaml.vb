@@ -59,9 +59,10 @@ Public Class pgSQLCredentials
                     ' password.
                     userPassword = ProfileManagment.GetPasswordForProfile(UserNameComboBox.SelectedValue)
                 Else
-                    ' Because blank input is ignored, userPassword still holds the previous
-                    ' profile's password.
+                    ' Cleared directly as well, since the PasswordChanged handler ignores blank
+                    ' input.
                     PasswordInput.Password = String.Empty
+                    userPassword = String.Empty
                 End If
             End If
         Catch ex As Exception
