@@ -99,6 +99,7 @@ Public Class pgScheduleSettings
         Me.MinuteCombo.SelectedItem = Me.MinuteCombo.Items(0)
 
         '' populate days for Month tab.
+        Me.MonthDayCombo.Items.Clear()
         For i = 1 To 31
             Me.MonthDayCombo.Items.Add(i.ToString)
         Next
