@@ -69,7 +69,7 @@ Friend Class CleanupOptionsView
             Me.cleanupSettings.CleanupWorkerFiles = CleanupWorkerFilesOption.Checked
             ' Both radio choices uninstall the product, so this is always True.
             Me.cleanupSettings.UninstallProduct = True
-            Me.cleanupSettings.CleanUpEntireDatabase = CleanEntireDatabaseOption.Checked
+            Me.cleanupSettings.CleanUpEntireDatabase = CleanupWorkerFilesOption.Checked AndAlso CleanEntireDatabaseOption.Checked
         Catch ex As Exception
             ' Errors are logged, not rethrown, and the base Save still runs.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("CleanupOptionsView", "Save", ex.Message)
