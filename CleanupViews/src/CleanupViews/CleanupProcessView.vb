@@ -431,7 +431,7 @@ Friend Class CleanupProcessView
 
                     'Remove all the Sub Folders
                     For Each strSubfolder In Directory.GetDirectories(Hyper_V_Suite_Common.mGlob.CommonAppDataPath, "*", SearchOption.AllDirectories)
-                        Directory.Delete(strSubfolder, True)
+                        If Directory.Exists(strSubfolder) Then Directory.Delete(strSubfolder, True)
                     Next
 
                 End If
@@ -587,7 +587,7 @@ Friend Class CleanupProcessView
             ErrorLog.ActiveErrorLogWriter.WriteToLog("TaskCleaner.Startup", "CleanSQLExistence", SQLEx.Message)
             CloseSQLConnection(SqlCn)
         Finally
-            SqlCn = Nothing
+            CloseSQLConnection(SqlCn)
             Cmd = Nothing
             SqlCn = Nothing
         End Try
@@ -662,6 +662,10 @@ Friend Class CleanupProcessView
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub UpdateProcessStatus(ByVal sender As Object, ByVal e As ProcessStatusUpdateEventArgs) Handles updatableObject.ProcessStatusUpdate
+        If Me.InvokeRequired Then
+            Me.Invoke(New Action(Of Object, ProcessStatusUpdateEventArgs)(AddressOf UpdateProcessStatus), sender, e)
+            Return
+        End If
         ProcessLabel.Text = e.StatusText
         ProcessLabel.Refresh()
         ' The bar uses the Marquee style, so the animation runs regardless of the percentage
@@ -942,7 +946,9 @@ Friend Class CleanupProcessView
                 CloseNewSQLConnection(sqlCn)
             End If
         Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("TaskCleaner.Startup", "DoesDatabaseExist", ex.Message)
         Finally
+            CloseNewSQLConnection(sqlCn)
             DoesDatabaseExist = bresult
         End Try
     End Function
@@ -1016,7 +1022,11 @@ Friend Class CleanupProcessView
                         While (Not objRecordSet.Eof)
                             Dim strUSQL As String
                             strUSQL = "Drop table [" & objRecordSet("name").Value & "]"
-                            objConnection.Execute(strUSQL)
+                            Try
+                                objConnection.Execute(strUSQL)
+                            Catch exDrop As Exception
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("TaskCleaner.Startup", "DeleteCurrentInstallationTables", strUSQL, exDrop.Message)
+                            End Try
                             objRecordSet.MoveNext()
                         End While
                     End If
