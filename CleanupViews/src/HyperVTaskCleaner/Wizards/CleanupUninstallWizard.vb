@@ -48,20 +48,23 @@ Partial Public Class CleanupUninstallWizard
         If My.Application.EnsureApplicationInstanceRunning() Then
 
             MessageBox.Show("Uninstall Wizard is unable to proceed as Hyper-V Management Suite application is running currently. Close all Hyper-V Management Suite application instances and try again.", "Hyper-V Management Suite Uninstall Wizard", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Me.DialogResult = DialogResult.None
 
             Exit Sub
 
         End If
 
         Try
-            ' Cleared before cleanup so the FinishButton click does not close the form. Only
-            ' Finish sets it back to True.
+            ' Cleared before cleanup so the FinishButton click does not close the form. Finish
+            ' sets it back to True, as does a failed cleanup.
             m_allowFormClose = False
 
             CType(Me.Navigator, CleanupNavigator).DoCleanup()
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("CleanupUninstallWizard", "FinishButton_Click", ex.Message)
+            Me.DialogResult = DialogResult.None
+            m_allowFormClose = True
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
