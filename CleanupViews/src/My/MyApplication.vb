@@ -39,6 +39,9 @@ Partial Friend Class MyApplication
                 ' with no closing dialog.
                 Start("MsiExec.exe", "/uninstall {9F8813C2-61C0-43E2-9A83-07B72CD6C7E7} /qb-")
 
+                ' Removing the log file and shortcut is best effort once MsiExec has started.
+                Try
+
                 If System.IO.File.Exists(Hyper_V_Suite_Common.mGlob.RetrieveDataFromConfiguration() & "\HyperVSuiteErrorLog.txt") Then
 
                     ' Close the writer before deleting a file in its log folder.
@@ -56,10 +59,13 @@ Partial Friend Class MyApplication
 
                 End If
 
+                Catch
+                End Try
+
             Catch ex As Exception
 
-                ' Any exception in the block lands here, including one from a file deletion after
-                ' MsiExec was started.
+                ' An exception from starting MsiExec lands here; a failed file deletion afterwards
+                ' does not.
                 MessageBox.Show("Hyper-V Management Suite Uninstall Wizard is unable to invoke Windows Installer program to remove Hyper-V Management Suite application" & vbCrLf & vbCrLf & ex.Message & "Please uninstall Hyper-V Management Suite application manually using 'Add/Remove programs' applet available in the Control Panel", "Hyper-V Management Suite Uninstall Wizard", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 ' Opening Programs and Features is best effort; a failure there is ignored.
                 Try
