@@ -1049,6 +1049,9 @@ CleanUp:
         Exit Sub
 
 ErrorHandler:
+        WriteToLogFile(CurrentPath("HyperVSuiteErrorLog.Log", True), Err.Number, Err.Description, MODULE_NAME, "GetDomainCredential", "")
+        strUserName = String.Empty
+        strPassword = String.Empty
         Resume CleanUp
     End Sub
 
