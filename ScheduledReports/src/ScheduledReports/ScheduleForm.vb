@@ -380,6 +380,12 @@ ExitProcedure:
                 End If
 
             Next
+            If BackEndDatabase = DatabaseOption.MDB Then
+                objTempSQLDb.Close()
+            Else
+                CloseDBConnectionEx(objTempSQLDb)
+            End If
+            objTempSQLDb = Nothing
             ' The progress bar advances once per report row, after all of its hosts.
             VSSP.Increment()
         End With
@@ -488,11 +494,12 @@ ExitProcedure:
                     strDomain = DomainOrServerName
                 End If
 
-                If Reportname.Contains("/") Or Reportname.Contains("\") Or Reportname.Contains("|") Or Reportname.Contains("<>") Or Reportname.Contains("*") Or Reportname.Contains("?") Or Reportname.Contains(":") Or Reportname.Contains(Chr(34)) Then
+                If Reportname.Contains("/") Or Reportname.Contains("\") Or Reportname.Contains("|") Or Reportname.Contains("<") Or Reportname.Contains(">") Or Reportname.Contains("*") Or Reportname.Contains("?") Or Reportname.Contains(":") Or Reportname.Contains(Chr(34)) Then
                     Reportname = Reportname.Replace("/", "_")
                     Reportname = Reportname.Replace("\", "_")
                     Reportname = Reportname.Replace("|", "_")
-                    Reportname = Reportname.Replace("<>", "_")
+                    Reportname = Reportname.Replace("<", "_")
+                    Reportname = Reportname.Replace(">", "_")
                     Reportname = Reportname.Replace("*", "_")
                     Reportname = Reportname.Replace("?", "_")
                     Reportname = Reportname.Replace(":", "_")
