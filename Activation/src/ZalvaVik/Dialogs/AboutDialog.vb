@@ -319,6 +319,9 @@ Public Class AboutDialog
             Else
                 newDirectory = IO.Path.Combine(selectedPath, m_AppDataFolderName)
             End If
+            If String.Equals(newDirectory, Me.ProgramDataBox.Text, StringComparison.InvariantCultureIgnoreCase) Then
+                Exit Sub
+            End If
 
             Me.ProgramDataBox.Text = newDirectory
             If m_AppDataChangeHandler IsNot Nothing Then
