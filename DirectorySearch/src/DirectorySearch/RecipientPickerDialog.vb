@@ -237,6 +237,10 @@ Public Class RecipientPickerDialog
                 Exit Sub
             End If
 
+            ' Each search uses its own searcher, so a stopped one keeps its flag set and its
+            ' events no longer reach this form.
+            bkgSearch = New AdSearcher
+            searchItems = Nothing
             If String.Compare(SubReportSpecification, "AD") = 0 Then
                 ldapfilter = DirectoryHelper.GetLDAPFilterString(RecipientTypeName, "AD")
                 bkgSearch.ADSpecificaion = True
@@ -295,7 +299,7 @@ Public Class RecipientPickerDialog
                             .AdditionalAdsPath = ActiveDirectoryPath
                             .AdditionalAdsPathFilter = additionalAdspathFilter
                             ' When UserName is empty, none of these are assigned, so bkgSearch
-                            ' keeps whatever credentials it already holds from an earlier search.
+                            ' keeps the credentials it was created with.
                             If Not String.IsNullOrEmpty(UserName) Then
                                 .UserID = UserName
                                 .Password = Password
@@ -309,8 +313,7 @@ Public Class RecipientPickerDialog
 
                             Me.EnableDisableCtrls(False)
                             Call InitializeRecipientsListview()
-                            ' The flag must be cleared before the thread starts, because a stop
-                            ' from an earlier search leaves it set.
+                            ' The flag is cleared before the thread starts.
                             bkgSearch.ISThreadStoped = False
                             ' StartSearch runs on this thread, and ResultFound and SearchCompleted
                             ' are raised from it.
@@ -325,7 +328,9 @@ Public Class RecipientPickerDialog
             ' Setup failures are only written to the log; the user is shown no message.
             Call DirectoryHelper.WriteToLogFile("BrowseForReceipientsDialog", "EnumerateRecipients", objException.Message, LogFilePath, 0)
         Finally
-
+            If MydirectoryEntry IsNot Nothing Then
+                MydirectoryEntry.Close()
+            End If
         End Try
 
     End Sub
