@@ -234,6 +234,16 @@ Public Class Mailer
                 .lstMDBFiles = lstMDBFiles
                 .lstQuery = lstQuery
                 .IsMDBDatabase = True
+                .IsHighLightNeeded = IsHighlightNeeded
+                .ItemstoHighlightwithColor = ItemstoHighlightwithColor
+                .ColumnKey = Columnkey
+                .ItemstoHiglight = ItemstoHiglight
+                .PermissionstoHighLight = PermissionstoHighlight
+                .AccountstoHighlight = AccounttoHighlight
+                .IsCompareACLs = IsCompareACLs
+                .ItemstoHighlightwithBackColor = ItemstoHighlightwithBackColor
+                .ColumnName = ColumnName
+                .Legends = Legends
                 If .ShowDialog = DialogResult.Cancel Then
                     ShowEmailDialogForMDB = EMailStaus.Cancel
                 Else
