@@ -179,9 +179,11 @@ Namespace DirectorySearch
             dser.PageSize = PageSize
             dser.Filter = FilterString
 
+            Err.Clear()
             se = dser.FindAll
             Dim se1 As IEnumerator = se.GetEnumerator
             Do While (se1.MoveNext)
+                If Err.Number <> 0 Then Exit Do
                 sr = CType(se1.Current, SearchResult)
                 ' Checked before each result, so setting ISThreadStoped from another thread ends
                 ' the loop at the next result. SearchCompleted is still raised afterwards.
@@ -190,11 +192,15 @@ Namespace DirectorySearch
                 Else
                     Exit Do
                 End If
+                Err.Clear()
 
             Loop
             If TypeOf se1 Is System.IDisposable Then
                 TryCast(se1, IDisposable).Dispose()
             End If
+            If se IsNot Nothing Then se.Dispose()
+            If dser IsNot Nothing Then dser.Dispose()
+            If dre IsNot Nothing Then dre.Dispose()
             ' The second path runs only when ADSpecificaion is True, AdditionalAdsPath is
             ' non-empty and no stop was requested. Its results come through the same ResultFound
             ' event, before SearchCompleted.
@@ -230,19 +236,25 @@ Namespace DirectorySearch
             dser.PageSize = PageSize
             dser.Filter = filter
 
+            Err.Clear()
             se = dser.FindAll
             Dim se1 As IEnumerator = se.GetEnumerator
             Do While (se1.MoveNext)
+                If Err.Number <> 0 Then Exit Do
                 sr = CType(se1.Current, SearchResult)
                 If (Not m_threadStopped) Then
                     RaiseEvent ResultFound(sr)
                 Else
                     Exit Do
                 End If
+                Err.Clear()
             Loop
             If TypeOf se1 Is System.IDisposable Then
                 TryCast(se1, IDisposable).Dispose()
             End If
+            If se IsNot Nothing Then se.Dispose()
+            If dser IsNot Nothing Then dser.Dispose()
+            If dre IsNot Nothing Then dre.Dispose()
         End Sub
 
         Private m_filterString As String
