@@ -60,9 +60,11 @@ Partial Public Class DataHandler
                                     ' the CloseDBConnectionEx call at the end of the Try block.
                                     LitmRS.Close()
                                     LitmRS = Nothing
+                                    CheckSQLDBTables = True
                                     Exit Function
                                 End If
                             End If
+                            CloseDBConnectionEx(LitmRS)
                         End If
                     End If
             End Select
@@ -686,6 +688,7 @@ Partial Public Class DataHandler
                         End If
 
                 End Select
+                CheckSQLDBTables = True
             End If
 
             ' The connection is closed on the normal path. This is also reached when the open
