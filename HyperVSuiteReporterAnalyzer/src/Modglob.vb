@@ -46,6 +46,7 @@ Module modGlob
 ' Any error, including a missing file or table, returns False.
 Err_Zap:
         Zap = False 'i3.0.043 - W
+        CloseConnection(lObjCn)
     End Function
     Public Function CreateMDB(ByRef AStr_Path As String) As Boolean
         'This module checks if a Access DB file name with path exists, if not creates one
@@ -104,8 +105,8 @@ Err_CreateMDB:
             mGlob.WriteToLog(Err().Number, Err().Description, MODULE_NAME, "HasData")
         Finally
             If BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                adoRsPrivate = Nothing
-                adoConPrivate = Nothing
+                CloseRecordset(adoRsPrivate)
+                CloseConnection(adoConPrivate)
             End If
             ' SQL Server objects are closed again here because an exception can skip the close in
             ' the Try block.
@@ -335,6 +336,7 @@ CloseRecordset_Err:
                         CheckSQLExistence = False
                     End If
 
+                    mGlob.CloseSQLConnection(Sqlcon, False)
                 End If
             End If
         Catch ex As Exception
@@ -392,6 +394,7 @@ CloseRecordset_Err:
 
         Catch ex As Exception
             mGlob.WriteToLog(Err().Number, Err().Description, MODULE_NAME, "ZapSQLTable")
+            mGlob.CloseDBConnectionEx(Alobj_ADOCon)
         End Try
         Return ZapSQLTable
 
@@ -432,6 +435,7 @@ CloseRecordset_Err:
                     Exit Try
                 End If
             End If
+            strbool = True
         Catch ex As Exception
             mGlob.WriteToLog(Err().Number, Err().Description, MODULE_NAME, "IsValidDBInputs")
         End Try
