@@ -256,9 +256,9 @@ HandleError:
             If IS_RESOURCE_DOMAIN Then
                 lstrSQL = "Select  " & lstrCustomData & [From]() & lstrCriteria
             ElseIf IS_RESOURCE_HOST Then
-                lstrSQL = "Select  " & lstrCustomData & [From]() & lstrCriteria & "And [Host Name]=" & Quotes(objDataHandler.GStrHost)
+                lstrSQL = "Select  " & lstrCustomData & [From]() & lstrCriteria & " And [Host Name]=" & Quotes(objDataHandler.GStrHost)
             ElseIf IS_RESOURCE_VM Then
-                lstrSQL = "Select  " & lstrCustomData & [From]() & lstrCriteria & "And [VM Name]=" & Quotes(objDataHandler.GstrVM)
+                lstrSQL = "Select  " & lstrCustomData & [From]() & lstrCriteria & " And [VM Name]=" & Quotes(objDataHandler.GstrVM)
             Else
                 lstrSQL = "Select  " & lstrCustomData & [From]() & lstrCriteria
             End If
@@ -342,7 +342,7 @@ HandleError:
                 GoTo RefreshData
             End If
 
-            strStatus = GetReportStatus(.GStr_Domain, lstrReportKey, lstrSQLdb, blnReportRunningFromWithInApp, objDataHandler.GetTableResName(lstrResName), GeneratedDate, objDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain)), lstrReportKey, lstrSQLdb, blnReportRunningFromWithInApp, objDataHandler.GetTableResName(lstrResName), GeneratedDate, objDataHandler.Gstr_TableTimeStamp)
             ' An "Error" or "Done" status returns the stored result without collecting again.
             If strStatus = "Error" Then Exit Function
 
@@ -404,11 +404,11 @@ RefreshData:
                 End If
             Else
                 If IS_RESOURCE_DOMAIN Then
-                    ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", objDataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey()))
+                    ZapSQLTable(mGlob.GetSQLTablesPrefixName("CurrentStatus", objDataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey()))
                 ElseIf IS_RESOURCE_HOST Then
-                    ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", objDataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey()))
+                    ZapSQLTable(mGlob.GetSQLTablesPrefixName("CurrentStatus", objDataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey()))
                 ElseIf IS_RESOURCE_VM Then
-                    ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", objDataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey()))
+                    ZapSQLTable(mGlob.GetSQLTablesPrefixName("CurrentStatus", objDataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey()))
                 End If
             End If
         End With
@@ -439,6 +439,7 @@ Finish:
         ' status for the resource level. If no level flag is set, strStatus keeps its earlier
         ' value.
         lobjCurrentStatus = Nothing
+        On Error Resume Next
         If IS_RESOURCE_DOMAIN Then
             strStatus = GetReportStatus(objDataHandler.GStr_Domain, lstrReportKey, lstrSQLdb, blnReportRunningFromWithInApp, objDataHandler.GetTableResName(lstrResName), GeneratedDate, objDataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
