@@ -243,6 +243,7 @@ ErrorHandler:
         Dim strKey As String
         Dim strPrefixKey As String
         Dim strResource As String
+        Dim blnAtStatusRead As Boolean
         bln = False
         ' A window handle above zero marks an interactive run in which prompts may be shown.
         If lngWndHandle > 0 Then
@@ -265,7 +266,7 @@ ErrorHandler:
             If blnRefreshData Then
             Else
 
-                strStatus = GetReportStatus(.GStr_Domain, strKey, strDBName, bln, .GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(IIf(IS_RESOURCE_DOMAIN, .GStr_Domain, IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain))), strKey, strDBName, bln, .GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
 
                 Select Case strStatus
                     Case "Error"
@@ -332,11 +333,11 @@ ErrorHandler:
                 End If
             Else
                 If IS_RESOURCE_DOMAIN Then
-                    ZapSQLTable(GetSQLTablesPrefixName("Memory", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
+                    ZapSQLTable(GetSQLTablesPrefixName("IntegrationServices", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
                 ElseIf IS_RESOURCE_HOST Then
-                    ZapSQLTable(GetSQLTablesPrefixName("Memory", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mObj_DataHandler.GStr_Host) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
+                    ZapSQLTable(GetSQLTablesPrefixName("IntegrationServices", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mObj_DataHandler.GStr_Host) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
                 ElseIf IS_RESOURCE_VM Then
-                    ZapSQLTable(GetSQLTablesPrefixName("Memory", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mObj_DataHandler.Gstr_VM) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
+                    ZapSQLTable(GetSQLTablesPrefixName("IntegrationServices", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mObj_DataHandler.Gstr_VM) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
                 End If
 
             End If
@@ -362,11 +363,11 @@ Ptr_1:      VMDynamicObject = New Hyper_V_Suite_Reporter_DataCom.VMIntegerationS
         End With
 ' The error handler resumes here, so the status is read again even after a failed collection.
 Ptr_3:
+        blnAtStatusRead = True
         VMDynamicObject = Nothing
 
 
-        ' Unlike the first status check, which always used the domain, this one uses the name for
-        ' the current scope.
+        ' Like the first status check, this one uses the name for the current scope.
         If IS_RESOURCE_DOMAIN Then
             strStatus = GetReportStatus(mObj_DataHandler.GStr_Domain, strKey, strDBName, bln, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
@@ -379,6 +380,7 @@ Ptr_3:
         Exit Function
 ErrorHandler:
         WriteToLog(Err.Number, Err.Description, mClassName, "Collect")
+        If blnAtStatusRead Then Exit Function
         Resume Ptr_3
 
     End Function
