@@ -263,7 +263,7 @@ ErrorExit:
             Collect = True
             If blnRefreshData = False Then
                 '** Get the Status for this Report
-                strStatus = GetReportStatus(.GStr_Domain, IsrcID, iDBName, blnDetached, gObjDataHandler.GetTableResName(IRptName), GeneratedDate, gObjDataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain)), IsrcID, iDBName, blnDetached, gObjDataHandler.GetTableResName(IRptName), GeneratedDate, gObjDataHandler.Gstr_TableTimeStamp)
 
                 If strStatus = "Error" Then
                     Exit Function
@@ -351,6 +351,7 @@ ErrorExit:
         ' The normal path reaches this point after CollectData, and so does every logged error.
         ' The early exits above skip it.
         dbhVMStatusInfo = Nothing
+        On Error Resume Next
         '** Has 2 Set the Final Status
         If IS_RESOURCE_DOMAIN Then
             ' The final status is read for the source that matches the scope. With no scope flag
