@@ -253,7 +253,7 @@ Err_:     WriteToLog(Err.Number, Err.Description, mstrModuleName, "Tables")
         Collect = True
         ' A forced refresh skips the status check and always clears and re-collects.
         If blnRefreshData = False Then
-            strStatus = GetReportStatus(m_dh.GStr_Domain, ReportName, DbName, savIsWindow, m_dh.GetTableResName(ResourceName), GeneratedDate, m_dh.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, m_dh.GStr_Host, IIf(IS_RESOURCE_VM, m_dh.Gstr_VM, m_dh.GStr_Domain)), ReportName, DbName, savIsWindow, m_dh.GetTableResName(ResourceName), GeneratedDate, m_dh.Gstr_TableTimeStamp)
             Select Case strStatus
                 ' Error and Done both return True without collecting or clearing anything.
                 Case "Error"
@@ -322,11 +322,11 @@ Err_:     WriteToLog(Err.Number, Err.Description, mstrModuleName, "Tables")
             End If
         Else
             If IS_RESOURCE_DOMAIN Then
-                ZapSQLTable(GetSQLTablesPrefixName("Memory", m_dh.Gstr_TableTimeStamp) & "tblStatus", m_dh.SingleSQLDbName, "Src=" & Quotes(m_dh.GStr_Domain) & " And ReportName=" & Quotes(m_dh.CollectionKey))
+                ZapSQLTable(GetSQLTablesPrefixName("Processor", m_dh.Gstr_TableTimeStamp) & "tblStatus", m_dh.SingleSQLDbName, "Src=" & Quotes(m_dh.GStr_Domain) & " And ReportName=" & Quotes(m_dh.CollectionKey))
             ElseIf IS_RESOURCE_HOST Then
-                ZapSQLTable(GetSQLTablesPrefixName("Memory", m_dh.Gstr_TableTimeStamp) & "tblStatus", m_dh.SingleSQLDbName, "Src=" & Quotes(m_dh.GStr_Host) & " And ReportName=" & Quotes(m_dh.CollectionKey))
+                ZapSQLTable(GetSQLTablesPrefixName("Processor", m_dh.Gstr_TableTimeStamp) & "tblStatus", m_dh.SingleSQLDbName, "Src=" & Quotes(m_dh.GStr_Host) & " And ReportName=" & Quotes(m_dh.CollectionKey))
             ElseIf IS_RESOURCE_VM Then
-                ZapSQLTable(GetSQLTablesPrefixName("Memory", m_dh.Gstr_TableTimeStamp) & "tblStatus", m_dh.SingleSQLDbName, "Src=" & Quotes(m_dh.Gstr_VM) & " And ReportName=" & Quotes(m_dh.CollectionKey))
+                ZapSQLTable(GetSQLTablesPrefixName("Processor", m_dh.Gstr_TableTimeStamp) & "tblStatus", m_dh.SingleSQLDbName, "Src=" & Quotes(m_dh.Gstr_VM) & " And ReportName=" & Quotes(m_dh.CollectionKey))
             End If
 
         End If
@@ -348,6 +348,7 @@ L0:
 L1:
         ' The collector is released before its status is read back.
         objDC = Nothing
+        On Error Resume Next
         ' The status key depends on the resource kind. If none of the three flags is set,
         ' strStatus keeps its earlier value.
         If IS_RESOURCE_DOMAIN Then
