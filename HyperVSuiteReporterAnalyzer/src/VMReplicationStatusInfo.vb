@@ -261,7 +261,13 @@ Herr:
             '==============================================================================
             'check the earlier status
             '==============================================================================
-            strStatus = GetReportStatus(mobj_DataHandler.GStr_Domain, Key, DBName, blnIsHwnd, mobj_DataHandler.GetTableResName(Resource), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
+            If IS_RESOURCE_HOST Then
+                strStatus = GetReportStatus(mobj_DataHandler.GStr_Host, Key, DBName, blnIsHwnd, mobj_DataHandler.GetTableResName(Resource), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
+            ElseIf IS_RESOURCE_VM Then
+                strStatus = GetReportStatus(mobj_DataHandler.Gstr_VM, Key, DBName, blnIsHwnd, mobj_DataHandler.GetTableResName(Resource), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
+            Else
+                strStatus = GetReportStatus(mobj_DataHandler.GStr_Domain, Key, DBName, blnIsHwnd, mobj_DataHandler.GetTableResName(Resource), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
+            End If
             ' An existing Error or Done status is reported back in strStatus without collecting
             ' again.
             If strStatus = "Error" Then
@@ -323,11 +329,11 @@ refreshdata:
                 End If
             Else
                 If IS_RESOURCE_DOMAIN Then
-                    ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mobj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mobj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(mobj_DataHandler.CollectionKey))
+                    ZapSQLTable(GetSQLTablesPrefixName("Replication", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mobj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mobj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(mobj_DataHandler.CollectionKey))
                 ElseIf IS_RESOURCE_HOST Then
-                    ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mobj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mobj_DataHandler.GStr_Host) & " And ReportName=" & Quotes(mobj_DataHandler.CollectionKey))
+                    ZapSQLTable(GetSQLTablesPrefixName("Replication", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mobj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mobj_DataHandler.GStr_Host) & " And ReportName=" & Quotes(mobj_DataHandler.CollectionKey))
                 ElseIf IS_RESOURCE_VM Then
-                    ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mobj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mobj_DataHandler.Gstr_VM) & " And ReportName=" & Quotes(mobj_DataHandler.CollectionKey))
+                    ZapSQLTable(GetSQLTablesPrefixName("Replication", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mobj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(mobj_DataHandler.Gstr_VM) & " And ReportName=" & Quotes(mobj_DataHandler.CollectionKey))
                 End If
             End If
 ' The refresh path falls through to here, so every refresh ends in a new collection.
@@ -354,6 +360,7 @@ collectdata:
 ' both cases the status is re-read.
 Collect_Exit:
         l_Obj_DataCollection = Nothing
+        On Error Resume Next
         ' The status is read for the source that matches the resource type. If no resource flag is
         ' set, strStatus keeps its earlier value.
         If IS_RESOURCE_DOMAIN Then
