@@ -334,6 +334,8 @@ Partial Public Class ADConnectionManager
 
             ' Every exception path returns False, whatever was assigned to bRetVal above.
             bRetVal = False
+        Finally
+            If Not objEntry Is Nothing Then objEntry.Dispose()
         End Try
 
         Return bRetVal
@@ -413,6 +415,8 @@ Partial Public Class ADConnectionManager
             End If
             If BTMP2 Then
                 While Not BObj_RecSet.EOF
+                    Dim BStr_NodeKey As String = BObj_RecSet("Domain Name").Value
+                    If Not ABOnlyDomains AndAlso ATree.FindForm().Name = "frmChooseComputers" Then BStr_NodeKey = "D" & BStr_NodeKey
 
                     If ABWithRoot Then
 
@@ -427,9 +431,9 @@ Partial Public Class ADConnectionManager
                             SZ.Text &= String.Empty
                         End If
 
-                        ' Domain nodes are keyed by domain name, so a domain already in the tree
-                        ' is not added again.
-                        If Not ATree.Nodes(0).Nodes("Slash").Nodes.ContainsKey(BObj_RecSet("Domain Name").Value) Then
+                        ' Domain nodes are keyed by domain name, or "D" plus it in
+                        ' frmChooseComputers, so a domain already in the tree is not added again.
+                        If Not ATree.Nodes(0).Nodes("Slash").Nodes.ContainsKey(BStr_NodeKey) Then
                             SZD = ATree.Nodes(0).Nodes("Slash").Nodes.Add(BObj_RecSet("Domain Name").Value, BObj_RecSet("Domain Name").Value, AStr_SelPict, AStr_SelPict)
 
                         End If
@@ -444,7 +448,7 @@ Partial Public Class ADConnectionManager
                             SZ.Text &= String.Empty
                         End If
 
-                        If Not ATree.Nodes("Slash").Nodes.ContainsKey(BObj_RecSet("Domain Name").Value) Then
+                        If Not ATree.Nodes("Slash").Nodes.ContainsKey(BStr_NodeKey) Then
                             SZD = ATree.Nodes("Slash").Nodes.Add(BObj_RecSet("Domain Name").Value, BObj_RecSet("Domain Name").Value, AStr_SelPict, AStr_SelPict)
                         End If
                     End If
