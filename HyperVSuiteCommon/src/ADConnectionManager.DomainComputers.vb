@@ -72,19 +72,21 @@ Partial Public Class ADConnectionManager
 
             If blnOpenRecordset Then
                 Do While Not adors.EOF
+                    Dim strNodeKey As String = adors.Fields("Domain Name").Value
+                    If Not ABOnlyDomains AndAlso ATree.FindForm.Name = "frmChooseComputers" Then strNodeKey = "D" & strNodeKey
 
                     ' With ABWithRoot the tree must already have a root node at index 0, and
                     ' domains are added under it.
                     If ABWithRoot = True Then
-                        ' The node key is the domain name, so a domain already in the tree is not
-                        ' added twice.
-                        If Not ATree.Nodes(0).Nodes.ContainsKey(adors.Fields("Domain Name").Value) Then
+                        ' The node key is the domain name, or "D" plus it in frmChooseComputers, so a
+                        ' domain already in the tree is not added twice.
+                        If Not ATree.Nodes(0).Nodes.ContainsKey(strNodeKey) Then
                             ANode = ATree.Nodes(0).Nodes.Add(adors.Fields("Domain Name").Value, _
                                                       adors.Fields("Domain Name").Value, _
                                                       AStr_SelPict, AStr_SelPict)
                         End If
                     Else
-                        If Not ATree.Nodes.ContainsKey(adors.Fields("Domain Name").Value) Then
+                        If Not ATree.Nodes.ContainsKey(strNodeKey) Then
                             ANode = ATree.Nodes.Add(adors.Fields("Domain Name").Value, _
                                                   adors.Fields("Domain Name").Value, _
                                                   AStr_SelPict, AStr_SelPict)
@@ -289,13 +291,13 @@ L1:
                                     ' &H82000 has no &H2 and no &H1000, so it matches &H82000 and
                                     ' becomes "DC"; &H1002 has the &H2 bit and is skipped.
                                     If (lngUACFlags And &H2) <> &H2 Then
-                                        If ((lngUACFlags And &H1000) = &H1000) Then
+                                        If ((lngUACFlags And &H4001000) = &H4001000) Then
+                                            strComputertype = "DC"
+                                        ElseIf ((lngUACFlags And &H1000) = &H1000) Then
                                             strComputertype = "Member"
                                         ElseIf ((lngUACFlags And &H82000) = &H82000) Then
                                             strComputertype = "DC"
                                         ElseIf ((lngUACFlags And &H2000) = &H2000) Then
-                                            strComputertype = "DC"
-                                        ElseIf ((lngUACFlags And &H4001000) = &H4001000) Then
                                             strComputertype = "DC"
                                         End If
 
@@ -353,6 +355,10 @@ L1:
             End Try
 
         Finally
+            If ADSearchResults IsNot Nothing Then ADSearchResults.Dispose()
+            If ADSearcher IsNot Nothing Then ADSearcher.Dispose()
+            If ADEntry IsNot Nothing Then ADEntry.Dispose()
+            If ADSystem IsNot Nothing Then ADSystem.Dispose()
             ds_Context = Nothing
             ADSearchResults = Nothing
             ADSystem = Nothing
@@ -425,6 +431,7 @@ L1:
                 Else
                     CloseRecordsetEx(adoRS)
                 End If
+                blnOpenRecordset = False
 
             End If
 
@@ -433,9 +440,24 @@ L1:
             Else
                 CloseDBConnectionEx(adoCN)
             End If
+            blnOpenConnection = False
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "SaveADComputerListToDB")
+            If blnOpenRecordset Then
+                If BackEndDatabase = DatabaseOption.MDB Then
+                    CloseRecordset(adoRS, True)
+                Else
+                    CloseRecordsetEx(adoRS)
+                End If
+            End If
+            If blnOpenConnection Then
+                If BackEndDatabase = DatabaseOption.MDB Then
+                    CloseConnection(adoCN)
+                Else
+                    CloseDBConnectionEx(adoCN)
+                End If
+            End If
         Finally
             If adoCN IsNot Nothing Then
                 adoCN = Nothing
@@ -493,6 +515,8 @@ L1:
                 SaveADComputerListToDB(strSelectedDomain, dcComputers)
             End If
         End If
+
+        Exit Function
 
 L0:
         WriteToLog(Err.Number, Err.Description, "mGlob", "GetADComputersInDomainEx")
