@@ -230,6 +230,7 @@ L1:
                     fmEnumeration.Text = "Edit domain"
                     ' ShowDialog blocks until the user closes the form.
                     fmEnumeration.ShowDialog()
+                    fmEnumeration.Dispose()
                     fmEnumeration = Nothing
                     Exit For
                 Next
@@ -429,7 +430,7 @@ L1:
         Dim StrQuery As String = String.Empty
         Dim strTable As String = String.Empty
         If BackEndDatabase = DatabaseOption.SQL Then
-            strTable = "MainDB"
+            strTable = GetSQLTablesName() & "MainDB"
         End If
         Try
             StrQuery = "Select [Domain Name] from [" & strTable & "tblADDomains] where [Domain Name]=" & mGlob.Quotes(DomainName)
