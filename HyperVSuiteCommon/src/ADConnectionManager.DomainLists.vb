@@ -191,6 +191,20 @@ Partial Public Class ADConnectionManager
             ' the recordset and connection happens on this success path.
             Exit Sub
         Catch ex As Exception
+            If blnRecordSetOpened Then
+                If BackEndDatabase = DatabaseOption.MDB Then
+                    CloseRecordset(objRs, True)
+                Else
+                    CloseRecordsetEx(objRs)
+                End If
+            End If
+            If blnConnectionOpened Then
+                If BackEndDatabase = DatabaseOption.MDB Then
+                    CloseConnection(objCn)
+                Else
+                    CloseDBConnectionEx(objCn)
+                End If
+            End If
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadADDomainList")
         Finally
             If Not objCn Is Nothing Then
@@ -269,6 +283,20 @@ Partial Public Class ADConnectionManager
             End If
             Exit Sub
         Catch ex As Exception
+            If blnRecordSetOpened Then
+                If BackEndDatabase = DatabaseOption.MDB Then
+                    CloseRecordset(objRs, True)
+                Else
+                    CloseRecordsetEx(objRs)
+                End If
+            End If
+            If blnConnectionOpened Then
+                If BackEndDatabase = DatabaseOption.MDB Then
+                    CloseConnection(objCn)
+                Else
+                    CloseDBConnectionEx(objCn)
+                End If
+            End If
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadADDomainList")
         Finally
             If Not objCn Is Nothing Then
@@ -296,6 +324,21 @@ Partial Public Class ADConnectionManager
         Dim objDomains As System.DirectoryServices.ActiveDirectory.DomainCollection
 
         Try
+            If Not String.IsNullOrEmpty(strDcName) Then
+                If Not String.IsNullOrEmpty(UserName) AndAlso Not String.IsNullOrEmpty(Password) Then
+                    ' Credentials are used only when both user name and password are
+                    ' given. Otherwise the context uses the current process identity.
+                    ADContext = New System.DirectoryServices.ActiveDirectory.DirectoryContext(System.DirectoryServices.ActiveDirectory.DirectoryContextType.DirectoryServer, strDcName, UserName, Password)
+                Else
+                    ADContext = New System.DirectoryServices.ActiveDirectory.DirectoryContext(System.DirectoryServices.ActiveDirectory.DirectoryContextType.DirectoryServer, strDcName)
+                End If
+                ' A DirectoryServer context needs strDcName to name a reachable domain
+                ' controller. The forest is the one that server belongs to.
+                objForest = System.DirectoryServices.ActiveDirectory.Forest.GetForest(ADContext)
+            Else
+                objForest = System.DirectoryServices.ActiveDirectory.Forest.GetCurrentForest
+            End If
+            objDomains = objForest.Domains
             If blnCleanUp = True Then
                 If BackEndDatabase = DatabaseOption.MDB Then
                     Zap("tblADDomains", CurrentPath("HyperVMain.lst", True), "")
@@ -319,22 +362,6 @@ Partial Public Class ADConnectionManager
                     blnRecordSetOpened = OpenRecordsetEx(objCn, objRs, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
                 End If
                 If blnRecordSetOpened = True Then
-                    If Not String.IsNullOrEmpty(strDcName) Then
-                        If Not String.IsNullOrEmpty(UserName) AndAlso Not String.IsNullOrEmpty(Password) Then
-                            ' Credentials are used only when both user name and password are
-                            ' given. Otherwise the context uses the current process identity.
-                            ADContext = New System.DirectoryServices.ActiveDirectory.DirectoryContext(System.DirectoryServices.ActiveDirectory.DirectoryContextType.DirectoryServer, strDcName, UserName, Password)
-                        Else
-                            ADContext = New System.DirectoryServices.ActiveDirectory.DirectoryContext(System.DirectoryServices.ActiveDirectory.DirectoryContextType.DirectoryServer, strDcName)
-                        End If
-                        ' A DirectoryServer context needs strDcName to name a reachable domain
-                        ' controller. The forest is the one that server belongs to.
-                        objForest = System.DirectoryServices.ActiveDirectory.Forest.GetForest(ADContext)
-                    Else
-                        objForest = System.DirectoryServices.ActiveDirectory.Forest.GetCurrentForest
-                    End If
-                    objDomains = objForest.Domains
-
                     For Each objDomain In objDomains
                         strDomainList = String.Empty
                         ' strDcName is passed as the forest name, so the NetBIOS lookup goes
@@ -362,6 +389,20 @@ Partial Public Class ADConnectionManager
             End If
             Exit Sub
         Catch ex As Exception
+            If blnRecordSetOpened Then
+                If BackEndDatabase = DatabaseOption.MDB Then
+                    CloseRecordset(objRs, True)
+                Else
+                    CloseRecordsetEx(objRs)
+                End If
+            End If
+            If blnConnectionOpened Then
+                If BackEndDatabase = DatabaseOption.MDB Then
+                    CloseConnection(objCn)
+                Else
+                    CloseDBConnectionEx(objCn)
+                End If
+            End If
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetADDomainListUsingContext")
         Finally
             If Not objCn Is Nothing Then
@@ -379,11 +420,11 @@ Partial Public Class ADConnectionManager
     ''' empty string.
     ''' </summary>
     Public Shared Function GetNetBiosDomainName(ByVal dnsDomainName As String, ByVal strForestName As String, ByVal UserName As String, ByVal Password As String, Optional ByVal ParentWindow As IWin32Window = Nothing) As String
-        Dim searcher As DirectorySearcher
-        Dim rootDSE As DirectoryEntry
+        Dim searcher As DirectorySearcher = Nothing
+        Dim rootDSE As DirectoryEntry = Nothing
         Dim result As SearchResult
         Dim strResult As String = String.Empty
-        Dim partitionsDE As DirectoryEntry
+        Dim partitionsDE As DirectoryEntry = Nothing
         Dim strDomainDCName As String = String.Empty
         Dim configurationNamingContext As String = String.Empty
 
@@ -445,6 +486,10 @@ Partial Public Class ADConnectionManager
                 MessageBox.Show(ex.Message, GStr_MsgCap, MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetNetbiosDomainName")
+        Finally
+            If Not searcher Is Nothing Then searcher.Dispose()
+            If Not partitionsDE Is Nothing Then partitionsDE.Dispose()
+            If Not rootDSE Is Nothing Then rootDSE.Dispose()
         End Try
         Return strResult
     End Function
