@@ -403,6 +403,18 @@ Partial Public Class ADConnectionManager
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadADDomainListFromConnectedEntries")
+            If bIsConnectionSuccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
+                    CloseRecordset(objRs, True)
+                Else
+                    CloseRecordsetEx(objRs)
+                End If
+            End If
+            If BackEndDatabase = DatabaseOption.MDB Then
+                CloseConnection(objCon)
+            Else
+                CloseDBConnectionEx(objCon)
+            End If
         Finally
             If Not objCon Is Nothing Then
                 objCon = Nothing
@@ -560,6 +572,18 @@ Partial Public Class ADConnectionManager
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetADDomainListForConnectedEntries")
+            If bIsConnectionSuccess Then
+                If BackEndDatabase = DatabaseOption.MDB Then
+                    CloseRecordset(objRs, True)
+                Else
+                    CloseRecordsetEx(objRs)
+                End If
+            End If
+            If BackEndDatabase = DatabaseOption.MDB Then
+                CloseConnection(objCon)
+            Else
+                CloseDBConnectionEx(objCon)
+            End If
         Finally
             If Not objCon Is Nothing Then
                 objCon = Nothing
