@@ -109,6 +109,13 @@ Partial Public Class ADConnectionManager
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadADDomainListWithUpdater")
+            If BackEndDatabase = DatabaseOption.MDB Then
+                CloseRecordset(objOtherRS, True)
+                CloseConnection(objother)
+            Else
+                CloseRecordsetEx(objOtherRS)
+                CloseDBConnectionEx(objother)
+            End If
         Finally
             If objother IsNot Nothing Then objother = Nothing
             If objOtherRS IsNot Nothing Then objOtherRS = Nothing
@@ -538,6 +545,13 @@ L1:
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetADDomainListUsingContextFromForest")
+            If BackEndDatabase = DatabaseOption.MDB Then
+                CloseRecordset(objOtherRS, True)
+                CloseConnection(objOther)
+            Else
+                CloseRecordsetEx(objOtherRS)
+                CloseDBConnectionEx(objOther)
+            End If
         Finally
             If objOther IsNot Nothing Then objOther = Nothing
             If objOtherRS IsNot Nothing Then objOtherRS = Nothing
