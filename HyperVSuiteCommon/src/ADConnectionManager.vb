@@ -188,20 +188,23 @@ L1:
 
             If ABRecordSetOpened = True Then
                 While Not ObjADORecordset.EOF
+                    Dim strNodeKey As String = ObjADORecordset("Domain Name").Value
+                    If ABOnlyDomains = False AndAlso ATree.FindForm.Name = "frmChooseComputers" Then strNodeKey = "D" & strNodeKey
                     ' With a root, domains go under ATree.Nodes(0). That node must already
                     ' exist; otherwise the index error is routed to L1.
                     If ABWithRoot = True Then
 
-                        ' The node key is the domain name, so a name already in the tree adds
-                        ' no node. ANode_CurrentDomain then still holds the node from the
-                        ' previous row, or the detached starting node on the first row.
-                        If ATree.Nodes(0).Nodes.ContainsKey(ObjADORecordset("Domain Name").Value) = False Then
+                        ' The node key is the domain name, or "D" plus it on frmChooseComputers,
+                        ' so a name already in the tree adds no node. ANode_CurrentDomain then
+                        ' still holds the node from the previous row, or the detached starting
+                        ' node on the first row.
+                        If ATree.Nodes(0).Nodes.ContainsKey(strNodeKey) = False Then
 
                             ANode_CurrentDomain = ATree.Nodes(0).Nodes.Add(ObjADORecordset("Domain Name").Value, ObjADORecordset("Domain Name").Value, AStr_SelPict, AStr_SelPict)
                         End If
 
                     Else
-                        If ATree.Nodes.ContainsKey(ObjADORecordset("Domain Name").Value) = False Then
+                        If ATree.Nodes.ContainsKey(strNodeKey) = False Then
 
                             ANode_CurrentDomain = ATree.Nodes.Add(ObjADORecordset("Domain Name").Value, ObjADORecordset("Domain Name").Value, AStr_SelPict, AStr_SelPict)
                         End If
@@ -217,9 +220,8 @@ L1:
                         End If
 
                         ' On frmChooseComputers the node's Name gets a "D" prefix, so a domain
-                        ' "CORP" is keyed "DCORP". The ContainsKey checks above compare
-                        ' against the bare domain name, so on a later call they will not match
-                        ' that node.
+                        ' "CORP" is keyed "DCORP". The ContainsKey checks above look for that
+                        ' key, so a later call finds the node and adds no second one.
                         If ATree.FindForm.Name = "frmChooseComputers" Then
                             ANode_CurrentDomain.Name = "D" & ANode_CurrentDomain.Text
                         End If
@@ -326,8 +328,16 @@ L1:
         Catch exp As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadADDomainList_temp")
 
+            If BackEndDatabase = DatabaseOption.MDB Then
+                CloseRecordset(objRS, True)
+                CloseConnection(objCon)
+            Else
+                CloseRecordsetEx(objRS)
+                CloseDBConnectionEx(objCon)
+            End If
+
         Finally
-            ' Only the references are released here. Closing is done in the Try path above.
+            ' Only the references are released here. Closing is done in the Try path above, or in Catch on error.
             If objCon IsNot Nothing Then objCon = Nothing
             If objRS IsNot Nothing Then objRS = Nothing
 
