@@ -166,7 +166,7 @@ Public Class SQLExportInfo
                     objCmd = New SqlCommand("Create table [" & GetReportName(ReportID) & "] ([Source Name] nvarchar(255),[Task Run Time] nvarchar(35),[User Name] nvarchar(255),[Folder Path] nvarchar(max),[Sub-Folders] nvarchar(255),[Owner] nvarchar(255),[SID] nvarchar(255),[Account Type] nvarchar(255),[Member of] nvarchar(max),[Members] nvarchar(max),[Member Type] nvarchar(max),[Sub-Group Members] nvarchar(max),[Access Type] nvarchar(255),[Inherited] nvarchar(255),[Security] nvarchar(255),[Apply To] nvarchar(255))", DBConnection)
                     objCmd.ExecuteNonQuery()
                 Else
-                    objCmd = New SqlCommand("Alter table [" & GetReportName(ReportID) & "]  add [Folder Path] nvarchar(max)", DBConnection)
+                    objCmd = New SqlCommand("Alter table [" & GetReportName(ReportID) & "]  ALTER COLUMN [Folder Path] nvarchar(max)", DBConnection)
                     objCmd.ExecuteNonQuery()
                 End If
             End If
@@ -401,7 +401,7 @@ Public Class SQLExportInfo
                 sdr = cmd.ExecuteReader
 
                 '*********thread safe issue we have using shared variable
-                DestinationTableName = ReportID
+                DestinationTableName = If(GetReportName(ReportID) = String.Empty, ReportID, GetReportName(ReportID))
 
                 Try
                     If SQlDestinationConnection.State = ConnectionState.Open Then
@@ -437,7 +437,9 @@ Public Class SQLExportInfo
                     ' SqlDataReader.Close has no effect on a reader already closed, so the second
                     ' close after the success path changes nothing.
                     sdr.Close()
-                    bulkCopy.Close()
+                    If Not (bulkCopy Is Nothing) Then
+                        bulkCopy.Close()
+                    End If
                 End Try
             End If
         Catch ex As Exception
@@ -536,7 +538,7 @@ Public Class SQLExportInfo
 
             ' ReportID is read after InitializeSQlConnection, which may have rewritten it, so this
             ' assignment has to stay after that call.
-            DestinationTableName = ReportID
+            DestinationTableName = If(GetReportName(ReportID) = String.Empty, ReportID, GetReportName(ReportID))
 
 
             Try
@@ -562,13 +564,13 @@ Public Class SQLExportInfo
 
                     bulkCopy.WriteToServer(ResultTable)
                 End If
-                TerminateSQlConnection(objConn)
             Catch ex As Exception
                 WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLUsingBULKCopy1")
             Finally
                 If Not (bulkCopy Is Nothing) Then
                     bulkCopy.Close()
                 End If
+                TerminateSQlConnection(objConn)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportDataTableTOSQL")
@@ -584,7 +586,7 @@ Public Class SQLExportInfo
 
             ' ReportID is read after InitializeSQlConnection may have rewritten it, so this
             ' assignment has to stay after that call.
-            DestinationTableName = ReportID
+            DestinationTableName = If(GetReportName(ReportID) = String.Empty, ReportID, GetReportName(ReportID))
 
 
             Try
@@ -627,13 +629,13 @@ Public Class SQLExportInfo
 
                     bulkCopy.WriteToServer(ResultTable)
                 End If
-                TerminateSQlConnection(objConn)
             Catch ex As Exception
                 WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportDataGridContentsToSQL")
             Finally
                 If Not (bulkCopy Is Nothing) Then
                     bulkCopy.Close()
                 End If
+                TerminateSQlConnection(objConn)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportDataTableTOSQL")
@@ -758,13 +760,13 @@ Public Class SQLExportInfo
                 ' query to supply them.
                 Dim cmd As SqlCommand = New SqlCommand(strQuery, objConn)
                 cmd.CommandTimeout = 0
-                Dim sdr As SqlDataReader
-                sdr = cmd.ExecuteReader
+                Dim sdr As SqlDataReader = Nothing
 
                 '*********thread safe issue we have using shared variable
-                DestinationTableName = ReportID
+                DestinationTableName = If(GetReportName(ReportID) = String.Empty, ReportID, GetReportName(ReportID))
 
                 Try
+                    sdr = cmd.ExecuteReader
                     If objConndestination.State = ConnectionState.Open Then
                         bulkCopy = New SqlBulkCopy(objConndestination)
 
@@ -790,8 +792,12 @@ Public Class SQLExportInfo
                 Catch ex As Exception
                     WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLInScheduleMode1")
                 Finally
-                    sdr.Close()
-                    bulkCopy.Close()
+                    If Not (sdr Is Nothing) Then
+                        sdr.Close()
+                    End If
+                    If Not (bulkCopy Is Nothing) Then
+                        bulkCopy.Close()
+                    End If
                 End Try
             End If
 
@@ -832,13 +838,13 @@ Public Class SQLExportInfo
                     UpdateSelectQueryWithCustomDetails(Query, TimeStamp, TaskName)
                     Dim cmd As SqlCommand = New SqlCommand(Query, objConn)
                     cmd.CommandTimeout = 0
-                    Dim sdr As SqlDataReader
-                    sdr = cmd.ExecuteReader
+                    Dim sdr As SqlDataReader = Nothing
 
                     '*********thread safe issue we have using shared variable
-                    DestinationTableName = ReportID
+                    DestinationTableName = If(GetReportName(ReportID) = String.Empty, ReportID, GetReportName(ReportID))
 
                     Try
+                        sdr = cmd.ExecuteReader
                         If objConndestination.State = ConnectionState.Open Then
                             bulkCopy = New SqlBulkCopy(objConndestination)
 
@@ -863,8 +869,12 @@ Public Class SQLExportInfo
                     Catch ex As Exception
                         WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLinInteractiveMode1")
                     Finally
-                        sdr.Close()
-                        bulkCopy.Close()
+                        If Not (sdr Is Nothing) Then
+                            sdr.Close()
+                        End If
+                        If Not (bulkCopy Is Nothing) Then
+                            bulkCopy.Close()
+                        End If
                     End Try
                 Next
             End If
@@ -903,13 +913,13 @@ Public Class SQLExportInfo
                     UpdateSelectQueryWithCustomDetails(Query, TimeStamp, TaskName)
                     Dim cmd As SqlCommand = New SqlCommand(Query, objConn)
                     cmd.CommandTimeout = 0
-                    Dim sdr As SqlDataReader
-                    sdr = cmd.ExecuteReader
+                    Dim sdr As SqlDataReader = Nothing
 
                     '*********thread safe issue we have using shared variable
-                    DestinationTableName = ReportID
+                    DestinationTableName = If(GetReportName(ReportID) = String.Empty, ReportID, GetReportName(ReportID))
 
                     Try
+                        sdr = cmd.ExecuteReader
                         If objConndestination.State = ConnectionState.Open Then
                             bulkCopy = New SqlBulkCopy(objConndestination)
 
@@ -934,8 +944,12 @@ Public Class SQLExportInfo
                     Catch ex As Exception
                         WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLinInteractiveMode1")
                     Finally
-                        sdr.Close()
-                        bulkCopy.Close()
+                        If Not (sdr Is Nothing) Then
+                            sdr.Close()
+                        End If
+                        If Not (bulkCopy Is Nothing) Then
+                            bulkCopy.Close()
+                        End If
                     End Try
                 Next
             End If
