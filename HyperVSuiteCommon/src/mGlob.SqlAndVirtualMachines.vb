@@ -139,6 +139,8 @@ exit_Renamed:
 
 err_Renamed:
         WriteToLog(Err.Number, Err.Description, "HyperVManagementSuite-Common-mGlob", "GetDomainList")
+        If domrs IsNot Nothing Then Call CloseRecordsetEx(domrs)
+        Call CloseDBConnectionEx(domdb)
         Resume exit_Renamed
 
     End Function
@@ -411,7 +413,7 @@ exit_Renamed:
 
             ' The local machine is reached without ConnectionOptions because WMI refuses user
             ' credentials on local connections.
-            If strComp = Environment.MachineName Then
+            If String.Equals(strComp, Environment.MachineName, StringComparison.OrdinalIgnoreCase) Then
                 Dim sWinVersion As String = GetWindowsVersion(strComp, strUser, strPwd)
 
                 ' Windows 6.0 and 6.1 expose only root\virtualization. Later versions use
@@ -489,6 +491,7 @@ exit_Renamed:
                 CheckSQLExistence_err.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master;Integrated Security=SSPI"
             End If
             CheckSQLExistence_err.open()
+            CheckSQLExistence_err.Close()
             CheckSQLExistence = True
         Catch exp As Exception
             errno2 = Err.Number
@@ -617,6 +620,7 @@ exit_Renamed:
 
         Catch exl As Exception
             WriteToLog(Err.Number, Err.Description, "HyperVManagementSuite-Common-mGlob", "ZapSQLTable")
+            CloseDBConnectionEx(objDBSrc)
 
         End Try
 
