@@ -208,6 +208,7 @@ Optional ByRef ABWithRoot As Boolean = True) As Boolean
                 ' The condition 1=2 returns the table's columns with no rows, giving the support
                 ' object an empty recordset to add servers into.
                 If GetSQLRecordSet(objSQLCon, objSQLRS, ADConnectionManager.GetSQLDBName(), "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers] where 1=2") = False Then
+                    GetComputersInDomainOnlyDC = False
                     Exit Function
                 End If
                 objCom.rsSQLConnct = objSQLRS
@@ -296,11 +297,14 @@ cleanup:
         Else
             CloseRecordsetEx(objRsSrc)
             CloseDBConnectionEx(objCnSrc)
+            CloseRecordsetEx(objSQLRS)
+            CloseDBConnectionEx(objSQLCon)
         End If
 
         Exit Function
 ErrHnd:
         WriteToLog(Err.Number, Err.Description, "mGlob", "GetComputersInDomainOnlyDC")
+        GetComputersInDomainOnlyDC = False
         Resume cleanup
     End Function
 
