@@ -190,9 +190,10 @@ L1:
             Dim isNewConfigSubDir As Boolean = newConfigDirectory.FullName.StartsWith(oldConfigDirectory.FullName & "\")
 
             ' Settings are copied or moved only when the location really changes, compared
-            ' case-insensitively, and the old path ends in the product folder. This keeps an
-            ' unrelated parent folder from being copied wholesale.
-            If String.Compare(oldConfigDirectory.FullName, newConfigDirectory.FullName, StringComparison.InvariantCultureIgnoreCase) <> 0 AndAlso oldload.EndsWith("\Hyper-V Management Suite", StringComparison.InvariantCultureIgnoreCase) Then
+            ' case-insensitively, the new path does not lie inside the old one, and the old path
+            ' ends in the product folder. This keeps an unrelated parent folder from being copied
+            ' wholesale.
+            If String.Compare(oldConfigDirectory.FullName, newConfigDirectory.FullName, StringComparison.InvariantCultureIgnoreCase) <> 0 AndAlso Not isNewConfigSubDir AndAlso oldload.EndsWith("\Hyper-V Management Suite", StringComparison.InvariantCultureIgnoreCase) Then
 
                 Dim CopySettingsDlg As New SettingsCopierConfirmationDialog
 
@@ -405,7 +406,7 @@ L1:
 
             ' WMI rejects explicit credentials on local connections, so the local scope is built
             ' without ConnectionOptions.
-            If strComputerName = Environment.MachineName Then
+            If String.Equals(strComputerName, Environment.MachineName, StringComparison.OrdinalIgnoreCase) Then
 
                 ' Versions 6.0 and 6.1 expose the v1 Hyper-V namespace; later versions use
                 ' root\virtualization\v2. An empty version string, returned when the lookup fails,
@@ -435,18 +436,23 @@ L1:
             ' Backslashes and single quotes are escaped so the name stays inside the WQL string
             ' literal.
             Dim wmiQuery As New ObjectQuery("SELECT * FROM Msvm_ComputerSystem Where ElementName='" & If(strComputerName, String.Empty).Replace("\", "\\").Replace("'", "\'") & "'")
-            Dim wmiSearcher As New ManagementObjectSearcher(wmiScope, wmiQuery)
-            computerSystemCollection = wmiSearcher.Get()
+            Using wmiSearcher As New ManagementObjectSearcher(wmiScope, wmiQuery)
+                computerSystemCollection = wmiSearcher.Get()
 
-            For Each wmiObject As ManagementObject In computerSystemCollection
+                Using computerSystemCollection
+                    For Each wmiObject As ManagementObject In computerSystemCollection
 
-                ' Only the host entry has this caption; virtual machine entries returned by the
-                ' same query do not, so matching them never counts as a host.
-                If (wmiObject("Caption") = "Hosting Computer System") Then
-                    Return True
-                End If
+                        Using wmiObject
+                            ' Only the host entry has this caption; virtual machine entries returned by the
+                            ' same query do not, so matching them never counts as a host.
+                            If (wmiObject("Caption") = "Hosting Computer System") Then
+                                Return True
+                            End If
+                        End Using
 
-            Next
+                    Next
+                End Using
+            End Using
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description & " - " & strComputerName, "mGlob", "IsHostingComputerSystem")
