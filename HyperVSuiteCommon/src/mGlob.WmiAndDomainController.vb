@@ -40,7 +40,7 @@ Partial Public Module mGlob
             ' Under On Error Resume Next a failed connect shows only in Err.Number;
             ' varErrorInfo is filled only on failure and left as passed on success.
             If Err.Number Then
-                lngErrorNumber = Marshal.GetHRForLastWin32Error
+                lngErrorNumber = Err.Number
                 strErrorDescription = Err.Description
                 ReDim varErrorInfo(1)
                 varErrorInfo(0) = lngErrorNumber
@@ -50,6 +50,11 @@ Partial Public Module mGlob
             ' Level 3 lets the service act under the caller's identity for later queries on
             ' this connection.
             If Not objBindedObjectReference Is Nothing Then objBindedObjectReference.Security_.ImpersonationLevel = 3
+        Else
+            ReDim varErrorInfo(1)
+            varErrorInfo(0) = Err.Number
+            varErrorInfo(1) = Err.Description
+            blnReturnValue = False
         End If
 
         WMIOpenObjectEx = blnReturnValue
