@@ -32,8 +32,8 @@ Partial Public Module mGlob
 
     ''' <summary>
     ''' Fills the tree with the hosts of one domain, grouped into Domain Controllers and
-    ''' Servers/Workstations. Errors are swallowed, so the tree keeps whatever nodes were added
-    ''' before a failure.
+    ''' Servers/Workstations. Errors are logged, not raised, so the tree keeps whatever nodes were
+    ''' added before a failure.
     ''' </summary>
     Public Sub AddNodes(ByRef ATree As TreeView, ByRef ANodeDomain As TreeNode, ByRef ABWithSelectedPicture As Boolean, ByRef AStr_SelPict As String, Optional ByRef AStr_DomainName As String = "", Optional ByRef ABWithRoot As Boolean = True)
         Dim cmdtemp As Object = Nothing
@@ -196,8 +196,21 @@ Partial Public Module mGlob
                 CloseDBConnectionEx(cmdtemp)
             End If
         Catch ex As Exception
-            ' Nothing is logged here, and the connection and recordset are released without being
-            ' closed.
+            mGlob.WriteToLog(Err.Number, Err.Description, "HyperVManagementSuite-Common-mGlob", "AddNodes")
+            ' The error is logged, and the recordset and connection are closed before being
+            ' released.
+            If bOpenRs = True Then
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
+                    CloseRecordset(RsTemp, True)
+                Else
+                    CloseRecordsetEx(RsTemp)
+                End If
+            End If
+            If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
+                CloseConnection(cmdtemp)
+            Else
+                CloseDBConnectionEx(cmdtemp)
+            End If
             If Not cmdtemp Is Nothing Then
                 cmdtemp = Nothing
             End If
@@ -250,6 +263,7 @@ Partial Public Module mGlob
             Else
                 username = fulluser
             End If
+            GetSidUsage(use, Type)
         Catch ex As Exception
             fulluser = ""
         Finally
