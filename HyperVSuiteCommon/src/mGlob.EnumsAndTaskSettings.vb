@@ -416,8 +416,8 @@ ErrorHandler:
     End Sub
 
     Public Function ZapTable(ByVal Astr_TableName As String, ByVal Astr_DbName As String) As Boolean
-        ' Any failure in creating, opening or dropping jumps to CleanUp and the function returns
-        ' False.
+        ' Any failure in creating, opening or dropping jumps to CleanUp, which closes the
+        ' connection, and the function returns False.
         On Error GoTo CleanUp
 
         Dim lobj_DB As Object
@@ -434,6 +434,7 @@ ErrorHandler:
 
         Return True
 CleanUp:
+        CloseConnection(lobj_DB)
         Return False
 
     End Function
@@ -454,6 +455,7 @@ CleanUp:
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "HyperVManagementSuite-Common-mGlob", "ZapSQLTable")
+            CloseDBConnectionEx(lObjdbcon)
         End Try
         Return _Result
     End Function
