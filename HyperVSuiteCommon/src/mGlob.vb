@@ -487,6 +487,7 @@ L_Exit:
 L_Error:
 
         Zap = False
+        If Not LObj_Cn Is Nothing Then CloseConnection(LObj_Cn)
         Exit Function
     End Function
     ''' <summary>
