@@ -419,6 +419,7 @@ ErrTrap:
             ' False.
             WriteToLog(Err.Number, strHostName & Space(3) & Err.Description, "DataCom-mFunctions", "IsHostPinging")
         Finally
+            myPing.Dispose()
             myPing = Nothing
             options = Nothing
         End Try
@@ -461,7 +462,7 @@ ErrTrap:
                 Dim objectCollection As System.Management.ManagementObjectCollection
                 Dim query0 As Object
                 If Not String.IsNullOrEmpty(VMName) Then
-                    query0 = New System.Management.ObjectQuery("SELECT * FROM Msvm_ComputerSystem Where ElementName='" & VMName & "'")
+                    query0 = New System.Management.ObjectQuery("SELECT * FROM Msvm_ComputerSystem Where ElementName='" & VMName.Replace("\", "\\").Replace("'", "\'") & "'")
                 Else
                     ' Without a name filter, the host's own Msvm_ComputerSystem instance is
                     ' returned as well. Its name therefore appears as a key next to the VMs.
@@ -548,10 +549,9 @@ ErrTrap:
             co.Username = strUser
             co.Password = strPwd
             ' This routine always uses the v2 namespace, whatever the host version.
-            If (strHostName = System.Environment.MachineName) Then
-                ' An exact, case-sensitive match with this machine's name connects without
-                ' credentials, because WMI rejects credentials on a local connection. A
-                ' differently cased local name takes the remote branch below.
+            If String.Equals(strHostName, System.Environment.MachineName, StringComparison.OrdinalIgnoreCase) Then
+                ' This machine's name, in any case, connects without credentials, because WMI
+                ' rejects credentials on a local connection.
                 ms = New Management.ManagementScope("\\" & strHostName & "\root\virtualization\v2")
             Else
                 mp = New Management.ManagementPath("\\" & strHostName & "\root\virtualization\v2")
@@ -600,7 +600,7 @@ ErrTrap:
             Dim co As New System.Management.ConnectionOptions()
             co.Username = strUser
             co.Password = strPwd
-            If (strHostName = System.Environment.MachineName) Then
+            If String.Equals(strHostName, System.Environment.MachineName, StringComparison.OrdinalIgnoreCase) Then
                 ms = New Management.ManagementScope("\\" & strHostName & "\root\virtualization\v2")
             Else
                 mp = New Management.ManagementPath("\\" & strHostName & "\root\virtualization\v2")
@@ -1057,7 +1057,7 @@ ErrTrap:
         Dim vmCollection As Management.ManagementObjectCollection
         Dim query0 As Management.ObjectQuery
         Try
-            query0 = New Management.ObjectQuery("SELECT * FROM Msvm_ComputerSystem Where ElementName='" & strVMName & "'")
+            query0 = New Management.ObjectQuery("SELECT * FROM Msvm_ComputerSystem Where ElementName='" & strVMName.Replace("\", "\\").Replace("'", "\'") & "'")
             Dim mos0 As New Management.ManagementObjectSearcher(msc, query0)
             vmCollection = mos0.Get()
 
@@ -1200,12 +1200,12 @@ ErrTrap:
             strState = "Quiesce"
         ElseIf State = 10 Then
             strState = "Starting"
-        ElseIf State = 1132767 Then
+        ElseIf State >= 11 And State <= 32767 Then
             strState = "Reserved"
-        ElseIf State = 3276865535 Then
+        ElseIf State >= 32768 Then
             strState = "Reserved"
         End If
-        ' A state with no branch above maps to an empty string.
+        ' Every UInt16 value has a branch above; 11 and up are reported as Reserved.
         GetIntegerationSeriviceStatus = strState
     End Function
 
@@ -1347,7 +1347,7 @@ ErrTrap:
                 ' so with duplicate names the last VM wins.
                 strVMSystem = VirtualMachineGUID(strVMName, objMSManagementScope)
                 If Not String.IsNullOrEmpty(strVMSystem) Then
-                    query0 = New Management.ObjectQuery("SELECT * FROM Msvm_ComputerSystem Where ElementName='" & strVMName & "'")
+                    query0 = New Management.ObjectQuery("SELECT * FROM Msvm_ComputerSystem Where ElementName='" & strVMName.Replace("\", "\\").Replace("'", "\'") & "'")
                     Dim mos0 As New Management.ManagementObjectSearcher(objMSManagementScope, query0)
                     vmCollection = mos0.Get()
 
@@ -1391,7 +1391,7 @@ ErrTrap:
             If EstablishVirtualV2Connection(strComp, strUser, strPwd, objMSManagementScope) Then
                 strVMSystem = VirtualMachineGUID(strVMName, objMSManagementScope)
                 If Not String.IsNullOrEmpty(strVMSystem) Then
-                    query0 = New Management.ObjectQuery("SELECT * FROM Msvm_ComputerSystem Where ElementName='" & strVMName & "'")
+                    query0 = New Management.ObjectQuery("SELECT * FROM Msvm_ComputerSystem Where ElementName='" & strVMName.Replace("\", "\\").Replace("'", "\'") & "'")
                     Dim mos0 As New Management.ManagementObjectSearcher(objMSManagementScope, query0)
                     vmCollection = mos0.Get()
 
@@ -1441,7 +1441,7 @@ ErrTrap:
             If EstablishVirtualV2Connection(strComp, strUser, strPwd, objMSManagementScope) Then
                 ' Matches replication settings by ElementName equal to the VM name. If nothing
                 ' matches, both outputs are left unchanged.
-                query0 = New Management.ObjectQuery("SELECT * FROM Msvm_ReplicationSettingData Where ElementName='" & strVMName & "'")
+                query0 = New Management.ObjectQuery("SELECT * FROM Msvm_ReplicationSettingData Where ElementName='" & strVMName.Replace("\", "\\").Replace("'", "\'") & "'")
                 Dim mos0 As New Management.ManagementObjectSearcher(objMSManagementScope, query0)
                 vmCollection = mos0.Get()
 
@@ -1534,6 +1534,7 @@ ErrTrap:
 
         Catch ex As Exception
 
+            WriteToLog(Err.Number, strHostName & Space(3) & ex.Message, "DataCom-mFunctions", "GetWindowsVersion")
         Finally
             objWMIConnection = Nothing
             objWMIService = Nothing
@@ -1580,9 +1581,9 @@ ErrTrap:
         ' Initialize variables
         WMIOpenObjectEx = True
 
-        ' The result starts as True and turns False only when an error is still set after the
-        ' connect and its retry. Callers must check both the return value and whether the bound
-        ' reference is set.
+        ' The result starts as True and turns False when no locator can be created, or when an
+        ' error is still set after the connect and its retry. Callers must check both the return
+        ' value and whether the bound reference is set.
         objSWbemLocator = CreateObject("WbemScripting.SWbemLocator")
         If Not objSWbemLocator Is Nothing Then
             Err.Clear()
@@ -1608,15 +1609,14 @@ ErrTrap:
             If Err.Number Then
 
                 ' Return error information to a passed referenced variant array
-                lngErrNumber = System.Runtime.InteropServices.Marshal.GetHRForLastWin32Error()    ' Runtime error
+                lngErrNumber = Err.Number
                 strErrDescrtiption = Err.Description
                 ' A two-element array (number, description) is built only on failure. On success
                 ' varErrorInfo keeps whatever the caller passed in.
                 varErrorInfo = New Object(1) {}
 
-                ' Slot 0 holds the HRESULT of the last Win32 error, not Err.Number. Slot 1 holds
-                ' the Err description. GetWindowsVersion reads both slots when it logs a failed
-                ' connect.
+                ' Slot 0 holds Err.Number and slot 1 the Err description. GetWindowsVersion reads
+                ' both slots when it logs a failed connect.
                 varErrorInfo(0) = lngErrNumber
                 varErrorInfo(1) = strErrDescrtiption
                 WMIOpenObjectEx = False
@@ -1626,6 +1626,11 @@ ErrTrap:
             If Not objBindedObjectReference Is Nothing Then
                 objBindedObjectReference.Security_.ImpersonationLevel = 3 'wbemImpersonationLevelImpersonate
             End If
+        Else
+            varErrorInfo = New Object(1) {}
+            varErrorInfo(0) = Err.Number
+            varErrorInfo(1) = Err.Description
+            WMIOpenObjectEx = False
         End If
 
     End Function
@@ -1652,9 +1657,8 @@ ErrTrap:
             Dim query0 As Management.ObjectQuery
             Dim vmCollection As Management.ManagementObjectCollection
             Dim version As String = GetWindowsVersion(strComputerName, strUserName, strPassword)
-            ' This exact, case-sensitive match with this machine's name decides whether
-            ' credentials are left out.
-            If strComputerName = System.Environment.MachineName Then
+            ' This machine's name, in any case, decides whether credentials are left out.
+            If String.Equals(strComputerName, System.Environment.MachineName, StringComparison.OrdinalIgnoreCase) Then
                 If (version.StartsWith("6.0") Or version.StartsWith("6.1")) Then
                     ms0 = New Management.ManagementScope("\\" & strComputerName & "\root\virtualization")
                 Else
@@ -1751,8 +1755,8 @@ ErrTrap:
         Dim dtObj As DataTable
         Dim strConnectionString As String
         Dim strSQLQuery As String = String.Empty
-        Dim sqlComm As SqlClient.SqlCommand
-        Dim sqlAdap As SqlClient.SqlDataAdapter
+        Dim sqlComm As SqlClient.SqlCommand = Nothing
+        Dim sqlAdap As SqlClient.SqlDataAdapter = Nothing
         Dim strFolder As String = String.Empty
 
         Try
@@ -1768,7 +1772,11 @@ ErrTrap:
                 Dim myCom As OleDb.OleDbCommand = New OleDb.OleDbCommand()
 
                 myCom.CommandText = strSQLQuery
-                myCom.ExecuteNonQuery()
+                Using myConn As OleDb.OleDbConnection = New OleDb.OleDbConnection(strConnectionString)
+                    myCom.Connection = myConn
+                    myConn.Open()
+                    myCom.ExecuteNonQuery()
+                End Using
 
             ElseIf (ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL) Then
                 OpenSQLConnection(sqlConn, strFolder)
@@ -1782,6 +1790,9 @@ ErrTrap:
             WriteToLog(Err.Number, Err.Description, "DataCom-mFunctions", "MoveContentToMonitorDB")
         Finally
             dtObj = Nothing
+            If Not sqlAdap Is Nothing Then sqlAdap.Dispose()
+            If Not sqlComm Is Nothing Then sqlComm.Dispose()
+            If TypeOf sqlConn Is IDisposable Then CType(sqlConn, IDisposable).Dispose()
             sqlConn = Nothing
         End Try
 
