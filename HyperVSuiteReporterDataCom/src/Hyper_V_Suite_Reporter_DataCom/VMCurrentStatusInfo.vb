@@ -6,8 +6,9 @@ Imports HyperVMonitoring
 Namespace Hyper_V_Suite_Reporter_DataCom
 ''' <summary>
 ''' Collects the live state of every virtual machine on one or more hosts and appends one row per
-''' machine to the CurrentStatus table. The scope is a domain, a single host or a single machine, as
-''' chosen by mVariables. The ProgId registers the class for COM clients under that name.
+''' machine, or one per logged-on user of a running machine, to the CurrentStatus table. The scope
+''' is a domain, a single host or a single machine, as chosen by mVariables. The ProgId registers
+''' the class for COM clients under that name.
 ''' </summary>
 <System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.ComputerStatusInfo")> _
 Public Class VMCurrentStatusInfo
@@ -227,8 +228,8 @@ ErrHandler:
     End Sub
     ''' <summary>
     ''' Domain-wide collection: reads the host list from a table chosen by iEnumMode, then for each
-    ''' reachable host writes one row per virtual machine. A failure on one host is logged and the
-    ''' loop moves on to the next host.
+    ''' reachable host writes one row per virtual machine (one per logged-on user of a running
+    ''' machine). A failure on one host is logged and the loop moves on to the next host.
     ''' </summary>
     Private Sub GetCurrentStatusReport(ByVal iEnumMode As Short, ByVal strDatabaseName As String)
 
@@ -315,17 +316,21 @@ ErrHandler:
                 ' be written. The host list below is opened read-only on a connection of its own.
                 blnTableOpen = OpenRecordSet(rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2", objADRecordSet, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
-                blnOpenTblTable = OpenConnection(objTblConnection, strDatabaseName)
+                If blnOpenTable And blnTableOpen Then
+                    blnOpenTblTable = OpenConnection(objTblConnection, strDatabaseName)
 
-                blnTblTableOpen = OpenRecordSet(objTblRecordSet, strVMState, objTblConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    blnTblTableOpen = OpenRecordSet(objTblRecordSet, strVMState, objTblConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                End If
             Else
                 blnOpenTable = OpenDBConnectionEx(objADRecordSet, strDatabaseName)
 
                 blnTableOpen = OpenRecordsetEx(objADRecordSet, rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2")
 
-                blnOpenTblTable = OpenDBConnectionEx(objTblConnection, strDatabaseName)
+                If blnOpenTable And blnTableOpen Then
+                    blnOpenTblTable = OpenDBConnectionEx(objTblConnection, strDatabaseName)
 
-                blnTblTableOpen = OpenRecordsetEx(objTblConnection, objTblRecordSet, strVMState)
+                    blnTblTableOpen = OpenRecordsetEx(objTblConnection, objTblRecordSet, strVMState)
+                End If
             End If
 
             ' Each object is closed only if it was opened, in reverse order of opening.
@@ -436,7 +441,14 @@ ErrHandler:
                                                                 End If
 
                                                                 If Not IsNothing(dictcurrentusers) And dictcurrentusers.Count > 0 Then
+                                                                    Dim blnFirstUser As Boolean = True
                                                                     For Each loggedonuserkvp In dictcurrentusers
+                                                                        ' Each further user gets a row of its own.
+                                                                        If Not blnFirstUser Then
+                                                                            rsVM.AddNew()
+                                                                            rsVM("Domain Name") = strDomain
+                                                                        End If
+                                                                        blnFirstUser = False
                                                                         rsVM("Host Name") = strMachine
                                                                         rsVM("VM Name") = strVMName
                                                                         rsVM("State") = kvpVM.Value
@@ -535,12 +547,13 @@ ErrHandler:
                 End If
             End If
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetCurrentStatusReport", "CurrentStatus", TimeStamp)
         End Try
     End Sub
     ''' <summary>
-    ''' Host-level collection: writes one row per virtual machine on mstrHostName. If the host has
-    ''' no machines, the method returns without a row or an error entry.
+    ''' Host-level collection: writes one row per virtual machine on mstrHostName (one per
+    ''' logged-on user of a running machine). If the host has no machines, the method returns
+    ''' without a row or an error entry.
     ''' </summary>
     Private Sub GetCurrentStatusReportForHost(ByVal strDatabaseName As String)
 
@@ -599,8 +612,8 @@ ErrHandler:
                         objManagementScope.Options.Username = mstrUserName
                         objManagementScope.Options.Password = mstrPassword
                     End If
-                    ' A failed Connect throws into the outer Catch, which ends the method with
-                    ' nothing written and nothing logged.
+                    ' A failed Connect throws into the outer Catch, which logs the error and ends
+                    ' the method with nothing written.
                     objManagementScope.Connect()
 
                     If objManagementScope.IsConnected Then
@@ -684,7 +697,14 @@ ErrHandler:
                                     End If
 
                                     If Not IsNothing(dictcurrentusers) And dictcurrentusers.Count > 0 Then
+                                        Dim blnFirstUser As Boolean = True
                                         For Each loggedonuserkvp In dictcurrentusers
+                                            ' Each further user gets a row of its own.
+                                            If Not blnFirstUser Then
+                                                rsVM.AddNew()
+                                                rsVM("Domain Name") = strDomain
+                                            End If
+                                            blnFirstUser = False
                                             rsVM("Host Name") = strMachine
                                             rsVM("VM Name") = strVMName
                                             rsVM("State") = kvpVM.Value
@@ -747,12 +767,13 @@ ErrHandler:
                 End If
             End If
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetCurrentStatusReportForHost", "CurrentStatus", TimeStamp)
         End Try
     End Sub
     ''' <summary>
-    ''' Single-machine collection: writes the row for mstrVMName on mstrHostName. The host's whole
-    ''' machine list is still fetched, to look up this machine's state.
+    ''' Single-machine collection: writes the row for mstrVMName on mstrHostName (one per logged-on
+    ''' user of a running machine). The host's whole machine list is still fetched, to look up
+    ''' this machine's state.
     ''' </summary>
     Private Sub GetCurrentStatusReportforVM(ByVal strDatabaseName As String)
 
@@ -896,7 +917,14 @@ ErrHandler:
                             End If
 
                             If Not IsNothing(dictcurrentusers) And dictcurrentusers.Count > 0 Then
+                                Dim blnFirstUser As Boolean = True
                                 For Each loggedonuserkvp In dictcurrentusers
+                                    ' Each further user gets a row of its own.
+                                    If Not blnFirstUser Then
+                                        rsVM.AddNew()
+                                        rsVM("Domain Name") = strDomain
+                                    End If
+                                    blnFirstUser = False
                                     rsVM("Host Name") = strMachine
                                     rsVM("VM Name") = strVMName
                                     rsVM("State") = listVirtualMachine(strVMName).ToString
@@ -958,7 +986,7 @@ ErrHandler:
             End If
 
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetCurrentStatusReportforVM", "CurrentStatus", TimeStamp)
         End Try
     End Sub
 
