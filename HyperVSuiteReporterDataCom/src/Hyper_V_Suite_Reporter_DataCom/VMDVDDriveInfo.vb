@@ -309,14 +309,18 @@ PrepareReport_Err:
 				' there.
 				blnHostExists = OpenRecordSet(rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2", connReportInfo, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
-				blnDuplicateConnCreated = OpenConnection(DuplicateConnection, strDatabaseName)
-				blnDuplicateRsCreated = OpenRecordSet(DuplicateRecordSet, strSQL, DuplicateConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+				If blnResult And blnHostExists Then
+					blnDuplicateConnCreated = OpenConnection(DuplicateConnection, strDatabaseName)
+					blnDuplicateRsCreated = OpenRecordSet(DuplicateRecordSet, strSQL, DuplicateConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+				End If
 			Else
 				blnResult = OpenDBConnectionEx(connReportInfo, strDatabaseName)
 				blnHostExists = OpenRecordsetEx(connReportInfo, rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2")
 
-				blnDuplicateConnCreated = OpenDBConnectionEx(DuplicateConnection, strDatabaseName)
-				blnDuplicateRsCreated = OpenRecordsetEx(DuplicateConnection, DuplicateRecordSet, strSQL)
+				If blnResult And blnHostExists Then
+					blnDuplicateConnCreated = OpenDBConnectionEx(DuplicateConnection, strDatabaseName)
+					blnDuplicateRsCreated = OpenRecordsetEx(DuplicateConnection, DuplicateRecordSet, strSQL)
+				End If
 			End If
 			If blnResult = True Then
 				If blnHostExists = True Then
@@ -473,6 +477,9 @@ GetNextHost:
 			End If
 
 		Catch ex As Exception
+			HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReport", "DVDDrive", Me.TimeStamp)
+			CloseReportObjects(DuplicateRecordSet, DuplicateConnection, blnDuplicateRsCreated, blnDuplicateConnCreated)
+			CloseReportObjects(rsReportInfo, connReportInfo, blnHostExists, blnResult)
 		End Try
 
 	End Sub
@@ -637,7 +644,7 @@ GetNextHost:
 
 			End If
 		Catch ex As Exception
-
+			HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReportForHost", "DVDDrive", Me.TimeStamp)
 		End Try
 
 	End Sub
@@ -747,6 +754,9 @@ GetNextHost:
 
 
 						If Not String.Equals(mstrVMName, sHostName_Renamed) And Not mblnReportCollectionCanceled Then
+							' The indexer throws KeyNotFoundException if the VM is not in the
+							' host's list. The Catch below logs that against the host name.
+							Dim strVMState As String = HostVMList(mstrVMName).ToString
 							rsReportInfo.AddNew()
 							rsReportInfo("Domain Name") = sDomain
 							Dim VMnames() As String = Nothing
@@ -767,9 +777,7 @@ GetNextHost:
 							End Try
 							rsReportInfo("Host Name") = sHostName_Renamed
 							rsReportInfo("VM Name") = sVMName
-							' The indexer throws KeyNotFoundException if the VM is not in the
-							' host's list. The Catch below logs that against the host name.
-							rsReportInfo("State") = HostVMList(mstrVMName).ToString
+							rsReportInfo("State") = strVMState
 							rsReportInfo("Mounted Media") = strTmpBuff
 							rsReportInfo("Controller") = sController
 							rsReportInfo("Location") = slocation
@@ -801,8 +809,20 @@ GetNextHost:
 
 			End If
 		Catch ex As Exception
+			HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReportforVM", "DVDDrive", Me.TimeStamp)
+			CloseReportObjects(rsReportInfo, connReportInfo, blnHostExists, blnResult)
 		End Try
 
+	End Sub
+
+	Private Sub CloseReportObjects(ByRef rs As Object, ByRef conn As Object, ByVal blnRsOpen As Boolean, ByVal blnConnOpen As Boolean)
+		If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
+			If blnRsOpen Then CloseRecordset(rs, True)
+			If blnConnOpen Then CloseConnection(conn)
+		Else
+			If blnRsOpen Then mGlob.CloseRecordsetEx(rs)
+			If blnConnOpen Then mGlob.CloseDBConnectionEx(conn)
+		End If
 	End Sub
 End Class
 End Namespace
