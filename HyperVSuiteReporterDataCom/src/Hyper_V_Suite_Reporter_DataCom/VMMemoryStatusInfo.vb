@@ -243,7 +243,7 @@ ErrHandler:
     Private Sub GetMemoryInfoOfADomainComputers(ByVal iScanMode As Short, ByVal strDatabaseName As String)
         ' Rows are only inserted; nothing here removes earlier rows. Errors for a single host are
         ' logged through SetErrorInfo and collection continues. An exception outside the per-host
-        ' Try ends the method with no log entry.
+        ' Try is logged the same way against the domain and ends the method.
         Dim strRecordSource As String = ""
         Dim lngLoopMax As Integer
         Dim lngLoopCount As Integer
@@ -332,17 +332,21 @@ ErrHandler:
                 ' changed.
                 blnOpenRecordsetSucceeded = OpenRecordSet(rsData, "select * from " & GetSQLTablesPrefixName("Memory", TimeStamp) & "tblMemoryStatus where 1=2", conConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 'Open the recordset summary
-                blnOpenTempConnectionSucceeded = OpenConnection(conTempConnection, strDatabaseName)
-                ' The host list is read once, front to back, so a forward-only read-only cursor is
-                ' enough.
-                blnOpenTempRecordsetSucceeded = OpenRecordSet(rsTempData, strSQL, conTempConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                If blnOpenConnectionSucceeded And blnOpenRecordsetSucceeded Then
+                    blnOpenTempConnectionSucceeded = OpenConnection(conTempConnection, strDatabaseName)
+                    ' The host list is read once, front to back, so a forward-only read-only cursor is
+                    ' enough.
+                    blnOpenTempRecordsetSucceeded = OpenRecordSet(rsTempData, strSQL, conTempConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                End If
             Else
                 'Open the connection to the database
                 blnOpenConnectionSucceeded = OpenDBConnectionEx(conConnection, strDatabaseName)
                 blnOpenRecordsetSucceeded = OpenRecordsetEx(conConnection, rsData, "select * from " & GetSQLTablesPrefixName("Memory", TimeStamp) & "tblMemoryStatus where 1=2")
                 'Open the recordset summary
-                blnOpenTempConnectionSucceeded = OpenDBConnectionEx(conTempConnection, strDatabaseName)
-                blnOpenTempRecordsetSucceeded = OpenRecordsetEx(conTempConnection, rsTempData, strSQL)
+                If blnOpenConnectionSucceeded And blnOpenRecordsetSucceeded Then
+                    blnOpenTempConnectionSucceeded = OpenDBConnectionEx(conTempConnection, strDatabaseName)
+                    blnOpenTempRecordsetSucceeded = OpenRecordsetEx(conTempConnection, rsTempData, strSQL)
+                End If
             End If
 
             ' Each step below runs only when every earlier open succeeded; the close blocks at the
@@ -540,7 +544,7 @@ ErrHandler:
                 End If
             End If
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
         End Try
     End Sub
 
@@ -756,7 +760,7 @@ ErrHandler:
                 End If
             End If
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
         End Try
     End Sub
 
@@ -958,7 +962,7 @@ ErrHandler:
                 End If
             End If
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
         End Try
     End Sub
 #End Region
