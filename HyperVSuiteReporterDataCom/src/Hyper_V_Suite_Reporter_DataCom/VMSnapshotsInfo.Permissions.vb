@@ -333,7 +333,25 @@ Partial Public Class VMSnapshotsInfo
                     CloseDBConnectionEx(writeConnection)
                 End If
             End If
+            ' When the write side failed to open, the read side is closed here instead.
+            If Not (isWriteConnectionOpen And isWriteRecordsetOpen) Then
+                If (isReadRecordsetOpen = True) Then
+                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                        CloseRecordset(readRecordset, True)
+                    Else
+                        CloseRecordsetEx(readRecordset)
+                    End If
+                End If
+                If (isReadConnectionOpen = True) Then
+                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                        CloseConnection(readConnection)
+                    Else
+                        CloseDBConnectionEx(readConnection)
+                    End If
+                End If
+            End If
         Catch ex As Exception
+            WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport")
         End Try
     End Sub
 
