@@ -300,6 +300,7 @@ Partial Public Class VMSnapshotsInfo
                             Else
                                 CloseRecordsetEx(objRecordSet1)
                             End If
+                            bConnRet22 = False
 
                         End If
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
@@ -307,12 +308,14 @@ Partial Public Class VMSnapshotsInfo
                         Else
                             CloseDBConnectionEx(objConnection1)
                         End If
+                        bConnRet1 = False
                     End If
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         CloseRecordset(objAppRecordSet1, True)
                     Else
                         CloseRecordsetEx(objAppRecordSet1)
                     End If
+                    bConnRet11 = False
 
                 End If
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
@@ -320,12 +323,40 @@ Partial Public Class VMSnapshotsInfo
                 Else
                     CloseDBConnectionEx(objAppConnection1)
                 End If
+                bConnRet = False
 
             End If
 
         Catch ex As Exception
-
+            mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport")
+        Finally
+            CloseOpenRecordset(objRecordSet1, bConnRet22)
+            CloseOpenConnection(objConnection1, bConnRet1)
+            CloseOpenRecordset(objAppRecordSet1, bConnRet11)
+            CloseOpenConnection(objAppConnection1, bConnRet)
         End Try
+    End Sub
+
+    Private Sub CloseOpenRecordset(ByRef objRS As Object, ByRef bOpen As Boolean)
+        If bOpen Then
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                CloseRecordset(objRS, True)
+            Else
+                CloseRecordsetEx(objRS)
+            End If
+            bOpen = False
+        End If
+    End Sub
+
+    Private Sub CloseOpenConnection(ByRef objConn As Object, ByRef bOpen As Boolean)
+        If bOpen Then
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                CloseConnection(objConn)
+            Else
+                CloseDBConnectionEx(objConn)
+            End If
+            bOpen = False
+        End If
     End Sub
 #End Region
 
