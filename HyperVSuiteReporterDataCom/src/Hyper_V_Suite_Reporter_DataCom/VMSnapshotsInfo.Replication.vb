@@ -80,14 +80,18 @@ Namespace Hyper_V_Suite_Reporter_DataCom
                     ' connection so the read cursor stays open while rows are added.
                     blnInsertRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objInsertRs, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotReplicationInfo where 1=2", objInsertConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
 
-                    blnReadConnOpened = Hyper_V_Suite_Common.mGlob.OpenConnection(objReadConn, strDatabasePath)
-                    blnReadRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objReadRs, strQuery, objReadConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                    If blnInsertConnOpened And blnInsertRsOpened Then
+                        blnReadConnOpened = Hyper_V_Suite_Common.mGlob.OpenConnection(objReadConn, strDatabasePath)
+                        blnReadRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objReadRs, strQuery, objReadConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                    End If
                 Else
                     blnInsertConnOpened = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objInsertConn, strDatabasePath)
                     blnInsertRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objInsertConn, objInsertRs, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotReplicationInfo where 1=2")
 
-                    blnReadConnOpened = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objReadConn, strDatabasePath)
-                    blnReadRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objReadConn, objReadRs, strQuery)
+                    If blnInsertConnOpened And blnInsertRsOpened Then
+                        blnReadConnOpened = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objReadConn, strDatabasePath)
+                        blnReadRsOpened = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objReadConn, objReadRs, strQuery)
+                    End If
                 End If
 
                 ' Each resource is closed only if it was opened, in reverse order: read recordset,
@@ -160,16 +164,16 @@ Namespace Hyper_V_Suite_Reporter_DataCom
                                                                         Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, f.Message + " Collecting data for " + strVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReport")
                                                                     End Try
 
+                                                                    ' Cleared for each VM so a VM whose replication
+                                                                    ' lookup fails does not show another VM's values.
+                                                                    strReplicationHealth = String.Empty
+                                                                    strReplicationState = String.Empty
+                                                                    strLastSynchronized = String.Empty
+                                                                    strReplicationType = String.Empty
+                                                                    strPrimaryServer = String.Empty
+                                                                    strReplicaServer = String.Empty
+
                                                                     If (Not (IsNothing(snapshots))) Then
-                                                                        ' Cleared before the snapshots of each VM so a VM
-                                                                        ' whose replication lookup fails does not show
-                                                                        ' another VM's values.
-                                                                        strReplicationHealth = String.Empty
-                                                                        strReplicationState = String.Empty
-                                                                        strLastSynchronized = String.Empty
-                                                                        strReplicationType = String.Empty
-                                                                        strPrimaryServer = String.Empty
-                                                                        strReplicaServer = String.Empty
 
                                                                         ' An empty but non-Nothing array writes no rows at
                                                                         ' all for this VM.
@@ -214,6 +218,12 @@ Namespace Hyper_V_Suite_Reporter_DataCom
                                                                     Else
                                                                         ' A VM whose snapshots could not be read still gets
                                                                         ' one row, with an empty snapshot name.
+                                                                        Try
+                                                                            HyperVMonitoring.HyperVFunctions.GetReplicationInfo(strHostName, strVMName, mstrUserName, mstrPassword, strReplicationState, strReplicationHealth, strReplicationType, strLastSynchronized)
+                                                                            HyperVMonitoring.HyperVFunctions.GetReplicationSettings(strHostName, strVMName, mstrUserName, mstrPassword, strPrimaryServer, strReplicaServer)
+                                                                        Catch ex As Exception
+                                                                            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message + " Collecting data for " + strVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReport")
+                                                                        End Try
                                                                         objInsertRs.AddNew()
                                                                         objInsertRs("Domain Name") = strHostDomain
                                                                         objInsertRs("Host Name") = strHostName
@@ -288,6 +298,7 @@ Namespace Hyper_V_Suite_Reporter_DataCom
                     End If
                 End If
             Catch ex As Exception
+                Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReport")
             End Try
         End Sub
 
