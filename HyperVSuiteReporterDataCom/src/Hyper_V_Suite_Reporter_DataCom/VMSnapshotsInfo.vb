@@ -252,7 +252,7 @@ PrepareReportErr:
         ''' Writes one row per snapshot for each VM on every reachable Hyper-V host in the selected
         ''' host list, or one row with blank snapshot fields when a VM's snapshot array is Nothing.
         ''' Unreachable hosts and per-host exceptions are recorded through SetErrorInfo, and any
-        ''' exception outside the host loop ends the method without a log entry.
+        ''' exception outside the host loop is logged and ends the method.
         ''' </summary>
         Private Sub CollectSnapshotsReport(ByVal iScanOption As Short, ByVal strDBName As String)
             Dim strHostname As String
@@ -540,7 +540,26 @@ PrepareReportErr:
                     End If
                 End If
 
+                'The second pair is closed above only when the first pair opened, so close it here otherwise
+                If Not (blnConOpenStatus And blnRecordSetOpen) Then
+                    If blnRecordSetOpen1 Then
+                        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
+                            Call Hyper_V_Suite_Common.mGlob.CloseRecordset(rsMGR1, True)
+                        Else
+                            Call Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsMGR1)
+                        End If
+                    End If
+                    If blnConOpenStatus1 Then
+                        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
+                            Call Hyper_V_Suite_Common.mGlob.CloseConnection(conMGR1)
+                        Else
+                            Call Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conMGR1)
+                        End If
+                    End If
+                End If
+
             Catch ex As Exception
+                Call Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport")
             End Try
         End Sub
 
