@@ -369,7 +369,7 @@ Friend Partial Class BrowseComputersForm
                     ' The hidden tree mirrors the visible keys: the domain key is the lower-case
                     ' domain, the computer key is the lower-case full path. "CORP\HOST1" gives key
                     ' "corp" text "CORP", child key "corp\host1" text "HOST1".
-                    oServerNameNode = tv.Nodes.Find(oDomainPathNode.Name, True)(0).Nodes.Add(LCase(ServerDomain), UCase(ServerDomain))
+                    oServerNameNode = oDomainPathNode.Nodes.Add(LCase(ServerDomain), UCase(ServerDomain))
                 End If
                 If oServerNameNode Is Nothing = False Then
                     tv.Nodes.Find(oServerNameNode.Name, True)(0).Nodes.Add(LCase(ServerPath), UCase(ServerName))
