@@ -528,11 +528,11 @@ LocalError:
         blnIsValid = False
         If Not mGlob.ISEmpty(Trim(strIPaddress)) Then
             ' Trim is used only for the empty test. The split uses the untrimmed text, so a
-            ' leading space counts toward the first part's length.
+            ' leading space makes the first part invalid.
             arrIPString = Split(strIPaddress, ".")
             If Not IsNothing(arrIPString) Then
                 If UBound(arrIPString, 1) = 3 Then
-                    If (arrIPString(0).Length < 4) And (arrIPString(1).Length < 4) And (arrIPString(2).Length < 4) And (arrIPString(3).Length < 4) Then
+                    If IsIPOctet(arrIPString(0)) And IsIPOctet(arrIPString(1)) And IsIPOctet(arrIPString(2)) And IsIPOctet(arrIPString(3)) Then
                         blnIsValid = True
                     End If
                 End If
@@ -540,6 +540,15 @@ LocalError:
             End If
         End If
         IsValidIPAddress = blnIsValid
+    End Function
+
+    Private Function IsIPOctet(ByVal strPart As String) As Boolean
+        Dim intIndex As Integer
+        If strPart.Length = 0 Or strPart.Length > 3 Then Return False
+        For intIndex = 0 To strPart.Length - 1
+            If strPart.Chars(intIndex) < "0"c Or strPart.Chars(intIndex) > "9"c Then Return False
+        Next
+        Return CInt(strPart) <= 255
     End Function
 
     Private Sub Class_Terminate_Renamed()
