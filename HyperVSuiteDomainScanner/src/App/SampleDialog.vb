@@ -51,6 +51,8 @@ Namespace App
             ' controls and also resets the title to "Sample".
             InitializeControlArray()
 
+            Me.ImgDomainList.Visible = _
+                False
             Me.imgComputerList.Visible = _
                 False
             Me.imgIPAddressList.Visible = _
