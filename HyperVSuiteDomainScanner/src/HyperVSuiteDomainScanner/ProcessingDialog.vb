@@ -155,6 +155,10 @@ Public Class ProcessingDialog
     Public Sub SetReportDescription(ByVal strDescription As String)
         If Not objProgressDlg Is Nothing Then
             If isDialogVisible = True Then
+                If objProgressDlg.InvokeRequired Then
+                    objProgressDlg.Invoke(New System.Action(Of String)(AddressOf SetReportDescription), strDescription)
+                    Return
+                End If
                 objProgressDlg.OverallDescriptionLabel.Text = strDescription
                 objProgressDlg.OverallDescriptionLabel.Refresh()
             End If
@@ -173,6 +177,10 @@ Public Class ProcessingDialog
     Public Sub EnableCancelButton(ByVal blnEnable As Boolean)
         If Not objProgressDlg Is Nothing Then
             If isDialogVisible = True Then
+                If objProgressDlg.InvokeRequired Then
+                    objProgressDlg.Invoke(New System.Action(Of Boolean)(AddressOf EnableCancelButton), blnEnable)
+                    Return
+                End If
                 ' Unlike the CancelButtonEnabled setter, which only stores the value, this also
                 ' changes the button. While no form is visible the stored value stays as it was.
                 _blnCancelEnabled = blnEnable
@@ -184,6 +192,10 @@ Public Class ProcessingDialog
     Public Sub ShowCancelButton(ByVal blnShow As Boolean)
         If Not objProgressDlg Is Nothing Then
             If isDialogVisible = True Then
+                If objProgressDlg.InvokeRequired Then
+                    objProgressDlg.Invoke(New System.Action(Of Boolean)(AddressOf ShowCancelButton), blnShow)
+                    Return
+                End If
                 _blnCancelVisible = blnShow
                 objProgressDlg.CancelButton.Visible = blnShow
             End If
@@ -302,7 +314,7 @@ Public Class ProcessingDialog
     Public Sub ShowMarquee(ByVal blnShow As Boolean)
         If Not objProgressDlg Is Nothing Then
             If isDialogVisible = True Then
-                objProgressDlg.ProgressIndicator.Style = System.Windows.Forms.ProgressBarStyle.Marquee
+                objProgressDlg.ProgressIndicator.Style = If(blnShow, System.Windows.Forms.ProgressBarStyle.Marquee, System.Windows.Forms.ProgressBarStyle.Continuous)
             End If
         End If
     End Sub
@@ -375,6 +387,10 @@ Public Class ProcessingDialog
         If lngCompleted >= 0 And lngTotal > 0 Then
             If Not objProgressDlg Is Nothing Then
                 If isDialogVisible = True Then
+                    If objProgressDlg.InvokeRequired Then
+                        objProgressDlg.Invoke(New System.Action(Of Integer, Integer)(AddressOf SetProgress), lngCompleted, lngTotal)
+                        Exit Sub
+                    End If
                     ' Compute progress
                     Dim intProgress As Integer = CInt((lngCompleted * 100) / lngTotal)
 
