@@ -388,6 +388,9 @@ Namespace HyperVSuiteDomainScanner
 
 ExitProc:
         ShowProfileMgrDialog = m_CreationDisposition
+        If Not profileMgrDlgObj Is Nothing Then
+            profileMgrDlgObj.Dispose()
+        End If
         profileMgrDlgObj = Nothing
         m_bInvokeDlgComplete = False
         Exit Function
@@ -461,7 +464,7 @@ ErrHandler:
         End With
 
         If m_CreationDisposition = ScanProfileDialogResultEnum.spDialogResultApply Then
-            If Not IsNothing(Trim(m_strProfileName)) And Not m_ProfileType = ScanProfileTypeEnum.spTypeUnknown Then
+            If Not mGlob.ISEmpty(Trim(m_strProfileName)) And Not m_ProfileType = ScanProfileTypeEnum.spTypeUnknown Then
                 varProfileInfo = New ProfileInfo
                 varProfileInfo.ProfileName = m_strProfileName
                 varProfileInfo.profileType = m_ProfileType
@@ -474,6 +477,9 @@ EXITPROC:
             winObj = Nothing
         End If
         InvokeDialog = m_CreationDisposition
+        If Not profileMgrDlgObj Is Nothing Then
+            profileMgrDlgObj.Dispose()
+        End If
         profileMgrDlgObj = Nothing
         m_bInvokeDlgComplete = False
         Exit Function
@@ -579,7 +585,7 @@ ErrHandler:
         End If
 
         'Validate input
-        If IsNothing(Trim(strProfileName)) Then
+        If mGlob.ISEmpty(Trim(strProfileName)) Then
             strMsg = m_errorInvalidProfileName
             Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, strMsg)
         End If
@@ -632,24 +638,24 @@ ErrHandler:
 
                 ADConnectionManager.BackEndDatabase = DatabaseOption.MDB
 
-                If ScanProfileExists(strProfileName) Then
-                    DeleteProfile(strProfileName)
-                End If
-
-                bSuccess = SaveProfileDetailsInMDB(strDBName, strProfileName, profileType, varComputerList, Nothing, Nothing)
-
-                If bSuccess Then
-                    If creationDisposition = ScanProfileCreationDispositionEnum.spDispositionCreateNew Then
-                        bSuccess = SaveProfileInDB(strDBName, strProfileName, profileType, m_strProductVersionNumber)
+                Try
+                    If ScanProfileExists(strProfileName) Then
+                        DeleteProfile(strProfileName)
                     End If
-                Else
-                    strMsg = m_errorProfileSaveFailed
-                    enumError = ScanProfileErrorConstants.spErrorProfileSaveFailed
 
-                    Err.Raise(enumError, m_strClassName, strMsg)
-                End If
+                    bSuccess = SaveProfileDetailsInMDB(strDBName, strProfileName, profileType, varComputerList, Nothing, Nothing)
 
-                ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
+                    If bSuccess Then
+                        bSuccess = SaveProfileInDB(strDBName, strProfileName, profileType, m_strProductVersionNumber)
+                    Else
+                        strMsg = m_errorProfileSaveFailed
+                        enumError = ScanProfileErrorConstants.spErrorProfileSaveFailed
+
+                        Err.Raise(enumError, m_strClassName, strMsg)
+                    End If
+                Finally
+                    ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
+                End Try
 
             End If
 
@@ -682,7 +688,7 @@ ErrHandler:
         End If
 
         ' Validate input
-        If IsNothing(Trim(strProfileName)) Then
+        If mGlob.ISEmpty(Trim(strProfileName)) Then
             strMsg = m_errorInvalidProfileName
             Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, strMsg)
         End If
@@ -736,24 +742,24 @@ ErrHandler:
 
                 ADConnectionManager.BackEndDatabase = DatabaseOption.MDB
 
-                If ScanProfileExists(strProfileName) Then
-                    DeleteProfile(strProfileName)
-                End If
-
-                bSuccess = SaveProfileDetailsInMDB(strDBName, strProfileName, profileType, iOSTypeMask, varDomainList, Nothing)
-
-                If bSuccess Then
-                    If creationDisposition = ScanProfileCreationDispositionEnum.spDispositionCreateNew Then
-                        bSuccess = SaveProfileInDB(strDBName, strProfileName, profileType, m_strProductVersionNumber)
+                Try
+                    If ScanProfileExists(strProfileName) Then
+                        DeleteProfile(strProfileName)
                     End If
-                Else
-                    strMsg = m_errorProfileSaveFailed
-                    enumError = ScanProfileErrorConstants.spErrorProfileSaveFailed
 
-                    Err.Raise(enumError, m_strClassName, strMsg)
-                End If
+                    bSuccess = SaveProfileDetailsInMDB(strDBName, strProfileName, profileType, iOSTypeMask, varDomainList, Nothing)
 
-                ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
+                    If bSuccess Then
+                        bSuccess = SaveProfileInDB(strDBName, strProfileName, profileType, m_strProductVersionNumber)
+                    Else
+                        strMsg = m_errorProfileSaveFailed
+                        enumError = ScanProfileErrorConstants.spErrorProfileSaveFailed
+
+                        Err.Raise(enumError, m_strClassName, strMsg)
+                    End If
+                Finally
+                    ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
+                End Try
             End If
 
         End If
@@ -786,7 +792,7 @@ ErrHandler:
         End If
 
         'Validate input
-        If IsNothing(Trim(strProfileName)) Then
+        If mGlob.ISEmpty(Trim(strProfileName)) Then
             strMsg = m_errorInvalidProfileName
             Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, strMsg)
         End If
@@ -837,24 +843,24 @@ ErrHandler:
 
             ADConnectionManager.BackEndDatabase = DatabaseOption.MDB
 
-            If ScanProfileExists(strProfileName) Then
-                DeleteProfile(strProfileName)
-            End If
-
-            bSuccess = SaveProfileDetailsInMDB(strDBName, strProfileName, profileType, strAdditionalInfo, Nothing, varSavedComputerList)
-
-            If bSuccess Then
-                If creationDisposition = ScanProfileCreationDispositionEnum.spDispositionCreateNew Then
-                    bSuccess = SaveProfileInDB(strDBName, strProfileName, profileType, m_strProductVersionNumber)
+            Try
+                If ScanProfileExists(strProfileName) Then
+                    DeleteProfile(strProfileName)
                 End If
-            Else
-                strMsg = m_errorImportFailed
-                enumError = ScanProfileErrorConstants.spErrorProfileSaveFailed
 
-                Err.Raise(enumError, m_strClassName, strMsg)
-            End If
+                bSuccess = SaveProfileDetailsInMDB(strDBName, strProfileName, profileType, strAdditionalInfo, Nothing, varSavedComputerList)
 
-            ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
+                If bSuccess Then
+                    bSuccess = SaveProfileInDB(strDBName, strProfileName, profileType, m_strProductVersionNumber)
+                Else
+                    strMsg = m_errorImportFailed
+                    enumError = ScanProfileErrorConstants.spErrorProfileSaveFailed
+
+                    Err.Raise(enumError, m_strClassName, strMsg)
+                End If
+            Finally
+                ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
+            End Try
 
         End If
 
@@ -936,7 +942,7 @@ ErrHandler:
         End If
 
         'Validate input
-        If IsNothing(Trim(strProfileName)) Then
+        If mGlob.ISEmpty(Trim(strProfileName)) Then
             strMsg = m_errorInvalidProfileName
             Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, strMsg)
         End If
@@ -1066,7 +1072,7 @@ ErrHandler:
     Friend Function TryGetProfileName(ByRef strProfileName As String) As Boolean
         Dim result As Boolean
 
-        If Not IsNothing(Trim(m_strProfileName)) Then
+        If Not mGlob.ISEmpty(Trim(m_strProfileName)) Then
             strProfileName = m_strProfileName
             result = True
         Else
@@ -1233,7 +1239,7 @@ ErrHandler:
 
         If CheckObjectInitialized() Then
             'Validate input
-            If Not IsNothing(Trim(strProfileName)) Then
+            If Not mGlob.ISEmpty(Trim(strProfileName)) Then
                 If ScanProfileExists(strProfileName) Then
                     bSuccess = GetProfileOSVersionMask(strProfileName, iosTypeMask)
                 Else
@@ -1792,7 +1798,7 @@ ErrHandler:
         End If
 
         'Validate input
-        If IsNothing(Trim(strProfileName)) Then
+        If mGlob.ISEmpty(Trim(strProfileName)) Then
             strMsg = m_errorInvalidProfileName
             Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, strMsg)
         End If
@@ -1941,7 +1947,7 @@ ErrHandler:
 
                         If ScanProfileExists(strProfileName) Then
 
-                            bSuccess = DeleteProfileFromDB(IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath(m_cdatabaseConnectionFileName, True), ADConnectionManager.GetSQLDBName()), strProfileName)
+                            bSuccess = bSuccess And DeleteProfileFromDB(IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath(m_cdatabaseConnectionFileName, True), ADConnectionManager.GetSQLDBName()), strProfileName)
 
                         Else
                             Err.Raise(ScanProfileErrorConstants.spErrorProfileNotFound, m_strClassName, strMsg)
@@ -1951,6 +1957,9 @@ ErrHandler:
                     Catch ex As Exception
 
                         ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
+                        If Not mGlob.ISEmpty(m_strLogFilePathName) Then
+                            DomainScannerHelper.WriteToLogFile(m_strLogFilePathName, Err.Number, ex.Message, m_strClassName, "DeleteProfile", Nothing)
+                        End If
 
                     End Try
                 End If
@@ -2229,7 +2238,7 @@ ErrHandler:
 
         If CheckObjectInitialized() = True Then
             'Validate input
-            If Not IsNothing(Trim(strProfileName)) Then
+            If Not mGlob.ISEmpty(Trim(strProfileName)) Then
                 bSuccess = ProfileExistsInDB(IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, _
                 CurrentPath(m_cdatabaseConnectionFileName, True), ADConnectionManager.GetSQLDBName()), strProfileName)
             Else
@@ -2969,7 +2978,7 @@ ErrHandler:
         End If
 
         'Validate input
-        If IsNothing(Trim(strProfileName)) Then
+        If mGlob.ISEmpty(Trim(strProfileName)) Then
             strMsg = m_errorInvalidProfileName
             Err.Raise(ScanProfileErrorConstants.spErrorInvalidArgument, m_strClassName, strMsg)
         End If
