@@ -31,6 +31,7 @@ Partial Public Class frmFindProgressDialog
 
         vShowLabel = gProcessingInfo.CurrentProgressLabelVisible
         lblCurrentProcessDescription.Visible = vShowLabel
+        frmProgressDialog_Resize(Me, System.EventArgs.Empty)
 
         ' Paint the dialog and flush pending messages so the status text is visible before the
         ' search begins.
