@@ -24,7 +24,7 @@ Public Class CustomCSVExport
     Public Property ProductVersion As String
     Public Property InputFileName As String
     ''' <summary>
-    ''' AddReportHeader stores both keys and values already wrapped in double quotes.
+    ''' Keys and values are stored as given; StartReportProcessing wraps each in double quotes.
     ''' </summary>
     Public Property ReportHeaders As New Dictionary(Of String, String)
     ''' <summary>
@@ -61,7 +61,7 @@ Public Class CustomCSVExport
     ''' </summary>
     Public Sub AddReportHeader(ByVal HeaderName As String, ByVal HeaderValue As String)
         Try
-            ReportHeaders.Add(DblQuotes(HeaderName), DblQuotes(HeaderValue))
+            ReportHeaders.Add(HeaderName, HeaderValue)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strModuleName, "AddReportHeader")
         End Try
@@ -189,12 +189,14 @@ Public Class CustomCSVExport
                                 ' 5"" disk, and DblQuotes then wraps it as "5"" disk".
                                 If Col_value.Contains("""") Then
                                     Dim strvalue() = Col_value.Split(Chr(34))
+                                    Dim IsFirstPart As Boolean = True
                                     Col_value = ""
                                     For Each TempstrValue In strvalue
-                                        If Not String.IsNullOrEmpty(Col_value) Then
+                                        If Not IsFirstPart Then
                                             Col_value = Col_value & Chr(34) & Chr(34)
                                         End If
                                         Col_value = Col_value & TempstrValue
+                                        IsFirstPart = False
                                     Next
 
 
@@ -221,12 +223,14 @@ Public Class CustomCSVExport
 
                                 If Col_value.Contains("""") Then
                                     Dim strvalue() = Col_value.Split(Chr(34))
+                                    Dim IsFirstPart As Boolean = True
                                     Col_value = ""
                                     For Each TempstrValue In strvalue
-                                        If Not String.IsNullOrEmpty(Col_value) Then
+                                        If Not IsFirstPart Then
                                             Col_value = Col_value & Chr(34) & Chr(34)
                                         End If
                                         Col_value = Col_value & TempstrValue
+                                        IsFirstPart = False
                                     Next
 
                                 End If
@@ -283,6 +287,9 @@ Public Class CustomCSVExport
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strModuleName, "AppendDataReaderforSQL")
+            If CSVWriter IsNot Nothing Then
+                CSVWriter.Close()
+            End If
         End Try
     End Sub
 
@@ -374,12 +381,14 @@ Public Class CustomCSVExport
                                 ' 5"" disk.
                                 If Col_value.Contains("""") Then
                                     Dim strvalue() = Col_value.Split(Chr(34))
+                                    Dim IsFirstPart As Boolean = True
                                     Col_value = ""
                                     For Each TempstrValue In strvalue
-                                        If Not String.IsNullOrEmpty(Col_value) Then
+                                        If Not IsFirstPart Then
                                             Col_value = Col_value & Chr(34) & Chr(34)
                                         End If
                                         Col_value = Col_value & TempstrValue
+                                        IsFirstPart = False
                                     Next
 
 
@@ -403,12 +412,14 @@ Public Class CustomCSVExport
 
                                 If Col_value.Contains("""") Then
                                     Dim strvalue() = Col_value.Split(Chr(34))
+                                    Dim IsFirstPart As Boolean = True
                                     Col_value = ""
                                     For Each TempstrValue In strvalue
-                                        If Not String.IsNullOrEmpty(Col_value) Then
+                                        If Not IsFirstPart Then
                                             Col_value = Col_value & Chr(34) & Chr(34)
                                         End If
                                         Col_value = Col_value & TempstrValue
+                                        IsFirstPart = False
                                     Next
 
 
@@ -459,6 +470,7 @@ Public Class CustomCSVExport
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strModuleName, "AppendDataReaderforMDB")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
 
@@ -609,12 +621,14 @@ Public Class CustomCSVExport
 
                                 If Col_value.Contains("""") Then
                                     Dim strvalue() = Col_value.Split(Chr(34))
+                                    Dim IsFirstPart As Boolean = True
                                     Col_value = ""
                                     For Each TempstrValue In strvalue
-                                        If Not String.IsNullOrEmpty(Col_value) Then
+                                        If Not IsFirstPart Then
                                             Col_value = Col_value & Chr(34) & Chr(34)
                                         End If
                                         Col_value = Col_value & TempstrValue
+                                        IsFirstPart = False
                                     Next
 
 
@@ -648,12 +662,14 @@ Public Class CustomCSVExport
 
                                 If Col_value.Contains("""") Then
                                     Dim strvalue() = Col_value.Split(Chr(34))
+                                    Dim IsFirstPart As Boolean = True
                                     Col_value = ""
                                     For Each TempstrValue In strvalue
-                                        If Not String.IsNullOrEmpty(Col_value) Then
+                                        If Not IsFirstPart Then
                                             Col_value = Col_value & Chr(34) & Chr(34)
                                         End If
                                         Col_value = Col_value & TempstrValue
+                                        IsFirstPart = False
                                     Next
 
 
@@ -731,6 +747,7 @@ SkipHeader:
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strModuleName, "AppendDataReaderforSQL")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
 
@@ -867,12 +884,14 @@ SkipHeader:
 
                                 If Col_value.Contains("""") Then
                                     Dim strvalue() = Col_value.Split(Chr(34))
+                                    Dim IsFirstPart As Boolean = True
                                     Col_value = ""
                                     For Each TempstrValue In strvalue
-                                        If Not String.IsNullOrEmpty(Col_value) Then
+                                        If Not IsFirstPart Then
                                             Col_value = Col_value & Chr(34) & Chr(34)
                                         End If
                                         Col_value = Col_value & TempstrValue
+                                        IsFirstPart = False
                                     Next
 
 
@@ -908,12 +927,14 @@ SkipHeader:
 
                                 If Col_value.Contains("""") Then
                                     Dim strvalue() = Col_value.Split(Chr(34))
+                                    Dim IsFirstPart As Boolean = True
                                     Col_value = ""
                                     For Each TempstrValue In strvalue
-                                        If Not String.IsNullOrEmpty(Col_value) Then
+                                        If Not IsFirstPart Then
                                             Col_value = Col_value & Chr(34) & Chr(34)
                                         End If
                                         Col_value = Col_value & TempstrValue
+                                        IsFirstPart = False
                                     Next
 
 
@@ -985,6 +1006,7 @@ SkipHeader:
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strModuleName, "AppendDataReaderforMDB")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
 
@@ -1054,7 +1076,7 @@ SkipHeader:
 
     ''' <summary>
     ''' Writes every row of a DataGridView, using the column header texts as the header row. No
-    ''' highlighting is applied, and inner double quotes are written unchanged.
+    ''' highlighting is applied, and inner double quotes are doubled.
     ''' </summary>
     Public Sub AppendDataFromGridView(ByRef grd As DataGridView)
         'start
@@ -1086,6 +1108,9 @@ SkipHeader:
                     If EvalLimiter = True Then
                         Continue For
                     End If
+                    If row.IsNewRow Then
+                        Continue For
+                    End If
 
                     If DataAvailable = False Then
                         DataAvailable = True
@@ -1094,17 +1119,16 @@ SkipHeader:
                     For i = 0 To grd.Columns.Count - 1 Step +1
                         If grd.Columns.Count >= 1 Then
 
-                            ' A cell whose Value is Nothing makes ToString throw. The error is
-                            ' logged and the export stops at that row. Only the CRLF pair is
-                            ' replaced.
-                            If row.Cells(i).Value.ToString.Contains(vbCrLf) Then
+                            ' A cell whose Value is Nothing is written as an empty field. Only
+                            ' the CRLF pair is replaced.
+                            If Convert.ToString(row.Cells(i).Value).Contains(vbCrLf) Then
 
                                 Dim Col_value As String = String.Empty
-                                Col_value = row.Cells(i).Value.ToString.Replace(vbCrLf, " ")
+                                Col_value = Convert.ToString(row.Cells(i).Value).Replace(vbCrLf, " ").Replace("""", """""")
 
                                 strline.Append(DblQuotes(Col_value)).Append(",")
                             Else
-                                strline.Append(DblQuotes(CStr(row.Cells(i).Value.ToString))).Append(",")
+                                strline.Append(DblQuotes(Convert.ToString(row.Cells(i).Value).Replace("""", """"""))).Append(",")
                             End If
                         End If
                     Next
@@ -1133,11 +1157,12 @@ SkipHeader:
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strModuleName, "AppendDataFromGridView")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
     ''' <summary>
     ''' Writes every row of a DataTable, using the column names as the header row. No highlighting
-    ''' is applied, and inner double quotes are written unchanged.
+    ''' is applied, and inner double quotes are doubled.
     ''' </summary>
     Public Sub AppendDataFromDatatable(ByRef grd As DataTable)
         'start
@@ -1181,11 +1206,11 @@ SkipHeader:
                             If row(i).ToString.Contains(vbCrLf) Then
 
                                 Dim Col_value As String = String.Empty
-                                Col_value = row(i).ToString.Replace(vbCrLf, " ")
+                                Col_value = row(i).ToString.Replace(vbCrLf, " ").Replace("""", """""")
 
                                 strline.Append(DblQuotes(Col_value)).Append(",")
                             Else
-                                strline.Append(DblQuotes(CStr(row(i).ToString))).Append(",")
+                                strline.Append(DblQuotes(CStr(row(i).ToString.Replace("""", """""")))).Append(",")
                             End If
                         End If
                     Next
@@ -1213,6 +1238,7 @@ SkipHeader:
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strModuleName, "AppendDataFromGridView")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
 
