@@ -220,10 +220,10 @@ Partial Public Class CustomExcelExport
 
                 Next
 
+                IsItemourofList = False
+                IsTextcolorHighlightNeeded = False
                 For Each newheadercell In Headers
 
-                    IsItemourofList = False
-                    IsTextcolorHighlightNeeded = False
                     If IsHighlightNeeded = True AndAlso IsNothing(ItemstoHighlightwithColor) = False Then
 
                         For Each strdetail In SetList
@@ -245,8 +245,7 @@ Partial Public Class CustomExcelExport
                         ' Or evaluates all three calls even when the first one matches.
                         If IsHighlightNeeded = True AndAlso CBool(mGlob.IsListContaningItem(dataReader(newheadercell).ToString, ItemstoHiglight, newheadercell, IsHighlightItem) Or mGlob.IsListContaningPermissioons(dataReader(newheadercell).ToString, PermissionstoHighlight, newheadercell, IsHighlitPermission) Or mGlob.IsListContaningselectedAccounts(dataReader(newheadercell).ToString, AccounttoHighlight, newheadercell, isHighlitAccount)) Then
                             IsItemourofList = True
-                            ' Leaving the header loop keeps IsItemourofList set; a later
-                            ' header would reset it.
+                            ' The scan stops at the first header that matches.
                             Exit For
                         End If
 
@@ -363,9 +362,10 @@ Partial Public Class CustomExcelExport
                             ''get column header and insert into the xml writer
                             Dim sheetheaderrow As New Row()
                             ExcelReportwriter.WriteStartElement(sheetheaderrow)
-                            ' Headings on later sheets list every entry of Headers, with no
-                            ' style index and no stop at ColumnName.
+                            ' Headings on later sheets list the entries of Headers before
+                            ' ColumnName, with no style index.
                             For Each columnheader As String In Headers
+                                If String.Equals(columnheader, ColumnName, StringComparison.InvariantCultureIgnoreCase) Then Exit For
                                 Dim newheadercell As New Cell()
                                 newheadercell.DataType = CellValues.String
                                 Dim newheadercellvalue As New CellValue()
@@ -385,6 +385,7 @@ Partial Public Class CustomExcelExport
 
                     Else
                         Call mGlob.WriteToLog(Err.Number, "Exiting since there are no more sheets to fill data", MODULE_NAME, "AppendDatareaderforMDB")
+                        ExcelReportwriter.WriteEndElement()
                         Exit Sub
                     End If
 
