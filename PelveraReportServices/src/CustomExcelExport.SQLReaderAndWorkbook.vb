@@ -312,6 +312,7 @@ ColumnScanCompleted:
                         ExcelReportwriter.WriteStartElement(New Row())
                     Else
                         mGlob.WriteToLog(CStr(Err.Number), "Exiting since there are no more sheets to fill data", MODULE_NAME, "AppendDatareaderforSQL")
+                        ExcelReportwriter.WriteEndElement()
                         Exit Sub
                     End If
 
