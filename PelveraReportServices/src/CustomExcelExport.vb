@@ -233,7 +233,7 @@ Partial Public Class CustomExcelExport
                 attributes.Add(New DocumentFormat.OpenXml.OpenXmlAttribute("min", Nothing, "1"))
                 attributes.Add(New DocumentFormat.OpenXml.OpenXmlAttribute("max", Nothing, CStr(ExcelColumnCount)))
                 attributes.Add(New DocumentFormat.OpenXml.OpenXmlAttribute("width", Nothing, "25"))
-                attributes.Add(New DocumentFormat.OpenXml.OpenXmlAttribute("bestfit", Nothing, "1"))
+                attributes.Add(New DocumentFormat.OpenXml.OpenXmlAttribute("bestFit", Nothing, "1"))
                 ExcelReportwriter.WriteStartElement(New DocumentFormat.OpenXml.Spreadsheet.Column, attributes)
                 ExcelReportwriter.WriteEndElement()
                 ExcelReportwriter.WriteEndElement()
