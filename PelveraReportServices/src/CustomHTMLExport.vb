@@ -146,6 +146,7 @@ Public Class CustomHTMLExport
     Private _IsReportInitialized As Boolean
     Private _IsRecordSetAdded As Boolean
     Private _HTMLWriter As StreamWriter
+    Private _IsCommentColumnAdded As Boolean
 #End Region
 
 #Region " Public Methods "
@@ -212,6 +213,7 @@ Public Class CustomHTMLExport
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
                         state = True
+                        _IsCommentColumnAdded = True
                     End If
 
                     HTMLWriter.WriteLine("    </Tr>")
@@ -408,6 +410,13 @@ Public Class CustomHTMLExport
                         ' several columns.
                         strHtmlData.Length = 0
                     Next
+                    If _IsCommentColumnAdded Then
+                        If ishighlight Then
+                            HTMLWriter.WriteLine("     <Td> <font color=red>" + GetHighlightcomments(isItemHighlight, isPermissionHighlight, isAccountHighlight) + "</font></Td>")
+                        Else
+                            HTMLWriter.WriteLine("     <Td> </Td>")
+                        End If
+                    End If
                     HTMLWriter.WriteLine("    </Tr>")
 
                     recordsTraversed += 1
@@ -439,6 +448,7 @@ Public Class CustomHTMLExport
             ' Errors are logged and not rethrown, so a caller cannot tell a failed append from a
             ' finished one.
             WriteToLog(Err.Number, Err.Description, strsourceNames, "AppendDataReaderComparisonforSQL")
+            If HTMLWriter IsNot Nothing Then HTMLWriter.Close()
         End Try
     End Sub
 
@@ -486,6 +496,7 @@ Public Class CustomHTMLExport
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
                         state = True
+                        _IsCommentColumnAdded = True
                     End If
 
                     HTMLWriter.WriteLine("    </Tr>")
@@ -661,6 +672,13 @@ Public Class CustomHTMLExport
                         ' Clears the builder for the next cell.
                         strHtmlData.Length = 0
                     Next
+                    If _IsCommentColumnAdded Then
+                        If ishighlight Then
+                            HTMLWriter.WriteLine("     <Td> <font color=red>" + GetHighlightcomments(isItemHighlight, isPermissionHighlight, isAccountHighlight) + "</font></Td>")
+                        Else
+                            HTMLWriter.WriteLine("     <Td> </Td>")
+                        End If
+                    End If
                     HTMLWriter.WriteLine("    </Tr>")
 
                     recordsTraversed += 1
@@ -686,6 +704,7 @@ Public Class CustomHTMLExport
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strsourceNames, "AppendDataReaderComparisonforMDB")
+            If HTMLWriter IsNot Nothing Then HTMLWriter.Close()
         End Try
     End Sub
 
@@ -726,11 +745,12 @@ Public Class CustomHTMLExport
                         End If
                     Next
                     ' The comment column appears only for plain highlighting with neither colour
-                    ' dictionary. state is set only in the call that writes the header, so later
-                    ' append calls on the same report write no comment cell.
+                    ' dictionary. It is recorded for the instance, so later append calls on the
+                    ' same report also write a comment cell.
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing And ItemstoHighlightwithBackColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
                         state = True
+                        _IsCommentColumnAdded = True
                     End If
 
                     HTMLWriter.WriteLine("    </Tr>")
@@ -864,7 +884,7 @@ Public Class CustomHTMLExport
                     Next
                     ' A highlighted row whose remark comes back empty gets no comment cell. An
                     ' unhighlighted row gets a blank one.
-                    If state = True Then
+                    If state = True OrElse _IsCommentColumnAdded Then
                         If ishighlight Then
                             Dim remark As String = GetHighlightcomments(isItemHighlight, isPermissionHighlight, isAccountHighlight)
                             If Not String.IsNullOrEmpty(remark) Then
@@ -898,6 +918,7 @@ Public Class CustomHTMLExport
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strsourceNames, "AppendDataReaderforMDB")
+            If HTMLWriter IsNot Nothing Then HTMLWriter.Close()
         End Try
 
     End Sub
@@ -936,11 +957,12 @@ Public Class CustomHTMLExport
 
                         End If
                     Next
-                    ' Comment column only for plain highlighting; state is set only in the call
-                    ' that writes the header.
+                    ' Comment column only for plain highlighting. It is recorded for the instance,
+                    ' so later append calls on the same report also write a comment cell.
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing And ItemstoHighlightwithBackColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
                         state = True
+                        _IsCommentColumnAdded = True
                     End If
 
                     HTMLWriter.WriteLine("    </Tr>")
@@ -1066,7 +1088,7 @@ Public Class CustomHTMLExport
 
                     ' A highlighted row with an empty remark gets no comment cell; an
                     ' unhighlighted row gets a blank one.
-                    If state = True Then
+                    If state = True OrElse _IsCommentColumnAdded Then
                         If ishighlight Then
                             Dim remark As String = GetHighlightcomments(isItemHighlight, isPermissionHighlight, isAccountHighlight)
                             If Not String.IsNullOrEmpty(remark) Then
@@ -1099,6 +1121,7 @@ Public Class CustomHTMLExport
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strsourceNames, "AppendDataReaderforSql")
+            If HTMLWriter IsNot Nothing Then HTMLWriter.Close()
         End Try
 
     End Sub
@@ -1270,7 +1293,7 @@ Public Class CustomHTMLExport
 
                         If objRecords.Columns.Count >= 1 Then
 
-                            If IsDBNull(row.Cells(iCol).Value.ToString()) Then
+                            If IsDBNull(row.Cells(iCol).Value) OrElse row.Cells(iCol).Value Is Nothing Then
                                 strHtmlData.Append(Replace((Replace((Replace("", "<", "&lt;")), ">", "&gt;")), vbCrLf, "<Br/>"))
                                 If strHtmlData.ToString() = "" Then
                                     strHtmlData.Append("&nbsp;")
@@ -1309,6 +1332,7 @@ Public Class CustomHTMLExport
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strsourceNames, "AppendDataFromGridView")
+            If HTMLWriter IsNot Nothing Then HTMLWriter.Close()
         End Try
     End Sub
 
@@ -1384,6 +1408,7 @@ Public Class CustomHTMLExport
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strsourceNames, "AppendDataFromGridView")
+            If HTMLWriter IsNot Nothing Then HTMLWriter.Close()
         End Try
     End Sub
 
