@@ -387,6 +387,9 @@ Public Class ExportOptions
         Finally
 
             If Not ACN Is Nothing Then
+                If ACN.state = 1 Then
+                    ACN.close()
+                End If
                 ACN = Nothing
             End If
             If Not abTables Is Nothing Then
@@ -430,9 +433,11 @@ Public Class ExportOptions
                 txtFileName.Text = defaultfname
             End If
             If Not String.IsNullOrEmpty(_exporSettingsInfo.ExportFormat) Then
-                ' A saved format that is not in the list leaves the selection as it was.
+                ' A saved format that is not in the list falls back to the first entry.
                 If Me.cmbFileType.Items.Contains(_exporSettingsInfo.ExportFormat) Then
                     Me.cmbFileType.Text = _exporSettingsInfo.ExportFormat
+                Else
+                    Me.cmbFileType.Text = Me.cmbFileType.Items(0).ToString
                 End If
             Else
                 Me.cmbFileType.Text = Me.cmbFileType.Items(0).ToString
