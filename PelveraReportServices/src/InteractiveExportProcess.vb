@@ -176,6 +176,8 @@ Public Class InteractiveExportProcess
     ''' as the final argument.
     ''' </summary>
     Public Sub ExportInteractiveMDB(ByVal MDBfilename As String, ByVal strQuery As String, Optional ByVal IsHighlightNeeded As Boolean = False, Optional ByVal ItemstoHighlightwithColor As Dictionary(Of String, String) = Nothing, Optional Columnkey As String = "", Optional ByVal ItemstoHiglight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccountstoHighlight As List(Of String) = Nothing)
+        Dim MyConnection As OleDbConnection = Nothing
+        Dim MyDataReader As OleDb.OleDbDataReader = Nothing
         Try
             ReportFormat = objExportSettingsInfo.ExportFormat
             Dim strValue As String = String.Empty
@@ -260,7 +262,7 @@ Public Class InteractiveExportProcess
                     .StartReportProcessing()
                 End With
             End If
-            Dim MyConnection As OleDbConnection = New OleDbConnection
+            MyConnection = New OleDbConnection
             Dim MyCommand As OleDbCommand = New OleDbCommand
             Dim lstColumnNames As List(Of String) = New List(Of String)
             Dim strConnectionString As String
@@ -275,7 +277,7 @@ Public Class InteractiveExportProcess
             MyCommand.CommandType = CommandType.Text
             ' The query runs twice: once here as a streaming reader on MyConnection, and once
             ' through the adapter below.
-            Dim MyDataReader As OleDb.OleDbDataReader = MyCommand.ExecuteReader()
+            MyDataReader = MyCommand.ExecuteReader()
             Dim MyDatatable As DataTable = New DataTable
             ' This adapter opens its own connection from the connection string, separate from
             ' MyConnection. Its filled table is used only to read the column names, but it still
@@ -303,9 +305,17 @@ Public Class InteractiveExportProcess
                     objExcelExport.AppendDatareaderforMDB(MyDataReader, lstColumnNames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccountstoHighlight, Nothing)
                     objExcelExport.EndReportProcessing("")
                 End If
+            Else
+                If objExportSettingsInfo.ExportFormat = "HTML" Then
+                    objHTMLExport.EndReportProcessing("")
+                ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
+                    objCSVExport.EndReportProcessing("")
+                ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
+                    objExcelExport.EndReportProcessing("")
+                End If
             End If
-            ' Cleanup runs only on the success path. If an exception is thrown, execution jumps to
-            ' the Catch and skips these lines.
+            ' These lines run on the success path. The Finally below also closes the reader and
+            ' connection when an exception is thrown.
             MyDataReader.Close()
             MyDataAdapter.Dispose()
             MyDatatable = Nothing
@@ -313,6 +323,9 @@ Public Class InteractiveExportProcess
             MyConnection.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strAssemblyName, "ExportFromGridView")
+        Finally
+            If MyDataReader IsNot Nothing Then MyDataReader.Close()
+            If MyConnection IsNot Nothing Then MyConnection.Close()
         End Try
     End Sub
 
@@ -323,6 +336,8 @@ Public Class InteractiveExportProcess
     ''' arguments are not read anywhere in this method.
     ''' </summary>
     Public Sub ExportInteractiveSQL(ByVal SQLQuery As String, ByVal DatabaseName As String, ByVal SqlServername As String, ByVal AuthenticationMode As AuthenticationMode, ByVal UserName As String, ByVal Password As String, Optional ByVal IsHighlightNeeded As Boolean = False, Optional ByVal ItemstoHighlightwithColor As Dictionary(Of String, String) = Nothing, Optional Columnkey As String = "", Optional ByVal ItmestoHighlight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccountstoHighlight As List(Of String) = Nothing)
+        Dim MyDataReader As SqlDataReader = Nothing
+        Dim MyConnection As SqlConnection = Nothing
         Try
             ReportFormat = objExportSettingsInfo.ExportFormat
             Dim strValue As String = String.Empty
@@ -407,11 +422,11 @@ Public Class InteractiveExportProcess
                 End With
 
             End If
-            Dim MyDataReader As SqlDataReader = Nothing
+            MyDataReader = Nothing
             Dim connectionString As String
             connectionString = String.Empty
             Dim MyCommand As SqlCommand = New SqlCommand
-            Dim MyConnection As SqlConnection = New SqlConnection
+            MyConnection = New SqlConnection
             Dim MyDatatable As DataTable
             MyDatatable = Nothing
             Dim lstColumnNames As List(Of String) = New List(Of String)
@@ -458,14 +473,17 @@ Public Class InteractiveExportProcess
                 MyCommand = Nothing
             End If
 
-            ' Cleanup runs only on the success path. If an exception is thrown, these lines are
-            ' skipped.
+            ' These lines run on the success path. The Finally below also closes the reader and
+            ' connection when an exception is thrown.
             MyDataReader.Close()
             Myadapter.Dispose()
             MyDatatable.Dispose()
             MyConnection.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strAssemblyName, "ExportFromGridView")
+        Finally
+            If MyDataReader IsNot Nothing Then MyDataReader.Close()
+            If MyConnection IsNot Nothing Then MyConnection.Close()
         End Try
     End Sub
 
