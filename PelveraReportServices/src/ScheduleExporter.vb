@@ -345,35 +345,38 @@ L0:
                 sConnectionString = "Data Source=" & strSQLServerName & ";Initial Catalog=" & DatabaseName & ";Integrated Security=SSPI"
             End If
             objSqlConnection = New SqlConnection(sConnectionString)
-            objSqlConnection.Open()
-            objSqlCommand = New SqlCommand
-            objSqlCommand.Connection = objSqlConnection
-            objSqlCommand.CommandText = SQLQuery
-            ' The reader is handed over unread, and the formatter consumes the rows. The reader
-            ' and connection are closed only after the formatter call returns.
-            objSqlDatareader = objSqlCommand.ExecuteReader()
-            If Not objSqlDatareader Is Nothing Then
-                ' Column names are collected in ordinal order. Duplicate names from the query stay
-                ' as separate entries.
-                For iColumnCount As Integer = 0 To objSqlDatareader.FieldCount - 1
-                    ObjVariablelist.Add(objSqlDatareader.GetName(iColumnCount))
-                Next
-                ' A command that returns no columns, such as a statement with no result set, skips
-                ' the formatter call entirely, so nothing is appended.
-                If ObjVariablelist.Count > 0 Then
-                    'Pass the Data apart from Headers and Data for the processing for the respective Custom Formatter.
-                    If IsCompareACLs Then
-                        ' Only the compare-ACL variant receives IsCompareACLs and ColumnName. The
-                        ' other variant never sees ColumnName.
-                        Call CustomformatObject.AppendDatareaderforCompareACLUsingSQL(objSqlDatareader, ObjVariablelist, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
-                    Else
-                        Call CustomformatObject.AppendDatareaderforSQL(objSqlDatareader, ObjVariablelist, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
+            Try
+                objSqlConnection.Open()
+                objSqlCommand = New SqlCommand
+                objSqlCommand.Connection = objSqlConnection
+                objSqlCommand.CommandText = SQLQuery
+                ' The reader is handed over unread, and the formatter consumes the rows. The reader
+                ' and connection are closed only after the formatter call returns.
+                objSqlDatareader = objSqlCommand.ExecuteReader()
+                If Not objSqlDatareader Is Nothing Then
+                    ' Column names are collected in ordinal order. Duplicate names from the query stay
+                    ' as separate entries.
+                    For iColumnCount As Integer = 0 To objSqlDatareader.FieldCount - 1
+                        ObjVariablelist.Add(objSqlDatareader.GetName(iColumnCount))
+                    Next
+                    ' A command that returns no columns, such as a statement with no result set, skips
+                    ' the formatter call entirely, so nothing is appended.
+                    If ObjVariablelist.Count > 0 Then
+                        'Pass the Data apart from Headers and Data for the processing for the respective Custom Formatter.
+                        If IsCompareACLs Then
+                            ' Only the compare-ACL variant receives IsCompareACLs and ColumnName. The
+                            ' other variant never sees ColumnName.
+                            Call CustomformatObject.AppendDatareaderforCompareACLUsingSQL(objSqlDatareader, ObjVariablelist, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                        Else
+                            Call CustomformatObject.AppendDatareaderforSQL(objSqlDatareader, ObjVariablelist, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
+                        End If
                     End If
                 End If
-            End If
-            objSqlDatareader.Close()
-            objSqlConnection.Close()
-            System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
+            Finally
+                If objSqlDatareader IsNot Nothing Then objSqlDatareader.Close()
+                objSqlConnection.Close()
+            End Try
+            System.Windows.Forms.Cursor.Current = Cursors.Default
 
 
         Catch ex As Exception
@@ -419,7 +422,7 @@ L0:
             objExportSettings.ReportHeadervalues = ReportHeadervalues
             System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
 
-            Dim ObjdbDataReader As OleDbDataReader
+            Dim ObjdbDataReader As OleDbDataReader = Nothing
             Dim ObjOleDbConnection As New OleDbConnection
             Dim ObjOleDbCommand As New OleDbCommand
             Dim ObjVariablelist As New Generic.List(Of String)
@@ -429,32 +432,35 @@ L0:
             ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & MDBFilename & ";"
 
             ObjOleDbConnection.ConnectionString = ConnectionString
-            ObjOleDbConnection.Open()
-            ObjOleDbCommand.Connection = ObjOleDbConnection
-            'Search the current Table or query or View of the current database
-            ObjOleDbCommand.CommandText = StrQuery
-            ObjOleDbCommand.CommandType = CommandType.Text
-            ObjdbDataReader = ObjOleDbCommand.ExecuteReader()
-            If Not ObjdbDataReader Is Nothing Then
-                For iColumnCount As Integer = 0 To ObjdbDataReader.FieldCount - 1
-                    ObjVariablelist.Add(ObjdbDataReader.GetName(iColumnCount))
-                Next
-                If ObjVariablelist.Count > 0 Then
-                    'Pass the Data apart from Headers and Data for the processing for the respective Custom Formatter.
-                    If IsCompareACLs Then
-                        ' The same rules apply as in the SQL path: the formatter reads the rows,
-                        ' and the compare variant alone gets IsCompareACLs and ColumnName.
-                        Call CustomformatObject.AppendDatareaderforCompareACLUsingMDB(ObjdbDataReader, ObjVariablelist, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
-                    Else
-                        Call CustomformatObject.AppendDatareaderforMDB(ObjdbDataReader, ObjVariablelist, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
+            Try
+                ObjOleDbConnection.Open()
+                ObjOleDbCommand.Connection = ObjOleDbConnection
+                'Search the current Table or query or View of the current database
+                ObjOleDbCommand.CommandText = StrQuery
+                ObjOleDbCommand.CommandType = CommandType.Text
+                ObjdbDataReader = ObjOleDbCommand.ExecuteReader()
+                If Not ObjdbDataReader Is Nothing Then
+                    For iColumnCount As Integer = 0 To ObjdbDataReader.FieldCount - 1
+                        ObjVariablelist.Add(ObjdbDataReader.GetName(iColumnCount))
+                    Next
+                    If ObjVariablelist.Count > 0 Then
+                        'Pass the Data apart from Headers and Data for the processing for the respective Custom Formatter.
+                        If IsCompareACLs Then
+                            ' The same rules apply as in the SQL path: the formatter reads the rows,
+                            ' and the compare variant alone gets IsCompareACLs and ColumnName.
+                            Call CustomformatObject.AppendDatareaderforCompareACLUsingMDB(ObjdbDataReader, ObjVariablelist, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                        Else
+                            Call CustomformatObject.AppendDatareaderforMDB(ObjdbDataReader, ObjVariablelist, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
+                        End If
                     End If
-                End If
 
-            End If
-            'Cleaing the objects used in this function
-            ObjdbDataReader.Close()
-            ' These closes run only when no exception occurred above.
-            ObjOleDbConnection.Close()
+                End If
+            Finally
+                'Cleaing the objects used in this function
+                If ObjdbDataReader IsNot Nothing Then ObjdbDataReader.Close()
+                ' These closes run whether or not an exception occurred above.
+                ObjOleDbConnection.Close()
+            End Try
         Catch ex As Exception
             WriteToLog(Err.Number.ToString(), ex.Message, _strModulename, "ScheduleReportExportMDB")
         End Try
