@@ -157,10 +157,15 @@ ErrHndl:
         If objRecordset Is Nothing Then Exit Sub
 
         If objRecordset.State = 1 Then
+            On Error Resume Next
             objRecordset.Close()
             If Err.Number <> 0 Then
+                WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CloseRecordset")
+                On Error GoTo ErrHndl
                 objRecordset.CancelUpdate()
+                objRecordset.Close()
             End If
+            On Error GoTo ErrHndl
         End If
 
         ' Passing False closes the recordset but leaves the reference, so the object can be
