@@ -62,6 +62,11 @@ Partial Public Class ADConnectionManager
                 objBindedObjectReference.Security_.ImpersonationLevel = 3
             End If
 
+        Else
+            ReDim varErrorInfo(1)
+            varErrorInfo(0) = Err.Number
+            varErrorInfo(1) = Err.Description
+            WMIOpenObjectEx = False
         End If
         blnResult = WMIOpenObjectEx
         Return blnResult
