@@ -132,6 +132,8 @@ Partial Public Class ADConnectionManager
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeBinding for domain=" & strDomainName)
             chk = False
 
+        Finally
+            If Not obj Is Nothing Then obj.Dispose()
         End Try
         MakeBinding = chk
     End Function
