@@ -448,13 +448,15 @@ L1:
             ' above set.
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeBindingInvisibleMode for domain=" & strDomainName)
             blnIsConnected = False
+        Finally
+            If Not DomainController Is Nothing Then DomainController.Dispose()
         End Try
         MakeBindingInvisibleMode = blnIsConnected
     End Function
     Public Shared Function MakeForestBindingInvisibleMode(ByVal strDCName As String, ByVal Username As String, ByVal Password As String, Optional ByVal IsLocal As Boolean = False, Optional ByVal ParentWindow As IWin32Window = Nothing) As Boolean
 
         Dim blnIsConnected As Boolean = False
-        Dim RootDSE As DirectoryEntry
+        Dim RootDSE As DirectoryEntry = Nothing
         Try
             If IsLocal = False Then
                 If (Not String.IsNullOrEmpty(strDCName)) Then
@@ -482,6 +484,8 @@ L1:
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeForestBindingInvisibleMode for DC=" & strDCName)
             blnIsConnected = False
+        Finally
+            If Not RootDSE Is Nothing Then RootDSE.Dispose()
         End Try
         MakeForestBindingInvisibleMode = blnIsConnected
     End Function
