@@ -198,9 +198,9 @@ Partial Public Class CustomExcelExport
                         Next
                     End If
                 Next
+                Flag = False
+                IstagColor = False
                 For Each sHeader As String In Headers
-                    Flag = False
-                    IstagColor = False
                     ' When a text-colour dictionary is given, Continue For skips the list
                     ' checks below, so the two highlighting modes never combine. Only the
                     ' first key that matches a cell sets textcolor.
@@ -342,6 +342,7 @@ Partial Public Class CustomExcelExport
                             Dim oRow1 = New DocumentFormat.OpenXml.Spreadsheet.Row()
                             ExcelReportwriter.WriteStartElement(oRow1)
                             For Each sHeader As String In Headers
+                                If String.Equals(sHeader, ColumnName, StringComparison.InvariantCultureIgnoreCase) Then Continue For
                                 Dim ocell = New DocumentFormat.OpenXml.Spreadsheet.Cell()
                                 ocell.DataType = CellValues.String
                                 Dim oHCell = New CellValue()
@@ -361,7 +362,8 @@ Partial Public Class CustomExcelExport
                         'no more sheets to fill data, exit
                         WriteToLog(Err.Number, "Exiting since there are no more sheets to fill data", MODULE_NAME, "AppendDatareaderforMDB")
                         ' There are no more sheets, so any rows still in the reader are left
-                        ' unread and are not exported.
+                        ' unread and are not exported. The open data row is closed first.
+                        ExcelReportwriter.WriteEndElement()
                         Exit Sub
                     End If
 
