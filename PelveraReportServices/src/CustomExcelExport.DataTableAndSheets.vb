@@ -160,6 +160,7 @@ Partial Public Class CustomExcelExport
                         ExcelReportwriter.WriteStartElement(New Row)
                     Else
                         WriteToLog(Err.Number, "Exiting since there are no more sheets to fill data", MODULE_NAME, "AppendDatafromDataTable")
+                        ExcelReportwriter.WriteEndElement()
                         Exit Sub
                     End If
                 End If
@@ -292,7 +293,7 @@ Partial Public Class CustomExcelExport
                 attributes.Add(New OpenXmlAttribute("min", Nothing, "1"))
                 attributes.Add(New OpenXmlAttribute("max", Nothing, CStr(ExcelColumnCount)))
                 attributes.Add(New OpenXmlAttribute("width", Nothing, "25"))
-                attributes.Add(New OpenXmlAttribute("bestfit", Nothing, "1"))
+                attributes.Add(New OpenXmlAttribute("bestFit", Nothing, "1"))
                 ExcelReportwriter.WriteStartElement(New Column(), attributes)
                 ExcelReportwriter.WriteEndElement() ' column
                 ExcelReportwriter.WriteEndElement() ' columns
