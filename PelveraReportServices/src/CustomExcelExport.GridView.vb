@@ -286,6 +286,7 @@ Partial Public Class CustomExcelExport
 							ExcelReportwriter.WriteStartElement(New Row())
 						Else
 							WriteToLog(Err.Number, "Exiting since there are no more sheets to fill data", MODULE_NAME, NameOf(AppendDataFromGridView))
+							ExcelReportwriter.WriteEndElement()
 							Exit Sub
 						End If
 					End If
