@@ -377,6 +377,7 @@ Partial Public Class CustomExcelExport
                     Else
                         ' With no further sheet, the remaining reader rows are not written.
                         WriteToLog(Err.Number, "Exiting since there are no more sheets to fill data", MODULE_NAME, "AppendDatareaderforMDB")
+                        ExcelReportwriter.WriteEndElement()
                         Exit Sub
                     End If
 
