@@ -28,7 +28,7 @@ Public Class ReportServicesTests
         Next
         mGlob.CloseRecordset(rs)
         mGlob.OpenRecordSet(rs, "Select * from [tblVMSettings]", cn, mGlob.CursorTypeEnum.adOpenKeyset, mGlob.LockTypeEnum.adLockOptimistic)
-        Dim settings() As String = {"Memory", "", "Startup RAM", "2048 MB", "Processor", "", "Virtual processors", "2"}
+        Dim settings() As String = {"Memory", "", "Startup RAM", "2048 MB", "Processor", "", "Virtual processors", "2", "Notes", """Gold"" image"}
         For i = 0 To settings.Length - 1 Step 2
             rs.AddNew() : rs("Attributes") = settings(i) : rs("Value") = settings(i + 1) : rs("Sno") = i : rs.Update()
         Next
@@ -46,7 +46,7 @@ Public Class ReportServicesTests
     ' Exports a query as the runner does and returns the file's text (an XLSX file's first sheet).
     Private Function ScheduledExport(ByVal format As String, ByVal query As String, Optional ByVal vmSettingColours As Dictionary(Of String, String) = Nothing) As String
         Dim result As Object = Nothing
-        Dim exporter As New ScheduleExporter("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", Now.ToString, format, result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}, {"Source", "HV01"}}, 10, 0)
+        Dim exporter As New ScheduleExporter("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", Now.ToString, format, result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}, {"Source", "HV01"}}, 10, 2)
         exporter.ScheduleReportExportMDB(result, db, query, vmSettingColours IsNot Nothing, Nothing, "Attributes", Nothing, Nothing, Nothing, False, vmSettingColours, "")
         exporter.EndCustomExportprocess(result, "")
         Return FileText(IO.Path.Combine(folder, "Summary." & format))
@@ -77,6 +77,11 @@ Public Class ReportServicesTests
         Dim text = ScheduledExport(format, SummaryQuery)
         Assert.Equal(10, VmRows(text))
         Assert.Contains("vm10", text)
+        If format = "CSV" Then
+            ' Report headers are quoted once; inner quotes, a leading one too, are doubled.
+            Assert.Contains("""Source"",""HV01""", text)
+            Assert.Contains("""Notes"",""""""Gold"""" image""", ScheduledExport(format, "SELECT [Attributes], [Value] FROM [tblVMSettings] ORDER BY [Sno]"))
+        End If
     End Sub
 
     <Fact>
@@ -84,6 +89,8 @@ Public Class ReportServicesTests
         Dim text = ScheduledExport("XLSX", "SELECT [Attributes], [Value] FROM [tblVMSettings] ORDER BY [Sno]", New Dictionary(Of String, String) From {{"Memory", "Bisque"}, {"Processor", "Bisque"}})
         ' Style 15 is the back colour; the key column is the first of two.
         Assert.Equal({"Memory", "Processor"}, Regex.Matches(text, "<x:c s=""15"" t=""str""><x:v>(\w+)</x:v>").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
+        ' The column widths as the worksheet schema names them.
+        Assert.Contains(" bestFit=""1""", text)
     End Sub
 
 
@@ -123,10 +130,15 @@ Public Class ReportServicesTests
         Assert.Equal(10, VmRows(IO.File.ReadAllText(file)))
     End Sub
 
-    <Fact>
-    Public Sub GridExportReportsSuccess()
+    <Theory>
+    <InlineData("XLSX")>
+    <InlineData("CSV")>
+    <InlineData("HTML")>
+    Public Sub GridExportReportsSuccess(ByVal format As String)
         Dim grid As New DataGridView With {.AllowUserToAddRows = False}
         grid.Columns.Add("VM Name", "VM Name")
+        ' A column whose cells are left empty (Nothing).
+        grid.Columns.Add("Notes", "Notes")
         For i = 1 To 15 : grid.Rows.Add("vm" & i) : Next
         Dim ok As Boolean
         ' The dialog of Main's constructor is cancelled; the grid's is confirmed.
@@ -136,9 +148,9 @@ Public Class ReportServicesTests
                                   report.ReportName = "Grid"
                                   report.Grd = grid
                                   ok = report.ExportReportsUsingCustomExport()
-                              End Sub, ExportOptionsAnswers(Nothing, "XLSX"))
+                              End Sub, ExportOptionsAnswers(Nothing, format))
         Assert.True(ok)
         Assert.Equal({"Export", "HyperVManagementSuite"}, captions)
-        Assert.Equal(10, VmRows(FileText(Assert.Single(Exported("Grid.XLSX")))))
+        Assert.Equal(10, VmRows(FileText(Assert.Single(Exported("Grid." & format)))))
     End Sub
 End Class
