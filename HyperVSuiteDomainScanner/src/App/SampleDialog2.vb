@@ -26,7 +26,8 @@ Friend Class SampleDialog2
     Private Sub frmPingSampleScreen_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         Me.Text = "Sample"
 
-        ' All three controls share position (0,0), so hide them all and then show at most one.
+        ' All four controls share position (0,0), so hide them all and then show at most one.
+        ImgDomainList.Visible = False
         imgComputerList.Visible = False
         imgIPAddressList.Visible = False
         lblText.Visible = False
