@@ -20,12 +20,13 @@ Public Class frmSample
     End Sub
 
     ''' <summary>
-    ''' Hides both import pictures and the message, then shows the matching picture, or the message
-    ''' for any other known type. An unknown type keeps the title "Sample" and shows none of the
-    ''' three. _imgDomainList is never hidden here.
+    ''' Hides the domain picture, both import pictures and the message, then shows the matching
+    ''' picture, or the message for any other known type. An unknown type keeps the title "Sample"
+    ''' and shows none of them.
     ''' </summary>
     Private Sub frmSample_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         Me.Text = "Sample"
+        Me._imgDomainList.Visible = False
         Me.imgComputerList.Visible = False
         Me.imgIPAddressList.Visible = False
         Me.lblText.Visible = False
