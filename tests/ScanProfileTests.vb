@@ -79,6 +79,8 @@ Public Class ScanProfileTests
     Public Sub AComputerListProfileIsReadBackByDomainAndNotCreatedTwice()
         Dim hosts As Object = New Object() {"HVLAB\HV02", "CHILD\HV03", "HVLAB\HV01"}
         Assert.True(profile.CreateProfileFromComputerList("Favorites", ScanProfile.ScanProfileTypeEnum.spTypeSelectedComputerList, ScanProfile.ScanProfileCreationDispositionEnum.spDispositionCreateNew, hosts))
+        ' A blank name is refused, so no nameless profile is saved beside it.
+        Assert.ThrowsAny(Of Exception)(Sub() profile.CreateProfileFromComputerList(" ", ScanProfile.ScanProfileTypeEnum.spTypeSelectedComputerList, ScanProfile.ScanProfileCreationDispositionEnum.spDispositionCreateNew, hosts))
         Dim names As Object = Nothing, domains As Object = Nothing
         Assert.True(profile.GetSavedProfiles(names))
         Assert.Equal({"Favorites"}, CType(names, Object()).Select(Function(n) CStr(n)))
