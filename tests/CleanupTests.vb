@@ -104,6 +104,8 @@ Public Class CleanupTests
 
     <Fact>
     Public Sub CleanupRemovesTasksCredentialsAndDataFiles()
+        ' The common application data folder holds a folder with a folder inside it.
+        IO.Directory.CreateDirectory(IO.Path.Combine(mGlob.CommonAppDataPath, "Logs", "2024"))
         RunCleanup(True)
         Assert.Equal({False, False, False, False, False}, Remaining())
         Assert.False(IO.Directory.Exists(data))
