@@ -244,7 +244,7 @@ ErrHand:
             ' A forced refresh skips the status check and always clears and recollects.
             If blnRefreshData Then
             Else
-                strStatus = GetReportStatus(.GStr_Domain, domain_name, src, blnInGUI, .GetTableResName(host_name), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain)), domain_name, src, blnInGUI, .GetTableResName(host_name), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
                 If strStatus = "Error" Then
                     Exit Function
                 Else
@@ -304,11 +304,11 @@ ErrHand:
                     End If
                 Else
                     If IS_RESOURCE_DOMAIN Then
-                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("DVDDrive", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_HOST Then
-                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("DVDDrive", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Host) & " And ReportName=" & Quotes(.CollectionKey))
                     ElseIf IS_RESOURCE_VM Then
-                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey))
+                        modGlob.ZapSQLTable(GetSQLTablesPrefixName("DVDDrive", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.Gstr_VM) & " And ReportName=" & Quotes(.CollectionKey))
                     End If
                 End If
             End If
@@ -332,6 +332,7 @@ ErrHand:
 ' reread in both cases. Only the early Exit Function paths skip this.
 ErrHand:
         obj = Nothing
+        On Error Resume Next
         ' The status source matches the resource scope used when clearing tblStatus.
         If IS_RESOURCE_DOMAIN Then
             strStatus = GetReportStatus((m_DataHandler.GStr_Domain), domain_name, src, blnInGUI, m_DataHandler.GetTableResName(host_name), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
