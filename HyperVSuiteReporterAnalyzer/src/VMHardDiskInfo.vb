@@ -238,7 +238,7 @@ ErrLabel:
             strDBName = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mobj_DataHandler.DbName(strResName), mobj_DataHandler.SingleSQLDbName(strResName))
             Collect = True
             If blnRefreshData = False Then   ' result from previous snapshot display
-                strStatus = modGlob.GetReportStatus(.GStr_Domain, strResKey, strDBName, blnDispPrgs, .GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
+                strStatus = modGlob.GetReportStatus(IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain)), strResKey, strDBName, blnDispPrgs, .GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
                 If strStatus = "Error" Then Exit Function
                 If strStatus = "Done" Then Exit Function
                 If strStatus = "Canceled" Then
@@ -293,11 +293,11 @@ ErrLabel:
                 End If
             Else
                 If IS_RESOURCE_DOMAIN Then
-                    modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & modGlob.Quotes(.GStr_Domain) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
+                    modGlob.ZapSQLTable(GetSQLTablesPrefixName("HardDisk", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & modGlob.Quotes(.GStr_Domain) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
                 ElseIf IS_RESOURCE_HOST Then
-                    modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & modGlob.Quotes(.GStr_Host) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
+                    modGlob.ZapSQLTable(GetSQLTablesPrefixName("HardDisk", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & modGlob.Quotes(.GStr_Host) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
                 ElseIf IS_RESOURCE_VM Then
-                    modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & modGlob.Quotes(.Gstr_VM) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
+                    modGlob.ZapSQLTable(GetSQLTablesPrefixName("HardDisk", mobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & modGlob.Quotes(.Gstr_VM) & " And ReportName=" & modGlob.Quotes(.CollectionKey))
                 End If
             End If
 StartCollection:
@@ -318,6 +318,7 @@ StartCollection:
         End With
 Final:
         objVMHardDiskInfo = Nothing
+        On Error Resume Next
         If IS_RESOURCE_DOMAIN Then
             strStatus = modGlob.GetReportStatus((mobj_DataHandler.GStr_Domain), strResKey, strDBName, blnDispPrgs, mobj_DataHandler.GetTableResName(strResName), GeneratedDate, mobj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
