@@ -227,7 +227,7 @@ LocalError:
 			' for an error before this line or a Cancel answer.
 			Collect = True
 			If blnRefreshData = False Then
-				strStatus = modGlob.GetReportStatus(.GStr_Domain, strCollectionKey, strDbName, blnShowMessage, .GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
+				strStatus = modGlob.GetReportStatus(IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain)), strCollectionKey, strDbName, blnShowMessage, .GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
 				' Any other status, such as none yet, falls through and collects without clearing
 				' old rows.
 				Select Case strStatus
@@ -292,11 +292,11 @@ LocalError:
 					End If
 				Else
 					If IS_RESOURCE_DOMAIN Then
-						modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & modGlob.Quotes(.GStr_Domain) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
+						modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("VMSettings", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & modGlob.Quotes(.GStr_Domain) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
 					ElseIf IS_RESOURCE_HOST Then
-						modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & modGlob.Quotes(.GStr_Host) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
+						modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("VMSettings", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & modGlob.Quotes(.GStr_Host) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
 					ElseIf IS_RESOURCE_VM Then
-						modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & modGlob.Quotes(.Gstr_VM) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
+						modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("VMSettings", m_DataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src" & "=" & modGlob.Quotes(.Gstr_VM) & " And " & "ReportName" & "=" & modGlob.Quotes(.CollectionKey))
 					End If
 				End If
 			End If
@@ -328,6 +328,7 @@ LocalError:
 ' scope. The early Exit Function paths return the status read at the start.
 LocalExit:
 		objVMSettings = Nothing
+		On Error Resume Next
 		If IS_RESOURCE_DOMAIN Then
 			strStatus = modGlob.GetReportStatus((m_DataHandler.GStr_Domain), strCollectionKey, strDbName, blnShowMessage, m_DataHandler.GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
 		ElseIf IS_RESOURCE_HOST Then
