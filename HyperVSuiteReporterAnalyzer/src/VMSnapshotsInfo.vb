@@ -382,8 +382,8 @@ HandlerErr:
         If blnRefreshData = True Then
             GoTo RefreshData
         End If
-        ' This first check always keys the status on the domain, whatever the scope.
-        strStatus = modGlob.GetReportStatus(mdlDataHandler.GStr_Domain, strCollectionKey, strReportDatabase, blnTmpStatus, mdlDataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
+        ' The status is keyed on the name for the current scope: host, VM, or else the domain.
+        strStatus = modGlob.GetReportStatus(IIf(IS_RESOURCE_HOST, mdlDataHandler.GStr_Host, IIf(IS_RESOURCE_VM, mdlDataHandler.Gstr_VM, mdlDataHandler.GStr_Domain)), strCollectionKey, strReportDatabase, blnTmpStatus, mdlDataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
         ' An Error or Done status returns without collecting. Any status other than these and
         ' Cancelled falls through to collecting without clearing old rows.
         If strStatus = "Error" Then Exit Function
@@ -445,15 +445,14 @@ RefreshData:
 
             End If
         Else
-            ' For the SQL backend the status table name takes the prefix for "Memory", not
-            ' "Snapshots".
+            ' For the SQL backend the status table name takes the prefix for "Snapshots".
             If mVariables.IS_RESOURCE_DOMAIN Then
                 'for case 1
-                modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Domain) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
+                modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Snapshots", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Domain) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
             ElseIf mVariables.IS_RESOURCE_HOST Then
-                modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Host) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
+                modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Snapshots", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.GStr_Host) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
             ElseIf mVariables.IS_RESOURCE_VM Then
-                modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.Gstr_VM) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
+                modGlob.ZapSQLTable(mGlob.GetSQLTablesPrefixName("Snapshots", Me.mGobj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mdlDataHandler.SingleSQLDbName("."), "Src=" & Quotes(mdlDataHandler.Gstr_VM) & " And " & "ReportName=" & Quotes(mdlDataHandler.CollectionKey))
 
             End If
         End If
@@ -480,8 +479,9 @@ CollectData:
             mdlDataHandler = Nothing
     resume_1:
         objVmSnapshotsInfo = Nothing
-        ' Unlike the first check, the status source here follows the scope: domain, host or VM
-        ' name. With no scope flag set, strStatus keeps its earlier value.
+        On Error Resume Next
+        ' As in the first check, the status source follows the scope: domain, host or VM name.
+        ' With no scope flag set, strStatus keeps its earlier value.
         If IS_RESOURCE_DOMAIN Then
             strStatus = modGlob.GetReportStatus(mGobj_DataHandler.GStr_Domain, strCollectionKey, strReportDatabase, blnTmpStatus, mGobj_DataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
