@@ -238,7 +238,7 @@ ErrorHandler:
         ' When data is not refreshed, an existing "Done" or "Error" result is returned as is, with
         ' no new collection.
         If Not blnRefreshData Then
-            strStatus = modGlob.GetReportStatus(obj_DataHandler.GStr_Domain, l_collection_key, l_str_database, BlnUi, obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(IIf(IS_RESOURCE_HOST, obj_DataHandler.GStr_Host, IIf(IS_RESOURCE_VM, obj_DataHandler.Gstr_VM, obj_DataHandler.GStr_Domain)), l_collection_key, l_str_database, BlnUi, obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
             Select Case strStatus
                 Case "Error"
                     Exit Function
@@ -305,11 +305,11 @@ ErrorHandler:
             End If
         Else
             If IS_RESOURCE_DOMAIN Then
-                Call modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.GStr_Domain) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
+                Call modGlob.ZapSQLTable(GetSQLTablesPrefixName("Networking", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.GStr_Domain) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
             ElseIf IS_RESOURCE_HOST Then
-                Call modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.GStr_Host) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
+                Call modGlob.ZapSQLTable(GetSQLTablesPrefixName("Networking", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.GStr_Host) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
             ElseIf IS_RESOURCE_VM Then
-                Call modGlob.ZapSQLTable(GetSQLTablesPrefixName("Memory", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.Gstr_VM) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
+                Call modGlob.ZapSQLTable(GetSQLTablesPrefixName("Networking", Me.obj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", obj_DataHandler.SingleSQLDbName("."), "Src=" & modGlob.Quotes(obj_DataHandler.Gstr_VM) & " And ReportName=" & modGlob.Quotes(obj_DataHandler.CollectionKey()))
             End If
         End If
 StartCollection:
@@ -338,8 +338,9 @@ StartCollection:
 ' back either way. Collect stays True from the earlier assignment unless the user chose Cancel.
 CleanUp:
         l_obj_dataCom = Nothing
-        ' Here the status is keyed by the name of the current scope (domain, host or VM). The read
-        ' before collection always uses the domain.
+        On Error Resume Next
+        ' Here the status is keyed by the name of the current scope (domain, host or VM), as in
+        ' the read before collection.
         If IS_RESOURCE_DOMAIN Then
             strStatus = modGlob.GetReportStatus(Me.obj_DataHandler.GStr_Domain, l_collection_key, l_str_database, BlnUi, Me.obj_DataHandler.GetTableResName(l_str_resource_name), GeneratedDate, Me.obj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
