@@ -217,7 +217,7 @@ Imports Hyper_V_Suite_Common
                 ' Without a refresh, the stored status decides the outcome. "Error" and "Done"
                 ' return at once with the existing data. "Canceled" may prompt the user. Any
                 ' other status falls through to clearing the tables and collecting again.
-                strStatus = GetReportStatus(mObj_DataHandler.GStr_Domain, strCollectionKey, strDbName, blnSendMessage, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, mObj_DataHandler.GStr_Host, IIf(IS_RESOURCE_VM, mObj_DataHandler.Gstr_VM, mObj_DataHandler.GStr_Domain)), strCollectionKey, strDbName, blnSendMessage, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
                 If strStatus = "Error" Then
                     Exit Function
                 ElseIf strStatus = "Done" Then
@@ -276,13 +276,13 @@ Imports Hyper_V_Suite_Common
                 End If
             Else
                 If IS_RESOURCE_DOMAIN = True Then
-                    ' The SQL Server status table takes its prefix from the "Memory" category, not
-                    ' "Summary", combined with the same timestamp.
-                    Call ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName(".") & "", "Src=" & Quotes(mObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
+                    ' The SQL Server status table takes its prefix from the "Summary" category,
+                    ' combined with the same timestamp.
+                    Call ZapSQLTable(mGlob.GetSQLTablesPrefixName("Summary", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName(".") & "", "Src=" & Quotes(mObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
                 ElseIf IS_RESOURCE_HOST = True Then
-                    Call ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName(".") & "", "Src=" & Quotes(mObj_DataHandler.GStr_Host) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
+                    Call ZapSQLTable(mGlob.GetSQLTablesPrefixName("Summary", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName(".") & "", "Src=" & Quotes(mObj_DataHandler.GStr_Host) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
                 ElseIf IS_RESOURCE_VM = True Then
-                    Call ZapSQLTable(mGlob.GetSQLTablesPrefixName("Memory", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName(".") & "", "Src=" & Quotes(mObj_DataHandler.Gstr_VM) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
+                    Call ZapSQLTable(mGlob.GetSQLTablesPrefixName("Summary", mObj_DataHandler.Gstr_TableTimeStamp) & "tblStatus", mObj_DataHandler.SingleSQLDbName(".") & "", "Src=" & Quotes(mObj_DataHandler.Gstr_VM) & " And ReportName=" & Quotes(mObj_DataHandler.CollectionKey))
                 End If
             End If
 
@@ -306,6 +306,7 @@ Imports Hyper_V_Suite_Common
 ' scope. If no scope flag is set, strStatus keeps whatever value it had before.
 EXIT_Collect:
         objVMSummaryInfo = Nothing
+        On Error Resume Next
         If IS_RESOURCE_DOMAIN = True Then
             strStatus = GetReportStatus(mObj_DataHandler.GStr_Domain, strCollectionKey, strDbName, blnSendMessage, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST = True Then
