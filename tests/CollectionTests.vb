@@ -121,16 +121,25 @@ Public Class CollectionTests
         Assert.Equal({"FILE01|True", "EXCH01|False"}, Rows(report.Query))
     End Sub
 
-    ' Showing a report again without refreshing: a collection that was canceled is left as it is.
-    <Fact>
-    Public Sub CanceledCollectionIsNotCollectedAgainWithoutRefresh()
-        Dim report As New VMMemoryStatusInfo
-        Collect(report, "Memory", "Summary", "D", "HV02")
+    ' Showing a report again without refreshing: a collection that was canceled is left as it is,
+    ' and a host the domain's run did not cover is looked up by its own status and collected.
+    <Theory>
+    <InlineData("Memory", "tblMemoryStatus")>
+    <InlineData("IntegrationServices", "tblIntegerationServices")>
+    Public Sub CanceledCollectionIsNotCollectedAgainWithoutRefresh(ByVal resource As String, ByVal table As String)
+        Dim report As Object = UIGlob.CreateObjectForHyperVManager(resource)
+        Collect(report, resource, "Summary", "D", "HV02")
         Execute("update tblStatus set ReportStatus='C'")
         Dim status As String = ""
         report.Collect(status, False, 0)
         Assert.Equal("Canceled", status)
-        Assert.Equal(4, Rows("select [VM Name] from tblMemoryStatus").Count)
+        Assert.Equal(4, Rows("select [VM Name] from " & table).Count)
+        mVariables.IS_RESOURCE_DOMAIN = False
+        mVariables.IS_RESOURCE_HOST = True
+        dh.GStr_Host = "HV01"
+        report.Collect(status, False, 0)
+        Assert.Equal("Done", status)
+        Assert.Equal({"WEB01", "SQL01", "APP01"}, Rows("select [VM Name] from " & table & " where [Host Name]='HV01'"))
     End Sub
 
     ' Interactive collection: a host that does not answer is stored in tblError, which the error list
