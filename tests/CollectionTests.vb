@@ -74,8 +74,10 @@ Public Class CollectionTests
     <InlineData("Networking", "Summary", "V", "HV02/FILE01", "tblVMNetworkingStatus", "FILE01", "FILE01", "Connection Type", "External")>
     <InlineData("Processor", "Configuration", "H", "HV02", "tblConfiguration", "FILE01,EXCH01,LAB01,BUILD01", "EXCH01", "Number of Sockets", "2")>
     <InlineData("Replication", "Summary", "H", "HV03", "tblReplicationInfo", "FILE01", "FILE01", "Replication Type", "Recovery")>
-    <InlineData("CurrentStatus", "Summary", "H", "HV01", "tblCurrentStatus", "WEB01,SQL01,APP01", "WEB01", "Currently Logged on User", "HVLAB\jsmith")>
-    <InlineData("CurrentStatus", "Summary", "H", "HV01", "tblCurrentStatus", "WEB01,SQL01,APP01", "WEB01", "CPU Usage (%)", "15")>
+    <InlineData("CurrentStatus", "Summary", "H", "HV01", "tblCurrentStatus", "WEB01,WEB01,SQL01,APP01", "WEB01", "Currently Logged on User", "HVLAB\webadmin,HVLAB\jsmith")>
+    <InlineData("CurrentStatus", "Summary", "H", "HV01", "tblCurrentStatus", "WEB01,WEB01,SQL01,APP01", "WEB01", "CPU Usage (%)", "15,15")>
+    <InlineData("CurrentStatus", "Summary", "D", "HV01", "tblCurrentStatus", "WEB01,WEB01,SQL01,APP01", "WEB01", "Currently Logged on User", "HVLAB\webadmin,HVLAB\jsmith")>
+    <InlineData("CurrentStatus", "Summary", "V", "HV01/WEB01", "tblCurrentStatus", "WEB01,WEB01", "WEB01", "Currently Logged on User", "HVLAB\webadmin,HVLAB\jsmith")>
     <InlineData("Snapshots", "Summary", "D", "HV01+HV02", "tblSnapshotsInfo", "WEB01,FILE01", "FILE01", "Snapshot Path", "E:\Hyper-V\FILE01")>
     <InlineData("Snapshots", "Integration Services", "D", "HV01+HV02", "tblSnapshotIntegrationInfo", "WEB01,FILE01", "WEB01", "Operating system shutdown", "Enabled")>
     <InlineData("HardDisk", "Summary", "V", "HV02/EXCH01", "tblHardDiskInfo", "EXCH01", "EXCH01", "Type", "FixedSize")>
@@ -85,7 +87,7 @@ Public Class CollectionTests
                                                ByVal table As String, ByVal vms As String, ByVal vm As String, ByVal column As String, ByVal expected As String)
         Assert.Equal("Done", Collect(UIGlob.CreateObjectForHyperVManager(resource), resource, tab, level, name))
         Assert.Equal(vms.Split(","c), Rows("select [VM Name] from [" & table & "]"))
-        Assert.Equal({expected}, Rows("select [" & column & "] from [" & table & "] where [VM Name]='" & vm & "'"))
+        Assert.Equal(expected.Split(","c), Rows("select [" & column & "] from [" & table & "] where [VM Name]='" & vm & "'"))
     End Sub
 
     ' Management actions on each resource level: EXCH01's start delay of 2 minutes 30 seconds is stored in seconds.
