@@ -245,7 +245,7 @@ ErrorLabel:
     ''' Domain-wide summary. Reads the host list from the report database and, for each reachable
     ''' host that passes IsHostingComputerSystem, writes one tblHardDiskInfo row per disk of each
     ''' VM. Errors per host become SetErrorInfo rows; errors per VM go to the log. Any other
-    ''' exception is swallowed.
+    ''' exception becomes a SetErrorInfo row for the domain.
     ''' </summary>
     Private Sub GetHardDiskInfo(ByVal iScanOption As Short, ByVal strDatabaseName As String)
         Dim blnUTOpen_Access As Boolean = False
@@ -332,15 +332,19 @@ ErrorLabel:
                 blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
                 'The Following condition was falling down, because Whenever this condition was true, we are trying to close the Connection (objconACcess)
-                blnUTOpen_Back = OpenConnection(objcon, strDatabaseName)
-                blnRSOpen_Back = OpenRecordSet(objRs, strSQLQuery, objcon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnUTOpen_Access And blnRSOpen_Access Then
+                    blnUTOpen_Back = OpenConnection(objcon, strDatabaseName)
+                    blnRSOpen_Back = OpenRecordSet(objRs, strSQLQuery, objcon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
             Else
                 blnUTOpen_Access = OpenDBConnectionEx(objconACcess, strDatabaseName)
                 blnRSOpen_Access = OpenRecordsetEx(objconACcess, objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2")
 
                 'The Following condition blnUTOpen_Back was falling down, because Whenever this condition was true, we are trying to close the Connection (objconACcess)
-                blnUTOpen_Back = OpenDBConnectionEx(objcon, strDatabaseName)
-                blnRSOpen_Back = OpenRecordsetEx(objcon, objRs, strSQLQuery)
+                If blnUTOpen_Access And blnRSOpen_Access Then
+                    blnUTOpen_Back = OpenDBConnectionEx(objcon, strDatabaseName)
+                    blnRSOpen_Back = OpenRecordsetEx(objcon, objRs, strSQLQuery)
+                End If
             End If
 
             If blnUTOpen_Access Then
@@ -546,6 +550,7 @@ ErrorLabel:
                 End If
             End If
         Catch ex As Exception
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskReport", "HardDisk", TimeStamp)
         End Try
     End Sub
     ''' <summary>
@@ -602,8 +607,8 @@ ErrorLabel:
                         objManagementScope.Options.Username = mstrUserName
                         objManagementScope.Options.Password = mstrPassword
                     End If
-                    ' A Connect failure here is caught by the outer Try of this method and is
-                    ' swallowed without a log entry or error row.
+                    ' A Connect failure here is caught by the outer Try of this method, which
+                    ' records it against the host through SetErrorInfo.
                     objManagementScope.Connect()
                     'Create Scope ---- End
                     If objManagementScope.IsConnected Then
@@ -727,6 +732,7 @@ ErrorLabel:
                 End If
             End If
         Catch ex As Exception
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskReportForHost", "HardDisk", TimeStamp)
         End Try
     End Sub
     ''' <summary>
@@ -902,6 +908,7 @@ ErrorLabel:
                 End If
             End If
         Catch ex As Exception
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskReportforVM", "HardDisk", TimeStamp)
         End Try
     End Sub
     ''' <summary>
@@ -979,15 +986,19 @@ ErrorLabel:
                 blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
                 'The Following condition was falling down, because Whenever this condition was true, we are trying to close the Connection (objconACcess)
-                blnUTOpen_Back = OpenConnection(objcon, strDatabaseName)
-                blnRSOpen_Back = OpenRecordSet(objRs, strSQLQuery, objcon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnUTOpen_Access And blnRSOpen_Access Then
+                    blnUTOpen_Back = OpenConnection(objcon, strDatabaseName)
+                    blnRSOpen_Back = OpenRecordSet(objRs, strSQLQuery, objcon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
             Else
                 blnUTOpen_Access = OpenDBConnectionEx(objconACcess, strDatabaseName)
                 blnRSOpen_Access = OpenRecordsetEx(objconACcess, objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2")
 
                 'The Following condition blnUTOpen_Back was falling down, because Whenever this condition was true, we are trying to close the Connection (objconACcess)
-                blnUTOpen_Back = OpenDBConnectionEx(objcon, strDatabaseName)
-                blnRSOpen_Back = OpenRecordsetEx(objcon, objRs, strSQLQuery)
+                If blnUTOpen_Access And blnRSOpen_Access Then
+                    blnUTOpen_Back = OpenDBConnectionEx(objcon, strDatabaseName)
+                    blnRSOpen_Back = OpenRecordsetEx(objcon, objRs, strSQLQuery)
+                End If
             End If
 
             If blnUTOpen_Access Then
@@ -1172,6 +1183,7 @@ ErrorLabel:
                 End If
             End If
         Catch ex As Exception
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskACL", "HardDisk", TimeStamp)
         End Try
     End Sub
     ''' <summary>
@@ -1363,6 +1375,7 @@ ErrorLabel:
                 End If
             End If
         Catch ex As Exception
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskACLForHost", "HardDisk", TimeStamp)
         End Try
     End Sub
     ''' <summary>
@@ -1557,6 +1570,7 @@ ErrorLabel:
                 End If
             End If
         Catch ex As Exception
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskACLforVM", "HardDisk", TimeStamp)
         End Try
     End Sub
 #End Region
