@@ -297,17 +297,21 @@ ErrHandler:
                 blnADDBRecordsetOpened = OpenRecordSet(adoCompNonAdDbRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2", _
                 adoCompNonAdDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                blnCompADDBConnectionOpened = OpenConnection(adoCompADDbConnection, mstrDBName)
-                ' A second connection reads the host list forward-only and read-only while the
-                ' first one takes inserts.
-                blnCompADDbRecordsetOpened = OpenRecordSet(adoCompADDbRecordset, strSQL, adoCompADDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                If blnADDBConnectionOpened And blnADDBRecordsetOpened Then
+                    blnCompADDBConnectionOpened = OpenConnection(adoCompADDbConnection, mstrDBName)
+                    ' A second connection reads the host list forward-only and read-only while the
+                    ' first one takes inserts.
+                    blnCompADDbRecordsetOpened = OpenRecordSet(adoCompADDbRecordset, strSQL, adoCompADDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                End If
             Else
                 'SQL
                 blnADDBConnectionOpened = OpenDBConnectionEx(adoCompNonAdDbConnection, mstrDBName)
                 blnADDBRecordsetOpened = OpenRecordsetEx(adoCompNonAdDbConnection, adoCompNonAdDbRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2")
-                blnCompADDBConnectionOpened = OpenDBConnectionEx(adoCompADDbConnection, mstrDBName)
-                blnCompADDbRecordsetOpened = OpenRecordsetEx(adoCompADDbConnection, adoCompADDbRecordset, strSQL)
+                If blnADDBConnectionOpened And blnADDBRecordsetOpened Then
+                    blnCompADDBConnectionOpened = OpenDBConnectionEx(adoCompADDbConnection, mstrDBName)
+                    blnCompADDbRecordsetOpened = OpenRecordsetEx(adoCompADDbConnection, adoCompADDbRecordset, strSQL)
+                End If
             End If
             ' Each recordset and connection is closed only if it opened, innermost first. A failed
             ' open skips the work but still closes whatever opened before it.
@@ -456,7 +460,7 @@ ErrHandler:
 
             End If
         Catch ex As Exception
-
+            SetErrorInfo(mstrDBName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, DATA_COLLECTION_MODULE, "GetCurrentStatusReport", "IntegrationServices", TimeStamp)
         End Try
     End Sub
 
@@ -615,7 +619,7 @@ ErrHandler:
 
             End If
         Catch ex As Exception
-
+            SetErrorInfo(mstrDBName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, DATA_COLLECTION_MODULE, "GetIntegerationServicesReportForHost", "IntegrationServices", TimeStamp)
         End Try
     End Sub
 
@@ -771,7 +775,7 @@ ErrHandler:
 
             End If
         Catch ex As Exception
-
+            SetErrorInfo(mstrDBName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, DATA_COLLECTION_MODULE, "GetIntegerationServicesReportforVM", "IntegrationServices", TimeStamp)
         End Try
     End Sub
 
