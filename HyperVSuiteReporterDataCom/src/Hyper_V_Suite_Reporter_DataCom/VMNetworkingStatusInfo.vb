@@ -455,8 +455,9 @@ ErrHandler:
         Dim connectionManagerStatus As HyperVMonitoring.ApplicationState.ConnectionStatus = HyperVMonitoring.ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
         Dim virtualMachines As Dictionary(Of String, String) = New Dictionary(Of String, String)
 
-        ' Exceptions that escape the per-host handling end this method without a log entry.
-        ' PrepareReport then carries on and records the collection status.
+        ' Exceptions that escape the per-host handling are recorded against the domain through
+        ' SetErrorInfo and end this method. PrepareReport then carries on and records the
+        ' collection status.
         Try
 
             ' Every host list is filtered by domain name. Option 2 appends the profile name to the
@@ -530,9 +531,11 @@ ErrHandler:
                                             mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
                 ' Get Host name 
-                blnFlagHostInfo = OpenConnection(cmdHostInfo, str)
-                blnConnFlag1 = OpenRecordSet(dtHostInfo, strSQL_Query, cmdHostInfo, _
-                                             mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnFlag And blnConnFlag Then
+                    blnFlagHostInfo = OpenConnection(cmdHostInfo, str)
+                    blnConnFlag1 = OpenRecordSet(dtHostInfo, strSQL_Query, cmdHostInfo, _
+                                                 mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
 
 
             Else ' SQL DBMS
@@ -542,8 +545,10 @@ ErrHandler:
 
                 ' Get Host name
 
-                blnFlagHostInfo = OpenDBConnectionEx(cmdHostInfo, str)
-                blnConnFlag1 = OpenRecordsetEx(cmdHostInfo, dtHostInfo, strSQL_Query)
+                If blnFlag And blnConnFlag Then
+                    blnFlagHostInfo = OpenDBConnectionEx(cmdHostInfo, str)
+                    blnConnFlag1 = OpenRecordsetEx(cmdHostInfo, dtHostInfo, strSQL_Query)
+                End If
 
             End If
 
@@ -771,7 +776,7 @@ ErrHandler:
             End If
 
         Catch ex As Exception
-
+            HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, cm, "GetNetworkingStatusReport", "Networking", TimeStamp)
         End Try
 
     End Sub
@@ -994,7 +999,7 @@ ErrHandler:
             End If
 
         Catch ex As Exception
-
+            HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, cm, "GetNetworkingStatusReportForHost", "Networking", TimeStamp)
         End Try
 
     End Sub
@@ -1200,7 +1205,7 @@ ErrHandler:
                 End If
             End If
         Catch ex As Exception
-
+            HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, cm, "GetSummaryReportforVM", "Networking", TimeStamp)
         End Try
     End Sub
 
@@ -1304,9 +1309,11 @@ ErrHandler:
                                             mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
                 ' Get Host name 
-                blnFlagHostInfo = OpenConnection(cmdHostInfo, str)
-                blnConnFlag1 = OpenRecordSet(dtHostInfo, strSQL_Query, cmdHostInfo, _
-                                             mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnFlag And blnConnFlag Then
+                    blnFlagHostInfo = OpenConnection(cmdHostInfo, str)
+                    blnConnFlag1 = OpenRecordSet(dtHostInfo, strSQL_Query, cmdHostInfo, _
+                                                 mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
 
 
             Else ' SQL DBMS
@@ -1316,8 +1323,10 @@ ErrHandler:
 
                 ' Get Host name
 
-                blnFlagHostInfo = OpenDBConnectionEx(cmdHostInfo, str)
-                blnConnFlag1 = OpenRecordsetEx(cmdHostInfo, dtHostInfo, strSQL_Query)
+                If blnFlag And blnConnFlag Then
+                    blnFlagHostInfo = OpenDBConnectionEx(cmdHostInfo, str)
+                    blnConnFlag1 = OpenRecordsetEx(cmdHostInfo, dtHostInfo, strSQL_Query)
+                End If
 
             End If
 
@@ -1483,7 +1492,7 @@ ErrHandler:
             End If
 
         Catch ex As Exception
-
+            HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, cm, "GetNetworkAdapterAdvancedFeature", "Networking", TimeStamp)
         End Try
 
     End Sub
@@ -1679,7 +1688,7 @@ ErrHandler:
             End If
 
         Catch ex As Exception
-
+            HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, cm, "GetSummaryReportForHost", "Networking", TimeStamp)
         End Try
 
     End Sub
@@ -1864,7 +1873,7 @@ ErrHandler:
             End If
 
         Catch ex As Exception
-
+            HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, cm, "GetManagementReportforVM", "Networking", TimeStamp)
         End Try
     End Sub
 
