@@ -410,8 +410,9 @@ ErrHandler:
         Dim conViewProcessor As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Dim strVMName2() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
-        ' Any exception outside the per-host Try ends the method through the empty Catch at the
-        ' end, with no error entry. PrepareReport still saves the collection status afterwards.
+        ' Any exception outside the per-host Try ends the method through the Catch at the end,
+        ' which records it against the domain. PrepareReport still saves the collection status
+        ' afterwards.
         Try
             conView = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
 
@@ -489,9 +490,11 @@ ErrHandler:
 
                 ' The host list is read through a second connection, read-only and forward-only,
                 ' while new rows go through varConnection.
-                blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
+                If blnConnectionOpened And blnRecordSetOpened Then
+                    blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
 
-                blnRecordSetProfileOpened = mGlob.OpenRecordSet(rsDetailsProfile, strSQL, varConnectionProfile, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                    blnRecordSetProfileOpened = mGlob.OpenRecordSet(rsDetailsProfile, strSQL, varConnectionProfile, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
 
             Else
 
@@ -499,9 +502,11 @@ ErrHandler:
 
                 blnRecordSetOpened = mGlob.OpenRecordsetEx(varConnection, rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2")
 
-                blnConnectionProfileOpened = mGlob.OpenDBConnectionEx(varConnectionProfile, strDatabaseName)
+                If blnConnectionOpened And blnRecordSetOpened Then
+                    blnConnectionProfileOpened = mGlob.OpenDBConnectionEx(varConnectionProfile, strDatabaseName)
 
-                blnRecordSetProfileOpened = mGlob.OpenRecordsetEx(varConnectionProfile, rsDetailsProfile, strSQL)
+                    blnRecordSetProfileOpened = mGlob.OpenRecordsetEx(varConnectionProfile, rsDetailsProfile, strSQL)
+                End If
 
             End If
 
@@ -786,7 +791,7 @@ ErrHandler:
             End If
 
         Catch excpErrorReport As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetCurrentStatusReport", "Processor", TimeStamp)
         End Try
 
     End Sub
@@ -1051,7 +1056,7 @@ ErrHandler:
             End If
 
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetProcessorReportForHost", "Processor", TimeStamp)
         End Try
 
     End Sub
@@ -1314,7 +1319,7 @@ ErrHandler:
             End If
 
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetProcessorReportForVM", "Processor", TimeStamp)
         End Try
 
     End Sub
@@ -1393,13 +1398,17 @@ ErrHandler:
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordSet(rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2", varConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
-                blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
-                blnRecordSetProfileOpened = mGlob.OpenRecordSet(rsDetailsProfile, strSQL, varConnectionProfile, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnConnectionOpened And blnRecordSetOpened Then
+                    blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
+                    blnRecordSetProfileOpened = mGlob.OpenRecordSet(rsDetailsProfile, strSQL, varConnectionProfile, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
             Else
                 blnConnectionOpened = mGlob.OpenDBConnectionEx(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordsetEx(varConnection, rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2")
-                blnConnectionProfileOpened = mGlob.OpenDBConnectionEx(varConnectionProfile, strDatabaseName)
-                blnRecordSetProfileOpened = mGlob.OpenRecordsetEx(varConnectionProfile, rsDetailsProfile, strSQL)
+                If blnConnectionOpened And blnRecordSetOpened Then
+                    blnConnectionProfileOpened = mGlob.OpenDBConnectionEx(varConnectionProfile, strDatabaseName)
+                    blnRecordSetProfileOpened = mGlob.OpenRecordsetEx(varConnectionProfile, rsDetailsProfile, strSQL)
+                End If
             End If
             'To check if recordset and collection is OPen.
             If blnConnectionOpened = True Then
@@ -1526,6 +1535,7 @@ ErrHandler:
                 End If
             End If
         Catch excpErrorReport As Exception
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetCurrentStatusReport", "Processor", TimeStamp)
         End Try
     End Sub
     ''' <summary>
@@ -1577,7 +1587,7 @@ ErrHandler:
             If (HyperVFunctions.IsHostPinging(strHostNameProcessor, lngLastError) = True) Then
                 If (HyperVFunctions.IsHostingComputerSystem(strHostNameProcessor, mstrUserName, mstrPassword, strDomainNameProcessor) = True) Then
                     ' The scope is always v2, as in GetNUMATopology. A Connect failure here
-                    ' reaches the outer catch, which records no error entry.
+                    ' reaches the outer catch, which records it against the host.
                     objScope = New System.Management.ManagementScope(("\\" + (strHostNameProcessor + "\root\virtualization\v2")))
                     If ((String.IsNullOrEmpty(mstrUserName) = False) And (String.IsNullOrEmpty(mstrPassword) = False) And ((strHostNameProcessor.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) = False))) Then
                         objScope.Options.Username = mstrUserName
@@ -1720,7 +1730,7 @@ ErrHandler:
             End If
 
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetNUMATopologyForHost", "Processor", TimeStamp)
         End Try
 
     End Sub
@@ -1769,8 +1779,8 @@ ErrHandler:
 
             If (HyperVFunctions.IsHostPinging(strHostNameProcessor, lngLastError) = True) Then
                 If (HyperVFunctions.IsHostingComputerSystem(strHostNameProcessor, mstrUserName, mstrPassword, strDomainNameProcessor) = True) Then
-                    ' The scope is always v2. A Connect failure reaches the outer catch and leaves
-                    ' no error entry for this VM.
+                    ' The scope is always v2. A Connect failure reaches the outer catch, which
+                    ' records it against the host.
                     objScope = New System.Management.ManagementScope(("\\" + (strHostNameProcessor + "\root\virtualization\v2")))
                     If ((String.IsNullOrEmpty(mstrUserName) = False) And (String.IsNullOrEmpty(mstrPassword) = False) And ((strHostNameProcessor.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) = False))) Then
                         objScope.Options.Username = mstrUserName
@@ -1911,7 +1921,7 @@ ErrHandler:
             End If
 
         Catch excpErrorReport As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetNUMATopologyForVM", "Processor", TimeStamp)
         End Try
 
     End Sub
@@ -2007,13 +2017,17 @@ ErrHandler:
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordSet(rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2", varConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
-                blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
-                blnRecordSetProfileOpened = mGlob.OpenRecordSet(rsDetailsProfile, strSQL, varConnectionProfile, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnConnectionOpened And blnRecordSetOpened Then
+                    blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
+                    blnRecordSetProfileOpened = mGlob.OpenRecordSet(rsDetailsProfile, strSQL, varConnectionProfile, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
             Else
                 blnConnectionOpened = mGlob.OpenDBConnectionEx(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordsetEx(varConnection, rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2")
-                blnConnectionProfileOpened = mGlob.OpenDBConnectionEx(varConnectionProfile, strDatabaseName)
-                blnRecordSetProfileOpened = mGlob.OpenRecordsetEx(varConnectionProfile, rsDetailsProfile, strSQL)
+                If blnConnectionOpened And blnRecordSetOpened Then
+                    blnConnectionProfileOpened = mGlob.OpenDBConnectionEx(varConnectionProfile, strDatabaseName)
+                    blnRecordSetProfileOpened = mGlob.OpenRecordsetEx(varConnectionProfile, rsDetailsProfile, strSQL)
+                End If
             End If
             'To check if recordset and collection is OPen.
             If blnConnectionOpened = True Then
@@ -2173,6 +2187,7 @@ ErrHandler:
                 End If
             End If
         Catch excpErrorReport As Exception
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetProcessorConfiguration", "Processor", TimeStamp)
         End Try
     End Sub
     ''' <summary>
@@ -2411,7 +2426,7 @@ ErrHandler:
             End If
 
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetProcessorConfigurationForHost", "Processor", TimeStamp)
         End Try
 
     End Sub
@@ -2608,6 +2623,7 @@ ErrHandler:
                 End If
             End If
         Catch ex As Exception
+            HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetProcessorConfigurationForVM", "Processor", TimeStamp)
         End Try
     End Sub
 End Class
