@@ -331,13 +331,17 @@ Err_Handler:
                                                     adoCNForAdd, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 ' A second connection holds the read-only host list, while the first one is used
                 ' for writes.
-                blnConnectionOpen = mGlob.OpenConnection(adoCN, strDatabaseName)
-                blnRecordsetOpen = mGlob.OpenRecordSet(adoRS, strSQLQuery, adoCN, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnConnectionOpenForAdd And blnRecordsetOpenForAdd Then
+                    blnConnectionOpen = mGlob.OpenConnection(adoCN, strDatabaseName)
+                    blnRecordsetOpen = mGlob.OpenRecordSet(adoRS, strSQLQuery, adoCN, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
             Else
                 blnConnectionOpenForAdd = mGlob.OpenDBConnectionEx(adoCNForAdd, strDatabaseName)
                 blnRecordsetOpenForAdd = mGlob.OpenRecordsetEx(adoCNForAdd, adoRSForAdd, "select * from " & GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblReplicationInfo where 1=2")
-                blnConnectionOpen = mGlob.OpenDBConnectionEx(adoCN, strDatabaseName)
-                blnRecordsetOpen = mGlob.OpenRecordsetEx(adoCN, adoRS, strSQLQuery)
+                If blnConnectionOpenForAdd And blnRecordsetOpenForAdd Then
+                    blnConnectionOpen = mGlob.OpenDBConnectionEx(adoCN, strDatabaseName)
+                    blnRecordsetOpen = mGlob.OpenRecordsetEx(adoCN, adoRS, strSQLQuery)
+                End If
             End If
 
             ' Each close below runs only when its own open succeeded. Resources are closed in the
@@ -497,7 +501,7 @@ Err_Handler:
                 End If
             End If
         Catch ex As Exception
-
+            SetErrorInfo(strDatabaseName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, mModuleName, "GetReplicationStatusReport", CategoryType.Replication.ToString, TimeStamp)
         End Try
     End Sub
 
@@ -660,7 +664,7 @@ Err_Handler:
                 End If
             End If
         Catch ex As Exception
-
+            SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, mModuleName, "GetReplicationStatusReportForHost", CategoryType.Replication.ToString, TimeStamp)
         End Try
     End Sub
 
@@ -822,7 +826,7 @@ Err_Handler:
                 End If
             End If
         Catch ex As Exception
-
+            SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, mModuleName, "GetReplicationStatusReportforVM", CategoryType.Replication.ToString, TimeStamp)
         End Try
     End Sub
 
