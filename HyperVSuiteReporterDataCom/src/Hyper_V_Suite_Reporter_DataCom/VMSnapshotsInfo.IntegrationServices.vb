@@ -89,13 +89,17 @@ Partial Public Class VMSnapshotsInfo
                 blnSnapshotIntegrationRSIsOpen = mGlob.OpenRecordSet(objSnapshotIntegrationRS, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotIntegrationInfo where 1=2", objSnapshotIntegrationConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 ' A second connection keeps the read-only host list separate from the recordset
                 ' being written.
-                blnCollectionTypeConnectionIsOpen = mGlob.OpenConnection(objCollectionTypeConnection, strTargetBackEndDatabase)
-                blnCollectionTypeRSIsOpen = mGlob.OpenRecordSet(objCollectionTypeRS, strComputerlistCriteria, objCollectionTypeConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnSnapshotIntegrationConnectionIsOpen And blnSnapshotIntegrationRSIsOpen Then
+                    blnCollectionTypeConnectionIsOpen = mGlob.OpenConnection(objCollectionTypeConnection, strTargetBackEndDatabase)
+                    blnCollectionTypeRSIsOpen = mGlob.OpenRecordSet(objCollectionTypeRS, strComputerlistCriteria, objCollectionTypeConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
             Else
                 blnSnapshotIntegrationConnectionIsOpen = mGlob.OpenDBConnectionEx(objSnapshotIntegrationConnection, strTargetBackEndDatabase)
                 blnSnapshotIntegrationRSIsOpen = mGlob.OpenRecordsetEx(objSnapshotIntegrationConnection, objSnapshotIntegrationRS, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotIntegrationInfo where 1=2")
-                blnCollectionTypeConnectionIsOpen = mGlob.OpenDBConnectionEx(objCollectionTypeConnection, strTargetBackEndDatabase)
-                blnCollectionTypeRSIsOpen = mGlob.OpenRecordsetEx(objCollectionTypeConnection, objCollectionTypeRS, strComputerlistCriteria)
+                If blnSnapshotIntegrationConnectionIsOpen And blnSnapshotIntegrationRSIsOpen Then
+                    blnCollectionTypeConnectionIsOpen = mGlob.OpenDBConnectionEx(objCollectionTypeConnection, strTargetBackEndDatabase)
+                    blnCollectionTypeRSIsOpen = mGlob.OpenRecordsetEx(objCollectionTypeConnection, objCollectionTypeRS, strComputerlistCriteria)
+                End If
             End If
             ' Each recordset or connection is closed only if its open succeeded, in reverse order
             ' of opening.
@@ -270,6 +274,7 @@ Partial Public Class VMSnapshotsInfo
                 End If
             End If
         Catch exp As Exception
+            HyperVFunctions.SetErrorInfo(strTargetBackEndDatabase, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport", "Snapshots", TimeStamp)
         End Try
     End Sub
 End Class
