@@ -108,15 +108,19 @@ Partial Public Class VMSnapshotsInfo
                 ' the table's columns and append new snapshot rows.
                 blnRSHostsSRsJobDetails = OpenRecordSet(rsUpdate, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotManagementInfo where 1=2", cnUpdate, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
-                blnConnected1 = OpenConnection(cnData, strDBName)
-                blnRSVMSRsSRs = OpenRecordSet(rsData, strSQLQueryVM, cnData, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnConnected And blnRSHostsSRsJobDetails Then
+                    blnConnected1 = OpenConnection(cnData, strDBName)
+                    blnRSVMSRsSRs = OpenRecordSet(rsData, strSQLQueryVM, cnData, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
             Else
                 blnConnected = OpenDBConnectionEx(cnUpdate, strDBName)
                 'Call the open recordset function
                 blnRSHostsSRsJobDetails = OpenRecordsetEx(cnUpdate, rsUpdate, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotManagementInfo where 1=2")
 
-                blnConnected1 = OpenDBConnectionEx(cnData, strDBName)
-                blnRSVMSRsSRs = OpenRecordsetEx(cnData, rsData, strSQLQueryVM)
+                If blnConnected And blnRSHostsSRsJobDetails Then
+                    blnConnected1 = OpenDBConnectionEx(cnData, strDBName)
+                    blnRSVMSRsSRs = OpenRecordsetEx(cnData, rsData, strSQLQueryVM)
+                End If
             End If
             ' The checks are nested so each recordset and connection is closed only if it was
             ' opened. A connection is still closed when its recordset failed to open.
