@@ -91,14 +91,18 @@ Partial Public Class VMSnapshotsInfo
                 ' recordset serves purely as a target for AddNew and Update.
                 blnRecordSetOpen = mGlob.OpenRecordSet(objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2", objConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
-                blnDomainConnOpen = mGlob.OpenConnection(objDomainConnection1, strDBName)
-                blnDomainRecordSetOpen = mGlob.OpenRecordSet(objDomainRecordSet, strSQL, objDomainConnection1, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnConnOpen And blnRecordSetOpen Then
+                    blnDomainConnOpen = mGlob.OpenConnection(objDomainConnection1, strDBName)
+                    blnDomainRecordSetOpen = mGlob.OpenRecordSet(objDomainRecordSet, strSQL, objDomainConnection1, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
             Else
                 blnConnOpen = mGlob.OpenDBConnectionEx(objConn, strDBName)
                 blnRecordSetOpen = mGlob.OpenRecordsetEx(objConn, objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2")
 
-                blnDomainConnOpen = mGlob.OpenDBConnectionEx(objDomainConnection1, strDBName)
-                blnDomainRecordSetOpen = mGlob.OpenRecordsetEx(objDomainConnection1, objDomainRecordSet, strSQL)
+                If blnConnOpen And blnRecordSetOpen Then
+                    blnDomainConnOpen = mGlob.OpenDBConnectionEx(objDomainConnection1, strDBName)
+                    blnDomainRecordSetOpen = mGlob.OpenRecordsetEx(objDomainConnection1, objDomainRecordSet, strSQL)
+                End If
             End If
             If blnConnOpen Then
                 If blnRecordSetOpen Then
@@ -272,6 +276,7 @@ Partial Public Class VMSnapshotsInfo
             End If
 
         Catch ex As Exception
+            Call HyperVFunctions.SetErrorInfo(strDBName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport", "Snapshots", TimeStamp)
         End Try
     End Sub
 #End Region
