@@ -78,14 +78,18 @@ Partial Public Class VMSnapshotsInfo
                 blnRSExists = mGlob.OpenRecordSet(OSRS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2", OSConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 ' A second connection holds the read-only host list, while OSConn carries the
                 ' inserts into tblSnapshotNetworkInfo.
-                blnExConnExists = mGlob.OpenConnection(ExOSConn, strDBName)
-                blnExRSExists = mGlob.OpenRecordSet(ExOSRS, strQuery2, ExOSConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnConnExists And blnRSExists Then
+                    blnExConnExists = mGlob.OpenConnection(ExOSConn, strDBName)
+                    blnExRSExists = mGlob.OpenRecordSet(ExOSRS, strQuery2, ExOSConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                End If
             Else
                 blnConnExists = mGlob.OpenDBConnectionEx(OSConn, strDBName)
                 blnRSExists = mGlob.OpenRecordsetEx(OSConn, OSRS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2")
 
-                blnExConnExists = mGlob.OpenDBConnectionEx(ExOSConn, strDBName)
-                blnExRSExists = mGlob.OpenRecordsetEx(ExOSConn, ExOSRS, strQuery2)
+                If blnConnExists And blnRSExists Then
+                    blnExConnExists = mGlob.OpenDBConnectionEx(ExOSConn, strDBName)
+                    blnExRSExists = mGlob.OpenRecordsetEx(ExOSConn, ExOSRS, strQuery2)
+                End If
             End If
 
             If blnConnExists = True Then
@@ -338,7 +342,7 @@ Partial Public Class VMSnapshotsInfo
             End If
 
         Catch ex As Exception
-
+            HyperVFunctions.SetErrorInfo(strDBName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport", "Snapshots", TimeStamp)
         End Try
     End Sub
 
