@@ -164,16 +164,20 @@ Partial Public Class VMSnapshotsInfo
                 ' updates.
                 OpenDBRecordsetSuccess = OpenRecordSet(mobjRecordsetVS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2", mobjConnectionDBVS, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
-                OpenDBConnectionSuccessInsert = OpenConnection(mobjConnectionInsert, strDBName)
-                ' The host list is read forward-only and read-only on a second connection, apart
-                ' from the one used for inserts. The loop below is driven by this recordset.
-                OpenDBRecordsetSuccessInsert = OpenRecordSet(mobjRecordsetInsert, strSQLQuery, mobjConnectionInsert, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                If OpenDBConnectionSuccess And OpenDBRecordsetSuccess Then
+                    OpenDBConnectionSuccessInsert = OpenConnection(mobjConnectionInsert, strDBName)
+                    ' The host list is read forward-only and read-only on a second connection, apart
+                    ' from the one used for inserts. The loop below is driven by this recordset.
+                    OpenDBRecordsetSuccessInsert = OpenRecordSet(mobjRecordsetInsert, strSQLQuery, mobjConnectionInsert, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                End If
             Else
                 OpenDBConnectionSuccess = OpenDBConnectionEx(mobjConnectionDBVS, strDBName)
                 OpenDBRecordsetSuccess = OpenRecordsetEx(mobjConnectionDBVS, mobjRecordsetVS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2")
 
-                OpenDBConnectionSuccessInsert = OpenDBConnectionEx(mobjConnectionInsert, strDBName)
-                OpenDBRecordsetSuccessInsert = OpenRecordsetEx(mobjConnectionInsert, mobjRecordsetInsert, strSQLQuery)
+                If OpenDBConnectionSuccess And OpenDBRecordsetSuccess Then
+                    OpenDBConnectionSuccessInsert = OpenDBConnectionEx(mobjConnectionInsert, strDBName)
+                    OpenDBRecordsetSuccessInsert = OpenRecordsetEx(mobjConnectionInsert, mobjRecordsetInsert, strSQLQuery)
+                End If
             End If
 
             If OpenDBConnectionSuccess Then
@@ -631,6 +635,7 @@ Partial Public Class VMSnapshotsInfo
             End If
 
         Catch ex As Exception
+            HyperVFunctions.SetErrorInfo(strDBName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
         End Try
 
     End Sub
