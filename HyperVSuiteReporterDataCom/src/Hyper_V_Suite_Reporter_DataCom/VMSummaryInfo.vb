@@ -399,16 +399,20 @@ Err_Handler:
 
                 ' The host list is read on a second connection, so reading it does not share the
                 ' connection that the new rows are written through.
-                blnConOpen = OpenConnection(objADOCon2, strReportDBName)
-                blnRecOpen = OpenRecordSet(objADORecordset1, strSQL, objADOCon2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                If blnConOpen1 And blnRecOpen1 Then
+                    blnConOpen = OpenConnection(objADOCon2, strReportDBName)
+                    blnRecOpen = OpenRecordSet(objADORecordset1, strSQL, objADOCon2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                End If
 
             Else 'SQL database connection
 
                 blnConOpen1 = OpenDBConnectionEx(objADOCon1, strReportDBName)
                 blnRecOpen1 = OpenRecordsetEx(objADOCon1, objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2")
 
-                blnConOpen = OpenDBConnectionEx(objADOCon2, strReportDBName)
-                blnRecOpen = OpenRecordsetEx(objADOCon2, objADORecordset1, strSQL)
+                If blnConOpen1 And blnRecOpen1 Then
+                    blnConOpen = OpenDBConnectionEx(objADOCon2, strReportDBName)
+                    blnRecOpen = OpenRecordsetEx(objADOCon2, objADORecordset1, strSQL)
+                End If
 
             End If
 
@@ -1197,16 +1201,20 @@ Err_Handler:
                 ' columns, used only for AddNew.
                 blnRecOpen1 = OpenRecordSet(objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2", objADOCon1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
-                blnConOpen = OpenConnection(objADOCon2, strReportDBName)
-                blnRecOpen = OpenRecordSet(objADORecordset1, strSQL, objADOCon2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                If blnConOpen1 And blnRecOpen1 Then
+                    blnConOpen = OpenConnection(objADOCon2, strReportDBName)
+                    blnRecOpen = OpenRecordSet(objADORecordset1, strSQL, objADOCon2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                End If
 
             Else 'SQL database connection
 
                 blnConOpen1 = OpenDBConnectionEx(objADOCon1, strReportDBName)
                 blnRecOpen1 = OpenRecordsetEx(objADOCon1, objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2")
 
-                blnConOpen = OpenDBConnectionEx(objADOCon2, strReportDBName)
-                blnRecOpen = OpenRecordsetEx(objADOCon2, objADORecordset1, strSQL)
+                If blnConOpen1 And blnRecOpen1 Then
+                    blnConOpen = OpenDBConnectionEx(objADOCon2, strReportDBName)
+                    blnRecOpen = OpenRecordsetEx(objADOCon2, objADORecordset1, strSQL)
+                End If
 
             End If
 
