@@ -40,6 +40,7 @@ Partial Public Module mGlob
 
         With GObj_DataHandler
             If .GFrm Is Nothing Then Exit Sub
+            StrComputer = .GStr_Host
 
             Handle = .GFrm.Handle.ToInt32
 
@@ -191,6 +192,7 @@ Partial Public Module mGlob
                     ' Only a forced run calls Collect. Otherwise the stored status read above
                     ' stands in as the result.
                     If IsForced Then
+                        NotError = False
                         NotError = ComputerObject.Collect(RetStr, ABForced, Handle, ErrCode, ErrorMessage, ReportGenerated)
                     Else
                         RetStr = ReportStatus
@@ -241,6 +243,7 @@ Partial Public Module mGlob
                     NotError = True
 
                     If IsForced Then
+                        NotError = False
                         NotError = ComputerObject.Collect(RetStr, ABForced, Handle, ErrCode, ErrorMessage, ReportGenerated)
                     Else
                         RetStr = ReportStatus
@@ -306,7 +309,7 @@ Partial Public Module mGlob
 
             .GFrm.Enabled = True
 
-            ' StrComputer is never assigned after its empty start, so the host is cleared here and
+            ' StrComputer holds the host the call started with, so the host is restored here and
             ' again after ReleaseWindow.
             If .GStr_Resource = "Events" Then .GStr_Host = StrComputer
 
