@@ -56,6 +56,7 @@ Partial Public Module mGlob
                 Exit Sub
             Else
                 lHndl = .GFrm.Handle.ToInt32
+                sHostname = .GStr_Host
             End If
             ''Commented as Remote Computer Dialog box appearing for these reports
             If ShowDialog = False And (.GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "Memory" Or .GStr_Resource = "IntegrationServices" Or .GStr_Resource = "CurrentStatus" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "HardDisk" Or .GStr_Resource = "Summary" Or .GStr_Resource = "Processor" Or .GStr_Resource = "Networking" Or .GStr_Resource = "Replication" Or .GStr_Resource = "Snapshots" Or .GStr_Resource = "VMSettings") Then
@@ -169,6 +170,7 @@ Partial Public Module mGlob
                     ' blnBindingFound was set True above, so Collect runs here and fills FilterA with the
                     ' outcome.
                     If blnBindingFound Then
+                        blnCollected = False
                         blnCollected = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
                     Else
                         FilterA = ReportStatus
@@ -199,6 +201,7 @@ Partial Public Module mGlob
                     ADConnectionManager.GetUserNamePasswordForDomain(TableName, objTempFE.ConnectAsUserName, objTempFE.ConnectAsUserPassword)
                     blnCollected = True
                     If blnBindingFound Then
+                        blnCollected = False
                         blnCollected = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
                     Else
                         FilterA = ReportStatus
@@ -259,14 +262,13 @@ Partial Public Module mGlob
             objTempFE = Nothing
             .GFrm.Enabled = True
             If .GStr_Resource = "Events" Then
-                ' sHostname is never assigned in this routine, so the host is set to an empty
-                ' string.
+                ' sHostname holds the host the call started with, so the host is restored.
                 .GStr_Host = sHostname
             End If
             Cursor.Current = System.Windows.Forms.Cursors.Default
         End With
 ' Reached both by the cancel jump and after normal completion. Both paths release the update lock
-' and reset GStr_Host.
+' and restore GStr_Host.
 Finish:
         LockWindowUpdate(0)
         GObj_DataHandler.GStr_Host = sHostname
