@@ -98,9 +98,24 @@ Public Class MainProgramTests
         Assert.Empty(SavedRows("tblCustomView", "SFields"))
     End Sub
 
+    ''' <summary>The report window's members that a report reads and sets, late bound.</summary>
+    Public Class ReportWindow
+        Public Handle As IntPtr
+        Public Tag As String = ""
+        Public Enabled, IsCancelled As Boolean
+        Public ReportViewerSQLQuery, ReportDBName, ReportDate As String
+        Public Sub Refresh()
+        End Sub
+    End Class
+
     <Fact>
     Public Sub FilterSavesItsConditionsInOrder()
         OpenReport()
+        ' The host's report is shown first, as in the report window; the filter is saved for that host.
+        ADConnectionManager.SaveInConnectionTable(Nothing, "HVLAB", "hvlab.test", 0, False, "HVLAB\Administrator", False, "Connected", "HvLab#2024", True)
+        UIGlob.GObj_DataHandler.GstrCustomDomainName = "HVLAB"
+        UIGlob.GObj_DataHandler.GFrm = New ReportWindow
+        UIGlob.GenerateReportForHost(False, False, "", "")
         Dim dialog As New FilterForm With {.SelectedDom = "HVLAB"}
         dialog.Show()
         ' No window manager runs under Xvfb to activate it, so activation is raised as Windows would.
@@ -117,5 +132,6 @@ Public Class MainProgramTests
         Assert.Equal(2, saved.Count)
         Assert.StartsWith(dialog.cbField.Text, saved(0))
         Assert.StartsWith("OR", saved(1))
+        Assert.Equal({"HV01", "HV01"}, SavedRows("tblFilter", "Host Name"))
     End Sub
 End Class
