@@ -11,6 +11,7 @@ Partial Public Class Scheduler
     Const cStrHelpFormName As String = "Hyper-V_Suite-Main-frmScheduleSettings"
     Private schedInfo As New ScheduleInfo
     Private blnIsConnectionOpen As Boolean
+    Private m_blnTaskSaved As Boolean
     Private m_clsExportSettings As New Global.App.Scheduling.UI.ExportSettings
     Public gTaskSettings As New ScheduledTask()
 
@@ -107,6 +108,11 @@ Partial Public Class Scheduler
 
             If gTaskSettings.Mode <> "Edit" Then
                 SaveScheduledTask(ShedulerSettings.TaskNameBox.Text.Trim)
+                If Not m_blnTaskSaved Then
+                    Me.Cursor = Cursors.Arrow
+                    MsgBox("The task could not be saved.", MsgBoxStyle.Exclamation, Hyper_V_Suite_Common.mVariables.GStr_MsgCap)
+                    Exit Sub
+                End If
             End If
             'BackEndEditionOption decides whether the backend DB is MDB/SQL
             'and blnIsBackEnd_SQLCreate whether a new SQL database is created
@@ -114,8 +120,9 @@ Partial Public Class Scheduler
             SaveScheduledTaskDetails(ShedulerSettings.TaskNameBox.Text.Trim)
             Me.Cursor = Cursors.Arrow
             If gTaskSettings.Mode <> "Edit" Then
-                CreateTask(ShedulerSettings.TaskNameBox.Text.Trim, ShedulerSettings.RunAsBox.Text.Trim, ShedulerSettings.userPassword)
-                MsgBox("Task created successfully.", MsgBoxStyle.Information, Hyper_V_Suite_Common.mVariables.GStr_MsgCap)
+                If CreateTask(ShedulerSettings.TaskNameBox.Text.Trim, ShedulerSettings.RunAsBox.Text.Trim, ShedulerSettings.userPassword) IsNot Nothing Then
+                    MsgBox("Task created successfully.", MsgBoxStyle.Information, Hyper_V_Suite_Common.mVariables.GStr_MsgCap)
+                End If
             Else
                 MsgBox(Hyper_V_Suite_Common.mGlob.Quotes(Trim(gTaskSettings.TaskName)) & " has been updated.", MsgBoxStyle.Information, Hyper_V_Suite_Common.mVariables.GStr_MsgCap)
             End If
@@ -683,6 +690,8 @@ Partial Public Class Scheduler
             CreateTask.SaveScheduleSettings()
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "ScheduleCreation", "CreateSchedule")
+            MsgBox("The task could not be created. " & ex.Message, MsgBoxStyle.Exclamation, Hyper_V_Suite_Common.mVariables.GStr_MsgCap)
+            CreateTask = Nothing
         End Try
 
     End Function
@@ -869,6 +878,7 @@ Partial Public Class Scheduler
 
     Private Sub SaveScheduledTask(ByRef strTaskname As String)
         On Error GoTo Err_Proc
+        m_blnTaskSaved = True
         Dim blnIsConnectionOpen As Boolean
         Dim cnTemp As Object = Nothing
         blnIsConnectionOpen = False
@@ -918,6 +928,7 @@ Exit_Proc:
         Exit Sub
 
 Err_Proc:
+        m_blnTaskSaved = False
         Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmPowerExport", "SaveTaskInDB")
         Resume Exit_Proc
 
