@@ -1065,6 +1065,7 @@ ErrorHandler:
         ' Apply Profile when the tree is rebuilt.
         If ApplyScanProfileTextBlock.Text = "Clear Profile" Then
             ApplyScanProfileTextBlock.Text = "Apply Profile"
+            ScanProfileName = Nothing
         End If
         RefreshDomain()
     End Sub
