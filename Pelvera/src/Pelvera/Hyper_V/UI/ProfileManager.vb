@@ -96,6 +96,10 @@ Partial Public Class pgProfileManager
                 lstMyProfiles.Add(objProfile)
             Next
             ProfilesListView.ItemsSource = lstMyProfiles
+            ' The new list is sorted again by the last header chosen.
+            If lastHeaderClicked IsNot Nothing Then
+                Sort(TryCast(lastHeaderClicked.Column.Header, String), lastDirection)
+            End If
             ' Remove is enabled and the first row is selected only when at least one profile
             ' exists.
             If ProfilesListView.Items.Count > 0 Then
