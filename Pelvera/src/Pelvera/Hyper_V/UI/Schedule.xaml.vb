@@ -295,6 +295,10 @@ Partial Public Class Schedule
             objRS1.MoveNext()
         Loop
         DisplayList.ItemsSource = oScheduleItems
+        ' The new list is sorted again by the last column chosen.
+        If CurrentSortedColumn IsNot Nothing Then
+            Sort(TryCast(CurrentSortedColumn.Column.Header, String), currentSortDirection)
+        End If
         If DisplayList.Items.Count >= 1 Then
             DisplayList.Items(0).Selected = True
         End If
