@@ -60,5 +60,22 @@ Public Class ScheduleWizardTests
         Assert.Equal("MARCH | SEPTEMBER", months)
         Assert.Equal({"01/04/2027", "06:30", "12/31/2027"}, {trigger.StartDate, trigger.StartTime, trigger.EndDate})
         Assert.Equal({120, 480}, {interval, duration})
+
+        ' Repeat turned off again after an interval longer than the duration was typed: OK keeps the new end date.
+        Dim clicked As Boolean = False
+        Dim shown As List(Of String) = ActivationTests.AsUser(Sub() Call New AdvancedScheduleForm With {.m_AdvTaskInfo = info}.ShowDialog(),
+                               Function(f As Form)
+                                   Dim dialog = TryCast(f, AdvancedScheduleForm)
+                                   If dialog Is Nothing OrElse clicked Then Return False
+                                   clicked = True
+                                   dialog.UpDownEvery.Value = 9
+                                   dialog.ChkRepeatTask.Checked = False
+                                   dialog.dtpEndDate.Value = #6/30/2027#
+                                   dialog.BeginInvoke(New MethodInvoker(AddressOf dialog.cmdOk.PerformClick))
+                                   Return True
+                               End Function)
+        Assert.Empty(shown)
+        Assert.False(info.m_blnRepeat)
+        Assert.Equal(#6/30/2027#, CDate(info.m_strEndDate))
     End Sub
 End Class
