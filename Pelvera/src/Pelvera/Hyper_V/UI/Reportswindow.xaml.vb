@@ -320,7 +320,6 @@ Namespace Pelvera.Hyper_V.UI
         End Sub
 
         Private Sub btnSave_Click(sender As Object, e As RoutedEventArgs)
-            Dim strSaveFileName As String
             Dim ReportViewerChart As Chart = ValidateChart()
             Dim SaveFileDialog As New Microsoft.Win32.SaveFileDialog
 
@@ -333,35 +332,34 @@ Namespace Pelvera.Hyper_V.UI
                     ' FilterIndex is one-based, so 2 opens the dialog on the Bitmap (*.BMP) entry
                     ' of the seven filters above.
                     .FilterIndex = 2
-                    strSaveFileName = SaveFileDialog.FileName.ToString()
                     .OverwritePrompt = True
                     .InitialDirectory = Hyper_V_Suite_Common.mGlob.CurrentPath("", True)
                 End With
                 If SaveFileDialog.ShowDialog() = True Then
                     'save the chart as an image
-                    Dim rtb2 As RenderTargetBitmap = New RenderTargetBitmap(CInt(ReportViewerChart.ActualWidth), CInt(ReportViewerChart.ActualHeight), 96, 96, PixelFormats.Pbgra32)
+                    Dim chartBitmap As RenderTargetBitmap = New RenderTargetBitmap(CInt(ReportViewerChart.ActualWidth), CInt(ReportViewerChart.ActualHeight), 96, 96, PixelFormats.Pbgra32)
                     ' The bitmap is ActualWidth by ActualHeight pixels, and at 96 DPI the content
                     ' fills it one unit per pixel. A chart that was never laid out has zero size,
                     ' which RenderTargetBitmap rejects; that exception is only logged below.
-                    rtb2.Render(ReportViewerChart)
-                    Dim pngEncoder2 As BitmapEncoder
+                    chartBitmap.Render(ReportViewerChart)
+                    Dim chartEncoder As BitmapEncoder
                     Select Case Path.GetExtension(SaveFileDialog.FileName).ToUpperInvariant()
                         Case ".BMP"
-                            pngEncoder2 = New BmpBitmapEncoder()
+                            chartEncoder = New BmpBitmapEncoder()
                         Case ".JPG", ".JPEG"
-                            pngEncoder2 = New JpegBitmapEncoder()
+                            chartEncoder = New JpegBitmapEncoder()
                         Case ".GIF"
-                            pngEncoder2 = New GifBitmapEncoder()
+                            chartEncoder = New GifBitmapEncoder()
                         Case ".TIF", ".TIFF"
-                            pngEncoder2 = New TiffBitmapEncoder()
+                            chartEncoder = New TiffBitmapEncoder()
                         Case Else
-                            pngEncoder2 = New PngBitmapEncoder()
+                            chartEncoder = New PngBitmapEncoder()
                     End Select
-                    pngEncoder2.Frames.Add(BitmapFrame.Create(rtb2))
+                    chartEncoder.Frames.Add(BitmapFrame.Create(chartBitmap))
                     ' The encoder follows the file's extension; any other extension receives PNG
                     ' data.
                     Using fs As FileStream = New FileStream(SaveFileDialog.FileName, FileMode.Create)
-                        pngEncoder2.Save(fs)
+                        chartEncoder.Save(fs)
                     End Using
                 End If
             Catch ex As Exception
