@@ -23,27 +23,9 @@ Partial Public Module mGlob
         Dim IsEditionEvaluation As Boolean
         Dim blnValue As Boolean
         Dim shtMailOption As Integer
-        Dim strMailCaption As String
         Dim LastDBConnectedServerName As String = String.Empty, LastDBConnectedUseName As String = String.Empty
-        Dim strpwd As String
-        Dim strValue As String
         Dim ValueDictionary As Dictionary(Of String, String)
-        Dim cnt2, cnt As Object
-        Dim ExMsg As String
-        Dim m_olecon As OleDbConnection = Nothing
-        Dim m_oledat As OleDbDataAdapter = Nothing
-        Dim m_sqlcon As SqlConnection = Nothing
-        Dim m_sqldat As SqlDataAdapter = Nothing
         Dim m_Mailer As Mailer
-        ExMsg = String.Empty
-        Dim ds As System.Data.DataSet = Nothing
-        Dim Reporttitle As String = ""
-
-        Dim rowCollection As String()
-        Dim propName As String = String.Empty
-
-        Dim Attributes As String()
-        Dim StrReturn As String = String.Empty
 
         Try
 
@@ -122,7 +104,6 @@ Partial Public Module mGlob
             ' Set in Finally so the result is assigned on both the success path and the error
             ' path.
             EmailReportViewerDataEXUpdated = blnValue <> 0
-            ds = Nothing
         End Try
     End Function
 
