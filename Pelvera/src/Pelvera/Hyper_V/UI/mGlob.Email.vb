@@ -89,21 +89,21 @@ Partial Public Module mGlob
             Else
                 shtMailOption = m_Mailer.ShowEmailDialog(strQuery, ADConnectionManager.CurrentAuthMode, strDBFullPath, ADConnectionManager.SQLServerName, ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword, FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, ValueDictionary)
             End If
-            ' Settings are saved only for dialog results 0 or 2, and only when a sender address
-            ' was entered.
-            If (shtMailOption = 2 Or shtMailOption = 0) AndAlso Not (String.IsNullOrEmpty(m_Mailer.FromAddress)) Then
+            ' Settings are saved only for dialog results Success or OK, and only when a sender
+            ' address was entered.
+            If (shtMailOption = EMailStaus.OK Or shtMailOption = EMailStaus.Success) AndAlso Not (String.IsNullOrEmpty(m_Mailer.FromAddress)) Then
                 StoreConfigSettings(m_Mailer.SMTPServerName, m_Mailer.FromAddress)
             End If
             blnValue = True
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "HyperVManagementSuite-mMain", "EmailReportViewerDataExUpdated")
-            blnValue = 0
+            blnValue = False
         Finally
             m_Mailer = Nothing
             ' Set in Finally so the result is assigned on both the success path and the error
             ' path.
-            EmailReportViewerDataEXUpdated = blnValue <> 0
+            EmailReportViewerDataEXUpdated = blnValue
         End Try
     End Function
 
