@@ -11,12 +11,9 @@ Partial Module mGlob
     ''' </summary>
     Public Function GetReportStatusWithTableName(ByRef strQuery As String, ByVal Astr_DbName As String, ByRef ReportGeneratedDate As String, ByRef ReportStatus As String) As String
         Dim lngError As Integer
-        Dim intArrayVal As Short
         Dim vntConnection As Object = Nothing
         Dim vntRecordSet As Object = Nothing
-        Dim strReportName As String = String.Empty
-        intArrayVal = 0
-        Dim strResources As String = String.Empty
+        Dim strErrorMessage As String = String.Empty
         Try
             ' BackEndDatabase 0 opens Astr_DbName as an Access file through Jet. Any other value
             ' treats it as a SQL Server database name.
@@ -57,10 +54,10 @@ Partial Module mGlob
             End If
         Catch ex As Exception
             lngError = Err.Number
-            strResources = ex.Message
-            WriteToLog(lngError, strResources, "modGlob", "GetReportStatusWithTableName")
+            strErrorMessage = ex.Message
+            WriteToLog(lngError, strErrorMessage, "modGlob", "GetReportStatusWithTableName")
             If Not lngError = -2147467259 Then
-                WriteToLog(lngError, strResources, "modGlob", "GetReportStatusWithTableName")
+                WriteToLog(lngError, strErrorMessage, "modGlob", "GetReportStatusWithTableName")
             End If
             ReportStatus = "Error"
         Finally
