@@ -13,30 +13,21 @@ Partial Public Module mGlob
         ' created therefore leaves NotError False, and the tag and viewer updates below are
         ' skipped.
         On Error Resume Next
-        Dim StrListNodeDatabase As String
-        Dim FirstTime As Boolean
         Dim Handle As Integer
-        Dim ErrCode As Short
+        Dim iScanOption As Short
         Dim NotError As Boolean
-        Dim StrDomain As String
         Dim StrComputer As String
 
-        Dim Temp As String
-        Dim TargetName As String
-        Dim TargetDb As String
-        Dim ComputerName As String
-        Dim GenerationTime As Integer
-        Dim ComputerObject As Object
-        Dim CollectionExist As String
+        Dim strResource As String
+        Dim strCustomDomainName As String
+        Dim objCollector As Object
+        Dim strCollectionKey As String
         StrComputer = ""
-        StrDomain = ""
         Dim IsForced As Boolean
         Dim RetStr As String
         RetStr = ""
-        Dim ErrorNumber As Object
-        ErrorNumber = Nothing
-        Dim ErrorMessage As String
-        ErrorMessage = ""
+        Dim strScanProfileName As String
+        strScanProfileName = ""
 
         With GObj_DataHandler
             If .GFrm Is Nothing Then Exit Sub
@@ -50,37 +41,37 @@ Partial Public Module mGlob
                     ' The collection key is the text after the first "-" in GStr_Tab. For example,
                     ' "Host-Memory" gives "Memory". With no "-", InStr returns 0, so the whole tab
                     ' text is used.
-                    CollectionExist = Mid(.GStr_Tab, InStr(.GStr_Tab, "-") + 1)
-                    Dim StrInfo As String
-                    StrInfo = ""
-                    Dim TableInfo As String
-                    TableInfo = ""
+                    strCollectionKey = Mid(.GStr_Tab, InStr(.GStr_Tab, "-") + 1)
+                    Dim strStatusQuery As String
+                    strStatusQuery = ""
+                    Dim strStatusDateQuery As String
+                    strStatusDateQuery = ""
                     ' Backend 0 uses the file database from DbName. Backend 1 uses SingleSQLDbName
                     ' with bracketed table names. The same choice is repeated throughout.
                     If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                        StrInfo = "Select ReportStatus from tblStatus Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(CollectionExist)
-                        TableInfo = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(CollectionExist)
+                        strStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(strCollectionKey)
+                        strStatusDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(strCollectionKey)
                     ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
-                        StrInfo = "Select ReportStatus from [tblStatus] Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(CollectionExist)
-                        TableInfo = "Select ReportStatus,ReportDate from [tblStatus] Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(CollectionExist)
+                        strStatusQuery = "Select ReportStatus from [tblStatus] Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(strCollectionKey)
+                        strStatusDateQuery = "Select ReportStatus,ReportDate from [tblStatus] Where Src=" & Quotes(.Gstr_VM) & " And ReportName = " & Quotes(strCollectionKey)
                     End If
                     ' ShowDialog becomes True when there is no stored status row for this VM and
                     ' collection. That later forces a fresh collection.
-                    ShowDialog = Not HasData(StrInfo, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)))
+                    ShowDialog = Not HasData(strStatusQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)))
                     If Not ShowDialog Then
                         If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                            GetReportStatusWithTableName(TableInfo, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                            GetReportStatusWithTableName(strStatusDateQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         Else
-                            GetReportStatusWithTableName(TableInfo, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                            GetReportStatusWithTableName(strStatusDateQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         End If
                     End If
                 End If
             End If
 
-            ComputerName = GObj_DataHandler.GstrCustomDomainName
-            Dim lngFlag As Boolean = False
+            strCustomDomainName = GObj_DataHandler.GstrCustomDomainName
+            Dim blnIsLocal As Boolean = False
 
-            If ADConnectionManager.GetBindingOptions(ComputerName, lngFlag, Nothing) Then
+            If ADConnectionManager.GetBindingOptions(strCustomDomainName, blnIsLocal, Nothing) Then
                 ' These sections are collected only when no stored result was found or a dialog
                 ' was requested. VMSettings is always collected.
                 If (.GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "Memory" Or .GStr_Resource = "HardDisk" Or _
@@ -101,8 +92,7 @@ Partial Public Module mGlob
                 mBITerminateConsole = False
                 System.Windows.Forms.Application.DoEvents()
                 If mBITerminateConsole Then GoTo ReleaseWindow
-                TargetName = IIf(Len(.GStr_Domain) = 0, .GStr_Host, .GStr_Domain)
-                TargetDb = .GStr_Resource
+                strResource = .GStr_Resource
 
                 ' Earlier cancel, customized and filtered flags are removed, so the tag reflects
                 ' only this run. A "D" flag is not removed here.
@@ -110,43 +100,43 @@ Partial Public Module mGlob
                 .GFrm.Tag = Replace(.GFrm.Tag, "V", "")
                 .GFrm.Tag = Replace(.GFrm.Tag, "F", "")
 
-                ComputerObject = CreateObjectForHyperVManager(TargetDb)
+                objCollector = CreateObjectForHyperVManager(strResource)
 
-                ComputerObject.GObj_DataHandler = GObj_DataHandler
+                objCollector.GObj_DataHandler = GObj_DataHandler
 
                 If .GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "Memory" Or .GStr_Resource = "IntegrationServices" Or .GStr_Resource = "CurrentStatus" Or .GStr_Resource = "HardDisk" Or .GStr_Resource = "Snapshots" Or _
                     .GStr_Resource = "Summary" Or .GStr_Resource = "Processor" Or .GStr_Resource = "Networking" Or .GStr_Resource = "Replication" Then
-                    ComputerObject.ConnectionMGRObject = gobjConnectionMGR
+                    objCollector.ConnectionMGRObject = gobjConnectionMGR
                     Dim strDomain1 As String
                     strDomain1 = GObj_DataHandler.GStr_Domain
-                    ComputerObject.EnumMode = ADConnectionManager.EnumerationMode
+                    objCollector.EnumMode = ADConnectionManager.EnumerationMode
 
                     ' Snapshots in enumeration mode 1 first refreshes the domain's computer list,
                     ' unless the viewer was cancelled.
                     If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory And .GStr_Resource = "Snapshots" Then
                         If Not .GFrm.IsCancelled Then
-                            Dim strInfo2 As String
-                            strInfo2 = ""
+                            Dim strTablePrefix As String
+                            strTablePrefix = ""
 
                             If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                                 ' Only the SQL backend uses a table prefix. For the file backend,
-                                ' strInfo2 stays empty.
-                                strInfo2 = CStr(GetSQLTablesPrefixName(.GStr_Resource, .Gstr_TableTimeStamp))
+                                ' strTablePrefix stays empty.
+                                strTablePrefix = CStr(GetSQLTablesPrefixName(.GStr_Resource, .Gstr_TableTimeStamp))
                             End If
 
                             Dim computersExist As Boolean
-                            computersExist = ADConnectionManager.CollectADComputersInDomain(strDomain1, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), strInfo2)
+                            computersExist = ADConnectionManager.CollectADComputersInDomain(strDomain1, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), strTablePrefix)
 
                             If computersExist = False Then
                                 If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
-                                    Dim strDomainName As String
+                                    Dim strServersQuery As String
                                     ' Single quotes in the domain name are doubled so they stay
                                     ' inside the SQL literal.
-                                    strDomainName = "Select * from [" + strInfo2 + "tblADServers] where [Domain Name]='" + Replace(strDomain1, "'", "''") + "'"
+                                    strServersQuery = "Select * from [" + strTablePrefix + "tblADServers] where [Domain Name]='" + Replace(strDomain1, "'", "''") + "'"
                                     ' The domain has no collected computers and no server rows.
                                     ' Its section tables and status row are deleted, so no stale
                                     ' rows remain for it.
-                                    If Not HasData(strDomainName, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
+                                    If Not HasData(strServersQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
                                         Dim arrJunkTables() As String
                                         arrJunkTables = GetWMITables(.GStr_Resource, .GStr_Tab, "")
 
@@ -182,18 +172,18 @@ Partial Public Module mGlob
                     ' The collector's current credentials are passed in as starting values.
                     ' Whatever GetUserNamePasswordForDomain leaves in them is written back before
                     ' Collect runs.
-                    Dim strUserName As String = ComputerObject.ConnectAsUserName
-                    Dim strPassword As String = ComputerObject.ConnectAsUserPassword
+                    Dim strUserName As String = objCollector.ConnectAsUserName
+                    Dim strPassword As String = objCollector.ConnectAsUserPassword
                     ADConnectionManager.GetUserNamePasswordForDomain(strLogonDomain, strUserName, strPassword)
-                    ComputerObject.ConnectAsUserPassword = strPassword
-                    ComputerObject.ConnectAsUserName = strUserName
+                    objCollector.ConnectAsUserPassword = strPassword
+                    objCollector.ConnectAsUserName = strUserName
 
                     NotError = True
                     ' Only a forced run calls Collect. Otherwise the stored status read above
                     ' stands in as the result.
                     If IsForced Then
                         NotError = False
-                        NotError = ComputerObject.Collect(RetStr, ABForced, Handle, ErrCode, ErrorMessage, ReportGenerated)
+                        NotError = objCollector.Collect(RetStr, ABForced, Handle, iScanOption, strScanProfileName, ReportGenerated)
                     Else
                         RetStr = ReportStatus
                     End If
@@ -201,12 +191,12 @@ Partial Public Module mGlob
                     ' In that case, domain data is cleared if the domain has no server rows.
                     If Not (IsForced OrElse Not .GFrm.IsCancelled) Then
                         If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
-                            Dim strDomainName As String
+                            Dim strServersQuery As String
                             ' An empty time stamp is passed for the prefix here. The
                             ' pre-collection check above passes Gstr_TableTimeStamp instead.
-                            strDomainName = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & Replace(strDomain1, "'", "''") & "'"
+                            strServersQuery = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & Replace(strDomain1, "'", "''") & "'"
                             Dim strFile As String = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))
-                            If Not HasData(strDomainName, strFile) Then
+                            If Not HasData(strServersQuery, strFile) Then
                                 Dim arrJunktables() As String
                                 arrJunktables = GetWMITables(.GStr_Resource, .GStr_Tab, "")
                                 If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
@@ -226,25 +216,25 @@ Partial Public Module mGlob
                         End If
                     End If
                 ElseIf .GStr_Resource = "VMSettings" Then
-                    ComputerObject.ConnectionMGRObject = gobjConnectionMGR
+                    objCollector.ConnectionMGRObject = gobjConnectionMGR
                     Dim strDomain1 As String
                     strDomain1 = GObj_DataHandler.GStr_Domain
-                    ComputerObject.EnumMode = ADConnectionManager.EnumerationMode
+                    objCollector.EnumMode = ADConnectionManager.EnumerationMode
                     Dim strLogonDomain As String
 
                     strLogonDomain = strDomain1
 
-                    Dim strUserName As String = ComputerObject.ConnectAsUserName
-                    Dim strPassword As String = ComputerObject.ConnectAsUserPassword
+                    Dim strUserName As String = objCollector.ConnectAsUserName
+                    Dim strPassword As String = objCollector.ConnectAsUserPassword
                     ADConnectionManager.GetUserNamePasswordForDomain(strLogonDomain, strUserName, strPassword)
-                    ComputerObject.ConnectAsUserPassword = strPassword
-                    ComputerObject.ConnectAsUserName = strUserName
+                    objCollector.ConnectAsUserPassword = strPassword
+                    objCollector.ConnectAsUserName = strUserName
 
                     NotError = True
 
                     If IsForced Then
                         NotError = False
-                        NotError = ComputerObject.Collect(RetStr, ABForced, Handle, ErrCode, ErrorMessage, ReportGenerated)
+                        NotError = objCollector.Collect(RetStr, ABForced, Handle, iScanOption, strScanProfileName, ReportGenerated)
                     Else
                         RetStr = ReportStatus
                     End If
@@ -252,7 +242,7 @@ Partial Public Module mGlob
                 Else
                     ' Every other resource always collects, using the three-argument Collect
                     ' without credentials or a window handle.
-                    NotError = ComputerObject.Collect(RetStr, ABForced, ReportGenerated)
+                    NotError = objCollector.Collect(RetStr, ABForced, ReportGenerated)
                 End If
 
 
@@ -274,23 +264,23 @@ Partial Public Module mGlob
                     .GFrm.Tag = .GFrm.Tag & "D"
                 End If
 
-                If ComputerObject.IsCustomized Then
+                If objCollector.IsCustomized Then
                     .GFrm.Tag = .GFrm.Tag & "V"
                 End If
 
-                If ComputerObject.IsFiltered Then
+                If objCollector.IsFiltered Then
                     .GFrm.Tag = .GFrm.Tag & "F"
                 End If
 
                 ' ReportContext mirrors the "V" and "F" tag flags for the dialogs.
-                If ComputerObject.IsCustomized Then
+                If objCollector.IsCustomized Then
                     Global.App.Scheduling.UI.ReportContext.IsCustomized = True
                 Else
                     Global.App.Scheduling.UI.ReportContext.IsCustomized = False
                 End If
 
 
-                If ComputerObject.IsFiltered Then
+                If objCollector.IsFiltered Then
                     Global.App.Scheduling.UI.ReportContext.IsFiltered = True
                 Else
                     Global.App.Scheduling.UI.ReportContext.IsFiltered = False
@@ -298,14 +288,14 @@ Partial Public Module mGlob
 
                 ' The viewer reads its query, database and date from this run. It is left
                 ' unchanged when collection reported an error.
-                .GFrm.ReportViewerSQLQuery = ComputerObject.Query
+                .GFrm.ReportViewerSQLQuery = objCollector.Query
                 .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
                 .GFrm.ReportDate = (ReportGenerated)
             End If
 
             ' The shared data handler is detached before the collector reference is dropped.
-            ComputerObject.GObj_DataHandler = Nothing
-            ComputerObject = Nothing
+            objCollector.GObj_DataHandler = Nothing
+            objCollector = Nothing
 
             .GFrm.Enabled = True
 
