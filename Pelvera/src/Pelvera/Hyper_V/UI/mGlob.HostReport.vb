@@ -44,16 +44,16 @@ Partial Public Module mGlob
         ' fails.
         On Error Resume Next
         Dim fProceed As Boolean, fSucceed As Boolean, fDone As Boolean
-        Dim lHdc As Integer, sDone As Short
+        Dim lHndl As Integer, iScanOption As Short
         Dim sResource As String
-        Dim sTestString As String, sTestString2 As String
-        Dim sDomain As String, sResourceObjName As Object
+        Dim sCollectionKey As String, sStatusQuery As String
+        Dim sDomain As String, objCollector As Object
         Dim sOut As String = ""
         Dim sHost As String = ""
-        Dim sResourceReportName As String = "", sSrcForSearch As String
-        Dim sTestString3 As String
+        Dim sScanProfileName As String = "", sSrcForSearch As String
+        Dim sStatusDateQuery As String
         Dim vaArrOsTables() As String
-        Dim sDummy As String, sOsTable As String
+        Dim sWmiTable As String, sOsTable As String
 
         With GObj_DataHandler
             ' Without a form there is no handle or tag to work with, so nothing is done.
@@ -61,7 +61,7 @@ Partial Public Module mGlob
             sHost = .GStr_Host
 
             ' The form handle is passed to Collect as a 32-bit value.
-            lHdc = .GFrm.Handle.ToInt32
+            lHndl = .GFrm.Handle.ToInt32
 
 
             'Check Report Status first
@@ -70,41 +70,41 @@ Partial Public Module mGlob
                     ' The report name is the text after the first "-" in GStr_Tab. For example,
                     ' "Host-Memory" gives "Memory". With no "-", InStr returns 0 and the whole tab
                     ' text is used.
-                    sTestString = Mid(.GStr_Tab, InStr(.GStr_Tab, "-") + 1)
-                    sTestString2 = String.Empty
-                    sTestString3 = String.Empty
+                    sCollectionKey = Mid(.GStr_Tab, InStr(.GStr_Tab, "-") + 1)
+                    sStatusQuery = String.Empty
+                    sStatusDateQuery = String.Empty
                     If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         ' Access keeps tblStatus unprefixed in the resource database. SQL Server
                         ' builds a bracketed name from the tables name and the resource prefix.
-                        sTestString2 = "Select ReportStatus from tblStatus Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sTestString)
-                        sTestString3 = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sTestString)
+                        sStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sCollectionKey)
+                        sStatusDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sCollectionKey)
                     ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
-                        sTestString2 = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblStatus] Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sTestString)
-                        sTestString3 = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblStatus] Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sTestString)
+                        sStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblStatus] Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sCollectionKey)
+                        sStatusDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblStatus] Where Src=" & Quotes(.GStr_Host) & " And ReportName = " & Quotes(sCollectionKey)
                     End If
                     ' ShowDialog becomes True only when tblStatus has no row for this host and
                     ' report name. Existing stored data therefore keeps fProceed False for the
                     ' listed resources, and no new collection runs.
-                    ShowDialog = Not HasData(sTestString2, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)))
+                    ShowDialog = Not HasData(sStatusQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)))
 
 
                     ' When stored data exists, ReportGenerated and ReportStatus are filled from
                     ' the stored row instead of from a collection.
                     If ShowDialog = False Then
                         If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                            GetReportStatusWithTableName(sTestString3, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                            GetReportStatusWithTableName(sStatusDateQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         Else
-                            GetReportStatusWithTableName(sTestString3, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
+                            GetReportStatusWithTableName(sStatusDateQuery, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), ReportGenerated, ReportStatus)
                         End If
                     End If
                 End If
             End If
 
             Dim sCustomDomainName As String = GObj_DataHandler.GstrCustomDomainName
-            Dim bGetBindingOptions As Boolean = False
+            Dim bIsLocal As Boolean = False
             ' Collection and the tag updates only run if binding options are found for the custom
             ' domain. Otherwise fSucceed stays False and only the cleanup below runs.
-            If ADConnectionManager.GetBindingOptions(sCustomDomainName, bGetBindingOptions, Nothing) Then
+            If ADConnectionManager.GetBindingOptions(sCustomDomainName, bIsLocal, Nothing) Then
                 ' For the listed resources, collection proceeds only when no stored status was
                 ' found. VMSettings always collects.
                 If (.GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "Memory" Or .GStr_Resource = "HardDisk" Or .GStr_Resource = "CurrentStatus" Or .GStr_Resource = "IntegrationServices" Or .GStr_Resource = "Snapshots" Or .GStr_Resource = "Summary" Or .GStr_Resource = "Processor" Or .GStr_Resource = "Networking" Or .GStr_Resource = "Replication") And ShowDialog = True Then
@@ -138,12 +138,12 @@ Partial Public Module mGlob
                     .Tag = Replace(CStr(.Tag), "F", "", 1, -1, CompareMethod.Binary)
                 End With
                 ' This object is late bound, so its members are resolved at run time.
-                sResourceObjName = CreateObjectForHyperVManager(sResource) 'Create oject of respective resources
-                sResourceObjName.GObj_DataHandler = GObj_DataHandler
+                objCollector = CreateObjectForHyperVManager(sResource) 'Create oject of respective resources
+                objCollector.GObj_DataHandler = GObj_DataHandler
                 If .GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "Memory" Or .GStr_Resource = "IntegrationServices" Or .GStr_Resource = "CurrentStatus" Or .GStr_Resource = "HardDisk" Or .GStr_Resource = "Snapshots" Or .GStr_Resource = "Summary" Or .GStr_Resource = "Processor" Or .GStr_Resource = "Networking" Or .GStr_Resource = "Replication" Then
-                    sResourceObjName.ConnectionMGRObject = gobjConnectionMGR
+                    objCollector.ConnectionMGRObject = gobjConnectionMGR
                     sSrcForSearch = GObj_DataHandler.GStr_Domain
-                    sResourceObjName.EnumMode = ADConnectionManager.EnumerationMode
+                    objCollector.EnumMode = ADConnectionManager.EnumerationMode
                     ' In host mode for Snapshots, the domain's computer list is refreshed first.
                     ' If that fails and the domain has no tblADServers row, its rows in every WMI
                     ' table and its status row are deleted so no stale results are shown.
@@ -185,13 +185,13 @@ Partial Public Module mGlob
                     End If
                     ' The domain credentials are written into the collector before Collect uses
                     ' them.
-                    ADConnectionManager.GetUserNamePasswordForDomain(sSrcForSearch, sResourceObjName.ConnectAsUserName, sResourceObjName.ConnectAsUserPassword)
+                    ADConnectionManager.GetUserNamePasswordForDomain(sSrcForSearch, objCollector.ConnectAsUserName, objCollector.ConnectAsUserPassword)
                     fSucceed = True
                     ' When collection does not proceed, sOut takes the stored status, so the tag
                     ' flags below reflect the saved report.
                     If fProceed = True Then
                         fSucceed = False
-                        fSucceed = sResourceObjName.Collect(sOut, ABForced, lHdc, sDone, sResourceReportName, ReportGenerated)
+                        fSucceed = objCollector.Collect(sOut, ABForced, lHndl, iScanOption, sScanProfileName, ReportGenerated)
                     Else
                         sOut = ReportStatus
                     End If
@@ -207,13 +207,13 @@ Partial Public Module mGlob
                             If HasData(sql_, db) = False Then
                                 vaArrOsTables = GetWMITables(.GStr_Resource, .GStr_Tab, "")
                                 If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                                    For Each sDummy In vaArrOsTables
-                                        Zap(sDummy, .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
+                                    For Each sWmiTable In vaArrOsTables
+                                        Zap(sWmiTable, .DbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                                     Next
                                     Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey()))
                                 Else
-                                    For Each sDummy In vaArrOsTables
-                                        ZapSQLTable(sDummy, .SingleSQLDbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
+                                    For Each sWmiTable In vaArrOsTables
+                                        ZapSQLTable(sWmiTable, .SingleSQLDbName("."), "[Domain Name]=" & Quotes(.GStr_Domain))
                                     Next
                                     ZapSQLTable("tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey()))
                                 End If
@@ -223,21 +223,21 @@ Partial Public Module mGlob
 
                 ElseIf .GStr_Resource = "VMSettings" Then
 
-                    sResourceObjName.ConnectionMGRObject = gobjConnectionMGR
+                    objCollector.ConnectionMGRObject = gobjConnectionMGR
                     sSrcForSearch = GObj_DataHandler.GStr_Domain
-                    sResourceObjName.EnumMode = ADConnectionManager.EnumerationMode
-                    ADConnectionManager.GetUserNamePasswordForDomain(sSrcForSearch, sResourceObjName.ConnectAsUserName, sResourceObjName.ConnectAsUserPassword)
+                    objCollector.EnumMode = ADConnectionManager.EnumerationMode
+                    ADConnectionManager.GetUserNamePasswordForDomain(sSrcForSearch, objCollector.ConnectAsUserName, objCollector.ConnectAsUserPassword)
                     fSucceed = True
                     If fProceed = True Then
                         fSucceed = False
-                        fSucceed = sResourceObjName.Collect(sOut, ABForced, lHdc, sDone, sResourceReportName, ReportGenerated)
+                        fSucceed = objCollector.Collect(sOut, ABForced, lHndl, iScanOption, sScanProfileName, ReportGenerated)
                     Else
                         sOut = ReportStatus
                     End If
                 Else
-                    ' Other resources use the shorter Collect overload, without the window handle
-                    ' or done count.
-                    fSucceed = sResourceObjName.Collect(sOut, ABForced, ReportGenerated)
+                    ' Other resources use the shorter Collect overload, without the window handle,
+                    ' scan option or scan profile name.
+                    fSucceed = objCollector.Collect(sOut, ABForced, ReportGenerated)
                 End If
 
             End If
@@ -260,31 +260,31 @@ Partial Public Module mGlob
                     .GFrm.Tag = .GFrm.Tag & "D"
                 End If
 
-                If sResourceObjName.IsCustomized Then
+                If objCollector.IsCustomized Then
                     .GFrm.Tag = .GFrm.Tag & "V"
                 End If
 
-                If sResourceObjName.IsFiltered Then
+                If objCollector.IsFiltered Then
                     .GFrm.Tag = .GFrm.Tag & "F"
                 End If
 
 
                 ' These flags are always reassigned, so a value from a previous report never
                 ' carries over.
-                If sResourceObjName.IsCustomized Then
+                If objCollector.IsCustomized Then
                     ReportContext.IsCustomized = True
                 Else
                     ReportContext.IsCustomized = False
                 End If
 
-                If sResourceObjName.IsFiltered Then
+                If objCollector.IsFiltered Then
                     ReportContext.IsFiltered = True
                 Else
                     ReportContext.IsFiltered = False
                 End If
                 ' The viewer's query, database and date come from this run's collector and the
                 ' date returned by collection.
-                .GFrm.ReportViewerSQLQuery = sResourceObjName.Query
+                .GFrm.ReportViewerSQLQuery = objCollector.Query
                 .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
                 .GFrm.ReportDate = ReportGenerated
 
@@ -293,8 +293,8 @@ Partial Public Module mGlob
 
             ' References to the data handler and the collector are dropped once the form has been
             ' set up.
-            sResourceObjName.GObj_DataHandler = Nothing
-            sResourceObjName = Nothing
+            objCollector.GObj_DataHandler = Nothing
+            objCollector = Nothing
             .GFrm.Enabled = True
             If .GStr_Resource = "Events" Then .GStr_Host = sHost
             Cursor.Current = Cursors.Default
