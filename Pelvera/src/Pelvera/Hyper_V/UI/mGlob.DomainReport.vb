@@ -12,40 +12,21 @@ Partial Public Module mGlob
         On Error Resume Next
 
         Dim blnCollected As Boolean, blnBindingFound As Boolean
-        Dim lHndl As Integer, lngStyle As Int16
-        Dim DomainA As String, ResourceA As String, QueryA As String
-        Dim LastReportGeneratedDateObject As Object
-        Dim LastReportGeneratedDateA As String = ""
+        Dim lHndl As Integer, iScanOption As Int16
+        Dim ResourceA As String
         Dim SourceTab As String = ""
-        Dim FilterA As String = ""
-        Dim TableA As String = ""
-        Dim TempString As String = ""
-        Dim TempString1 As String = ""
+        Dim strStatus As String = ""
+        Dim strScanProfileName As String = ""
         Dim sHostname As String = ""
-        Dim DeleteQuery As String
-        Dim DeleteQuery1 As String
-        Dim Resultds As DataSet
-        Dim objTempFE As Object
-        Dim bForceBind As Boolean
-        Dim strReportStatusSQL As String
-        Dim gDTSQL As String
-        Dim FilterStr As String
-        Dim NewT As String, NewT1 As String
-        Dim ReportStateSaved As Boolean
-        Dim ReturnValue As Boolean
+        Dim objCollector As Object
+        Dim blnIsLocal As Boolean
         Dim CustomDomainName As String
-        Dim Report_Status As String
         Dim ADCs() As String
-        Dim gDSN As String
 
-        Dim DomainNameTemp As String
         Dim ADCs1() As String
-        Dim NewT2 As String
-        Dim NewT3 As String
-        Dim ADComputers As DataTable
         Dim QueryString As String
         Dim ADComputerTableName As String
-        Dim TableName As String
+        Dim strDomain As String
         Dim ReportEnumResult As Boolean
         Dim EnumCols As String
 
@@ -94,7 +75,7 @@ Partial Public Module mGlob
             CustomDomainName = GObj_DataHandler.GstrCustomDomainName
             ' Collection runs only when binding options are found. Otherwise blnCollected stays False and
             ' the report window is not updated.
-            If ADConnectionManager.GetBindingOptions(CustomDomainName, bForceBind, Nothing) Then
+            If ADConnectionManager.GetBindingOptions(CustomDomainName, blnIsLocal, Nothing) Then
                 .GFrm.Refresh()
                 blnBindingFound = True
                 ' ABForced is ByVal, so forcing collection here does not reach the caller.
@@ -110,8 +91,6 @@ Partial Public Module mGlob
                 If Cancel Then
                     GoTo Finish
                 End If
-                ' Falls back to the host name when no domain is set.
-                DomainA = IIf(Len(.GStr_Domain) = 0, .GStr_Host, .GStr_Domain)
                 ResourceA = .GStr_Resource
                 'to avoid starting of thread.
                 .GFrm.Tag = Replace(.GFrm.Tag, "C", "")
@@ -119,14 +98,14 @@ Partial Public Module mGlob
                 .GFrm.Tag = Replace(.GFrm.Tag, "F", "")
 
                 ' The collector is late bound, so its members are resolved only at run time.
-                objTempFE = CreateObjectForHyperVManager(ResourceA)
-                objTempFE.GObj_DataHandler = GObj_DataHandler
+                objCollector = CreateObjectForHyperVManager(ResourceA)
+                objCollector.GObj_DataHandler = GObj_DataHandler
                 ' VMSettings is handled separately below. Resources outside both lists use the
                 ' shorter Collect call.
                 If (.GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "Memory" Or .GStr_Resource = "IntegrationServices" Or .GStr_Resource = "CurrentStatus" Or .GStr_Resource = "HardDisk" Or .GStr_Resource = "Snapshots" Or .GStr_Resource = "Summary" Or .GStr_Resource = "Processor" Or .GStr_Resource = "Networking" Or .GStr_Resource = "Replication") Then
-                    objTempFE.ConnectionMGRObject = gobjConnectionMGR
-                    TableName = GObj_DataHandler.GStr_Domain
-                    objTempFE.EnumMode = ADConnectionManager.EnumerationMode
+                    objCollector.ConnectionMGRObject = gobjConnectionMGR
+                    strDomain = GObj_DataHandler.GStr_Domain
+                    objCollector.EnumMode = ADConnectionManager.EnumerationMode
                     ' Enumeration mode 1 first stores the domain's AD computers. If that fails and
                     ' no server rows exist for the domain, the resource's stored rows and its
                     ' tblStatus entry are deleted.
@@ -139,10 +118,10 @@ Partial Public Module mGlob
                                 ' tblADServers.
                                 EnumCols = GetSQLTablesPrefixName(.GStr_Resource, .Gstr_TableTimeStamp)
                             End If
-                            ReportEnumResult = ADConnectionManager.CollectADComputersInDomain(TableName, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), EnumCols)
+                            ReportEnumResult = ADConnectionManager.CollectADComputersInDomain(strDomain, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), EnumCols)
                             If ReportEnumResult = False Then
                                 If ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory Then
-                                    QueryString = "Select * from [" & EnumCols & "tblADServers] where [Domain Name]='" & TableName & "'"
+                                    QueryString = "Select * from [" & EnumCols & "tblADServers] where [Domain Name]='" & strDomain & "'"
                                     ' Backend 0 checks the HyperVMain.lst store; any other backend
                                     ' checks the SQL database.
                                     If Not HasData(QueryString, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
@@ -165,19 +144,19 @@ Partial Public Module mGlob
                         End If
                     End If
                     ' The collector connects with the credentials stored for this domain.
-                    ADConnectionManager.GetUserNamePasswordForDomain(TableName, objTempFE.ConnectAsUserName, objTempFE.ConnectAsUserPassword)
+                    ADConnectionManager.GetUserNamePasswordForDomain(strDomain, objCollector.ConnectAsUserName, objCollector.ConnectAsUserPassword)
                     blnCollected = True
-                    ' blnBindingFound was set True above, so Collect runs here and fills FilterA with the
-                    ' outcome.
+                    ' blnBindingFound was set True above, so Collect runs here and fills strStatus with
+                    ' the outcome.
                     If blnBindingFound Then
                         blnCollected = False
-                        blnCollected = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
+                        blnCollected = objCollector.Collect(strStatus, ABForced, lHndl, iScanOption, strScanProfileName, ReportGenerated)
                     Else
-                        FilterA = ReportStatus
+                        strStatus = ReportStatus
                     End If
                     If Not blnBindingFound AndAlso .GFrm.IsCancelled Then
                         If (ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory) Then
-                            EnumCols = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & TableName & "'"
+                            EnumCols = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & strDomain & "'"
                             If Not HasData(EnumCols, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))) Then
                                 ADCs1 = GetWMITables(.GStr_Resource, .GStr_Tab, "")
                                 If (ADConnectionManager.BackEndDatabase = DatabaseOption.MDB) Then
@@ -195,22 +174,22 @@ Partial Public Module mGlob
                         End If
                     End If
                 ElseIf (.GStr_Resource = "VMSettings") Then
-                    objTempFE.ConnectionMGRObject = gobjConnectionMGR
-                    TableName = GObj_DataHandler.GStr_Domain
-                    objTempFE.EnumMode = ADConnectionManager.EnumerationMode
-                    ADConnectionManager.GetUserNamePasswordForDomain(TableName, objTempFE.ConnectAsUserName, objTempFE.ConnectAsUserPassword)
+                    objCollector.ConnectionMGRObject = gobjConnectionMGR
+                    strDomain = GObj_DataHandler.GStr_Domain
+                    objCollector.EnumMode = ADConnectionManager.EnumerationMode
+                    ADConnectionManager.GetUserNamePasswordForDomain(strDomain, objCollector.ConnectAsUserName, objCollector.ConnectAsUserPassword)
                     blnCollected = True
                     If blnBindingFound Then
                         blnCollected = False
-                        blnCollected = objTempFE.Collect(FilterA, ABForced, lHndl, lngStyle, TableA, ReportGenerated)
+                        blnCollected = objCollector.Collect(strStatus, ABForced, lHndl, iScanOption, strScanProfileName, ReportGenerated)
                     Else
-                        FilterA = ReportStatus
+                        strStatus = ReportStatus
                     End If
 
                 Else
 
                     ' This call passes no window handle, style or table.
-                    blnCollected = objTempFE.Collect(FilterA, ABForced, ReportGenerated)
+                    blnCollected = objCollector.Collect(strStatus, ABForced, ReportGenerated)
 
                 End If
             End If
@@ -223,43 +202,43 @@ Partial Public Module mGlob
                 ' including VMSettings, mark cancellation.
                 If (.GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "Memory" Or .GStr_Resource = "IntegrationServices" Or .GStr_Resource = "CurrentStatus" Or .GStr_Resource = "HardDisk" Or .GStr_Resource = "Snapshots" Or .GStr_Resource = "Replication" Or .GStr_Resource = "Summary" Or .GStr_Resource = "Processor" Or .GStr_Resource = "Networking") Then
                 Else
-                    If FilterA = "Canceled" Then
+                    If strStatus = "Canceled" Then
                         .GFrm.Tag = .GFrm.Tag & "C"
                     End If
                 End If
                 ' Tag flags: "D" done, "V" customized, "F" filtered.
-                If FilterA = "Done" Then
+                If strStatus = "Done" Then
                     .GFrm.Tag = .GFrm.Tag & "D"
                 End If
 
-                If objTempFE.IsCustomized Then
+                If objCollector.IsCustomized Then
                     .GFrm.Tag = .GFrm.Tag & "V"
                 End If
-                If objTempFE.IsFiltered Then
+                If objCollector.IsFiltered Then
                     .GFrm.Tag = .GFrm.Tag & "F"
                 End If
 
                 ' The shared report context is overwritten on every successful run to match this
                 ' collector.
-                If objTempFE.IsCustomized Then
+                If objCollector.IsCustomized Then
                     ReportContext.IsCustomized = True
                 Else
                     ReportContext.IsCustomized = False
                 End If
 
-                If objTempFE.IsFiltered Then
+                If objCollector.IsFiltered Then
                     ReportContext.IsFiltered = True
                 Else
                     ReportContext.IsFiltered = False
                 End If
-                .GFrm.ReportViewerSQLQuery = objTempFE.Query
+                .GFrm.ReportViewerSQLQuery = objCollector.Query
                 .GFrm.ReportDBName = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, GObj_DataHandler.DbName("."), .SingleSQLDbName("."))
                 ' ReportGenerated was filled either from tblStatus above or by Collect.
                 .GFrm.ReportDate = ReportGenerated
             End If
             ' Detaches the shared data handler before releasing the collector.
-            objTempFE.GObj_DataHandler = Nothing
-            objTempFE = Nothing
+            objCollector.GObj_DataHandler = Nothing
+            objCollector = Nothing
             .GFrm.Enabled = True
             If .GStr_Resource = "Events" Then
                 ' sHostname holds the host the call started with, so the host is restored.
