@@ -38,7 +38,7 @@ Public Class MainForm
         Dim SessionCopies As Integer
         Using curProc As Process = Process.GetCurrentProcess
             Dim procs() As Process = Process.GetProcessesByName(curProc.ProcessName)
-            SessionCopies = procs.Where(Function(proName) proName.SessionId = curProc.SessionId).Count
+            SessionCopies = procs.Where(Function(proc) proc.SessionId = curProc.SessionId).Count
             For Each p As Process In procs
                 p.Dispose()
             Next

@@ -18,18 +18,18 @@ Class App
         Dim vdLic As New Vss_LicEvaluation
         Try
             'Do not remove the code!
-            Dim i As Integer
+            Dim SessionCopies As Integer
             Using curProc As Process = Process.GetCurrentProcess
                 Dim procs() As Process = Process.GetProcessesByName(curProc.ProcessName)
-                i = (From proName In procs
-                     Where proName.SessionId = curProc.SessionId
-                     Select proName).Count
+                SessionCopies = (From proc In procs
+                                 Where proc.SessionId = curProc.SessionId
+                                 Select proc).Count
                 For Each p As Process In procs
                     p.Dispose()
                 Next
             End Using
             'Prevent other application from running same application at a time.
-            If i = 1 Then
+            If SessionCopies = 1 Then
 
 
                 If Not mGlob.CheckRequiredDlls() Then
