@@ -884,23 +884,23 @@ Partial Public Class Scheduler
         blnIsConnectionOpen = False
         Dim rsTemp As Object
         Dim rsOpen As Boolean
-        Dim sbsqltemp As String
+        Dim strSqlSelect As String
         Dim strResSuffix As String = String.Empty
         rsTemp = Nothing
         rsOpen = False
-        sbsqltemp = String.Empty
+        strSqlSelect = String.Empty
 
         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             cnTemp = CreateObject("ADODB.Connection")
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenConnection(cnTemp, mGlob.GObj_DataHandler.DbName("Schedule"))
-            sbsqltemp = "Select * From [tblScheduleMain] Where 1=2"
+            strSqlSelect = "Select * From [tblScheduleMain] Where 1=2"
         ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             blnIsConnectionOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(cnTemp, mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
             strResSuffix = mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
         If blnIsConnectionOpen Then
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                rsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsTemp, sbsqltemp, cnTemp, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                rsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsTemp, strSqlSelect, cnTemp, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                 If rsOpen Then
                     rsTemp.AddNew()
 
@@ -909,8 +909,8 @@ Partial Public Class Scheduler
                 End If
                 Hyper_V_Suite_Common.mGlob.CloseRecordset(rsTemp)
             Else
-                Dim sbsqlinsert As String = "Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduleMain] " & "Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskname) & ")"
-                cnTemp.Execute("Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduleMain] " & "Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskname) & ")", System.Reflection.Missing.Value, Hyper_V_Suite_Common.mGlob.adExecuteNoRecords)
+                Dim strSqlInsert As String = "Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & strResSuffix & "tblScheduleMain] " & "Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskname) & ")"
+                cnTemp.Execute(strSqlInsert, System.Reflection.Missing.Value, Hyper_V_Suite_Common.mGlob.adExecuteNoRecords)
             End If
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(cnTemp)
