@@ -795,25 +795,25 @@ Friend Class ScheduleSettingsForm
         Dim blnOpenConnect As Boolean
         Dim oConnObj As Object = Nothing
         Dim strSqlQuery As String
-        Dim strSQLTableName As String
+        Dim strTableResName As String
 
         blnOpenConnect = False
-        strSQLTableName = String.Empty
+        strTableResName = String.Empty
         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             oConnObj = CreateObject("ADODB.Connection")
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenConnection(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.DbName("Schedule"))
 
         ElseIf (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL) Then
             blnOpenConnect = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(oConnObj, Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.SingleSQLDbName("Schedule"))
-            strSQLTableName = Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GetTableResName("Schedule")
+            strTableResName = Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GetTableResName("Schedule")
         End If
 
 
         If blnOpenConnect Then
-            strSqlQuery = "Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & strSQLTableName & "tblScheduleMain] Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName) & ")"
+            strSqlQuery = "Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & strTableResName & "tblScheduleMain] Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName) & ")"
             ' 128 is ADO's adExecuteNoRecords. The insert supplies a single value, so
             ' tblScheduleMain is expected to have exactly one column.
-            oConnObj.Execute("Insert Into [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName & strSQLTableName & "tblScheduleMain] Values (" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName) & ")", , Hyper_V_Suite_Common.mGlob.adExecuteNoRecords)
+            oConnObj.Execute(strSqlQuery, , Hyper_V_Suite_Common.mGlob.adExecuteNoRecords)
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(oConnObj)
             Else
