@@ -418,7 +418,7 @@ Namespace Pelvera.Hyper_V.UI
         Private Sub EnterpriseTree_SelectedItemChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedPropertyChangedEventArgs(Of Object)) Handles EnterpriseTree.SelectedItemChanged
             ' Selecting the Enterprise root builds no report.
             If EnterpriseTree.Items.Count >= 1 And EnterpriseTree.SelectedItem IsNot ParentNode Then
-                Dim Node As New TreeView
+                Dim Node As TreeView
                 Node = CType(e.OriginalSource, TreeView)
                 ' The task only queues NodeClicked on the UI thread, so the report is built after
                 ' this selection event has finished.
@@ -1291,7 +1291,6 @@ Namespace Pelvera.Hyper_V.UI
             Dim Node As TreeView
 
             Try
-                Node = New TreeView
                 Node = EnterpriseTree
                 SelectReportDomainthroughTree(Node)
 

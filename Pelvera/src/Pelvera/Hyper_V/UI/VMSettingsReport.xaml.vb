@@ -377,7 +377,7 @@ Partial Public Class VMSettingsReport
         ' Acts only when the event was raised by EnterpriseTree itself. Nodes tagged "Domain",
         ' "ScanProfiles" or "NoHost" and the root build no report.
         If String.Equals(e.OriginalSource.Name.ToString, "EnterpriseTree", StringComparison.InvariantCultureIgnoreCase) Then
-            Dim tvDomain As New TreeView
+            Dim tvDomain As TreeView
             tvDomain = e.OriginalSource
             Dim ParentStackPanel As New StackPanel
             Dim TextBlock As New TextBlock()
