@@ -14,13 +14,13 @@ Friend Class PasswordForm
     Public m_TaskPWD As Pelvera.Hyper_V.UI.ScheduleInfo
     Dim MVarFormActivated As Boolean
 
-    Private Sub cmdcancel_Click(ByVal a As Object, ByVal b As System.EventArgs) Handles cmdcancel.Click
+    Private Sub cmdcancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdcancel.Click
         ' "." marks "no password"; Activated treats it as empty fields rather than showing it.
         m_TaskPWD.m_strPassword = "."
         Me.Close()
     End Sub
 
-    Private Sub cmdOK_Click(ByVal a As Object, ByVal b As System.EventArgs) Handles cmdOK.Click
+    Private Sub cmdOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         If txtPassword.Text = txtCfmPassword.Text Then
             m_TaskPWD.m_strPassword = txtPassword.Text
             Me.Close()
@@ -29,7 +29,7 @@ Friend Class PasswordForm
         End If
     End Sub
 
-    Private Sub frmPassword_Activated(ByVal a As Object, ByVal b As System.EventArgs) Handles MyBase.Activated
+    Private Sub frmPassword_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
         ' Runs once per form instance, so returning to the dialog never overwrites what was typed.
         If MVarFormActivated = False Then
             ' Disable OK before filling the boxes; the assignments below raise TextChanged, which
@@ -52,8 +52,8 @@ Friend Class PasswordForm
     ''' <summary>
     ''' OK follows whichever box changed last, so a mismatch is only caught in cmdOK_Click.
     ''' </summary>
-    Private Sub txtPassword_TextChanged(ByVal a As Object, ByVal b As System.EventArgs) Handles txtPassword.TextChanged, txtCfmPassword.TextChanged
-        If a.Text.Length > 0 Then
+    Private Sub txtPassword_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtPassword.TextChanged, txtCfmPassword.TextChanged
+        If sender.Text.Length > 0 Then
             cmdOK.Enabled = True
         Else
             cmdOK.Enabled = False

@@ -12,7 +12,7 @@ Public Class ConnectionManagerPage
     ''' </summary>
     Dim lastHeaderClicked As GridViewColumnHeader = Nothing
     Dim lastDirection As ListSortDirection = ListSortDirection.Ascending
-    Private Sub MakeNewConnection(ByVal a As Object, ByVal b As System.Windows.RoutedEventArgs)
+    Private Sub MakeNewConnection(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Try
             Dim Ofrm As New Hyper_V_Suite_Common.frmEnumeration
             Ofrm.Text = "Add domain"
@@ -27,7 +27,7 @@ Public Class ConnectionManagerPage
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "MakeNewConnection")
         End Try
     End Sub
-    Private Sub EnumerateDomainsInForest(ByVal a As Object, ByVal b As System.Windows.RoutedEventArgs) Handles AddForestButton.Click
+    Private Sub EnumerateDomainsInForest(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles AddForestButton.Click
         Try
             ADConnectionManager.EnumerateDomainsInForest()
             LoadConnection(ADConnectionManager.ConnectionTable)
@@ -35,7 +35,7 @@ Public Class ConnectionManagerPage
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "EnumerateDomainsInForest")
         End Try
     End Sub
-    Private Sub EditButton_Click(ByVal a As Object, ByVal b As System.Windows.RoutedEventArgs)
+    Private Sub EditButton_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         If ConnectionsList.Items.Count > 0 Then
             If ConnectionsList.SelectedItems.Count > 0 Then
                 ' Only the first selected item is edited. Domain is late-bound on the item, so it
@@ -46,7 +46,7 @@ Public Class ConnectionManagerPage
             End If
         End If
     End Sub
-    Private Sub MainGrid_Loaded(ByVal a As Object, ByVal b As System.Windows.RoutedEventArgs) Handles MainGrid.Loaded
+    Private Sub MainGrid_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles MainGrid.Loaded
         InvalidateEditItems()
     End Sub
     ''' <summary>
@@ -109,7 +109,7 @@ Public Class ConnectionManagerPage
             DRFiltered = Nothing
         End Try
     End Sub
-    Private Sub DeleteButton_Click(ByVal a As Object, ByVal b As System.Windows.RoutedEventArgs) Handles DeleteButton.Click
+    Private Sub DeleteButton_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles DeleteButton.Click
         Try
             If ConnectionsList.Items.Count > 0 Then
                 If ConnectionsList.SelectedItems.Count > 0 Then
@@ -122,7 +122,7 @@ Public Class ConnectionManagerPage
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "delete_Click")
         End Try
     End Sub
-    Private Sub ConnectButton_Click(ByVal a As Object, ByVal b As System.Windows.RoutedEventArgs) Handles ConnectButton.Click
+    Private Sub ConnectButton_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles ConnectButton.Click
         Dim oADConnectionManager As New ADConnectionManager
         Dim Status As Boolean
         Try

@@ -84,7 +84,7 @@ Public Class ToolsSettings
 
 #Region "--UI Events--"
 
-    Private Sub SettingsList_SelectionChanged(ByVal a As Object, ByVal b As System.Windows.Controls.SelectionChangedEventArgs) Handles SettingsList.SelectionChanged
+    Private Sub SettingsList_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles SettingsList.SelectionChanged
 
         ' No page change happens until the e-mail entries pass validation. Leaving both SMTP
         ' server and From address empty counts as valid.
@@ -149,7 +149,7 @@ Public Class ToolsSettings
 
 #Region "--Frame Events--"
 
-    Private Sub ToolsSettings_Loaded(ByVal a As Object, ByVal b As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub ToolsSettings_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
         Dim start As String = String.Empty
         Dim end1 As String = String.Empty
@@ -215,7 +215,7 @@ Public Class ToolsSettings
     ''' <summary>
     ''' On the first page this button is hidden. Index 0 - 1 would throw from Items.Item.
     ''' </summary>
-    Private Sub BackButton_Click(ByVal a As System.Object, ByVal b As System.Windows.RoutedEventArgs) Handles BackButton.Click
+    Private Sub BackButton_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles BackButton.Click
 
         If (Not ValidateEmailSettings()) Then
             PageFrame.Navigate(emailSettingsPage)
@@ -254,7 +254,7 @@ Public Class ToolsSettings
     ''' On the last page this button is hidden. SelectedIndex + 1 past the end would throw from
     ''' Items.Item.
     ''' </summary>
-    Private Sub NextButton_Click(ByVal a As System.Object, ByVal b As System.Windows.RoutedEventArgs) Handles NextButton.Click
+    Private Sub NextButton_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles NextButton.Click
 
         If (Not ValidateEmailSettings()) Then
             PageFrame.Navigate(emailSettingsPage)
@@ -297,7 +297,7 @@ Public Class ToolsSettings
     ''' Saves every page in a fixed order and closes the tab. Any exception is logged, and the tab
     ''' then stays open with only the steps before the failure saved.
     ''' </summary>
-    Private Sub OK_Button_Click(ByVal a As System.Object, ByVal b As System.Windows.RoutedEventArgs) Handles OkButton.Click
+    Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles OkButton.Click
         Try
             If (Not ValidateEmailSettings()) Then
                 PageFrame.Navigate(emailSettingsPage)
@@ -364,7 +364,7 @@ Public Class ToolsSettings
     ''' <summary>
     ''' Closes without writing anything. Page state is discarded with the control.
     ''' </summary>
-    Private Sub Cancel_Button_Click(ByVal a As System.Object, ByVal b As System.EventArgs) Handles CancelButton.Click
+    Private Sub Cancel_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelButton.Click
         Try
             actions.CloseTab(Me.Parent)
         Catch ex As Exception

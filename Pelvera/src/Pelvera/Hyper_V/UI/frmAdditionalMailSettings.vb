@@ -17,7 +17,7 @@ Public Class frmAdditionalMailSettings
     ''Return: -
     ''None
     ''-------------------------------------------------------------
-    Private Sub OK_Button_Click(ByVal a As System.Object, ByVal b As System.EventArgs) Handles ConfirmButton.Click
+    Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ConfirmButton.Click
         ' Only the server and sender are required; To, Subject and body are accepted as they are.
         If SmtpServerBox.Text.Trim <> "" Then
             If FromBox.Text.Trim <> "" Then
@@ -54,7 +54,7 @@ Public Class frmAdditionalMailSettings
     ''Return : 		-
     ''None
     ''-------------------------------------------------------------
-    Private Sub Cancel_Button_Click(ByVal a As System.Object, ByVal b As System.EventArgs) Handles CancelActionButton.Click
+    Private Sub Cancel_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelActionButton.Click
         ' Esc also reaches this handler, because the form's CancelButton is this button.
         Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
         Me.Close()
@@ -88,7 +88,7 @@ Public Class frmAdditionalMailSettings
     ''Return: -
     ''None
     ''-------------------------------------------------------------
-    Private Sub frmAdditionalMailSettings_Load(ByVal a As System.Object, ByVal b As System.EventArgs) Handles MyBase.Load
+    Private Sub frmAdditionalMailSettings_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             ' A server or sender filled in by the caller before the form loads is locked from
             ' editing.
