@@ -1654,14 +1654,9 @@ Namespace Pelvera.Hyper_V.UI
         ''' Fills the host list from the current report query.
         ''' </summary>
         Private Sub LoadHost()
-            Dim bOutlookConnectionOpen As Boolean
             Dim dt As DataTable
-            Dim m_Connection As Object = Nothing
-            Dim m_Connection2 As Object = Nothing
-            bOutlookConnectionOpen = False
-            Dim bSettingsConnectionOpen As Boolean = False
+            Dim objConnection As Object = Nothing
             Dim strDBName As String
-            Dim dbComapreField As String = String.Empty
             strDBName = String.Empty
             dt = New DataTable
 
@@ -1680,8 +1675,8 @@ Namespace Pelvera.Hyper_V.UI
                     dt = New DataTable()
                     sda.Fill(dt)
                 ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
-                    Hyper_V_Suite_Common.mGlob.OpenSQLConnection(m_Connection, strDBName)
-                    Dim scommand As SqlCommand = New SqlCommand(scmd, m_Connection)
+                    Hyper_V_Suite_Common.mGlob.OpenSQLConnection(objConnection, strDBName)
+                    Dim scommand As SqlCommand = New SqlCommand(scmd, objConnection)
                     Dim oda As New SqlDataAdapter(scommand)
                     dt = New DataTable
                     oda.Fill(dt)
@@ -1705,12 +1700,8 @@ Namespace Pelvera.Hyper_V.UI
             Catch ex As Exception
                 Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "LoadHost")
             Finally
-                If TypeOf m_Connection Is IDisposable Then CType(m_Connection, IDisposable).Dispose()
-                m_Connection = Nothing
-                m_Connection2 = Nothing
-                bOutlookConnectionOpen = False
-                bSettingsConnectionOpen = False
-                dbComapreField = Nothing
+                If TypeOf objConnection Is IDisposable Then CType(objConnection, IDisposable).Dispose()
+                objConnection = Nothing
                 strDBName = Nothing
                 dt = Nothing
             End Try
@@ -1783,14 +1774,9 @@ Namespace Pelvera.Hyper_V.UI
         ''' Charts one field per VM of the chosen host, using the current report query.
         ''' </summary>
         Private Sub FillChart(ByVal strComapreField As String, ByVal sHostName As String)
-            Dim bOutlookConnectionOpen As Boolean
             Dim dt As DataTable
-            Dim m_Connection As Object = Nothing
-            Dim m_Connection2 As Object = Nothing
-            bOutlookConnectionOpen = False
-            Dim bSettingsConnectionOpen As Boolean = False
+            Dim objConnection As Object = Nothing
             Dim strDBName As String
-            Dim dbComapreField As String = String.Empty
             strDBName = String.Empty
             dt = New DataTable
             Dim lsrchartPoints As New List(Of KeyValuePair(Of String, Double))
@@ -1807,8 +1793,8 @@ Namespace Pelvera.Hyper_V.UI
                     dt = New DataTable()
                     sda.Fill(dt)
                 ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
-                    Hyper_V_Suite_Common.mGlob.OpenSQLConnection(m_Connection, strDBName)
-                    Dim scommand As SqlCommand = New SqlCommand(scmd, m_Connection)
+                    Hyper_V_Suite_Common.mGlob.OpenSQLConnection(objConnection, strDBName)
+                    Dim scommand As SqlCommand = New SqlCommand(scmd, objConnection)
                     Dim oda As New SqlDataAdapter(scommand)
                     dt = New DataTable
                     oda.Fill(dt)
@@ -1888,12 +1874,8 @@ Namespace Pelvera.Hyper_V.UI
             Catch ex As Exception
                 Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "FillChart")
             Finally
-                If TypeOf m_Connection Is IDisposable Then CType(m_Connection, IDisposable).Dispose()
-                m_Connection = Nothing
-                m_Connection2 = Nothing
-                bOutlookConnectionOpen = False
-                bSettingsConnectionOpen = False
-                dbComapreField = Nothing
+                If TypeOf objConnection Is IDisposable Then CType(objConnection, IDisposable).Dispose()
+                objConnection = Nothing
                 strDBName = Nothing
                 dt = Nothing
                 ' Only the local reference is dropped; the visible chart keeps the points through
