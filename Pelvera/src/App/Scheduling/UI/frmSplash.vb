@@ -142,7 +142,7 @@ Friend Class frmSplash
         ' checked only when the connection inputs pass validation; otherwise only the local
         ' databases are checked.
         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
-            If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
+            If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
 
                 Call lObj_DataHandler.CheckSQLDBTables("DomainList")
                 Call lObj_DataHandler.CheckSQLDBTables("Filter")
@@ -189,7 +189,7 @@ Friend Class frmSplash
         Call Zap("tblADServers", CurrentPath("HyperVMain.lst", True), "")
 
         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
-            If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
+            If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
                 Call UpdateProcess("Creating SQL databases...")
                 Call GObj_DataHandler.CheckSQLDBTables("DomainList")
                 Call GObj_DataHandler.CheckSQLDBTables("Filter")
@@ -211,7 +211,7 @@ Friend Class frmSplash
 
         ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then 'SQL db.
 
-            If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
+            If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
                 lObj_ARK.IsMDB = False
                 GObj_DataHandler.CheckSQLDBTables("DomainList")
 
@@ -249,7 +249,7 @@ Friend Class frmSplash
 
         'ZAp SQL DB...
         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
-            If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
+            If IsValidDBInputs(Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, CBool(IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication, True, False)), Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword) Then
 
                 ' Table names are formed as "[" & prefix & "MainDBtbl…]". For example, prefix
                 ' "Acme" gives "[AcmeMainDBtblDomains]".

@@ -185,9 +185,9 @@ Public Class ToolsSettings
                 sqlCredentialsPage.ServerNameTextBox.Text = Hyper_V_Suite_Common.ADConnectionManager.SQLServerName
                 ' Auth mode 0 is Windows and 1 is SQL. Any other value leaves neither option
                 ' checked.
-                If (Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0) Then
+                If (Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication) Then
                     sqlCredentialsPage.WindowsAuthOption.IsChecked = True
-                ElseIf (Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 1) Then
+                ElseIf (Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.SQLAuthentication) Then
                     sqlCredentialsPage.SqlAuthOption.IsChecked = True
                     ' Loads the combo a second time for SQL auth, which also fills the password
                     ' box from the stored profile.
@@ -386,7 +386,7 @@ Public Class ToolsSettings
         Try
             Dim strPath As String = "Settings"
 
-            Hyper_V_Suite_Common.mGlob.CheckandCreateDatabaseSettings(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath(strPath, True), "SQLServerDetails.xml"), IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, "MDB", "SQL"), IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0, True, False), Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode, IIf(Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = 0, False, True), IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = 0, "ShowAll", "LicensedOnly"))
+            Hyper_V_Suite_Common.mGlob.CheckandCreateDatabaseSettings(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath(strPath, True), "SQLServerDetails.xml"), IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, "MDB", "SQL"), IIf(Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication, True, False), Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode, IIf(Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.SingleDB, False, True), IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = 0, "ShowAll", "LicensedOnly"))
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "SetDisplaySettings")
         End Try
@@ -579,16 +579,16 @@ Public Class ToolsSettings
                 strSQLPassword = sqlCredentialsPage.userPassword
 
                 If (sqlCredentialsPage.WindowsAuthOption.IsChecked = True) Then
-                    Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0
+                    Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication
                     WindowsAuth = True
                 Else
-                    Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 1
+                    Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.SQLAuthentication
                 End If
 
                 Dim strPath As String = "Settings"
                 SettingsFilePath = System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath(strPath, True), "SQLServerDetails.xml")
 
-                Hyper_V_Suite_Common.mGlob.CheckandCreateDatabaseSettings(SettingsFilePath, "SQL", WindowsAuth, strSQLServerName, strSQLUserName, Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode, IIf(Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = 0, False, True), IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = 0, "ShowAll", "LicensedOnly"))
+                Hyper_V_Suite_Common.mGlob.CheckandCreateDatabaseSettings(SettingsFilePath, "SQL", WindowsAuth, strSQLServerName, strSQLUserName, Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode, IIf(Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.SingleDB, False, True), IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = 0, "ShowAll", "LicensedOnly"))
                 ' Runs for Windows auth too, storing a profile under whatever user name the combo
                 ' holds.
                 Hyper_V_Suite_Common.ProfileManagment.AddProfile(strSQLUserName, strSQLPassword)
@@ -742,7 +742,7 @@ Public Class ToolsSettings
                                     Hyper_V_Suite_Common.ADConnectionManager.SQLServerName = strSQLServerName
                                     Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName = strSQLUserName
                                     Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword = Hyper_V_Suite_Common.ProfileManagment.GetPasswordForProfile(strSQLUserName)
-                                    Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 1
+                                    Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.SQLAuthentication
                                     Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL  'SQL
                                     isValid = True
                                     ' Only the SQL-auth path starts the table check here. The
@@ -766,7 +766,7 @@ Public Class ToolsSettings
 
                             Hyper_V_Suite_Common.mGlob.CheckandCreateDatabaseSettings(SettingsFilePath, "SQL", WindowsAuth, strSQLServerName, strSQLUserName, Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode, multipleDatabases, IIf(Hyper_V_Suite_Common.ADConnectionManager.DisplayModules = 0, "ShowAll", "LicensedOnly"))
                             Hyper_V_Suite_Common.ADConnectionManager.SQLServerName = strSQLServerName
-                            Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 0
+                            Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication
                             Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL  'SQL
                             isValid = True
                         End If

@@ -73,13 +73,13 @@ Class App
                     ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.SingleDB
                 End If
 
-                ' Auth mode 1 means SQL Server login and is the only case that loads a stored
-                ' password; 0 means Windows authentication.
+                ' SQL Server authentication is the only auth mode that loads a stored password;
+                ' Windows authentication loads none.
                 If Not bWindowsAuthentication Then
-                    ADConnectionManager.CurrentAuthMode = 1
+                    ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.SQLAuthentication
                     ADConnectionManager.SQLServerUserPassword = ProfileManagment.GetPasswordForProfile(ADConnectionManager.SQLServerUserName)
                 Else
-                    ADConnectionManager.CurrentAuthMode = 0
+                    ADConnectionManager.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication
                 End If
                 If ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
                     ' Only SQL Server with a SQL login and incomplete details forces first-load
