@@ -78,7 +78,7 @@ Friend Class ScheduleSettingsForm
             ' This is only the file name. CurrentPath resolves it to the full Schedules.XML path.
             strPath = "Schedules.XML"
             'Check and create Task Settings
-            Call Hyper_V_Suite_Common.mGlob.CheckandCreateTaskSettings(Hyper_V_Suite_Common.mGlob.CurrentPath(strPath, True), Trim(TxtTaskName.Text.Trim), mTmpDBName, blnSQLDBCreation, CShort(IIf(Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService, 0, 1)))
+            Call Hyper_V_Suite_Common.mGlob.CheckandCreateTaskSettings(Hyper_V_Suite_Common.mGlob.CurrentPath(strPath, True), Trim(TxtTaskName.Text.Trim), mTmpDBName, blnSQLDBCreation, CShort(IIf(Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService, Hyper_V_Suite_Common.mGlob.ServerEnumeration.BrowserService, Hyper_V_Suite_Common.mGlob.ServerEnumeration.ActiveDirectory)))
 
             'Get and Save Schedule Settings
 
