@@ -411,11 +411,11 @@ Public Class MainForm
     End Sub
     Private Sub btnScheduleReport_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
-        Dim frm1 As Scheduler = New Scheduler()
+        Dim schedulerWindow As Scheduler = New Scheduler()
         ' ShowDialog blocks until the scheduler dialog closes; Close then runs on the already
         ' finished dialog.
-        frm1.ShowDialog()
-        frm1.Close()
+        schedulerWindow.ShowDialog()
+        schedulerWindow.Close()
 
     End Sub
     ''' <summary>

@@ -1974,15 +1974,15 @@ Namespace Pelvera.Hyper_V.UI
             NewNodePanel.Orientation = Orientation.Horizontal
             NewNodePanel.Height = 15
             NewNodePanel.Width = 150
-            Dim tb11 As New TextBlock
+            Dim tbProfile As New TextBlock
             Dim imgSource As New BitmapImage
             imgSource.UriSource = New Uri("/Images/domain.png", UriKind.Relative)
-            Dim img11 As New Image
-            img11.Source = New BitmapImage(New Uri("/Images/domain.png", UriKind.Relative))
-            img11.Height = 15
-            NewNodePanel.Children.Add(img11)
-            tb11.Text = "Scan Profiles (" & Me.ScanProfileName & ")"
-            NewNodePanel.Children.Add(tb11)
+            Dim imgProfile As New Image
+            imgProfile.Source = New BitmapImage(New Uri("/Images/domain.png", UriKind.Relative))
+            imgProfile.Height = 15
+            NewNodePanel.Children.Add(imgProfile)
+            tbProfile.Text = "Scan Profiles (" & Me.ScanProfileName & ")"
+            NewNodePanel.Children.Add(tbProfile)
 
             ScanProfileNode = New TreeViewItem
             ScanProfileNode.Header = NewNodePanel

@@ -24,7 +24,7 @@ Partial Public Class JobPanel : Inherits System.Windows.Controls.UserControl
     ''' Shared by the buttons below; btnFilter_Click replaces it, so each handler reassigns its tree
     ''' and tab control first.
     ''' </summary>
-    Dim rep1 As New Reportswindow("")
+    Dim reportWindow As New Reportswindow("")
     ''' <summary>
     ''' A new header sorts ascending; clicking the same header again flips the direction.
     ''' </summary>
@@ -97,13 +97,13 @@ Partial Public Class JobPanel : Inherits System.Windows.Controls.UserControl
     End Sub
 
     Private Sub btnRefresh_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        rep1.RefreshDomain()
+        reportWindow.RefreshDomain()
     End Sub
     Private Sub btnRefresh_Click1(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        ' Set before RefreshData because rep1 may be a fresh instance from the filter dialog.
-        rep1.EnterpriseTree = mGlob.ReportTreeView
-        rep1.ReportTabControl = mGlob.ReportTab
-        rep1.RefreshData()
+        ' Set before RefreshData because reportWindow may be a fresh instance from the filter dialog.
+        reportWindow.EnterpriseTree = mGlob.ReportTreeView
+        reportWindow.ReportTabControl = mGlob.ReportTab
+        reportWindow.RefreshData()
     End Sub
 
     Private Sub btnExport_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
@@ -118,24 +118,24 @@ Partial Public Class JobPanel : Inherits System.Windows.Controls.UserControl
     Private Sub btnCustomize_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim Frm As New CustomViewDialog
         Frm.SelectedDom = ReportContext.RDomainName
-        rep1.EnterpriseTree = mGlob.ReportTreeView
-        rep1.ReportTabControl = mGlob.ReportTab
+        reportWindow.EnterpriseTree = mGlob.ReportTreeView
+        reportWindow.ReportTabControl = mGlob.ReportTab
         Dim res As System.Windows.Forms.DialogResult = Frm.ShowDialog
         ' Only OK redraws the report tab; a cancelled dialog leaves it unchanged.
         If res = System.Windows.Forms.DialogResult.OK Then
-            rep1.TabClicked(True, "", "", False)
+            reportWindow.TabClicked(True, "", "", False)
         End If
     End Sub
     Private Sub btnFilter_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim frm As New FilterForm
         ' A fresh window object per filter, replacing the shared one.
-        rep1 = New Reportswindow("")
+        reportWindow = New Reportswindow("")
         frm.SelectedDom = ReportContext.RDomainName
-        rep1.EnterpriseTree = mGlob.ReportTreeView
-        rep1.ReportTabControl = mGlob.ReportTab
+        reportWindow.EnterpriseTree = mGlob.ReportTreeView
+        reportWindow.ReportTabControl = mGlob.ReportTab
         Dim res As System.Windows.Forms.DialogResult = frm.ShowDialog
         If res = System.Windows.Forms.DialogResult.OK Then
-            rep1.TabClicked(True, "", "", False)
+            reportWindow.TabClicked(True, "", "", False)
         End If
         frm = Nothing
     End Sub

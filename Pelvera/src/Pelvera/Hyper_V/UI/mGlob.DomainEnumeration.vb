@@ -16,7 +16,7 @@ Partial Public Module mGlob
         ''' </summary>
         Private Sub PopulateDomainNodes(ByRef AtreeNode As System.Windows.Controls.TreeViewItem, ByVal AstrTextblock As String)
 
-            Dim lobjsampleobj As New System.Windows.Controls.TextBlock
+            Dim lObjTextBlock As New System.Windows.Controls.TextBlock
             Dim lObjStackpanel As New System.Windows.Controls.StackPanel
             Dim StrValue As String = ""
             Try
@@ -29,8 +29,8 @@ Partial Public Module mGlob
                 ' TextBlock is not read.
                 For Each lObjcontrol As Object In lObjStackpanel.Children
                     If lObjcontrol.GetType.ToString = "System.Windows.Controls.TextBlock" Then
-                        lobjsampleobj = lObjcontrol
-                        StrValue = lobjsampleobj.Text
+                        lObjTextBlock = lObjcontrol
+                        StrValue = lObjTextBlock.Text
 
                     End If
                 Next
