@@ -143,7 +143,6 @@ L1:
 
 #Region "Get ADComputers In Domain"
 
-    ''Bug 1156
     Public Shared Function GetADComputersInDomain(ByVal UserName As String, _
                                                  ByVal Password As String, _
                                                  ByVal LocalBinding As Boolean, _
@@ -165,7 +164,6 @@ L1:
 
         Try
 
-            'Changed speed issue
             If ABWithRoot And ANodeDomain IsNot Nothing Then
                 strSelectedDomain = ANodeDomain.Text
             Else
@@ -308,12 +306,10 @@ L1:
                                         Next
 
                                         If Not String.IsNullOrEmpty(strComputerName) Then
-                                            'Bug 1407: The Hyper-V Suite leaves a WMI connection opened for each computer
-                                            'to avoid unwanted server modification - bug 367
-                                            'Since we are using synchrounous WMI call, this filtering makes the 
-                                            'enumeration very slower.
-                                            'So we are pinging each computer that is not a Global catalog(GC) server
-                                            'If its not responding, then its skipped.
+                                            ' Each computer is probed over WMI with a synchronous
+                                            ' call, which makes the enumeration slow. So each
+                                            ' computer is pinged first, and one that does not
+                                            ' respond is skipped unless it is a domain controller.
                                             Try
                                                 If Not String.IsNullOrEmpty(strComputerName) Then
                                                     ' VB's Or does not short-circuit, so
