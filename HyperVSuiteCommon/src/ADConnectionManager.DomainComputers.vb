@@ -45,10 +45,10 @@ Partial Public Class ADConnectionManager
             End If
         End If
 
-        Dim strDBNmae As String = String.Empty
+        Dim strSQLDBPrefix As String = String.Empty
 
         If BackEndDatabase = DatabaseOption.SQL Then
-            strDBNmae = "MainDB"
+            strSQLDBPrefix = "MainDB"
         End If
 
         LoadADDomainList()
@@ -67,7 +67,7 @@ Partial Public Class ADConnectionManager
             If BackEndDatabase = DatabaseOption.MDB Then
                 blnOpenRecordset = OpenRecordSet(adors, "Select distinct * from tblADDomains", AdoCn)
             ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                blnOpenRecordset = OpenRecordsetEx(AdoCn, adors, "Select distinct * from [" & GetSQLTablesName() & strDBNmae & "tblADDomains]")
+                blnOpenRecordset = OpenRecordsetEx(AdoCn, adors, "Select distinct * from [" & GetSQLTablesName() & strSQLDBPrefix & "tblADDomains]")
             End If
 
             If blnOpenRecordset Then
@@ -175,16 +175,16 @@ L1:
             processupdater.OnProcessStatusUpdate("Enumerating servers....")
             processupdater.OnProcessStatusUpdate("Enumerating servers in domain" & Space(1) & strSelectedDomain)
 
-            Dim strDBNmae As String = String.Empty
+            Dim strSQLDBPrefix As String = String.Empty
 
             If BackEndDatabase = DatabaseOption.SQL Then
-                strDBNmae = "MainDB"
+                strSQLDBPrefix = "MainDB"
             End If
 
             ' The database acts as a per-domain cache. If any row already exists for this domain,
             ' Active Directory is not queried at all, and a forced GetADDomainsEX is what clears
             ' it. Single quotes are doubled so a name like O'Neil stays inside the SQL literal.
-            If Not HasData("Select * from [" & GetSQLTablesName() & strDBNmae & "tblADServers] where [Domain Name]='" & Replace(strSelectedDomain, "'", "''") & "'", _
+            If Not HasData("Select * from [" & GetSQLTablesName() & strSQLDBPrefix & "tblADServers] where [Domain Name]='" & Replace(strSelectedDomain, "'", "''") & "'", _
                     IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst"), GetSQLDBName())) Then
 
                 dcComputers = EnumerateComputersTreeNode(strSelectedDomain, UserName, Password, LocalBinding)
@@ -496,13 +496,13 @@ L1:
         processupdater.OnProcessStatusUpdate("Enumerating servers....")
         processupdater.OnProcessStatusUpdate("Enumerating servers in" & Space(1) & strSelectedDomain)
 
-        Dim strDBNmae As String = String.Empty
+        Dim strSQLDBPrefix As String = String.Empty
 
         If BackEndDatabase = DatabaseOption.SQL Then
-            strDBNmae = "MainDB"
+            strSQLDBPrefix = "MainDB"
         End If
 
-        If Not HasData("Select * from [" & GetSQLTablesName() & strDBNmae & "tblADServers] where [Domain Name]='" & Replace(strSelectedDomain, "'", "''") & "'", _
+        If Not HasData("Select * from [" & GetSQLTablesName() & strSQLDBPrefix & "tblADServers] where [Domain Name]='" & Replace(strSelectedDomain, "'", "''") & "'", _
             IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst"), GetSQLDBName())) Then
 
             dcComputers = EnumerateComputersTreeNode(strSelectedDomain, UserName, Password, LocalBinding)
