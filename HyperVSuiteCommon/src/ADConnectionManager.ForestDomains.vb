@@ -368,14 +368,12 @@ Partial Public Class ADConnectionManager
 
         Dim BObj_DBConn As Object = Nothing
         Dim BObj_RecSet As Object = Nothing
-        Dim BOK As Boolean
-        Dim BTMP As Boolean
-        Dim BTMP2 As Boolean = False
-        Dim SZ As New System.Windows.Forms.TreeNode
-        Dim SZD As New System.Windows.Forms.TreeNode
-        BOK = False
-        BTMP = True
-        Dim BStr_Name2 As String
+        Dim blnConnectionOpened As Boolean
+        Dim blnRecordsetOpened As Boolean = False
+        Dim domainsGroupNode As New System.Windows.Forms.TreeNode
+        Dim domainNode As New System.Windows.Forms.TreeNode
+        blnConnectionOpened = False
+        Dim strTablePrefix As String
         ' A forced refresh empties the cached domain and server tables before the list is
         ' reloaded. BackEndDatabase 0 is the local list file and 1 is SQL Server.
         If ABForced Then
@@ -389,82 +387,82 @@ Partial Public Class ADConnectionManager
 
             End If
         End If
-        BStr_Name2 = String.Empty
+        strTablePrefix = String.Empty
 
         ' With SQL Server the table name gets a prefix. In single-database mode on computer HOST1
         ' this gives "[HOST1MainDBtblADDomains]".
-        If BackEndDatabase = DatabaseOption.SQL Then BStr_Name2 = GetSQLTablesName() & "MainDB"
+        If BackEndDatabase = DatabaseOption.SQL Then strTablePrefix = GetSQLTablesName() & "MainDB"
 
         LoadADDomainList()
         If BackEndDatabase = DatabaseOption.MDB Then
             BObj_DBConn = CreateObject("ADODB.Connection")
             BObj_RecSet = CreateObject("ADODB.Recordset")
 
-            BOK = OpenConnection(BObj_DBConn, CurrentPath("HyperVMain.lst", True))
+            blnConnectionOpened = OpenConnection(BObj_DBConn, CurrentPath("HyperVMain.lst", True))
 
         ElseIf BackEndDatabase = DatabaseOption.SQL Then
-            BOK = OpenDBConnectionEx(BObj_DBConn, GetSQLDBName())
+            blnConnectionOpened = OpenDBConnectionEx(BObj_DBConn, GetSQLDBName())
 
         End If
-        If BOK Then
+        If blnConnectionOpened Then
             If BackEndDatabase = DatabaseOption.MDB Then
-                BTMP2 = OpenRecordSet(BObj_RecSet, "Select distinct * from tblADDomains", BObj_DBConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                blnRecordsetOpened = OpenRecordSet(BObj_RecSet, "Select distinct * from tblADDomains", BObj_DBConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
 
             ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                BTMP2 = OpenRecordsetEx(BObj_DBConn, BObj_RecSet, "Select distinct * from [" & BStr_Name2 & "tblADDomains" & "]")
+                blnRecordsetOpened = OpenRecordsetEx(BObj_DBConn, BObj_RecSet, "Select distinct * from [" & strTablePrefix & "tblADDomains" & "]")
             End If
-            If BTMP2 Then
+            If blnRecordsetOpened Then
                 While Not BObj_RecSet.EOF
-                    Dim BStr_NodeKey As String = BObj_RecSet("Domain Name").Value
-                    If Not ABOnlyDomains AndAlso ATree.FindForm().Name = "frmChooseComputers" Then BStr_NodeKey = "D" & BStr_NodeKey
+                    Dim strNodeKey As String = BObj_RecSet("Domain Name").Value
+                    If Not ABOnlyDomains AndAlso ATree.FindForm().Name = "frmChooseComputers" Then strNodeKey = "D" & strNodeKey
 
                     If ABWithRoot Then
 
                         ' With ABWithRoot the "Slash" group node goes under the first root node,
                         ' so the tree must already have one.
                         If Not ATree.Nodes(0).Nodes.ContainsKey("Slash") Then
-                            SZ = ATree.Nodes(0).Nodes.Add("Slash", "Domains", AStr_SelPict, AStr_SelPict)
-                            SZ.ImageKey = "dots"
-                            SZ.SelectedImageKey = "dots"
-                            SZ.NodeFont = New System.Drawing.Font("Tahoma", 8, Drawing.FontStyle.Bold)
+                            domainsGroupNode = ATree.Nodes(0).Nodes.Add("Slash", "Domains", AStr_SelPict, AStr_SelPict)
+                            domainsGroupNode.ImageKey = "dots"
+                            domainsGroupNode.SelectedImageKey = "dots"
+                            domainsGroupNode.NodeFont = New System.Drawing.Font("Tahoma", 8, Drawing.FontStyle.Bold)
 
-                            SZ.Text &= String.Empty
+                            domainsGroupNode.Text &= String.Empty
                         End If
 
                         ' Domain nodes are keyed by domain name, or "D" plus it in
                         ' frmChooseComputers, so a domain already in the tree is not added again.
-                        If Not ATree.Nodes(0).Nodes("Slash").Nodes.ContainsKey(BStr_NodeKey) Then
-                            SZD = ATree.Nodes(0).Nodes("Slash").Nodes.Add(BObj_RecSet("Domain Name").Value, BObj_RecSet("Domain Name").Value, AStr_SelPict, AStr_SelPict)
+                        If Not ATree.Nodes(0).Nodes("Slash").Nodes.ContainsKey(strNodeKey) Then
+                            domainNode = ATree.Nodes(0).Nodes("Slash").Nodes.Add(BObj_RecSet("Domain Name").Value, BObj_RecSet("Domain Name").Value, AStr_SelPict, AStr_SelPict)
 
                         End If
                     Else
 
                         If Not ATree.Nodes.ContainsKey("Slash") Then
-                            SZ = ATree.Nodes.Add("Slash", "Domains", AStr_SelPict, AStr_SelPict)
-                            SZ.ImageKey = "dots"
-                            SZ.SelectedImageKey = "dots"
-                            SZ.NodeFont = New System.Drawing.Font("Tahoma", 8, Drawing.FontStyle.Bold)
+                            domainsGroupNode = ATree.Nodes.Add("Slash", "Domains", AStr_SelPict, AStr_SelPict)
+                            domainsGroupNode.ImageKey = "dots"
+                            domainsGroupNode.SelectedImageKey = "dots"
+                            domainsGroupNode.NodeFont = New System.Drawing.Font("Tahoma", 8, Drawing.FontStyle.Bold)
 
-                            SZ.Text &= String.Empty
+                            domainsGroupNode.Text &= String.Empty
                         End If
 
-                        If Not ATree.Nodes("Slash").Nodes.ContainsKey(BStr_NodeKey) Then
-                            SZD = ATree.Nodes("Slash").Nodes.Add(BObj_RecSet("Domain Name").Value, BObj_RecSet("Domain Name").Value, AStr_SelPict, AStr_SelPict)
+                        If Not ATree.Nodes("Slash").Nodes.ContainsKey(strNodeKey) Then
+                            domainNode = ATree.Nodes("Slash").Nodes.Add(BObj_RecSet("Domain Name").Value, BObj_RecSet("Domain Name").Value, AStr_SelPict, AStr_SelPict)
                         End If
                     End If
                     If Not ABOnlyDomains Then
                         ' The placeholder child lets the domain node show an expander before its
                         ' computers are loaded.
-                        If Not SZD.Nodes.ContainsKey("Searching computers...") Then SZD.Nodes.Add("Searching computers...", "Searching computers...", "torch", "torch")
+                        If Not domainNode.Nodes.ContainsKey("Searching computers...") Then domainNode.Nodes.Add("Searching computers...", "Searching computers...", "torch", "torch")
 
                         If ATree.FindForm().Name = "frmChooseComputers" Then
                             ' In frmChooseComputers the node key is prefixed with "D", so "CORP"
                             ' becomes "DCORP". Elsewhere the key is the plain domain name.
-                            SZD.Name = "D" & SZD.Text
+                            domainNode.Name = "D" & domainNode.Text
 
                         End If
                     Else
-                        SZD.Name = SZD.Text
+                        domainNode.Name = domainNode.Text
 
                     End If
 
