@@ -12,7 +12,7 @@ Partial Public Class ADConnectionManager
     ''' </summary>
     Public Shared Sub RemoveEntryFromForestTempTable(ByVal DomainName As String)
         Try
-            Dim DRemovetel As DataRow
+            Dim DRToRemove As DataRow
             Dim DRs() As DataRow
             Dim blnDeleted As Boolean = True
 
@@ -25,8 +25,8 @@ Partial Public Class ADConnectionManager
                 If ForestTempProfileTable.Rows.Contains(DomainName) Then
                     DRs = Nothing
                     DRs = ForestTempProfileTable.Select("[DC Name]=" & Quotes(DomainName))
-                    For Each DRemovetel In DRs
-                        ForestTempProfileTable.Rows.Remove(DRemovetel)
+                    For Each DRToRemove In DRs
+                        ForestTempProfileTable.Rows.Remove(DRToRemove)
                     Next
                 End If
             End If
@@ -47,7 +47,7 @@ Partial Public Class ADConnectionManager
     Public Shared Function SaveInForestConnectionTable(ByVal parent As IWin32Window, ByVal DomainName As String, ByVal OptionSelected As Integer, ByVal IsLogonContext As Boolean, ByVal Username As String, ByVal IsSaveAplet As Boolean, ByVal Status As String, ByVal password As String, Optional ByVal IsEditMode As Boolean = False) As Boolean
         Dim DRConnect As DataRow
         Dim DRs() As DataRow
-        Dim DRemovetel As DataRow
+        Dim DRToRemove As DataRow
         Dim blnReturn As Boolean = True
         '//To check whether there is any credential saved for 
         '//specified domain controlller
@@ -133,8 +133,8 @@ Partial Public Class ADConnectionManager
                     If IsEditMode Then
                         DRs = Nothing
                         DRs = ForestConnectionTable.Select("[DC Name]=" & Quotes(DomainName))
-                        For Each DRemovetel In DRs
-                            ForestConnectionTable.Rows.Remove(DRemovetel)
+                        For Each DRToRemove In DRs
+                            ForestConnectionTable.Rows.Remove(DRToRemove)
                         Next
                     Else
                         ' If the user answers No, nothing is added and the existing row stays as
@@ -148,8 +148,8 @@ Partial Public Class ADConnectionManager
                             'ForestConnectiontable and add a new row for same DcNAme 
                             DRs = Nothing
                             DRs = ForestConnectionTable.Select("[DC Name]=" & Quotes(DomainName))
-                            For Each DRemovetel In DRs
-                                ForestConnectionTable.Rows.Remove(DRemovetel)
+                            For Each DRToRemove In DRs
+                                ForestConnectionTable.Rows.Remove(DRToRemove)
                             Next
                         End If
                     End If
@@ -192,7 +192,7 @@ Partial Public Class ADConnectionManager
         Dim DRtempforest As DataRow
         Dim blnDeleted As Boolean
         Dim DRs() As DataRow
-        Dim DRemovetel As DataRow
+        Dim DRToRemove As DataRow
 
         Try
             If ForestTempProfileTable.Rows.Count <= 0 Then
@@ -242,8 +242,8 @@ Partial Public Class ADConnectionManager
                 If ForestTempProfileTable.Rows.Contains(DcName) Then
                     DRs = Nothing
                     DRs = ForestTempProfileTable.Select("[DC Name]=" & Quotes(DcName))
-                    For Each DRemovetel In DRs
-                        ForestTempProfileTable.Rows.Remove(DRemovetel)
+                    For Each DRToRemove In DRs
+                        ForestTempProfileTable.Rows.Remove(DRToRemove)
                     Next
                 End If
                 If blnDeleted Then
