@@ -17,16 +17,16 @@ Partial Public Class ADConnectionManager
 
     ''' <summary>
     ''' Binds to the domain's PDC over LDAP and returns the forest name through
-    ''' strCuurentForestName. Every failure shows a message box, parented when ParentWindow is
+    ''' strCurrentForestName. Every failure shows a message box, parented when ParentWindow is
     ''' given, and returns False.
     ''' </summary>
-    Public Shared Function MakeBinding(ByRef strDomainName As String, ByVal Username As String, ByVal Password As String, Optional ByVal IsLocal As Boolean = False, Optional ByVal ParentWindow As IWin32Window = Nothing, Optional ByRef strCuurentForestName As String = Nothing) As Boolean
+    Public Shared Function MakeBinding(ByRef strDomainName As String, ByVal Username As String, ByVal Password As String, Optional ByVal IsLocal As Boolean = False, Optional ByVal ParentWindow As IWin32Window = Nothing, Optional ByRef strCurrentForestName As String = Nothing) As Boolean
         '
         ' Purpose :  This code binds to the PDC of the specified domain over LDAP.
         '            Will return true; if the binding
         '              is successfully established.
 
-        Dim chk As Boolean = False
+        Dim blnResult As Boolean = False
         Dim obj As System.DirectoryServices.DirectoryEntry
         obj = New System.DirectoryServices.DirectoryEntry
         Dim strPDCName As String
@@ -83,12 +83,11 @@ Partial Public Class ADConnectionManager
                             ' The forest lookup uses the same server and credentials, so a failure
                             ' here also makes the whole binding fail.
                             Dim CurrentForest As Forest = Forest.GetForest(ctx)
-                            Dim cName As String = String.Empty
-                            strCuurentForestName = CurrentForest.Name
+                            strCurrentForestName = CurrentForest.Name
 
                             '-----------
                             'set the connected logon context
-                            chk = True
+                            blnResult = True
                         End If
                     End If
                 End If
@@ -115,9 +114,9 @@ Partial Public Class ADConnectionManager
                     strTempPDC = strPDCName
                     If Not (String.IsNullOrEmpty(strTempPDC)) Then
                         ' On a logon failure, any network connection to the PDC is cancelled,
-                        ' forced even if files are open. chk is reset to False below whatever this
+                        ' forced even if files are open. blnResult is reset to False below whatever this
                         ' returns.
-                        chk = CBool(WNetCancelConnection2("\\" + strTempPDC, 0, True))
+                        blnResult = CBool(WNetCancelConnection2("\\" + strTempPDC, 0, True))
                     End If
 
                 End If
@@ -130,12 +129,12 @@ Partial Public Class ADConnectionManager
             End If
             ' Every failure is logged with the domain name before False is returned.
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeBinding for domain=" & strDomainName)
-            chk = False
+            blnResult = False
 
         Finally
             If Not obj Is Nothing Then obj.Dispose()
         End Try
-        MakeBinding = chk
+        MakeBinding = blnResult
     End Function
 
     ''' <summary>
@@ -146,7 +145,7 @@ Partial Public Class ADConnectionManager
     Public Shared Function OpenLDAPBinding(ByVal DomainName As String, ByVal UserName As String, ByVal Password As String, ByRef objEntry As System.DirectoryServices.DirectoryEntry) As Boolean
 
         Dim DomainContext As DirectoryContext
-        Dim objDomian As Domain
+        Dim objDomain As Domain
         Dim oEntry As System.DirectoryServices.DirectoryEntry
         Dim blnStatus As Boolean = False
         Try
@@ -156,8 +155,8 @@ Partial Public Class ADConnectionManager
                 DomainContext = New DirectoryContext(DirectoryContextType.Domain, DomainName)
             End If
 
-            objDomian = Domain.GetDomain(DomainContext)
-            oEntry = objDomian.GetDirectoryEntry()
+            objDomain = Domain.GetDomain(DomainContext)
+            oEntry = objDomain.GetDirectoryEntry()
 
             If Not (oEntry Is Nothing) Then
                 If Not (String.IsNullOrEmpty(oEntry.Path)) Then
@@ -173,7 +172,7 @@ Partial Public Class ADConnectionManager
             ' Clearing these locals does not touch objEntry, which keeps its own reference to the
             ' entry.
             DomainContext = Nothing
-            objDomian = Nothing
+            objDomain = Nothing
             oEntry = Nothing
         End Try
     End Function
@@ -446,12 +445,12 @@ Partial Public Class ADConnectionManager
         '
 
         Try
-            Dim objf As New frmEnumeration
-            objf.Text = "Add domain"
-            objf.OperationMode = SystemResourceTypes.DomainsInSelectedForest
+            Dim fmEnumeration As New frmEnumeration
+            fmEnumeration.Text = "Add domain"
+            fmEnumeration.OperationMode = SystemResourceTypes.DomainsInSelectedForest
 
             ' The grid is reloaded only when the dialog returns OK.
-            If (objf.ShowDialog() = DialogResult.OK) Then
+            If (fmEnumeration.ShowDialog() = DialogResult.OK) Then
                 LoadExistingConnection(dgGrid)
             End If
         Catch ex As Exception
@@ -472,7 +471,7 @@ Partial Public Class ADConnectionManager
 
         Dim strLoopServer As String
         Dim strLoopUName As String
-        Dim strLoopFName As String
+        Dim strLoopPassword As String
         Dim selRow As DataRow
         Dim blnLastStatus As Boolean = False
         Dim blnRetVal As Boolean = False
@@ -486,20 +485,20 @@ Partial Public Class ADConnectionManager
 
                 strLoopServer = dgConnectEntries.SelectedRows(0).Cells("DomainName").Value.ToString()
                 strLoopUName = dgConnectEntries.SelectedRows(0).Cells("UserName").Value.ToString()
-                strLoopFName = String.Empty
+                strLoopPassword = String.Empty
 
                 If ProfileManagment.IsProfileExists(strLoopUName) Then
 
-                    strLoopFName = ProfileManagment.GetPasswordForProfile(strLoopUName)
+                    strLoopPassword = ProfileManagment.GetPasswordForProfile(strLoopUName)
 
-                    If MakeBinding(strLoopServer, strLoopUName, strLoopFName, False, processupdater.UpdaterUI) Then
+                    If MakeBinding(strLoopServer, strLoopUName, strLoopPassword, False, processupdater.UpdaterUI) Then
                         processupdater.OnProcessStatusUpdate("Binding to domain:" & Space(1) & strLoopServer)
 
                         dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Value = "Connected"
                         dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Style.BackColor = Color.Green
 
                         ServerEnumUserName = strLoopUName
-                        ServerEnumPassword = strLoopFName
+                        ServerEnumPassword = strLoopPassword
 
                         processupdater.OnProcessStatusUpdate("Updating connection information....")
                         UpdateConnectionTable(strLoopServer, "Connected")
@@ -577,7 +576,7 @@ Partial Public Class ADConnectionManager
 
         Dim strLoopServer As String
         Dim strLoopUName As String
-        Dim strLoopFName As String
+        Dim strLoopPassword As String
         Dim selRow As DataRow
         Dim blnLastStatus As Boolean = False
         Dim blnRetVal As Boolean = False
@@ -590,20 +589,20 @@ Partial Public Class ADConnectionManager
 
             strLoopServer = DomainName
             strLoopUName = Username
-            strLoopFName = String.Empty
+            strLoopPassword = String.Empty
 
             If ProfileManagment.IsProfileExists(strLoopUName) Then
 
                 'changed to decrypt the ini file value
-                strLoopFName = ProfileManagment.GetPasswordForProfile(strLoopUName)
+                strLoopPassword = ProfileManagment.GetPasswordForProfile(strLoopUName)
 
-                If MakeBinding(strLoopServer, strLoopUName, strLoopFName, False, processupdater.UpdaterUI) Then
+                If MakeBinding(strLoopServer, strLoopUName, strLoopPassword, False, processupdater.UpdaterUI) Then
                     objProcessingDlg.SetReportDescription("Binding to domain:" & Space(1) & strLoopServer)
 
                     IsConnected = True
 
                     ServerEnumUserName = strLoopUName
-                    ServerEnumPassword = strLoopFName
+                    ServerEnumPassword = strLoopPassword
 
                     objProcessingDlg.SetReportDescription("Updating connection information....")
                     UpdateConnectionTable(strLoopServer, "Connected")

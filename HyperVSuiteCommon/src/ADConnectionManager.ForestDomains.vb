@@ -228,7 +228,7 @@ Partial Public Class ADConnectionManager
     ''' Looks up the domain's PDC, binds to it over LDAP, and then reads its forest. Returns True
     ''' only when all three steps succeed.
     ''' </summary>
-    Public Shared Function MakeBindingWithoutDCName(ByVal strDomainName As String, ByVal Username As String, ByVal Password As String, Optional ByVal IsLocal As Boolean = False, Optional ByVal ParentWindow As IWin32Window = Nothing, Optional ByRef strCuurentForestName As String = Nothing) As Boolean
+    Public Shared Function MakeBindingWithoutDCName(ByVal strDomainName As String, ByVal Username As String, ByVal Password As String, Optional ByVal IsLocal As Boolean = False, Optional ByVal ParentWindow As IWin32Window = Nothing, Optional ByRef strCurrentForestName As String = Nothing) As Boolean
 
 
         Dim bRetVal As Boolean = False
@@ -286,9 +286,9 @@ Partial Public Class ADConnectionManager
 
                         End If
                         ' Opening the forest through the same DC supplies the forest name returned
-                        ' through strCuurentForestName. bRetVal is set only after this succeeds.
+                        ' through strCurrentForestName. bRetVal is set only after this succeeds.
                         Dim objTestForest As Forest = Forest.GetForest(objConTest)
-                        strCuurentForestName = objTestForest.Name
+                        strCurrentForestName = objTestForest.Name
                         bRetVal = True
                     End If
                 End If
