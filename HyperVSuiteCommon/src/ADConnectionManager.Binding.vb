@@ -110,14 +110,10 @@ Partial Public Class ADConnectionManager
                     MessageBox.Show("Logon failure : unknown username or bad password", GStr_MsgCap, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 End If
                 If Not String.IsNullOrEmpty(strPDCName) Then
-                    Dim strTempPDC As String = String.Empty
-                    strTempPDC = strPDCName
-                    If Not (String.IsNullOrEmpty(strTempPDC)) Then
-                        ' On a logon failure, any network connection to the PDC is cancelled,
-                        ' forced even if files are open. blnResult is reset to False below whatever this
-                        ' returns.
-                        blnResult = CBool(WNetCancelConnection2("\\" + strTempPDC, 0, True))
-                    End If
+                    ' On a logon failure, any network connection to the PDC is cancelled,
+                    ' forced even if files are open. blnResult is reset to False below whatever this
+                    ' returns.
+                    blnResult = CBool(WNetCancelConnection2("\\" + strPDCName, 0, True))
 
                 End If
             Else

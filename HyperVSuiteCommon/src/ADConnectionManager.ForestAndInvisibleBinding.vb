@@ -437,10 +437,8 @@ L1:
             If Err.Number = -2147467259 Then
             ElseIf Err.Number = -2147023677 Then
                 If String.IsNullOrEmpty(PrimaryDCName) Then
-                    Dim PDCName As String = String.Empty
-                    PDCName = PrimaryDCName
-                    If Not String.IsNullOrEmpty(PDCName) Then
-                        blnIsConnected = WNetCancelConnection2("\\" & PDCName, 0, True)
+                    If Not String.IsNullOrEmpty(PrimaryDCName) Then
+                        blnIsConnected = WNetCancelConnection2("\\" & PrimaryDCName, 0, True)
                     End If
                 End If
             End If

@@ -312,11 +312,8 @@ Partial Public Class ADConnectionManager
                     MessageBox.Show("Logon failure : unknown username or bad password", mVariables.GStr_MsgCap, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 End If
                 If String.IsNullOrEmpty(strDCName) Then
-                    Dim BStr_RemCMPName As String
-                    BStr_RemCMPName = String.Empty
-                    BStr_RemCMPName = strDCName
-                    If Not String.IsNullOrEmpty(BStr_RemCMPName) Then
-                        bRetVal = WNetCancelConnection2("\\" & BStr_RemCMPName, 0, True)
+                    If Not String.IsNullOrEmpty(strDCName) Then
+                        bRetVal = WNetCancelConnection2("\\" & strDCName, 0, True)
 
                     End If
                 End If

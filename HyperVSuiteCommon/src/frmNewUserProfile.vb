@@ -178,10 +178,7 @@ Public Class frmNewUserProfile
         Try
             HasInvalidProfileNameChars = False
 
-            Dim newString As String
-            newString = strAccountName
-
-            If newString.IndexOfAny("/""[]:|<>+=;,?*".ToCharArray) = -1 Then
+            If strAccountName.IndexOfAny("/""[]:|<>+=;,?*".ToCharArray) = -1 Then
                 ' "/" is an invalid character except when used in specifying an OU
                 '  if "/" were allowed more complicated logic would be required
                 ' double quote is invalid anywhere in the path except in OU specifiers
