@@ -31,8 +31,8 @@ Partial Public Class ADConnectionManager
 
         Dim strDomainName As String
         Dim strSQLTable As String
-        Dim strDictName As String
-        Dim strSQlDomainList As String
+        Dim strDatabase As String
+        Dim strServerQuery As String
         Dim objDict As Dictionary(Of String, String)
 
         Try
@@ -58,15 +58,15 @@ Partial Public Class ADConnectionManager
 
             ' Single quotes are doubled so the name is a valid SQL literal. For example, O'Hara
             ' becomes 'O''Hara'.
-            strSQlDomainList = "Select * from [" & strSQLTable & "tblADServers] where [Domain Name]=" & "'" & Replace(strDomainName, "'", "''") & "'"
+            strServerQuery = "Select * from [" & strSQLTable & "tblADServers] where [Domain Name]=" & "'" & Replace(strDomainName, "'", "''") & "'"
 
             ' HasData takes either the Access file path or the SQL Server database name, whichever
             ' matches the back end.
-            strDictName = IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
+            strDatabase = IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
 
             ' Active Directory is queried only when no row for this domain exists yet. Domains
             ' that already have rows are never re-enumerated here.
-            If Not HasData(strSQlDomainList, strDictName) Then
+            If Not HasData(strServerQuery, strDatabase) Then
                 'Enumerate servers in a domain
                 objDict = EnumerateComputersTreeNode(strDomainName, UserName, Password, LocalBinding)
                 ' A cancelled enumeration is not saved. If a partial list were saved, HasData
@@ -91,12 +91,12 @@ Partial Public Class ADConnectionManager
         Dim objDomainEntry As DirectoryEntry = New DirectoryEntry
         Dim blnRecordSetOpened As Boolean
         Dim blnConnectionOpened As Boolean
-        Dim strDomainList As String
+        Dim strNetBiosName As String
         Dim objCn As Object = Nothing
         Dim objRs As Object = Nothing
         Dim blnHasData As Boolean
-        Dim strSearchList As String = String.Empty
-        Dim strSQLDict As String
+        Dim strSearchQuery As String = String.Empty
+        Dim strDatabase As String
         Dim strXmlPath As String = String.Empty
 
         Try
@@ -125,24 +125,24 @@ Partial Public Class ADConnectionManager
                     Dim objDomain As Domain
 
                     For Each objDomain In objDomains
-                        strDomainList = String.Empty
-                        strDomainList = GetNetBiosDomainName(objDomain.Name.ToString, String.Empty, String.Empty, String.Empty, Nothing)
+                        strNetBiosName = String.Empty
+                        strNetBiosName = GetNetBiosDomainName(objDomain.Name.ToString, String.Empty, String.Empty, String.Empty, Nothing)
 
-                        strSearchList = If(BackEndDatabase = DatabaseOption.MDB, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strDomainList.ToUpper), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strDomainList.ToUpper))
+                        strSearchQuery = If(BackEndDatabase = DatabaseOption.MDB, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strNetBiosName.ToUpper), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strNetBiosName.ToUpper))
 
-                        strSQLDict = IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
+                        strDatabase = IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
 
-                        blnHasData = HasData(strSearchList, strSQLDict)
+                        blnHasData = HasData(strSearchQuery, strDatabase)
                         If blnHasData = False Then
-                            If Not String.IsNullOrEmpty(strDomainList) Then
+                            If Not String.IsNullOrEmpty(strNetBiosName) Then
                                 objRs.Addnew()
-                                objRs("Domain Name") = strDomainList
+                                objRs("Domain Name") = strNetBiosName
                                 objRs.Update()
                             End If
                         End If
                         ' This runs for every domain in the forest, whether or not the domain was
                         ' already stored and even when its name came back empty.
-                        SaveInConnectionTableForEnumDomains(strDomainList, objDomain.Name.ToString, 0, True, "", True, "Not Connected", "", False)
+                        SaveInConnectionTableForEnumDomains(strNetBiosName, objDomain.Name.ToString, 0, True, "", True, "Not Connected", "", False)
                     Next
 
                     'Check the data in the connection table at tree enumeration level  
@@ -162,9 +162,9 @@ Partial Public Class ADConnectionManager
 
                         For Each currentRow In SelectedRows
                             strKey = currentRow.Item("Domain Name")
-                            strSearchList = If(BackEndDatabase = DatabaseOption.MDB, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strKey.ToUpper), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strKey.ToUpper))
-                            strSQLDict = IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
-                            blnHasData = HasData(strSearchList, strSQLDict)
+                            strSearchQuery = If(BackEndDatabase = DatabaseOption.MDB, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strKey.ToUpper), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strKey.ToUpper))
+                            strDatabase = IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())
+                            blnHasData = HasData(strSearchQuery, strDatabase)
                             If blnHasData = False Then
                                 If Not String.IsNullOrEmpty(strKey) Then
                                     objRs.Addnew()
@@ -188,7 +188,7 @@ Partial Public Class ADConnectionManager
                 CloseDBConnectionEx(objCn)
             End If
             ' The Finally block still runs after Exit Sub. It only drops the references; closing
-            ' the recordset and connection happens on this success path.
+            ' the recordset and connection happens on this success path, or in Catch on error.
             Exit Sub
         Catch ex As Exception
             If blnRecordSetOpened Then
@@ -225,10 +225,10 @@ Partial Public Class ADConnectionManager
         Dim objCn As Object = Nothing
         Dim objRs As Object = Nothing
         Dim blnConnectionOpened As Boolean
-        Dim strDomainList As String
+        Dim strNetBiosName As String
         Dim blnRecordSetOpened As Boolean
         Dim blnSuccess As Boolean
-        Dim strSearchList As String = String.Empty
+        Dim strSearchQuery As String = String.Empty
         Dim objDomain As System.DirectoryServices.ActiveDirectory.Domain
         Dim MyForest As System.DirectoryServices.ActiveDirectory.Forest
         Dim objDomains As System.DirectoryServices.ActiveDirectory.DomainCollection
@@ -254,14 +254,14 @@ Partial Public Class ADConnectionManager
                     MyForest = System.DirectoryServices.ActiveDirectory.Forest.GetCurrentForest
                     objDomains = MyForest.Domains
                     For Each objDomain In objDomains
-                        strDomainList = String.Empty
-                        strDomainList = GetNetBiosDomainName(objDomain.Name.ToString, String.Empty, String.Empty, String.Empty, Nothing)
-                        strSearchList = If(BackEndDatabase = DatabaseOption.MDB, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strDomainList), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strDomainList))
-                        blnSuccess = HasData(strSearchList, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName()))
+                        strNetBiosName = String.Empty
+                        strNetBiosName = GetNetBiosDomainName(objDomain.Name.ToString, String.Empty, String.Empty, String.Empty, Nothing)
+                        strSearchQuery = If(BackEndDatabase = DatabaseOption.MDB, "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strNetBiosName), "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strNetBiosName))
+                        blnSuccess = HasData(strSearchQuery, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName()))
                         If blnSuccess = False Then
-                            If Not String.IsNullOrEmpty(strDomainList) Then
+                            If Not String.IsNullOrEmpty(strNetBiosName) Then
                                 objRs.Addnew()
-                                objRs("Domain Name") = strDomainList
+                                objRs("Domain Name") = strNetBiosName
                                 objRs("Forest Name") = objDomain.Name.ToString
                                 objRs.Update()
                             End If
@@ -316,7 +316,7 @@ Partial Public Class ADConnectionManager
         Dim blnConnectionOpened As Boolean
         Dim objCn As Object = Nothing
         Dim objRs As Object = Nothing
-        Dim strDomainList As String
+        Dim strNetBiosName As String
         Dim blnRecordSetOpened As Boolean
         Dim objDomain As System.DirectoryServices.ActiveDirectory.Domain
         Dim ADContext As System.DirectoryServices.ActiveDirectory.DirectoryContext
@@ -363,13 +363,13 @@ Partial Public Class ADConnectionManager
                 End If
                 If blnRecordSetOpened = True Then
                     For Each objDomain In objDomains
-                        strDomainList = String.Empty
+                        strNetBiosName = String.Empty
                         ' strDcName is passed as the forest name, so the NetBIOS lookup goes
                         ' through GetPDCName for that server.
-                        strDomainList = GetNetBiosDomainName(objDomain.Name.ToString, strDcName, UserName, Password, Nothing)
-                        If Not String.IsNullOrEmpty(strDomainList) Then
+                        strNetBiosName = GetNetBiosDomainName(objDomain.Name.ToString, strDcName, UserName, Password, Nothing)
+                        If Not String.IsNullOrEmpty(strNetBiosName) Then
                             objRs.Addnew()
-                            objRs("Domain Name") = strDomainList
+                            objRs("Domain Name") = strNetBiosName
                             objRs("Forest Name") = objDomain.Name.ToString
                             objRs.Update()
                         End If

@@ -266,33 +266,33 @@ L1:
         Dim objCon As Object = Nothing
         Dim objRS As Object = Nothing
         Dim entity As DirectoryServices.DirectoryEntry
-        Dim bln As Boolean = False
+        Dim blnRecordsetOpened As Boolean = False
 
-        Dim currentConnection As Boolean = False
+        Dim blnConnectionOpened As Boolean = False
 
         Try
 
             If BackEndDatabase = DatabaseOption.MDB Then
                 objCon = CreateObject("ADODB.Connection")
                 objRS = CreateObject("ADODB.Recordset")
-                currentConnection = OpenConnection(objCon, CurrentPath("HyperVMain.lst", True))
+                blnConnectionOpened = OpenConnection(objCon, CurrentPath("HyperVMain.lst", True))
 
             ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                currentConnection = OpenDBConnectionEx(objCon, GetSQLDBName)
+                blnConnectionOpened = OpenDBConnectionEx(objCon, GetSQLDBName)
 
             End If
 
-            If currentConnection = True Then
+            If blnConnectionOpened = True Then
 
                 If BackEndDatabase = DatabaseOption.MDB Then
                     ' The "where 1=2" filter returns no rows. The recordset is opened only for
                     ' its columns, so AddNew can append domains without reading existing ones.
-                    bln = OpenRecordSet(objRS, "select * from [tblADDomains] where 1=2", objCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                    blnRecordsetOpened = OpenRecordSet(objRS, "select * from [tblADDomains] where 1=2", objCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                    bln = OpenRecordsetEx(objCon, objRS, "select * from [" & GetSQLTablesName & "MainDBtblADDomains] where 1=2")
+                    blnRecordsetOpened = OpenRecordsetEx(objCon, objRS, "select * from [" & GetSQLTablesName & "MainDBtblADDomains] where 1=2")
                 End If
 
-                If bln Then
+                If blnRecordsetOpened Then
                     ' The "WinNT:" provider lists the domains and workgroups visible on the
                     ' network. Only children whose schema class is "Domain" are stored below.
                     objDomain.Path = "WinNT:"
