@@ -332,10 +332,9 @@ Partial Public Class ADConnectionManager
         Dim objRs = Nothing
         Dim blnIsOpen As Boolean = False
         Dim bIsConnectionSuccess As Boolean = False
-        Dim objDC As Domain
-        Dim ObjDoms As DomainCollection
+        Dim objDomain As Domain
+        Dim objDomains As DomainCollection
         Dim objForest As System.DirectoryServices.ActiveDirectory.Forest
-        Dim DomainName As String = String.Empty
         Try
             ' 0 selects the local list file through ADO and 1 selects the SQL database. Any other
             ' value opens nothing, so no rows are written.
@@ -359,16 +358,16 @@ Partial Public Class ADConnectionManager
                 If blnIsOpen Then
 
                     objForest = System.DirectoryServices.ActiveDirectory.Forest.GetCurrentForest
-                    ObjDoms = objForest.Domains
+                    objDomains = objForest.Domains
 
-                    For Each objDC In ObjDoms
+                    For Each objDomain In objDomains
                         Dim strDomainNetbios As String = String.Empty
                         Dim strFetchDetails As String = String.Empty
                         Dim bExists As Boolean
 
                         ' The NetBIOS name is resolved with no server and no credentials, so the
                         ' current logon context is used.
-                        strDomainNetbios = GetNetBiosDomainName(objDC.Name.ToString(), String.Empty, String.Empty, String.Empty, Nothing)
+                        strDomainNetbios = GetNetBiosDomainName(objDomain.Name.ToString(), String.Empty, String.Empty, String.Empty, Nothing)
                         If BackEndDatabase = DatabaseOption.MDB Then
                             strFetchDetails = "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strDomainNetbios)
                         Else
@@ -382,7 +381,7 @@ Partial Public Class ADConnectionManager
                         If Not bExists AndAlso Not String.IsNullOrEmpty(strDomainNetbios) Then
                             objRs.Addnew()
                             objRs("Domain Name") = strDomainNetbios
-                            objRs("Forest Name") = objDC.Name.ToString
+                            objRs("Forest Name") = objDomain.Name.ToString
                             objRs.Update()
                         End If
 
@@ -476,11 +475,11 @@ Partial Public Class ADConnectionManager
         Dim objCon = Nothing
         Dim objRs = Nothing
         Dim bIsConnectionSuccess As Boolean = False
-        Dim objDC As Domain
-        Dim ObjDoms As DomainCollection
+        Dim objDomain As Domain
+        Dim objDomains As DomainCollection
         Dim objForest As System.DirectoryServices.ActiveDirectory.Forest
         Dim blnIsOpen As Boolean = False
-        Dim DomainName As String = String.Empty
+        Dim strExistsQuery As String = String.Empty
         Dim ObjContext As DirectoryContext
         Try
 
@@ -527,34 +526,28 @@ Partial Public Class ADConnectionManager
                         objForest = System.DirectoryServices.ActiveDirectory.Forest.GetCurrentForest
                     End If
 
-                    ObjDoms = objForest.Domains
+                    objDomains = objForest.Domains
 
-                    For Each objDC In ObjDoms
+                    For Each objDomain In objDomains
                         Dim strDomainNetbios As String = String.Empty
-                        Dim TableName As String = String.Empty
-                        Dim whereClause As String = String.Empty
                         Dim bExists As Boolean
 
-                        strDomainNetbios = GetNetBiosDomainName(objDC.Name.ToString(), strDcName, UserName, Password, Nothing)
+                        strDomainNetbios = GetNetBiosDomainName(objDomain.Name.ToString(), strDcName, UserName, Password, Nothing)
                         If BackEndDatabase = DatabaseOption.MDB Then
-                            TableName = "[tblADDomains]"
                             ' The existence check compares the upper-cased NetBIOS name. The value
                             ' written to the table keeps the case that GetNetBiosDomainName
                             ' returned.
-                            whereClause = "[Domain Name]=" & Quotes(strDomainNetbios.ToUpper)
-                            DomainName = "Select distinct [Domain Name] from [tblADDomains] where [Domain Name]=" & Quotes(strDomainNetbios.ToUpper)
+                            strExistsQuery = "Select distinct [Domain Name] from [tblADDomains] where [Domain Name]=" & Quotes(strDomainNetbios.ToUpper)
                         Else
-                            TableName = "[" & GetSQLTablesName() & "MainDBtblADDomains]"
-                            DomainName = "Select distinct [Domain Name] from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strDomainNetbios.ToUpper)
-                            whereClause = "[Domain Name]=" & Quotes(strDomainNetbios.ToUpper)
+                            strExistsQuery = "Select distinct [Domain Name] from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strDomainNetbios.ToUpper)
                         End If
-                        bExists = HasData(DomainName, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName()))
+                        bExists = HasData(strExistsQuery, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName()))
 
                         If Not bExists AndAlso Not String.IsNullOrEmpty(strDomainNetbios) Then
 
                             objRs.Addnew()
                             objRs("Domain Name") = strDomainNetbios
-                            objRs("Forest Name") = objDC.Name.ToString
+                            objRs("Forest Name") = objDomain.Name.ToString
                             objRs.Update()
                         End If
                     Next
