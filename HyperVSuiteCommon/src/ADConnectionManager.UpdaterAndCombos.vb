@@ -31,55 +31,55 @@ Partial Public Class ADConnectionManager
     ''' connected forest entries.
     ''' </summary>
     Public Shared Sub LoadADDomainListWithUpdater()
-        Dim blnhasdata As Boolean
+        Dim blnConnectionOpened As Boolean
         Dim objother As Object
         Dim objOtherRS As Object
         Dim objDE As New DirectoryEntry
         objother = Nothing
         objOtherRS = Nothing
-        blnhasdata = False
-        Dim blnhasdata1 As Boolean = False
+        blnConnectionOpened = False
+        Dim blnRecordsetOpened As Boolean = False
         Dim strSelect As String = String.Empty
         Try
             ' BackEndDatabase 0 uses the local HyperVMain.lst file through ADODB, 1 uses the SQL
-            ' Server database; any other value opens nothing and blnhasdata stays False.
+            ' Server database; any other value opens nothing and blnConnectionOpened stays False.
             If BackEndDatabase = DatabaseOption.MDB Then
                 objother = CreateObject("ADODB.Connection")
                 objOtherRS = CreateObject("ADODB.Recordset")
                 'originally open
-                blnhasdata = OpenConnection(objother, CurrentPath("HyperVMain.lst", True))
+                blnConnectionOpened = OpenConnection(objother, CurrentPath("HyperVMain.lst", True))
             ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                blnhasdata = OpenDBConnectionEx(objother, GetSQLDBName())
+                blnConnectionOpened = OpenDBConnectionEx(objother, GetSQLDBName())
             End If
-            If blnhasdata = True Then
+            If blnConnectionOpened = True Then
                 If BackEndDatabase = DatabaseOption.MDB Then
                     ' "where 1=2" returns no rows but gives an updatable recordset with the
                     ' table's columns, used only for AddNew.
-                    blnhasdata1 = OpenRecordSet(objOtherRS, "select * from [tblADDomains] where 1=2", objother, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                    blnRecordsetOpened = OpenRecordSet(objOtherRS, "select * from [tblADDomains] where 1=2", objother, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                    blnhasdata1 = OpenRecordsetEx(objother, objOtherRS, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
+                    blnRecordsetOpened = OpenRecordsetEx(objother, objOtherRS, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
                 End If
-                If blnhasdata1 = True Then
+                If blnRecordsetOpened = True Then
                     ' This binds to the forest of the machine's current login; on a machine
                     ' outside a domain it throws and the Catch logs it.
                     Dim objForest As Forest = Forest.GetCurrentForest()
-                    Dim dms As DomainCollection = objForest.Domains
-                    For Each d As Domain In dms
-                        Dim stradsdomain As String = String.Empty
-                        stradsdomain = GetNetBiosDomainName(d.Name.ToString, String.Empty, String.Empty, String.Empty, Nothing)
+                    Dim objDomains As DomainCollection = objForest.Domains
+                    For Each d As Domain In objDomains
+                        Dim strNetBiosName As String = String.Empty
+                        strNetBiosName = GetNetBiosDomainName(d.Name.ToString, String.Empty, String.Empty, String.Empty, Nothing)
 
                         If BackEndDatabase = DatabaseOption.MDB Then
-                            strSelect = "Select * from [tblADDomains] where [Domain Name]=" & Quotes(stradsdomain)
+                            strSelect = "Select * from [tblADDomains] where [Domain Name]=" & Quotes(strNetBiosName)
                         Else
-                            strSelect = "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(stradsdomain)
+                            strSelect = "Select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where [Domain Name]=" & Quotes(strNetBiosName)
                         End If
                         ' Each domain is inserted only when no row with the same Domain Name is
                         ' stored yet, so repeated runs add no duplicates.
                         If HasData(strSelect, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName())) = False Then
                             ' A domain whose NetBIOS name comes back empty is not stored.
-                            If String.IsNullOrEmpty(stradsdomain) = False Then
+                            If String.IsNullOrEmpty(strNetBiosName) = False Then
                                 objOtherRS.Addnew()
-                                objOtherRS("Domain Name") = stradsdomain
+                                objOtherRS("Domain Name") = strNetBiosName
                                 ' Forest Name is filled from the domain's own name, and
                                 ' GetDomainsForSelectedForestComboAD filters on this column, so
                                 ' lookups must use the same value.
@@ -179,11 +179,11 @@ Partial Public Class ADConnectionManager
     ''' <remarks></remarks>
     Public Shared Function GetDomainsandForestComboAD(ByRef cboForest As ComboBox, ByRef ABOnlyDomains As Boolean, ByRef ABWithRoot As Boolean, ByRef AStr_SelPict As String, ByRef ABForced As Boolean) As Boolean
         On Error GoTo L1
-        Dim blnhasdata, blnhasdata1 As Boolean
+        Dim blnConnectionOpened, blnRecordsetOpened As Boolean
         Dim objother As Object = Nothing
         Dim objOtherRS As Object = Nothing
-        blnhasdata = False
-        blnhasdata1 = False
+        blnConnectionOpened = False
+        blnRecordsetOpened = False
         Dim strTblName As String = String.Empty
         GetDomainsandForestComboAD = True
 
@@ -212,18 +212,18 @@ Partial Public Class ADConnectionManager
             objother = CreateObject("ADODB.Connection")
             objOtherRS = CreateObject("ADODB.Recordset")
             'originally open
-            blnhasdata = OpenConnection(objother, CurrentPath("HyperVMain.lst", True))
+            blnConnectionOpened = OpenConnection(objother, CurrentPath("HyperVMain.lst", True))
         ElseIf BackEndDatabase = DatabaseOption.SQL Then
-            blnhasdata = OpenDBConnectionEx(objother, GetSQLDBName())
+            blnConnectionOpened = OpenDBConnectionEx(objother, GetSQLDBName())
         End If
 
-        If blnhasdata = True Then
+        If blnConnectionOpened = True Then
             If BackEndDatabase = DatabaseOption.MDB Then
-                blnhasdata1 = OpenRecordSet(objOtherRS, "Select distinct * from tblADDomains", objother, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                blnRecordsetOpened = OpenRecordSet(objOtherRS, "Select distinct * from tblADDomains", objother, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                blnhasdata1 = OpenRecordsetEx(objother, objOtherRS, "Select distinct * from [" & strTblName & "tblADDomains]")
+                blnRecordsetOpened = OpenRecordsetEx(objother, objOtherRS, "Select distinct * from [" & strTblName & "tblADDomains]")
             End If
-            If blnhasdata1 = True Then
+            If blnRecordsetOpened = True Then
                 While Not objOtherRS.EOF
                     ' Several domains can share a forest name, so each forest name is added only
                     ' once; items already in the combo are kept.
@@ -259,11 +259,11 @@ L1:
     ''' </summary>
     Public Shared Function GetDomainsForSelectedForestComboAD(ByVal strForestName As String, ByRef cbodomain As ComboBox, ByRef ABOnlyDomains As Boolean, ByRef ABWithRoot As Boolean, ByRef AStr_SelPict As String, ByRef ABForced As Boolean) As Boolean
         On Error GoTo L1
-        Dim blnhasdata, blnhasdata1 As Boolean
+        Dim blnConnectionOpened, blnRecordsetOpened As Boolean
         Dim objother As Object = Nothing
         Dim objOtherRS As Object = Nothing
-        blnhasdata = False
-        blnhasdata1 = False
+        blnConnectionOpened = False
+        blnRecordsetOpened = False
         Dim strTblName As String = String.Empty
         GetDomainsForSelectedForestComboAD = True
 
@@ -288,18 +288,18 @@ L1:
             objother = CreateObject("ADODB.Connection")
             objOtherRS = CreateObject("ADODB.Recordset")
             'originally open
-            blnhasdata = OpenConnection(objother, CurrentPath("HyperVMain.lst", True))
+            blnConnectionOpened = OpenConnection(objother, CurrentPath("HyperVMain.lst", True))
         ElseIf BackEndDatabase = DatabaseOption.SQL Then
-            blnhasdata = OpenDBConnectionEx(objother, GetSQLDBName())
+            blnConnectionOpened = OpenDBConnectionEx(objother, GetSQLDBName())
         End If
 
-        If blnhasdata = True Then
+        If blnConnectionOpened = True Then
             If BackEndDatabase = DatabaseOption.MDB Then
-                blnhasdata1 = OpenRecordSet(objOtherRS, "Select distinct * from tblADDomains where [Forest Name]=" & Quotes(strForestName), objother, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                blnRecordsetOpened = OpenRecordSet(objOtherRS, "Select distinct * from tblADDomains where [Forest Name]=" & Quotes(strForestName), objother, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                blnhasdata1 = OpenRecordsetEx(objother, objOtherRS, "Select distinct * from [" & strTblName & "tblADDomains] where [Forest Name]=" & Quotes(strForestName))
+                blnRecordsetOpened = OpenRecordsetEx(objother, objOtherRS, "Select distinct * from [" & strTblName & "tblADDomains] where [Forest Name]=" & Quotes(strForestName))
             End If
-            If blnhasdata1 = True Then
+            If blnRecordsetOpened = True Then
                 While Not objOtherRS.EOF
                     ' Existing items are kept and only names not yet listed are added.
                     If cbodomain.Items.Contains(objOtherRS("Domain Name").Value) = False Then
@@ -460,19 +460,19 @@ L1:
     ''' </summary>
     Public Shared Sub GetADDomainListUsingContextFromForest(blnCleanUp As Boolean, blnIsCurrentDomain As Boolean, strDcName As String, _
                                                            UserName As String, Password As String, IsLogonContext As Boolean)
-        Dim blnhasdata As Boolean
-        Dim dms As DomainCollection
-        Dim dm As Domain
+        Dim blnConnectionOpened As Boolean
+        Dim objDomains As DomainCollection
+        Dim objDomain As Domain
         Dim objOther As Object
         Dim objOtherRS As Object
         Dim objDE As New DirectoryEntry
         objOther = Nothing
         objOtherRS = Nothing
-        blnhasdata = False
+        blnConnectionOpened = False
         Dim objforest As Forest
-        Dim blnhasdata1 As Boolean = False
+        Dim blnRecordsetOpened As Boolean = False
         Dim dccontext As DirectoryContext
-        Dim stradsdomain As String
+        Dim strNetBiosName As String
         Try
             'It will Clear the Connection Table. Because, In the Connection Settings Window this function is called always.
             If blnCleanUp Then
@@ -487,17 +487,17 @@ L1:
                 objOther = CreateObject("ADODB.Connection")
                 objOtherRS = CreateObject("ADODB.Recordset")
                 'originally open
-                blnhasdata = OpenConnection(objOther, CurrentPath("HyperVMain.lst", True))
+                blnConnectionOpened = OpenConnection(objOther, CurrentPath("HyperVMain.lst", True))
             ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                blnhasdata = OpenDBConnectionEx(objOther, GetSQLDBName())
+                blnConnectionOpened = OpenDBConnectionEx(objOther, GetSQLDBName())
             End If
-            If blnhasdata = True Then
+            If blnConnectionOpened = True Then
                 If BackEndDatabase = DatabaseOption.MDB Then
-                    blnhasdata1 = OpenRecordSet(objOtherRS, "select * from [tblADDomains] where 1=2", objOther, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                    blnRecordsetOpened = OpenRecordSet(objOtherRS, "select * from [tblADDomains] where 1=2", objOther, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                    blnhasdata1 = OpenRecordsetEx(objOther, objOtherRS, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
+                    blnRecordsetOpened = OpenRecordsetEx(objOther, objOtherRS, "select * from [" & GetSQLTablesName() & "MainDBtblADDomains] where 1=2")
                 End If
-                If blnhasdata1 = True Then
+                If blnRecordsetOpened = True Then
                     ' With a domain controller name the forest is reached through that server,
                     ' using the given credentials only when both user name and password are set.
                     ' Without a server name the current login's forest is used.
@@ -512,25 +512,25 @@ L1:
                         objforest = Forest.GetCurrentForest()
                     End If
 
-                    dms = objforest.Domains
-                    For Each dm In dms
-                        stradsdomain = String.Empty
-                        stradsdomain = GetNetBiosDomainName(dm.Name.ToString, strDcName, UserName, Password, Nothing)
+                    objDomains = objforest.Domains
+                    For Each objDomain In objDomains
+                        strNetBiosName = String.Empty
+                        strNetBiosName = GetNetBiosDomainName(objDomain.Name.ToString, strDcName, UserName, Password, Nothing)
 
                         ' Rows are inserted without checking tblADDomains, so repeated calls
                         ' without blnCleanUp can store the same domain more than once.
-                        If String.IsNullOrEmpty(stradsdomain) = False Then
+                        If String.IsNullOrEmpty(strNetBiosName) = False Then
                             objOtherRS.Addnew()
-                            objOtherRS("Domain Name") = stradsdomain
-                            objOtherRS("Forest Name") = dm.Name.ToString
+                            objOtherRS("Domain Name") = strNetBiosName
+                            objOtherRS("Forest Name") = objDomain.Name.ToString
                             objOtherRS.Update()
                             ' Credentials are passed as saved, so no temporary password entry is
                             ' made, and IsEditMode False keeps any row already in ConnectionTable
                             ' for this domain.
-                            Call SaveInConnectionTableForEnumDomains(stradsdomain, dm.Name.ToString, 0, True, "", True, "Not Connected", "", False)
+                            Call SaveInConnectionTableForEnumDomains(strNetBiosName, objDomain.Name.ToString, 0, True, "", True, "Not Connected", "", False)
 
                         End If
-                    Next dm
+                    Next objDomain
                 End If
                 If BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objOtherRS, True)
