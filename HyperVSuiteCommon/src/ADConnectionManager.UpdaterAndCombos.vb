@@ -474,7 +474,7 @@ L1:
         Dim dccontext As DirectoryContext
         Dim strNetBiosName As String
         Try
-            'It will Clear the Connection Table. Because, In the Connection Settings Window this function is called always.
+            'It clears tblADDomains, because the Connection Settings window always calls this function.
             If blnCleanUp Then
                 If BackEndDatabase = DatabaseOption.MDB Then
                     Zap("tblADDomains", CurrentPath("HyperVMain.lst", True), "")
