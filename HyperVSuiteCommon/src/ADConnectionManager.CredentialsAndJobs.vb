@@ -28,7 +28,7 @@ Partial Public Class ADConnectionManager
                                                                                                  String))
 
 
-        Dim blCSR As Boolean = False
+        Dim blnIsLocal As Boolean = False
         Dim lstServers As New Generic.Dictionary(Of String, String)
         Dim cnt As Object = Nothing
         Dim RS As Object = Nothing
@@ -43,18 +43,18 @@ Partial Public Class ADConnectionManager
 
             ProcessUpdater.OnProcessStatusUpdate("Enumerating servers for:" & Space(1) & strDomainName)
 
-            Dim strTabeName As String = String.Empty
-            ' Only SQL Server tables carry the prefix. For Access, strTabeName stays empty and the
+            Dim strTablePrefix As String = String.Empty
+            ' Only SQL Server tables carry the prefix. For Access, strTablePrefix stays empty and the
             ' query reads plain [tblADServers].
             If BackEndDatabase = DatabaseOption.SQL Then
-                strTabeName = GetSQLTablesName() & "MainDB"
+                strTablePrefix = GetSQLTablesName() & "MainDB"
             End If
 
             'Checking Domain
-            If GetBindingOptions(strDomainName, blCSR, ProcessUpdater.UpdaterUI) Then
+            If GetBindingOptions(strDomainName, blnIsLocal, ProcessUpdater.UpdaterUI) Then
                 ' Doubling single quotes keeps a domain name such as o'neil.local inside the SQL
                 ' literal ('o''neil.local').
-                Dim strQuery As String = "Select * from [" & strTabeName & "tblADServers] where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
+                Dim strQuery As String = "Select * from [" & strTablePrefix & "tblADServers] where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
 
                 ' This check decides between cache and directory. Any cached row for the domain
                 ' suppresses live enumeration, so newly added computers only appear after the
@@ -65,7 +65,7 @@ Partial Public Class ADConnectionManager
                     ' Live enumeration uses the ServerEnum credentials, not the per-connection
                     ' ones. The result is returned without being written to tblADServers.
                     lstServers = EnumerateComputersTreeNode(strDomainName, ServerEnumUserName,
-                                                           ServerEnumPassword, blCSR)
+                                                           ServerEnumPassword, blnIsLocal)
 
 
                 Else
@@ -89,10 +89,10 @@ Partial Public Class ADConnectionManager
                                                          LockTypeEnum.adLockReadOnly, _
                                                          CursorLocationEnum.adUseClient)
                         ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                            Dim Qu = "Select * from [" & GetSQLTablesName & "MainDBtblADServers]" & _
+                            Dim strSQLQuery = "Select * from [" & GetSQLTablesName & "MainDBtblADServers]" & _
                              " where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
 
-                            blnIsRSOpen = OpenRecordsetEx(cnt, RS, Qu)
+                            blnIsRSOpen = OpenRecordsetEx(cnt, RS, strSQLQuery)
 
                         End If
 
@@ -262,7 +262,7 @@ Partial Public Class ADConnectionManager
     ''' already in the grid stay.
     ''' </summary>
     Public Shared Sub LoadPresentConnections(ByRef dgStore As DataGridView)
-        Dim aR() As DataRow
+        Dim connectionRows() As DataRow
         Try
 
             ProcessUpdater.OnProcessStatusUpdate("Collecting existing connections...")
@@ -272,10 +272,10 @@ Partial Public Class ADConnectionManager
             dgStore.Rows.Clear()
 
             ' Rows with an empty domain name are not listed.
-            aR = ConnectionTable.Select("[Domain Name]<>" & Quotes(""))
+            connectionRows = ConnectionTable.Select("[Domain Name]<>" & Quotes(""))
             Dim i As Integer = 0
 
-            For Each R As DataRow In aR
+            For Each R As DataRow In connectionRows
                 If dgStore IsNot Nothing Then
 
 
@@ -297,7 +297,7 @@ Partial Public Class ADConnectionManager
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadPresentConnections")
         Finally
-            aR = Nothing
+            connectionRows = Nothing
         End Try
 
     End Sub
@@ -309,14 +309,14 @@ Partial Public Class ADConnectionManager
     Public Shared Sub StoredADComputersForDomain(ByVal strDomainName As String, ByRef dctServerItems As Generic.Dictionary(Of String, String))
 
 
-        Dim blCSR As Boolean = False
+        Dim blnIsLocal As Boolean = False
         Dim lstServers As New Generic.Dictionary(Of String, String)
         Dim cnt As Object = Nothing
         Dim RS As Object = Nothing
         Dim blnIsConnectionOpen As Boolean = Nothing
         Dim blnIsRSOpen As Boolean = Nothing
         Dim blnHasData As Boolean = Nothing
-        Dim strTabeName As String = String.Empty
+        Dim strTablePrefix As String = String.Empty
         Dim strPath As String = String.Empty
 
 
@@ -327,18 +327,18 @@ Partial Public Class ADConnectionManager
             ProcessUpdater.OnProcessStatusUpdate("Enumerating servers for:" & Space(1) & strDomainName)
 
             'Checking Domain
-            If GetBindingOptions(strDomainName, blCSR, ProcessUpdater.UpdaterUI) Then
+            If GetBindingOptions(strDomainName, blnIsLocal, ProcessUpdater.UpdaterUI) Then
                 If BackEndDatabase = DatabaseOption.SQL Then
-                    strTabeName = GetSQLTablesName() & "MainDB"
+                    strTablePrefix = GetSQLTablesName() & "MainDB"
                 End If
 
-                Dim strQuery As String = "Select * from [" & strTabeName & "tblADServers] where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
+                Dim strQuery As String = "Select * from [" & strTablePrefix & "tblADServers] where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
 
                 If Not HasData(strQuery, IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), GetSQLDBName)) Then
 
                     ProcessUpdater.OnProcessStatusUpdate("Enumerating servers for:" & Space(1) & strDomainName)
                     lstServers = EnumerateComputersTreeNode(strDomainName, ServerEnumUserName, _
-                                                           ServerEnumPassword, blCSR)
+                                                           ServerEnumPassword, blnIsLocal)
 
 
                 Else
@@ -360,10 +360,10 @@ Partial Public Class ADConnectionManager
                                                          LockTypeEnum.adLockReadOnly, _
                                                          CursorLocationEnum.adUseClient)
                         ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                            Dim Qu = "Select * from [" & GetSQLTablesName & "MainDBtblADServers]" & _
+                            Dim strSQLQuery = "Select * from [" & GetSQLTablesName & "MainDBtblADServers]" & _
                              " where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'"
 
-                            blnIsRSOpen = OpenRecordsetEx(cnt, RS, Qu)
+                            blnIsRSOpen = OpenRecordsetEx(cnt, RS, strSQLQuery)
 
                         End If
 
