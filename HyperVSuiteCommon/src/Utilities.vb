@@ -125,7 +125,7 @@ Public Class Utilities
     'Public Structures and public constants
     Public Const CONNECT_UPDATE_PROFILE As Integer = &H1
     ''' <summary>
-    ''' Combined with CONNECT_UPDATE_PROFILE as flag 9 in ShowWindowsConnectionDialog.
+    ''' Combined with CONNECT_UPDATE_PROFILE in ShowWindowsConnectionDialog.
     ''' </summary>
     Public Const CONNECT_INTERACTIVE As Integer = &H8
     Private Const MODULE_NAME As String = "ARKWECommon.Utilities"
@@ -763,12 +763,11 @@ Public Class Utilities
             'cancel any previous session
             RetVal = WNetCancelConnection2(RemotePath, 0, False)
             'Set NetResource variable
-            Resource.dwType = 0
-            ' dwType 0 is RESOURCETYPE_ANY. The connect call that follows passes flag 1
-            ' (CONNECT_UPDATE_PROFILE), and its return code, 0 on success, becomes lErrorCode.
+            Resource.dwType = ResourceType.RESOURCETYPE_ANY
+            ' The return code of the connect call that follows, 0 on success, becomes lErrorCode.
             Resource.lpRemoteName = RemotePath
             'Make the connection
-            RetVal = WNetAddConnection2(Resource, Password, UserName, 1)
+            RetVal = WNetAddConnection2(Resource, Password, UserName, CONNECT_UPDATE_PROFILE)
         Catch ex As Exception
             ' -1 reports that the call threw rather than returned a WNet code.
             RetVal = -1
@@ -799,14 +798,12 @@ Public Class Utilities
         Dim strpathname As String = String.Empty
         Try
             strpathname = "\\" & Servername
-            ' dwType 1 is RESOURCETYPE_DISK, and the remote name is the bare \\server rather than
-            ' a share.
-            nr.dwType = 1
+            ' The remote name is the bare \\server rather than a share.
+            nr.dwType = ResourceType.RESOURCETYPE_DISK
             nr.lpRemoteName = strpathname
-            ' Flag 9 is CONNECT_INTERACTIVE (8) Or CONNECT_UPDATE_PROFILE (1). With no user name
-            ' or password given, the system may prompt the user with a credential dialog owned by
-            ' handle.
-            lngstatus = WNetAddConnection3(handle, nr, Nothing, Nothing, 9)
+            ' With no user name or password given, the system may prompt the user with a
+            ' credential dialog owned by handle.
+            lngstatus = WNetAddConnection3(handle, nr, Nothing, Nothing, CONNECT_INTERACTIVE Or CONNECT_UPDATE_PROFILE)
             If lngstatus = 0 Then
                 blnstatus = True
             Else
