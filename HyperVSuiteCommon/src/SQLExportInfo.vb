@@ -400,7 +400,6 @@ Public Class SQLExportInfo
                 Dim sdr As SqlDataReader
                 sdr = cmd.ExecuteReader
 
-                '*********thread safe issue we have using shared variable
                 DestinationTableName = If(GetReportName(ReportID) = String.Empty, ReportID, GetReportName(ReportID))
 
                 Try
@@ -762,7 +761,6 @@ Public Class SQLExportInfo
                 cmd.CommandTimeout = 0
                 Dim sdr As SqlDataReader = Nothing
 
-                '*********thread safe issue we have using shared variable
                 DestinationTableName = If(GetReportName(ReportID) = String.Empty, ReportID, GetReportName(ReportID))
 
                 Try
@@ -840,7 +838,6 @@ Public Class SQLExportInfo
                     cmd.CommandTimeout = 0
                     Dim sdr As SqlDataReader = Nothing
 
-                    '*********thread safe issue we have using shared variable
                     DestinationTableName = If(GetReportName(ReportID) = String.Empty, ReportID, GetReportName(ReportID))
 
                     Try
@@ -915,7 +912,6 @@ Public Class SQLExportInfo
                     cmd.CommandTimeout = 0
                     Dim sdr As SqlDataReader = Nothing
 
-                    '*********thread safe issue we have using shared variable
                     DestinationTableName = If(GetReportName(ReportID) = String.Empty, ReportID, GetReportName(ReportID))
 
                     Try
