@@ -288,14 +288,14 @@ L1:
                                     ' masks keeps an empty type but is still probed. Example:
                                     ' &H82000 has no &H2 and no &H1000, so it matches &H82000 and
                                     ' becomes "DC"; &H1002 has the &H2 bit and is skipped.
-                                    If (lngUACFlags And &H2) <> &H2 Then
-                                        If ((lngUACFlags And &H4001000) = &H4001000) Then
+                                    If (lngUACFlags And UserFlagEnum.ADS_UF_ACCOUNTDISABLE) <> UserFlagEnum.ADS_UF_ACCOUNTDISABLE Then
+                                        If ((lngUACFlags And (UserFlagEnum.ADS_UF_PARTIAL_SECRETS_ACCOUNT Or UserFlagEnum.ADS_UF_WORKSTATION_TRUST_ACCOUNT)) = (UserFlagEnum.ADS_UF_PARTIAL_SECRETS_ACCOUNT Or UserFlagEnum.ADS_UF_WORKSTATION_TRUST_ACCOUNT)) Then
                                             strComputertype = "DC"
-                                        ElseIf ((lngUACFlags And &H1000) = &H1000) Then
+                                        ElseIf ((lngUACFlags And UserFlagEnum.ADS_UF_WORKSTATION_TRUST_ACCOUNT) = UserFlagEnum.ADS_UF_WORKSTATION_TRUST_ACCOUNT) Then
                                             strComputertype = "Member"
-                                        ElseIf ((lngUACFlags And &H82000) = &H82000) Then
+                                        ElseIf ((lngUACFlags And (UserFlagEnum.ADS_UF_TRUSTED_FOR_DELEGATION Or UserFlagEnum.ADS_UF_SERVER_TRUST_ACCOUNT)) = (UserFlagEnum.ADS_UF_TRUSTED_FOR_DELEGATION Or UserFlagEnum.ADS_UF_SERVER_TRUST_ACCOUNT)) Then
                                             strComputertype = "DC"
-                                        ElseIf ((lngUACFlags And &H2000) = &H2000) Then
+                                        ElseIf ((lngUACFlags And UserFlagEnum.ADS_UF_SERVER_TRUST_ACCOUNT) = UserFlagEnum.ADS_UF_SERVER_TRUST_ACCOUNT) Then
                                             strComputertype = "DC"
                                         End If
 
