@@ -36,43 +36,41 @@ Partial Public Module mGlob
     ''' added before a failure.
     ''' </summary>
     Public Sub AddNodes(ByRef ATree As TreeView, ByRef ANodeDomain As TreeNode, ByRef ABWithSelectedPicture As Boolean, ByRef AStr_SelPict As String, Optional ByRef AStr_DomainName As String = "", Optional ByRef ABWithRoot As Boolean = True)
-        Dim cmdtemp As Object = Nothing
+        Dim objConnection As Object = Nothing
         Dim RsTemp As Object = Nothing
         Dim AStr_ServerType As String
         Dim ANodeServer As TreeNode
-        Dim STemp As String = String.Empty
+        Dim strDomainName As String = String.Empty
         Dim bOpen As Boolean = False
         Dim bOpenRs As Boolean = False
         Try
 
             ' With a root node the domain comes from its text; otherwise AStr_DomainName is used.
             If ABWithRoot = True And Not ANodeDomain Is Nothing Then
-                STemp = ANodeDomain.Text
+                strDomainName = ANodeDomain.Text
             Else
-                STemp = AStr_DomainName
+                strDomainName = AStr_DomainName
             End If
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                cmdtemp = CreateObject("ADODB.Connection")
+                objConnection = CreateObject("ADODB.Connection")
                 RsTemp = CreateObject("ADODB.Recordset")
                 ' The Access inventory is the local file HyperVMain.lst.
-                bOpen = OpenConnection(cmdtemp, CurrentPath("HyperVMain.lst", True))
+                bOpen = OpenConnection(objConnection, CurrentPath("HyperVMain.lst", True))
             Else
                 'OpenConnection
-                bOpen = OpenDBConnectionEx(cmdtemp, ADConnectionManager.GetSQLDBName())
+                bOpen = OpenDBConnectionEx(objConnection, ADConnectionManager.GetSQLDBName())
             End If
             If bOpen = True Then
                 'Create Recordset
                 If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     ' Single quotes are doubled so the domain stays one SQL string literal, e.g.
                     ' O'Neil becomes O''Neil.
-                    bOpenRs = OpenRecordSet(RsTemp, "Select distinct * from tblADServers where [Domain Name]='" & Replace(STemp, "'", "''") & "'", cmdtemp, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    bOpenRs = OpenRecordSet(RsTemp, "Select distinct * from tblADServers where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'", objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 Else
                     ' The SQL table name is the configured prefix followed by MainDBtblADServers.
-                    bOpenRs = OpenRecordsetEx(cmdtemp, RsTemp, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers] where [Domain Name]='" & Replace(STemp, "'", "''") & "'")
+                    bOpenRs = OpenRecordsetEx(objConnection, RsTemp, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers] where [Domain Name]='" & Replace(strDomainName, "'", "''") & "'")
                 End If
                 If bOpenRs = True Then
-                    Dim Icount As Short
-                    Icount = 0
                     If ABWithRoot = True And Not ANodeDomain Is Nothing Then
                         ' With a root, the domain node must already hold a placeholder child. It
                         ' is relabelled when there are no rows and removed otherwise. Without a
@@ -109,7 +107,7 @@ Partial Public Module mGlob
                                     Else
                                         ' With no domain node, hosts go flat at the tree root
                                         ' under the same key form.
-                                        ATree.Nodes.Add("D" & STemp & "\" & RsTemp("Host Name").value, RsTemp("Host Name").value, AStr_SelPict, AStr_SelPict).Tag = "server"
+                                        ATree.Nodes.Add("D" & strDomainName & "\" & RsTemp("Host Name").value, RsTemp("Host Name").value, AStr_SelPict, AStr_SelPict).Tag = "server"
                                     End If
                                 Else
                                     If Not ANodeDomain Is Nothing Then
@@ -125,7 +123,7 @@ Partial Public Module mGlob
                                             End If
                                         End If
                                     Else
-                                        ATree.Nodes.Add("D" & STemp & "\" & RsTemp("Host Name").value, RsTemp("Host Name").value, AStr_SelPict, AStr_SelPict).Tag = "server"
+                                        ATree.Nodes.Add("D" & strDomainName & "\" & RsTemp("Host Name").value, RsTemp("Host Name").value, AStr_SelPict, AStr_SelPict).Tag = "server"
                                     End If
                                 End If
                                 RsTemp.MoveNext()
@@ -154,7 +152,7 @@ Partial Public Module mGlob
                                             End If
                                         End If
                                     Else
-                                        ATree.Nodes.Add("D" & STemp & "\" & RsTemp("Host Name").value, RsTemp("Host Name").value, AStr_SelPict, AStr_SelPict).Tag = "server"
+                                        ATree.Nodes.Add("D" & strDomainName & "\" & RsTemp("Host Name").value, RsTemp("Host Name").value, AStr_SelPict, AStr_SelPict).Tag = "server"
                                     End If
                                 Else
                                     If Not ANodeDomain Is Nothing Then
@@ -170,7 +168,7 @@ Partial Public Module mGlob
                                             End If
                                         End If
                                     Else
-                                        ATree.Nodes.Add("D" & STemp & "\" & RsTemp("Host Name").value, RsTemp("Host Name").value, AStr_SelPict, AStr_SelPict).Tag = "server"
+                                        ATree.Nodes.Add("D" & strDomainName & "\" & RsTemp("Host Name").value, RsTemp("Host Name").value, AStr_SelPict, AStr_SelPict).Tag = "server"
                                     End If
 
                                 End If
@@ -191,9 +189,9 @@ Partial Public Module mGlob
             End If
             'Close Connection
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                CloseConnection(cmdtemp)
+                CloseConnection(objConnection)
             Else
-                CloseDBConnectionEx(cmdtemp)
+                CloseDBConnectionEx(objConnection)
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "HyperVManagementSuite-Common-mGlob", "AddNodes")
@@ -207,12 +205,12 @@ Partial Public Module mGlob
                 End If
             End If
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                CloseConnection(cmdtemp)
+                CloseConnection(objConnection)
             Else
-                CloseDBConnectionEx(cmdtemp)
+                CloseDBConnectionEx(objConnection)
             End If
-            If Not cmdtemp Is Nothing Then
-                cmdtemp = Nothing
+            If Not objConnection Is Nothing Then
+                objConnection = Nothing
             End If
             If Not RsTemp Is Nothing Then
                 RsTemp = Nothing
