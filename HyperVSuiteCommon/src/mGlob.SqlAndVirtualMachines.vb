@@ -402,7 +402,7 @@ exit_Renamed:
 
         ' The list is never Nothing. On failure it holds the names added before the error,
         ' possibly none.
-        Dim polling As List(Of String) = New List(Of String)()
+        Dim vmNames As List(Of String) = New List(Of String)()
 
         Dim sPath As ManagementPath = Nothing
         Dim scope As ManagementScope = Nothing
@@ -436,17 +436,17 @@ exit_Renamed:
             End If
             scope.Connect()
 
-            Dim rv As Management.ManagementClass = New Management.ManagementClass("Msvm_ComputerSystem")
-            rv.Scope = scope
+            Dim computerSystemClass As Management.ManagementClass = New Management.ManagementClass("Msvm_ComputerSystem")
+            computerSystemClass.Scope = scope
 
             Dim mObjectCollection As Management.ManagementObjectCollection
-            mObjectCollection = rv.GetInstances
+            mObjectCollection = computerSystemClass.GetInstances
             If mObjectCollection.Count <> 0 Then
-                For Each bios As Management.ManagementObject In rv.GetInstances()
+                For Each computerSystem As Management.ManagementObject In computerSystemClass.GetInstances()
                     ' Msvm_ComputerSystem also returns the host itself, whose Caption is "Hosting
                     ' Computer System". It is left out so only virtual machines are listed.
-                    If Not bios("Caption") = "Hosting Computer System" Then
-                        polling.Add(bios("ElementName").ToString())
+                    If Not computerSystem("Caption") = "Hosting Computer System" Then
+                        vmNames.Add(computerSystem("ElementName").ToString())
                     End If
                 Next
             End If
@@ -455,7 +455,7 @@ exit_Renamed:
             WriteToLog(Err.Number, strComp & Space(3) & exp.Message, "VMSettingReport", "GetVMState")
         Finally
         End Try
-        Return polling
+        Return vmNames
     End Function
 
     ''' <summary>
