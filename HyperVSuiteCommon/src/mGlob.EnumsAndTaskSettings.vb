@@ -84,9 +84,9 @@ Partial Public Module mGlob
 
     <StructLayout(LayoutKind.Sequential)>
     Public Structure RECT
-        Public Left_Renamed As Integer
+        Public Left As Integer
         Public Top As Integer
-        Public Right_Renamed As Integer
+        Public Right As Integer
         Public Bottom As Integer
     End Structure
 
