@@ -302,7 +302,7 @@ Public Class ConnectionManager
     ''' Empties the collection by removing index 1 each time, since Collection is 1-based, and then
     ''' drops it. Afterwards AddConnection returns False and every lookup reports no entry.
     ''' </summary>
-    Private Sub End_Renamed()
+    Private Sub RemoveAllConnections()
         '------------------------------------------------------------------------
         ' Dimension Variables
         '------------------------------------------------------------------------
