@@ -180,8 +180,6 @@ Public Class frmEnumeration
         ' runs. On error, CloseDialog is skipped.
         On Error GoTo L1
 
-        Dim strDemandPrefix As String = String.Empty
-
         ' objProcessingDlg is assigned only in cmkOK_Click, so this routine and
         ' ConnectToServerWithUpdater must run after OK starts the dialog.
         objProcessingDlg.SetReportDescription("Preparing...")
@@ -397,7 +395,7 @@ L1:
         Dim bStoremyapplet As Boolean = False
         Dim strConnectionStatus As String = String.Empty
         Dim strServerLogOnPassword As String = String.Empty
-        Dim strUnUSed As String = String.Empty
+        Dim strForestName As String = String.Empty
 
         Try
             objProcessingDlg.SetReportDescription("Initializing connection...")
@@ -429,7 +427,7 @@ L1:
                 strServerLogOnPassword = txtPassword.Text.Trim()
             End If
             objProcessingDlg.SetReportDescription("Contacting domain:" & Space(1) & strDomainName)
-            If ADConnectionManager.MakeBinding(strDomainName, strServerLogOnUserName, strServerLogOnPassword, bMakeConnect, Updater.UpdaterUI, strUnUSed) Then
+            If ADConnectionManager.MakeBinding(strDomainName, strServerLogOnUserName, strServerLogOnPassword, bMakeConnect, Updater.UpdaterUI, strForestName) Then
                 strConnectionStatus = "Connected"
                 ' Stores the password when the box is checked. Otherwise, if a profile already
                 ' exists for this user, its password is replaced with the one that just worked. In
@@ -460,7 +458,7 @@ L1:
                     End If
 
                     ' blnEdit tells the save to treat this as an edit of an existing connection.
-                    If (ADConnectionManager.SaveInConnectionTable(Updater.UpdaterUI, strDomainName, strUnUSed, ProcessStat, bMakeConnect, strServerLogOnUserName, bStoremyapplet, strConnectionStatus, strServerLogOnPassword, blnEdit)) Then
+                    If (ADConnectionManager.SaveInConnectionTable(Updater.UpdaterUI, strDomainName, strForestName, ProcessStat, bMakeConnect, strServerLogOnUserName, bStoremyapplet, strConnectionStatus, strServerLogOnPassword, blnEdit)) Then
                         ' The form closes with OK only when binding, file check and table save all
                         ' succeed. Otherwise it stays open for another try.
                         Me.DialogResult = System.Windows.Forms.DialogResult.OK
