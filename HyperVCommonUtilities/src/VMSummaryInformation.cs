@@ -1813,7 +1813,6 @@ namespace HyperVCommonUtilities
         {
         
             SwitchName = string.Empty;
-            string SecondarySwitch = "";
             ConnectionType = "";
             string vSwitch = string.Empty;
             string[] connections;
