@@ -151,7 +151,7 @@ Friend Class ActivationForm
 
 	Sub LoadActivateInfoFile(ByVal strFileName As String)
 		On Error Resume Next
-		Dim str1 As String
+		Dim strLine As String
 
 		txtActivateInfo.ReadOnly = False
 		txtActivateInfo.Text = ""
@@ -163,9 +163,9 @@ Friend Class ActivationForm
 		If Err.Number > 0 Then Exit Sub
 
 		Do Until EOF(1)
-			str1 = LineInput(1)
+			strLine = LineInput(1)
 			If Err.Number > 0 Then Exit Sub
-			txtActivateInfo.Text = txtActivateInfo.Text & str1 & vbCrLf
+			txtActivateInfo.Text = txtActivateInfo.Text & strLine & vbCrLf
 			If Err.Number > 0 Then Exit Sub
 		Loop
 
