@@ -165,7 +165,7 @@ L1:
 
     End Sub
 
-    Private Sub onappdatafolderchange(ByVal oldload As String, ByVal newlocation As String)
+    Private Sub onappdatafolderchange(ByVal oldlocation As String, ByVal newlocation As String)
 
         Try
             ConfigurationManager.ProductConfig.CommonAppPath = newlocation
@@ -185,7 +185,7 @@ L1:
             Environment.CurrentDirectory = CommonUserDataPath
 
             Dim newConfigDirectory As New System.IO.DirectoryInfo(CommonUserDataPath)
-            Dim oldConfigDirectory As New System.IO.DirectoryInfo(oldload)
+            Dim oldConfigDirectory As New System.IO.DirectoryInfo(oldlocation)
 
             Dim isNewConfigSubDir As Boolean = newConfigDirectory.FullName.StartsWith(oldConfigDirectory.FullName & "\")
 
@@ -193,7 +193,7 @@ L1:
             ' case-insensitively, the new path does not lie inside the old one, and the old path
             ' ends in the product folder. This keeps an unrelated parent folder from being copied
             ' wholesale.
-            If String.Compare(oldConfigDirectory.FullName, newConfigDirectory.FullName, StringComparison.InvariantCultureIgnoreCase) <> 0 AndAlso Not isNewConfigSubDir AndAlso oldload.EndsWith("\Hyper-V Management Suite", StringComparison.InvariantCultureIgnoreCase) Then
+            If String.Compare(oldConfigDirectory.FullName, newConfigDirectory.FullName, StringComparison.InvariantCultureIgnoreCase) <> 0 AndAlso Not isNewConfigSubDir AndAlso oldlocation.EndsWith("\Hyper-V Management Suite", StringComparison.InvariantCultureIgnoreCase) Then
 
                 Dim CopySettingsDlg As New SettingsCopierConfirmationDialog
 
