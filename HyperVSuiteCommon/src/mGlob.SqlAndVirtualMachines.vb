@@ -471,27 +471,27 @@ exit_Renamed:
     Public Function CheckSQLExistence(ByVal strServerName As String, ByVal DatabaseName As String, Optional ByVal iAuthMode As Integer = 0, Optional ByVal strUserName As String = Nothing, Optional ByVal strPassword As String = Nothing) As Boolean
         Dim errno2 As Integer
         Dim errdesc2 As String
-        Dim CheckSQLExistence_err As Object
+        Dim objConnection As Object
         Dim strConnectionString As String = String.Empty
         Dim strSQLCatalog As String = String.Empty
 
         CheckSQLExistence = False
-        CheckSQLExistence_err = Nothing
+        objConnection = Nothing
 
 
         Try
-            CheckSQLExistence_err = CreateObject("ADODB.Connection")
+            objConnection = CreateObject("ADODB.Connection")
             ' An iAuthMode other than 0 or 1 leaves the connection string empty, so the open fails
             ' and is reported.
-            If iAuthMode = 1 Then 'If Authentication mode is SQL password
-                CheckSQLExistence_err.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master;User ID=" & strUserName & ";Password=" & strPassword
-            ElseIf iAuthMode = 0 Then 'If Authentication mode is Windows
+            If iAuthMode = AuthenticationMode.SQLAuthentication Then 'If Authentication mode is SQL password
+                objConnection.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master;User ID=" & strUserName & ";Password=" & strPassword
+            ElseIf iAuthMode = AuthenticationMode.WindowsAuthentication Then 'If Authentication mode is Windows
                 ' Connecting to master proves the server and login work, not that a particular
                 ' database exists.
-                CheckSQLExistence_err.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master;Integrated Security=SSPI"
+                objConnection.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master;Integrated Security=SSPI"
             End If
-            CheckSQLExistence_err.open()
-            CheckSQLExistence_err.Close()
+            objConnection.open()
+            objConnection.Close()
             CheckSQLExistence = True
         Catch exp As Exception
             errno2 = Err.Number
