@@ -152,7 +152,7 @@ Partial Public Class ADConnectionManager
             ' below.
             For Each drRowState In drCollectionState
                 processupdater.OnProcessStatusUpdate("Loading connection information...")
-                ConnectInfo.OperationMode = 1
+                ConnectInfo.OperationMode = frmEnumeration.Mode.Edit
                 ' When column 1 holds "1", DCName is left at its default on ConnectInfo.
                 If Not String.Equals(drRowState(1).ToString(), "1", StringComparison.InvariantCultureIgnoreCase) Then
                     ConnectInfo.DCName = drRowState(0).ToString()

@@ -9,7 +9,7 @@ Public Class frmForestEnumeration
 
     Private Sub frmForestEnumeration_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         LoadExistingProfiles(cboUserName)
-        If ConnectInfo IsNot Nothing AndAlso ConnectInfo.OperationMode = 1 Then
+        If ConnectInfo IsNot Nothing AndAlso ConnectInfo.OperationMode = frmEnumeration.Mode.Edit Then
             Text = "Edit forest"
             txtDCName.Text = ConnectInfo.DCName
             txtDCName.ReadOnly = True
@@ -54,7 +54,7 @@ Public Class frmForestEnumeration
     ''' Runs once the binding to the domain controller has succeeded.
     ''' </summary>
     Protected Overridable Function SaveForestConnection(ByVal strDCName As String, ByVal strUserName As String, ByVal strPassword As String) As Boolean
-        Return ADConnectionManager.SaveInForestConnectionTable(Me, strDCName, OperationMode, chkConnectas.Checked, strUserName, chkStoreApplet.Checked, "Connected", strPassword, ConnectInfo IsNot Nothing AndAlso ConnectInfo.OperationMode = 1)
+        Return ADConnectionManager.SaveInForestConnectionTable(Me, strDCName, OperationMode, chkConnectas.Checked, strUserName, chkStoreApplet.Checked, "Connected", strPassword, ConnectInfo IsNot Nothing AndAlso ConnectInfo.OperationMode = frmEnumeration.Mode.Edit)
     End Function
 
 End Class
