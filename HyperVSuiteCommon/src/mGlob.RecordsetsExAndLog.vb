@@ -165,10 +165,9 @@ Optional ByRef ABWithRoot As Boolean = True) As Boolean
         '            AStr_DomainName(In):The Domain Name,ABWithRoot(In):Whether To Add Under The Domain Node
         Dim objCnSrc As Object = Nothing
         Dim objRsSrc As Object = Nothing
-        Dim intIcount As Short
         Dim TmpNode As TreeNode
         Dim objCom As Object
-        Dim str As String = String.Empty
+        Dim strServersQuery As String = String.Empty
         Dim objSQLRS As Object = Nothing
         Dim objSQLCon As Object = Nothing
         Dim bReturn As Boolean = False
@@ -189,14 +188,14 @@ Optional ByRef ABWithRoot As Boolean = True) As Boolean
         GetComputersInDomainOnlyDC = True
 
         If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-            str = NTFS_MDB_COMPUTER_QUERY
+            strServersQuery = NTFS_MDB_COMPUTER_QUERY
         ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
-            str = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
+            strServersQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
         End If
         ' When the inventory holds no servers for this domain, the support object is asked to
         ' collect them first. Single quotes are doubled so a domain name containing one stays
         ' inside the SQL literal.
-        If HasData(str & " where [Domain Name]='" & Replace(strDomain, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) = False Then
+        If HasData(strServersQuery & " where [Domain Name]='" & Replace(strDomain, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) = False Then
             'To Activate The Log
             objCom = CreateObject("HyperVSuiteSupport.ARKInfo")
             objCom.ErrorLogFileName = CurrentPath("HyperVSuiteErrorLog.Log", True)
@@ -246,8 +245,6 @@ Optional ByRef ABWithRoot As Boolean = True) As Boolean
             End If
 
         End If
-
-        intIcount = 0
 
         'Fill The Lst Nodes
         If ABWithRoot = True And ANodeDomain Is Nothing = False Then
