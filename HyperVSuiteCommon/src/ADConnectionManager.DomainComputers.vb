@@ -45,10 +45,10 @@ Partial Public Class ADConnectionManager
             End If
         End If
 
-        Dim strDBNmae As String = String.Empty
+        Dim strSQLDBPrefix As String = String.Empty
 
         If BackEndDatabase = DatabaseOption.SQL Then
-            strDBNmae = "MainDB"
+            strSQLDBPrefix = "MainDB"
         End If
 
         LoadADDomainList()
@@ -67,7 +67,7 @@ Partial Public Class ADConnectionManager
             If BackEndDatabase = DatabaseOption.MDB Then
                 blnOpenRecordset = OpenRecordSet(adors, "Select distinct * from tblADDomains", AdoCn)
             ElseIf BackEndDatabase = DatabaseOption.SQL Then
-                blnOpenRecordset = OpenRecordsetEx(AdoCn, adors, "Select distinct * from [" & GetSQLTablesName() & strDBNmae & "tblADDomains]")
+                blnOpenRecordset = OpenRecordsetEx(AdoCn, adors, "Select distinct * from [" & GetSQLTablesName() & strSQLDBPrefix & "tblADDomains]")
             End If
 
             If blnOpenRecordset Then
@@ -143,7 +143,6 @@ L1:
 
 #Region "Get ADComputers In Domain"
 
-    ''Bug 1156
     Public Shared Function GetADComputersInDomain(ByVal UserName As String, _
                                                  ByVal Password As String, _
                                                  ByVal LocalBinding As Boolean, _
@@ -165,7 +164,6 @@ L1:
 
         Try
 
-            'Changed speed issue
             If ABWithRoot And ANodeDomain IsNot Nothing Then
                 strSelectedDomain = ANodeDomain.Text
             Else
@@ -177,16 +175,16 @@ L1:
             processupdater.OnProcessStatusUpdate("Enumerating servers....")
             processupdater.OnProcessStatusUpdate("Enumerating servers in domain" & Space(1) & strSelectedDomain)
 
-            Dim strDBNmae As String = String.Empty
+            Dim strSQLDBPrefix As String = String.Empty
 
             If BackEndDatabase = DatabaseOption.SQL Then
-                strDBNmae = "MainDB"
+                strSQLDBPrefix = "MainDB"
             End If
 
             ' The database acts as a per-domain cache. If any row already exists for this domain,
             ' Active Directory is not queried at all, and a forced GetADDomainsEX is what clears
             ' it. Single quotes are doubled so a name like O'Neil stays inside the SQL literal.
-            If Not HasData("Select * from [" & GetSQLTablesName() & strDBNmae & "tblADServers] where [Domain Name]='" & Replace(strSelectedDomain, "'", "''") & "'", _
+            If Not HasData("Select * from [" & GetSQLTablesName() & strSQLDBPrefix & "tblADServers] where [Domain Name]='" & Replace(strSelectedDomain, "'", "''") & "'", _
                     IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst"), GetSQLDBName())) Then
 
                 dcComputers = EnumerateComputersTreeNode(strSelectedDomain, UserName, Password, LocalBinding)
@@ -290,14 +288,14 @@ L1:
                                     ' masks keeps an empty type but is still probed. Example:
                                     ' &H82000 has no &H2 and no &H1000, so it matches &H82000 and
                                     ' becomes "DC"; &H1002 has the &H2 bit and is skipped.
-                                    If (lngUACFlags And &H2) <> &H2 Then
-                                        If ((lngUACFlags And &H4001000) = &H4001000) Then
+                                    If (lngUACFlags And UserFlagEnum.ADS_UF_ACCOUNTDISABLE) <> UserFlagEnum.ADS_UF_ACCOUNTDISABLE Then
+                                        If ((lngUACFlags And (UserFlagEnum.ADS_UF_PARTIAL_SECRETS_ACCOUNT Or UserFlagEnum.ADS_UF_WORKSTATION_TRUST_ACCOUNT)) = (UserFlagEnum.ADS_UF_PARTIAL_SECRETS_ACCOUNT Or UserFlagEnum.ADS_UF_WORKSTATION_TRUST_ACCOUNT)) Then
                                             strComputertype = "DC"
-                                        ElseIf ((lngUACFlags And &H1000) = &H1000) Then
+                                        ElseIf ((lngUACFlags And UserFlagEnum.ADS_UF_WORKSTATION_TRUST_ACCOUNT) = UserFlagEnum.ADS_UF_WORKSTATION_TRUST_ACCOUNT) Then
                                             strComputertype = "Member"
-                                        ElseIf ((lngUACFlags And &H82000) = &H82000) Then
+                                        ElseIf ((lngUACFlags And (UserFlagEnum.ADS_UF_TRUSTED_FOR_DELEGATION Or UserFlagEnum.ADS_UF_SERVER_TRUST_ACCOUNT)) = (UserFlagEnum.ADS_UF_TRUSTED_FOR_DELEGATION Or UserFlagEnum.ADS_UF_SERVER_TRUST_ACCOUNT)) Then
                                             strComputertype = "DC"
-                                        ElseIf ((lngUACFlags And &H2000) = &H2000) Then
+                                        ElseIf ((lngUACFlags And UserFlagEnum.ADS_UF_SERVER_TRUST_ACCOUNT) = UserFlagEnum.ADS_UF_SERVER_TRUST_ACCOUNT) Then
                                             strComputertype = "DC"
                                         End If
 
@@ -308,12 +306,10 @@ L1:
                                         Next
 
                                         If Not String.IsNullOrEmpty(strComputerName) Then
-                                            'Bug 1407: The Hyper-V Suite leaves a WMI connection opened for each computer
-                                            'to avoid unwanted server modification - bug 367
-                                            'Since we are using synchrounous WMI call, this filtering makes the 
-                                            'enumeration very slower.
-                                            'So we are pinging each computer that is not a Global catalog(GC) server
-                                            'If its not responding, then its skipped.
+                                            ' Each computer is probed over WMI with a synchronous
+                                            ' call, which makes the enumeration slow. So each
+                                            ' computer is pinged first, and one that does not
+                                            ' respond is skipped unless it is a domain controller.
                                             Try
                                                 If Not String.IsNullOrEmpty(strComputerName) Then
                                                     ' VB's Or does not short-circuit, so
@@ -500,13 +496,13 @@ L1:
         processupdater.OnProcessStatusUpdate("Enumerating servers....")
         processupdater.OnProcessStatusUpdate("Enumerating servers in" & Space(1) & strSelectedDomain)
 
-        Dim strDBNmae As String = String.Empty
+        Dim strSQLDBPrefix As String = String.Empty
 
         If BackEndDatabase = DatabaseOption.SQL Then
-            strDBNmae = "MainDB"
+            strSQLDBPrefix = "MainDB"
         End If
 
-        If Not HasData("Select * from [" & GetSQLTablesName() & strDBNmae & "tblADServers] where [Domain Name]='" & Replace(strSelectedDomain, "'", "''") & "'", _
+        If Not HasData("Select * from [" & GetSQLTablesName() & strSQLDBPrefix & "tblADServers] where [Domain Name]='" & Replace(strSelectedDomain, "'", "''") & "'", _
             IIf(BackEndDatabase = DatabaseOption.MDB, mGlob.CurrentPath("HyperVMain.lst"), GetSQLDBName())) Then
 
             dcComputers = EnumerateComputersTreeNode(strSelectedDomain, UserName, Password, LocalBinding)

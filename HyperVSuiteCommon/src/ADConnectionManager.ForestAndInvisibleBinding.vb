@@ -152,7 +152,7 @@ Partial Public Class ADConnectionManager
             ' below.
             For Each drRowState In drCollectionState
                 processupdater.OnProcessStatusUpdate("Loading connection information...")
-                ConnectInfo.OperationMode = 1
+                ConnectInfo.OperationMode = frmEnumeration.Mode.Edit
                 ' When column 1 holds "1", DCName is left at its default on ConnectInfo.
                 If Not String.Equals(drRowState(1).ToString(), "1", StringComparison.InvariantCultureIgnoreCase) Then
                     ConnectInfo.DCName = drRowState(0).ToString()
@@ -437,10 +437,8 @@ L1:
             If Err.Number = -2147467259 Then
             ElseIf Err.Number = -2147023677 Then
                 If String.IsNullOrEmpty(PrimaryDCName) Then
-                    Dim PDCName As String = String.Empty
-                    PDCName = PrimaryDCName
-                    If Not String.IsNullOrEmpty(PDCName) Then
-                        blnIsConnected = WNetCancelConnection2("\\" & PDCName, 0, True)
+                    If Not String.IsNullOrEmpty(PrimaryDCName) Then
+                        blnIsConnected = WNetCancelConnection2("\\" & PrimaryDCName, 0, True)
                     End If
                 End If
             End If
