@@ -60,8 +60,9 @@ Partial Class ScheduleForm
         ADConnectionManager.SQLServerUserName = SQLServerUserName
         ADConnectionManager.SQLServerUserPassword = SQLServerUserPassword
         ' This overwrites what Form_Load put on ADConnectionManager with the module-level values.
-        ' For example, when FindDatabase reports a database, Form_Load sets CurrentAuthMode = 0
-        ' but ADConnectionManager.CurrentAuthMode = 1, and this line makes the latter 0.
+        ' For example, when FindDatabase reports Windows authentication, Form_Load sets
+        ' CurrentAuthMode = 0 but ADConnectionManager.CurrentAuthMode = 1, and this line makes the
+        ' latter 0.
         ADConnectionManager.CurrentAuthMode = CurrentAuthMode
 
         With gobj_DataHandler
@@ -81,17 +82,12 @@ Partial Class ScheduleForm
     Private Function FindTaskBackEndDB(ByVal strDBPath As String, ByVal strTaskName As String, ByRef bIsSingleDatabaseSupported As Boolean) As String
 
         Dim lodataset As DataSet
-        Dim strmodename As String
         Dim r As DataRow
 
         FindTaskBackEndDB = String.Empty
         lodataset = New DataSet("Schedules")
 
-        strmodename = String.Empty
-
         Try
-            strmodename = strTaskName
-
             ' A missing file returns an empty backend, which Form_Load treats as a failed load.
             If System.IO.File.Exists(strDBPath) = False Then Exit Function
             lodataset.ReadXml(strDBPath)
@@ -101,7 +97,7 @@ Partial Class ScheduleForm
                 ' If the file has tables but none named "Database Details", Select fails on
                 ' Nothing. The error is logged and an empty string is returned, which makes
                 ' Form_Load stop the task.
-                Dim dr As DataRow() = lodataset.Tables("Database Details").Select("[TaskName]=" & Quotes(strmodename))
+                Dim dr As DataRow() = lodataset.Tables("Database Details").Select("[TaskName]=" & Quotes(strTaskName))
                 For Each r In dr
                     ' Only the first matching row is used. The backend value is assigned before
                     ' the CBool below, so if CBool fails, this function still returns the backend
@@ -245,7 +241,7 @@ ExitProcedure:
         Dim strKeyValue As String
         Dim strTempPath As String
         Dim strDBName As String
-        Dim exitloop As Boolean
+        Dim blnIsZipNeeded As Boolean
 
         LblStatus.Text = "Collecting report settings..."
         With gobj_DataHandler
@@ -353,12 +349,12 @@ ExitProcedure:
                 LblStatus.Text = "Emailing report..."
                 If STREMAILFLAG = "Y" Then
 
-                    ' exitloop carries the "Is Zip" setting into SendPowerMail's IsZipNeed
+                    ' blnIsZipNeeded carries the "Is Zip" setting into SendPowerMail's IsZipNeed
                     ' parameter.
                     If STRISZIP = "Y" Then
-                        exitloop = True
+                        blnIsZipNeeded = True
                     Else
-                        exitloop = False
+                        blnIsZipNeeded = False
                     End If
 
                     Dim strSourcedbname As String = String.Empty
@@ -370,11 +366,11 @@ ExitProcedure:
                         strSourcedbname = .SingleSQLDbName(".")
                     End If
                     If .GStr_Resource = "VMSettings" Then
-                        SendPowerMail(.Gstr_ExportPath, STRTOADDRESS, STRFROMADDRESS, STRSMTPSERVER, STRMAILSUBJECT, STRMAILBODY, .Gstr_ExportFormat, exitloop, strKeyValue, strOldReportName, objManager.Query, strSourcedbname, True, RSADO("Report Name").Value, , True)
+                        SendPowerMail(.Gstr_ExportPath, STRTOADDRESS, STRFROMADDRESS, STRSMTPSERVER, STRMAILSUBJECT, STRMAILBODY, .Gstr_ExportFormat, blnIsZipNeeded, strKeyValue, strOldReportName, objManager.Query, strSourcedbname, True, RSADO("Report Name").Value, , True)
 
                     Else
 
-                        SendPowerMail(.Gstr_ExportPath, STRTOADDRESS, STRFROMADDRESS, STRSMTPSERVER, STRMAILSUBJECT, STRMAILBODY, .Gstr_ExportFormat, exitloop, strKeyValue, strOldReportName, objManager.Query, strSourcedbname, True, RSADO("Report Name").Value)
+                        SendPowerMail(.Gstr_ExportPath, STRTOADDRESS, STRFROMADDRESS, STRSMTPSERVER, STRMAILSUBJECT, STRMAILBODY, .Gstr_ExportFormat, blnIsZipNeeded, strKeyValue, strOldReportName, objManager.Query, strSourcedbname, True, RSADO("Report Name").Value)
 
                     End If
                 End If
@@ -397,15 +393,15 @@ ExitProcedure:
 
         Dim ISLite As Boolean
         Dim blnIsExportSuccess As Boolean
-        Dim rdpvarious As Dictionary(Of String, String)
-        Dim rdpResult As Object
-        Dim rdpExporter As Pelvera.ReportServices.ScheduleExporter
-        Dim rdpGroup As Dictionary(Of String, String) = Nothing
+        Dim dictSectionBackColors As Dictionary(Of String, String)
+        Dim objCustomFormat As Object
+        Dim objScheduleExporter As Pelvera.ReportServices.ScheduleExporter
+        Dim dictReportHeaders As Dictionary(Of String, String) = Nothing
 
-        rdpExporter = Nothing
-        rdpResult = Nothing
+        objScheduleExporter = Nothing
+        objCustomFormat = Nothing
         blnIsExportSuccess = False
-        rdpvarious = Nothing
+        dictSectionBackColors = Nothing
 
         Try
 
@@ -418,8 +414,8 @@ ExitProcedure:
             reportName = reportName.Replace(":", "-")
             reportName = reportName.Replace("/", "-")
             reportName = reportName.Replace("=", "-")
-            rdpGroup = New Dictionary(Of String, String)
-            With rdpGroup
+            dictReportHeaders = New Dictionary(Of String, String)
+            With dictReportHeaders
                 If Not String.IsNullOrEmpty(reportName) Then
                     .Add("Report Name", reportName)
                 End If
@@ -435,8 +431,8 @@ ExitProcedure:
             ' These are the same eight VM settings sections as in SendEmailSchedule; keep the two
             ' lists in step.
             If frmVmsetting Then
-                rdpvarious = New Dictionary(Of String, String)
-                With rdpvarious
+                dictSectionBackColors = New Dictionary(Of String, String)
+                With dictSectionBackColors
                     .Add("Memory", "Bisque")
                     .Add("Processor", "Bisque")
                     .Add("Network", "Bisque")
@@ -447,23 +443,23 @@ ExitProcedure:
                     .Add("SnapShots", "Bisque")
                 End With
             End If
-            rdpExporter = New Pelvera.ReportServices.ScheduleExporter("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", ReportFolder, _
-                CurrentPath("HyperVSuiteErrorLog.Log", True), ISLite, reportName, Now.ToString, Reportformat, rdpResult, rdpGroup, 10, 0)
+            objScheduleExporter = New Pelvera.ReportServices.ScheduleExporter("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", ReportFolder, _
+                CurrentPath("HyperVSuiteErrorLog.Log", True), ISLite, reportName, Now.ToString, Reportformat, objCustomFormat, dictReportHeaders, 10, 0)
 
             ' This uses ADConnectionManager.BackEndDatabase, while SendEmailSchedule tests the
             ' module-level BackEndDatabase. The two agree only because the callers copy one into
             ' the other before each host.
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                rdpExporter.ScheduleReportExportMDB(rdpResult, DBFullPath, strQuery, frmVmsetting, Nothing, "Attributes", Nothing, Nothing, Nothing, False, rdpvarious, "")
-                rdpExporter.EndCustomExportprocess(rdpResult, "")
+                objScheduleExporter.ScheduleReportExportMDB(objCustomFormat, DBFullPath, strQuery, frmVmsetting, Nothing, "Attributes", Nothing, Nothing, Nothing, False, dictSectionBackColors, "")
+                objScheduleExporter.EndCustomExportprocess(objCustomFormat, "")
             Else
-                rdpExporter.ScheduleReportExportSQL(rdpResult, strQuery, DBFullPath, ADConnectionManager.SQLServerName, CType(ADConnectionManager.CurrentAuthMode, Pelvera.ReportServices.mGlob.AuthenticationMode), _
-                    ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword, frmVmsetting, Nothing, "Attributes", Nothing, Nothing, Nothing, False, rdpvarious, "")
-                rdpExporter.EndCustomExportprocess(rdpResult, "")
+                objScheduleExporter.ScheduleReportExportSQL(objCustomFormat, strQuery, DBFullPath, ADConnectionManager.SQLServerName, CType(ADConnectionManager.CurrentAuthMode, Pelvera.ReportServices.mGlob.AuthenticationMode), _
+                    ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword, frmVmsetting, Nothing, "Attributes", Nothing, Nothing, Nothing, False, dictSectionBackColors, "")
+                objScheduleExporter.EndCustomExportprocess(objCustomFormat, "")
             End If
 
-            rdpGroup = Nothing
-            rdpExporter = Nothing
+            dictReportHeaders = Nothing
+            objScheduleExporter = Nothing
 
         Catch ex As Exception
 
@@ -471,9 +467,9 @@ ExitProcedure:
             blnIsExportSuccess = False
         Finally
             ExportReportInSchedule = blnIsExportSuccess
-            rdpGroup = Nothing
-            rdpExporter = Nothing
-            rdpResult = Nothing
+            dictReportHeaders = Nothing
+            objScheduleExporter = Nothing
+            objCustomFormat = Nothing
         End Try
 
     End Function
@@ -528,20 +524,20 @@ ExitProcedure:
 
         Dim mailheader As String = ""
         Dim result As Short = 0
-        Dim isred As Boolean = False
+        Dim ISLite As Boolean = False
         Dim emailer As Pelvera.DirectoryServices.Mailer
-        Dim dict_VMHostSelections As Dictionary(Of String, String) = Nothing
+        Dim dictSectionBackColors As Dictionary(Of String, String) = Nothing
 
         Try
             mailheader = strReportTitle
             If GB_FullVersion Then
-                isred = False
+                ISLite = False
             Else
-                isred = True
+                ISLite = True
             End If
             If FrmVmSettings Then
-                dict_VMHostSelections = New Dictionary(Of String, String)
-                With dict_VMHostSelections
+                dictSectionBackColors = New Dictionary(Of String, String)
+                With dictSectionBackColors
                     .Add("Memory", "Bisque")
                     .Add("Processor", "Bisque")
                     .Add("Network", "Bisque")
@@ -562,7 +558,7 @@ ExitProcedure:
             mailheader = mailheader.Replace("=", "-")
             ' The mailer receives the title as given. Only the header text has ":", "/" and "="
             ' replaced.
-            emailer = New Pelvera.DirectoryServices.Mailer("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", strReportTitle, strTimeStampFolderPath, ReportExportFolderPath("HyperVSuiteErrorLog.Log"), isred, 10, smtpServerName, senderaddress)
+            emailer = New Pelvera.DirectoryServices.Mailer("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", strReportTitle, strTimeStampFolderPath, ReportExportFolderPath("HyperVSuiteErrorLog.Log"), ISLite, 10, smtpServerName, senderaddress)
 
             emailer.AddReportHeader("Report Name", mailheader)
 
@@ -570,11 +566,11 @@ ExitProcedure:
             If BackEndDatabase = DatabaseOption.MDB Then
 
                 emailer.SendMailInScheduleModeUsingMDB(ToAddress, Subject, body, strExportFormat, IsZipNeed, strQuery, _
-                                         strDBFullPath, "", FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, dict_VMHostSelections, "", "", Nothing)
+                                         strDBFullPath, "", FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, dictSectionBackColors, "", "", Nothing)
             Else
 
                 emailer.SendMailInScheduleMode(ToAddress, Subject, body, strExportFormat, IsZipNeed, strQuery, _
-                                        ADConnectionManager.CurrentAuthMode, strDBFullPath, ADConnectionManager.SQLServerName, ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword, "", FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, dict_VMHostSelections, "", "")
+                                        ADConnectionManager.CurrentAuthMode, strDBFullPath, ADConnectionManager.SQLServerName, ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword, "", FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, dictSectionBackColors, "", "")
             End If
 
         Catch ex As Exception
@@ -688,8 +684,8 @@ ExitProcedure:
             bTaskLoadSuccess = False
             Exit Sub
         Else
-            Dim bhasdatabase As Boolean
-            bhasdatabase = False
+            Dim blnIsWindows As Boolean
+            blnIsWindows = False
 
             ' Any backend value other than exactly "MDB" is treated as SQL.
             If strBackEnd = "MDB" Then
@@ -698,7 +694,7 @@ ExitProcedure:
                 BackEndDatabase = DatabaseOption.SQL
             End If
 
-            Dim finalstring As String
+            Dim strDatabaseName As String
             If BackEndDatabase = DatabaseOption.SQL Then
 
                 ADConnectionManager.BackEndDatabase = DatabaseOption.SQL
@@ -709,13 +705,13 @@ ExitProcedure:
                 Else
                     ADConnectionManager.SQLDatabaseCreation = SQLDatabaseCreation.SingleDB
                 End If
-                finalstring = FindDatabase(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), bhasdatabase, SQLServerName, SQLServerUserName)
-                If bhasdatabase = True Then
+                strDatabaseName = FindDatabase(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"), blnIsWindows, SQLServerName, SQLServerUserName)
+                If blnIsWindows = True Then
                     CurrentAuthMode = AuthenticationMode.WindowsAuthentication
                     ADConnectionManager.CurrentAuthMode = AuthenticationMode.SQLAuthentication
                 Else
-                    ' Without a found database, the password is read from the stored profile for
-                    ' the SQL user name.
+                    ' With SQL Server authentication, the password is read from the stored profile
+                    ' for the SQL user name.
                     CurrentAuthMode = AuthenticationMode.SQLAuthentication
                     SQLServerUserPassword = ProfileManagment.GetPasswordForProfile(SQLServerUserName)
                     ADConnectionManager.CurrentAuthMode = AuthenticationMode.SQLAuthentication
