@@ -709,8 +709,7 @@ ErrorHandler:
                 ' The non-SQL branch reads forward-only and read-only. The SQL branch uses keyset
                 ' and optimistic instead.
                 rsSrc = CreateObject("ADODB.Recordset")
-                ' 1 = adLockReadOnly
-                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [VM Name] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
+                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [VM Name] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, lstParams.ToArray())
             Else
 
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [VM Name] FROM " & ReportQuery & strFilter, mGlob.CursorTypeEnum.adOpenKeyset, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, lstParams.ToArray())
@@ -805,8 +804,7 @@ ErrorHandler:
         If bIsOpen Then
             If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
-                ' 1 = adLockReadOnly
-                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Host Name], [IsHostResource] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
+                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Host Name], [IsHostResource] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, lstParams.ToArray())
             Else
 
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Host Name], [IsHostResource] FROM " & ReportQuery & strFilter, mGlob.CursorTypeEnum.adOpenKeyset, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, lstParams.ToArray())
@@ -903,8 +901,7 @@ ErrorHandler:
         If bIsOpen Then
             If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
-                ' 1 = adLockReadOnly
-                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Domain Name] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
+                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Domain Name] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, lstParams.ToArray())
             Else
 
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Domain Name] FROM " & ReportQuery & strFilter, mGlob.CursorTypeEnum.adOpenKeyset, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, lstParams.ToArray())
@@ -997,8 +994,7 @@ ErrorHandler:
         If bIsOpen Then
             If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
-                ' 1 = adLockReadOnly
-                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [User Name],[Password], [IsLocal] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
+                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [User Name],[Password], [IsLocal] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, lstParams.ToArray())
             Else
 
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [User Name],[Password], [IsLocal] FROM " & ReportQuery & strFilter, mGlob.CursorTypeEnum.adOpenKeyset, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, lstParams.ToArray())
@@ -1089,8 +1085,7 @@ ErrorHandler:
         If bIsOpen Then
             If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
-                ' 1 = adLockReadOnly
-                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [ScanProfileName] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
+                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [ScanProfileName] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, lstParams.ToArray())
             Else
 
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [ScanProfileName] FROM " & ReportQuery & strFilter, mGlob.CursorTypeEnum.adOpenKeyset, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, lstParams.ToArray())

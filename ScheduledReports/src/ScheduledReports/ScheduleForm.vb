@@ -43,14 +43,13 @@ Partial Class ScheduleForm
 
         Call WriteToLogFile(CurrentPath("HyperVSuiteErrorLog.Log", True), 0, "Schedule Start - " & strTaskName, "Schedule", "Activate", Nothing)
 
-        ' Cursor type 0 with lock type 1 gives a forward-only, read-only recordset, which is
-        ' enough for the single pass in ExportReports.
+        ' A forward-only, read-only recordset is enough for the single pass in ExportReports.
         If BackEndDatabase = DatabaseOption.MDB Then
             'For MDB ...
-            RSADO.open("Select * From tblScheduledReports Where lcase(TaskName) = " & Quotes(LCase(strTaskName)), objConnection, 0, 1)
+            RSADO.open("Select * From tblScheduledReports Where lcase(TaskName) = " & Quotes(LCase(strTaskName)), objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
         Else
             'For SQLDB...
-            RSADO.open("Select * From [" & ADConnectionManager.GetSQLTablesName() & "InfotblScheduledReports] Where LOWER(TaskName) = " & Quotes(LCase(strTaskName)), objConnection, 0, 1)
+            RSADO.open("Select * From [" & ADConnectionManager.GetSQLTablesName() & "InfotblScheduledReports] Where LOWER(TaskName) = " & Quotes(LCase(strTaskName)), objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
         End If
 
         gobj_DataHandler = New DataHandler()
@@ -752,8 +751,8 @@ ExitProcedure:
             objConnection = CreateObject("ADODB.Connection")
             RSADO = CreateObject("ADODB.Recordset")
             objConnection.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & CurrentPath("HyperVInfo.src", True))
-            RSADO.CursorLocation = 3
-            RSADO.open("Select * from tblScheduleMain where lcase(TaskName) = " & Quotes(LCase(strTaskName)), objConnection, 2, 3)
+            RSADO.CursorLocation = CursorLocationEnum.adUseClient
+            RSADO.open("Select * from tblScheduleMain where lcase(TaskName) = " & Quotes(LCase(strTaskName)), objConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
         Else
             If Not OpenDBConnectionEx(objConnection, ADConnectionManager.GetSQLDBName()) Then
                 End
@@ -765,8 +764,8 @@ ExitProcedure:
 
         VSSP.Initialize()
 
-        ' RecordCount is only reliable with the client-side cursor chosen above (location 3 for
-        ' MDB, adUseClient for SQL). A server-side forward-only cursor can return -1.
+        ' RecordCount is only reliable with the client-side cursor chosen above (adUseClient for
+        ' both back ends). A server-side forward-only cursor can return -1.
         VSSP.Maximum = RSADO.recordcount * 2
         ' The same recordset object is reopened in Form_Activated on the scheduled reports table,
         ' so it must be closed here.
