@@ -235,7 +235,7 @@ WriteToLogFile_Error:
 
 
     ''' <summary>
-    ''' Only BackEndDatabase = 1 opens anything. For any other value the function returns False and
+    ''' Only BackEndDatabase = SQL opens anything. For any other value the function returns False and
     ''' objCnSrc stays Nothing.
     ''' </summary>
     Public Shared Function OpenDBConnectionEx(ByRef objCnSrc As Object, ByVal strDestDBId As String) As Boolean
@@ -300,7 +300,7 @@ WriteToLogFile_Error:
 
     End Function
     ''' <summary>
-    ''' This does nothing unless BackEndDatabase = 1. Errors are logged, and execution then
+    ''' This does nothing unless BackEndDatabase = SQL. Errors are logged, and execution then
     ''' continues at the next statement through Resume Next.
     ''' </summary>
     Public Shared Sub CloseDBConnectionEx(ByRef objCnSrc As Object)
@@ -359,7 +359,7 @@ CleanUp:
 
     End Sub
     ''' <summary>
-    ''' This follows the same rules as CloseDBConnectionEx. It acts only when BackEndDatabase = 1,
+    ''' This follows the same rules as CloseDBConnectionEx. It acts only when BackEndDatabase = SQL,
     ''' logs errors and continues, and leaves the variable set to Nothing.
     ''' </summary>
     Public Shared Sub CloseRecordsetEx(ByRef objRsSrc As Object)
@@ -411,7 +411,7 @@ CleanUp:
     End Sub
     ''' <summary>
     ''' An existing recordset is reused: it is closed first if it is open. The recordset is always
-    ''' opened keyset and optimistic, and only when BackEndDatabase = 1.
+    ''' opened keyset and optimistic, and only when BackEndDatabase = SQL.
     ''' </summary>
     Public Shared Function OpenRecordsetEx(ByRef objCnSrc As Object, ByRef objRsSrc As Object, ByVal strQuery As String) As Boolean
         ' ===============================================================================
@@ -681,7 +681,7 @@ ErrorHandler:
             strInfo = "Info"
         End If
 
-        ' With BackEndDatabase = 1, "Info" is inserted between the GetSQLTablesName() prefix and
+        ' With BackEndDatabase = SQL, "Info" is inserted between the GetSQLTablesName() prefix and
         ' the table name. The whole name is bracketed as one identifier.
         Dim ReportQuery As String = "[" & GetSQLTablesName() & strInfo & "tblScheduleTaskDetails]"
         Dim lstParams As New List(Of String)
