@@ -587,7 +587,7 @@ ERR_SECTION:
             computerSavedProfileDetailsTable.Columns.Add(ipAddress)
             computerSavedProfileDetailsTable.Columns.Add(dataSource)
 
-            ' The copy runs only when BackEndDatabase is 1. For any other value nothing is read or
+            ' The copy runs only when BackEndDatabase is SQL. For any other value nothing is read or
             ' written.
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 DBName = (ADConnectionManager.GetSQLDBName())
@@ -745,7 +745,7 @@ ERR_SECTION:
             computerSavedProfilesTable.Columns.Add(computerversion)
             computerSavedProfilesTable.Columns.Add(obsolete)
 
-            ' The copy runs only when BackEndDatabase is 1. For any other value nothing is read or
+            ' The copy runs only when BackEndDatabase is SQL. For any other value nothing is read or
             ' written.
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL Then
                 DBName = (ADConnectionManager.GetSQLDBName())
