@@ -771,7 +771,6 @@ ErrorHandler:
     ''' </summary>
     Public Shared Sub GetSelectedHosts(ByVal strDatabaseName As String, ByVal strReportName As String, ByVal strTaskName As String, ByRef lstHosts As Dictionary(Of String, String))
         On Error GoTo ErrorHandler
-        Dim exmess As String
         Dim cnSrc As Object
         Dim rsSrc As Object
         Dim bIsOpen As Boolean
@@ -858,7 +857,6 @@ CleanUp:
         Exit Sub
 
 ErrorHandler:
-        exmess = Err.Description
         Resume CleanUp
     End Sub
 
