@@ -177,7 +177,6 @@ Public Class CustomHTMLExport
         Dim iCol As Integer = 0
         Dim colorkeys As List(Of String) = New List(Of String)
         Dim str_Highlight As String = ""
-        Dim state As Boolean
         Dim IsHighlightNeed As Boolean = False
         Dim breaklines As Boolean = False
         Dim highlightColumn As String = ""
@@ -212,7 +211,6 @@ Public Class CustomHTMLExport
                     ' without a colour dictionary.
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
-                        state = True
                         _IsCommentColumnAdded = True
                     End If
 
@@ -466,7 +464,6 @@ Public Class CustomHTMLExport
         Dim iCol As Integer = 0
         Dim colorkeys As List(Of String) = New List(Of String)
 
-        Dim state As Boolean
         Dim IsHighlightNeed As Boolean = False
         Dim breaklines As Boolean = False
         Dim highlightColumn As String = ""
@@ -495,7 +492,6 @@ Public Class CustomHTMLExport
 
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
-                        state = True
                         _IsCommentColumnAdded = True
                     End If
 
@@ -722,7 +718,6 @@ Public Class CustomHTMLExport
         Dim highlightColumn As String = "red"
         Dim colorkeysforbackcolor As New List(Of String)
         Dim str_Highlight As String = ""
-        Dim state As Boolean
         Dim IsHighlightNeed As Boolean = False
         Dim IsBackColorNeed As Boolean = False
         Dim breaklines As Boolean = False
@@ -749,7 +744,6 @@ Public Class CustomHTMLExport
                     ' same report also write a comment cell.
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing And ItemstoHighlightwithBackColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
-                        state = True
                         _IsCommentColumnAdded = True
                     End If
 
@@ -884,7 +878,7 @@ Public Class CustomHTMLExport
                     Next
                     ' A highlighted row whose remark comes back empty gets no comment cell. An
                     ' unhighlighted row gets a blank one.
-                    If state = True OrElse _IsCommentColumnAdded Then
+                    If _IsCommentColumnAdded Then
                         If ishighlight Then
                             Dim remark As String = GetHighlightcomments(isItemHighlight, isPermissionHighlight, isAccountHighlight)
                             If Not String.IsNullOrEmpty(remark) Then
@@ -934,7 +928,6 @@ Public Class CustomHTMLExport
         Dim colorkeys As List(Of String) = New List(Of String)
         Dim highlightColumn As String = "red"
         Dim str_Highlight As String = ""
-        Dim state As Boolean
         Dim IsHighlightNeed As Boolean = False
         Dim IsBackColorNeed As Boolean = False
         Dim breaklines As Boolean = False
@@ -961,7 +954,6 @@ Public Class CustomHTMLExport
                     ' so later append calls on the same report also write a comment cell.
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing And ItemstoHighlightwithBackColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
-                        state = True
                         _IsCommentColumnAdded = True
                     End If
 
@@ -1088,7 +1080,7 @@ Public Class CustomHTMLExport
 
                     ' A highlighted row with an empty remark gets no comment cell; an
                     ' unhighlighted row gets a blank one.
-                    If state = True OrElse _IsCommentColumnAdded Then
+                    If _IsCommentColumnAdded Then
                         If ishighlight Then
                             Dim remark As String = GetHighlightcomments(isItemHighlight, isPermissionHighlight, isAccountHighlight)
                             If Not String.IsNullOrEmpty(remark) Then
