@@ -422,11 +422,9 @@ Public Class InteractiveExportProcess
                 End With
 
             End If
-            MyDataReader = Nothing
             Dim connectionString As String
             connectionString = String.Empty
             Dim MyCommand As SqlCommand = New SqlCommand
-            MyConnection = New SqlConnection
             Dim MyDatatable As DataTable
             MyDatatable = Nothing
             Dim lstColumnNames As List(Of String) = New List(Of String)
