@@ -503,7 +503,7 @@ Public Class CustomCSVExport
         IsFirstoccu = False
         Dim ItemstoHighlight As New List(Of String)
         IsInherited = False
-        Dim Potencial As String = "No"
+        Dim AwaitedValue As String = "No"
         Dim booSamefolderpath As Boolean = False
 
 
@@ -560,17 +560,17 @@ Public Class CustomCSVExport
                     For Each Header In Headers
                         If String.Equals(Header, ColumnName, StringComparison.InvariantCultureIgnoreCase) = True Then
                             ' A blank line is written before each row whose ColumnName value
-                            ' equals Potencial, and the expected value then flips between "No" and
+                            ' equals AwaitedValue, and the expected value then flips between "No" and
                             ' "Yes". For values No, No, Yes, Yes, No, blank lines go before rows
                             ' 1, 3 and 5, separating the groups.
-                            If String.Equals(dataReader.Item(Header).ToString, Potencial, StringComparison.InvariantCultureIgnoreCase) = True Then
+                            If String.Equals(dataReader.Item(Header).ToString, AwaitedValue, StringComparison.InvariantCultureIgnoreCase) = True Then
                                 ' The blank line goes straight to the file, before this row's text
                                 ' is written.
                                 CSVWriter.WriteLine()
-                                If Potencial = "No" Then
-                                    Potencial = "Yes"
-                                ElseIf Potencial = "Yes" Then
-                                    Potencial = "No"
+                                If AwaitedValue = "No" Then
+                                    AwaitedValue = "Yes"
+                                ElseIf AwaitedValue = "Yes" Then
+                                    AwaitedValue = "No"
                                 End If
                             End If
                         End If
@@ -777,7 +777,7 @@ SkipHeader:
         IsFirstoccu = False
         Dim ItemstoHighlight As New List(Of String)
         IsInherited = False
-        Dim Potencial As String = "No"
+        Dim AwaitedValue As String = "No"
         Dim booSamefolderpath As Boolean = False
 
 
@@ -829,14 +829,14 @@ SkipHeader:
                     For Each Header In Headers
                         If String.Equals(Header, ColumnName, StringComparison.InvariantCultureIgnoreCase) = True Then
                             ' Writes a blank line before each row whose ColumnName value equals
-                            ' Potencial, then flips Potencial between "No" and "Yes". For No, No,
+                            ' AwaitedValue, then flips AwaitedValue between "No" and "Yes". For No, No,
                             ' Yes, the blank lines go before rows 1 and 3.
-                            If String.Equals(dataReader.Item(Header).ToString, Potencial, StringComparison.InvariantCultureIgnoreCase) = True Then
+                            If String.Equals(dataReader.Item(Header).ToString, AwaitedValue, StringComparison.InvariantCultureIgnoreCase) = True Then
                                 CSVWriter.WriteLine()
-                                If Potencial = "No" Then
-                                    Potencial = "Yes"
-                                ElseIf Potencial = "Yes" Then
-                                    Potencial = "No"
+                                If AwaitedValue = "No" Then
+                                    AwaitedValue = "Yes"
+                                ElseIf AwaitedValue = "Yes" Then
+                                    AwaitedValue = "No"
                                 End If
                             End If
                         End If

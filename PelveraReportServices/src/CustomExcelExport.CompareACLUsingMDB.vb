@@ -150,15 +150,15 @@ Partial Public Class CustomExcelExport
             End If
 
             ' Separator rows mark each change of the ColumnName value. A blank row is written
-            ' when the value equals NoValue, and NoValue then flips. For the sequence Yes, No,
+            ' when the value equals AwaitedValue, and AwaitedValue then flips. For the sequence Yes, No,
             ' No, Yes, No, separators go before the first No, the second Yes and the last No.
             ' Leading Yes rows get none.
-            Dim NoValue As String = "No"
+            Dim AwaitedValue As String = "No"
 
             While dataReader.Read()
 
                 For Each columnheader In Headers
-                    If String.Equals(columnheader, ColumnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(columnheader).ToString, NoValue) Then
+                    If String.Equals(columnheader, ColumnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(columnheader).ToString, AwaitedValue) Then
 
                         Dim newheaderrow1 As New Row()
 
@@ -184,10 +184,10 @@ Partial Public Class CustomExcelExport
 
                         newheaderrow1 = Nothing
                         ExcelReportwriter.WriteEndElement()
-                        If NoValue = "No" Then
-                            NoValue = "Yes"
-                        ElseIf NoValue = "Yes" Then
-                            NoValue = "No"
+                        If AwaitedValue = "No" Then
+                            AwaitedValue = "Yes"
+                        ElseIf AwaitedValue = "Yes" Then
+                            AwaitedValue = "No"
                         End If
 
 

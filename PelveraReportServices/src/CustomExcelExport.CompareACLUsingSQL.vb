@@ -36,7 +36,7 @@ Partial Public Class CustomExcelExport
             Dim foldername As String = String.Empty
             Dim IsSubFolder As Boolean = False
             Dim foundElement As String = ""
-            Dim exitwords As String = "No"
+            Dim AwaitedValue As String = "No"
             ' The title row and the blank row after it are written once, because the flag
             ' keeps its value across calls.
             If Not IsProductInfoWritten Then
@@ -142,11 +142,11 @@ Partial Public Class CustomExcelExport
 
                 For Each sHead1 As String In Headers
                     ' A blank separator row is written each time the grouping column
-                    ' (ColumnName) equals exitwords, and then exitwords flips between "No" and
+                    ' (ColumnName) equals AwaitedValue, and then AwaitedValue flips between "No" and
                     ' "Yes". For example, values No, No, Yes, Yes, No put blank rows before
                     ' rows 1, 3 and 5. The comparison is case-sensitive, and nothing matches
                     ' when ColumnName is empty.
-                    If (String.Equals(sHead1, ColumnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(sHead1).ToString(), exitwords)) Then
+                    If (String.Equals(sHead1, ColumnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(sHead1).ToString(), AwaitedValue)) Then
                         Dim oRowcolumn = New DocumentFormat.OpenXml.Spreadsheet.Row()
                         ExcelReportwriter.WriteStartElement(oRowcolumn)
                         For Each sHeader As String In Headers
@@ -164,10 +164,10 @@ Partial Public Class CustomExcelExport
                         Next
                         oRowcolumn = Nothing
                         ExcelReportwriter.WriteEndElement()
-                        If exitwords = "No" Then
-                            exitwords = "Yes"
-                        ElseIf exitwords = "Yes" Then
-                            exitwords = "No"
+                        If AwaitedValue = "No" Then
+                            AwaitedValue = "Yes"
+                        ElseIf AwaitedValue = "Yes" Then
+                            AwaitedValue = "No"
                         End If
                     End If
                 Next

@@ -230,7 +230,7 @@ Public Class CustomHTMLExport
                     Next
                 End If
 
-                Dim Value As String = "No"
+                Dim AwaitedValue As String = "No"
                 Dim iscolorforFolderpathAvailable As Boolean = False
                 Dim folderpath As String = ""
                 ' Reads the reader to its end or until the row limit. The reader is not closed
@@ -242,7 +242,7 @@ Public Class CustomHTMLExport
                         ' Before each data row, a black separator row is written if the marker
                         ' column holds the awaited value. The name match ignores case; the value
                         ' match is case-sensitive, so "no" never triggers one.
-                        If String.Equals(c, columnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(c).ToString(), Value) Then
+                        If String.Equals(c, columnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(c).ToString(), AwaitedValue) Then
                             HTMLWriter.WriteLine("    <Tr Class='Tr'>")
                             For Each columnheader As String In Headers
                                 If String.Equals(columnheader, columnName, StringComparison.InvariantCultureIgnoreCase) Then Exit For
@@ -253,7 +253,7 @@ Public Class CustomHTMLExport
                             ' Alternates the awaited value so that separators mark each change of
                             ' the marker. Example: marker values No, No, Yes, Yes, No give
                             ' separators before the first, third and fifth rows.
-                            If Value = "No" Then Value = "Yes" Else If Value = "Yes" Then Value = "No"
+                            If AwaitedValue = "No" Then AwaitedValue = "Yes" Else If AwaitedValue = "Yes" Then AwaitedValue = "No"
                         End If
                     Next
 
@@ -511,14 +511,14 @@ Public Class CustomHTMLExport
                     Next
                 End If
 
-                Dim Value As String = "No"
+                Dim AwaitedValue As String = "No"
                 Dim iscolorforFolderpathAvailable As Boolean = False
                 Dim folderpath As String = ""
                 While dataReader.Read()
                     If Me.DataAvailable = False Then Me.DataAvailable = True
 
                     For Each c As String In Headers
-                        If String.Equals(c, ColumnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(c).ToString(), Value) Then
+                        If String.Equals(c, ColumnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(c).ToString(), AwaitedValue) Then
                             HTMLWriter.WriteLine("    <Tr Class='Tr'>")
                             For Each columnheader As String In Headers
                                 If String.Equals(columnheader, ColumnName, StringComparison.InvariantCultureIgnoreCase) Then Exit For
@@ -528,7 +528,7 @@ Public Class CustomHTMLExport
 
                             ' Alternates the awaited marker value; No, No, Yes gives separators
                             ' before the first and third rows.
-                            If Value = "No" Then Value = "Yes" Else If Value = "Yes" Then Value = "No"
+                            If AwaitedValue = "No" Then AwaitedValue = "Yes" Else If AwaitedValue = "Yes" Then AwaitedValue = "No"
                         End If
                     Next
 
