@@ -395,46 +395,46 @@ ex:
                 End If
             End If
             Dim incre As Short = 0
-            Dim cnngetDomainList As New System.Data.OleDb.OleDbConnection
-            Dim cmdgetDomainList As New System.Data.OleDb.OleDbCommand
+            Dim objOleDbConnection As New System.Data.OleDb.OleDbConnection
+            Dim objOleDbCommand As New System.Data.OleDb.OleDbCommand
 
-            Dim readergetDomainList As OleDbDataReader
+            Dim objOleDbDataReader As OleDbDataReader
             Dim lstreportHeaders As New List(Of String)
 
             Dim strConnection As String = String.Empty
 
             ' The Jet 4.0 provider is available only to 32-bit processes.
             strConnection = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" + MDBFilename + ";"
-            cnngetDomainList.ConnectionString = strConnection
-            cnngetDomainList.Open()
+            objOleDbConnection.ConnectionString = strConnection
+            objOleDbConnection.Open()
 
-            cmdgetDomainList.Connection = cnngetDomainList
-            cmdgetDomainList.CommandText = StrQuery
-            cmdgetDomainList.CommandType = System.Data.CommandType.Text
+            objOleDbCommand.Connection = objOleDbConnection
+            objOleDbCommand.CommandText = StrQuery
+            objOleDbCommand.CommandType = System.Data.CommandType.Text
 
-            readergetDomainList = cmdgetDomainList.ExecuteReader()
+            objOleDbDataReader = objOleDbCommand.ExecuteReader()
 
-            If Not readergetDomainList Is Nothing Then
+            If Not objOleDbDataReader Is Nothing Then
 
-                For i As Integer = 0 To (readergetDomainList.FieldCount - 1)
-                    lstreportHeaders.Add(readergetDomainList.GetName(i))
+                For i As Integer = 0 To (objOleDbDataReader.FieldCount - 1)
+                    lstreportHeaders.Add(objOleDbDataReader.GetName(i))
                 Next
 
                 If lstreportHeaders.Count > 0 Then
 
 
                     If IsCompareACLs = True Then
-                        CustomformatObject.AppendDatareaderforCompareACLUsingMDB(readergetDomainList, lstreportHeaders, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                        CustomformatObject.AppendDatareaderforCompareACLUsingMDB(objOleDbDataReader, lstreportHeaders, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
                     Else
-                        CustomformatObject.AppendDatareaderforMDB(readergetDomainList, lstreportHeaders, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
+                        CustomformatObject.AppendDatareaderforMDB(objOleDbDataReader, lstreportHeaders, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
                     End If
 
                 End If
             End If
 
             ' Same order as the SQL path: close the reader first, then the connection.
-            readergetDomainList.Close()
-            cnngetDomainList.Close()
+            objOleDbDataReader.Close()
+            objOleDbConnection.Close()
 
 
         Catch ex As Exception

@@ -30,7 +30,7 @@ Public Class ScheduleExporter
     ''' given, so pass the one returned through objCustomformat.
     ''' </summary>
     Dim _strModulename As String = "Pelvera.ReportServices - ScheduleExporter"
-    Dim objCsvHtml As New CustomCSVExport
+    Dim objCustomCSV As New CustomCSVExport
     Dim objCustomHTMl As New CustomHTMLExport
     Dim objCustomExcel As New CustomExcelExport
     Dim objExportSettings As ExportSettingsInfo = Nothing
