@@ -29,9 +29,9 @@ Friend Class CleanupProcessView
     ''' clears them all, and DoCleanup sets only blnFinishButton back to True. Cancel and Back
     ''' therefore stay unavailable after cleanup.
     ''' </summary>
-    Private blnCleanupflag As Boolean = True        'creating chk variable of Boolean type  to enable finish,cancel,back buttons
-    Private blnFinishButton As Boolean = True 'creating chk variable of Boolean type  to enable finish,back buttons
-    Private blnBackButton As Boolean = True 'creating chk variable of Boolean type  to enable back buttons
+    Private blnCancelButton As Boolean = True        'enables the Cancel button
+    Private blnFinishButton As Boolean = True 'enables the Finish button
+    Private blnBackButton As Boolean = True 'enables the Back button
 
     ''' <summary>
     ''' Constructor of the cleanup process view
@@ -48,7 +48,7 @@ Friend Class CleanupProcessView
 
     Public ReadOnly Property SupportsCancel() As Boolean Implements IWizardViewTransition.SupportsCancel
         Get
-            Return blnCleanupflag
+            Return blnCancelButton
         End Get
     End Property
 
@@ -92,7 +92,7 @@ Friend Class CleanupProcessView
             ' Supports* values and disables the buttons before the worker thread starts. Refresh
             ' paints the progress bar before any work begins.
             ProcessProgress.Visible = True
-            blnCleanupflag = False
+            blnCancelButton = False
             blnFinishButton = False
             blnBackButton = False
             Navigator.SendInvalidateRequest(Me)
@@ -599,11 +599,11 @@ Friend Class CleanupProcessView
     ''' per-machine database is HyperVManagementSuite-HOST1.
     ''' </summary>
     Public Sub CleanSQlRelatedDetails()
-        Dim blnDedicatedDatabase As Boolean = False
+        Dim blnCleanUpEntireDatabase As Boolean = False
         Try
             CleanScheduledTasksSQL()
             DeleteCurrentInstallationTables()
-            blnDedicatedDatabase = objCleanupSettings.CleanUpEntireDatabase
+            blnCleanUpEntireDatabase = objCleanupSettings.CleanUpEntireDatabase
             For Each strDBName As String In New String() {"HyperVManagementSuite"}
                 If DoesDatabaseExist(strDBName & "-" & My.Computer.Name) Then
                     DeleteDataBase(strDBName & "-" & My.Computer.Name)
@@ -611,7 +611,7 @@ Friend Class CleanupProcessView
 
                 ' The shared database is dropped only when CleanUpEntireDatabase is set, and only
                 ' if it exists.
-                If blnDedicatedDatabase AndAlso DoesDatabaseExist(strDBName) Then DeleteDataBase(strDBName)
+                If blnCleanUpEntireDatabase AndAlso DoesDatabaseExist(strDBName) Then DeleteDataBase(strDBName)
             Next
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("TaskCleaner.Startup", "CleanSQLDetails", ex.Message)
