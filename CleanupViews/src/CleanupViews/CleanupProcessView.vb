@@ -635,7 +635,8 @@ Friend Class CleanupProcessView
     ''' <remarks></remarks>
     Public Overloads Sub OnProcessStatusUpdate(ByVal statusText As String) Implements IProcessStatusUpdatable.OnProcessStatusUpdate
         ' The event is handled by UpdateProcessStatus through the updatableObject field, which
-        ' refers to this same instance. The handler runs on whichever thread raised the event.
+        ' refers to this same instance. The handler is entered on whichever thread raised the
+        ' event and passes the update to the form's own thread when needed.
         RaiseEvent ProcessStatusUpdate(Me, New ProcessStatusUpdateEventArgs(statusText))
     End Sub
 
