@@ -152,55 +152,55 @@ Namespace DirectorySearch
         End Property
 
         Public Sub StartSearch()
-            Dim se As SearchResultCollection
-            Dim sr As SearchResult
+            Dim results As SearchResultCollection
+            Dim result As SearchResult
             ' Any runtime error skips to the next statement, so failures from the path,
             ' credentials or filter never reach the caller as exceptions.
             On Error Resume Next
 
-            Dim dre As DirectoryEntry
+            Dim rootEntry As DirectoryEntry
 
-            dre = New DirectoryEntry(RootPath)
+            rootEntry = New DirectoryEntry(RootPath)
             ' UserID and Password are applied only when this flag is True. Otherwise the entry
             ' binds with the current process identity.
             If (IntegratedAuthentication) Then
-                dre.Username = UserID
-                dre.Password = Password
+                rootEntry.Username = UserID
+                rootEntry.Password = Password
             End If
 
 
-            Dim dser As DirectorySearcher
-            dser = New DirectorySearcher(dre)
+            Dim searcher As DirectorySearcher
+            searcher = New DirectorySearcher(rootEntry)
 
             ' An empty property list makes the searcher return all properties of each entry.
-            dser.PropertiesToLoad.AddRange(PropertiesToLoad)
+            searcher.PropertiesToLoad.AddRange(PropertiesToLoad)
             ' A nonzero page size turns on paged retrieval, so results can exceed the server's
             ' per-query limit. Zero leaves paging off.
-            dser.PageSize = PageSize
-            dser.Filter = FilterString
+            searcher.PageSize = PageSize
+            searcher.Filter = FilterString
 
             Err.Clear()
-            se = dser.FindAll
-            Dim se1 As IEnumerator = se.GetEnumerator
-            Do While (se1.MoveNext)
+            results = searcher.FindAll
+            Dim resultEnumerator As IEnumerator = results.GetEnumerator
+            Do While (resultEnumerator.MoveNext)
                 If Err.Number <> 0 Then Exit Do
-                sr = CType(se1.Current, SearchResult)
+                result = CType(resultEnumerator.Current, SearchResult)
                 ' Checked before each result, so setting ISThreadStoped from another thread ends
                 ' the loop at the next result. SearchCompleted is still raised afterwards.
                 If (Not m_threadStopped) Then
-                    RaiseEvent ResultFound(sr)
+                    RaiseEvent ResultFound(result)
                 Else
                     Exit Do
                 End If
                 Err.Clear()
 
             Loop
-            If TypeOf se1 Is System.IDisposable Then
-                TryCast(se1, IDisposable).Dispose()
+            If TypeOf resultEnumerator Is System.IDisposable Then
+                TryCast(resultEnumerator, IDisposable).Dispose()
             End If
-            If se IsNot Nothing Then se.Dispose()
-            If dser IsNot Nothing Then dser.Dispose()
-            If dre IsNot Nothing Then dre.Dispose()
+            If results IsNot Nothing Then results.Dispose()
+            If searcher IsNot Nothing Then searcher.Dispose()
+            If rootEntry IsNot Nothing Then rootEntry.Dispose()
             ' The second path runs only when ADSpecificaion is True, AdditionalAdsPath is
             ' non-empty and no stop was requested. Its results come through the same ResultFound
             ' event, before SearchCompleted.
@@ -216,45 +216,45 @@ Namespace DirectorySearch
         ''' It does not raise SearchCompleted; StartSearch does that after it returns.
         ''' </summary>
         Private Sub SearchAdditionalPath(ByVal path As String, ByVal filter As String)
-            Dim se As SearchResultCollection
-            Dim sr As SearchResult
+            Dim results As SearchResultCollection
+            Dim result As SearchResult
             On Error Resume Next
 
-            Dim dre As DirectoryEntry
+            Dim rootEntry As DirectoryEntry
 
-            dre = New DirectoryEntry(path)
+            rootEntry = New DirectoryEntry(path)
             If (IntegratedAuthentication) Then
-                dre.Username = UserID
-                dre.Password = Password
+                rootEntry.Username = UserID
+                rootEntry.Password = Password
             End If
 
 
-            Dim dser As DirectorySearcher
-            dser = New DirectorySearcher(dre)
+            Dim searcher As DirectorySearcher
+            searcher = New DirectorySearcher(rootEntry)
 
-            dser.PropertiesToLoad.AddRange(PropertiesToLoad)
-            dser.PageSize = PageSize
-            dser.Filter = filter
+            searcher.PropertiesToLoad.AddRange(PropertiesToLoad)
+            searcher.PageSize = PageSize
+            searcher.Filter = filter
 
             Err.Clear()
-            se = dser.FindAll
-            Dim se1 As IEnumerator = se.GetEnumerator
-            Do While (se1.MoveNext)
+            results = searcher.FindAll
+            Dim resultEnumerator As IEnumerator = results.GetEnumerator
+            Do While (resultEnumerator.MoveNext)
                 If Err.Number <> 0 Then Exit Do
-                sr = CType(se1.Current, SearchResult)
+                result = CType(resultEnumerator.Current, SearchResult)
                 If (Not m_threadStopped) Then
-                    RaiseEvent ResultFound(sr)
+                    RaiseEvent ResultFound(result)
                 Else
                     Exit Do
                 End If
                 Err.Clear()
             Loop
-            If TypeOf se1 Is System.IDisposable Then
-                TryCast(se1, IDisposable).Dispose()
+            If TypeOf resultEnumerator Is System.IDisposable Then
+                TryCast(resultEnumerator, IDisposable).Dispose()
             End If
-            If se IsNot Nothing Then se.Dispose()
-            If dser IsNot Nothing Then dser.Dispose()
-            If dre IsNot Nothing Then dre.Dispose()
+            If results IsNot Nothing Then results.Dispose()
+            If searcher IsNot Nothing Then searcher.Dispose()
+            If rootEntry IsNot Nothing Then rootEntry.Dispose()
         End Sub
 
         Private m_filterString As String
