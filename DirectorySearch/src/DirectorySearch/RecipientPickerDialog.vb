@@ -365,14 +365,14 @@ Public Class RecipientPickerDialog
     Private Sub bkgSearch_ResultFound(ByVal sr As System.DirectoryServices.SearchResult) Handles bkgSearch.ResultFound
 
         Dim itm As New ListViewItem
-        Dim unitName As String = String.Empty
-        Dim itemType As String = String.Empty
+        Dim displayName As String = String.Empty
+        Dim objectPath As String = String.Empty
         Dim ObjectDN As String = String.Empty
         Dim ObjectType As String = String.Empty
         Dim SchemaClass As String
         Dim objectSid As String = Nothing
-        Dim blobArray As Byte()
-        blobArray = Nothing
+        Dim sidBytes As Byte()
+        sidBytes = Nothing
         If String.Compare(SubReportSpecification, "AD") = 0 Then
 
             ' In AD mode, an object with cn keeps its SID, while an object found only through ou
@@ -381,30 +381,30 @@ Public Class RecipientPickerDialog
             If sr.Properties.Contains("cn") And sr.Properties.Contains("distinguishedName") Then
 
                 If sr.Properties.Contains("objectSid") Then
-                    blobArray = CType(sr.Properties("objectSid")(0), Byte())
+                    sidBytes = CType(sr.Properties("objectSid")(0), Byte())
 
                 Else
-                    blobArray = Nothing
+                    sidBytes = Nothing
                 End If
                 If Not String.IsNullOrEmpty(sr.Properties("cn")(0).ToString) Then
-                    unitName = sr.Properties("cn")(0).ToString
+                    displayName = sr.Properties("cn")(0).ToString
 
                 Else
-                    unitName = sr.Properties("name")(0).ToString
+                    displayName = sr.Properties("name")(0).ToString
                 End If
             ElseIf sr.Properties.Contains("ou") And sr.Properties.Contains("distinguishedName") Then
-                blobArray = Nothing
+                sidBytes = Nothing
 
                 If Not String.IsNullOrEmpty(sr.Properties("ou")(0).ToString) Then
-                    unitName = sr.Properties("ou")(0).ToString
+                    displayName = sr.Properties("ou")(0).ToString
 
                 Else
-                    unitName = sr.Properties("name")(0).ToString
+                    displayName = sr.Properties("name")(0).ToString
                 End If
             End If
             ' GetSid returns an empty string when there is no SID. That value is stored in the
             ' item Tag and read back as ObjectSid when OK is pressed.
-            objectSid = GetSid(blobArray)
+            objectSid = GetSid(sidBytes)
             ObjectDN = sr.Properties("distinguishedName")(0).ToString
 
             ' The capitalised schema class name fills the Type column and is also the image key.
@@ -414,18 +414,18 @@ Public Class RecipientPickerDialog
             Dim del As New AdResultCallback(AddressOf AddItemToBkgResult)
             ' Invoke blocks the search thread until the UI thread has run the callback, so
             ' searchItems and the list view are only touched on the UI thread.
-            Invoke(del, unitName, ObjectDN, ObjectType, objectSid)
+            Invoke(del, displayName, ObjectDN, ObjectType, objectSid)
         Else
             If sr.Properties.Contains("cn") And sr.Properties.Contains("distinguishedName") Then
                 If Not String.IsNullOrEmpty(sr.Properties("cn")(0).ToString) Then
-                    unitName = sr.Properties("cn")(0).ToString
+                    displayName = sr.Properties("cn")(0).ToString
 
                 Else
-                    unitName = sr.Properties("name")(0).ToString
+                    displayName = sr.Properties("name")(0).ToString
                 End If
-                itemType = sr.Properties("distinguishedName")(0).ToString
+                objectPath = sr.Properties("distinguishedName")(0).ToString
                 Dim del As New PlainResultCallback(AddressOf AddItemToBkgResult)
-                Invoke(del, unitName, itemType)
+                Invoke(del, displayName, objectPath)
             End If
         End If
 
@@ -437,15 +437,15 @@ Public Class RecipientPickerDialog
     ''' <summary>
     ''' returns a string that is equivalent to the object SID in the Active Directory
     ''' </summary>
-    ''' <param name="by1"></param>
+    ''' <param name="sidBytes"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function GetSid(ByRef by1() As Byte) As String
+    Private Function GetSid(ByRef sidBytes() As Byte) As String
         Dim objSecurityID As Object
-        If by1 IsNot Nothing Then
+        If sidBytes IsNot Nothing Then
             ' The SID is read from offset 0 of the binary attribute and returned in its string
             ' form.
-            objSecurityID = New SecurityIdentifier(by1, 0)
+            objSecurityID = New SecurityIdentifier(sidBytes, 0)
             Return (objSecurityID.ToString)
         Else
             Return String.Empty

@@ -638,12 +638,12 @@ Public Class Mailer
                     oMessage.Attachments.Add(oAttachment)
                 End If
 
-                Dim sMailSms As Net.Mail.SmtpClient
+                Dim objSmtpClient As Net.Mail.SmtpClient
                 Try
                     ' SmtpClient created with only a host uses the standard SMTP port 25 and no
                     ' explicit credentials.
-                    sMailSms = New Net.Mail.SmtpClient(Smtp_Server)
-                    sMailSms.Send(oMessage)
+                    objSmtpClient = New Net.Mail.SmtpClient(Smtp_Server)
+                    objSmtpClient.Send(oMessage)
                     IsEmailMessageSent = True
                     If _HasOptions = True Then
                         oMessage.Attachments.Clear()
@@ -653,7 +653,7 @@ Public Class Mailer
                         oAttachment.Dispose()
                         oAttachment = Nothing
                     End If
-                    sMailSms = Nothing
+                    objSmtpClient = Nothing
                 Catch exSMTPf As Net.Mail.SmtpFailedRecipientsException
                     IsEmailMessageSent = False
                     DirectoryHelper.WriteToLogFile(Module_Name, "SendEmailMessage - SMTPException - FailedRecipients", exSMTPf.Message, _ErrorLogFileName, 0)
@@ -686,7 +686,7 @@ Public Class Mailer
                             oAttachment.Dispose()
                         End If
                     End If
-                    sMailSms = Nothing
+                    objSmtpClient = Nothing
                 End Try
             Else
                 sError &= "SMTP Server name is not set. Go to Tools menu and click E-mail Settings to Enter SMTP Server name."
