@@ -82,32 +82,32 @@ Friend Partial Class BrowseComputersForm
     End Sub
 
     Private Sub cmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdOK.Click
-        Dim dtt As System.Windows.Forms.TreeNode
+        Dim domainNode As System.Windows.Forms.TreeNode
         If Me.tvwEnterprise.Nodes.Count > 0 Then
 
-            dtt = Me.tvwEnterprise.Nodes.Item(0).FirstNode
-            While Not dtt Is Nothing
-                If dtt.Checked = True Then
-                    If dtt.GetNodeCount(False) > 0 Then
+            domainNode = Me.tvwEnterprise.Nodes.Item(0).FirstNode
+            While Not domainNode Is Nothing
+                If domainNode.Checked = True Then
+                    If domainNode.GetNodeCount(False) > 0 Then
                         ' A checked domain that was never expanded still holds only its
                         ' placeholder. Its computers are loaded here and all checked, so checking
                         ' a domain selects every computer in it.
-                        If dtt.FirstNode.ImageKey = "torch" Then
+                        If domainNode.FirstNode.ImageKey = "torch" Then
                             If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService) Then
                                 ' IIf evaluates both branches, so CurrentPath and GetSQLDBName are
                                 ' both called whatever the back end is.
-                                DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), dtt, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                                DomainScannerHelper.LoadComputersToTree((IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, mGlob.CurrentPath("Hosts.lst", True), ADConnectionManager.GetSQLDBName)), domainNode, mScanner, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                             ElseIf (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
-                                DomainScannerHelper.LoadComputersToTreeForAD(dtt, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
+                                DomainScannerHelper.LoadComputersToTreeForAD(domainNode, tvwEnterprise, mErrorLogFile, "SCPRCOMP")
                             End If
-                            SetChildNodeState(dtt, True)
+                            SetChildNodeState(domainNode, True)
                         End If
                     End If
                 End If
                 ' Unchecked domains are still walked, so computers checked singly under a partly
                 ' checked domain are also transferred.
-                TransferChildNodes(dtt)
-                dtt = dtt.NextNode
+                TransferChildNodes(domainNode)
+                domainNode = domainNode.NextNode
             End While
             ' Selects the first entry so the caller's list has a current item after the transfer.
             If mSourceListBox.Items.Count > 0 Then
@@ -173,7 +173,7 @@ Friend Partial Class BrowseComputersForm
         End If
     End Sub
 
-    Private Sub SetChildNodeState(ByRef tn As System.Windows.Forms.TreeNode, ByVal cs As Boolean)
+    Private Sub SetChildNodeState(ByRef tn As System.Windows.Forms.TreeNode, ByVal checkedState As Boolean)
         Dim i As System.Windows.Forms.TreeNode
         If tn Is Nothing Then Exit Sub
 
@@ -182,7 +182,7 @@ Friend Partial Class BrowseComputersForm
         i = tn.FirstNode
         If i.Checked = True Or i.Checked = False Then
             While Not i Is Nothing
-                If cs = True Then
+                If checkedState = True Then
                     i.Checked = True
                 Else
                     i.Checked = False
@@ -280,18 +280,18 @@ Friend Partial Class BrowseComputersForm
     End Sub
 
     Private Sub tvwEnterprise_KeyDown(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.KeyEventArgs) Handles tvwEnterprise.KeyDown
-        Dim rl As Short, rk As Short
-        rl = eventArgs.KeyCode
+        Dim keyCode As Short, shiftState As Short
+        keyCode = eventArgs.KeyCode
         ' The modifier bits of KeyData sit above the low 16 bits, so integer division by &H10000
         ' moves them down.
-        rk = eventArgs.KeyData \ &H10000
+        shiftState = eventArgs.KeyData \ &H10000
         mIgnoreNodeClick = False
         If (Me.tvwEnterprise.SelectedNode Is Nothing) = False Then
             ' When the helper returns True, the flag makes the next NodeMouseClick return without
             ' touching check states. That handler clears the flag again.
-            mIgnoreNodeClick = mGlob.IgnoreKeyboardInputForNodeSelection(rl)
+            mIgnoreNodeClick = mGlob.IgnoreKeyboardInputForNodeSelection(keyCode)
             If mIgnoreNodeClick = False Then
-                rl = 0
+                keyCode = 0
                 ' Other keys are handled as a click on the selected node, so a keyboard check
                 ' change also updates children or parent.
                 tvwEnterprise_NodeMouseClick(Me.tvwEnterprise, New System.Windows.Forms.TreeNodeMouseClickEventArgs(tvwEnterprise.SelectedNode, System.Windows.Forms.MouseButtons.None, 0, 0, 0))
@@ -342,10 +342,10 @@ Friend Partial Class BrowseComputersForm
 
     Private Sub TransferSelectedServers(ByRef lstbox As System.Windows.Forms.ListBox, ByRef tv As System.Windows.Forms.TreeView)
         On Error GoTo ErrorHandler
-        Dim oDomainPathNode As System.Windows.Forms.TreeNode = Nothing
-        Dim oServerNameNode As System.Windows.Forms.TreeNode = Nothing
-        Dim iter As Short
-        Dim iter2 As Integer
+        Dim oEnterpriseNode As System.Windows.Forms.TreeNode = Nothing
+        Dim oDomainNode As System.Windows.Forms.TreeNode = Nothing
+        Dim iSlashPos As Short
+        Dim iIndex As Integer
         Dim Total As Integer
         Dim ServerPath As String
         Dim ServerDomain As String
@@ -353,26 +353,26 @@ Friend Partial Class BrowseComputersForm
 
         If (lstbox.Items.Count > 0) Then
             Total = lstbox.Items.Count - 1
-            oDomainPathNode = tv.Nodes.Add("Enterprise")
+            oEnterpriseNode = tv.Nodes.Add("Enterprise")
             Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
 
-            For iter2 = 0 To Total
+            For iIndex = 0 To Total
                 ' Each item must be "DOMAIN\COMPUTER". Without a backslash, InStr returns 0 and
                 ' Mid gets length -1, which raises an error, and the handler ends the whole
                 ' transfer.
-                ServerPath = VB6.GetItemString(lstbox, iter2)
-                iter = InStr(ServerPath, "\")
-                ServerDomain = Mid(ServerPath, 1, iter - 1)
-                ServerName = Mid(ServerPath, iter + 1)
-                Call DomainScannerHelper.GetTreeNode(LCase(ServerDomain), tv, oServerNameNode)
-                If ((oServerNameNode Is Nothing) = True) Then
+                ServerPath = VB6.GetItemString(lstbox, iIndex)
+                iSlashPos = InStr(ServerPath, "\")
+                ServerDomain = Mid(ServerPath, 1, iSlashPos - 1)
+                ServerName = Mid(ServerPath, iSlashPos + 1)
+                Call DomainScannerHelper.GetTreeNode(LCase(ServerDomain), tv, oDomainNode)
+                If ((oDomainNode Is Nothing) = True) Then
                     ' The hidden tree mirrors the visible keys: the domain key is the lower-case
                     ' domain, the computer key is the lower-case full path. "CORP\HOST1" gives key
                     ' "corp" text "CORP", child key "corp\host1" text "HOST1".
-                    oServerNameNode = oDomainPathNode.Nodes.Add(LCase(ServerDomain), UCase(ServerDomain))
+                    oDomainNode = oEnterpriseNode.Nodes.Add(LCase(ServerDomain), UCase(ServerDomain))
                 End If
-                If oServerNameNode Is Nothing = False Then
-                    tv.Nodes.Find(oServerNameNode.Name, True)(0).Nodes.Add(LCase(ServerPath), UCase(ServerName))
+                If oDomainNode Is Nothing = False Then
+                    tv.Nodes.Find(oDomainNode.Name, True)(0).Nodes.Add(LCase(ServerPath), UCase(ServerName))
                 End If
             Next
         End If
@@ -393,21 +393,21 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim oDomainPathNode As System.Windows.Forms.TreeNode
         Dim lcnt As Integer
-        Dim lCnt3 As Integer
-        Dim cLevel As System.Windows.Forms.TreeNode
+        Dim lLastIndex As Integer
+        Dim oEnterpriseNode As System.Windows.Forms.TreeNode
         Dim vsHostServer As String
         Dim vDomains As Object = Nothing
         Dim vlDomainCount As Object = Nothing
 
-        cLevel = Nothing
+        oEnterpriseNode = Nothing
         oDomainPathNode = Nothing
         Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
-        Dim stubPropHwnd As IntPtr = Me.Handle
-        mGlob.LockWindowUpdate(stubPropHwnd.ToInt32)
+        Dim formHandle As IntPtr = Me.Handle
+        mGlob.LockWindowUpdate(formHandle.ToInt32)
         tv.Nodes.Clear()
         tv.ImageList = Me.img16by16
         ' Domain nodes go under this single root, and cmdOK walks only its children.
-        cLevel = tv.Nodes.Add("" _
+        oEnterpriseNode = tv.Nodes.Add("" _
                         , "Enterprise" _
                         , "net" _
                         , "net")
@@ -415,10 +415,10 @@ ErrorHandler:
         ' no domain can be picked.
         If mProfile.GetDomains(vDomains, vlDomainCount) = True Then
             If Not IsNothing(vDomains) Then
-                lCnt3 = vlDomainCount - 1
-                For lcnt = 0 To lCnt3
+                lLastIndex = vlDomainCount - 1
+                For lcnt = 0 To lLastIndex
                     vsHostServer = vDomains(lcnt)
-                    oDomainPathNode = cLevel.Nodes.Add(LCase(vsHostServer) _
+                    oDomainPathNode = oEnterpriseNode.Nodes.Add(LCase(vsHostServer) _
                                                      , UCase(vsHostServer) _
                                                      , "aunchecked" _
                                                      , "aunchecked")
@@ -505,20 +505,20 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim oNode As System.Windows.Forms.TreeNode
         Dim DomainList As New List(Of String)
-        Dim oDomainPathNode As System.Windows.Forms.TreeNode
+        Dim oEnterpriseNode As System.Windows.Forms.TreeNode
         Dim vDomains As Object = Nothing
         Dim QueryRC As Boolean
 
-        oDomainPathNode = Nothing
+        oEnterpriseNode = Nothing
         oNode = Nothing
 
         Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
         Dim strDomain As String
-        Dim stubPropHwnd As IntPtr = Me.Handle
-        mGlob.LockWindowUpdate(stubPropHwnd.ToInt32)
+        Dim formHandle As IntPtr = Me.Handle
+        mGlob.LockWindowUpdate(formHandle.ToInt32)
         tv.Nodes.Clear()
         tv.ImageList = Me.img16by16
-        oDomainPathNode = tv.Nodes.Add("" _
+        oEnterpriseNode = tv.Nodes.Add("" _
                         , "Enterprise" _
                         , "net" _
                         , "net")
@@ -527,7 +527,7 @@ ErrorHandler:
         ' Unlike the profile path, the domain list here comes from the directory service.
         If ADConnectionManager.GetDomainsADForScanProfile(DomainList, QueryRC) = True Then
             For Each strDomain In DomainList
-                oNode = oDomainPathNode.Nodes.Add(LCase(strDomain) _
+                oNode = oEnterpriseNode.Nodes.Add(LCase(strDomain) _
                                                  , UCase(strDomain) _
                                                  , "aunchecked" _
                                                  , "aunchecked")

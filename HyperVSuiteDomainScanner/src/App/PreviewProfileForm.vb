@@ -128,10 +128,10 @@ ErrorHandler:
 		Dim iStartIndex As Short
 		Dim l_Counter As Integer
         Dim sKey, sKeyText, sNodeText As String
-        Dim tmpMyObject As System.IntPtr = Me.Handle
+        Dim formHandle As System.IntPtr = Me.Handle
         ' Redraw stays locked until CleanUp, which Resume CleanUp also reaches on error, so the
         ' window is never left frozen.
-        LockWindowUpdate(tmpMyObject.ToInt32())
+        LockWindowUpdate(formHandle.ToInt32())
 		If p_boolAddDummyChildNode Then
 			If Not IsNothing(p_objcoledit) Then
 				' An empty array has UBound -1, so no nodes are added.
