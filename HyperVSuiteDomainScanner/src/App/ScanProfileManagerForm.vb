@@ -43,7 +43,7 @@ Friend Class ScanProfileManagerForm
     Private mstrProfile As String
     Private mlngFlags As Integer
 	Private mblnNoProfilesAvailable As Boolean
-	Private mblnboolAbout As Boolean
+	Private mblnShowAbout As Boolean
 	Private mdialogtype As ScanProfile.ScanProfileDialogStyleEnum
 #End Region 
 #Region "Public Properties"
@@ -501,7 +501,7 @@ ERR_SECTION:
             ' Down arrow is display, meaning that the user would expect the help text to be shown
             ' So set the timer and expand
             '
-            mblnboolAbout = True
+            mblnShowAbout = True
             tmrExpand.Start()
             cmdAbout.Image = pbUP.Image
         Else
@@ -509,7 +509,7 @@ ERR_SECTION:
             ' We do this by starting the timer. See the timer control's procedure for further
             ' instructions on what happens when the timer fires
             '
-            mblnboolAbout = False
+            mblnShowAbout = False
             tmrExpand.Start()
             cmdAbout.Image = pbDown.Image
         End If
@@ -518,11 +518,11 @@ ERR_SECTION:
     ''' <summary>
     ''' Each 20 ms tick moves the form 10 pixels. Expanding from 385 takes 15 steps to 535, then one
     ''' more tick clamps it to 530. Collapsing from 530 reaches 380 after 15 steps, then one tick
-    ''' sets 382. A click during the animation only flips mblnboolAbout, and the running timer
+    ''' sets 382. A click during the animation only flips mblnShowAbout, and the running timer
     ''' reverses direction.
     ''' </summary>
     Private Sub tmrExpand_Tick(sender As Object, e As System.EventArgs) Handles tmrExpand.Tick
-        If mblnboolAbout Then
+        If mblnShowAbout Then
             '
             ' Showing the description text
             ' Expand the screen by 10 pixels every time the timer fires

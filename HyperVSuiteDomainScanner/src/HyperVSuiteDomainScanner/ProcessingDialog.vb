@@ -206,16 +206,16 @@ Public Class ProcessingDialog
     ''' ToInt32 throws OverflowException for a handle outside the 32-bit range.
     ''' </summary>
     Public Function GetHiddenTextBoxHWND() As Integer
-        Dim lngTextHndl As Integer
+        Dim lngHandle As Integer
 
-        lngTextHndl = 0
+        lngHandle = 0
 
         If Not objProgressDlg Is Nothing Then
             If isDialogVisible = True Then
-                lngTextHndl = objProgressDlg.HiddenTextBox.Handle.ToInt32()
+                lngHandle = objProgressDlg.HiddenTextBox.Handle.ToInt32()
             End If
         End If
-        GetHiddenTextBoxHWND = lngTextHndl
+        GetHiddenTextBoxHWND = lngHandle
     End Function
 
     Public Function GetReportNameIndicatorTextControl() As RichTextBox
@@ -245,60 +245,60 @@ Public Class ProcessingDialog
     End Function
 
     Public Function GetCancelDialogHWND() As Integer
-        Dim lngTextHndl As Integer
+        Dim lngHandle As Integer
 
-        lngTextHndl = 0
+        lngHandle = 0
 
         If Not objProgressDlg Is Nothing Then
             If isDialogVisible = True Then
-                lngTextHndl = objProgressDlg.Handle.ToInt32()
+                lngHandle = objProgressDlg.Handle.ToInt32()
             End If
         End If
 
-        GetCancelDialogHWND = lngTextHndl
+        GetCancelDialogHWND = lngHandle
     End Function
 
     Public Function GetCancelButtonHWND() As Integer
-        Dim lngTextHndl As Integer
+        Dim lngHandle As Integer
 
-        lngTextHndl = 0
+        lngHandle = 0
 
         If Not objProgressDlg Is Nothing Then
             If isDialogVisible = True Then
-                lngTextHndl = objProgressDlg.CancelButton.Handle.ToInt32()
+                lngHandle = objProgressDlg.CancelButton.Handle.ToInt32()
             End If
         End If
 
-        GetCancelButtonHWND = lngTextHndl
+        GetCancelButtonHWND = lngHandle
     End Function
 
     Public Function GetReportNameIndicatorHWND() As Integer
-        Dim lngTextHndl As Integer
+        Dim lngHandle As Integer
 
-        lngTextHndl = 0
+        lngHandle = 0
 
         If Not objProgressDlg Is Nothing Then
             If isDialogVisible = True Then
-                lngTextHndl = objProgressDlg.OverallProcessDescription.Handle.ToInt32()
+                lngHandle = objProgressDlg.OverallProcessDescription.Handle.ToInt32()
             End If
         End If
 
-        GetReportNameIndicatorHWND = lngTextHndl
+        GetReportNameIndicatorHWND = lngHandle
     End Function
 
 
     Public Function GetReportItemIndicatorHWND() As Integer
-        Dim lngTextHndl As Integer
+        Dim lngHandle As Integer
 
-        lngTextHndl = 0
+        lngHandle = 0
 
         If Not objProgressDlg Is Nothing Then
             If isDialogVisible = True Then
-                lngTextHndl = objProgressDlg.txtCurrentProcessDescription.Handle.ToInt32()
+                lngHandle = objProgressDlg.txtCurrentProcessDescription.Handle.ToInt32()
             End If
         End If
 
-        GetReportItemIndicatorHWND = lngTextHndl
+        GetReportItemIndicatorHWND = lngHandle
     End Function
 
 
@@ -325,16 +325,16 @@ Public Class ProcessingDialog
     ''' apart.
     ''' </summary>
     Public Function GetHiddenTextBoxText() As String
-        Dim lngTextHndl As String
+        Dim strText As String
 
-        lngTextHndl = ""
+        strText = ""
 
         If Not objProgressDlg Is Nothing Then
             If isDialogVisible = True Then
-                lngTextHndl = objProgressDlg.HiddenTextBox.Text
+                strText = objProgressDlg.HiddenTextBox.Text
             End If
         End If
-        GetHiddenTextBoxText = lngTextHndl
+        GetHiddenTextBoxText = strText
     End Function
 
     Public Sub SetTitle(ByVal strTitle As String)
