@@ -406,7 +406,6 @@ ErrHandler:
                             ByRef varProfileInfo As Object) As ScanProfileDialogResultEnum
 
         Dim bProfileExists As Boolean
-        Dim winObj As Object = Nothing
 
         ' Initialize
         m_CreationDisposition = ScanProfileDialogResultEnum.spDialogResultCancel
@@ -452,8 +451,8 @@ ErrHandler:
         ' Invoke Profile Mgr Dialog
         '-------------------------------------------
 
-        Dim profileMgrDlgObj As New ScanProfileForm
-        With profileMgrDlgObj
+        Dim profileDlgObj As New ScanProfileForm
+        With profileDlgObj
             .AppPath = AppPath
             .creationDisposition = creationDisposition
             .ProfileName = strProfileName
@@ -473,14 +472,11 @@ ErrHandler:
         End If
 
 EXITPROC:
-        If Not IsNothing(winObj) Then
-            winObj = Nothing
-        End If
         InvokeDialog = m_CreationDisposition
-        If Not profileMgrDlgObj Is Nothing Then
-            profileMgrDlgObj.Dispose()
+        If Not profileDlgObj Is Nothing Then
+            profileDlgObj.Dispose()
         End If
-        profileMgrDlgObj = Nothing
+        profileDlgObj = Nothing
         m_bInvokeDlgComplete = False
         Exit Function
 
