@@ -44,12 +44,12 @@ namespace Hyper_V_Suite_Installer
         public override void Commit(IDictionary savedState)
         {
             try { 
-            string s = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "XPlica2007");
+            string dataFolder = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "XPlica2007");
             if (savedState.Contains("ProgramData"))
-                s = (string)savedState["ProgramData"];
-            if (Directory.Exists(s))
+                dataFolder = (string)savedState["ProgramData"];
+            if (Directory.Exists(dataFolder))
             {
-                AddDirectorySecurity(s);
+                AddDirectorySecurity(dataFolder);
             }
             }catch (Exception e){
                 throw new InstallException(e.Message);
