@@ -100,12 +100,12 @@ Partial Friend Class MyApplication
         CreateApplicationVersionFile()
 
         ' Creating connections to Logging Services
-        Dim lVarInvokeLogging As Boolean = InitializeErrorLogging()
+        Dim blnLoggingInitialized As Boolean = InitializeErrorLogging()
 
         ' Logging must be ready before the instance check below, which writes to
         ' ErrorLog.ActiveErrorLogWriter when it fails. Without a writer the wizard stops with no
         ' message shown.
-        If Not lVarInvokeLogging Then
+        If Not blnLoggingInitialized Then
 
             e.Cancel = True
 
