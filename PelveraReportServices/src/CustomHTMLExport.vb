@@ -177,7 +177,6 @@ Public Class CustomHTMLExport
         Dim iCol As Integer = 0
         Dim colorkeys As List(Of String) = New List(Of String)
         Dim str_Highlight As String = ""
-        Dim state As Boolean
         Dim IsHighlightNeed As Boolean = False
         Dim breaklines As Boolean = False
         Dim highlightColumn As String = ""
@@ -212,7 +211,6 @@ Public Class CustomHTMLExport
                     ' without a colour dictionary.
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
-                        state = True
                         _IsCommentColumnAdded = True
                     End If
 
@@ -232,7 +230,7 @@ Public Class CustomHTMLExport
                     Next
                 End If
 
-                Dim Value As String = "No"
+                Dim AwaitedValue As String = "No"
                 Dim iscolorforFolderpathAvailable As Boolean = False
                 Dim folderpath As String = ""
                 ' Reads the reader to its end or until the row limit. The reader is not closed
@@ -244,7 +242,7 @@ Public Class CustomHTMLExport
                         ' Before each data row, a black separator row is written if the marker
                         ' column holds the awaited value. The name match ignores case; the value
                         ' match is case-sensitive, so "no" never triggers one.
-                        If String.Equals(c, columnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(c).ToString(), Value) Then
+                        If String.Equals(c, columnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(c).ToString(), AwaitedValue) Then
                             HTMLWriter.WriteLine("    <Tr Class='Tr'>")
                             For Each columnheader As String In Headers
                                 If String.Equals(columnheader, columnName, StringComparison.InvariantCultureIgnoreCase) Then Exit For
@@ -255,7 +253,7 @@ Public Class CustomHTMLExport
                             ' Alternates the awaited value so that separators mark each change of
                             ' the marker. Example: marker values No, No, Yes, Yes, No give
                             ' separators before the first, third and fifth rows.
-                            If Value = "No" Then Value = "Yes" Else If Value = "Yes" Then Value = "No"
+                            If AwaitedValue = "No" Then AwaitedValue = "Yes" Else If AwaitedValue = "Yes" Then AwaitedValue = "No"
                         End If
                     Next
 
@@ -466,7 +464,6 @@ Public Class CustomHTMLExport
         Dim iCol As Integer = 0
         Dim colorkeys As List(Of String) = New List(Of String)
 
-        Dim state As Boolean
         Dim IsHighlightNeed As Boolean = False
         Dim breaklines As Boolean = False
         Dim highlightColumn As String = ""
@@ -495,7 +492,6 @@ Public Class CustomHTMLExport
 
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
-                        state = True
                         _IsCommentColumnAdded = True
                     End If
 
@@ -515,14 +511,14 @@ Public Class CustomHTMLExport
                     Next
                 End If
 
-                Dim Value As String = "No"
+                Dim AwaitedValue As String = "No"
                 Dim iscolorforFolderpathAvailable As Boolean = False
                 Dim folderpath As String = ""
                 While dataReader.Read()
                     If Me.DataAvailable = False Then Me.DataAvailable = True
 
                     For Each c As String In Headers
-                        If String.Equals(c, ColumnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(c).ToString(), Value) Then
+                        If String.Equals(c, ColumnName, StringComparison.InvariantCultureIgnoreCase) AndAlso String.Equals(dataReader(c).ToString(), AwaitedValue) Then
                             HTMLWriter.WriteLine("    <Tr Class='Tr'>")
                             For Each columnheader As String In Headers
                                 If String.Equals(columnheader, ColumnName, StringComparison.InvariantCultureIgnoreCase) Then Exit For
@@ -532,7 +528,7 @@ Public Class CustomHTMLExport
 
                             ' Alternates the awaited marker value; No, No, Yes gives separators
                             ' before the first and third rows.
-                            If Value = "No" Then Value = "Yes" Else If Value = "Yes" Then Value = "No"
+                            If AwaitedValue = "No" Then AwaitedValue = "Yes" Else If AwaitedValue = "Yes" Then AwaitedValue = "No"
                         End If
                     Next
 
@@ -722,7 +718,6 @@ Public Class CustomHTMLExport
         Dim highlightColumn As String = "red"
         Dim colorkeysforbackcolor As New List(Of String)
         Dim str_Highlight As String = ""
-        Dim state As Boolean
         Dim IsHighlightNeed As Boolean = False
         Dim IsBackColorNeed As Boolean = False
         Dim breaklines As Boolean = False
@@ -749,7 +744,6 @@ Public Class CustomHTMLExport
                     ' same report also write a comment cell.
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing And ItemstoHighlightwithBackColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
-                        state = True
                         _IsCommentColumnAdded = True
                     End If
 
@@ -884,7 +878,7 @@ Public Class CustomHTMLExport
                     Next
                     ' A highlighted row whose remark comes back empty gets no comment cell. An
                     ' unhighlighted row gets a blank one.
-                    If state = True OrElse _IsCommentColumnAdded Then
+                    If _IsCommentColumnAdded Then
                         If ishighlight Then
                             Dim remark As String = GetHighlightcomments(isItemHighlight, isPermissionHighlight, isAccountHighlight)
                             If Not String.IsNullOrEmpty(remark) Then
@@ -934,7 +928,6 @@ Public Class CustomHTMLExport
         Dim colorkeys As List(Of String) = New List(Of String)
         Dim highlightColumn As String = "red"
         Dim str_Highlight As String = ""
-        Dim state As Boolean
         Dim IsHighlightNeed As Boolean = False
         Dim IsBackColorNeed As Boolean = False
         Dim breaklines As Boolean = False
@@ -961,7 +954,6 @@ Public Class CustomHTMLExport
                     ' so later append calls on the same report also write a comment cell.
                     If (IsHighlightNeeded And ItemstoHighlightwithColor Is Nothing And ItemstoHighlightwithBackColor Is Nothing) = True Then
                         HTMLWriter.WriteLine("  <Th>Highlight Comments </Th>")
-                        state = True
                         _IsCommentColumnAdded = True
                     End If
 
@@ -1088,7 +1080,7 @@ Public Class CustomHTMLExport
 
                     ' A highlighted row with an empty remark gets no comment cell; an
                     ' unhighlighted row gets a blank one.
-                    If state = True OrElse _IsCommentColumnAdded Then
+                    If _IsCommentColumnAdded Then
                         If ishighlight Then
                             Dim remark As String = GetHighlightcomments(isItemHighlight, isPermissionHighlight, isAccountHighlight)
                             If Not String.IsNullOrEmpty(remark) Then

@@ -235,7 +235,7 @@ WriteToLogFile_Error:
 
 
     ''' <summary>
-    ''' Only BackEndDatabase = 1 opens anything. For any other value the function returns False and
+    ''' Only BackEndDatabase = SQL opens anything. For any other value the function returns False and
     ''' objCnSrc stays Nothing.
     ''' </summary>
     Public Shared Function OpenDBConnectionEx(ByRef objCnSrc As Object, ByVal strDestDBId As String) As Boolean
@@ -300,7 +300,7 @@ WriteToLogFile_Error:
 
     End Function
     ''' <summary>
-    ''' This does nothing unless BackEndDatabase = 1. Errors are logged, and execution then
+    ''' This does nothing unless BackEndDatabase = SQL. Errors are logged, and execution then
     ''' continues at the next statement through Resume Next.
     ''' </summary>
     Public Shared Sub CloseDBConnectionEx(ByRef objCnSrc As Object)
@@ -359,7 +359,7 @@ CleanUp:
 
     End Sub
     ''' <summary>
-    ''' This follows the same rules as CloseDBConnectionEx. It acts only when BackEndDatabase = 1,
+    ''' This follows the same rules as CloseDBConnectionEx. It acts only when BackEndDatabase = SQL,
     ''' logs errors and continues, and leaves the variable set to Nothing.
     ''' </summary>
     Public Shared Sub CloseRecordsetEx(ByRef objRsSrc As Object)
@@ -411,7 +411,7 @@ CleanUp:
     End Sub
     ''' <summary>
     ''' An existing recordset is reused: it is closed first if it is open. The recordset is always
-    ''' opened keyset and optimistic, and only when BackEndDatabase = 1.
+    ''' opened keyset and optimistic, and only when BackEndDatabase = SQL.
     ''' </summary>
     Public Shared Function OpenRecordsetEx(ByRef objCnSrc As Object, ByRef objRsSrc As Object, ByVal strQuery As String) As Boolean
         ' ===============================================================================
@@ -681,7 +681,7 @@ ErrorHandler:
             strInfo = "Info"
         End If
 
-        ' With BackEndDatabase = 1, "Info" is inserted between the GetSQLTablesName() prefix and
+        ' With BackEndDatabase = SQL, "Info" is inserted between the GetSQLTablesName() prefix and
         ' the table name. The whole name is bracketed as one identifier.
         Dim ReportQuery As String = "[" & GetSQLTablesName() & strInfo & "tblScheduleTaskDetails]"
         Dim lstParams As New List(Of String)
@@ -709,8 +709,7 @@ ErrorHandler:
                 ' The non-SQL branch reads forward-only and read-only. The SQL branch uses keyset
                 ' and optimistic instead.
                 rsSrc = CreateObject("ADODB.Recordset")
-                ' 1 = adLockReadOnly
-                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [VM Name] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
+                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [VM Name] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, lstParams.ToArray())
             Else
 
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [VM Name] FROM " & ReportQuery & strFilter, mGlob.CursorTypeEnum.adOpenKeyset, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, lstParams.ToArray())
@@ -772,7 +771,6 @@ ErrorHandler:
     ''' </summary>
     Public Shared Sub GetSelectedHosts(ByVal strDatabaseName As String, ByVal strReportName As String, ByVal strTaskName As String, ByRef lstHosts As Dictionary(Of String, String))
         On Error GoTo ErrorHandler
-        Dim exmess As String
         Dim cnSrc As Object
         Dim rsSrc As Object
         Dim bIsOpen As Boolean
@@ -805,8 +803,7 @@ ErrorHandler:
         If bIsOpen Then
             If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
-                ' 1 = adLockReadOnly
-                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Host Name], [IsHostResource] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
+                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Host Name], [IsHostResource] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, lstParams.ToArray())
             Else
 
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Host Name], [IsHostResource] FROM " & ReportQuery & strFilter, mGlob.CursorTypeEnum.adOpenKeyset, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, lstParams.ToArray())
@@ -860,7 +857,6 @@ CleanUp:
         Exit Sub
 
 ErrorHandler:
-        exmess = Err.Description
         Resume CleanUp
     End Sub
 
@@ -903,8 +899,7 @@ ErrorHandler:
         If bIsOpen Then
             If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
-                ' 1 = adLockReadOnly
-                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Domain Name] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
+                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Domain Name] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, lstParams.ToArray())
             Else
 
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [Domain Name] FROM " & ReportQuery & strFilter, mGlob.CursorTypeEnum.adOpenKeyset, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, lstParams.ToArray())
@@ -997,8 +992,7 @@ ErrorHandler:
         If bIsOpen Then
             If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
-                ' 1 = adLockReadOnly
-                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [User Name],[Password], [IsLocal] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
+                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [User Name],[Password], [IsLocal] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, lstParams.ToArray())
             Else
 
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [User Name],[Password], [IsLocal] FROM " & ReportQuery & strFilter, mGlob.CursorTypeEnum.adOpenKeyset, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, lstParams.ToArray())
@@ -1089,8 +1083,7 @@ ErrorHandler:
         If bIsOpen Then
             If BackEndDatabase = DatabaseOption.MDB Then
                 rsSrc = CreateObject("ADODB.Recordset")
-                ' 1 = adLockReadOnly
-                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [ScanProfileName] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, 1, lstParams.ToArray())
+                bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [ScanProfileName] FROM " & ReportQuery & strFilter, CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, lstParams.ToArray())
             Else
 
                 bIsOpen = OpenParameterizedRecordset(cnSrc, rsSrc, "SELECT [ScanProfileName] FROM " & ReportQuery & strFilter, mGlob.CursorTypeEnum.adOpenKeyset, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, lstParams.ToArray())
