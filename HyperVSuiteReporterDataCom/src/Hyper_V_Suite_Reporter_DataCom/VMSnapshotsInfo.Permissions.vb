@@ -336,14 +336,14 @@ Partial Public Class VMSnapshotsInfo
             ' When the write side failed to open, the read side is closed here instead.
             If Not (isWriteConnectionOpen And isWriteRecordsetOpen) Then
                 If (isReadRecordsetOpen = True) Then
-                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                         CloseRecordset(readRecordset, True)
                     Else
                         CloseRecordsetEx(readRecordset)
                     End If
                 End If
                 If (isReadConnectionOpen = True) Then
-                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0) Then
+                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB) Then
                         CloseConnection(readConnection)
                     Else
                         CloseDBConnectionEx(readConnection)

@@ -339,7 +339,7 @@ Partial Public Class VMSnapshotsInfo
 
     Private Sub CloseOpenRecordset(ByRef objRS As Object, ByRef bOpen As Boolean)
         If bOpen Then
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseRecordset(objRS, True)
             Else
                 CloseRecordsetEx(objRS)
@@ -350,7 +350,7 @@ Partial Public Class VMSnapshotsInfo
 
     Private Sub CloseOpenConnection(ByRef objConn As Object, ByRef bOpen As Boolean)
         If bOpen Then
-            If ADConnectionManager.BackEndDatabase = 0 Then
+            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
