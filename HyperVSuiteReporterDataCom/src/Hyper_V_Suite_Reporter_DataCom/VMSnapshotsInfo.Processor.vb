@@ -27,47 +27,47 @@ Partial Public Class VMSnapshotsInfo
         Dim lngRecordCount As Integer
         Dim lngPacketCount As Integer
         Dim objConnection As Object
-        Dim objAppConnection1, objAppRecordSet1 As Object
-        Dim objConnection1, objRecordSet1 As Object
-        Dim bConnRet, bConnRet1, bConnRet11, bConnRet22 As Boolean
+        Dim objInsertConnection, objInsertRecordSet As Object
+        Dim objHostListConnection, objHostListRecordSet As Object
+        Dim blnInsertConnOpen, blnHostListConnOpen, blnInsertRsOpen, blnHostListRsOpen As Boolean
         Dim faObjectType As ApplicationState.ConnectionStatus
-        Dim lngNoOfProc, lngNoOfSentPkts, objSnapVssProcMgtObj, lngTotalNoOfProc As UInt16
-        Dim eCS_DM_State As Integer
+        Dim lngNoOfProc, lngNoOfSentPkts, shtProcessorLoad, lngTotalNoOfProc As UInt16
+        Dim intAvailableMemoryBuffer As Integer
         Dim lngPercentageLimit, lngPercentageReserve As UInt64
-        Dim strProcessorTime, strProcessID, strProcessName, strState As String
+        Dim strCreationTime, strNotes, strProcessName, strState As String
         Dim strResourceName, strResourcePoolName, strResourceType, strMACName As String
         Dim strVMName, strVMstate, strSnapshotName As String
-        Dim strSnapshotStartimes, strExecPrograms, strExecPaths, strVMDirs, strConfigFileNames As String
+        Dim strUpTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem As String
         Dim strOSVersion As String
         Dim arrSnapshotNames() As String
-        Dim objVssManagementObject() As ManagementBaseObject
+        Dim objSnapshots() As ManagementBaseObject
         Dim objVMState As New Dictionary(Of String, String)
 
         objConnection = Nothing
-        bConnRet11 = False
-        bConnRet22 = False
-        bConnRet = False
-        bConnRet1 = False
+        blnInsertRsOpen = False
+        blnHostListRsOpen = False
+        blnInsertConnOpen = False
+        blnHostListConnOpen = False
         Dim objLoogedOnUsers As Dictionary(Of String, LoggedOnUsersDetails)
         Dim objPath As ManagementPath
-        Dim lngVMState As Long
+        Dim lngLastError As Long
         Dim objVMScope As ManagementScope
         Dim objstatekvp As KeyValuePair(Of String, String)
         strVMName = String.Empty
         strVMstate = String.Empty
         arrSnapshotNames = Nothing
         strSnapshotName = String.Empty
-        strSnapshotStartimes = String.Empty
-        strExecPrograms = String.Empty
-        strExecPaths = String.Empty
-        strVMDirs = String.Empty
-        strConfigFileNames = String.Empty
-        eCS_DM_State = 0
+        strUpTime = String.Empty
+        strHeartbeat = String.Empty
+        strMemoryUsage = String.Empty
+        strMemoryAvailable = String.Empty
+        strGuestOperatingSystem = String.Empty
+        intAvailableMemoryBuffer = 0
         lngNoOfProc = 0
         lngNoOfSentPkts = 0
-        objSnapVssProcMgtObj = 0
-        strProcessorTime = String.Empty
-        strProcessID = String.Empty
+        shtProcessorLoad = 0
+        strCreationTime = String.Empty
+        strNotes = String.Empty
         strProcessName = String.Empty
         strState = String.Empty
         strResourceName = String.Empty
@@ -121,29 +121,29 @@ Partial Public Class VMSnapshotsInfo
             ' The same BackEndDatabase test decides every open and close below, so each resource
             ' is closed by the helper family that opened it.
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                bConnRet = OpenConnection(objAppConnection1, strDataBaseName)
+                blnInsertConnOpen = OpenConnection(objInsertConnection, strDataBaseName)
                 ' The "where 1=2" filter returns no rows, so this recordset holds only the table's
                 ' columns and serves purely as the target for AddNew inserts.
-                bConnRet11 = OpenRecordSet(objAppRecordSet1, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotProcessorInfo where 1=2", objAppConnection1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertRsOpen = OpenRecordSet(objInsertRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotProcessorInfo where 1=2", objInsertConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 ' A second connection is opened so the host list can be read while the first
                 ' connection takes the inserts.
-                bConnRet1 = OpenConnection(objConnection1, strDataBaseName)
-                bConnRet22 = OpenRecordSet(objRecordSet1, strSQL, objConnection1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                blnHostListConnOpen = OpenConnection(objHostListConnection, strDataBaseName)
+                blnHostListRsOpen = OpenRecordSet(objHostListRecordSet, strSQL, objHostListConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                bConnRet = OpenDBConnectionEx(objAppConnection1, strDataBaseName)
-                bConnRet11 = OpenRecordsetEx(objAppConnection1, objAppRecordSet1, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotProcessorInfo where 1=2")
-                bConnRet1 = OpenDBConnectionEx(objConnection1, strDataBaseName)
-                bConnRet22 = OpenRecordsetEx(objConnection1, objRecordSet1, strSQL)
+                blnInsertConnOpen = OpenDBConnectionEx(objInsertConnection, strDataBaseName)
+                blnInsertRsOpen = OpenRecordsetEx(objInsertConnection, objInsertRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotProcessorInfo where 1=2")
+                blnHostListConnOpen = OpenDBConnectionEx(objHostListConnection, strDataBaseName)
+                blnHostListRsOpen = OpenRecordsetEx(objHostListConnection, objHostListRecordSet, strSQL)
             End If
             ' The closes below mirror these nested checks. Each recordset or connection is closed
             ' only when its own open succeeded, in reverse order of opening.
-            If bConnRet = True Then
-                If bConnRet11 = True Then
-                    If bConnRet1 = True Then
-                        If bConnRet22 = True Then
+            If blnInsertConnOpen = True Then
+                If blnInsertRsOpen = True Then
+                    If blnHostListConnOpen = True Then
+                        If blnHostListRsOpen = True Then
                             ' Cancellation is checked only between hosts. A host already being
                             ' processed finishes all its VMs first.
-                            Do While (mblnReportCollectionCanceled = False And Not objRecordSet1.EOF)
+                            Do While (mblnReportCollectionCanceled = False And Not objHostListRecordSet.EOF)
                                 Try
                                     ' Messages are pumped only when input is waiting, which keeps
                                     ' the dialog responsive without calling DoEvents on every
@@ -156,13 +156,13 @@ Partial Public Class VMSnapshotsInfo
                                     objVMScope = Nothing
                                     objPath = Nothing
                                     objLoogedOnUsers = Nothing
-                                    strComputerName = objRecordSet1("Host Name").Value()
-                                    strDomainName = objRecordSet1("Domain Name").Value()
+                                    strComputerName = objHostListRecordSet("Host Name").Value()
+                                    strDomainName = objHostListRecordSet("Domain Name").Value()
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strComputerName))
                                     ' This is reset per host because IsHostPinging fills it, and
                                     ' on failure it is recorded as the error code below.
-                                    lngVMState = 0
-                                    If HyperVFunctions.IsHostPinging(strComputerName, lngVMState) Then
+                                    lngLastError = 0
+                                    If HyperVFunctions.IsHostPinging(strComputerName, lngLastError) Then
                                         If HyperVFunctions.IsHostingComputerSystem(strComputerName, mstrUserName, mstrPassword, strDomainName) Then
                                             strOSVersion = HyperVFunctions.GetWindowsVersion(strComputerName, mstrUserName, mstrPassword)
                                             'Initialize VM Scope
@@ -197,44 +197,44 @@ Partial Public Class VMSnapshotsInfo
                                                         ' comparison is case-sensitive, unlike the
                                                         ' local-machine check above.
                                                         If Not [String].Equals(strVMName, strComputerName) Then
-                                                            objVssManagementObject = Nothing
+                                                            objSnapshots = Nothing
                                                             strVMstate = ""
                                                             ' A failed snapshot lookup is only logged. The array
                                                             ' stays Nothing, so the VM still gets one
                                                             ' placeholder row below instead of being dropped.
                                                             Try
-                                                                VMSummaryInformation.GetSnapshotsInformation(strVMName, objVMScope, objVssManagementObject)
+                                                                VMSummaryInformation.GetSnapshotsInformation(strVMName, objVMScope, objSnapshots)
                                                             Catch ex As Exception
                                                                 mGlob.WriteToLog(Err.Number, ex.Message & " Collecting data for " & strVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport")
                                                             End Try
 
                                                             strResourceType = ""
                                                             lngTotalNoOfProc = 0
-                                                            If Not IsNothing(objVssManagementObject) Then
+                                                            If Not IsNothing(objSnapshots) Then
                                                                 Dim objSnapshot As ManagementBaseObject
-                                                                For Each objSnapshot In objVssManagementObject
-                                                                    objAppRecordSet1.AddNew()
-                                                                    objAppRecordSet1("Domain Name") = strDomainName
-                                                                    objAppRecordSet1("Host Name") = strComputerName
-                                                                    objAppRecordSet1("VM Name") = strVMName
-                                                                    objAppRecordSet1("Snapshot Name") = objSnapshot("ElementName")
+                                                                For Each objSnapshot In objSnapshots
+                                                                    objInsertRecordSet.AddNew()
+                                                                    objInsertRecordSet("Domain Name") = strDomainName
+                                                                    objInsertRecordSet("Host Name") = strComputerName
+                                                                    objInsertRecordSet("VM Name") = strVMName
+                                                                    objInsertRecordSet("Snapshot Name") = objSnapshot("ElementName")
                                                                     strSnapshotName = objSnapshot("ElementName")
                                                                     ' The process lookup takes an array of names, so
                                                                     ' each snapshot is wrapped in a one-element array.
                                                                     arrSnapshotNames = New String() {strSnapshotName}
-                                                                    strSnapshotStartimes = ""
-                                                                    strExecPrograms = ""
-                                                                    strExecPaths = ""
-                                                                    strVMDirs = ""
-                                                                    strConfigFileNames = ""
+                                                                    strUpTime = ""
+                                                                    strHeartbeat = ""
+                                                                    strMemoryUsage = ""
+                                                                    strMemoryAvailable = ""
+                                                                    strGuestOperatingSystem = ""
                                                                     ' These outputs are reset per snapshot so values
                                                                     ' from the previous snapshot cannot be written into
                                                                     ' this row.
-                                                                    eCS_DM_State = 0
+                                                                    intAvailableMemoryBuffer = 0
                                                                     lngNoOfProc = 0
-                                                                    objSnapVssProcMgtObj = 0
-                                                                    strProcessorTime = ""
-                                                                    strProcessID = ""
+                                                                    shtProcessorLoad = 0
+                                                                    strCreationTime = ""
+                                                                    strNotes = ""
                                                                     lngNoOfSentPkts = 0
                                                                     lngPercentageLimit = 0
                                                                     lngPercentageReserve = 0
@@ -244,35 +244,35 @@ Partial Public Class VMSnapshotsInfo
                                                                     ' not set and keep whatever the table gives a new
                                                                     ' row.
                                                                     If objstatekvp.Value = "Running" Then
-                                                                        VMSummaryInformation.GetSnapshotProcessInfo(arrSnapshotNames, objVMScope, strSnapshotStartimes, strProcessorTime, strExecPrograms, strExecPaths, strVMDirs, strConfigFileNames, eCS_DM_State, lngNoOfProc, objSnapVssProcMgtObj, strProcessID)
+                                                                        VMSummaryInformation.GetSnapshotProcessInfo(arrSnapshotNames, objVMScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, lngNoOfProc, shtProcessorLoad, strNotes)
                                                                         VMSummaryInformation.GetSnapShotProcessorInformation(arrSnapshotNames(0), objVMScope, lngPercentageLimit, lngPercentageReserve, lngRelativeWeight)
-                                                                        objAppRecordSet1("Number of Processors") = lngNoOfProc.ToString()
-                                                                        objAppRecordSet1("Virtual machine limit (Percentage)") = lngPercentageLimit.ToString()
-                                                                        objAppRecordSet1("Virtual machine reserve (Percentage)") = lngPercentageReserve.ToString()
-                                                                        objAppRecordSet1("Relative weight") = lngRelativeWeight.ToString()
+                                                                        objInsertRecordSet("Number of Processors") = lngNoOfProc.ToString()
+                                                                        objInsertRecordSet("Virtual machine limit (Percentage)") = lngPercentageLimit.ToString()
+                                                                        objInsertRecordSet("Virtual machine reserve (Percentage)") = lngPercentageReserve.ToString()
+                                                                        objInsertRecordSet("Relative weight") = lngRelativeWeight.ToString()
                                                                     End If
                                                                     ' The timestamp is taken for each row as it is
                                                                     ' inserted, so rows from one run can differ
                                                                     ' slightly.
-                                                                    objAppRecordSet1("Status Recorded as on") = Date.Now
-                                                                    objAppRecordSet1.Update()
+                                                                    objInsertRecordSet("Status Recorded as on") = Date.Now
+                                                                    objInsertRecordSet.Update()
                                                                 Next 'snapshot
                                                             Else
                                                                 ' A VM with no snapshots, or whose lookup failed,
                                                                 ' gets exactly one row with an empty snapshot name
                                                                 ' and empty processor fields.
-                                                                objAppRecordSet1.AddNew()
-                                                                objAppRecordSet1("Domain Name") = strDomainName
-                                                                objAppRecordSet1("Host Name") = strComputerName
-                                                                objAppRecordSet1("VM Name") = strVMName
-                                                                objAppRecordSet1("Snapshot Name") = ""
-                                                                objAppRecordSet1("Number of Processors") = ""
-                                                                objAppRecordSet1("Virtual machine limit (Percentage)") = ""
-                                                                objAppRecordSet1("Virtual machine reserve (Percentage)") = ""
-                                                                objAppRecordSet1("Relative weight") = ""
-                                                                objAppRecordSet1("Status Recorded as on") = Date.Now
-                                                                objAppRecordSet1.Update()
-                                                            End If 'Not IsNothing(objVssManagementObject)
+                                                                objInsertRecordSet.AddNew()
+                                                                objInsertRecordSet("Domain Name") = strDomainName
+                                                                objInsertRecordSet("Host Name") = strComputerName
+                                                                objInsertRecordSet("VM Name") = strVMName
+                                                                objInsertRecordSet("Snapshot Name") = ""
+                                                                objInsertRecordSet("Number of Processors") = ""
+                                                                objInsertRecordSet("Virtual machine limit (Percentage)") = ""
+                                                                objInsertRecordSet("Virtual machine reserve (Percentage)") = ""
+                                                                objInsertRecordSet("Relative weight") = ""
+                                                                objInsertRecordSet("Status Recorded as on") = Date.Now
+                                                                objInsertRecordSet.Update()
+                                                            End If 'Not IsNothing(objSnapshots)
                                                         End If
                                                     Next
                                                 End If 'objVMState has entries
@@ -282,7 +282,7 @@ Partial Public Class VMSnapshotsInfo
                                         ' Only unreachable hosts get an error entry here.
                                         ' Reachable hosts that fail the Hyper-V check are skipped
                                         ' without one.
-                                        HyperVFunctions.SetErrorInfo(strDataBaseName, strComputerName, mstrTabName, mstrTabName, lngVMState, "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport", "Snapshots", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strDataBaseName, strComputerName, mstrTabName, mstrTabName, lngLastError, "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport", "Snapshots", TimeStamp)
                                     End If 'ping
                                 Catch ex As Exception
                                     HyperVFunctions.SetErrorInfo(strDataBaseName, strComputerName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport", "Snapshots", TimeStamp)
@@ -292,48 +292,48 @@ Partial Public Class VMSnapshotsInfo
                                 'set the current value of the progress bar.
                                 objProcessingDlg.SetProgress(lngPacketCount, lngRecordCount)
                                 'move to next record.
-                                objRecordSet1.MoveNext()
+                                objHostListRecordSet.MoveNext()
                             Loop
 
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                                CloseRecordset(objRecordSet1, True)
+                                CloseRecordset(objHostListRecordSet, True)
                             Else
-                                CloseRecordsetEx(objRecordSet1)
+                                CloseRecordsetEx(objHostListRecordSet)
                             End If
-                            bConnRet22 = False
+                            blnHostListRsOpen = False
 
                         End If
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                            CloseConnection(objConnection1)
+                            CloseConnection(objHostListConnection)
                         Else
-                            CloseDBConnectionEx(objConnection1)
+                            CloseDBConnectionEx(objHostListConnection)
                         End If
-                        bConnRet1 = False
+                        blnHostListConnOpen = False
                     End If
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(objAppRecordSet1, True)
+                        CloseRecordset(objInsertRecordSet, True)
                     Else
-                        CloseRecordsetEx(objAppRecordSet1)
+                        CloseRecordsetEx(objInsertRecordSet)
                     End If
-                    bConnRet11 = False
+                    blnInsertRsOpen = False
 
                 End If
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(objAppConnection1)
+                    CloseConnection(objInsertConnection)
                 Else
-                    CloseDBConnectionEx(objAppConnection1)
+                    CloseDBConnectionEx(objInsertConnection)
                 End If
-                bConnRet = False
+                blnInsertConnOpen = False
 
             End If
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport")
         Finally
-            CloseOpenRecordset(objRecordSet1, bConnRet22)
-            CloseOpenConnection(objConnection1, bConnRet1)
-            CloseOpenRecordset(objAppRecordSet1, bConnRet11)
-            CloseOpenConnection(objAppConnection1, bConnRet)
+            CloseOpenRecordset(objHostListRecordSet, blnHostListRsOpen)
+            CloseOpenConnection(objHostListConnection, blnHostListConnOpen)
+            CloseOpenRecordset(objInsertRecordSet, blnInsertRsOpen)
+            CloseOpenConnection(objInsertConnection, blnInsertConnOpen)
         End Try
     End Sub
 
