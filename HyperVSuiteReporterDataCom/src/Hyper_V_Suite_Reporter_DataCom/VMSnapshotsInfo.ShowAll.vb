@@ -12,7 +12,7 @@ Partial Public Class VMSnapshotsInfo
         ' Walks the host list row by row. For each reachable host it reads every VM's state and
         ' checkpoints over WMI, and writes each checkpoint as a block of records whose rows list
         ' its settings one line per row.
-        Dim strVMReconfigDiskUtilization As String
+        Dim strUpTime As String
         Dim strComputerName As String
         Dim strDomainName As String
         Dim strVMState As String
@@ -21,22 +21,22 @@ Partial Public Class VMSnapshotsInfo
         Dim strSQLQuery As String
         Dim lngRecCount As Integer
         Dim iCount As Integer = 0
-        Dim OpenDBConnectionSuccess As Boolean = False
-        Dim mobjConnectionDBVS As Object = Nothing
-        Dim mobjRecordsetVS As Object = Nothing
-        Dim OpenDBRecordsetSuccess As Boolean = False
-        Dim mobjConnectionInsert As Object = Nothing
-        Dim mobjRecordsetInsert As Object = Nothing
-        Dim OpenDBRecordsetSuccessInsert As Boolean = False
-        Dim OpenDBConnectionSuccessInsert As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim objInsertConnection As Object = Nothing
+        Dim objInsertRecordset As Object = Nothing
+        Dim blnInsertRsOpen As Boolean = False
+        Dim objHostListConnection As Object = Nothing
+        Dim objHostListRecordset As Object = Nothing
+        Dim blnHostListRsOpen As Boolean = False
+        Dim blnHostListConnOpen As Boolean = False
         Dim ConnectionState As ApplicationState.ConnectionStatus
 
-        Dim strType As String
-        Dim strImageFile As String
-        Dim strConfigName As String
-        Dim sProcessorCount As String
-        Dim sRDPCOnnection As String
-        Dim sIntegrationServicesVersion As String
+        Dim strMemoryAvailable As String
+        Dim strGuestOperatingSystem As String
+        Dim strNotes As String
+        Dim strCreationTime As String
+        Dim strSummaryHeartbeat As String
+        Dim strMemoryUsage As String
 
         Dim strVMName As String
         Dim sName As String
@@ -50,20 +50,20 @@ Partial Public Class VMSnapshotsInfo
         Dim objWMIScopeLocal As ManagementScope
         Dim lngPingStatus As Long
 
-        Dim strChkPtResCollection As ManagementBaseObject()
+        Dim objCheckpoints As ManagementBaseObject()
         Dim strSnapshotNames As String()
 
-        Dim iProcessorLimit As Integer
+        Dim intAvailableMemoryBuffer As Integer
         Dim shtProcessorcount As UShort
-        Dim shtVirtualProcessorCount As UShort
+        Dim shtProcessorLoad As UShort
 
         Dim dCurrentLimit As ULong
         Dim dCurrentReservation As ULong
-        Dim dCurrentsharesvalue As ULong
+        Dim dStartupMemory As ULong
         Dim IsDynamicMemoryEnabled As Boolean
         Dim shtMemoryWeight As UInteger
         Dim intMemoryBuffer As UInteger
-        Dim strMemoryDetail As String
+        Dim strAllocationUnits As String
 
         Dim strDataExchange As String
         Dim strBackup As String
@@ -74,9 +74,9 @@ Partial Public Class VMSnapshotsInfo
         Dim strAutmaticStartAction As String
         Dim sAutomaticStartDelay As TimeSpan
         Dim strAutmaticStopAction As String
-        Dim strManagementInfo As String
+        Dim strSnapshotDataRoot As String
         Dim strSmartPagingFileLocation As String
-        Dim sGuestCPUCount As String
+        Dim strSystemType As String
 
         'Intializations 
         Dim iRow As Integer = 0
@@ -87,25 +87,25 @@ Partial Public Class VMSnapshotsInfo
         strAutmaticStartAction = String.Empty
         strAutmaticStopAction = String.Empty
         strSmartPagingFileLocation = String.Empty
-        strManagementInfo = String.Empty
-        sGuestCPUCount = String.Empty
+        strSnapshotDataRoot = String.Empty
+        strSystemType = String.Empty
         dCurrentLimit = 0
         dCurrentReservation = 0
-        dCurrentsharesvalue = 0
+        dStartupMemory = 0
         shtMemoryWeight = 0
         intMemoryBuffer = 0
-        strMemoryDetail = String.Empty
-        strConfigName = String.Empty
+        strAllocationUnits = String.Empty
+        strNotes = String.Empty
         strSnapshotNames = Nothing
-        strVMReconfigDiskUtilization = String.Empty
-        sRDPCOnnection = String.Empty
-        sIntegrationServicesVersion = String.Empty
-        strType = String.Empty
-        strImageFile = String.Empty
-        iProcessorLimit = 0
+        strUpTime = String.Empty
+        strSummaryHeartbeat = String.Empty
+        strMemoryUsage = String.Empty
+        strMemoryAvailable = String.Empty
+        strGuestOperatingSystem = String.Empty
+        intAvailableMemoryBuffer = 0
         shtProcessorcount = 0
-        shtVirtualProcessorCount = 0
-        sProcessorCount = String.Empty
+        shtProcessorLoad = 0
+        strCreationTime = String.Empty
         strOSshutdown = String.Empty
         strTimeSynchronization = String.Empty
         strDataExchange = String.Empty
@@ -158,36 +158,36 @@ Partial Public Class VMSnapshotsInfo
 
             'Open a Connection
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                OpenDBConnectionSuccess = OpenConnection(mobjConnectionDBVS, strDBName)
+                blnInsertConnOpen = OpenConnection(objInsertConnection, strDBName)
                 ' The condition 1=2 returns no rows, so this recordset only carries the table's
                 ' columns and serves as the target for AddNew. Optimistic locking lets it accept
                 ' updates.
-                OpenDBRecordsetSuccess = OpenRecordSet(mobjRecordsetVS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2", mobjConnectionDBVS, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertRsOpen = OpenRecordSet(objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2", objInsertConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
-                If OpenDBConnectionSuccess And OpenDBRecordsetSuccess Then
-                    OpenDBConnectionSuccessInsert = OpenConnection(mobjConnectionInsert, strDBName)
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = OpenConnection(objHostListConnection, strDBName)
                     ' The host list is read forward-only and read-only on a second connection, apart
                     ' from the one used for inserts. The loop below is driven by this recordset.
-                    OpenDBRecordsetSuccessInsert = OpenRecordSet(mobjRecordsetInsert, strSQLQuery, mobjConnectionInsert, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    blnHostListRsOpen = OpenRecordSet(objHostListRecordset, strSQLQuery, objHostListConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 End If
             Else
-                OpenDBConnectionSuccess = OpenDBConnectionEx(mobjConnectionDBVS, strDBName)
-                OpenDBRecordsetSuccess = OpenRecordsetEx(mobjConnectionDBVS, mobjRecordsetVS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2")
+                blnInsertConnOpen = OpenDBConnectionEx(objInsertConnection, strDBName)
+                blnInsertRsOpen = OpenRecordsetEx(objInsertConnection, objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2")
 
-                If OpenDBConnectionSuccess And OpenDBRecordsetSuccess Then
-                    OpenDBConnectionSuccessInsert = OpenDBConnectionEx(mobjConnectionInsert, strDBName)
-                    OpenDBRecordsetSuccessInsert = OpenRecordsetEx(mobjConnectionInsert, mobjRecordsetInsert, strSQLQuery)
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = OpenDBConnectionEx(objHostListConnection, strDBName)
+                    blnHostListRsOpen = OpenRecordsetEx(objHostListConnection, objHostListRecordset, strSQLQuery)
                 End If
             End If
 
-            If OpenDBConnectionSuccess Then
-                If OpenDBRecordsetSuccess Then
-                    If OpenDBConnectionSuccessInsert Then
-                        If OpenDBRecordsetSuccessInsert Then
+            If blnInsertConnOpen Then
+                If blnInsertRsOpen Then
+                    If blnHostListConnOpen Then
+                        If blnHostListRsOpen Then
                             ' Cancellation is checked once per host, so a host already started
                             ' finishes all its VMs before the loop stops. The record count only
                             ' sizes the progress bar, and the loop ends on EOF.
-                            Do While Not mblnReportCollectionCanceled And Not mobjRecordsetInsert.EOF
+                            Do While Not mblnReportCollectionCanceled And Not objHostListRecordset.EOF
 
                                 Try
                                     'Check if the user has cancelled the Data Collection
@@ -234,8 +234,8 @@ Partial Public Class VMSnapshotsInfo
 
                                     ' CStr on a DBNull host or domain value throws, and that host
                                     ' is then logged through the handler below.
-                                    strComputerName = CStr(mobjRecordsetInsert("Host Name").Value)
-                                    strDomainName = CStr(mobjRecordsetInsert("Domain Name").Value)
+                                    strComputerName = CStr(objHostListRecordset("Host Name").Value)
+                                    strDomainName = CStr(objHostListRecordset("Domain Name").Value)
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbCrLf, strComputerName))
 
                                     ' Reset so that a ping failure records this host's status, not
@@ -286,10 +286,10 @@ Partial Public Class VMSnapshotsInfo
                                                     If dictVMStates.Count > 0 Then
 
 
-                                                        For Each objLoggedOnUsersDetails As KeyValuePair(Of String, String) In dictVMStates
+                                                        For Each kvpVMState As KeyValuePair(Of String, String) In dictVMStates
 
 
-                                                            strVMName = objLoggedOnUsersDetails.Key
+                                                            strVMName = kvpVMState.Key
                                                             ' An entry named exactly like the host, compared
                                                             ' case-sensitively, is skipped, so the host itself
                                                             ' never gets a record.
@@ -299,7 +299,7 @@ Partial Public Class VMSnapshotsInfo
                                                                 ' Reset for every VM so that, if the lookup below
                                                                 ' fails, this VM gets the placeholder record instead
                                                                 ' of the previous VM's checkpoints.
-                                                                strChkPtResCollection = Nothing
+                                                                objCheckpoints = Nothing
 
                                                                 strVMState = "" 'Machine State
 
@@ -308,7 +308,7 @@ Partial Public Class VMSnapshotsInfo
                                                                     ' A failure here is logged for this VM only and does
                                                                     ' not stop the host. With no collection returned,
                                                                     ' the VM gets the placeholder record.
-                                                                    HyperVCommonUtilities.VMSummaryInformation.GetSnapshotsInformation(strVMName, objWMIScope, strChkPtResCollection)
+                                                                    HyperVCommonUtilities.VMSummaryInformation.GetSnapshotsInformation(strVMName, objWMIScope, objCheckpoints)
                                                                 Catch ex As Exception
                                                                     WriteToLog(Err.Number, ex.Message & " Collecting data for " & strVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport")
                                                                 End Try
@@ -317,9 +317,9 @@ Partial Public Class VMSnapshotsInfo
                                                                 ' the VM still gets one record with empty checkpoint
                                                                 ' fields. An empty array takes the loop branch with
                                                                 ' no pass, so such a VM gets no record at all.
-                                                                If Not IsNothing(strChkPtResCollection) Then
+                                                                If Not IsNothing(objCheckpoints) Then
 
-                                                                    For Each objChkPtSetting As ManagementBaseObject In strChkPtResCollection
+                                                                    For Each objChkPtSetting As ManagementBaseObject In objCheckpoints
 
                                                                         ' Reset per checkpoint so that a getter which leaves
                                                                         ' an output untouched does not carry the previous
@@ -328,14 +328,14 @@ Partial Public Class VMSnapshotsInfo
                                                                         strAutmaticStopAction = ""
                                                                         sAutomaticStartDelay = TimeSpan.Parse("00000000000000:000000:000")
                                                                         strSmartPagingFileLocation = ""
-                                                                        sGuestCPUCount = ""
+                                                                        strSystemType = ""
                                                                         dCurrentLimit = 0
                                                                         dCurrentReservation = 0
-                                                                        dCurrentsharesvalue = 0
+                                                                        dStartupMemory = 0
                                                                         IsDynamicMemoryEnabled = False
                                                                         shtMemoryWeight = 0
                                                                         intMemoryBuffer = 0
-                                                                        strMemoryDetail = ""
+                                                                        strAllocationUnits = ""
                                                                         iRow = 0
 
                                                                         ' The checkpoint's ElementName is the lookup key
@@ -347,17 +347,17 @@ Partial Public Class VMSnapshotsInfo
                                                                         ' the detail steps.
                                                                         dtRowCollection.Rows.Add(New Object() {strDomainName, strComputerName, strVMName, sName})
 
-                                                                        HyperVCommonUtilities.VMSummaryInformation.GetSnapshotMemoryInformation(sName, objWMIScope, dCurrentLimit, dCurrentReservation, dCurrentsharesvalue, IsDynamicMemoryEnabled, intMemoryBuffer, shtMemoryWeight, strMemoryDetail)
-                                                                        HyperVCommonUtilities.VMSummaryInformation.GetSnapshotManagementActionsForV(sName, objWMIScope, strAutmaticStartAction, sAutomaticStartDelay, strAutmaticStopAction, strManagementInfo, strSmartPagingFileLocation, sGuestCPUCount)
+                                                                        HyperVCommonUtilities.VMSummaryInformation.GetSnapshotMemoryInformation(sName, objWMIScope, dCurrentLimit, dCurrentReservation, dStartupMemory, IsDynamicMemoryEnabled, intMemoryBuffer, shtMemoryWeight, strAllocationUnits)
+                                                                        HyperVCommonUtilities.VMSummaryInformation.GetSnapshotManagementActionsForV(sName, objWMIScope, strAutmaticStartAction, sAutomaticStartDelay, strAutmaticStopAction, strSnapshotDataRoot, strSmartPagingFileLocation, strSystemType)
 
-                                                                        If dCurrentsharesvalue.ToString IsNot Nothing Then
+                                                                        If dStartupMemory.ToString IsNot Nothing Then
                                                                             ' Row 0 always exists here because of the Add above,
                                                                             ' so the startup line lands on the checkpoint's
                                                                             ' first row. Each later step either fills row iRow
                                                                             ' or, when iRow equals the row count, adds exactly
                                                                             ' that row first. iRow never runs past the count.
                                                                             If iRow < dtRowCollection.Rows.Count Then
-                                                                                dtRowCollection.Rows(iRow)("Memory") = "Startup Memory (MB) =" & dCurrentsharesvalue.ToString
+                                                                                dtRowCollection.Rows(iRow)("Memory") = "Startup Memory (MB) =" & dStartupMemory.ToString
                                                                                 iRow = iRow + 1
                                                                             End If
                                                                         End If
@@ -407,7 +407,7 @@ Partial Public Class VMSnapshotsInfo
                                                                         ' compared case-sensitively. For any other state
                                                                         ' those columns stay empty, and the memory lines
                                                                         ' alone set the block's length.
-                                                                        If objLoggedOnUsersDetails.Value = "Running" Then
+                                                                        If kvpVMState.Value = "Running" Then
                                                                             ' Reset so that a lookup which does not set the
                                                                             ' count reports 0 instead of the previous
                                                                             ' checkpoint's value.
@@ -415,7 +415,7 @@ Partial Public Class VMSnapshotsInfo
                                                                             ' The process-info lookup takes a list of names and
                                                                             ' is given only this checkpoint.
                                                                             strSnapshotNames = New String() {sName}
-                                                                            HyperVCommonUtilities.VMSummaryInformation.GetSnapshotProcessInfo(strSnapshotNames, objWMIScope, strVMReconfigDiskUtilization, sProcessorCount, sRDPCOnnection, sIntegrationServicesVersion, strType, strImageFile, iProcessorLimit, shtProcessorcount, shtVirtualProcessorCount, strConfigName)
+                                                                            HyperVCommonUtilities.VMSummaryInformation.GetSnapshotProcessInfo(strSnapshotNames, objWMIScope, strUpTime, strCreationTime, strSummaryHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, shtProcessorcount, shtProcessorLoad, strNotes)
 
                                                                             'Collect integration services information
                                                                             HyperVCommonUtilities.VMSummaryInformation.GetSnapShotIntegration(sName, objWMIScope, strOSshutdown, strTimeSynchronization, strDataExchange, strHeartBeat, strBackup)
@@ -529,25 +529,25 @@ Partial Public Class VMSnapshotsInfo
                                                                         ' DateTime.Now is read per record, so the records of
                                                                         ' one checkpoint can differ slightly in time.
                                                                         For Each row As DataRow In dtRowCollection.Rows
-                                                                            mobjRecordsetVS.AddNew()
-                                                                            mobjRecordsetVS("Domain Name") = strDomainName
-                                                                            mobjRecordsetVS("Host Name") = strComputerName
-                                                                            mobjRecordsetVS("VM Name") = strVMName
-                                                                            mobjRecordsetVS("State") = objLoggedOnUsersDetails.Value
-                                                                            mobjRecordsetVS("Snapshot Name") = objChkPtSetting("ElementName")
+                                                                            objInsertRecordset.AddNew()
+                                                                            objInsertRecordset("Domain Name") = strDomainName
+                                                                            objInsertRecordset("Host Name") = strComputerName
+                                                                            objInsertRecordset("VM Name") = strVMName
+                                                                            objInsertRecordset("State") = kvpVMState.Value
+                                                                            objInsertRecordset("Snapshot Name") = objChkPtSetting("ElementName")
                                                                             ' Unfilled cells hold DBNull, which converts to an
                                                                             ' empty string, so a VM that is not running gets
                                                                             ' empty Processor and Integration Services fields.
-                                                                            mobjRecordsetVS("Memory") = row(4).ToString
-                                                                            mobjRecordsetVS("Processor") = row(5).ToString
-                                                                            mobjRecordsetVS("Integration Services") = row(6).ToString
-                                                                            mobjRecordsetVS("Management Actions") = row(7).ToString
-                                                                            mobjRecordsetVS("Status Recorded as on") = DateTime.Now
+                                                                            objInsertRecordset("Memory") = row(4).ToString
+                                                                            objInsertRecordset("Processor") = row(5).ToString
+                                                                            objInsertRecordset("Integration Services") = row(6).ToString
+                                                                            objInsertRecordset("Management Actions") = row(7).ToString
+                                                                            objInsertRecordset("Status Recorded as on") = DateTime.Now
                                                                             ' Each record is saved at once. If Update throws,
                                                                             ' the host's handler logs it and the remaining VMs
                                                                             ' of that host are skipped, while records already
                                                                             ' saved stay.
-                                                                            mobjRecordsetVS.Update()
+                                                                            objInsertRecordset.Update()
                                                                         Next
                                                                         ' Clearing here makes the next checkpoint's block
                                                                         ' start at row 0 again. Without it, the rows of
@@ -561,18 +561,18 @@ Partial Public Class VMSnapshotsInfo
                                                                     ' This placeholder record keeps a VM whose
                                                                     ' checkpoints could not be read in the report, with
                                                                     ' empty checkpoint fields.
-                                                                    mobjRecordsetVS.AddNew()
-                                                                    mobjRecordsetVS("Domain Name") = strDomainName
-                                                                    mobjRecordsetVS("Host Name") = strComputerName
-                                                                    mobjRecordsetVS("VM Name") = strVMName
-                                                                    mobjRecordsetVS("State") = objLoggedOnUsersDetails.Value
-                                                                    mobjRecordsetVS("Snapshot Name") = ""
-                                                                    mobjRecordsetVS("Memory") = ""
-                                                                    mobjRecordsetVS("Processor") = ""
-                                                                    mobjRecordsetVS("Integration Services") = ""
-                                                                    mobjRecordsetVS("Management Actions") = ""
-                                                                    mobjRecordsetVS("Status Recorded as on") = DateTime.Now
-                                                                    mobjRecordsetVS.Update()
+                                                                    objInsertRecordset.AddNew()
+                                                                    objInsertRecordset("Domain Name") = strDomainName
+                                                                    objInsertRecordset("Host Name") = strComputerName
+                                                                    objInsertRecordset("VM Name") = strVMName
+                                                                    objInsertRecordset("State") = kvpVMState.Value
+                                                                    objInsertRecordset("Snapshot Name") = ""
+                                                                    objInsertRecordset("Memory") = ""
+                                                                    objInsertRecordset("Processor") = ""
+                                                                    objInsertRecordset("Integration Services") = ""
+                                                                    objInsertRecordset("Management Actions") = ""
+                                                                    objInsertRecordset("Status Recorded as on") = DateTime.Now
+                                                                    objInsertRecordset.Update()
                                                                 End If
                                                             End If
                                                         Next
@@ -599,7 +599,7 @@ Partial Public Class VMSnapshotsInfo
                                 ' the same host forever.
                                 iCount += 1
                                 objProcessingDlg.SetProgress(iCount, lngRecCount)
-                                mobjRecordsetInsert.MoveNext()
+                                objHostListRecordset.MoveNext()
 
                             Loop
 
@@ -607,30 +607,30 @@ Partial Public Class VMSnapshotsInfo
                             ' insert recordset, then its connection. Each is closed only if its
                             ' own open succeeded.
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                                CloseRecordset(mobjRecordsetInsert, True)
+                                CloseRecordset(objHostListRecordset, True)
                             Else
-                                CloseRecordsetEx(mobjRecordsetInsert)
+                                CloseRecordsetEx(objHostListRecordset)
                             End If
 
                         End If
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                            CloseConnection(mobjConnectionInsert)
+                            CloseConnection(objHostListConnection)
                         Else
-                            CloseDBConnectionEx(mobjConnectionInsert)
+                            CloseDBConnectionEx(objHostListConnection)
                         End If
                     End If
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(mobjRecordsetVS, True)
+                        CloseRecordset(objInsertRecordset, True)
                     Else
-                        CloseRecordsetEx(mobjRecordsetVS)
+                        CloseRecordsetEx(objInsertRecordset)
                     End If
                 End If
 
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(mobjConnectionDBVS)
+                    CloseConnection(objInsertConnection)
                 Else
-                    CloseDBConnectionEx(mobjConnectionDBVS)
+                    CloseDBConnectionEx(objInsertConnection)
                 End If
             End If
 
