@@ -258,34 +258,34 @@ PrepareReportErr:
             Dim strHostname As String
             Dim objAllSnapshotsObject() As System.Management.ManagementBaseObject
             Dim objCurrSnapshotObject As System.Management.ManagementBaseObject
-            Dim strSQL As String
+            Dim strCondition As String
             Dim lngCount As Integer
             Dim strDomainName As String
-            Dim m_objMGMTScope As System.Management.ManagementScope
-            Dim m_objMGMTPath As System.Management.ManagementPath
+            Dim objMGMTScope As System.Management.ManagementScope
+            Dim objMGMTPath As System.Management.ManagementPath
             Dim iCount As Integer
-            Dim pud As System.Collections.Generic.Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
-            Dim conMGR As Object = Nothing
-            Dim conMGR1 As Object = Nothing
-            Dim rsMGR As Object = Nothing
-            Dim rsMGR1 As Object = Nothing
-            Dim blnConOpenStatus As Boolean = False
-            Dim blnConOpenStatus1 As Boolean = False
-            Dim blnRecordSetOpen As Boolean = False
-            Dim blnRecordSetOpen1 As Boolean = False
-            Dim strTempString As String
+            Dim dictLoggedOnUsers As System.Collections.Generic.Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
+            Dim conInsert As Object = Nothing
+            Dim conHostList As Object = Nothing
+            Dim rsInsert As Object = Nothing
+            Dim rsHostList As Object = Nothing
+            Dim blnInsertConnOpen As Boolean = False
+            Dim blnHostListConnOpen As Boolean = False
+            Dim blnInsertRsOpen As Boolean = False
+            Dim blnHostListRsOpen As Boolean = False
+            Dim strHostListQuery As String
             Dim strSheetName As String
-            Dim strSheetName1 As String = ""
+            Dim strHostListTable As String = ""
             Dim strHostVer As String
             Dim strCurrentVMName As String = String.Empty
-            Dim blnWMIV1Scope As Boolean
+            Dim blnWMIV2Scope As Boolean
             Dim ConnectionStatus As ApplicationState.ConnectionStatus
             Dim strVMSnapShotRoot As String = String.Empty
 
             Try
                 'Building SQL Statement To Fetch Record From the host list based on Domain Name
                 ConnectionStatus = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
-                strSQL = "[Domain Name] = " + Hyper_V_Suite_Common.mGlob.Quotes(mstrDomainName)
+                strCondition = "[Domain Name] = " + Hyper_V_Suite_Common.mGlob.Quotes(mstrDomainName)
                 ' Scan option 0 reads tblServers, filled first by GetComputersInDomain, when
                 ' EnumMode is 0, and reads tblADServers without filling it otherwise. Option 1
                 ' reads tblDomainSummaryHostsList, and option 2 reads tblProfileComputerList.
@@ -293,29 +293,29 @@ PrepareReportErr:
                     If EnumMode = Hyper_V_Suite_Common.mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                         Call HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)
                         strSheetName = strDBName
-                        strSheetName1 = (Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers")
+                        strHostListTable = (Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers")
                     Else
                         strSheetName = strDBName
-                        strSheetName1 = (Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers")
+                        strHostListTable = (Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers")
                     End If
                 ElseIf iScanOption = 1 Then
                     strSheetName = strDBName
                     'Assigning Temporary Sheet Name for Collecting Host Name List
-                    strSheetName1 = (Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList")
+                    strHostListTable = (Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList")
                 ElseIf iScanOption = 2 Then
                     strSheetName = strDBName
                     'Name of the temp sheet that contains the host list(recorded in the scan profiles) w.r.t profile selection
-                    strSheetName1 = (Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList")
+                    strHostListTable = (Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList")
                     ' Profile mode narrows the domain filter to the selected profile, so the count
                     ' and the SELECT both use the combined condition.
-                    strSQL = strSQL & " AND [Profile Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(_profileName)
+                    strCondition = strCondition & " AND [Profile Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(_profileName)
                 End If
 
                 'Building SQL statement to fecth the records based on the host name from the temp table based on scan options
-                strTempString = "SELECT * from " & strSheetName1 & " WHERE " & strSQL
+                strHostListQuery = "SELECT * from " & strHostListTable & " WHERE " & strCondition
 
                 'Geeting the total records count for the given host name in the domain to be used in the progress bar for showing the correct progress
-                lngCount = HyperVFunctions.GetRecordCount(strSheetName1, strDBName, "Snapshots", strSQL)
+                lngCount = HyperVFunctions.GetRecordCount(strHostListTable, strDBName, "Snapshots", strCondition)
 
                 objProcessingDlg.SetMaxProgressBarValue(lngCount)
                 objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Hyper_V_Suite_Common.mGlob.Quotes(mstrDomainName) & "...")
@@ -323,32 +323,32 @@ PrepareReportErr:
                 'opening connection and Recordset for the snapshots table
                 'To facilitate for the backend database ACCESS/SQL select
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                    blnConOpenStatus = Hyper_V_Suite_Common.mGlob.OpenConnection(conMGR, strDBName)
+                    blnInsertConnOpen = Hyper_V_Suite_Common.mGlob.OpenConnection(conInsert, strDBName)
                     ' The condition 1=2 opens an empty recordset that carries only the table
                     ' layout, used just for AddNew and Update.
-                    blnRecordSetOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsMGR, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2", conMGR, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-                    blnConOpenStatus1 = Hyper_V_Suite_Common.mGlob.OpenConnection(conMGR1, strDBName)
+                    blnInsertRsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsInsert, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2", conInsert, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                    blnHostListConnOpen = Hyper_V_Suite_Common.mGlob.OpenConnection(conHostList, strDBName)
                     ' The host list is read forward-only and read-only through a second
-                    ' connection, so rows are written on conMGR while conMGR1 reads.
-                    blnRecordSetOpen1 = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsMGR1, strTempString, conMGR1, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                    ' connection, so rows are written on conInsert while conHostList reads.
+                    blnHostListRsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(rsHostList, strHostListQuery, conHostList, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                 Else
-                    blnConOpenStatus = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(conMGR, strDBName)
-                    blnRecordSetOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(conMGR, rsMGR, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2")
+                    blnInsertConnOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(conInsert, strDBName)
+                    blnInsertRsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(conInsert, rsInsert, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2")
 
-                    blnConOpenStatus1 = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(conMGR1, strDBName)
-                    blnRecordSetOpen1 = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(conMGR1, rsMGR1, strTempString)
+                    blnHostListConnOpen = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(conHostList, strDBName)
+                    blnHostListRsOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(conHostList, rsHostList, strHostListQuery)
                 End If
 
                 ' Each recordset is closed only when it opened, and it is closed before its own
                 ' connection. The host loop runs only when all four opens succeed.
-                If blnConOpenStatus Then
-                    If blnRecordSetOpen Then
-                        If blnConOpenStatus1 Then
-                            If blnRecordSetOpen1 Then
+                If blnInsertConnOpen Then
+                    If blnInsertRsOpen Then
+                        If blnHostListConnOpen Then
+                            If blnHostListRsOpen Then
                                 ' The cancel flag is checked only here, between hosts, so a host
                                 ' already in progress finishes all of its VMs before a cancel
                                 ' takes effect.
-                                Do While Not mblnReportCollectionCanceled And Not rsMGR1.EOF
+                                Do While Not mblnReportCollectionCanceled And Not rsHostList.EOF
                                     Try
                                         'Event to get the input focus
                                         If ApplicationState.GetInputState() Then
@@ -361,48 +361,48 @@ PrepareReportErr:
                                         ' Cleared on every pass so nothing from the previous host
                                         ' carries over when this host fails before a new scope is
                                         ' built.
-                                        m_objMGMTScope = Nothing
-                                        m_objMGMTPath = Nothing
-                                        pud = Nothing
+                                        objMGMTScope = Nothing
+                                        objMGMTPath = Nothing
+                                        dictLoggedOnUsers = Nothing
                                         'collects the host name, domain name from the Temp sheet
-                                        strHostname = rsMGR1("Host Name").Value
-                                        strDomainName = rsMGR1("Domain Name").Value
+                                        strHostname = rsHostList("Host Name").Value
+                                        strDomainName = rsHostList("Domain Name").Value
 
                                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Hyper_V_Suite_Common.mGlob.Quotes(mstrDomainName), vbNewLine, strHostname))
-                                        Dim IsPinging As Long = 0
-                                        If HyperVFunctions.IsHostPinging(strHostname, IsPinging) Then
+                                        Dim lngPingStatus As Long = 0
+                                        If HyperVFunctions.IsHostPinging(strHostname, lngPingStatus) Then
                                             ' A reachable host that is not a Hyper-V host is
                                             ' skipped with no data row and no error record.
                                             If HyperVFunctions.IsHostingComputerSystem(strHostname, mstrUserName, mstrPassword, strDomainName) = True Then
                                                 strHostVer = HyperVFunctions.GetWindowsVersion(strHostname, mstrUserName, mstrPassword)
                                                 If strHostVer.StartsWith("6.0") Or strHostVer.StartsWith("6.1") Then
-                                                    m_objMGMTScope = New System.Management.ManagementScope("\\" + strHostname + "\root\virtualization")
-                                                    blnWMIV1Scope = False
+                                                    objMGMTScope = New System.Management.ManagementScope("\\" + strHostname + "\root\virtualization")
+                                                    blnWMIV2Scope = False
                                                 Else
-                                                    m_objMGMTScope = New System.Management.ManagementScope("\\" + strHostname + "\root\virtualization\v2")
-                                                    blnWMIV1Scope = True
+                                                    objMGMTScope = New System.Management.ManagementScope("\\" + strHostname + "\root\virtualization\v2")
+                                                    blnWMIV2Scope = True
                                                 End If
 
                                                 'Check for the user credentials are available with the Hyper-V Suite
                                                 If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostname.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
-                                                    m_objMGMTScope.Options.Username = mstrUserName
-                                                    m_objMGMTScope.Options.Password = mstrPassword
+                                                    objMGMTScope.Options.Username = mstrUserName
+                                                    objMGMTScope.Options.Password = mstrPassword
                                                 End If
 
                                                 'Try to connect to the host
-                                                m_objMGMTScope.Connect()
+                                                objMGMTScope.Connect()
                                                 'Check the connection is connected or not
-                                                If m_objMGMTScope.IsConnected = True Then
-                                                    Dim activevmnames As Dictionary(Of String, String) = New Dictionary(Of String, String)
+                                                If objMGMTScope.IsConnected = True Then
+                                                    Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
                                                     ' The result replaces the dictionary created above.
                                                     ' Keys are VM names and values go to the State
                                                     ' column, and a Nothing or empty result writes no
                                                     ' rows for the host.
-                                                    activevmnames = HyperVFunctions.GetVMState(strHostname, mstrUserName, mstrPassword, strHostVer, "", Nothing)
+                                                    dictVMStates = HyperVFunctions.GetVMState(strHostname, mstrUserName, mstrPassword, strHostVer, "", Nothing)
 
-                                                    If (Not activevmnames Is Nothing) Then
-                                                        If activevmnames.Count > 0 Then
-                                                            For Each keyValuePair As KeyValuePair(Of String, String) In activevmnames
+                                                    If (Not dictVMStates Is Nothing) Then
+                                                        If dictVMStates.Count > 0 Then
+                                                            For Each keyValuePair As KeyValuePair(Of String, String) In dictVMStates
                                                                 strCurrentVMName = keyValuePair.Key
                                                                 ' An entry whose key equals the host name gets no
                                                                 ' rows. String.Equals with two arguments is an
@@ -418,7 +418,7 @@ PrepareReportErr:
                                                                     ' falls through to the blank-row branch. The
                                                                     ' remaining VMs on the host are still processed.
                                                                     Try
-                                                                        HyperVCommonUtilities.VMSummaryInformation.GetSnapshotsInformation(strCurrentVMName, m_objMGMTScope, objAllSnapshotsObject)
+                                                                        HyperVCommonUtilities.VMSummaryInformation.GetSnapshotsInformation(strCurrentVMName, objMGMTScope, objAllSnapshotsObject)
                                                                     Catch ex As Exception
                                                                         Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message + " Collecting data for " + strCurrentVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport")
                                                                     End Try
@@ -434,16 +434,16 @@ PrepareReportErr:
 
 
                                                                             'Opening new record 
-                                                                            rsMGR.AddNew()
+                                                                            rsInsert.AddNew()
 
-                                                                            rsMGR("Domain Name") = strDomainName
+                                                                            rsInsert("Domain Name") = strDomainName
 
                                                                             'Fill the Hostname field value by hostname value collected from temp sheet
-                                                                            rsMGR("Host Name") = strHostname
+                                                                            rsInsert("Host Name") = strHostname
                                                                             'Fill the VM Name field value by Virtual machine name value collected from HostName\Virtual machine list sheet
-                                                                            rsMGR("VM Name") = strCurrentVMName
-                                                                            rsMGR("State") = keyValuePair.Value
-                                                                            rsMGR("Snapshot Name") = objCurrSnapshotObject.Item("ElementName")
+                                                                            rsInsert("VM Name") = strCurrentVMName
+                                                                            rsInsert("State") = keyValuePair.Value
+                                                                            rsInsert("Snapshot Name") = objCurrSnapshotObject.Item("ElementName")
                                                                             ' A blank CreationTime, or one that converts to 1
                                                                             ' Jan 1601, is stored as an empty string. Or
                                                                             ' evaluates both sides, so WMIDateToString also runs
@@ -451,40 +451,40 @@ PrepareReportErr:
                                                                             ' to the per-host Catch, which skips the rest of
                                                                             ' that host.
                                                                             If String.IsNullOrWhiteSpace(objCurrSnapshotObject.Item("CreationTime")) Or (HyperVFunctions.WMIDateToString(objCurrSnapshotObject.Item("CreationTime")) = CDate("#1/1/1601#")) Then
-                                                                                rsMGR("Creation Time") = ""
+                                                                                rsInsert("Creation Time") = ""
                                                                             Else
-                                                                                rsMGR("Creation Time") = HyperVFunctions.WMIDateToString(objCurrSnapshotObject.Item("CreationTime"))
+                                                                                rsInsert("Creation Time") = HyperVFunctions.WMIDateToString(objCurrSnapshotObject.Item("CreationTime"))
                                                                             End If
 
                                                                             ' The path written is the VM's snapshot root, so
                                                                             ' every snapshot of the same VM gets the same path.
-                                                                            If blnWMIV1Scope Then
-                                                                                HyperVCommonUtilities.VMSummaryInformation.GetVMSnapshotRootForV2(strCurrentVMName, m_objMGMTScope, strVMSnapShotRoot)
+                                                                            If blnWMIV2Scope Then
+                                                                                HyperVCommonUtilities.VMSummaryInformation.GetVMSnapshotRootForV2(strCurrentVMName, objMGMTScope, strVMSnapShotRoot)
                                                                             Else
-                                                                                HyperVCommonUtilities.VMSummaryInformation.GetVMSnapshotRoot(strCurrentVMName, m_objMGMTScope, strVMSnapShotRoot)
+                                                                                HyperVCommonUtilities.VMSummaryInformation.GetVMSnapshotRoot(strCurrentVMName, objMGMTScope, strVMSnapShotRoot)
                                                                             End If
-                                                                            rsMGR("Snapshot Path") = strVMSnapShotRoot
+                                                                            rsInsert("Snapshot Path") = strVMSnapShotRoot
                                                                             ' Taken per row, so rows written in one run carry
                                                                             ' slightly different times.
-                                                                            rsMGR("Status Recorded as on") = Date.Now
-                                                                            rsMGR.Update()
+                                                                            rsInsert("Status Recorded as on") = Date.Now
+                                                                            rsInsert.Update()
                                                                         Next
                                                                     Else
                                                                         'Opening new record 
-                                                                        rsMGR.AddNew()
+                                                                        rsInsert.AddNew()
 
-                                                                        rsMGR("Domain Name") = strDomainName
+                                                                        rsInsert("Domain Name") = strDomainName
 
                                                                         'Fill the Hostname field value by hostname value collected from temp sheet
-                                                                        rsMGR("Host Name") = strHostname
+                                                                        rsInsert("Host Name") = strHostname
                                                                         'Fill the VM Name field value by Virtual machine name value collected from HostName\Virtual machine list sheet
-                                                                        rsMGR("VM Name") = strCurrentVMName
-                                                                        rsMGR("State") = keyValuePair.Value
-                                                                        rsMGR("Snapshot Name") = ""
-                                                                        rsMGR("Creation Time") = ""
-                                                                        rsMGR("Snapshot Path") = ""
-                                                                        rsMGR("Status Recorded as on") = Date.Now
-                                                                        rsMGR.Update()
+                                                                        rsInsert("VM Name") = strCurrentVMName
+                                                                        rsInsert("State") = keyValuePair.Value
+                                                                        rsInsert("Snapshot Name") = ""
+                                                                        rsInsert("Creation Time") = ""
+                                                                        rsInsert("Snapshot Path") = ""
+                                                                        rsInsert("Status Recorded as on") = Date.Now
+                                                                        rsInsert.Update()
                                                                     End If
                                                                 End If
                                                             Next
@@ -496,7 +496,7 @@ PrepareReportErr:
                                             ' A host that does not answer the ping is recorded as
                                             ' an error with the ping result as its code, and
                                             ' collection moves on to the next host.
-                                            Call HyperVFunctions.SetErrorInfo(strDBName, strHostname, mstrTabName, mstrTabName, CInt(IsPinging), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
+                                            Call HyperVFunctions.SetErrorInfo(strDBName, strHostname, mstrTabName, mstrTabName, CInt(lngPingStatus), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
                                         End If
                                     Catch ex As Exception
                                         ' Err is filled from the caught exception, so the number
@@ -509,51 +509,51 @@ PrepareReportErr:
                                     ' forever.
                                     iCount += 1
                                     objProcessingDlg.SetProgress(iCount, lngCount)
-                                    rsMGR1.MoveNext()
+                                    rsHostList.MoveNext()
                                 Loop
 
                                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                                    Call Hyper_V_Suite_Common.mGlob.CloseRecordset(rsMGR1, True)
+                                    Call Hyper_V_Suite_Common.mGlob.CloseRecordset(rsHostList, True)
                                 Else
-                                    Call Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsMGR1)
+                                    Call Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsHostList)
                                 End If
                             End If
 
                             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                                Call Hyper_V_Suite_Common.mGlob.CloseConnection(conMGR1)
+                                Call Hyper_V_Suite_Common.mGlob.CloseConnection(conHostList)
                             Else
-                                Call Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conMGR1)
+                                Call Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conHostList)
                             End If
                         End If
 
                         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                            Call Hyper_V_Suite_Common.mGlob.CloseRecordset(rsMGR, True)
+                            Call Hyper_V_Suite_Common.mGlob.CloseRecordset(rsInsert, True)
                         Else
-                            Call Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsMGR)
+                            Call Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsInsert)
                         End If
                     End If
 
                     If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                        Call Hyper_V_Suite_Common.mGlob.CloseConnection(conMGR)
+                        Call Hyper_V_Suite_Common.mGlob.CloseConnection(conInsert)
                     Else
-                        Call Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conMGR)
+                        Call Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conInsert)
                     End If
                 End If
 
                 'The second pair is closed above only when the first pair opened, so close it here otherwise
-                If Not (blnConOpenStatus And blnRecordSetOpen) Then
-                    If blnRecordSetOpen1 Then
+                If Not (blnInsertConnOpen And blnInsertRsOpen) Then
+                    If blnHostListRsOpen Then
                         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                            Call Hyper_V_Suite_Common.mGlob.CloseRecordset(rsMGR1, True)
+                            Call Hyper_V_Suite_Common.mGlob.CloseRecordset(rsHostList, True)
                         Else
-                            Call Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsMGR1)
+                            Call Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsHostList)
                         End If
                     End If
-                    If blnConOpenStatus1 Then
+                    If blnHostListConnOpen Then
                         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                            Call Hyper_V_Suite_Common.mGlob.CloseConnection(conMGR1)
+                            Call Hyper_V_Suite_Common.mGlob.CloseConnection(conHostList)
                         Else
-                            Call Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conMGR1)
+                            Call Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conHostList)
                         End If
                     End If
                 End If
