@@ -28,7 +28,7 @@ Partial Public Class VMSnapshotsInfo
         Dim objDomainRecordSet As Object = Nothing
         Dim objConn As Object = Nothing
         Dim objDomainConnection1 As Object = Nothing
-        Dim strQuery As String
+        Dim strCondition As String
         Dim strComputerName As String
         Dim dicVirtualMachinesInfo As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Dim VMDetails As KeyValuePair(Of String, String)
@@ -40,23 +40,23 @@ Partial Public Class VMSnapshotsInfo
         Dim intMinimumMemory As UInt64 = 0
         Dim blnDynamicMemoryEnabled As Boolean
 
-        Dim lngErrorNumber As Integer
-        Dim strProcessed As String = String.Empty
-        Dim objSnapshotType As ManagementBaseObject()
+        Dim lngHostCount As Integer
+        Dim strSnapshotName As String = String.Empty
+        Dim objSnapshots As ManagementBaseObject()
         Dim strTable As String = ""
         Dim intbufferMemory As UInt32 = 0
-        Dim inDMRequestedWeight As UInt32 = 0
-        Dim strDMRequestProperty As String = String.Empty
+        Dim intMemoryWeight As UInt32 = 0
+        Dim strAllocationUnits As String = String.Empty
         Dim strHyperVVersion As String = String.Empty
         Dim objScope As ManagementScope
         Dim VMSnapshotPath As ManagementPath
         Dim lngPingCode As Long
-        Dim ClusterSharedVolumeInfo As Dictionary(Of String, LoggedOnUsersDetails)
+        Dim dictLoggedOnUsers As Dictionary(Of String, LoggedOnUsersDetails)
         Dim strVMName As String = String.Empty
 
         Try
             ' Every mode filters on the domain name; only mode 2 adds the profile condition below.
-            strQuery = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
+            strCondition = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
             If (intMode = 0) Then
                 If (EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY) Then
                     ' In this mode the server table is filled first, so the record count and the
@@ -74,15 +74,14 @@ Partial Public Class VMSnapshotsInfo
             ElseIf (intMode = 2) Then
                 strDomainName = strDBName
                 strTable = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                strQuery = strQuery & " AND [Profile Name] = " & mGlob.Quotes(_profileName)
+                strCondition = strCondition & " AND [Profile Name] = " & mGlob.Quotes(_profileName)
             End If
-            strSQL = "SELECT * from " & strTable & " WHERE " & strQuery
-            ' Despite its name, this holds the number of host rows and is used only as the
-            ' progress maximum.
-            lngErrorNumber = HyperVFunctions.GetRecordCount(strTable, strDBName, "Snapshots", strQuery)
-            objProcessingDlg.SetMaxProgressBarValue(lngErrorNumber)
+            strSQL = "SELECT * from " & strTable & " WHERE " & strCondition
+            ' The number of host rows is used only as the progress maximum.
+            lngHostCount = HyperVFunctions.GetRecordCount(strTable, strDBName, "Snapshots", strCondition)
+            objProcessingDlg.SetMaxProgressBarValue(lngHostCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrDomainName) & "...")
-            objProcessingDlg.SetProgress(lngHostsProcessed, lngErrorNumber)
+            objProcessingDlg.SetProgress(lngHostsProcessed, lngHostCount)
             ' BackEndDatabase chooses between two helper families; each recordset and connection
             ' must be closed by the family that opened it.
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
@@ -122,7 +121,7 @@ Partial Public Class VMSnapshotsInfo
                                     ' never reuses the previous host's scope.
                                     objScope = Nothing
                                     VMSnapshotPath = Nothing
-                                    ClusterSharedVolumeInfo = Nothing
+                                    dictLoggedOnUsers = Nothing
                                     strComputerName = objDomainRecordSet("Host Name").Value()
                                     strHostDomainName = objDomainRecordSet("Domain Name").Value()
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(mstrDomainName), vbNewLine, strComputerName))
@@ -160,28 +159,28 @@ Partial Public Class VMSnapshotsInfo
                                                         ' This comparison is case-sensitive, unlike the
                                                         ' local-machine check above.
                                                         If Not String.Equals(strVMName, strComputerName) Then
-                                                            objSnapshotType = Nothing
-                                                            strProcessed = ""
+                                                            objSnapshots = Nothing
+                                                            strSnapshotName = ""
                                                             ' A failed snapshot lookup is logged for this VM
-                                                            ' only. objSnapshotType then stays Nothing, so the
+                                                            ' only. objSnapshots then stays Nothing, so the
                                                             ' VM still gets a placeholder row.
                                                             Try
-                                                                VMSummaryInformation.GetSnapshotsInformation(strVMName, objScope, objSnapshotType)
+                                                                VMSummaryInformation.GetSnapshotsInformation(strVMName, objScope, objSnapshots)
                                                             Catch generatedExceptionName As Exception
                                                                 Call mGlob.WriteToLog(Err.Number, generatedExceptionName.Message & " Collecting data for " & strVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport")
                                                             End Try
-                                                            If Not IsNothing(objSnapshotType) Then
+                                                            If Not IsNothing(objSnapshots) Then
                                                                 ' These are reset once per VM, before its snapshots,
                                                                 ' not before each snapshot.
                                                                 intMaximumMemory = 0
                                                                 intMinimumMemory = 0
                                                                 intStartupMemory = 0
                                                                 blnDynamicMemoryEnabled = False
-                                                                inDMRequestedWeight = 0
+                                                                intMemoryWeight = 0
                                                                 intbufferMemory = 0
-                                                                strDMRequestProperty = ""
-                                                                For Each Info As ManagementBaseObject In objSnapshotType
-                                                                    strProcessed = ""
+                                                                strAllocationUnits = ""
+                                                                For Each Info As ManagementBaseObject In objSnapshots
+                                                                    strSnapshotName = ""
                                                                     objRecordSet.AddNew()
                                                                     objRecordSet("Domain Name") = strHostDomainName
                                                                     objRecordSet("Host Name") = strComputerName
@@ -189,21 +188,21 @@ Partial Public Class VMSnapshotsInfo
                                                                     objRecordSet("Snapshot Name") = Info("ElementName")
                                                                     ' The snapshot's ElementName is the key passed to
                                                                     ' the memory lookup.
-                                                                    strProcessed = Info("ElementName")
-                                                                    VMSummaryInformation.GetSnapshotMemoryInformation(strProcessed, objScope, intMaximumMemory, intMinimumMemory, intStartupMemory, blnDynamicMemoryEnabled, intbufferMemory, inDMRequestedWeight, strDMRequestProperty)
+                                                                    strSnapshotName = Info("ElementName")
+                                                                    VMSummaryInformation.GetSnapshotMemoryInformation(strSnapshotName, objScope, intMaximumMemory, intMinimumMemory, intStartupMemory, blnDynamicMemoryEnabled, intbufferMemory, intMemoryWeight, strAllocationUnits)
 
                                                                     ' "byte * 2^20" is the CIM unit notation for
                                                                     ' megabytes. Any other unit text is appended exactly
                                                                     ' as returned.
-                                                                    If String.Equals(strDMRequestProperty, "byte * 2^20", StringComparison.InvariantCultureIgnoreCase) Then
-                                                                        strDMRequestProperty = "MB"
+                                                                    If String.Equals(strAllocationUnits, "byte * 2^20", StringComparison.InvariantCultureIgnoreCase) Then
+                                                                        strAllocationUnits = "MB"
                                                                     End If
-                                                                    objRecordSet("Startup Memory") = intStartupMemory.ToString & " " & strDMRequestProperty
+                                                                    objRecordSet("Startup Memory") = intStartupMemory.ToString & " " & strAllocationUnits
                                                                     objRecordSet("Dynamic Memory Enabled") = blnDynamicMemoryEnabled
-                                                                    objRecordSet("Minimum Memory") = intMinimumMemory.ToString & " " & strDMRequestProperty
+                                                                    objRecordSet("Minimum Memory") = intMinimumMemory.ToString & " " & strAllocationUnits
                                                                     objRecordSet("Maximum Memory") = intMaximumMemory.ToString
-                                                                    objRecordSet("Memory Buffer") = intbufferMemory.ToString & " " & strDMRequestProperty
-                                                                    objRecordSet("Memory Weight") = inDMRequestedWeight.ToString
+                                                                    objRecordSet("Memory Buffer") = intbufferMemory.ToString & " " & strAllocationUnits
+                                                                    objRecordSet("Memory Weight") = intMemoryWeight.ToString
                                                                     objRecordSet("Status Recorded as on") = DateTime.Now()
                                                                     objRecordSet.Update()
                                                                 Next
@@ -244,7 +243,7 @@ Partial Public Class VMSnapshotsInfo
                                 ' or was skipped, so progress always reaches the record count when
                                 ' the loop is not cancelled.
                                 lngHostsProcessed = lngHostsProcessed + 1
-                                objProcessingDlg.SetProgress(lngHostsProcessed, lngErrorNumber)
+                                objProcessingDlg.SetProgress(lngHostsProcessed, lngHostCount)
                                 objDomainRecordSet.MoveNext()
                             Loop
                             ' Resources close innermost first: the host recordset, then its
