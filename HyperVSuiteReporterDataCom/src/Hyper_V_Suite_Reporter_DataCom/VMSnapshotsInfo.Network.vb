@@ -20,16 +20,16 @@ Partial Public Class VMSnapshotsInfo
     ''' opens.
     ''' </summary>
     Private Sub CollectSnapshotsNetworkReport(ByVal Mode As Short, ByVal strDBName As String)
-        Dim blnConnExists As Boolean = False
-        Dim OSConn As Object = Nothing
-        Dim blnRSExists As Boolean = False
-        Dim OSRS As Object = Nothing
-        Dim blnExConnExists As Boolean = False
-        Dim ExOSConn As Object = Nothing
-        Dim blnExRSExists As Boolean = False
-        Dim ExOSRS As Object = Nothing
-        Dim RsFlag As Boolean = False
-        Dim strTable As String = "", strTempTable As String = ""
+        Dim blnInsertConnOpen As Boolean = False
+        Dim conInsert As Object = Nothing
+        Dim blnInsertRsOpen As Boolean = False
+        Dim rsInsert As Object = Nothing
+        Dim blnHostListConnOpen As Boolean = False
+        Dim conHostList As Object = Nothing
+        Dim blnHostListRsOpen As Boolean = False
+        Dim rsHostList As Object = Nothing
+        Dim blnV2Scope As Boolean = False
+        Dim strTable As String = "", strHostListTable As String = ""
         Try
             Dim RecCount As Integer = 0, CurRecCount As Integer = 0
 
@@ -45,61 +45,61 @@ Partial Public Class VMSnapshotsInfo
                     ' from tblServers.
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strDBName, "Snapshots", TimeStamp)
                     strTable = strDBName
-                    strTempTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
+                    strHostListTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                 Else
                     strTable = strDBName
-                    strTempTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
+                    strHostListTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
             ElseIf Mode = 1 Then
                 strTable = strDBName
-                strTempTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
+                strHostListTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf Mode = 2 Then
                 strTable = strDBName
-                strTempTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
+                strHostListTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 ' Profile mode narrows the host list to the current profile as well as the domain,
                 ' so _profileName must be set before this runs.
                 strDomainQuery = strDomainQuery & " AND [Profile Name] = " & Quotes(_profileName)
             End If
 
-            Dim strQuery2 As String = "SELECT * from " & strTempTable & " WHERE " & strDomainQuery
+            Dim strHostListQuery As String = "SELECT * from " & strHostListTable & " WHERE " & strDomainQuery
 
-            ' The count uses the same table and filter as strQuery2, so the progress maximum
+            ' The count uses the same table and filter as strHostListQuery, so the progress maximum
             ' matches the number of rows the loop walks.
-            RecCount = HyperVFunctions.GetRecordCount(strTempTable, strDBName, "Snapshots", strDomainQuery)
+            RecCount = HyperVFunctions.GetRecordCount(strHostListTable, strDBName, "Snapshots", strDomainQuery)
             objProcessingDlg.SetMaxProgressBarValue(RecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
 
             objProcessingDlg.SetProgress(CurRecCount, RecCount)
 
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                blnConnExists = mGlob.OpenConnection(OSConn, strDBName)
+                blnInsertConnOpen = mGlob.OpenConnection(conInsert, strDBName)
                 ' The "where 1=2" filter opens an empty recordset whose only job is to supply the
                 ' table's columns for AddNew. No existing rows are loaded.
-                blnRSExists = mGlob.OpenRecordSet(OSRS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2", OSConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
-                ' A second connection holds the read-only host list, while OSConn carries the
+                blnInsertRsOpen = mGlob.OpenRecordSet(rsInsert, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2", conInsert, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                ' A second connection holds the read-only host list, while conInsert carries the
                 ' inserts into tblSnapshotNetworkInfo.
-                If blnConnExists And blnRSExists Then
-                    blnExConnExists = mGlob.OpenConnection(ExOSConn, strDBName)
-                    blnExRSExists = mGlob.OpenRecordSet(ExOSRS, strQuery2, ExOSConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = mGlob.OpenConnection(conHostList, strDBName)
+                    blnHostListRsOpen = mGlob.OpenRecordSet(rsHostList, strHostListQuery, conHostList, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 End If
             Else
-                blnConnExists = mGlob.OpenDBConnectionEx(OSConn, strDBName)
-                blnRSExists = mGlob.OpenRecordsetEx(OSConn, OSRS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2")
+                blnInsertConnOpen = mGlob.OpenDBConnectionEx(conInsert, strDBName)
+                blnInsertRsOpen = mGlob.OpenRecordsetEx(conInsert, rsInsert, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2")
 
-                If blnConnExists And blnRSExists Then
-                    blnExConnExists = mGlob.OpenDBConnectionEx(ExOSConn, strDBName)
-                    blnExRSExists = mGlob.OpenRecordsetEx(ExOSConn, ExOSRS, strQuery2)
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = mGlob.OpenDBConnectionEx(conHostList, strDBName)
+                    blnHostListRsOpen = mGlob.OpenRecordsetEx(conHostList, rsHostList, strHostListQuery)
                 End If
             End If
 
-            If blnConnExists = True Then
-                If blnRSExists = True Then
-                    If blnExConnExists = True Then
-                        If blnExRSExists = True Then
+            If blnInsertConnOpen = True Then
+                If blnInsertRsOpen = True Then
+                    If blnHostListConnOpen = True Then
+                        If blnHostListRsOpen = True Then
                             ' Cancellation is checked only between hosts, so the current host
                             ' always finishes. The recordsets and connections are still closed
                             ' afterwards.
-                            While Not mblnReportCollectionCanceled And Not ExOSRS.EOF
+                            While Not mblnReportCollectionCanceled And Not rsHostList.EOF
                                 Try
                                     ' Pending input is pumped between hosts so the processing
                                     ' dialog keeps responding during long WMI calls.
@@ -111,8 +111,8 @@ Partial Public Class VMSnapshotsInfo
                                     Dim msc1 As ManagementScope = Nothing
                                     Dim strVirtualMachineName As String = ""
 
-                                    strHostName = ExOSRS("Host Name").Value
-                                    strDomainName = ExOSRS("Domain Name").Value
+                                    strHostName = rsHostList("Host Name").Value
+                                    strDomainName = rsHostList("Domain Name").Value
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbCrLf, strHostName))
 
                                     ' Receives the ping failure code, which is reported if the
@@ -159,18 +159,18 @@ Partial Public Class VMSnapshotsInfo
                                                 vmStateColl = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
 
                                                 If Not vmStateColl Is Nothing AndAlso vmStateColl.Count > 0 Then
-                                                    For Each obj As KeyValuePair(Of String, String) In vmStateColl
-                                                        strVirtualMachineName = obj.Key
+                                                    For Each kvpVMState As KeyValuePair(Of String, String) In vmStateColl
+                                                        strVirtualMachineName = kvpVMState.Key
                                                         ' Any entry whose name equals the host name is
                                                         ' skipped, so the host itself is never written as a
                                                         ' VM.
                                                         If Not String.Equals(strVirtualMachineName, strHostName) Then
-                                                            Dim ProcessListObjects() As ManagementBaseObject = Nothing
+                                                            Dim objSnapshots() As ManagementBaseObject = Nothing
                                                             ' A snapshot lookup failure is only logged here, not
                                                             ' recorded as a report error, and processing
                                                             ' continues with a placeholder row.
                                                             Try
-                                                                HyperVCommonUtilities.VMSummaryInformation.GetSnapshotsInformation(strVirtualMachineName, msc, ProcessListObjects)
+                                                                HyperVCommonUtilities.VMSummaryInformation.GetSnapshotsInformation(strVirtualMachineName, msc, objSnapshots)
                                                             Catch ex As Exception
                                                                 mGlob.WriteToLog(Err.Number, ex.Message & " Collecting data for " & strVirtualMachineName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport")
                                                             End Try
@@ -180,25 +180,25 @@ Partial Public Class VMSnapshotsInfo
                                                             ' nothing, the VM still gets one row with blank
                                                             ' snapshot fields. An empty array writes no row at
                                                             ' all.
-                                                            If IsNothing(ProcessListObjects) = False Then
-                                                                For Each ProcessListObj As ManagementBaseObject In ProcessListObjects
-                                                                    Dim svname As String = ""
+                                                            If IsNothing(objSnapshots) = False Then
+                                                                For Each objSnapshot As ManagementBaseObject In objSnapshots
+                                                                    Dim strSnapshotName As String = ""
 
-                                                                    OSRS.AddNew()
-                                                                    OSRS("Domain Name") = strDomainName
-                                                                    OSRS("Host Name") = strHostName
-                                                                    OSRS("VM Name") = strVirtualMachineName
-                                                                    OSRS("Snapshot Name") = ProcessListObj("ElementName")
-                                                                    svname = ProcessListObj("ElementName")
+                                                                    rsInsert.AddNew()
+                                                                    rsInsert("Domain Name") = strDomainName
+                                                                    rsInsert("Host Name") = strHostName
+                                                                    rsInsert("VM Name") = strVirtualMachineName
+                                                                    rsInsert("Snapshot Name") = objSnapshot("ElementName")
+                                                                    strSnapshotName = objSnapshot("ElementName")
                                                                     ' A fresh scope is built and connected for every
-                                                                    ' snapshot. RsFlag records which namespace it
+                                                                    ' snapshot. blnV2Scope records which namespace it
                                                                     ' targets so the matching v1 or v2 readers are used.
                                                                     If strWindowsVersion.StartsWith("6.0") = True Or strWindowsVersion.StartsWith("6.1") = True Then
                                                                         msc1 = New ManagementScope("\\" & strHostName & "\root\virtualization")
-                                                                        RsFlag = False
+                                                                        blnV2Scope = False
                                                                     Else
                                                                         msc1 = New ManagementScope("\\" & strHostName & "\root\virtualization\v2")
-                                                                        RsFlag = True
+                                                                        blnV2Scope = True
                                                                     End If
 
                                                                     ' Unlike the host scope, the per-snapshot scope also
@@ -229,20 +229,20 @@ Partial Public Class VMSnapshotsInfo
                                                                     ' is "Running". For any other state, the adapter,
                                                                     ' connection and guard columns are stored as empty
                                                                     ' strings.
-                                                                    If obj.Value = "Running" Then
+                                                                    If kvpVMState.Value = "Running" Then
                                                                         Try
-                                                                            If RsFlag = True Then
-                                                                                VMSummaryInformation.GetSnapshotNetworkAdapter(svname, msc1, AdapterName)
-                                                                                VMSummaryInformation.GetSnapShotNetworkAdvancedFeatures(svname, msc1, strMacAddressSpoofing, strDhcpGuard, strRouterGuard, strPortMirrorindMode, strNicTeaming)
+                                                                            If blnV2Scope = True Then
+                                                                                VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, msc1, AdapterName)
+                                                                                VMSummaryInformation.GetSnapShotNetworkAdvancedFeatures(strSnapshotName, msc1, strMacAddressSpoofing, strDhcpGuard, strRouterGuard, strPortMirrorindMode, strNicTeaming)
                                                                                 ' The v2 switch lookup takes both the outer scope
                                                                                 ' and the per-snapshot scope, and it is the only
                                                                                 ' branch that fills ConnectionType. The v1 branch
                                                                                 ' leaves ConnectionType empty.
-                                                                                VMSummaryInformation.GetSnapVirtualSwitch(svname, msc, msc1, ConnectionName, ConnectionType)
+                                                                                VMSummaryInformation.GetSnapVirtualSwitch(strSnapshotName, msc, msc1, ConnectionName, ConnectionType)
                                                                             Else
-                                                                                VMSummaryInformation.GetSnapshotNetworkAdapter(svname, msc1, AdapterName)
-                                                                                VMSummaryInformation.GetSnapShotNetworkAdvancedFeaturesV(svname, msc1, strMacAddressSpoofing, strDhcpGuard, strRouterGuard, strPortMirrorindMode, strNicTeaming)
-                                                                                VMSummaryInformation.GetVirtualSwitchForV(svname, msc1, ConnectionName, SwitchName)
+                                                                                VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, msc1, AdapterName)
+                                                                                VMSummaryInformation.GetSnapShotNetworkAdvancedFeaturesV(strSnapshotName, msc1, strMacAddressSpoofing, strDhcpGuard, strRouterGuard, strPortMirrorindMode, strNicTeaming)
+                                                                                VMSummaryInformation.GetVirtualSwitchForV(strSnapshotName, msc1, ConnectionName, SwitchName)
                                                                             End If
                                                                         Catch ex As Exception
                                                                             ' A failure while reading network details is
@@ -253,41 +253,41 @@ Partial Public Class VMSnapshotsInfo
                                                                         End Try
                                                                     End If
 
-                                                                    OSRS("Adapter") = AdapterName
-                                                                    OSRS("Connection") = ConnectionName
+                                                                    rsInsert("Adapter") = AdapterName
+                                                                    rsInsert("Connection") = ConnectionName
                                                                     ' Connection Type is assigned only when a connection
                                                                     ' name came back. Otherwise the column keeps
                                                                     ' whatever the database gives a new row.
                                                                     If String.IsNullOrWhiteSpace(ConnectionName) = False Then
-                                                                        OSRS("Connection Type") = ConnectionType
+                                                                        rsInsert("Connection Type") = ConnectionType
                                                                     End If
-                                                                    OSRS("MAC Address Spoofing") = strMacAddressSpoofing
-                                                                    OSRS("DHCP Guard") = strDhcpGuard
-                                                                    OSRS("Router Guard") = strRouterGuard
-                                                                    OSRS("Port Mirroring Mode") = strPortMirrorindMode
-                                                                    OSRS("NIC Teaming") = strNicTeaming
+                                                                    rsInsert("MAC Address Spoofing") = strMacAddressSpoofing
+                                                                    rsInsert("DHCP Guard") = strDhcpGuard
+                                                                    rsInsert("Router Guard") = strRouterGuard
+                                                                    rsInsert("Port Mirroring Mode") = strPortMirrorindMode
+                                                                    rsInsert("NIC Teaming") = strNicTeaming
                                                                     ' Every row is stamped with the local time it was
                                                                     ' written, not the time the host was first reached.
-                                                                    OSRS("Status Recorded as on") = Date.Now
+                                                                    rsInsert("Status Recorded as on") = Date.Now
 
-                                                                    OSRS.Update()
+                                                                    rsInsert.Update()
                                                                 Next
                                                             Else
-                                                                OSRS.AddNew()
-                                                                OSRS("Domain Name") = strDomainName
-                                                                OSRS("Host Name") = strHostName
-                                                                OSRS("VM Name") = strVirtualMachineName
-                                                                OSRS("Snapshot Name") = ""
-                                                                OSRS("Adapter") = ""
-                                                                OSRS("Connection") = ""
-                                                                OSRS("Connection Type") = ""
-                                                                OSRS("MAC Address Spoofing") = ""
-                                                                OSRS("DHCP Guard") = ""
-                                                                OSRS("Router Guard") = ""
-                                                                OSRS("Port Mirroring Mode") = ""
-                                                                OSRS("NIC Teaming") = ""
-                                                                OSRS("Status Recorded as on") = Date.Now
-                                                                OSRS.Update()
+                                                                rsInsert.AddNew()
+                                                                rsInsert("Domain Name") = strDomainName
+                                                                rsInsert("Host Name") = strHostName
+                                                                rsInsert("VM Name") = strVirtualMachineName
+                                                                rsInsert("Snapshot Name") = ""
+                                                                rsInsert("Adapter") = ""
+                                                                rsInsert("Connection") = ""
+                                                                rsInsert("Connection Type") = ""
+                                                                rsInsert("MAC Address Spoofing") = ""
+                                                                rsInsert("DHCP Guard") = ""
+                                                                rsInsert("Router Guard") = ""
+                                                                rsInsert("Port Mirroring Mode") = ""
+                                                                rsInsert("NIC Teaming") = ""
+                                                                rsInsert("Status Recorded as on") = Date.Now
+                                                                rsInsert.Update()
                                                             End If
                                                         End If
                                                     Next
@@ -309,34 +309,34 @@ Partial Public Class VMSnapshotsInfo
                                 CurRecCount = CurRecCount + 1
                                 objProcessingDlg.SetProgress(CurRecCount, RecCount)
 
-                                ExOSRS.MoveNext()
+                                rsHostList.MoveNext()
                             End While
                             ' Each close uses the same backend branch as its open. The read side
                             ' is closed before the write side, and each object is closed only if
                             ' it was opened successfully.
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                                mGlob.CloseRecordset(ExOSRS, True)
+                                mGlob.CloseRecordset(rsHostList, True)
                             Else
-                                mGlob.CloseRecordsetEx(ExOSRS)
+                                mGlob.CloseRecordsetEx(rsHostList)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                            mGlob.CloseConnection(ExOSConn)
+                            mGlob.CloseConnection(conHostList)
                         Else
-                            mGlob.CloseDBConnectionEx(ExOSConn)
+                            mGlob.CloseDBConnectionEx(conHostList)
                         End If
                     End If
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        mGlob.CloseRecordset(OSRS, True)
+                        mGlob.CloseRecordset(rsInsert, True)
                     Else
-                        mGlob.CloseRecordsetEx(OSRS)
+                        mGlob.CloseRecordsetEx(rsInsert)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    mGlob.CloseConnection(OSConn)
+                    mGlob.CloseConnection(conInsert)
                 Else
-                    mGlob.CloseDBConnectionEx(OSConn)
+                    mGlob.CloseDBConnectionEx(conInsert)
                 End If
 
             End If
