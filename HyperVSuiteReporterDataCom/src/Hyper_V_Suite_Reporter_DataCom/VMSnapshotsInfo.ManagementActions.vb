@@ -22,32 +22,32 @@ Partial Public Class VMSnapshotsInfo
         Dim cnData As Object = Nothing
         Dim strSource As String
 
-        Dim blnConnected As Boolean = False
-        Dim blnConnected1 As Boolean = False
-        Dim blnRSHostsSRsJobDetails As Boolean = False
-        Dim blnRSVMSRsSRs As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim blnHostListConnOpen As Boolean = False
+        Dim blnInsertRsOpen As Boolean = False
+        Dim blnHostListRsOpen As Boolean = False
         Dim connectionState As ConnectionStatus
         Dim strTableName As String = ""
-        Dim strSQLQuery As String
+        Dim strCondition As String
         Dim strWindowsVersion As String = String.Empty
 
         Dim strHostName As String
         Dim strDomainName As String
-        Dim strSQLQueryVM As String
+        Dim strHostListQuery As String
         Dim lngerr As Long
 
-        Dim strName As String = String.Empty
-        Dim lngStartDelay As TimeSpan
-        Dim strSummary As String = String.Empty
-        Dim strNotes As String = String.Empty
+        Dim strSnapshotName As String = String.Empty
+        Dim startDelay As TimeSpan
+        Dim strSystemType As String = String.Empty
+        Dim strSnapshotDataRoot As String = String.Empty
 
         Dim VMStateDetailsList As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim strNewHostName As String = String.Empty
-        Dim snapshot As ManagementBaseObject()
-        Dim w32cs As ManagementBaseObject
+        Dim strVMName As String = String.Empty
+        Dim snapshots As ManagementBaseObject()
+        Dim objSnapshot As ManagementBaseObject
 
-        Dim startActionTime As String = String.Empty
-        Dim stopActionTime As String = String.Empty
+        Dim startAction As String = String.Empty
+        Dim stopAction As String = String.Empty
         Dim smartPagingFileLocation As String = String.Empty
         Dim allLoggedOnUsers As Dictionary(Of String, LoggedOnUsersDetails)
 
@@ -64,7 +64,7 @@ Partial Public Class VMSnapshotsInfo
             connectionState = ConnectionStatus.ConMGRConnectionStatusNotConnected
 
             'Collection process starts here
-            strSQLQuery = "[Domain Name] = " & Quotes(mstrDomainName)
+            strCondition = "[Domain Name] = " & Quotes(mstrDomainName)
 
             Select Case ByFilter
                 Case 0
@@ -88,12 +88,12 @@ Partial Public Class VMSnapshotsInfo
                     strSource = strDBName
                     strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                     ' Profile lists are filtered by both domain and profile name.
-                    strSQLQuery = strSQLQuery & " AND [Profile Name] = " & Quotes(_profileName)
+                    strCondition = strCondition & " AND [Profile Name] = " & Quotes(_profileName)
             End Select
-            strSQLQueryVM = "SELECT * from " & strTableName & " WHERE " & strSQLQuery
-            ' The count uses the same table and filter as strSQLQueryVM, so the progress maximum
+            strHostListQuery = "SELECT * from " & strTableName & " WHERE " & strCondition
+            ' The count uses the same table and filter as strHostListQuery, so the progress maximum
             ' matches the number of rows the loop reads.
-            iRecCount = HyperVFunctions.GetRecordCount(strTableName, strDBName, "Snapshots", strSQLQuery)
+            iRecCount = HyperVFunctions.GetRecordCount(strTableName, strDBName, "Snapshots", strCondition)
 
             objProcessingDlg.SetMaxProgressBarValue(iRecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
@@ -103,34 +103,34 @@ Partial Public Class VMSnapshotsInfo
             ' BackEndDatabase 0 uses the ADO helpers and any other value uses the Ex helpers, and
             ' every close below must use the helpers of the same branch.
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                blnConnected = OpenConnection(cnUpdate, strDBName)
+                blnInsertConnOpen = OpenConnection(cnUpdate, strDBName)
                 ' The "where 1=2" filter returns no rows, so this recordset is opened only to get
                 ' the table's columns and append new snapshot rows.
-                blnRSHostsSRsJobDetails = OpenRecordSet(rsUpdate, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotManagementInfo where 1=2", cnUpdate, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                blnInsertRsOpen = OpenRecordSet(rsUpdate, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotManagementInfo where 1=2", cnUpdate, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
-                If blnConnected And blnRSHostsSRsJobDetails Then
-                    blnConnected1 = OpenConnection(cnData, strDBName)
-                    blnRSVMSRsSRs = OpenRecordSet(rsData, strSQLQueryVM, cnData, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = OpenConnection(cnData, strDBName)
+                    blnHostListRsOpen = OpenRecordSet(rsData, strHostListQuery, cnData, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 End If
             Else
-                blnConnected = OpenDBConnectionEx(cnUpdate, strDBName)
+                blnInsertConnOpen = OpenDBConnectionEx(cnUpdate, strDBName)
                 'Call the open recordset function
-                blnRSHostsSRsJobDetails = OpenRecordsetEx(cnUpdate, rsUpdate, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotManagementInfo where 1=2")
+                blnInsertRsOpen = OpenRecordsetEx(cnUpdate, rsUpdate, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotManagementInfo where 1=2")
 
-                If blnConnected And blnRSHostsSRsJobDetails Then
-                    blnConnected1 = OpenDBConnectionEx(cnData, strDBName)
-                    blnRSVMSRsSRs = OpenRecordsetEx(cnData, rsData, strSQLQueryVM)
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = OpenDBConnectionEx(cnData, strDBName)
+                    blnHostListRsOpen = OpenRecordsetEx(cnData, rsData, strHostListQuery)
                 End If
             End If
             ' The checks are nested so each recordset and connection is closed only if it was
             ' opened. A connection is still closed when its recordset failed to open.
-            If blnConnected Then
+            If blnInsertConnOpen Then
 
-                If blnRSHostsSRsJobDetails Then
+                If blnInsertRsOpen Then
 
-                    If blnConnected1 Then
+                    If blnHostListConnOpen Then
 
-                        If blnRSVMSRsSRs Then
+                        If blnHostListRsOpen Then
                             ' The loop ends at the last host record or as soon as the collection
                             ' is cancelled, and in both cases the recordsets and connections below
                             ' are closed.
@@ -192,60 +192,60 @@ Partial Public Class VMSnapshotsInfo
                                                 VMStateDetailsList = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
                                                 If VMStateDetailsList IsNot Nothing AndAlso VMStateDetailsList.Count > 0 Then
                                                     For Each vmkvp In VMStateDetailsList
-                                                        strNewHostName = vmkvp.Key
+                                                        strVMName = vmkvp.Key
                                                         ' The VM state list can hold an entry keyed by the
                                                         ' host's own name, and that entry is skipped. The
                                                         ' comparison is case-sensitive.
-                                                        If Not String.Equals(strNewHostName, strHostName) Then
+                                                        If Not String.Equals(strVMName, strHostName) Then
 
                                                             ' These are cleared before each VM so that a failed
-                                                            ' lookup leaves snapshot as Nothing and the VM is
+                                                            ' lookup leaves snapshots as Nothing and the VM is
                                                             ' still recorded through the placeholder branch.
-                                                            snapshot = Nothing
+                                                            snapshots = Nothing
                                                             snapshotID = ""
                                                             Try
 
                                                                 ' A failure here is only logged, so one unreadable
                                                                 ' VM does not stop the other VMs on the same host.
-                                                                VMSummaryInformation.GetSnapshotsInformation(strNewHostName, scopEx, snapshot)
+                                                                VMSummaryInformation.GetSnapshotsInformation(strVMName, scopEx, snapshots)
                                                             Catch ex As Exception
-                                                                WriteToLog(Err.Number, ex.Message & " Collecting data for " & strNewHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport")
+                                                                WriteToLog(Err.Number, ex.Message & " Collecting data for " & strVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport")
 
                                                             End Try
 
-                                                            If Not IsNothing(snapshot) Then
-                                                                For Each w32cs In snapshot
+                                                            If Not IsNothing(snapshots) Then
+                                                                For Each objSnapshot In snapshots
                                                                     ' These are reset before each snapshot so values
                                                                     ' from the previous snapshot never carry over into
                                                                     ' this row.
-                                                                    startActionTime = ""
-                                                                    stopActionTime = ""
-                                                                    lngStartDelay = TimeSpan.Parse("00000000000000:000000:000")
+                                                                    startAction = ""
+                                                                    stopAction = ""
+                                                                    startDelay = TimeSpan.Parse("00000000000000:000000:000")
                                                                     smartPagingFileLocation = ""
-                                                                    strSummary = ""
+                                                                    strSystemType = ""
 
 
                                                                     rsUpdate.AddNew()
                                                                     rsUpdate("Domain Name") = strDomainName
                                                                     rsUpdate("Host Name") = strHostName
-                                                                    rsUpdate("VM Name") = strNewHostName
-                                                                    rsUpdate("Snapshot Name") = w32cs("ElementName")
-                                                                    strName = w32cs("ElementName")
+                                                                    rsUpdate("VM Name") = strVMName
+                                                                    rsUpdate("Snapshot Name") = objSnapshot("ElementName")
+                                                                    strSnapshotName = objSnapshot("ElementName")
 
                                                                     ' Start and stop actions, start delay and paging
                                                                     ' file location are looked up by the snapshot's
                                                                     ' ElementName on the same scope.
-                                                                    VMSummaryInformation.GetSnapshotManagementActionsForV(strName, scopEx, startActionTime, lngStartDelay, stopActionTime, strNotes, smartPagingFileLocation, strSummary)
+                                                                    VMSummaryInformation.GetSnapshotManagementActionsForV(strSnapshotName, scopEx, startAction, startDelay, stopAction, strSnapshotDataRoot, smartPagingFileLocation, strSystemType)
 
-                                                                    rsUpdate("Automatic Start Action") = startActionTime
+                                                                    rsUpdate("Automatic Start Action") = startAction
 
                                                                     ' The delay is stored as whole seconds in text. For
                                                                     ' example, 1 minute 30 seconds is saved as "90
                                                                     ' Seconds", and CLng rounds fractional seconds to
                                                                     ' the nearest even number, so 2.5 becomes 2.
-                                                                    rsUpdate("Automatic Start Delay") = CLng(lngStartDelay.TotalSeconds).ToString() & " Seconds"
+                                                                    rsUpdate("Automatic Start Delay") = CLng(startDelay.TotalSeconds).ToString() & " Seconds"
 
-                                                                    rsUpdate("Automatic Stop Action") = stopActionTime
+                                                                    rsUpdate("Automatic Stop Action") = stopAction
                                                                     rsUpdate("Smart Paging File Location") = smartPagingFileLocation
 
                                                                     ' Each row gets its own time of recording, so rows
@@ -263,11 +263,11 @@ Partial Public Class VMSnapshotsInfo
                                                                 rsUpdate.AddNew()
                                                                 rsUpdate("Domain Name") = strDomainName
                                                                 rsUpdate("Host Name") = strHostName
-                                                                rsUpdate("VM Name") = strNewHostName
+                                                                rsUpdate("VM Name") = strVMName
                                                                 rsUpdate("Snapshot Name") = ""
-                                                                rsUpdate("Automatic Start Action") = startActionTime
-                                                                rsUpdate("Automatic Start Delay") = CLng(lngStartDelay.TotalSeconds).ToString() & " Seconds"
-                                                                rsUpdate("Automatic Stop Action") = stopActionTime
+                                                                rsUpdate("Automatic Start Action") = startAction
+                                                                rsUpdate("Automatic Start Delay") = CLng(startDelay.TotalSeconds).ToString() & " Seconds"
+                                                                rsUpdate("Automatic Stop Action") = stopAction
                                                                 rsUpdate("Smart Paging File Location") = smartPagingFileLocation
                                                                 rsUpdate("Status Recorded as on") = Date.Now()
                                                                 rsUpdate.Update()
