@@ -19,20 +19,20 @@ Partial Public Class VMSnapshotsInfo
     Private Sub CollectSnapshotsIntegrationReport(ByVal intCollectionMode As Short, ByVal strTargetBackEndDatabase As String)
         Dim strTableName As String = ""
         Dim strCriteria As String
-        Dim intRecordsCrossCount As Integer
+        Dim intHostCount As Integer
         Dim intCounter As Integer = 0
         Dim strComputerList As String
-        Dim objCollectionTypeRS As Object = Nothing
-        Dim objCollectionTypeConnection As Object = Nothing
+        Dim objHostListRS As Object = Nothing
+        Dim objHostListConnection As Object = Nothing
         Dim strHostName As String
         Dim objSnapshotIntegrationRS As Object = Nothing
         Dim objSnapshotIntegrationConnection As Object = Nothing
         Dim strError As String
         Dim blnSnapshotIntegrationConnectionIsOpen As Boolean = False
         Dim blnSnapshotIntegrationRSIsOpen As Boolean = False
-        Dim blnCollectionTypeConnectionIsOpen As Boolean = False
-        Dim blnCollectionTypeRSIsOpen As Boolean = False
-        Dim objVmsInfo As ManagementBaseObject()
+        Dim blnHostListConnectionIsOpen As Boolean = False
+        Dim blnHostListRSIsOpen As Boolean = False
+        Dim objSnapshots As ManagementBaseObject()
         Dim strDomainName As String
         Dim strWindowsVersion As String = ""
         Dim strServerList As String = ""
@@ -73,13 +73,13 @@ Partial Public Class VMSnapshotsInfo
                 strTableName = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 strCriteria = strCriteria & " AND [Profile Name] = " & mGlob.Quotes(_profileName)
             End If
-            Dim strComputerlistCriteria As String = "SELECT * from " & strTableName & " WHERE " & strCriteria
+            Dim strHostListQuery As String = "SELECT * from " & strTableName & " WHERE " & strCriteria
             ' The count uses the same table and criteria as the SELECT, so the progress maximum
             ' matches the number of loop passes.
-            intRecordsCrossCount = HyperVFunctions.GetRecordCount(strTableName, strTargetBackEndDatabase, "Snapshots", strCriteria)
-            objProcessingDlg.SetMaxProgressBarValue(intRecordsCrossCount)
+            intHostCount = HyperVFunctions.GetRecordCount(strTableName, strTargetBackEndDatabase, "Snapshots", strCriteria)
+            objProcessingDlg.SetMaxProgressBarValue(intHostCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrDomainName) & "...")
-            objProcessingDlg.SetProgress(intCounter, intRecordsCrossCount)
+            objProcessingDlg.SetProgress(intCounter, intHostCount)
             ' BackEndDatabase 0 uses the cursor-based open and close calls, and any other value
             ' uses the Ex variants. The close calls below branch the same way.
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
@@ -90,26 +90,26 @@ Partial Public Class VMSnapshotsInfo
                 ' A second connection keeps the read-only host list separate from the recordset
                 ' being written.
                 If blnSnapshotIntegrationConnectionIsOpen And blnSnapshotIntegrationRSIsOpen Then
-                    blnCollectionTypeConnectionIsOpen = mGlob.OpenConnection(objCollectionTypeConnection, strTargetBackEndDatabase)
-                    blnCollectionTypeRSIsOpen = mGlob.OpenRecordSet(objCollectionTypeRS, strComputerlistCriteria, objCollectionTypeConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                    blnHostListConnectionIsOpen = mGlob.OpenConnection(objHostListConnection, strTargetBackEndDatabase)
+                    blnHostListRSIsOpen = mGlob.OpenRecordSet(objHostListRS, strHostListQuery, objHostListConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 End If
             Else
                 blnSnapshotIntegrationConnectionIsOpen = mGlob.OpenDBConnectionEx(objSnapshotIntegrationConnection, strTargetBackEndDatabase)
                 blnSnapshotIntegrationRSIsOpen = mGlob.OpenRecordsetEx(objSnapshotIntegrationConnection, objSnapshotIntegrationRS, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotIntegrationInfo where 1=2")
                 If blnSnapshotIntegrationConnectionIsOpen And blnSnapshotIntegrationRSIsOpen Then
-                    blnCollectionTypeConnectionIsOpen = mGlob.OpenDBConnectionEx(objCollectionTypeConnection, strTargetBackEndDatabase)
-                    blnCollectionTypeRSIsOpen = mGlob.OpenRecordsetEx(objCollectionTypeConnection, objCollectionTypeRS, strComputerlistCriteria)
+                    blnHostListConnectionIsOpen = mGlob.OpenDBConnectionEx(objHostListConnection, strTargetBackEndDatabase)
+                    blnHostListRSIsOpen = mGlob.OpenRecordsetEx(objHostListConnection, objHostListRS, strHostListQuery)
                 End If
             End If
             ' Each recordset or connection is closed only if its open succeeded, in reverse order
             ' of opening.
             If blnSnapshotIntegrationConnectionIsOpen Then
                 If blnSnapshotIntegrationRSIsOpen Then
-                    If blnCollectionTypeConnectionIsOpen Then
-                        If blnCollectionTypeRSIsOpen Then
+                    If blnHostListConnectionIsOpen Then
+                        If blnHostListRSIsOpen Then
                             ' On cancel, the remaining hosts are skipped, but the recordsets and
                             ' connections below are still closed.
-                            While Not mblnReportCollectionCanceled And Not objCollectionTypeRS.EOF
+                            While Not mblnReportCollectionCanceled And Not objHostListRS.EOF
                                 Try
                                     ' DoEvents keeps the dialog responsive and lets a cancel
                                     ' request set mblnReportCollectionCanceled between hosts.
@@ -121,11 +121,11 @@ Partial Public Class VMSnapshotsInfo
                                     objManagementScope = Nothing
                                     objVMMSSettingData = Nothing
                                     objLoggedOnUserInfoProperty = Nothing
-                                    strHostName = objCollectionTypeRS("Host Name").Value
-                                    strDomainName = objCollectionTypeRS("Domain Name").Value
+                                    strHostName = objHostListRS("Host Name").Value
+                                    strDomainName = objHostListRS("Domain Name").Value
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(mstrDomainName), vbNewLine, strHostName))
-                                    Dim iPingTime As Long = 0
-                                    If HyperVFunctions.IsHostPinging(strHostName, iPingTime) = True Then
+                                    Dim lngPingStatus As Long = 0
+                                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) = True Then
                                         ' A host that answers ping but fails this check is skipped
                                         ' with no log entry.
                                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
@@ -161,27 +161,27 @@ Partial Public Class VMSnapshotsInfo
                                                         ' case-sensitive.
                                                         If Not String.Equals(strComputerSystemName, strHostName) Then
                                                             ' Reset before each VM because
-                                                            ' GetSnapshotsInformation fills objVmsInfo; if its
+                                                            ' GetSnapshotsInformation fills objSnapshots; if its
                                                             ' query throws, the VM falls to the placeholder row
                                                             ' instead of reusing the previous VM's snapshots.
-                                                            objVmsInfo = Nothing
+                                                            objSnapshots = Nothing
                                                             strServerList = ""
                                                             Try
-                                                                VMSummaryInformation.GetSnapshotsInformation(strComputerSystemName, objManagementScope, objVmsInfo)
+                                                                VMSummaryInformation.GetSnapshotsInformation(strComputerSystemName, objManagementScope, objSnapshots)
                                                             Catch exp As Exception
                                                                 mGlob.WriteToLog(Err.Number, exp.Message & " Collecting data for " & strComputerSystemName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport")
                                                             End Try
                                                             strVMName = ""
                                                             intRevertToParent = 0
                                                             strSnapshotTime = ""
-                                                            If IsNothing(objVmsInfo) = False Then
-                                                                For Each objVmThumb As ManagementBaseObject In objVmsInfo
+                                                            If IsNothing(objSnapshots) = False Then
+                                                                For Each objSnapshot As ManagementBaseObject In objSnapshots
                                                                     objSnapshotIntegrationRS.AddNew()
                                                                     objSnapshotIntegrationRS("Domain Name") = strDomainName
                                                                     objSnapshotIntegrationRS("Host Name") = strHostName
                                                                     objSnapshotIntegrationRS("VM Name") = strComputerSystemName
-                                                                    objSnapshotIntegrationRS("Snapshot Name") = objVmThumb("ElementName")
-                                                                    strSnapshotName = objVmThumb("ElementName")
+                                                                    objSnapshotIntegrationRS("Snapshot Name") = objSnapshot("ElementName")
+                                                                    strSnapshotName = objSnapshot("ElementName")
                                                                     ' Cleared for every snapshot so values from the
                                                                     ' previous snapshot never carry over when the query
                                                                     ' is skipped.
@@ -235,30 +235,30 @@ Partial Public Class VMSnapshotsInfo
                                             End If
                                         End If
                                     Else
-                                        ' The ping time is passed where an error number would
+                                        ' The ping reply status is passed where an error number would
                                         ' otherwise go.
-                                        HyperVFunctions.SetErrorInfo(strTargetBackEndDatabase, strHostName, mstrTabName, mstrTabName, CInt(iPingTime), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport", "Snapshots", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strTargetBackEndDatabase, strHostName, mstrTabName, mstrTabName, CInt(lngPingStatus), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport", "Snapshots", TimeStamp)
                                     End If
                                 Catch exp As Exception
                                     HyperVFunctions.SetErrorInfo(strTargetBackEndDatabase, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport", "Snapshots", TimeStamp)
                                 End Try
                                 ' Progress advances for every host, including unreachable or
-                                ' failed ones, so the bar ends at intRecordsCrossCount. For
+                                ' failed ones, so the bar ends at intHostCount. For
                                 ' example, 40 listed hosts give 40 steps.
                                 intCounter = intCounter + 1
-                                objProcessingDlg.SetProgress(intCounter, intRecordsCrossCount)
-                                objCollectionTypeRS.MoveNext()
+                                objProcessingDlg.SetProgress(intCounter, intHostCount)
+                                objHostListRS.MoveNext()
                             End While
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                                mGlob.CloseRecordset(objCollectionTypeRS, True)
+                                mGlob.CloseRecordset(objHostListRS, True)
                             Else
-                                mGlob.CloseRecordsetEx(objCollectionTypeRS)
+                                mGlob.CloseRecordsetEx(objHostListRS)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                            mGlob.CloseConnection(objCollectionTypeConnection)
+                            mGlob.CloseConnection(objHostListConnection)
                         Else
-                            mGlob.CloseDBConnectionEx(objCollectionTypeConnection)
+                            mGlob.CloseDBConnectionEx(objHostListConnection)
                         End If
                     End If
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
