@@ -50,7 +50,7 @@ Partial Public Class VMSnapshotsInfo
         blnHostListConnOpen = False
         Dim objLoogedOnUsers As Dictionary(Of String, LoggedOnUsersDetails)
         Dim objPath As ManagementPath
-        Dim lngLastError As Long
+        Dim lngPingStatus As Long
         Dim objVMScope As ManagementScope
         Dim objstatekvp As KeyValuePair(Of String, String)
         strVMName = String.Empty
@@ -161,8 +161,8 @@ Partial Public Class VMSnapshotsInfo
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strComputerName))
                                     ' This is reset per host because IsHostPinging fills it, and
                                     ' on failure it is recorded as the error code below.
-                                    lngLastError = 0
-                                    If HyperVFunctions.IsHostPinging(strComputerName, lngLastError) Then
+                                    lngPingStatus = 0
+                                    If HyperVFunctions.IsHostPinging(strComputerName, lngPingStatus) Then
                                         If HyperVFunctions.IsHostingComputerSystem(strComputerName, mstrUserName, mstrPassword, strDomainName) Then
                                             strOSVersion = HyperVFunctions.GetWindowsVersion(strComputerName, mstrUserName, mstrPassword)
                                             'Initialize VM Scope
@@ -282,7 +282,7 @@ Partial Public Class VMSnapshotsInfo
                                         ' Only unreachable hosts get an error entry here.
                                         ' Reachable hosts that fail the Hyper-V check are skipped
                                         ' without one.
-                                        HyperVFunctions.SetErrorInfo(strDataBaseName, strComputerName, mstrTabName, mstrTabName, lngLastError, "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport", "Snapshots", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strDataBaseName, strComputerName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport", "Snapshots", TimeStamp)
                                     End If 'ping
                                 Catch ex As Exception
                                     HyperVFunctions.SetErrorInfo(strDataBaseName, strComputerName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport", "Snapshots", TimeStamp)
