@@ -234,45 +234,45 @@ ErrHandler:
     Private Sub GetCurrentStatusReport(ByVal iEnumMode As Short, ByVal strDatabaseName As String)
 
         Dim intLoopIndex As Integer = 0
-        Dim blnOpenTable As Boolean = False
-        Dim blnTableOpen As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim blnInsertRsOpen As Boolean = False
         Dim strTableName As String = ""
         Dim rsVM As Object = Nothing
-        Dim objADRecordSet As Object = Nothing
+        Dim objInsertConnection As Object = Nothing
         Dim objDeviceRecordSet As Object = Nothing
         Dim iObjConnStatus As ApplicationState.ConnectionStatus = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
-        Dim objTblConnection As Object = Nothing
-        Dim objTblRecordSet As Object = Nothing
-        Dim blnOpenTblTable As Boolean = False
-        Dim blnTblTableOpen As Boolean = False
+        Dim objHostListConnection As Object = Nothing
+        Dim objHostListRecordSet As Object = Nothing
+        Dim blnHostListConnOpen As Boolean = False
+        Dim blnHostListRsOpen As Boolean = False
         Dim strTVRetrieveData As String = ""
         Dim objMngPath As ManagementPath = Nothing
-        Dim iProcId As Long
+        Dim lngPingStatus As Long
 
         Dim objManagementScope As System.Management.ManagementScope
         Dim arrVirtualConnectionDetails() As String = Nothing
         Dim listVirtualMachine As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Dim kvpVM As KeyValuePair(Of String, String)
         Dim dictcurrentusers As Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
-        Dim reportsearchquery As String = String.Empty
+        Dim strCondition As String = String.Empty
         Dim intrecordcount As Integer = 0
         Dim strMachine As String
         Dim strDomain As String
         Dim strVMName As String = String.Empty
-        Dim strStateChangedTime As String = String.Empty
-        Dim strVMState As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
+        Dim strHostListQuery As String = String.Empty
         Dim strUpTime As String = String.Empty
-        Dim strCPUUsage As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
         Dim strMemoryUsage As String = String.Empty
         Dim strWindowsVersion As String
-        Dim state As String = ""
-        Dim highavailablity As String = ""
+        Dim strMemoryAvailable As String = ""
+        Dim strNotes As String = ""
         Dim strReplicationHealth As String = ""
-        Dim intSummaryStatus As Integer = 0
-        Dim i64hostCPUCount As UInt16 = 0
-        Dim i64hostMemoryUsage As UInt16 = 0
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim shtProcessorLoad As UInt16 = 0
+        Dim shtNumberOfProcessors As UInt16 = 0
         Try
-            reportsearchquery = "[Domain Name] = " & Quotes(mstrDomainName)
+            strCondition = "[Domain Name] = " & Quotes(mstrDomainName)
             ' Only modes 0, 1 and 2 choose a source table. Mode 0 with EnumMode 0 first refreshes
             ' tblServers from the domain; mode 0 with any other EnumMode reads tblADServers as it
             ' stands.
@@ -295,54 +295,53 @@ ErrHandler:
                     strTableName = GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblProfileComputerList"
                     ' Profile mode narrows the same domain filter to one scan profile, so the row
                     ' count and the query below stay in step.
-                    reportsearchquery &= " AND [Profile Name] = " & Quotes(mstrProfileName)
+                    strCondition &= " AND [Profile Name] = " & Quotes(mstrProfileName)
 
             End Select
-            ' strVMState holds the host-list query here, not a machine state.
-            strVMState = "SELECT * from " + strTableName + " WHERE " + reportsearchquery
+            strHostListQuery = "SELECT * from " + strTableName + " WHERE " + strCondition
 
             ' Uses the same table and filter as the query, so the progress bar's maximum is the
             ' number of hosts that will be visited.
-            intrecordcount = HyperVFunctions.GetRecordCount(strTableName, strDatabaseName, "CurrentStatus", reportsearchquery)
+            intrecordcount = HyperVFunctions.GetRecordCount(strTableName, strDatabaseName, "CurrentStatus", strCondition)
             objProcessingDlg.SetMaxProgressBarValue(intrecordcount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(intLoopIndex, intrecordcount)
 
             If (ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB) Then
-                blnOpenTable = OpenConnection(objADRecordSet, strDatabaseName)
+                blnInsertConnOpen = OpenConnection(objInsertConnection, strDatabaseName)
 
                 ' "where 1=2" returns no rows but still gives the table's columns, so AddNew can
                 ' append rows without reading existing data. The optimistic lock lets those rows
                 ' be written. The host list below is opened read-only on a connection of its own.
-                blnTableOpen = OpenRecordSet(rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2", objADRecordSet, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertRsOpen = OpenRecordSet(rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2", objInsertConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
-                If blnOpenTable And blnTableOpen Then
-                    blnOpenTblTable = OpenConnection(objTblConnection, strDatabaseName)
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = OpenConnection(objHostListConnection, strDatabaseName)
 
-                    blnTblTableOpen = OpenRecordSet(objTblRecordSet, strVMState, objTblConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    blnHostListRsOpen = OpenRecordSet(objHostListRecordSet, strHostListQuery, objHostListConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 End If
             Else
-                blnOpenTable = OpenDBConnectionEx(objADRecordSet, strDatabaseName)
+                blnInsertConnOpen = OpenDBConnectionEx(objInsertConnection, strDatabaseName)
 
-                blnTableOpen = OpenRecordsetEx(objADRecordSet, rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2")
+                blnInsertRsOpen = OpenRecordsetEx(objInsertConnection, rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2")
 
-                If blnOpenTable And blnTableOpen Then
-                    blnOpenTblTable = OpenDBConnectionEx(objTblConnection, strDatabaseName)
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = OpenDBConnectionEx(objHostListConnection, strDatabaseName)
 
-                    blnTblTableOpen = OpenRecordsetEx(objTblConnection, objTblRecordSet, strVMState)
+                    blnHostListRsOpen = OpenRecordsetEx(objHostListConnection, objHostListRecordSet, strHostListQuery)
                 End If
             End If
 
             ' Each object is closed only if it was opened, in reverse order of opening.
-            If blnOpenTable = True Then
-                If blnTableOpen Then
-                    If blnOpenTblTable = True Then
-                        If blnTblTableOpen Then
+            If blnInsertConnOpen = True Then
+                If blnInsertRsOpen Then
+                    If blnHostListConnOpen = True Then
+                        If blnHostListRsOpen Then
 
 
                             ' Cancel is checked once per host. The machines of the host being
                             ' processed are all written before the flag is seen.
-                            Do While Not mblnReportCollectionCanceled And Not objTblRecordSet.EOF
+                            Do While Not mblnReportCollectionCanceled And Not objHostListRecordSet.EOF
                                 Try
                                     ' Pumps messages only when input is pending, so a Cancel click
                                     ' is handled between hosts without paying for DoEvents on
@@ -355,14 +354,14 @@ ErrHandler:
                                     objManagementScope = Nothing
                                     objMngPath = Nothing
                                     dictcurrentusers = Nothing
-                                    strMachine = objTblRecordSet("Host Name").Value()
-                                    strDomain = objTblRecordSet("Domain Name").Value()
+                                    strMachine = objHostListRecordSet("Host Name").Value()
+                                    strDomain = objHostListRecordSet("Domain Name").Value()
 
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strMachine))
-                                    ' iProcId goes to SetErrorInfo as the error code when the ping
+                                    ' lngPingStatus goes to SetErrorInfo as the error code when the ping
                                     ' check fails.
-                                    iProcId = 0
-                                    If HyperVFunctions.IsHostPinging(strMachine, iProcId) = True Then
+                                    lngPingStatus = 0
+                                    If HyperVFunctions.IsHostPinging(strMachine, lngPingStatus) = True Then
 
                                         If HyperVFunctions.IsHostingComputerSystem(strMachine, mstrUserName, mstrPassword, strDomain) = True Then
                                             strWindowsVersion = HyperVFunctions.GetWindowsVersion(strMachine, mstrUserName, mstrPassword)
@@ -415,15 +414,15 @@ ErrHandler:
                                                                 ' non-running machine therefore gets blank uptime
                                                                 ' and zero CPU instead of the last machine's values.
                                                                 strUpTime = ""
-                                                                strCPUUsage = ""
+                                                                strHeartbeat = ""
                                                                 strMemoryUsage = ""
-                                                                state = ""
-                                                                strStateChangedTime = ""
+                                                                strMemoryAvailable = ""
+                                                                strGuestOperatingSystem = ""
 
-                                                                intSummaryStatus = 0
-                                                                i64hostMemoryUsage = 0
-                                                                i64hostCPUCount = 0
-                                                                highavailablity = ""
+                                                                intAvailableMemoryBuffer = 0
+                                                                shtNumberOfProcessors = 0
+                                                                shtProcessorLoad = 0
+                                                                strNotes = ""
                                                                 strReplicationHealth = ""
                                                                 dictcurrentusers = New Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
 
@@ -436,7 +435,7 @@ ErrHandler:
                                                                     ' the ByRef outputs must match
                                                                     ' GetSummaryInformation's signature. Only the
                                                                     ' outputs written to columns below are used.
-                                                                    Call HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(arrVirtualConnectionDetails, objManagementScope, strUpTime, "", strCPUUsage, strMemoryUsage, state, strStateChangedTime, intSummaryStatus, i64hostMemoryUsage, i64hostCPUCount, highavailablity)
+                                                                    Call HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(arrVirtualConnectionDetails, objManagementScope, strUpTime, "", strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, shtNumberOfProcessors, shtProcessorLoad, strNotes)
                                                                     dictcurrentusers = HyperVFunctions.GetCurrentUsers(strVMName, mstrUserName, mstrPassword)
                                                                 End If
 
@@ -452,18 +451,17 @@ ErrHandler:
                                                                         rsVM("Host Name") = strMachine
                                                                         rsVM("VM Name") = strVMName
                                                                         rsVM("State") = kvpVM.Value
-                                                                        ' The CPU column is filled from i64hostCPUCount, not
-                                                                        ' from strCPUUsage.
-                                                                        rsVM("CPU Usage (%)") = i64hostCPUCount
+                                                                        ' The CPU column is filled from the processor load.
+                                                                        rsVM("CPU Usage (%)") = shtProcessorLoad
 
                                                                         ' The memory column is set only when a value came
                                                                         ' back. If the text does not parse in the current
                                                                         ' culture, TryParse leaves 0 and 0 is written. For
                                                                         ' example, "2048" gives 2048.
                                                                         If String.IsNullOrWhiteSpace(strMemoryUsage) = False Then
-                                                                            Dim cpuPercentageMemory As Double
-                                                                            Double.TryParse(strMemoryUsage, cpuPercentageMemory)
-                                                                            rsVM("Memory Usage (MB)") = cpuPercentageMemory
+                                                                            Dim dblMemoryUsage As Double
+                                                                            Double.TryParse(strMemoryUsage, dblMemoryUsage)
+                                                                            rsVM("Memory Usage (MB)") = dblMemoryUsage
                                                                         End If
                                                                         rsVM("Up Time") = strUpTime
                                                                         rsVM("Replication Health") = strReplicationHealth
@@ -479,12 +477,12 @@ ErrHandler:
                                                                     rsVM("Host Name") = strMachine
                                                                     rsVM("VM Name") = strVMName
                                                                     rsVM("State") = kvpVM.Value
-                                                                    rsVM("CPU Usage (%)") = i64hostCPUCount
+                                                                    rsVM("CPU Usage (%)") = shtProcessorLoad
 
                                                                     If String.IsNullOrWhiteSpace(strMemoryUsage) = False Then
-                                                                        Dim cpuPercentageMemory As Double
-                                                                        Double.TryParse(strMemoryUsage, cpuPercentageMemory)
-                                                                        rsVM("Memory Usage (MB)") = cpuPercentageMemory
+                                                                        Dim dblMemoryUsage As Double
+                                                                        Double.TryParse(strMemoryUsage, dblMemoryUsage)
+                                                                        rsVM("Memory Usage (MB)") = dblMemoryUsage
                                                                     End If
                                                                     rsVM("Up Time") = strUpTime
                                                                     rsVM("Replication Health") = strReplicationHealth
@@ -505,7 +503,7 @@ ErrHandler:
                                         End If
                                     Else
                                         ' An unreachable host gets an error entry and no rows.
-                                        HyperVFunctions.SetErrorInfo(strDatabaseName, strMachine, mstrTabName, mstrTabName, iProcId, "Unable to Bind to computer", mstrModuleName, "GetCurrentStatusReport", "CurrentStatus", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strDatabaseName, strMachine, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", mstrModuleName, "GetCurrentStatusReport", "CurrentStatus", TimeStamp)
                                     End If
                                 Catch ex As Exception
                                     ' Err is filled from the caught exception, so its number and
@@ -517,21 +515,21 @@ ErrHandler:
                                 ' revisit the same host forever.
                                 intLoopIndex = intLoopIndex + 1
                                 objProcessingDlg.SetProgress(intLoopIndex, intrecordcount)
-                                objTblRecordSet.MoveNext()
+                                objHostListRecordSet.MoveNext()
 
 
                             Loop
 
                             If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
-                                CloseRecordset(objTblRecordSet, True)
+                                CloseRecordset(objHostListRecordSet, True)
                             Else
-                                CloseRecordsetEx(objTblRecordSet)
+                                CloseRecordsetEx(objHostListRecordSet)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
-                            CloseConnection(objTblConnection)
+                            CloseConnection(objHostListConnection)
                         Else
-                            CloseDBConnectionEx(objTblConnection)
+                            CloseDBConnectionEx(objHostListConnection)
                         End If
                     End If
                     If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
@@ -541,9 +539,9 @@ ErrHandler:
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(objADRecordSet)
+                    CloseConnection(objInsertConnection)
                 Else
-                    CloseDBConnectionEx(objADRecordSet)
+                    CloseDBConnectionEx(objInsertConnection)
                 End If
             End If
         Catch ex As Exception
@@ -558,16 +556,16 @@ ErrHandler:
     Private Sub GetCurrentStatusReportForHost(ByVal strDatabaseName As String)
 
         Dim intLoopIndex As Integer = 0
-        Dim blnOpenTable As Boolean = False
-        Dim blnTableOpen As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim blnInsertRsOpen As Boolean = False
         Dim rsVM As Object = Nothing
-        Dim objADRecordSet As Object = Nothing
+        Dim objInsertConnection As Object = Nothing
         Dim iObjConnStatus As ApplicationState.ConnectionStatus = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
-        Dim objTblConnection As Object = Nothing
-        Dim blnOpenTblTable As Boolean = False
-        Dim blnTblTableOpen As Boolean = False
+        Dim objHostListConnection As Object = Nothing
+        Dim blnHostListConnOpen As Boolean = False
+        Dim blnHostListRsOpen As Boolean = False
         Dim objMngPath As ManagementPath = Nothing
-        Dim iProcId As Long
+        Dim lngPingStatus As Long
 
         Dim objManagementScope As System.Management.ManagementScope
         Dim arrVirtualConnectionDetails() As String = Nothing
@@ -575,17 +573,17 @@ ErrHandler:
         Dim kvpVM As KeyValuePair(Of String, String)
         Dim dictcurrentusers As Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails) = Nothing
         Dim strVMName As String = String.Empty
-        Dim strStateChangedTime As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
         Dim strUpTime As String = String.Empty
-        Dim strCPUUsage As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
         Dim strMemoryUsage As String = String.Empty
         Dim strWindowsVersion As String
-        Dim state As String = ""
-        Dim highavailablity As String = ""
+        Dim strMemoryAvailable As String = ""
+        Dim strNotes As String = ""
         Dim strReplicationHealth As String = ""
-        Dim intSummaryStatus As Integer = 0
-        Dim i64hostCPUCount As UInt16 = 0
-        Dim i64hostMemoryUsage As UInt16 = 0
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim shtProcessorLoad As UInt16 = 0
+        Dim shtNumberOfProcessors As UInt16 = 0
         Try
             objManagementScope = Nothing
             objMngPath = Nothing
@@ -593,13 +591,13 @@ ErrHandler:
             Dim strMachine As String = mstrHostName
             Dim strDomain As String = mstrDomainName
 
-            iProcId = 0
-            Dim iProcCount As Integer = 0
+            lngPingStatus = 0
+            Dim intVMCount As Integer = 0
 
 
             ' A host that answers ping but fails the hosting or connection checks leaves
-            ' iProcCount at 0 and listVirtualMachine empty, so no rows are written.
-            If HyperVFunctions.IsHostPinging(strMachine, iProcId) = True Then
+            ' intVMCount at 0 and listVirtualMachine empty, so no rows are written.
+            If HyperVFunctions.IsHostPinging(strMachine, lngPingStatus) = True Then
 
                 If HyperVFunctions.IsHostingComputerSystem(strMachine, mstrUserName, mstrPassword, strDomain) = True Then
                     strWindowsVersion = HyperVFunctions.GetWindowsVersion(strMachine, mstrUserName, mstrPassword)
@@ -620,7 +618,7 @@ ErrHandler:
                         listVirtualMachine = HyperVFunctions.GetVMState(strMachine, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
 
                         If (Not listVirtualMachine Is Nothing) AndAlso (listVirtualMachine.Count > 0) Then
-                            iProcCount = listVirtualMachine.Count
+                            intVMCount = listVirtualMachine.Count
                         Else
                             Exit Sub
                         End If
@@ -630,31 +628,31 @@ ErrHandler:
 
 
             Else
-                HyperVFunctions.SetErrorInfo(strDatabaseName, strMachine, mstrTabName, mstrTabName, iProcId, "Unable to Bind to computer", mstrModuleName, "GetCurrentStatusReportForHost", "CurrentStatus", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strDatabaseName, strMachine, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", mstrModuleName, "GetCurrentStatusReportForHost", "CurrentStatus", TimeStamp)
 
                 Exit Sub
             End If
 
-            ' iProcCount includes the host's own entry, which never advances progress. For
+            ' intVMCount includes the host's own entry, which never advances progress. For
             ' example, a host plus three machines gives a maximum of 4 and a final value of 3.
-            objProcessingDlg.SetMaxProgressBarValue(iProcCount)
+            objProcessingDlg.SetMaxProgressBarValue(intVMCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
-            objProcessingDlg.SetProgress(intLoopIndex, iProcCount)
+            objProcessingDlg.SetProgress(intLoopIndex, intVMCount)
 
             If (ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB) Then
-                blnOpenTable = OpenConnection(objADRecordSet, strDatabaseName)
+                blnInsertConnOpen = OpenConnection(objInsertConnection, strDatabaseName)
 
-                blnTableOpen = OpenRecordSet(rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2", objADRecordSet, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertRsOpen = OpenRecordSet(rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2", objInsertConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
             Else
-                blnOpenTable = OpenDBConnectionEx(objADRecordSet, strDatabaseName)
+                blnInsertConnOpen = OpenDBConnectionEx(objInsertConnection, strDatabaseName)
 
-                blnTableOpen = OpenRecordsetEx(objADRecordSet, rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2")
+                blnInsertRsOpen = OpenRecordsetEx(objInsertConnection, rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2")
 
             End If
 
-            If blnOpenTable = True Then
-                If blnTableOpen Then
+            If blnInsertConnOpen = True Then
+                If blnInsertRsOpen Then
 
                     ' A single Try covers the whole machine loop. The first failing machine is
                     ' logged once and the remaining machines of the host are skipped.
@@ -677,22 +675,22 @@ ErrHandler:
 
 
                                     strUpTime = ""
-                                    strCPUUsage = ""
+                                    strHeartbeat = ""
                                     strMemoryUsage = ""
-                                    state = ""
-                                    strStateChangedTime = ""
+                                    strMemoryAvailable = ""
+                                    strGuestOperatingSystem = ""
 
-                                    intSummaryStatus = 0
-                                    i64hostMemoryUsage = 0
-                                    i64hostCPUCount = 0
-                                    highavailablity = ""
+                                    intAvailableMemoryBuffer = 0
+                                    shtNumberOfProcessors = 0
+                                    shtProcessorLoad = 0
+                                    strNotes = ""
                                     strReplicationHealth = ""
                                     dictcurrentusers = New Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
 
                                     Call HyperVFunctions.GetReplicationHealth(strMachine, strVMName, mstrUserName, mstrPassword, strReplicationHealth)
 
                                     If kvpVM.Value = "Running" Then
-                                        Call HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(arrVirtualConnectionDetails, objManagementScope, strUpTime, "", strCPUUsage, strMemoryUsage, state, strStateChangedTime, intSummaryStatus, i64hostMemoryUsage, i64hostCPUCount, highavailablity)
+                                        Call HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(arrVirtualConnectionDetails, objManagementScope, strUpTime, "", strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, shtNumberOfProcessors, shtProcessorLoad, strNotes)
                                         dictcurrentusers = HyperVFunctions.GetCurrentUsers(strVMName, mstrUserName, mstrPassword)
                                     End If
 
@@ -708,12 +706,12 @@ ErrHandler:
                                             rsVM("Host Name") = strMachine
                                             rsVM("VM Name") = strVMName
                                             rsVM("State") = kvpVM.Value
-                                            rsVM("CPU Usage (%)") = i64hostCPUCount
+                                            rsVM("CPU Usage (%)") = shtProcessorLoad
 
                                             If String.IsNullOrWhiteSpace(strMemoryUsage) = False Then
-                                                Dim cpuPercentageMemory As Double
-                                                Double.TryParse(strMemoryUsage, cpuPercentageMemory)
-                                                rsVM("Memory Usage (MB)") = cpuPercentageMemory
+                                                Dim dblMemoryUsage As Double
+                                                Double.TryParse(strMemoryUsage, dblMemoryUsage)
+                                                rsVM("Memory Usage (MB)") = dblMemoryUsage
                                             End If
 
                                             rsVM("Up Time") = strUpTime
@@ -728,12 +726,12 @@ ErrHandler:
                                         rsVM("Host Name") = strMachine
                                         rsVM("VM Name") = strVMName
                                         rsVM("State") = kvpVM.Value
-                                        rsVM("CPU Usage (%)") = i64hostCPUCount
+                                        rsVM("CPU Usage (%)") = shtProcessorLoad
 
                                         If String.IsNullOrWhiteSpace(strMemoryUsage) = False Then
-                                            Dim cpuPercentageMemory As Double
-                                            Double.TryParse(strMemoryUsage, cpuPercentageMemory)
-                                            rsVM("Memory Usage (MB)") = cpuPercentageMemory
+                                            Dim dblMemoryUsage As Double
+                                            Double.TryParse(strMemoryUsage, dblMemoryUsage)
+                                            rsVM("Memory Usage (MB)") = dblMemoryUsage
                                         End If
 
                                         rsVM("Up Time") = strUpTime
@@ -743,7 +741,7 @@ ErrHandler:
                                         rsVM.Update()
                                     End If
                                     intLoopIndex = intLoopIndex + 1
-                                    objProcessingDlg.SetProgress(intLoopIndex, iProcCount)
+                                    objProcessingDlg.SetProgress(intLoopIndex, intVMCount)
 
                                 End If
                             End If
@@ -761,9 +759,9 @@ ErrHandler:
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(objADRecordSet)
+                    CloseConnection(objInsertConnection)
                 Else
-                    CloseDBConnectionEx(objADRecordSet)
+                    CloseDBConnectionEx(objInsertConnection)
                 End If
             End If
         Catch ex As Exception
@@ -778,33 +776,33 @@ ErrHandler:
     Private Sub GetCurrentStatusReportforVM(ByVal strDatabaseName As String)
 
         Dim intLoopIndex As Integer = 0
-        Dim blnOpenTable As Boolean = False
-        Dim blnTableOpen As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim blnInsertRsOpen As Boolean = False
         Dim rsVM As Object = Nothing
-        Dim objADRecordSet As Object = Nothing
+        Dim objInsertConnection As Object = Nothing
         Dim iObjConnStatus As ApplicationState.ConnectionStatus = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
-        Dim objTblConnection As Object = Nothing
-        Dim blnOpenTblTable As Boolean = False
-        Dim blnTblTableOpen As Boolean = False
+        Dim objHostListConnection As Object = Nothing
+        Dim blnHostListConnOpen As Boolean = False
+        Dim blnHostListRsOpen As Boolean = False
         Dim objMngPath As ManagementPath = Nothing
-        Dim iProcId As Long
+        Dim lngPingStatus As Long
 
         Dim objManagementScope As System.Management.ManagementScope
         Dim arrVirtualConnectionDetails() As String = Nothing
         Dim listVirtualMachine As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Dim dictcurrentusers As Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails) = Nothing
         Dim intrecordcount As Integer = 0
-        Dim strStateChangedTime As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
         Dim strUpTime As String = String.Empty
-        Dim strCPUUsage As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
         Dim strMemoryUsage As String = String.Empty
         Dim strWindowsVersion As String
-        Dim state As String = ""
-        Dim highavailablity As String = ""
+        Dim strMemoryAvailable As String = ""
+        Dim strNotes As String = ""
         Dim strReplicationHealth As String = ""
-        Dim intSummaryStatus As Integer = 0
-        Dim i64hostCPUCount As UInt16 = 0
-        Dim i64hostMemoryUsage As UInt16 = 0
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim shtProcessorLoad As UInt16 = 0
+        Dim shtNumberOfProcessors As UInt16 = 0
         Try
             objManagementScope = Nothing
             objMngPath = Nothing
@@ -816,11 +814,11 @@ ErrHandler:
             Dim strVMName As String = mstrVMName
 
 
-            iProcId = 0
+            lngPingStatus = 0
 
 
 
-            If HyperVFunctions.IsHostPinging(strMachine, iProcId) = True Then
+            If HyperVFunctions.IsHostPinging(strMachine, lngPingStatus) = True Then
 
                 If HyperVFunctions.IsHostingComputerSystem(strMachine, mstrUserName, mstrPassword, strDomain) = True Then
                     strWindowsVersion = HyperVFunctions.GetWindowsVersion(strMachine, mstrUserName, mstrPassword)
@@ -852,7 +850,7 @@ ErrHandler:
 
                 End If
             Else
-                HyperVFunctions.SetErrorInfo(strDatabaseName, strMachine, mstrTabName, mstrTabName, iProcId, "Unable to Bind to computer", mstrModuleName, "GetCurrentStatusReportforVM", "CurrentStatus", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strDatabaseName, strMachine, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", mstrModuleName, "GetCurrentStatusReportforVM", "CurrentStatus", TimeStamp)
                 Exit Sub
             End If
 
@@ -861,19 +859,19 @@ ErrHandler:
             objProcessingDlg.SetProgress(intLoopIndex, intrecordcount)
 
             If (ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB) Then
-                blnOpenTable = OpenConnection(objADRecordSet, strDatabaseName)
+                blnInsertConnOpen = OpenConnection(objInsertConnection, strDatabaseName)
 
-                blnTableOpen = OpenRecordSet(rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2", objADRecordSet, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertRsOpen = OpenRecordSet(rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2", objInsertConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
             Else
-                blnOpenTable = OpenDBConnectionEx(objADRecordSet, strDatabaseName)
+                blnInsertConnOpen = OpenDBConnectionEx(objInsertConnection, strDatabaseName)
 
-                blnTableOpen = OpenRecordsetEx(objADRecordSet, rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2")
+                blnInsertRsOpen = OpenRecordsetEx(objInsertConnection, rsVM, "select * from " & GetSQLTablesPrefixName("CurrentStatus", TimeStamp) & "tblCurrentStatus where 1=2")
 
             End If
 
-            If blnOpenTable = True Then
-                If blnTableOpen Then
+            If blnInsertConnOpen = True Then
+                If blnInsertRsOpen Then
 
                     Try
                         If ApplicationState.GetInputState() <> 0 Then
@@ -894,15 +892,15 @@ ErrHandler:
 
 
                             strUpTime = ""
-                            strCPUUsage = ""
+                            strHeartbeat = ""
                             strMemoryUsage = ""
-                            state = ""
-                            strStateChangedTime = ""
+                            strMemoryAvailable = ""
+                            strGuestOperatingSystem = ""
 
-                            intSummaryStatus = 0
-                            i64hostMemoryUsage = 0
-                            i64hostCPUCount = 0
-                            highavailablity = ""
+                            intAvailableMemoryBuffer = 0
+                            shtNumberOfProcessors = 0
+                            shtProcessorLoad = 0
+                            strNotes = ""
                             strReplicationHealth = ""
                             dictcurrentusers = New Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
 
@@ -912,7 +910,7 @@ ErrHandler:
                             ' does not list this machine. The Catch below logs it, and no row is
                             ' written for the machine.
                             If listVirtualMachine(strVMName).ToString = "Running" Then
-                                Call HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(arrVirtualConnectionDetails, objManagementScope, strUpTime, "", strCPUUsage, strMemoryUsage, state, strStateChangedTime, intSummaryStatus, i64hostMemoryUsage, i64hostCPUCount, highavailablity)
+                                Call HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(arrVirtualConnectionDetails, objManagementScope, strUpTime, "", strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, shtNumberOfProcessors, shtProcessorLoad, strNotes)
                                 dictcurrentusers = HyperVFunctions.GetCurrentUsers(strVMName, mstrUserName, mstrPassword)
                             End If
 
@@ -928,12 +926,12 @@ ErrHandler:
                                     rsVM("Host Name") = strMachine
                                     rsVM("VM Name") = strVMName
                                     rsVM("State") = listVirtualMachine(strVMName).ToString
-                                    rsVM("CPU Usage (%)") = i64hostCPUCount
+                                    rsVM("CPU Usage (%)") = shtProcessorLoad
 
                                     If String.IsNullOrWhiteSpace(strMemoryUsage) = False Then
-                                        Dim cpuPercentageMemory As Double
-                                        Double.TryParse(strMemoryUsage, cpuPercentageMemory)
-                                        rsVM("Memory Usage (MB)") = cpuPercentageMemory
+                                        Dim dblMemoryUsage As Double
+                                        Double.TryParse(strMemoryUsage, dblMemoryUsage)
+                                        rsVM("Memory Usage (MB)") = dblMemoryUsage
                                     End If
                                     rsVM("Up Time") = strUpTime
                                     rsVM("Replication Health") = strReplicationHealth
@@ -946,12 +944,12 @@ ErrHandler:
                                 rsVM("Host Name") = strMachine
                                 rsVM("VM Name") = strVMName
                                 rsVM("State") = listVirtualMachine(strVMName).ToString
-                                rsVM("CPU Usage (%)") = i64hostCPUCount
+                                rsVM("CPU Usage (%)") = shtProcessorLoad
 
                                 If String.IsNullOrWhiteSpace(strMemoryUsage) = False Then
-                                    Dim cpuPercentageMemory As Double
-                                    Double.TryParse(strMemoryUsage, cpuPercentageMemory)
-                                    rsVM("Memory Usage (MB)") = cpuPercentageMemory
+                                    Dim dblMemoryUsage As Double
+                                    Double.TryParse(strMemoryUsage, dblMemoryUsage)
+                                    rsVM("Memory Usage (MB)") = dblMemoryUsage
                                 End If
 
                                 rsVM("Up Time") = strUpTime
@@ -979,9 +977,9 @@ ErrHandler:
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase() = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(objADRecordSet)
+                    CloseConnection(objInsertConnection)
                 Else
-                    CloseDBConnectionEx(objADRecordSet)
+                    CloseDBConnectionEx(objInsertConnection)
                 End If
             End If
 
