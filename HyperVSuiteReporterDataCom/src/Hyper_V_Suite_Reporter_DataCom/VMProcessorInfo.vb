@@ -369,34 +369,34 @@ ErrHandler:
         Dim varConnectionFM As Object = Nothing
         Dim strSQL As String
         Dim varConnection As Object = Nothing
-        Dim varConnectionProfile As Object = Nothing
+        Dim varConnectionHostList As Object = Nothing
         Dim blnConnectionOpened As Boolean = False
-        Dim blnConnectionProfileOpened As Boolean = False
+        Dim blnConnectionHostListOpened As Boolean = False
         Dim blnRecordSetOpened As Boolean = False
-        Dim blnRecordSetProfileOpened As Boolean = False
+        Dim blnRecordSetHostListOpened As Boolean = False
         Dim rsDetails As Object = Nothing
-        Dim rsDetailsProfile As Object = Nothing
-        Dim strListServersSQL As String = ""
-        Dim strWhereCondition As String
+        Dim rsDetailsHostList As Object = Nothing
+        Dim strHostListTable As String = ""
+        Dim strSourceDatabase As String
         Dim lngLastError As Long
 
-        Dim variantCheckVersion As String
+        Dim strWindowsVersion As String
         Dim objScope As System.Management.ManagementScope
         Dim objPath As ManagementPath
-        Dim conViewStatus As String
+        Dim strProcessorStatus As String
 
-        Dim strSummaryClockSpeed As String = String.Empty
-        Dim strSummaryRole As String = String.Empty
-        Dim strSummaryLoadPercentage As String = String.Empty
-        Dim strProcessorStatus As String = String.Empty
-        Dim strSummaryCharacteristics As String = String.Empty
-        Dim iNumOfProcessor As Integer = 0
-        Dim iNumOfProcessorPerSocket As UShort = 0
+        Dim strUpTime As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
+        Dim strMemoryUsage As String = String.Empty
+        Dim strMemoryAvailable As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim iNumberOfProcessors As UShort = 0
         Dim iNuofofNUMAnodes As UShort = 0
         Dim iNumOfSocket As UShort = 0
-        Dim iSocketCount As UShort = 0
-        Dim strSummaryExternalBusClockSpeed As String = String.Empty
-        Dim strVMSMTProcessorStatus As String = String.Empty
+        Dim iProcessorLoad As UShort = 0
+        Dim strCreationTime As String = String.Empty
+        Dim strNotes As String = String.Empty
         Dim strRole As String = String.Empty
         Dim strLoadPercentage As String = String.Empty
         Dim strCharacteristics As String = String.Empty
@@ -406,9 +406,9 @@ ErrHandler:
         Dim iVMReserve As ULong = 0
         Dim iVMRelativeWeight As UInteger = 0
         Dim blnEnableHWThread As Boolean
-        Dim strDomainNameProcessor As String
-        Dim conViewProcessor As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim strVMName2() As String = Nothing
+        Dim strHostListCondition As String
+        Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
+        Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
         ' Any exception outside the per-host Try ends the method through the Catch at the end,
         ' which records it against the domain. PrepareReport still saves the collection status
@@ -416,7 +416,7 @@ ErrHandler:
         Try
             conView = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
 
-            strDomainNameProcessor = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
+            strHostListCondition = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
 
             ' Option 0 scans the whole domain, 1 the hosts kept for the domain summary, and 2 one
             ' scan profile. Only option 2 narrows the filter by profile name.
@@ -432,40 +432,40 @@ ErrHandler:
                         'Retrieve the computers in the domain
                         HyperVFunctions.GetComputersInDomain(Me.mstrDomainName, strDatabaseName, "Processor", TimeStamp)
 
-                        strWhereCondition = strDatabaseName
+                        strSourceDatabase = strDatabaseName
 
-                        strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblServers"
+                        strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblServers"
 
                     Else 'Host Enumeration
 
-                        strWhereCondition = strDatabaseName
+                        strSourceDatabase = strDatabaseName
 
-                        strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblADServers"
+                        strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblADServers"
 
                     End If
 
                 Case 1 'Domain Summary Report Hosts
 
-                    strWhereCondition = strDatabaseName
+                    strSourceDatabase = strDatabaseName
 
-                    strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblDomainSummaryHostsList"
+                    strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblDomainSummaryHostsList"
 
                 Case 2 ' Profile
 
-                    strWhereCondition = strDatabaseName
+                    strSourceDatabase = strDatabaseName
 
-                    strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProfileComputerList"
+                    strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProfileComputerList"
 
-                    strDomainNameProcessor = strDomainNameProcessor & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
+                    strHostListCondition = strHostListCondition & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
 
             End Select
 
             ' The same filter goes to GetRecordCount below, so the progress maximum equals the
             ' number of rows this query returns.
-            strSQL = "SELECT * from " & strListServersSQL & " WHERE " & strDomainNameProcessor
+            strSQL = "SELECT * from " & strHostListTable & " WHERE " & strHostListCondition
 
             'Get number of records to process and set as one of progress bar value
-            iRecordCount = HyperVFunctions.GetRecordCount(strListServersSQL, strDatabaseName, "Processor", strDomainNameProcessor)
+            iRecordCount = HyperVFunctions.GetRecordCount(strHostListTable, strDatabaseName, "Processor", strHostListCondition)
 
             'Set maximum progress bar value 
             objProcessingDlg.SetMaxProgressBarValue(iRecordCount)
@@ -491,9 +491,9 @@ ErrHandler:
                 ' The host list is read through a second connection, read-only and forward-only,
                 ' while new rows go through varConnection.
                 If blnConnectionOpened And blnRecordSetOpened Then
-                    blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
+                    blnConnectionHostListOpened = mGlob.OpenConnection(varConnectionHostList, strDatabaseName)
 
-                    blnRecordSetProfileOpened = mGlob.OpenRecordSet(rsDetailsProfile, strSQL, varConnectionProfile, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                    blnRecordSetHostListOpened = mGlob.OpenRecordSet(rsDetailsHostList, strSQL, varConnectionHostList, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 End If
 
             Else
@@ -503,9 +503,9 @@ ErrHandler:
                 blnRecordSetOpened = mGlob.OpenRecordsetEx(varConnection, rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2")
 
                 If blnConnectionOpened And blnRecordSetOpened Then
-                    blnConnectionProfileOpened = mGlob.OpenDBConnectionEx(varConnectionProfile, strDatabaseName)
+                    blnConnectionHostListOpened = mGlob.OpenDBConnectionEx(varConnectionHostList, strDatabaseName)
 
-                    blnRecordSetProfileOpened = mGlob.OpenRecordsetEx(varConnectionProfile, rsDetailsProfile, strSQL)
+                    blnRecordSetHostListOpened = mGlob.OpenRecordsetEx(varConnectionHostList, rsDetailsHostList, strSQL)
                 End If
 
             End If
@@ -515,12 +515,12 @@ ErrHandler:
 
                 If blnRecordSetOpened = True Then
 
-                    If blnConnectionProfileOpened = True Then
+                    If blnConnectionHostListOpened = True Then
 
-                        If blnRecordSetProfileOpened = True Then
+                        If blnRecordSetHostListOpened = True Then
 
                             'Process each record
-                            Do While Not mblnReportCollectionCanceled And Not rsDetailsProfile.EOF
+                            Do While Not mblnReportCollectionCanceled And Not rsDetailsHostList.EOF
 
                                 ' Each host runs in its own Try, so one failing host is logged and
                                 ' the loop still advances the progress bar and moves to the next
@@ -542,9 +542,9 @@ ErrHandler:
                                     objScope = Nothing
                                     objPath = Nothing
 
-                                    strHostName = rsDetailsProfile("Host Name").Value
+                                    strHostName = rsDetailsHostList("Host Name").Value
 
-                                    strDomainName = rsDetailsProfile("Domain Name").Value
+                                    strDomainName = rsDetailsHostList("Domain Name").Value
 
                                     'Set progress information in the Progress Dialog
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(Me.mstrDomainName), vbNewLine, strHostName))
@@ -559,14 +559,14 @@ ErrHandler:
                                         ' error entry. Only a failed ping is logged below.
                                         If (HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True) Then
 
-                                            variantCheckVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                                            strWindowsVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
 
                                             ' Hosts whose version starts with 6.0 or 6.1 use the
                                             ' older root\virtualization namespace. Every other
                                             ' version string, including 6.2 and later, uses
                                             ' root\virtualization\v2. The same version string goes
                                             ' to GetVMState, so both choices follow one test.
-                                            If variantCheckVersion.StartsWith("6.0") = True Or variantCheckVersion.StartsWith("6.1") = True Then
+                                            If strWindowsVersion.StartsWith("6.0") = True Or strWindowsVersion.StartsWith("6.1") = True Then
 
                                                 objScope = New System.Management.ManagementScope(("\\" + (strHostName + "\root\virtualization")))
 
@@ -598,16 +598,16 @@ ErrHandler:
                                                 ' GetVMState maps machine name to state text. A
                                                 ' Nothing or empty result writes no rows for this
                                                 ' host.
-                                                conViewProcessor = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, variantCheckVersion, "", Nothing)
+                                                dictVMStates = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
 
-                                                If conViewProcessor IsNot Nothing Then
+                                                If dictVMStates IsNot Nothing Then
 
-                                                    If conViewProcessor.Count > 0 Then
+                                                    If dictVMStates.Count > 0 Then
 
                                                         ' Cancel is not checked inside this VM loop. A
                                                         ' cancel stops collection only after every VM of the
                                                         ' current host has been written.
-                                                        For Each pair As KeyValuePair(Of String, String) In conViewProcessor
+                                                        For Each pair As KeyValuePair(Of String, String) In dictVMStates
 
                                                             strVMName = pair.Key
 
@@ -621,40 +621,40 @@ ErrHandler:
 
                                                                 rsDetails("Domain Name") = strDomainName
 
-                                                                strVMName2 = Nothing
+                                                                strVMNames = Nothing
                                                                 ' GetSummaryInformation takes an array of names, so
                                                                 ' the one VM name is wrapped in a one-element array.
                                                                 ' GetProcessorInformation takes element 0.
-                                                                strVMName2 = {strVMName}
+                                                                strVMNames = {strVMName}
 
                                                                 ' Every output is cleared before each VM, because
                                                                 ' the two summary lookups below run only for running
                                                                 ' machines. Without this, a stopped VM would carry
                                                                 ' the previous VM's numbers.
-                                                                strSummaryClockSpeed = ""
-                                                                strSummaryRole = ""
-                                                                strSummaryLoadPercentage = ""
-                                                                strProcessorStatus = ""
-                                                                strSummaryCharacteristics = ""
-                                                                iNumOfProcessor = 0
-                                                                iNumOfProcessorPerSocket = 0
-                                                                iSocketCount = 0
-                                                                strSummaryExternalBusClockSpeed = ""
-                                                                strVMSMTProcessorStatus = ""
+                                                                strUpTime = ""
+                                                                strHeartbeat = ""
+                                                                strMemoryUsage = ""
+                                                                strMemoryAvailable = ""
+                                                                strGuestOperatingSystem = ""
+                                                                intAvailableMemoryBuffer = 0
+                                                                iNumberOfProcessors = 0
+                                                                iProcessorLoad = 0
+                                                                strCreationTime = ""
+                                                                strNotes = ""
                                                                 iNuofofNUMAnodes = 0
                                                                 iVMLimit = 0
                                                                 iVMReserve = 0
                                                                 iVMRelativeWeight = 0
                                                                 iNumOfSocket = 0
-                                                                conViewStatus = ""
+                                                                strProcessorStatus = ""
 
-                                                                HyperVFunctions.GetVMProcessorStatus(strHostName, strVMName, mstrUserName, mstrPassword, conViewStatus)
+                                                                HyperVFunctions.GetVMProcessorStatus(strHostName, strVMName, mstrUserName, mstrPassword, strProcessorStatus)
                                                                 ' Only running machines get summary, limit, reserve,
                                                                 ' weight and socket data. Status, NUMA node count
                                                                 ' and processor info are read for every VM.
                                                                 If pair.Value = "Running" Then
-                                                                    VMSummaryInformation.GetSummaryInformation(strVMName2, objScope, strSummaryClockSpeed, strSummaryExternalBusClockSpeed, strSummaryRole, strSummaryLoadPercentage, strProcessorStatus, strSummaryCharacteristics, iNumOfProcessor, iNumOfProcessorPerSocket, iSocketCount, strVMSMTProcessorStatus)
-                                                                    VMSummaryInformation.GetProcessorInformation(strVMName2(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                                                    VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
+                                                                    VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
                                                                 End If
 
                                                                 iNuofofNUMAnodes = HyperVFunctions.GetNumberofNUMAnodes(strHostName, strVMName, mstrUserName, mstrPassword)
@@ -672,13 +672,13 @@ ErrHandler:
                                                                 ' processor columns stay unset.
                                                                 If (pair.Value = "Running") Then
 
-                                                                    rsDetails("Number of Processors") = iNumOfProcessorPerSocket.ToString
+                                                                    rsDetails("Number of Processors") = iNumberOfProcessors.ToString
 
                                                                     rsDetails("Role") = strRole
 
                                                                     rsDetails("Characteristics") = strCharacteristics
 
-                                                                    rsDetails("Status") = conViewStatus
+                                                                    rsDetails("Status") = strProcessorStatus
 
                                                                     rsDetails("CurrentClockSpeed") = strCurrentclockSpeed
 
@@ -735,32 +735,32 @@ ErrHandler:
                                 objProcessingDlg.SetProgress(iCurrentRow, iRecordCount)
 
                                 ' move to the next record
-                                rsDetailsProfile.MoveNext()
+                                rsDetailsHostList.MoveNext()
 
                             Loop
 
                             'Close recordset and connection symbols
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                                mGlob.CloseRecordset(rsDetailsProfile, True)
+                                mGlob.CloseRecordset(rsDetailsHostList, True)
 
                             Else
 
-                                mGlob.CloseRecordsetEx(rsDetailsProfile)
+                                mGlob.CloseRecordsetEx(rsDetailsHostList)
 
                             End If
 
                         End If
 
-                        ' The profile connection is closed whenever it opened, even if its
+                        ' The host-list connection is closed whenever it opened, even if its
                         ' recordset did not.
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                            mGlob.CloseConnection(varConnectionProfile)
+                            mGlob.CloseConnection(varConnectionHostList)
 
                         Else
 
-                            mGlob.CloseDBConnectionEx(varConnectionProfile)
+                            mGlob.CloseDBConnectionEx(varConnectionHostList)
 
                         End If
 
@@ -805,36 +805,36 @@ ErrHandler:
         ' method. An empty machine list ends it with no entry.
         Dim rsDetails As Object = Nothing
         Dim varConnection As Object = Nothing
-        Dim varConnectionProfile As Object = Nothing
+        Dim varConnectionHostList As Object = Nothing
         Dim lngLastError As Long
         Dim strDomainNameProcessor As String
         Dim iTotalRecords As Integer
         Dim iCurrentRecord As Integer
         Dim blnConnectionOpened As Boolean = False
-        Dim blnConnectionProfileOpened As Boolean = False
+        Dim blnConnectionHostListOpened As Boolean = False
         Dim blnRecordSetOpened As Boolean = False
-        Dim blnRecordSetProfileOpened As Boolean = False
+        Dim blnRecordSetHostListOpened As Boolean = False
 
-        Dim variantCheckVersion As String
+        Dim strWindowsVersion As String
         Dim objScope As System.Management.ManagementScope
         Dim objPath As System.Management.ManagementPath
-        Dim conViewStatus As String
+        Dim strProcessorStatus As String
         Dim conView As ApplicationState.ConnectionStatus
         Dim strHostNameProcessor As String
 
         Dim strVMNameProcessor As String = String.Empty
-        Dim strSummaryClockSpeed As String = String.Empty
-        Dim strSummaryRole As String = String.Empty
-        Dim strSummaryLoadPercentage As String = String.Empty
-        Dim strProcessorStatus As String = String.Empty
-        Dim strSummaryCharacteristics As String = String.Empty
-        Dim iNumOfProcessor As Integer = 0
-        Dim iNumOfProcessorPerSocket As UShort = 0
+        Dim strUpTime As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
+        Dim strMemoryUsage As String = String.Empty
+        Dim strMemoryAvailable As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim iNumberOfProcessors As UShort = 0
         Dim iNuofofNUMAnodes As UShort = 0
         Dim iNumOfSocket As UShort = 0
-        Dim iSocketCount As UShort = 0
-        Dim strSummaryExternalBusClockSpeed As String = String.Empty
-        Dim strVMSMTProcessorStatus As String = String.Empty
+        Dim iProcessorLoad As UShort = 0
+        Dim strCreationTime As String = String.Empty
+        Dim strNotes As String = String.Empty
         Dim strRole As String = String.Empty
         Dim strLoadPercentage As String = String.Empty
         Dim strCharacteristics As String = String.Empty
@@ -846,8 +846,8 @@ ErrHandler:
         Dim blnEnableHWThread As Boolean
         ' The dictionary starts empty, so when the host fails IsHostingComputerSystem or the scope
         ' does not connect, control falls through and the VM loop runs zero times.
-        Dim conViewProcessor As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim strVMName2() As String = Nothing
+        Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
+        Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
 
         Try
@@ -865,10 +865,10 @@ ErrHandler:
 
                 If (HyperVFunctions.IsHostingComputerSystem(strHostNameProcessor, mstrUserName, mstrPassword, strDomainNameProcessor) = True) Then
 
-                    variantCheckVersion = HyperVFunctions.GetWindowsVersion(strHostNameProcessor, mstrUserName, mstrPassword)
+                    strWindowsVersion = HyperVFunctions.GetWindowsVersion(strHostNameProcessor, mstrUserName, mstrPassword)
 
                     'Define the scopes and paths
-                    If variantCheckVersion.StartsWith("6.0") = True Or variantCheckVersion.StartsWith("6.1") = True Then
+                    If strWindowsVersion.StartsWith("6.0") = True Or strWindowsVersion.StartsWith("6.1") = True Then
 
                         objScope = New System.Management.ManagementScope(("\\" + (strHostNameProcessor + "\root\virtualization")))
 
@@ -891,12 +891,12 @@ ErrHandler:
                     'Check what we have connected
                     If (objScope.IsConnected = True) Then
 
-                        conViewProcessor = HyperVFunctions.GetVMState(strHostNameProcessor, mstrUserName, mstrPassword, variantCheckVersion, "", Nothing)
+                        dictVMStates = HyperVFunctions.GetVMState(strHostNameProcessor, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
 
-                        If conViewProcessor IsNot Nothing AndAlso conViewProcessor.Count > 0 Then
+                        If dictVMStates IsNot Nothing AndAlso dictVMStates.Count > 0 Then
                             ' The progress maximum counts every machine entry, including the
                             ' host's own entry that is skipped below.
-                            iTotalRecords = conViewProcessor.Count
+                            iTotalRecords = dictVMStates.Count
                         Else
                             Exit Sub
                         End If
@@ -945,7 +945,7 @@ ErrHandler:
 
                         End If
 
-                        For Each pair As KeyValuePair(Of String, String) In conViewProcessor
+                        For Each pair As KeyValuePair(Of String, String) In dictVMStates
 
                             ' After a cancel, the loop keeps iterating but writes nothing, and
                             ' progress still reaches the full count.
@@ -957,31 +957,31 @@ ErrHandler:
                                     rsDetails.AddNew()
                                     rsDetails("Domain Name") = strDomainNameProcessor
 
-                                    strVMName2 = Nothing
-                                    strVMName2 = {strVMNameProcessor}
+                                    strVMNames = Nothing
+                                    strVMNames = {strVMNameProcessor}
 
-                                    strSummaryClockSpeed = ""
-                                    strSummaryRole = ""
-                                    strSummaryLoadPercentage = ""
-                                    strProcessorStatus = ""
-                                    strSummaryCharacteristics = ""
-                                    iNumOfProcessor = 0
-                                    iNumOfProcessorPerSocket = 0
-                                    iSocketCount = 0
-                                    strSummaryExternalBusClockSpeed = ""
-                                    strVMSMTProcessorStatus = ""
+                                    strUpTime = ""
+                                    strHeartbeat = ""
+                                    strMemoryUsage = ""
+                                    strMemoryAvailable = ""
+                                    strGuestOperatingSystem = ""
+                                    intAvailableMemoryBuffer = 0
+                                    iNumberOfProcessors = 0
+                                    iProcessorLoad = 0
+                                    strCreationTime = ""
+                                    strNotes = ""
                                     iNuofofNUMAnodes = 0
                                     iVMLimit = 0
                                     iVMReserve = 0
                                     iVMRelativeWeight = 0
                                     iNumOfSocket = 0
-                                    conViewStatus = ""
+                                    strProcessorStatus = ""
 
-                                    HyperVFunctions.GetVMProcessorStatus(strHostNameProcessor, strVMNameProcessor, mstrUserName, mstrPassword, conViewStatus)
+                                    HyperVFunctions.GetVMProcessorStatus(strHostNameProcessor, strVMNameProcessor, mstrUserName, mstrPassword, strProcessorStatus)
 
                                     If pair.Value = "Running" Then
-                                        VMSummaryInformation.GetSummaryInformation(strVMName2, objScope, strSummaryClockSpeed, strSummaryExternalBusClockSpeed, strSummaryRole, strSummaryLoadPercentage, strProcessorStatus, strSummaryCharacteristics, iNumOfProcessor, iNumOfProcessorPerSocket, iSocketCount, strVMSMTProcessorStatus)
-                                        VMSummaryInformation.GetProcessorInformation(strVMName2(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                        VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
+                                        VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
                                     End If
 
                                     iNuofofNUMAnodes = HyperVFunctions.GetNumberofNUMAnodes(strHostNameProcessor, strVMNameProcessor, mstrUserName, mstrPassword)
@@ -994,10 +994,10 @@ ErrHandler:
 
                                     If (pair.Value = "Running") Then
 
-                                        rsDetails("Number of Processors") = iNumOfProcessorPerSocket.ToString
+                                        rsDetails("Number of Processors") = iNumberOfProcessors.ToString
                                         rsDetails("Role") = strRole
                                         rsDetails("Characteristics") = strCharacteristics
-                                        rsDetails("Status") = conViewStatus
+                                        rsDetails("Status") = strProcessorStatus
                                         rsDetails("CurrentClockSpeed") = strCurrentclockSpeed
                                         rsDetails("ExternalBusClockSpeed") = strExternalBusClockSpeed
                                         rsDetails("LoadPercentage") = strLoadPercentage
@@ -1070,35 +1070,35 @@ ErrHandler:
         ' only for the VM's state.
         Dim rsDetails As Object = Nothing
         Dim varConnection As Object = Nothing
-        Dim varConnectionProfile As Object = Nothing
+        Dim varConnectionHostList As Object = Nothing
         Dim lngLastError As Long
         Dim strDomainNameProcessor As String
         Dim iTotalRecords As Integer
         Dim iCurrentRecord As Integer
         Dim blnConnectionOpened As Boolean = False
-        Dim blnConnectionProfileOpened As Boolean = False
+        Dim blnConnectionHostListOpened As Boolean = False
         Dim blnRecordSetOpened As Boolean = False
-        Dim blnRecordSetProfileOpened As Boolean = False
+        Dim blnRecordSetHostListOpened As Boolean = False
 
         Dim objScope As System.Management.ManagementScope
         Dim objPath As System.Management.ManagementPath
         Dim strWindowsBuildNoProcessor As String
-        Dim conViewStatus As String
+        Dim strProcessorStatus As String
         Dim conView As ApplicationState.ConnectionStatus
         Dim strHostNameProcessor As String
 
-        Dim strSummaryClockSpeed As String = String.Empty
-        Dim strSummaryRole As String = String.Empty
-        Dim strSummaryLoadPercentage As String = String.Empty
-        Dim strProcessorStatus As String = String.Empty
-        Dim strSummaryCharacteristics As String = String.Empty
-        Dim iNumOfProcessor As Integer = 0
-        Dim iNumOfProcessorPerSocket As UShort = 0
+        Dim strUpTime As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
+        Dim strMemoryUsage As String = String.Empty
+        Dim strMemoryAvailable As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim iNumberOfProcessors As UShort = 0
         Dim iNuofofNUMAnodes As UShort = 0
         Dim iNumOfSocket As UShort = 0
-        Dim iSocketCount As UShort = 0
-        Dim strSummaryExternalBusClockSpeed As String = String.Empty
-        Dim strVMSMTProcessorStatus As String = String.Empty
+        Dim iProcessorLoad As UShort = 0
+        Dim strCreationTime As String = String.Empty
+        Dim strNotes As String = String.Empty
         Dim strRole As String = String.Empty
         Dim strLoadPercentage As String = String.Empty
         Dim strCharacteristics As String = String.Empty
@@ -1111,7 +1111,7 @@ ErrHandler:
         ' The dictionary starts empty, so a host that fails IsHostingComputerSystem falls through
         ' to the state lookup below. That lookup then throws, and the catch logs it.
         Dim conVFView As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim strVMName2() As String = Nothing
+        Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
 
         Try
@@ -1225,32 +1225,32 @@ ErrHandler:
                             rsDetails.AddNew()
                             rsDetails("Domain Name") = strDomainNameProcessor
 
-                            strVMName2 = Nothing
-                            strVMName2 = {mstrVMName}
+                            strVMNames = Nothing
+                            strVMNames = {mstrVMName}
 
-                            strSummaryClockSpeed = ""
-                            strSummaryRole = ""
-                            strSummaryLoadPercentage = ""
-                            strProcessorStatus = ""
-                            strSummaryCharacteristics = ""
-                            iNumOfProcessor = 0
-                            iNumOfProcessorPerSocket = 0
-                            iSocketCount = 0
-                            strSummaryExternalBusClockSpeed = ""
-                            strVMSMTProcessorStatus = ""
+                            strUpTime = ""
+                            strHeartbeat = ""
+                            strMemoryUsage = ""
+                            strMemoryAvailable = ""
+                            strGuestOperatingSystem = ""
+                            intAvailableMemoryBuffer = 0
+                            iNumberOfProcessors = 0
+                            iProcessorLoad = 0
+                            strCreationTime = ""
+                            strNotes = ""
                             iNuofofNUMAnodes = 0
                             iVMLimit = 0
                             iVMReserve = 0
                             iVMRelativeWeight = 0
                             iNumOfSocket = 0
-                            conViewStatus = ""
+                            strProcessorStatus = ""
 
-                            HyperVFunctions.GetVMProcessorStatus(strHostNameProcessor, mstrVMName, mstrUserName, mstrPassword, conViewStatus)
+                            HyperVFunctions.GetVMProcessorStatus(strHostNameProcessor, mstrVMName, mstrUserName, mstrPassword, strProcessorStatus)
                             ' Item throws KeyNotFoundException when mstrVMName is not among the
                             ' host's machines, and the catch below logs it.
                             If conVFView.Item(mstrVMName).ToString = "Running" Then
-                                VMSummaryInformation.GetSummaryInformation(strVMName2, objScope, strSummaryClockSpeed, strSummaryExternalBusClockSpeed, strSummaryRole, strSummaryLoadPercentage, strProcessorStatus, strSummaryCharacteristics, iNumOfProcessor, iNumOfProcessorPerSocket, iSocketCount, strVMSMTProcessorStatus)
-                                VMSummaryInformation.GetProcessorInformation(strVMName2(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
+                                VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
                             End If
 
                             iNuofofNUMAnodes = HyperVFunctions.GetNumberofNUMAnodes(strHostNameProcessor, mstrVMName, mstrUserName, mstrPassword)
@@ -1264,10 +1264,10 @@ ErrHandler:
 
                             If conVFView.Item(mstrVMName).ToString = "Running" Then
 
-                                rsDetails("Number of Processors") = iNumOfProcessorPerSocket.ToString
+                                rsDetails("Number of Processors") = iNumberOfProcessors.ToString
                                 rsDetails("Role") = strRole
                                 rsDetails("Characteristics") = strCharacteristics
-                                rsDetails("Status") = conViewStatus
+                                rsDetails("Status") = strProcessorStatus
                                 rsDetails("CurrentClockSpeed") = strCurrentclockSpeed
                                 rsDetails("ExternalBusClockSpeed") = strExternalBusClockSpeed
                                 rsDetails("LoadPercentage") = strLoadPercentage
@@ -1339,26 +1339,26 @@ ErrHandler:
         Dim varConnectionFM As Object = Nothing
         Dim strSQL As String
         Dim varConnection As Object = Nothing
-        Dim varConnectionProfile As Object = Nothing
+        Dim varConnectionHostList As Object = Nothing
         Dim blnConnectionOpened As Boolean = False
-        Dim blnConnectionProfileOpened As Boolean = False
+        Dim blnConnectionHostListOpened As Boolean = False
         Dim blnRecordSetOpened As Boolean = False
-        Dim blnRecordSetProfileOpened As Boolean = False
+        Dim blnRecordSetHostListOpened As Boolean = False
         Dim rsDetails As Object = Nothing
-        Dim rsDetailsProfile As Object = Nothing
-        Dim strListServersSQL As String = ""
-        Dim strWhereCondition As String
+        Dim rsDetailsHostList As Object = Nothing
+        Dim strHostListTable As String = ""
+        Dim strSourceDatabase As String
         Dim lngLastError As Long
 
-        Dim variantCheckVersion As String
+        Dim strWindowsVersion As String
         Dim objScope As System.Management.ManagementScope
         Dim objPath As ManagementPath
-        Dim conViewStatus As String = String.Empty
+        Dim strProcessorStatus As String = String.Empty
 
-        Dim strDomainNameProcessor As String
+        Dim strHostListCondition As String
         Dim strVMNameProcessor As String = String.Empty
-        Dim conViewProcessor As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim strVMName2() As String = Nothing
+        Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
+        Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
         Dim intCount As ULong = 0
         Dim intCount1 As ULong = 0
@@ -1366,29 +1366,29 @@ ErrHandler:
 
         Try
             conView = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
-            strDomainNameProcessor = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
+            strHostListCondition = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
             Select Case iScanOption
                 Case 0 ' Entire Domain 
                     If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then 'Active Directory Mode
                         'Retrieve the computers in the domain
                         HyperVFunctions.GetComputersInDomain(Me.mstrDomainName, strDatabaseName, "Processor", TimeStamp)
-                        strWhereCondition = strDatabaseName
-                        strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblServers"
+                        strSourceDatabase = strDatabaseName
+                        strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblServers"
                     Else 'Host Enumeration
-                        strWhereCondition = strDatabaseName
-                        strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblADServers"
+                        strSourceDatabase = strDatabaseName
+                        strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblADServers"
                     End If
                 Case 1 'Domain Summary Report Hosts
-                    strWhereCondition = strDatabaseName
-                    strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblDomainSummaryHostsList"
+                    strSourceDatabase = strDatabaseName
+                    strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblDomainSummaryHostsList"
                 Case 2 ' Profile
-                    strWhereCondition = strDatabaseName
-                    strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProfileComputerList"
-                    strDomainNameProcessor = strDomainNameProcessor & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
+                    strSourceDatabase = strDatabaseName
+                    strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProfileComputerList"
+                    strHostListCondition = strHostListCondition & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
             End Select
-            strSQL = "SELECT * from " & strListServersSQL & " WHERE " & strDomainNameProcessor
+            strSQL = "SELECT * from " & strHostListTable & " WHERE " & strHostListCondition
             'Get number of records to process and set as one of progress bar value
-            iRecordCount = HyperVFunctions.GetRecordCount(strListServersSQL, strDatabaseName, "Processor", strDomainNameProcessor)
+            iRecordCount = HyperVFunctions.GetRecordCount(strHostListTable, strDatabaseName, "Processor", strHostListCondition)
             'Set maximum progress bar value 
             objProcessingDlg.SetMaxProgressBarValue(iRecordCount)
             'Set progress information in the Progress Dialog
@@ -1399,24 +1399,24 @@ ErrHandler:
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordSet(rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2", varConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 If blnConnectionOpened And blnRecordSetOpened Then
-                    blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
-                    blnRecordSetProfileOpened = mGlob.OpenRecordSet(rsDetailsProfile, strSQL, varConnectionProfile, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                    blnConnectionHostListOpened = mGlob.OpenConnection(varConnectionHostList, strDatabaseName)
+                    blnRecordSetHostListOpened = mGlob.OpenRecordSet(rsDetailsHostList, strSQL, varConnectionHostList, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 End If
             Else
                 blnConnectionOpened = mGlob.OpenDBConnectionEx(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordsetEx(varConnection, rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2")
                 If blnConnectionOpened And blnRecordSetOpened Then
-                    blnConnectionProfileOpened = mGlob.OpenDBConnectionEx(varConnectionProfile, strDatabaseName)
-                    blnRecordSetProfileOpened = mGlob.OpenRecordsetEx(varConnectionProfile, rsDetailsProfile, strSQL)
+                    blnConnectionHostListOpened = mGlob.OpenDBConnectionEx(varConnectionHostList, strDatabaseName)
+                    blnRecordSetHostListOpened = mGlob.OpenRecordsetEx(varConnectionHostList, rsDetailsHostList, strSQL)
                 End If
             End If
             'To check if recordset and collection is OPen.
             If blnConnectionOpened = True Then
                 If blnRecordSetOpened = True Then
-                    If blnConnectionProfileOpened = True Then
-                        If blnRecordSetProfileOpened = True Then
+                    If blnConnectionHostListOpened = True Then
+                        If blnRecordSetHostListOpened = True Then
                             'Process each record
-                            Do While Not mblnReportCollectionCanceled And Not rsDetailsProfile.EOF
+                            Do While Not mblnReportCollectionCanceled And Not rsDetailsHostList.EOF
                                 Try
                                     If ApplicationState.GetInputState() <> 0 Then
                                         'Display processing information on progress dialog
@@ -1424,8 +1424,8 @@ ErrHandler:
                                     End If
                                     objScope = Nothing
                                     objPath = Nothing
-                                    strHostName = rsDetailsProfile("Host Name").Value
-                                    strDomainName = rsDetailsProfile("Domain Name").Value
+                                    strHostName = rsDetailsHostList("Host Name").Value
+                                    strDomainName = rsDetailsHostList("Domain Name").Value
                                     'Set progress information in the Progress Dialog
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(Me.mstrDomainName), vbNewLine, strHostName))
                                     'Check whether the host is reachable
@@ -1447,11 +1447,11 @@ ErrHandler:
                                             If (objScope.IsConnected = True) Then
                                                 ' The version is read only after the scope connects,
                                                 ' and only GetVMState uses it.
-                                                variantCheckVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
-                                                conViewProcessor = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, variantCheckVersion, "", Nothing)
-                                                If conViewProcessor IsNot Nothing Then
-                                                    If conViewProcessor.Count > 0 Then
-                                                        For Each pair As KeyValuePair(Of String, String) In conViewProcessor
+                                                strWindowsVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                                                dictVMStates = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
+                                                If dictVMStates IsNot Nothing Then
+                                                    If dictVMStates.Count > 0 Then
+                                                        For Each pair As KeyValuePair(Of String, String) In dictVMStates
                                                             strVMNameProcessor = pair.Key
                                                             ' The host's own entry is skipped by the same exact,
                                                             ' case-sensitive match as in the Summary scan.
@@ -1459,9 +1459,9 @@ ErrHandler:
                                                                 rsDetails.AddNew()
                                                                 rsDetails("Domain Name") = strDomainName
 
-                                                                strVMName2 = Nothing
-                                                                strVMName2 = {strVMNameProcessor}
-                                                                conViewStatus = ""
+                                                                strVMNames = Nothing
+                                                                strVMNames = {strVMNameProcessor}
+                                                                strProcessorStatus = ""
                                                                 intCount = 0
                                                                 intCount1 = 0
                                                                 intNoOfMemoryAsNuma = 0
@@ -1507,19 +1507,19 @@ ErrHandler:
                                 'Set the progress bar value in the Progress Dialog
                                 objProcessingDlg.SetProgress(iCurrentRow, iRecordCount)
                                 ' move to the next record
-                                rsDetailsProfile.MoveNext()
+                                rsDetailsHostList.MoveNext()
                             Loop
                             'Close recordset and connection symbols
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                                mGlob.CloseRecordset(rsDetailsProfile, True)
+                                mGlob.CloseRecordset(rsDetailsHostList, True)
                             Else
-                                mGlob.CloseRecordsetEx(rsDetailsProfile)
+                                mGlob.CloseRecordsetEx(rsDetailsHostList)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                            mGlob.CloseConnection(varConnectionProfile)
+                            mGlob.CloseConnection(varConnectionHostList)
                         Else
-                            mGlob.CloseDBConnectionEx(varConnectionProfile)
+                            mGlob.CloseDBConnectionEx(varConnectionHostList)
                         End If
                     End If
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
@@ -1548,26 +1548,26 @@ ErrHandler:
         ' machine list ends with no entry.
         Dim rsDetails As Object = Nothing
         Dim varConnection As Object = Nothing
-        Dim varConnectionProfile As Object = Nothing
+        Dim varConnectionHostList As Object = Nothing
         Dim lngLastError As Long
         Dim strDomainNameProcessor As String
         Dim iTotalRecords As Integer
         Dim iCurrentRecord As Integer
         Dim blnConnectionOpened As Boolean = False
-        Dim blnConnectionProfileOpened As Boolean = False
+        Dim blnConnectionHostListOpened As Boolean = False
         Dim blnRecordSetOpened As Boolean = False
-        Dim blnRecordSetProfileOpened As Boolean = False
+        Dim blnRecordSetHostListOpened As Boolean = False
 
-        Dim variantCheckVersion As String
+        Dim strWindowsVersion As String
         Dim objScope As System.Management.ManagementScope
         Dim objPath As System.Management.ManagementPath
-        Dim conViewStatus As String = String.Empty
+        Dim strProcessorStatus As String = String.Empty
         Dim conView As ApplicationState.ConnectionStatus
 
         Dim strHostNameProcessor As String
         Dim strVMNameProcessor As String = String.Empty
-        Dim conViewProcessor As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim strVMName2() As String = Nothing
+        Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
+        Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
         Dim intCount As ULong = 0
         Dim intCount1 As ULong = 0
@@ -1597,13 +1597,13 @@ ErrHandler:
                     objScope.Connect()
                     'Check what we have connected
                     If (objScope.IsConnected = True) Then
-                        variantCheckVersion = HyperVFunctions.GetWindowsVersion(strHostNameProcessor, mstrUserName, mstrPassword)
-                        conViewProcessor = HyperVFunctions.GetVMState(strHostNameProcessor, mstrUserName, mstrPassword, variantCheckVersion, "", Nothing)
+                        strWindowsVersion = HyperVFunctions.GetWindowsVersion(strHostNameProcessor, mstrUserName, mstrPassword)
+                        dictVMStates = HyperVFunctions.GetVMState(strHostNameProcessor, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
 
-                        If conViewProcessor IsNot Nothing AndAlso conViewProcessor.Count > 0 Then
+                        If dictVMStates IsNot Nothing AndAlso dictVMStates.Count > 0 Then
                             ' The progress maximum counts every machine entry, including the
                             ' skipped host entry.
-                            iTotalRecords = conViewProcessor.Count
+                            iTotalRecords = dictVMStates.Count
                         Else
                             Exit Sub
                         End If
@@ -1652,7 +1652,7 @@ ErrHandler:
 
                         End If
 
-                        For Each pair As KeyValuePair(Of String, String) In conViewProcessor
+                        For Each pair As KeyValuePair(Of String, String) In dictVMStates
 
                             ' After a cancel, entries are still iterated but not written, and
                             ' progress still advances.
@@ -1662,10 +1662,10 @@ ErrHandler:
                                     rsDetails.AddNew()
                                     rsDetails("Domain Name") = strDomainNameProcessor
 
-                                    strVMName2 = Nothing
-                                    strVMName2 = {strVMNameProcessor}
+                                    strVMNames = Nothing
+                                    strVMNames = {strVMNameProcessor}
 
-                                    conViewStatus = ""
+                                    strProcessorStatus = ""
                                     intCount = 0
                                     intCount1 = 0
                                     intNoOfMemoryAsNuma = 0
@@ -1743,25 +1743,25 @@ ErrHandler:
         ' Writes one NUMA row for mstrVMName on mstrHostName.
         Dim rsDetails As Object = Nothing
         Dim varConnection As Object = Nothing
-        Dim varConnectionProfile As Object = Nothing
+        Dim varConnectionHostList As Object = Nothing
         Dim lngLastError As Long
         Dim strDomainNameProcessor As String
         Dim iTotalRecords As Integer
         Dim iCurrentRecord As Integer
         Dim blnConnectionOpened As Boolean = False
-        Dim blnConnectionProfileOpened As Boolean = False
+        Dim blnConnectionHostListOpened As Boolean = False
         Dim blnRecordSetOpened As Boolean = False
-        Dim blnRecordSetProfileOpened As Boolean = False
+        Dim blnRecordSetHostListOpened As Boolean = False
 
         Dim objScope As System.Management.ManagementScope
         Dim objPath As System.Management.ManagementPath
-        Dim conViewStatus As String = String.Empty
+        Dim strProcessorStatus As String = String.Empty
         Dim conView As ApplicationState.ConnectionStatus
 
         Dim strWindowsBuildNoProcessor As String
         Dim strHostNameProcessor As String
         Dim conVFView As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim strVMName2() As String = Nothing
+        Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
         Dim intCount As ULong = 0
         Dim intCount1 As ULong = 0
@@ -1856,10 +1856,10 @@ ErrHandler:
                             rsDetails.AddNew()
                             rsDetails("Domain Name") = strDomainNameProcessor
 
-                            strVMName2 = Nothing
-                            strVMName2 = {mstrVMName}
+                            strVMNames = Nothing
+                            strVMNames = {mstrVMName}
 
-                            conViewStatus = ""
+                            strProcessorStatus = ""
                             intCount = 0
                             intCount1 = 0
                             intNoOfMemoryAsNuma = 0
@@ -1941,15 +1941,15 @@ ErrHandler:
         Dim varConnectionFM As Object = Nothing
         Dim strSQL As String
         Dim varConnection As Object = Nothing
-        Dim varConnectionProfile As Object = Nothing
+        Dim varConnectionHostList As Object = Nothing
         Dim blnConnectionOpened As Boolean = False
-        Dim blnConnectionProfileOpened As Boolean = False
+        Dim blnConnectionHostListOpened As Boolean = False
         Dim blnRecordSetOpened As Boolean = False
-        Dim blnRecordSetProfileOpened As Boolean = False
+        Dim blnRecordSetHostListOpened As Boolean = False
         Dim rsDetails As Object = Nothing
-        Dim rsDetailsProfile As Object = Nothing
-        Dim strListServersSQL As String = ""
-        Dim strWhereCondition As String
+        Dim rsDetailsHostList As Object = Nothing
+        Dim strHostListTable As String = ""
+        Dim strSourceDatabase As String
         Dim lngLastError As Long
 
         Dim objScope As System.Management.ManagementScope
@@ -1957,18 +1957,18 @@ ErrHandler:
         Dim strOSVersion As String
 
         Dim strVMNameProcessor As String = String.Empty
-        Dim strSummaryClockSpeed As String = String.Empty
-        Dim strSummaryRole As String = String.Empty
-        Dim strSummaryLoadPercentage As String = String.Empty
-        Dim strProcessorStatus As String = String.Empty
-        Dim strSummaryCharacteristics As String = String.Empty
-        Dim iNumOfProcessor As Integer = 0
-        Dim iNumOfProcessorPerSocket As UShort = 0
+        Dim strUpTime As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
+        Dim strMemoryUsage As String = String.Empty
+        Dim strMemoryAvailable As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim iNumberOfProcessors As UShort = 0
         Dim iNuofofNUMAnodes As UShort = 0
         Dim iNumOfSocket As UShort = 0
-        Dim iSocketCount As UShort = 0
-        Dim strSummaryExternalBusClockSpeed As String = String.Empty
-        Dim strVMSMTProcessorStatus As String = String.Empty
+        Dim iProcessorLoad As UShort = 0
+        Dim strCreationTime As String = String.Empty
+        Dim strNotes As String = String.Empty
         Dim strRole As String = String.Empty
         Dim strLoadPercentage As String = String.Empty
         Dim strCharacteristics As String = String.Empty
@@ -1978,36 +1978,36 @@ ErrHandler:
         Dim iVMReserve As ULong = 0
         Dim iVMRelativeWeight As UInteger = 0
         Dim blnEnableHWThread As Boolean
-        Dim strDomainNameProcessor As String
-        Dim conViewProcessor As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim strVMName2() As String = Nothing
+        Dim strHostListCondition As String
+        Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
+        Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
 
         Try
             conView = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
-            strDomainNameProcessor = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
+            strHostListCondition = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
             Select Case iScanOption
                 Case 0 ' Entire Domain 
                     If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then 'Active Directory Mode
                         'Retrieve the computers in the domain
                         HyperVFunctions.GetComputersInDomain(Me.mstrDomainName, strDatabaseName, "Processor", TimeStamp)
-                        strWhereCondition = strDatabaseName
-                        strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblServers"
+                        strSourceDatabase = strDatabaseName
+                        strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblServers"
                     Else 'Host Enumeration
-                        strWhereCondition = strDatabaseName
-                        strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblADServers"
+                        strSourceDatabase = strDatabaseName
+                        strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblADServers"
                     End If
                 Case 1 'Domain Summary Report Hosts
-                    strWhereCondition = strDatabaseName
-                    strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblDomainSummaryHostsList"
+                    strSourceDatabase = strDatabaseName
+                    strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblDomainSummaryHostsList"
                 Case 2 ' Profile
-                    strWhereCondition = strDatabaseName
-                    strListServersSQL = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProfileComputerList"
-                    strDomainNameProcessor = strDomainNameProcessor & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
+                    strSourceDatabase = strDatabaseName
+                    strHostListTable = mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProfileComputerList"
+                    strHostListCondition = strHostListCondition & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
             End Select
-            strSQL = "SELECT * from " & strListServersSQL & " WHERE " & strDomainNameProcessor
+            strSQL = "SELECT * from " & strHostListTable & " WHERE " & strHostListCondition
             'Get number of records to process and set as one of progress bar value
-            iRecordCount = HyperVFunctions.GetRecordCount(strListServersSQL, strDatabaseName, "Processor", strDomainNameProcessor)
+            iRecordCount = HyperVFunctions.GetRecordCount(strHostListTable, strDatabaseName, "Processor", strHostListCondition)
             'Set maximum progress bar value 
             objProcessingDlg.SetMaxProgressBarValue(iRecordCount)
             'Set progress information in the Progress Dialog
@@ -2018,24 +2018,24 @@ ErrHandler:
                 blnConnectionOpened = mGlob.OpenConnection(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordSet(rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2", varConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 If blnConnectionOpened And blnRecordSetOpened Then
-                    blnConnectionProfileOpened = mGlob.OpenConnection(varConnectionProfile, strDatabaseName)
-                    blnRecordSetProfileOpened = mGlob.OpenRecordSet(rsDetailsProfile, strSQL, varConnectionProfile, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                    blnConnectionHostListOpened = mGlob.OpenConnection(varConnectionHostList, strDatabaseName)
+                    blnRecordSetHostListOpened = mGlob.OpenRecordSet(rsDetailsHostList, strSQL, varConnectionHostList, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 End If
             Else
                 blnConnectionOpened = mGlob.OpenDBConnectionEx(varConnection, strDatabaseName)
                 blnRecordSetOpened = mGlob.OpenRecordsetEx(varConnection, rsDetails, "select * from " & mGlob.GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2")
                 If blnConnectionOpened And blnRecordSetOpened Then
-                    blnConnectionProfileOpened = mGlob.OpenDBConnectionEx(varConnectionProfile, strDatabaseName)
-                    blnRecordSetProfileOpened = mGlob.OpenRecordsetEx(varConnectionProfile, rsDetailsProfile, strSQL)
+                    blnConnectionHostListOpened = mGlob.OpenDBConnectionEx(varConnectionHostList, strDatabaseName)
+                    blnRecordSetHostListOpened = mGlob.OpenRecordsetEx(varConnectionHostList, rsDetailsHostList, strSQL)
                 End If
             End If
             'To check if recordset and collection is OPen.
             If blnConnectionOpened = True Then
                 If blnRecordSetOpened = True Then
-                    If blnConnectionProfileOpened = True Then
-                        If blnRecordSetProfileOpened = True Then
+                    If blnConnectionHostListOpened = True Then
+                        If blnRecordSetHostListOpened = True Then
                             'Process each record
-                            Do While Not mblnReportCollectionCanceled And Not rsDetailsProfile.EOF
+                            Do While Not mblnReportCollectionCanceled And Not rsDetailsHostList.EOF
                                 Try
                                     If ApplicationState.GetInputState() <> 0 Then
                                         'Display processing information on progress dialog
@@ -2043,8 +2043,8 @@ ErrHandler:
                                     End If
                                     objScope = Nothing
                                     objPath = Nothing
-                                    strHostNameProcessor = rsDetailsProfile("Host Name").Value
-                                    strDomainName = rsDetailsProfile("Domain Name").Value
+                                    strHostNameProcessor = rsDetailsHostList("Host Name").Value
+                                    strDomainName = rsDetailsHostList("Domain Name").Value
                                     'Set progress information in the Progress Dialog
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(Me.mstrDomainName), vbNewLine, strHostNameProcessor))
                                     'Check whether the host is reachable
@@ -2072,28 +2072,28 @@ ErrHandler:
                                             objScope.Connect()
                                             'Check what we have connected
                                             If (objScope.IsConnected = True) Then
-                                                conViewProcessor = HyperVFunctions.GetVMState(strHostNameProcessor, mstrUserName, mstrPassword, strOSVersion, "", Nothing)
-                                                If conViewProcessor IsNot Nothing Then
-                                                    If conViewProcessor.Count > 0 Then
-                                                        For Each pair As KeyValuePair(Of String, String) In conViewProcessor
+                                                dictVMStates = HyperVFunctions.GetVMState(strHostNameProcessor, mstrUserName, mstrPassword, strOSVersion, "", Nothing)
+                                                If dictVMStates IsNot Nothing Then
+                                                    If dictVMStates.Count > 0 Then
+                                                        For Each pair As KeyValuePair(Of String, String) In dictVMStates
                                                             strVMNameProcessor = pair.Key
                                                             If Not String.Equals(strVMNameProcessor, strHostNameProcessor) Then
                                                                 rsDetails.AddNew()
                                                                 rsDetails("Domain Name") = strDomainName
 
-                                                                strVMName2 = Nothing
-                                                                strVMName2 = {strVMNameProcessor}
+                                                                strVMNames = Nothing
+                                                                strVMNames = {strVMNameProcessor}
 
-                                                                strSummaryClockSpeed = ""
-                                                                strSummaryRole = ""
-                                                                strSummaryLoadPercentage = ""
-                                                                strProcessorStatus = ""
-                                                                strSummaryCharacteristics = ""
-                                                                iNumOfProcessor = 0
-                                                                iNumOfProcessorPerSocket = 0
-                                                                iSocketCount = 0
-                                                                strSummaryExternalBusClockSpeed = ""
-                                                                strVMSMTProcessorStatus = ""
+                                                                strUpTime = ""
+                                                                strHeartbeat = ""
+                                                                strMemoryUsage = ""
+                                                                strMemoryAvailable = ""
+                                                                strGuestOperatingSystem = ""
+                                                                intAvailableMemoryBuffer = 0
+                                                                iNumberOfProcessors = 0
+                                                                iProcessorLoad = 0
+                                                                strCreationTime = ""
+                                                                strNotes = ""
                                                                 iNuofofNUMAnodes = 0
                                                                 iVMLimit = 0
                                                                 iVMReserve = 0
@@ -2107,9 +2107,9 @@ ErrHandler:
                                                                 ' skipped.
                                                                 Try
 
-                                                                    VMSummaryInformation.GetProcessorInformation(strVMName2(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                                                    VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
 
-                                                                    VMSummaryInformation.GetSummaryInformation(strVMName2, objScope, strSummaryClockSpeed, strSummaryExternalBusClockSpeed, strSummaryRole, strSummaryLoadPercentage, strProcessorStatus, strSummaryCharacteristics, iNumOfProcessor, iNumOfProcessorPerSocket, iSocketCount, strVMSMTProcessorStatus)
+                                                                    VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
 
                                                                 Catch excp As Exception
 
@@ -2122,7 +2122,7 @@ ErrHandler:
                                                                 rsDetails("Host Name") = strHostNameProcessor
                                                                 rsDetails("VM Name") = strVMNameProcessor
                                                                 rsDetails("State") = pair.Value
-                                                                rsDetails("Number of Processors") = iNumOfProcessorPerSocket.ToString
+                                                                rsDetails("Number of Processors") = iNumberOfProcessors.ToString
                                                                 rsDetails("Number of NUMA nodes") = iNuofofNUMAnodes.ToString
                                                                 rsDetails("Number of Sockets") = iNumOfSocket.ToString
 
@@ -2159,19 +2159,19 @@ ErrHandler:
                                 'Set the progress bar value in the Progress Dialog
                                 objProcessingDlg.SetProgress(iCurrentRow, iRecordCount)
                                 ' move to the next record
-                                rsDetailsProfile.MoveNext()
+                                rsDetailsHostList.MoveNext()
                             Loop
                             'Close recordset and connection symbols
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                                mGlob.CloseRecordset(rsDetailsProfile, True)
+                                mGlob.CloseRecordset(rsDetailsHostList, True)
                             Else
-                                mGlob.CloseRecordsetEx(rsDetailsProfile)
+                                mGlob.CloseRecordsetEx(rsDetailsHostList)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                            mGlob.CloseConnection(varConnectionProfile)
+                            mGlob.CloseConnection(varConnectionHostList)
                         Else
-                            mGlob.CloseDBConnectionEx(varConnectionProfile)
+                            mGlob.CloseDBConnectionEx(varConnectionHostList)
                         End If
                     End If
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
@@ -2200,35 +2200,35 @@ ErrHandler:
         ' the method.
         Dim rsDetails As Object = Nothing
         Dim varConnection As Object = Nothing
-        Dim varConnectionProfile As Object = Nothing
+        Dim varConnectionHostList As Object = Nothing
         Dim lngLastError As Long
         Dim strDomainNameProcessor As String
         Dim iTotalRecords As Integer
         Dim iCurrentRecord As Integer
         Dim blnConnectionOpened As Boolean = False
-        Dim blnConnectionProfileOpened As Boolean = False
+        Dim blnConnectionHostListOpened As Boolean = False
         Dim blnRecordSetOpened As Boolean = False
-        Dim blnRecordSetProfileOpened As Boolean = False
+        Dim blnRecordSetHostListOpened As Boolean = False
 
-        Dim variantCheckVersion As String
+        Dim strWindowsVersion As String
         Dim objScope As System.Management.ManagementScope
         Dim objPath As System.Management.ManagementPath
         Dim conView As ApplicationState.ConnectionStatus
         Dim strHostNameProcessor As String
 
         Dim strVMNameProcessor As String = String.Empty
-        Dim strSummaryClockSpeed As String = String.Empty
-        Dim strSummaryRole As String = String.Empty
-        Dim strSummaryLoadPercentage As String = String.Empty
-        Dim strProcessorStatus As String = String.Empty
-        Dim strSummaryCharacteristics As String = String.Empty
-        Dim iNumOfProcessor As Integer = 0
-        Dim iNumOfProcessorPerSocket As UShort = 0
+        Dim strUpTime As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
+        Dim strMemoryUsage As String = String.Empty
+        Dim strMemoryAvailable As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim iNumberOfProcessors As UShort = 0
         Dim iNuofofNUMAnodes As UShort = 0
         Dim iNumOfSocket As UShort = 0
-        Dim iSocketCount As UShort = 0
-        Dim strSummaryExternalBusClockSpeed As String = String.Empty
-        Dim strVMSMTProcessorStatus As String = String.Empty
+        Dim iProcessorLoad As UShort = 0
+        Dim strCreationTime As String = String.Empty
+        Dim strNotes As String = String.Empty
         Dim strRole As String = String.Empty
         Dim strLoadPercentage As String = String.Empty
         Dim strCharacteristics As String = String.Empty
@@ -2238,8 +2238,8 @@ ErrHandler:
         Dim iVMReserve As ULong = 0
         Dim iVMRelativeWeight As UInteger = 0
         Dim blnEnableHWThread As Boolean
-        Dim conViewProcessor As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim strVMName2() As String = Nothing
+        Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
+        Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
 
         Try
@@ -2256,10 +2256,10 @@ ErrHandler:
 
                 If (HyperVFunctions.IsHostingComputerSystem(strHostNameProcessor, mstrUserName, mstrPassword, strDomainNameProcessor) = True) Then
 
-                    variantCheckVersion = HyperVFunctions.GetWindowsVersion(strHostNameProcessor, mstrUserName, mstrPassword)
+                    strWindowsVersion = HyperVFunctions.GetWindowsVersion(strHostNameProcessor, mstrUserName, mstrPassword)
 
                     'Define the scopes and paths
-                    If variantCheckVersion.StartsWith("6.0") = True Or variantCheckVersion.StartsWith("6.1") = True Then
+                    If strWindowsVersion.StartsWith("6.0") = True Or strWindowsVersion.StartsWith("6.1") = True Then
                         objScope = New System.Management.ManagementScope(("\\" + (strHostNameProcessor + "\root\virtualization")))
                     Else
                         objScope = New System.Management.ManagementScope(("\\" + (strHostNameProcessor + "\root\virtualization\v2")))
@@ -2272,11 +2272,11 @@ ErrHandler:
                     objScope.Connect()
                     'Check what we have connected
                     If (objScope.IsConnected = True) Then
-                        conViewProcessor = HyperVFunctions.GetVMState(strHostNameProcessor, mstrUserName, mstrPassword, variantCheckVersion, "", Nothing)
+                        dictVMStates = HyperVFunctions.GetVMState(strHostNameProcessor, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
 
                         ' An empty or Nothing machine list ends the method without an error entry.
-                        If conViewProcessor IsNot Nothing AndAlso conViewProcessor.Count > 0 Then
-                            iTotalRecords = conViewProcessor.Count
+                        If dictVMStates IsNot Nothing AndAlso dictVMStates.Count > 0 Then
+                            iTotalRecords = dictVMStates.Count
                         Else
                             Exit Sub
                         End If
@@ -2324,7 +2324,7 @@ ErrHandler:
 
                         End If
 
-                        For Each pair As KeyValuePair(Of String, String) In conViewProcessor
+                        For Each pair As KeyValuePair(Of String, String) In dictVMStates
 
                             If mblnReportCollectionCanceled = False Then
                                 strVMNameProcessor = pair.Key
@@ -2332,19 +2332,19 @@ ErrHandler:
                                     rsDetails.AddNew()
                                     rsDetails("Domain Name") = strDomainNameProcessor
 
-                                    strVMName2 = Nothing
-                                    strVMName2 = {strVMNameProcessor}
+                                    strVMNames = Nothing
+                                    strVMNames = {strVMNameProcessor}
 
-                                    strSummaryClockSpeed = ""
-                                    strSummaryRole = ""
-                                    strSummaryLoadPercentage = ""
-                                    strProcessorStatus = ""
-                                    strSummaryCharacteristics = ""
-                                    iNumOfProcessor = 0
-                                    iNumOfProcessorPerSocket = 0
-                                    iSocketCount = 0
-                                    strSummaryExternalBusClockSpeed = ""
-                                    strVMSMTProcessorStatus = ""
+                                    strUpTime = ""
+                                    strHeartbeat = ""
+                                    strMemoryUsage = ""
+                                    strMemoryAvailable = ""
+                                    strGuestOperatingSystem = ""
+                                    intAvailableMemoryBuffer = 0
+                                    iNumberOfProcessors = 0
+                                    iProcessorLoad = 0
+                                    strCreationTime = ""
+                                    strNotes = ""
                                     iNuofofNUMAnodes = 0
                                     iVMLimit = 0
                                     iVMReserve = 0
@@ -2354,8 +2354,8 @@ ErrHandler:
                                     ' A failed lookup is ignored, and the row keeps the cleared
                                     ' defaults.
                                     Try
-                                        VMSummaryInformation.GetProcessorInformation(strVMName2(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
-                                        VMSummaryInformation.GetSummaryInformation(strVMName2, objScope, strSummaryClockSpeed, strSummaryExternalBusClockSpeed, strSummaryRole, strSummaryLoadPercentage, strProcessorStatus, strSummaryCharacteristics, iNumOfProcessor, iNumOfProcessorPerSocket, iSocketCount, strVMSMTProcessorStatus)
+                                        VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                        VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
 
                                     Catch excp As Exception
 
@@ -2368,7 +2368,7 @@ ErrHandler:
                                     rsDetails("Host Name") = strHostNameProcessor
                                     rsDetails("VM Name") = strVMNameProcessor
                                     rsDetails("State") = pair.Value
-                                    rsDetails("Number of Processors") = iNumOfProcessorPerSocket.ToString
+                                    rsDetails("Number of Processors") = iNumberOfProcessors.ToString
                                     rsDetails("Number of NUMA nodes") = iNuofofNUMAnodes.ToString
                                     rsDetails("Number of Sockets") = iNumOfSocket.ToString
 
@@ -2439,15 +2439,15 @@ ErrHandler:
         ' Writes one Configuration row for mstrVMName on mstrHostName.
         Dim rsDetails As Object = Nothing
         Dim varConnection As Object = Nothing
-        Dim varConnectionProfile As Object = Nothing
+        Dim varConnectionHostList As Object = Nothing
         Dim lngLastError As Long
         Dim strDomainNameProcessor As String
         Dim iTotalRecords As Integer
         Dim iCurrentRecord As Integer
         Dim blnConnectionOpened As Boolean = False
-        Dim blnConnectionProfileOpened As Boolean = False
+        Dim blnConnectionHostListOpened As Boolean = False
         Dim blnRecordSetOpened As Boolean = False
-        Dim blnRecordSetProfileOpened As Boolean = False
+        Dim blnRecordSetHostListOpened As Boolean = False
 
         Dim objScope As System.Management.ManagementScope
         Dim objPath As System.Management.ManagementPath
@@ -2455,18 +2455,18 @@ ErrHandler:
         Dim conView As ApplicationState.ConnectionStatus
         Dim strHostNameProcessor As String
 
-        Dim strSummaryClockSpeed As String = String.Empty
-        Dim strSummaryRole As String = String.Empty
-        Dim strSummaryLoadPercentage As String = String.Empty
-        Dim strProcessorStatus As String = String.Empty
-        Dim strSummaryCharacteristics As String = String.Empty
-        Dim iNumOfProcessor As Integer = 0
-        Dim iNumOfProcessorPerSocket As UShort = 0
+        Dim strUpTime As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
+        Dim strMemoryUsage As String = String.Empty
+        Dim strMemoryAvailable As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim iNumberOfProcessors As UShort = 0
         Dim iNuofofNUMAnodes As UShort = 0
         Dim iNumOfSocket As UShort = 0
-        Dim iSocketCount As UShort = 0
-        Dim strSummaryExternalBusClockSpeed As String = String.Empty
-        Dim strVMSMTProcessorStatus As String = String.Empty
+        Dim iProcessorLoad As UShort = 0
+        Dim strCreationTime As String = String.Empty
+        Dim strNotes As String = String.Empty
         Dim strRole As String = String.Empty
         Dim strLoadPercentage As String = String.Empty
         Dim strCharacteristics As String = String.Empty
@@ -2477,7 +2477,7 @@ ErrHandler:
         Dim iVMRelativeWeight As UInteger = 0
         Dim blnEnableHWThread As Boolean
         Dim conVFView As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim strVMName2() As String = Nothing
+        Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
 
         Try
@@ -2561,18 +2561,18 @@ ErrHandler:
                         If Not (String.Equals(mstrVMName, strHostNameProcessor)) And mblnReportCollectionCanceled = False Then
                             rsDetails.AddNew()
                             rsDetails("Domain Name") = strDomainNameProcessor
-                            strVMName2 = Nothing
-                            strVMName2 = {mstrVMName}
-                            strSummaryClockSpeed = ""
-                            strSummaryRole = ""
-                            strSummaryLoadPercentage = ""
-                            strProcessorStatus = ""
-                            strSummaryCharacteristics = ""
-                            iNumOfProcessor = 0
-                            iNumOfProcessorPerSocket = 0
-                            iSocketCount = 0
-                            strSummaryExternalBusClockSpeed = ""
-                            strVMSMTProcessorStatus = ""
+                            strVMNames = Nothing
+                            strVMNames = {mstrVMName}
+                            strUpTime = ""
+                            strHeartbeat = ""
+                            strMemoryUsage = ""
+                            strMemoryAvailable = ""
+                            strGuestOperatingSystem = ""
+                            intAvailableMemoryBuffer = 0
+                            iNumberOfProcessors = 0
+                            iProcessorLoad = 0
+                            strCreationTime = ""
+                            strNotes = ""
                             iNuofofNUMAnodes = 0
                             iVMLimit = 0
                             iVMReserve = 0
@@ -2581,8 +2581,8 @@ ErrHandler:
                             ' A failed lookup is ignored here, so the row is still written with
                             ' defaults.
                             Try
-                                VMSummaryInformation.GetProcessorInformation(strVMName2(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
-                                VMSummaryInformation.GetSummaryInformation(strVMName2, objScope, strSummaryClockSpeed, strSummaryExternalBusClockSpeed, strSummaryRole, strSummaryLoadPercentage, strProcessorStatus, strSummaryCharacteristics, iNumOfProcessor, iNumOfProcessorPerSocket, iSocketCount, strVMSMTProcessorStatus)
+                                VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
                             Catch excp As Exception
                             End Try
                             iNuofofNUMAnodes = HyperVFunctions.GetNumberofNUMAnodes(strHostNameProcessor, mstrVMName, mstrUserName, mstrPassword)
@@ -2592,7 +2592,7 @@ ErrHandler:
                             ' Item throws KeyNotFoundException when the VM is not on this host,
                             ' and the catch below logs it.
                             rsDetails("State") = conVFView.Item(mstrVMName).ToString
-                            rsDetails("Number of Processors") = iNumOfProcessorPerSocket.ToString
+                            rsDetails("Number of Processors") = iNumberOfProcessors.ToString
                             rsDetails("Number of NUMA nodes") = iNuofofNUMAnodes.ToString
                             rsDetails("Number of Sockets") = iNumOfSocket.ToString
                             If (blnEnableHWThread = True) Then
