@@ -298,39 +298,39 @@ Err_Handler:
     Private Sub GetSummaryInfo(ByVal iScanType As Short, ByVal strReportDBName As String)
 
         Dim lngRecCount As Integer
-        Dim blnConOpen, blnRecOpen As Boolean
+        Dim blnHostListConOpen, blnHostListRecOpen As Boolean
         Dim iConMGRConnectionStatus As ApplicationState.ConnectionStatus
         Dim i As Integer = 0
-        Dim objADOCon1 As Object = Nothing
-        Dim objADOCon2 As Object = Nothing
-        Dim objADORecordset As Object = Nothing
-        Dim objADORecordset1 As Object = Nothing
-        Dim blnConOpen1, blnRecOpen1 As Boolean
+        Dim objInsertCon As Object = Nothing
+        Dim objHostListCon As Object = Nothing
+        Dim objInsertRecordset As Object = Nothing
+        Dim objHostListRecordset As Object = Nothing
+        Dim blnInsertConOpen, blnInsertRecOpen As Boolean
 
         Dim strSQL As String
         Dim strHostName As String = ""
         Dim strDomainName As String
         Dim strDBName As String
-        Dim strProfileName As String = ""
+        Dim strHostListTable As String = ""
 
         Dim strVMName As String = String.Empty
         Dim strHeartbeat As String = String.Empty
-        Dim objCurrentPingStatus As System.Management.ManagementPath = Nothing
-        Dim strStatusCode As String = String.Empty
-        Dim strSraverName As String = String.Empty
+        Dim objManagementPath As System.Management.ManagementPath = Nothing
+        Dim strMemoryUsage As String = String.Empty
+        Dim strUpTime As String = String.Empty
         Dim dtCreatedTime As String = String.Empty
-        Dim strDnsHostName As String = String.Empty
+        Dim strMemoryAvailable As String = String.Empty
         Dim strGuestOS As String = String.Empty
-        Dim enabledState As Integer
+        Dim intAvailableMemoryBuffer As Integer
         Dim iNumProcs As UInt16
-        Dim i16ChildProcessorCount As UInt16
+        Dim shtProcessorLoad As UInt16
         Dim strNotes As String = String.Empty
         Dim strOS As String = String.Empty
         Dim objScope As System.Management.ManagementScope = Nothing
         Dim strVMNames() As String = Nothing
-        Dim colVMNames As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
         Dim colGuid As New Dictionary(Of String, ULong)
-        Dim oVMNames As KeyValuePair(Of String, String)
+        Dim kvpVMState As KeyValuePair(Of String, String)
 
 
         Try
@@ -351,10 +351,10 @@ Err_Handler:
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strReportDBName, "Summary", TimeStamp)
 
                     strDBName = strReportDBName
-                    strProfileName = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblServers"
+                    strHostListTable = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblServers"
                 Else
                     strDBName = strReportDBName
-                    strProfileName = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblADServers"
+                    strHostListTable = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblADServers"
                 End If
 
             ElseIf iScanType = 1 Then
@@ -363,22 +363,22 @@ Err_Handler:
                 ' Scan type 1 reads the domain's host list. Scan type 2 reads a profile's computer
                 ' list and adds the profile name to the filter. All of these tables use the
                 ' "Summary" prefix for this TimeStamp.
-                strProfileName = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblDomainSummaryHostsList"
+                strHostListTable = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblDomainSummaryHostsList"
 
             ElseIf iScanType = 2 Then
 
                 strDBName = strReportDBName
-                strProfileName = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblProfileComputerList"
+                strHostListTable = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblProfileComputerList"
                 strDomainName = strDomainName & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
 
             End If
 
             ' The same condition is passed to GetRecordCount below, so the progress maximum
             ' matches the number of rows this query returns.
-            strSQL = "SELECT * from " & strProfileName & " WHERE " & strDomainName
+            strSQL = "SELECT * from " & strHostListTable & " WHERE " & strDomainName
 
             '*** Get the number of records in the table
-            lngRecCount = HyperVFunctions.GetRecordCount(strProfileName, strReportDBName, "Summary", strDomainName)
+            lngRecCount = HyperVFunctions.GetRecordCount(strHostListTable, strReportDBName, "Summary", strDomainName)
 
             objProcessingDlg.SetMaxProgressBarValue(lngRecCount)
 
@@ -392,39 +392,39 @@ Err_Handler:
                 'Open the physical table
                 '-----------------------------------------------
 
-                blnConOpen1 = OpenConnection(objADOCon1, strReportDBName)
+                blnInsertConOpen = OpenConnection(objInsertCon, strReportDBName)
                 ' The "where 1=2" condition returns no rows. The recordset carries only the
                 ' table's columns, so new rows can be added with AddNew.
-                blnRecOpen1 = OpenRecordSet(objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2", objADOCon1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertRecOpen = OpenRecordSet(objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2", objInsertCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
                 ' The host list is read on a second connection, so reading it does not share the
                 ' connection that the new rows are written through.
-                If blnConOpen1 And blnRecOpen1 Then
-                    blnConOpen = OpenConnection(objADOCon2, strReportDBName)
-                    blnRecOpen = OpenRecordSet(objADORecordset1, strSQL, objADOCon2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                If blnInsertConOpen And blnInsertRecOpen Then
+                    blnHostListConOpen = OpenConnection(objHostListCon, strReportDBName)
+                    blnHostListRecOpen = OpenRecordSet(objHostListRecordset, strSQL, objHostListCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 End If
 
             Else 'SQL database connection
 
-                blnConOpen1 = OpenDBConnectionEx(objADOCon1, strReportDBName)
-                blnRecOpen1 = OpenRecordsetEx(objADOCon1, objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2")
+                blnInsertConOpen = OpenDBConnectionEx(objInsertCon, strReportDBName)
+                blnInsertRecOpen = OpenRecordsetEx(objInsertCon, objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2")
 
-                If blnConOpen1 And blnRecOpen1 Then
-                    blnConOpen = OpenDBConnectionEx(objADOCon2, strReportDBName)
-                    blnRecOpen = OpenRecordsetEx(objADOCon2, objADORecordset1, strSQL)
+                If blnInsertConOpen And blnInsertRecOpen Then
+                    blnHostListConOpen = OpenDBConnectionEx(objHostListCon, strReportDBName)
+                    blnHostListRecOpen = OpenRecordsetEx(objHostListCon, objHostListRecordset, strSQL)
                 End If
 
             End If
 
             ' Each object is closed only if it opened. The close order is: host-list recordset,
             ' its connection, output recordset, output connection.
-            If blnConOpen1 Then
-                If blnRecOpen1 Then
-                    If blnConOpen Then
-                        If blnRecOpen Then
+            If blnInsertConOpen Then
+                If blnInsertRecOpen Then
+                    If blnHostListConOpen Then
+                        If blnHostListRecOpen Then
 
                             ' Now loop for all the records in the COMPUTERS table
-                            Do While (Not mblnReportCollectionCanceled) And Not objADORecordset1.EOF
+                            Do While (Not mblnReportCollectionCanceled) And Not objHostListRecordset.EOF
 
                                 ' Each host runs in its own Try, so a failure is recorded for that
                                 ' host and the loop moves on. Progress and MoveNext sit after the
@@ -441,19 +441,19 @@ Err_Handler:
                                     ' Cleared for each host so that a scope from the previous host
                                     ' is never reused.
                                     objScope = Nothing
-                                    objCurrentPingStatus = Nothing
+                                    objManagementPath = Nothing
 
-                                    strHostName = objADORecordset1("Host Name").Value
-                                    strDomainName = objADORecordset1("Domain Name").Value
+                                    strHostName = objHostListRecordset("Host Name").Value
+                                    strDomainName = objHostListRecordset("Domain Name").Value
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(mstrDomainName), vbNewLine, strHostName))
 
 
-                                    Dim lngNormalStatusCode As Long = 0
+                                    Dim lngPingStatus As Long = 0
 
                                     ' A host that does not answer gets an error row carrying the
                                     ' ping status code. A host that answers but is not a hosting
                                     ' system is skipped without any error row.
-                                    If HyperVFunctions.IsHostPinging(strHostName, lngNormalStatusCode) Then
+                                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                                         ' If yes 
                                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True Then
 
@@ -487,13 +487,13 @@ Err_Handler:
                                                 ' The keys are used as VM names and the values as
                                                 ' the State column. A Nothing or empty result writes
                                                 ' nothing for this host.
-                                                colVMNames = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
+                                                dictVMStates = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
 
-                                                If colVMNames IsNot Nothing Then
-                                                    If colVMNames.Count > 0 Then
-                                                        For Each oVMNames In colVMNames
+                                                If dictVMStates IsNot Nothing Then
+                                                    If dictVMStates.Count > 0 Then
+                                                        For Each kvpVMState In dictVMStates
 
-                                                            strVMName = oVMNames.Key
+                                                            strVMName = kvpVMState.Key
                                                             ' String.Equals here is ordinal and case-sensitive.
                                                             ' An entry whose key is exactly the host name is not
                                                             ' stored.
@@ -502,22 +502,22 @@ Err_Handler:
                                                                 ' If GetSummaryInformation throws, the error is only
                                                                 ' logged, and the row is still saved with the blank
                                                                 ' and zero values set below.
-                                                                objADORecordset.AddNew()
-                                                                objADORecordset("Domain Name") = strDomainName
+                                                                objInsertRecordset.AddNew()
+                                                                objInsertRecordset("Domain Name") = strDomainName
 
                                                                 ' Every value is reset for each VM, so a failed
                                                                 ' lookup cannot carry the previous VM's details into
                                                                 ' this row.
                                                                 ReDim strVMNames(0)
                                                                 strVMNames(0) = strVMName
-                                                                strSraverName = ""
+                                                                strUpTime = ""
                                                                 strHeartbeat = ""
-                                                                strStatusCode = ""
-                                                                strDnsHostName = ""
+                                                                strMemoryUsage = ""
+                                                                strMemoryAvailable = ""
                                                                 strGuestOS = ""
-                                                                enabledState = 0
+                                                                intAvailableMemoryBuffer = 0
                                                                 iNumProcs = 0
-                                                                i16ChildProcessorCount = 0
+                                                                shtProcessorLoad = 0
                                                                 dtCreatedTime = ""
                                                                 strNotes = ""
 
@@ -526,15 +526,15 @@ Err_Handler:
                                                                     ' heartbeat, notes, processor count and guest OS
                                                                     ' reach the table. DNS Name comes from a separate
                                                                     ' call below.
-                                                                    HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strSraverName, dtCreatedTime, strHeartbeat, strStatusCode, strDnsHostName, strGuestOS, enabledState, iNumProcs, i16ChildProcessorCount, strNotes)
+                                                                    HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, dtCreatedTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOS, intAvailableMemoryBuffer, iNumProcs, shtProcessorLoad, strNotes)
 
                                                                 Catch ex As Exception
                                                                     WriteToLog(Err.Number, ex.Message & " Collecting data for " & strVMName, MODULE_DATA_COLLECTORNAME, "GetSummaryReport")
                                                                 End Try
 
-                                                                objADORecordset("Host Name") = strHostName
-                                                                objADORecordset("VM Name") = strVMName
-                                                                objADORecordset("State") = oVMNames.Value
+                                                                objInsertRecordset("Host Name") = strHostName
+                                                                objInsertRecordset("VM Name") = strVMName
+                                                                objInsertRecordset("State") = kvpVMState.Value
 
                                                                 ' Both sides of And are evaluated, so
                                                                 ' WMIDateToString runs even when the created time is
@@ -543,31 +543,31 @@ Err_Handler:
                                                                 ' equal to the 1/1/1601 value. In every other case
                                                                 ' the converted value is stored.
                                                                 If String.IsNullOrWhiteSpace(dtCreatedTime) And DateTime.Compare(HyperVFunctions.WMIDateToString(dtCreatedTime), "#1/1/1601#") = 0 Then
-                                                                    objADORecordset("Created Date") = ""
+                                                                    objInsertRecordset("Created Date") = ""
                                                                 Else
-                                                                    objADORecordset("Created Date") = HyperVFunctions.WMIDateToString(dtCreatedTime)
+                                                                    objInsertRecordset("Created Date") = HyperVFunctions.WMIDateToString(dtCreatedTime)
                                                                 End If
                                                                 ' Clustered is always written blank.
-                                                                objADORecordset("Clustered") = ""
-                                                                objADORecordset("Notes") = strNotes
-                                                                objADORecordset("Heartbeat") = strHeartbeat
+                                                                objInsertRecordset("Clustered") = ""
+                                                                objInsertRecordset("Notes") = strNotes
+                                                                objInsertRecordset("Heartbeat") = strHeartbeat
 
-                                                                objADORecordset("Number of Processors") = iNumProcs
-                                                                objADORecordset("Guest Operating System") = strGuestOS
+                                                                objInsertRecordset("Number of Processors") = iNumProcs
+                                                                objInsertRecordset("Guest Operating System") = strGuestOS
                                                                 ' This is a separate lookup for every VM, made with
                                                                 ' the same credentials.
-                                                                objADORecordset("DNS Name") = HyperVFunctions.GetVirtualSystemDNS(strVMName, strHostName, mstrUserName, mstrPassword)
+                                                                objInsertRecordset("DNS Name") = HyperVFunctions.GetVirtualSystemDNS(strVMName, strHostName, mstrUserName, mstrPassword)
 
                                                                 ' This is the local clock time of this collector,
                                                                 ' not the host's time.
-                                                                objADORecordset("Status Recorded as on") = DateTime.Now
+                                                                objInsertRecordset("Status Recorded as on") = DateTime.Now
 
                                                                 ' Each row is committed on its own. An exception
                                                                 ' here, or in any column assignment above, leaves
                                                                 ' the For Each and goes to the per-host Catch. The
                                                                 ' remaining VMs of this host are then not stored,
                                                                 ' but rows already committed stay.
-                                                                objADORecordset.Update()
+                                                                objInsertRecordset.Update()
 
                                                             End If
 
@@ -580,7 +580,7 @@ Err_Handler:
                                             End If
                                         End If ' Hosting check
                                     Else 'Ping Status
-                                        HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngNormalStatusCode), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetSummaryReport", "Summary", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngPingStatus), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetSummaryReport", "Summary", TimeStamp)
                                     End If ' Ping Status
 
                                 Catch ex As Exception
@@ -595,37 +595,37 @@ Err_Handler:
                                 ' record count.
                                 objProcessingDlg.SetProgress(i, lngRecCount)
 
-                                objADORecordset1.MoveNext()
+                                objHostListRecordset.MoveNext()
 
-                            Loop 'objADORecordset1.EOF
+                            Loop 'objHostListRecordset.EOF
 
                             '*** If there are no more records, close the Recordset
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                                CloseRecordset(objADORecordset1, True)
+                                CloseRecordset(objHostListRecordset, True)
 
                             Else
-                                CloseRecordsetEx(objADORecordset1)
+                                CloseRecordsetEx(objHostListRecordset)
 
                             End If
                         End If
 
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                            CloseConnection(objADOCon2)
+                            CloseConnection(objHostListCon)
 
                         Else
-                            CloseDBConnectionEx(objADOCon2)
+                            CloseDBConnectionEx(objHostListCon)
 
                         End If
                     End If
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                        CloseRecordset(objADORecordset, True)
+                        CloseRecordset(objInsertRecordset, True)
 
                     Else
-                        CloseRecordsetEx(objADORecordset)
+                        CloseRecordsetEx(objInsertRecordset)
 
                     End If
 
@@ -633,10 +633,10 @@ Err_Handler:
 
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                    CloseConnection(objADOCon1)
+                    CloseConnection(objInsertCon)
 
                 Else
-                    CloseDBConnectionEx(objADOCon1)
+                    CloseDBConnectionEx(objInsertCon)
 
                 End If
             End If
@@ -661,31 +661,31 @@ Err_Handler:
         Dim lngRecCount As Integer
         Dim iConMGRConnectionStatus As ApplicationState.ConnectionStatus
         Dim i As Integer = 0
-        Dim objADOCon1 As Object = Nothing
-        Dim objADORecordset As Object = Nothing
-        Dim blnConOpen1, blnRecOpen1 As Boolean
+        Dim objInsertCon As Object = Nothing
+        Dim objInsertRecordset As Object = Nothing
+        Dim blnInsertConOpen, blnInsertRecOpen As Boolean
 
         Dim strHostName As String = ""
         Dim strDomainName As String
 
         Dim strVMName As String = String.Empty
         Dim strHeartbeat As String = String.Empty
-        Dim objCurrentPingStatus As System.Management.ManagementPath = Nothing
-        Dim strStatusCode As String = String.Empty
-        Dim strSraverName As String = String.Empty
+        Dim objManagementPath As System.Management.ManagementPath = Nothing
+        Dim strMemoryUsage As String = String.Empty
+        Dim strUpTime As String = String.Empty
         Dim dtCreatedTime As String = String.Empty
-        Dim strDnsHostName As String = String.Empty
+        Dim strMemoryAvailable As String = String.Empty
         Dim strGuestOS As String = String.Empty
-        Dim enabledState As Integer
+        Dim intAvailableMemoryBuffer As Integer
         Dim iNumProcs As UInt16
-        Dim i16ChildProcessorCount As UInt16
+        Dim shtProcessorLoad As UInt16
         Dim strNotes As String = String.Empty
         Dim strOS As String = String.Empty
         Dim objScope As System.Management.ManagementScope = Nothing
         Dim strVMNames() As String = Nothing
-        Dim colVMNames As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
         Dim colGuid As New Dictionary(Of String, ULong)
-        Dim oVMNames As KeyValuePair(Of String, String)
+        Dim kvpVMState As KeyValuePair(Of String, String)
 
 
         Try
@@ -694,12 +694,12 @@ Err_Handler:
             iConMGRConnectionStatus = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
 
             objScope = Nothing
-            objCurrentPingStatus = Nothing
+            objManagementPath = Nothing
             strHostName = mstrHostName
             strDomainName = mstrDomainName
-            Dim lngNormalStatusCode As Long = 0
+            Dim lngPingStatus As Long = 0
 
-            If HyperVFunctions.IsHostPinging(strHostName, lngNormalStatusCode) Then
+            If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                 ' If yes 
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True Then
 
@@ -724,15 +724,15 @@ Err_Handler:
 
                     ' When the host is not a hosting system or the scope does not connect, nothing
                     ' is recorded. The method goes on with zero records and the still-empty
-                    ' colVMNames, so no row is written.
+                    ' dictVMStates, so no row is written.
                     If objScope.IsConnected Then
 
 
-                        colVMNames = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
+                        dictVMStates = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
 
-                        If colVMNames IsNot Nothing Then
-                            If colVMNames.Count > 0 Then
-                                lngRecCount = colVMNames.Count
+                        If dictVMStates IsNot Nothing Then
+                            If dictVMStates.Count > 0 Then
+                                lngRecCount = dictVMStates.Count
                             Else
                                 ' An empty or Nothing VM list ends the method with no error row
                                 ' and no progress update.
@@ -744,7 +744,7 @@ Err_Handler:
                     End If
                 End If
             Else 'Ping Status
-                HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngNormalStatusCode), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetSummaryReportForHost", "Summary", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngPingStatus), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetSummaryReportForHost", "Summary", TimeStamp)
                 ' Exit before any database object is opened, so there is nothing to close.
                 Exit Sub
             End If ' Ping Status
@@ -762,20 +762,20 @@ Err_Handler:
                 'Open the physical table
                 '-----------------------------------------------
 
-                blnConOpen1 = OpenConnection(objADOCon1, strReportDBName)
+                blnInsertConOpen = OpenConnection(objInsertCon, strReportDBName)
                 ' The "where 1=2" condition opens an empty recordset that is used only to add
                 ' rows.
-                blnRecOpen1 = OpenRecordSet(objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2", objADOCon1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertRecOpen = OpenRecordSet(objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2", objInsertCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
             Else 'SQL database connection
 
-                blnConOpen1 = OpenDBConnectionEx(objADOCon1, strReportDBName)
-                blnRecOpen1 = OpenRecordsetEx(objADOCon1, objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2")
+                blnInsertConOpen = OpenDBConnectionEx(objInsertCon, strReportDBName)
+                blnInsertRecOpen = OpenRecordsetEx(objInsertCon, objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2")
 
             End If
 
-            If blnConOpen1 Then
-                If blnRecOpen1 Then
+            If blnInsertConOpen Then
+                If blnInsertRecOpen Then
 
                     Try
                         ' Messages are pumped once before the loop, not once per VM.
@@ -785,60 +785,60 @@ Err_Handler:
 
                         ' An exception for any VM reaches the Catch below, and the remaining VMs
                         ' of this host are then not stored.
-                        For Each oVMNames In colVMNames
+                        For Each kvpVMState In dictVMStates
 
                             ' After a cancel the loop keeps iterating but skips every remaining
                             ' entry without moving progress.
                             If Not mblnReportCollectionCanceled Then
 
-                                strVMName = oVMNames.Key
+                                strVMName = kvpVMState.Key
                                 If Not String.Equals(strVMName, strHostName) Then
-                                    objADORecordset.AddNew()
-                                    objADORecordset("Domain Name") = strDomainName
+                                    objInsertRecordset.AddNew()
+                                    objInsertRecordset("Domain Name") = strDomainName
 
                                     ReDim strVMNames(0)
                                     strVMNames(0) = strVMName
-                                    strSraverName = ""
+                                    strUpTime = ""
                                     strHeartbeat = ""
-                                    strStatusCode = ""
-                                    strDnsHostName = ""
+                                    strMemoryUsage = ""
+                                    strMemoryAvailable = ""
                                     strGuestOS = ""
-                                    enabledState = 0
+                                    intAvailableMemoryBuffer = 0
                                     iNumProcs = 0
-                                    i16ChildProcessorCount = 0
+                                    shtProcessorLoad = 0
                                     dtCreatedTime = ""
                                     strNotes = ""
 
                                     Try
-                                        HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strSraverName, dtCreatedTime, strHeartbeat, strStatusCode, strDnsHostName, strGuestOS, enabledState, iNumProcs, i16ChildProcessorCount, strNotes)
+                                        HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, dtCreatedTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOS, intAvailableMemoryBuffer, iNumProcs, shtProcessorLoad, strNotes)
 
                                     Catch ex As Exception
                                         WriteToLog(Err.Number, ex.Message & " Collecting data for " & strVMName, MODULE_DATA_COLLECTORNAME, "GetSummaryReportForHost")
                                     End Try
 
-                                    objADORecordset("Host Name") = strHostName
-                                    objADORecordset("VM Name") = strVMName
-                                    objADORecordset("State") = oVMNames.Value
+                                    objInsertRecordset("Host Name") = strHostName
+                                    objInsertRecordset("VM Name") = strVMName
+                                    objInsertRecordset("State") = kvpVMState.Value
                                     ' Both sides of And are evaluated. The column is left blank
                                     ' only when the created time is blank and converts to the
                                     ' 1/1/1601 value; otherwise the converted value is stored.
                                     If String.IsNullOrWhiteSpace(dtCreatedTime) And DateTime.Compare(HyperVFunctions.WMIDateToString(dtCreatedTime), "#1/1/1601#") = 0 Then
-                                        objADORecordset("Created Date") = ""
+                                        objInsertRecordset("Created Date") = ""
                                     Else
-                                        objADORecordset("Created Date") = HyperVFunctions.WMIDateToString(dtCreatedTime)
+                                        objInsertRecordset("Created Date") = HyperVFunctions.WMIDateToString(dtCreatedTime)
                                     End If
-                                    objADORecordset("Clustered") = ""
-                                    objADORecordset("Notes") = strNotes
-                                    objADORecordset("Heartbeat") = strHeartbeat
+                                    objInsertRecordset("Clustered") = ""
+                                    objInsertRecordset("Notes") = strNotes
+                                    objInsertRecordset("Heartbeat") = strHeartbeat
 
-                                    objADORecordset("Number of Processors") = iNumProcs
+                                    objInsertRecordset("Number of Processors") = iNumProcs
 
-                                    objADORecordset("Guest Operating System") = strGuestOS
-                                    objADORecordset("DNS Name") = HyperVFunctions.GetVirtualSystemDNS(strVMName, strHostName, mstrUserName, mstrPassword)
+                                    objInsertRecordset("Guest Operating System") = strGuestOS
+                                    objInsertRecordset("DNS Name") = HyperVFunctions.GetVirtualSystemDNS(strVMName, strHostName, mstrUserName, mstrPassword)
 
-                                    objADORecordset("Status Recorded as on") = DateTime.Now
+                                    objInsertRecordset("Status Recorded as on") = DateTime.Now
 
-                                    objADORecordset.Update()
+                                    objInsertRecordset.Update()
 
                                 End If
                                 ' Progress also moves for an entry skipped because its name
@@ -857,10 +857,10 @@ Err_Handler:
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                        CloseRecordset(objADORecordset, True)
+                        CloseRecordset(objInsertRecordset, True)
 
                     Else
-                        CloseRecordsetEx(objADORecordset)
+                        CloseRecordsetEx(objInsertRecordset)
 
                     End If
 
@@ -868,10 +868,10 @@ Err_Handler:
 
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                    CloseConnection(objADOCon1)
+                    CloseConnection(objInsertCon)
 
                 Else
-                    CloseDBConnectionEx(objADOCon1)
+                    CloseDBConnectionEx(objInsertCon)
 
                 End If
             End If
@@ -891,29 +891,29 @@ Err_Handler:
         Dim lngRecCount As Integer
         Dim iConMGRConnectionStatus As ApplicationState.ConnectionStatus
         Dim i As Integer = 0
-        Dim objADOCon1 As Object = Nothing
-        Dim objADORecordset As Object = Nothing
-        Dim blnConOpen1, blnRecOpen1 As Boolean
+        Dim objInsertCon As Object = Nothing
+        Dim objInsertRecordset As Object = Nothing
+        Dim blnInsertConOpen, blnInsertRecOpen As Boolean
 
         Dim strHostName As String = ""
         Dim strDomainName As String
 
         Dim strVMName As String = String.Empty
         Dim strHeartbeat As String = String.Empty
-        Dim objCurrentPingStatus As System.Management.ManagementPath = Nothing
-        Dim strStatusCode As String = String.Empty
-        Dim strSraverName As String = String.Empty
+        Dim objManagementPath As System.Management.ManagementPath = Nothing
+        Dim strMemoryUsage As String = String.Empty
+        Dim strUpTime As String = String.Empty
         Dim dtCreatedTime As String = String.Empty
-        Dim strDnsHostName As String = String.Empty
+        Dim strMemoryAvailable As String = String.Empty
         Dim strGuestOS As String = String.Empty
-        Dim enabledState As Integer
+        Dim intAvailableMemoryBuffer As Integer
         Dim iNumProcs As UInt16
-        Dim i16ChildProcessorCount As UInt16
+        Dim shtProcessorLoad As UInt16
         Dim strNotes As String = String.Empty
         Dim strOS As String = String.Empty
         Dim objScope As System.Management.ManagementScope = Nothing
         Dim strVMNames() As String = Nothing
-        Dim colVMNames As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
         Dim colGuid As New Dictionary(Of String, ULong)
 
 
@@ -923,13 +923,13 @@ Err_Handler:
             iConMGRConnectionStatus = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
 
             objScope = Nothing
-            objCurrentPingStatus = Nothing
+            objManagementPath = Nothing
             strHostName = mstrHostName
             strDomainName = mstrDomainName
             strVMName = mstrVMName
-            Dim lngNormalStatusCode As Long = 0
+            Dim lngPingStatus As Long = 0
 
-            If HyperVFunctions.IsHostPinging(strHostName, lngNormalStatusCode) Then
+            If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                 ' If yes 
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True Then
 
@@ -953,10 +953,10 @@ Err_Handler:
                     If objScope.IsConnected Then
 
 
-                        colVMNames = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
+                        dictVMStates = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
 
-                        If colVMNames IsNot Nothing Then
-                            If colVMNames.Count > 0 Then
+                        If dictVMStates IsNot Nothing Then
+                            If dictVMStates.Count > 0 Then
                                 ' One record, because at most one row is written.
                                 lngRecCount = 1
                             Else
@@ -975,7 +975,7 @@ Err_Handler:
                     End If
                 End If
             Else 'Ping Status
-                HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngNormalStatusCode), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetSummaryReportforVM", "Summary", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngPingStatus), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetSummaryReportforVM", "Summary", TimeStamp)
                 Exit Sub
             End If ' Ping Status
 
@@ -989,19 +989,19 @@ Err_Handler:
                 'Open the physical table
                 '-----------------------------------------------
 
-                blnConOpen1 = OpenConnection(objADOCon1, strReportDBName)
-                blnRecOpen1 = OpenRecordSet(objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2", objADOCon1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertConOpen = OpenConnection(objInsertCon, strReportDBName)
+                blnInsertRecOpen = OpenRecordSet(objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2", objInsertCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
 
             Else 'SQL database connection
 
-                blnConOpen1 = OpenDBConnectionEx(objADOCon1, strReportDBName)
-                blnRecOpen1 = OpenRecordsetEx(objADOCon1, objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2")
+                blnInsertConOpen = OpenDBConnectionEx(objInsertCon, strReportDBName)
+                blnInsertRecOpen = OpenRecordsetEx(objInsertCon, objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblSummaryInfo where 1=2")
 
             End If
 
-            If blnConOpen1 Then
-                If blnRecOpen1 Then
+            If blnInsertConOpen Then
+                If blnInsertRecOpen Then
 
                     Try
                         If ApplicationState.GetInputState() <> 0 Then
@@ -1013,55 +1013,55 @@ Err_Handler:
                         ' Nothing is written when the VM name is exactly the host name or the run
                         ' was canceled.
                         If Not String.Equals(mstrVMName, strHostName) And Not mblnReportCollectionCanceled Then
-                            objADORecordset.AddNew()
-                            objADORecordset("Domain Name") = strDomainName
+                            objInsertRecordset.AddNew()
+                            objInsertRecordset("Domain Name") = strDomainName
 
                             ReDim strVMNames(0)
                             strVMNames(0) = strVMName
-                            strSraverName = ""
+                            strUpTime = ""
                             strHeartbeat = ""
-                            strStatusCode = ""
-                            strDnsHostName = ""
+                            strMemoryUsage = ""
+                            strMemoryAvailable = ""
                             strGuestOS = ""
-                            enabledState = 0
+                            intAvailableMemoryBuffer = 0
                             iNumProcs = 0
-                            i16ChildProcessorCount = 0
+                            shtProcessorLoad = 0
                             dtCreatedTime = ""
                             strNotes = ""
 
                             Try
-                                HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strSraverName, dtCreatedTime, strHeartbeat, strStatusCode, strDnsHostName, strGuestOS, enabledState, iNumProcs, i16ChildProcessorCount, strNotes)
+                                HyperVCommonUtilities.VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, dtCreatedTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOS, intAvailableMemoryBuffer, iNumProcs, shtProcessorLoad, strNotes)
 
                             Catch ex As Exception
                                 WriteToLog(Err.Number, ex.Message & " Collecting data for " & strVMName, MODULE_DATA_COLLECTORNAME, "GetSummaryReportForVM")
                             End Try
 
-                            objADORecordset("Host Name") = strHostName
-                            objADORecordset("VM Name") = strVMName
+                            objInsertRecordset("Host Name") = strHostName
+                            objInsertRecordset("VM Name") = strVMName
                             ' The indexer throws when mstrVMName is not a key in the host's list.
                             ' The Catch below records this against the host, and the added row is
                             ' never updated.
-                            objADORecordset("State") = colVMNames(mstrVMName).ToString
+                            objInsertRecordset("State") = dictVMStates(mstrVMName).ToString
 
                             ' Both sides of And are evaluated. The column is left blank only when
                             ' the created time is blank and converts to the 1/1/1601 value;
                             ' otherwise the converted value is stored.
                             If String.IsNullOrWhiteSpace(dtCreatedTime) And DateTime.Compare(HyperVFunctions.WMIDateToString(dtCreatedTime), "#1/1/1601#") = 0 Then
-                                objADORecordset("Created Date") = ""
+                                objInsertRecordset("Created Date") = ""
                             Else
-                                objADORecordset("Created Date") = HyperVFunctions.WMIDateToString(dtCreatedTime)
+                                objInsertRecordset("Created Date") = HyperVFunctions.WMIDateToString(dtCreatedTime)
                             End If
-                            objADORecordset("Clustered") = ""
-                            objADORecordset("Notes") = strNotes
-                            objADORecordset("Heartbeat") = strHeartbeat
+                            objInsertRecordset("Clustered") = ""
+                            objInsertRecordset("Notes") = strNotes
+                            objInsertRecordset("Heartbeat") = strHeartbeat
 
-                            objADORecordset("Number of Processors") = iNumProcs
-                            objADORecordset("Guest Operating System") = strGuestOS
-                            objADORecordset("DNS Name") = HyperVFunctions.GetVirtualSystemDNS(strVMName, strHostName, mstrUserName, mstrPassword)
+                            objInsertRecordset("Number of Processors") = iNumProcs
+                            objInsertRecordset("Guest Operating System") = strGuestOS
+                            objInsertRecordset("DNS Name") = HyperVFunctions.GetVirtualSystemDNS(strVMName, strHostName, mstrUserName, mstrPassword)
 
-                            objADORecordset("Status Recorded as on") = DateTime.Now
+                            objInsertRecordset("Status Recorded as on") = DateTime.Now
 
-                            objADORecordset.Update()
+                            objInsertRecordset.Update()
 
                             ' Progress moves only when the row was written.
                             i = i + 1
@@ -1076,20 +1076,20 @@ Err_Handler:
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                        CloseRecordset(objADORecordset, True)
+                        CloseRecordset(objInsertRecordset, True)
 
                     Else
-                        CloseRecordsetEx(objADORecordset)
+                        CloseRecordsetEx(objInsertRecordset)
 
                     End If
                 End If
 
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                    CloseConnection(objADOCon1)
+                    CloseConnection(objInsertCon)
 
                 Else
-                    CloseDBConnectionEx(objADOCon1)
+                    CloseDBConnectionEx(objInsertCon)
 
                 End If
             End If
@@ -1106,25 +1106,25 @@ Err_Handler:
     Private Sub GetManagementReport(ByVal iScanType As Short, ByVal strReportDBName As String)
 
         Dim lngRecCount As Integer
-        Dim blnConOpen, blnRecOpen As Boolean
+        Dim blnHostListConOpen, blnHostListRecOpen As Boolean
         Dim iConMGRConnectionStatus As ApplicationState.ConnectionStatus
         Dim i As Integer = 0
-        Dim objADOCon1 As Object = Nothing
-        Dim objADOCon2 As Object = Nothing
-        Dim objADORecordset As Object = Nothing
-        Dim objADORecordset1 As Object = Nothing
-        Dim blnConOpen1, blnRecOpen1 As Boolean
+        Dim objInsertCon As Object = Nothing
+        Dim objHostListCon As Object = Nothing
+        Dim objInsertRecordset As Object = Nothing
+        Dim objHostListRecordset As Object = Nothing
+        Dim blnInsertConOpen, blnInsertRecOpen As Boolean
 
         Dim strSQL As String
         Dim strHostName As String = ""
         Dim strDomainName As String
         Dim strDBName As String
-        Dim strProfileName As String = ""
+        Dim strHostListTable As String = ""
 
         Dim strVMName As String = String.Empty
         Dim strNotes As String = String.Empty
         Dim strOS As String = String.Empty
-        Dim objCurrentPingStatus As System.Management.ManagementPath = Nothing
+        Dim objManagementPath As System.Management.ManagementPath = Nothing
         Dim objScope As System.Management.ManagementScope = Nothing
         Dim strVMNames() As String = Nothing
         Dim nAutomaticStartDelay As TimeSpan
@@ -1132,9 +1132,9 @@ Err_Handler:
         Dim nAutomaticStopAction As String = String.Empty
         Dim strSmartPagingFileInUse As String = String.Empty
         Dim strSnapshotFileLocation As String = String.Empty
-        Dim colVMNames As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
         Dim colGuid As New Dictionary(Of String, ULong)
-        Dim oVMNames As KeyValuePair(Of String, String)
+        Dim kvpVMState As KeyValuePair(Of String, String)
 
         Dim bIsDefaultNamespace As Boolean
 
@@ -1154,10 +1154,10 @@ Err_Handler:
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strReportDBName, "Summary", TimeStamp)
 
                     strDBName = strReportDBName
-                    strProfileName = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblServers"
+                    strHostListTable = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblServers"
                 Else
                     strDBName = strReportDBName
-                    strProfileName = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblADServers"
+                    strHostListTable = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblADServers"
                 End If
 
 
@@ -1165,22 +1165,22 @@ Err_Handler:
 
 
                 strDBName = strReportDBName
-                strProfileName = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblDomainSummaryHostsList"
+                strHostListTable = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblDomainSummaryHostsList"
 
 
             ElseIf iScanType = 2 Then
 
 
                 strDBName = strReportDBName
-                strProfileName = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblProfileComputerList"
+                strHostListTable = GetSQLTablesPrefixName("Summary", TimeStamp) & "tblProfileComputerList"
                 strDomainName = strDomainName & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
 
             End If
 
-            strSQL = "SELECT * from " & strProfileName & " WHERE " & strDomainName
+            strSQL = "SELECT * from " & strHostListTable & " WHERE " & strDomainName
 
             '*** Get the number of records in the table
-            lngRecCount = HyperVFunctions.GetRecordCount(strProfileName, strReportDBName, "Summary", strDomainName)
+            lngRecCount = HyperVFunctions.GetRecordCount(strHostListTable, strReportDBName, "Summary", strDomainName)
 
             objProcessingDlg.SetMaxProgressBarValue(lngRecCount)
 
@@ -1196,36 +1196,36 @@ Err_Handler:
                 'Open the physical table
                 '-----------------------------------------------
 
-                blnConOpen1 = OpenConnection(objADOCon1, strReportDBName)
+                blnInsertConOpen = OpenConnection(objInsertCon, strReportDBName)
                 ' The "where 1=2" condition opens an empty recordset with the tblManagementInfo
                 ' columns, used only for AddNew.
-                blnRecOpen1 = OpenRecordSet(objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2", objADOCon1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertRecOpen = OpenRecordSet(objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2", objInsertCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
-                If blnConOpen1 And blnRecOpen1 Then
-                    blnConOpen = OpenConnection(objADOCon2, strReportDBName)
-                    blnRecOpen = OpenRecordSet(objADORecordset1, strSQL, objADOCon2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                If blnInsertConOpen And blnInsertRecOpen Then
+                    blnHostListConOpen = OpenConnection(objHostListCon, strReportDBName)
+                    blnHostListRecOpen = OpenRecordSet(objHostListRecordset, strSQL, objHostListCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 End If
 
             Else 'SQL database connection
 
-                blnConOpen1 = OpenDBConnectionEx(objADOCon1, strReportDBName)
-                blnRecOpen1 = OpenRecordsetEx(objADOCon1, objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2")
+                blnInsertConOpen = OpenDBConnectionEx(objInsertCon, strReportDBName)
+                blnInsertRecOpen = OpenRecordsetEx(objInsertCon, objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2")
 
-                If blnConOpen1 And blnRecOpen1 Then
-                    blnConOpen = OpenDBConnectionEx(objADOCon2, strReportDBName)
-                    blnRecOpen = OpenRecordsetEx(objADOCon2, objADORecordset1, strSQL)
+                If blnInsertConOpen And blnInsertRecOpen Then
+                    blnHostListConOpen = OpenDBConnectionEx(objHostListCon, strReportDBName)
+                    blnHostListRecOpen = OpenRecordsetEx(objHostListCon, objHostListRecordset, strSQL)
                 End If
 
             End If
 
-            If blnConOpen1 Then
-                If blnRecOpen1 Then
-                    If blnConOpen Then
-                        If blnRecOpen Then
+            If blnInsertConOpen Then
+                If blnInsertRecOpen Then
+                    If blnHostListConOpen Then
+                        If blnHostListRecOpen Then
 
 
                             ' Now loop for all the records in the COMPUTERS table
-                            Do While (Not mblnReportCollectionCanceled) And Not objADORecordset1.EOF
+                            Do While (Not mblnReportCollectionCanceled) And Not objHostListRecordset.EOF
 
 
                                 ' A per-host Try. An error on one host is recorded against that
@@ -1237,17 +1237,17 @@ Err_Handler:
                                     End If
 
                                     objScope = Nothing
-                                    objCurrentPingStatus = Nothing
+                                    objManagementPath = Nothing
 
 
-                                    strHostName = objADORecordset1("Host Name").Value
-                                    strDomainName = objADORecordset1("Domain Name").Value
+                                    strHostName = objHostListRecordset("Host Name").Value
+                                    strDomainName = objHostListRecordset("Domain Name").Value
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(mstrDomainName), vbNewLine, strHostName))
 
 
-                                    Dim lngNormalStatusCode As Long = 0
+                                    Dim lngPingStatus As Long = 0
 
-                                    If HyperVFunctions.IsHostPinging(strHostName, lngNormalStatusCode) Then
+                                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
 
                                         ' If yes 
                                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True Then
@@ -1279,16 +1279,16 @@ Err_Handler:
                                             If objScope.IsConnected Then
 
 
-                                                colVMNames = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
+                                                dictVMStates = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
 
-                                                If colVMNames IsNot Nothing Then
-                                                    If colVMNames.Count > 0 Then
-                                                        For Each oVMNames In colVMNames
+                                                If dictVMStates IsNot Nothing Then
+                                                    If dictVMStates.Count > 0 Then
+                                                        For Each kvpVMState In dictVMStates
 
-                                                            strVMName = oVMNames.Key
+                                                            strVMName = kvpVMState.Key
                                                             If Not String.Equals(strVMName, strHostName) Then
-                                                                objADORecordset.AddNew()
-                                                                objADORecordset("Domain Name") = strDomainName
+                                                                objInsertRecordset.AddNew()
+                                                                objInsertRecordset("Domain Name") = strDomainName
 
                                                                 ReDim strVMNames(0)
                                                                 strVMNames(0) = strVMName
@@ -1318,16 +1318,16 @@ Err_Handler:
                                                                     WriteToLog(Err.Number, ex.Message & " Collecting data for " & strVMName, MODULE_DATA_COLLECTORNAME, "GetManagementReport")
                                                                 End Try
 
-                                                                objADORecordset("Host Name") = strHostName
-                                                                objADORecordset("VM Name") = strVMName
-                                                                objADORecordset("State") = oVMNames.Value
-                                                                objADORecordset("Automatic Start Action") = nAutomaticStartAction
-                                                                objADORecordset("Automatic Start Delay") = CLng(nAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
-                                                                objADORecordset("Automatic Stop Action") = nAutomaticStopAction
-                                                                objADORecordset("Smart Paging File Location") = strSmartPagingFileInUse
-                                                                objADORecordset("Snapshot File Location") = strSnapshotFileLocation
-                                                                objADORecordset("Status Recorded as on") = DateTime.Now
-                                                                objADORecordset.Update()
+                                                                objInsertRecordset("Host Name") = strHostName
+                                                                objInsertRecordset("VM Name") = strVMName
+                                                                objInsertRecordset("State") = kvpVMState.Value
+                                                                objInsertRecordset("Automatic Start Action") = nAutomaticStartAction
+                                                                objInsertRecordset("Automatic Start Delay") = CLng(nAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
+                                                                objInsertRecordset("Automatic Stop Action") = nAutomaticStopAction
+                                                                objInsertRecordset("Smart Paging File Location") = strSmartPagingFileInUse
+                                                                objInsertRecordset("Snapshot File Location") = strSnapshotFileLocation
+                                                                objInsertRecordset("Status Recorded as on") = DateTime.Now
+                                                                objInsertRecordset.Update()
 
                                                             End If
                                                         Next
@@ -1337,7 +1337,7 @@ Err_Handler:
                                             End If
                                         End If ' Hosting check
                                     Else 'Ping Status
-                                        HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngNormalStatusCode), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetManagementReport", "Summary", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngPingStatus), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetManagementReport", "Summary", TimeStamp)
 
                                     End If 'Ping Status
 
@@ -1350,47 +1350,47 @@ Err_Handler:
                                 i = i + 1
                                 objProcessingDlg.SetProgress(i, lngRecCount)
 
-                                objADORecordset1.MoveNext()
+                                objHostListRecordset.MoveNext()
 
-                            Loop 'objADORecordset1.EOF
+                            Loop 'objHostListRecordset.EOF
 
                             '*** If there are no more records, close the Recordset
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                                CloseRecordset(objADORecordset1, True)
+                                CloseRecordset(objHostListRecordset, True)
 
                             Else
-                                CloseRecordsetEx(objADORecordset1)
+                                CloseRecordsetEx(objHostListRecordset)
 
                             End If
                         End If
 
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                            CloseConnection(objADOCon2)
+                            CloseConnection(objHostListCon)
 
                         Else
-                            CloseDBConnectionEx(objADOCon2)
+                            CloseDBConnectionEx(objHostListCon)
 
                         End If
                     End If
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                        CloseRecordset(objADORecordset, True)
+                        CloseRecordset(objInsertRecordset, True)
 
                     Else
-                        CloseRecordsetEx(objADORecordset)
+                        CloseRecordsetEx(objInsertRecordset)
 
                     End If
                 End If
 
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                    CloseConnection(objADOCon1)
+                    CloseConnection(objInsertCon)
 
                 Else
-                    CloseDBConnectionEx(objADOCon1)
+                    CloseDBConnectionEx(objInsertCon)
 
                 End If
 
@@ -1413,9 +1413,9 @@ Err_Handler:
         Dim lngRecCount As Integer
         Dim iConMGRConnectionStatus As ApplicationState.ConnectionStatus
         Dim i As Integer = 0
-        Dim objADOCon1 As Object = Nothing
-        Dim objADORecordset As Object = Nothing
-        Dim blnConOpen1, blnRecOpen1 As Boolean
+        Dim objInsertCon As Object = Nothing
+        Dim objInsertRecordset As Object = Nothing
+        Dim blnInsertConOpen, blnInsertRecOpen As Boolean
 
         Dim strHostName As String = ""
         Dim strDomainName As String
@@ -1423,12 +1423,12 @@ Err_Handler:
         Dim strVMName As String = String.Empty
         Dim strNotes As String = String.Empty
         Dim strOS As String = String.Empty
-        Dim objCurrentPingStatus As System.Management.ManagementPath = Nothing
+        Dim objManagementPath As System.Management.ManagementPath = Nothing
         Dim objScope As System.Management.ManagementScope = Nothing
         Dim strVMNames() As String = Nothing
-        Dim colVMNames As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
         Dim colGuid As New Dictionary(Of String, ULong)
-        Dim oVMNames As KeyValuePair(Of String, String)
+        Dim kvpVMState As KeyValuePair(Of String, String)
         Dim nAutomaticStartDelay As TimeSpan
         Dim nAutomaticStartAction As String = String.Empty
         Dim nAutomaticStopAction As String = String.Empty
@@ -1442,12 +1442,12 @@ Err_Handler:
             iConMGRConnectionStatus = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
 
             objScope = Nothing
-            objCurrentPingStatus = Nothing
+            objManagementPath = Nothing
             strHostName = mstrHostName
             strDomainName = mstrDomainName
-            Dim lngNormalStatusCode As Long = 0
+            Dim lngPingStatus As Long = 0
 
-            If HyperVFunctions.IsHostPinging(strHostName, lngNormalStatusCode) Then
+            If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                 ' If yes 
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True Then
 
@@ -1473,11 +1473,11 @@ Err_Handler:
                     ' empty list, and writes nothing.
                     If objScope.IsConnected Then
 
-                        colVMNames = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
+                        dictVMStates = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
 
-                        If colVMNames IsNot Nothing Then
-                            If colVMNames.Count > 0 Then
-                                lngRecCount = colVMNames.Count
+                        If dictVMStates IsNot Nothing Then
+                            If dictVMStates.Count > 0 Then
+                                lngRecCount = dictVMStates.Count
                             Else
                                 Exit Sub
                             End If
@@ -1487,7 +1487,7 @@ Err_Handler:
                     End If
                 End If
             Else 'Ping Status
-                HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngNormalStatusCode), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetManagementReportForHost", "Summary", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngPingStatus), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetManagementReportForHost", "Summary", TimeStamp)
                 Exit Sub
             End If ' Ping Status
 
@@ -1502,18 +1502,18 @@ Err_Handler:
                 'Open the physical table
                 '-----------------------------------------------
 
-                blnConOpen1 = OpenConnection(objADOCon1, strReportDBName)
-                blnRecOpen1 = OpenRecordSet(objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2", objADOCon1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertConOpen = OpenConnection(objInsertCon, strReportDBName)
+                blnInsertRecOpen = OpenRecordSet(objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2", objInsertCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
             Else 'SQL database connection
 
-                blnConOpen1 = OpenDBConnectionEx(objADOCon1, strReportDBName)
-                blnRecOpen1 = OpenRecordsetEx(objADOCon1, objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2")
+                blnInsertConOpen = OpenDBConnectionEx(objInsertCon, strReportDBName)
+                blnInsertRecOpen = OpenRecordsetEx(objInsertCon, objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2")
 
             End If
 
-            If blnConOpen1 Then
-                If blnRecOpen1 Then
+            If blnInsertConOpen Then
+                If blnInsertRecOpen Then
 
                     Try
                         If ApplicationState.GetInputState() <> 0 Then
@@ -1521,16 +1521,16 @@ Err_Handler:
                         End If
 
 
-                        For Each oVMNames In colVMNames
+                        For Each kvpVMState In dictVMStates
 
                             ' After a cancel, the remaining entries are skipped and progress stops
                             ' moving.
                             If Not mblnReportCollectionCanceled Then
 
-                                strVMName = oVMNames.Key
+                                strVMName = kvpVMState.Key
                                 If Not String.Equals(strVMName, strHostName) Then
-                                    objADORecordset.AddNew()
-                                    objADORecordset("Domain Name") = strDomainName
+                                    objInsertRecordset.AddNew()
+                                    objInsertRecordset("Domain Name") = strDomainName
 
                                     ReDim strVMNames(0)
                                     strVMNames(0) = strVMName
@@ -1553,17 +1553,17 @@ Err_Handler:
                                         WriteToLog(Err.Number, ex.Message & " Collecting data for " & strVMName, MODULE_DATA_COLLECTORNAME, "GetManagementReportForHost")
                                     End Try
 
-                                    objADORecordset("Host Name") = strHostName
-                                    objADORecordset("VM Name") = strVMName
-                                    objADORecordset("State") = oVMNames.Value
-                                    objADORecordset("Automatic Start Action") = nAutomaticStartAction
-                                    objADORecordset("Automatic Start Delay") = CLng(nAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
-                                    objADORecordset("Automatic Stop Action") = nAutomaticStopAction
-                                    objADORecordset("Smart Paging File Location") = strSmartPagingFileInUse
-                                    objADORecordset("Snapshot File Location") = strSnapshotFileLocation
-                                    objADORecordset("Status Recorded as on") = DateTime.Now
+                                    objInsertRecordset("Host Name") = strHostName
+                                    objInsertRecordset("VM Name") = strVMName
+                                    objInsertRecordset("State") = kvpVMState.Value
+                                    objInsertRecordset("Automatic Start Action") = nAutomaticStartAction
+                                    objInsertRecordset("Automatic Start Delay") = CLng(nAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
+                                    objInsertRecordset("Automatic Stop Action") = nAutomaticStopAction
+                                    objInsertRecordset("Smart Paging File Location") = strSmartPagingFileInUse
+                                    objInsertRecordset("Snapshot File Location") = strSnapshotFileLocation
+                                    objInsertRecordset("Status Recorded as on") = DateTime.Now
 
-                                    objADORecordset.Update()
+                                    objInsertRecordset.Update()
 
                                 End If
                                 i = i + 1
@@ -1580,20 +1580,20 @@ Err_Handler:
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                        CloseRecordset(objADORecordset, True)
+                        CloseRecordset(objInsertRecordset, True)
 
                     Else
-                        CloseRecordsetEx(objADORecordset)
+                        CloseRecordsetEx(objInsertRecordset)
 
                     End If
                 End If
 
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                    CloseConnection(objADOCon1)
+                    CloseConnection(objInsertCon)
 
                 Else
-                    CloseDBConnectionEx(objADOCon1)
+                    CloseDBConnectionEx(objInsertCon)
 
                 End If
             End If
@@ -1611,9 +1611,9 @@ Err_Handler:
         Dim lngRecCount As Integer
         Dim iConMGRConnectionStatus As ApplicationState.ConnectionStatus
         Dim i As Integer = 0
-        Dim objADOCon1 As Object = Nothing
-        Dim objADORecordset As Object = Nothing
-        Dim blnConOpen1, blnRecOpen1 As Boolean
+        Dim objInsertCon As Object = Nothing
+        Dim objInsertRecordset As Object = Nothing
+        Dim blnInsertConOpen, blnInsertRecOpen As Boolean
 
         Dim strHostName As String = ""
         Dim strDomainName As String
@@ -1621,10 +1621,10 @@ Err_Handler:
         Dim strVMName As String = String.Empty
         Dim strNotes As String = String.Empty
         Dim strOS As String = String.Empty
-        Dim objCurrentPingStatus As System.Management.ManagementPath = Nothing
+        Dim objManagementPath As System.Management.ManagementPath = Nothing
         Dim objScope As System.Management.ManagementScope = Nothing
         Dim strVMNames() As String = Nothing
-        Dim colVMNames As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
         Dim colGuid As New Dictionary(Of String, ULong)
         Dim nAutomaticStartDelay As TimeSpan
         Dim nAutomaticStartAction As String = String.Empty
@@ -1639,13 +1639,13 @@ Err_Handler:
             iConMGRConnectionStatus = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
 
             objScope = Nothing
-            objCurrentPingStatus = Nothing
+            objManagementPath = Nothing
             strHostName = mstrHostName
             strDomainName = mstrDomainName
             strVMName = mstrVMName
-            Dim lngNormalStatusCode As Long = 0
+            Dim lngPingStatus As Long = 0
 
-            If HyperVFunctions.IsHostPinging(strHostName, lngNormalStatusCode) Then
+            If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                 ' If yes 
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True Then
 
@@ -1670,10 +1670,10 @@ Err_Handler:
                     If objScope.IsConnected Then
 
 
-                        colVMNames = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
+                        dictVMStates = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strOS, "", Nothing)
 
-                        If colVMNames IsNot Nothing Then
-                            If colVMNames.Count > 0 Then
+                        If dictVMStates IsNot Nothing Then
+                            If dictVMStates.Count > 0 Then
                                 lngRecCount = 1
                             Else
                                 Exit Sub
@@ -1691,7 +1691,7 @@ Err_Handler:
                     End If
                 End If
             Else 'Ping Status
-                HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngNormalStatusCode), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetManagementReportforVM", "Summary", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(lngPingStatus), "Unable to Bind to computer", MODULE_DATA_COLLECTORNAME, "GetManagementReportforVM", "Summary", TimeStamp)
                 Exit Sub
             End If ' Ping Status
 
@@ -1707,18 +1707,18 @@ Err_Handler:
                 'Open the physical table
                 '-----------------------------------------------
 
-                blnConOpen1 = OpenConnection(objADOCon1, strReportDBName)
-                blnRecOpen1 = OpenRecordSet(objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2", objADOCon1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnInsertConOpen = OpenConnection(objInsertCon, strReportDBName)
+                blnInsertRecOpen = OpenRecordSet(objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2", objInsertCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
             Else 'SQL database connection
 
-                blnConOpen1 = OpenDBConnectionEx(objADOCon1, strReportDBName)
-                blnRecOpen1 = OpenRecordsetEx(objADOCon1, objADORecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2")
+                blnInsertConOpen = OpenDBConnectionEx(objInsertCon, strReportDBName)
+                blnInsertRecOpen = OpenRecordsetEx(objInsertCon, objInsertRecordset, "select * from " & GetSQLTablesPrefixName("Summary", TimeStamp) & "tblManagementInfo where 1=2")
 
             End If
 
-            If blnConOpen1 Then
-                If blnRecOpen1 Then
+            If blnInsertConOpen Then
+                If blnInsertRecOpen Then
 
                     Try
                         If ApplicationState.GetInputState() <> 0 Then
@@ -1729,8 +1729,8 @@ Err_Handler:
                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(mstrHostName), vbNewLine, mstrVMName))
 
                         If Not String.Equals(mstrVMName, strHostName) And Not mblnReportCollectionCanceled Then
-                            objADORecordset.AddNew()
-                            objADORecordset("Domain Name") = strDomainName
+                            objInsertRecordset.AddNew()
+                            objInsertRecordset("Domain Name") = strDomainName
 
                             ReDim strVMNames(0)
                             strVMNames(0) = strVMName
@@ -1753,19 +1753,19 @@ Err_Handler:
                                 WriteToLog(Err.Number, ex.Message & " Collecting data for " & strVMName, MODULE_DATA_COLLECTORNAME, "GetManagementReportforVM")
                             End Try
 
-                            objADORecordset("Host Name") = strHostName
-                            objADORecordset("VM Name") = strVMName
+                            objInsertRecordset("Host Name") = strHostName
+                            objInsertRecordset("VM Name") = strVMName
                             ' Throws when mstrVMName is not a key in the host's list. The Catch
                             ' records this and the added row is never updated.
-                            objADORecordset("State") = colVMNames(mstrVMName).ToString
-                            objADORecordset("Automatic Start Action") = nAutomaticStartAction
-                            objADORecordset("Automatic Start Delay") = CLng(nAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
-                            objADORecordset("Automatic Stop Action") = nAutomaticStopAction
-                            objADORecordset("Smart Paging File Location") = strSmartPagingFileInUse
-                            objADORecordset("Snapshot File Location") = strSnapshotFileLocation
-                            objADORecordset("Status Recorded as on") = DateTime.Now
+                            objInsertRecordset("State") = dictVMStates(mstrVMName).ToString
+                            objInsertRecordset("Automatic Start Action") = nAutomaticStartAction
+                            objInsertRecordset("Automatic Start Delay") = CLng(nAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
+                            objInsertRecordset("Automatic Stop Action") = nAutomaticStopAction
+                            objInsertRecordset("Smart Paging File Location") = strSmartPagingFileInUse
+                            objInsertRecordset("Snapshot File Location") = strSnapshotFileLocation
+                            objInsertRecordset("Status Recorded as on") = DateTime.Now
 
-                            objADORecordset.Update()
+                            objInsertRecordset.Update()
 
                             i = i + 1
                             objProcessingDlg.SetProgress(i, lngRecCount)
@@ -1780,10 +1780,10 @@ Err_Handler:
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                        CloseRecordset(objADORecordset, True)
+                        CloseRecordset(objInsertRecordset, True)
 
                     Else
-                        CloseRecordsetEx(objADORecordset)
+                        CloseRecordsetEx(objInsertRecordset)
 
                     End If
 
@@ -1791,10 +1791,10 @@ Err_Handler:
 
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                    CloseConnection(objADOCon1)
+                    CloseConnection(objInsertCon)
 
                 Else
-                    CloseDBConnectionEx(objADOCon1)
+                    CloseDBConnectionEx(objInsertCon)
 
                 End If
             End If
