@@ -249,40 +249,40 @@ ErrHandler:
         Dim lngLoopCount As Integer
         Dim blnOpenConnectionSucceeded As Boolean
         Dim blnOpenRecordsetSucceeded As Boolean
-        Dim blnOpenTempConnectionSucceeded As Boolean
-        Dim blnOpenTempRecordsetSucceeded As Boolean
+        Dim blnOpenHostListConnectionSucceeded As Boolean
+        Dim blnOpenHostListRecordsetSucceeded As Boolean
         Dim blnCloseRecordset As Boolean
-        Dim conConnection As Object = Nothing, conTempConnection As Object = Nothing
-        Dim rsData As Object = Nothing, rsTempData As Object = Nothing
+        Dim conConnection As Object = Nothing, conHostList As Object = Nothing
+        Dim rsData As Object = Nothing, rsHostList As Object = Nothing
         Dim strSQL As String
         Dim strComputerFilter As String
         Dim strDomainName As String
 
         Dim VMCollectionList As New Dictionary(Of String, String)
         Dim strElementName As String = String.Empty
-        Dim strComputerState As String = String.Empty
-        Dim strVirtMachineType As String = String.Empty
+        Dim strUpTime As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
         Dim strAssignedMemory As String = String.Empty
-        Dim strStatusValue As String = String.Empty
-        Dim strOperationalStatus As String = String.Empty
-        Dim lngLogonCount As Integer = 0
-        Dim SetAutoUpdatesNotified As UShort = 0
-        Dim SetOpenInIEQueried As UShort = 0
+        Dim strMemoryAvailable As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim shtNumberOfProcessors As UShort = 0
+        Dim shtProcessorLoad As UShort = 0
         Dim lngMaximumMemorySize As ULong = 0
         Dim lngMinimumMemorySize As ULong = 0
         Dim lngStartupMemory As ULong = 0
         Dim lngMemoryWeight As UInt32 = 0
         Dim usMemoryBuffer As UInt32 = 0
         Dim blnDynamicMemoryEnabled As Boolean
-        Dim strWindowsDirectory As String = String.Empty
-        Dim strUserName As String = String.Empty
+        Dim strAllocationUnits As String = String.Empty
+        Dim strNotes As String = String.Empty
         Dim strVMStatus As String = String.Empty
         Dim lngMemoryDemand As ULong = 0
-        Dim lngRootHostBindResult As Long
+        Dim lngPingStatus As Long
         Dim strHostName As String
 
         Dim sHostFilter As String
-        Dim type As System.Management.ManagementPath = Nothing
+        Dim objManagementPath As System.Management.ManagementPath = Nothing
         Dim processTargetScope As ManagementScope = Nothing
 
         Try
@@ -333,10 +333,10 @@ ErrHandler:
                 blnOpenRecordsetSucceeded = OpenRecordSet(rsData, "select * from " & GetSQLTablesPrefixName("Memory", TimeStamp) & "tblMemoryStatus where 1=2", conConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 'Open the recordset summary
                 If blnOpenConnectionSucceeded And blnOpenRecordsetSucceeded Then
-                    blnOpenTempConnectionSucceeded = OpenConnection(conTempConnection, strDatabaseName)
+                    blnOpenHostListConnectionSucceeded = OpenConnection(conHostList, strDatabaseName)
                     ' The host list is read once, front to back, so a forward-only read-only cursor is
                     ' enough.
-                    blnOpenTempRecordsetSucceeded = OpenRecordSet(rsTempData, strSQL, conTempConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    blnOpenHostListRecordsetSucceeded = OpenRecordSet(rsHostList, strSQL, conHostList, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 End If
             Else
                 'Open the connection to the database
@@ -344,8 +344,8 @@ ErrHandler:
                 blnOpenRecordsetSucceeded = OpenRecordsetEx(conConnection, rsData, "select * from " & GetSQLTablesPrefixName("Memory", TimeStamp) & "tblMemoryStatus where 1=2")
                 'Open the recordset summary
                 If blnOpenConnectionSucceeded And blnOpenRecordsetSucceeded Then
-                    blnOpenTempConnectionSucceeded = OpenDBConnectionEx(conTempConnection, strDatabaseName)
-                    blnOpenTempRecordsetSucceeded = OpenRecordsetEx(conTempConnection, rsTempData, strSQL)
+                    blnOpenHostListConnectionSucceeded = OpenDBConnectionEx(conHostList, strDatabaseName)
+                    blnOpenHostListRecordsetSucceeded = OpenRecordsetEx(conHostList, rsHostList, strSQL)
                 End If
             End If
 
@@ -353,27 +353,27 @@ ErrHandler:
             ' end mirror this nesting.
             If blnOpenConnectionSucceeded = True Then
                 If blnOpenRecordsetSucceeded = True Then
-                    If blnOpenTempConnectionSucceeded = True Then
-                        If blnOpenTempRecordsetSucceeded = True Then
+                    If blnOpenHostListConnectionSucceeded = True Then
+                        If blnOpenHostListRecordsetSucceeded = True Then
                             ' Cancellation is checked once per host, so all VMs of the host being
                             ' processed are written before the loop sees the flag.
-                            Do While Not mblnReportCollectionCanceled And Not rsTempData.EOF
+                            Do While Not mblnReportCollectionCanceled And Not rsHostList.EOF
                                 Try
                                     'Check for key press
                                     If ApplicationState.GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                                     processTargetScope = Nothing
-                                    type = Nothing
+                                    objManagementPath = Nothing
 
                                     ' Host and domain come from the current list row, so each
                                     ' host's rows carry the domain stored for it rather than
                                     ' mstrDomainName.
-                                    strHostName = rsTempData("Host Name").Value
-                                    strDomainName = rsTempData("Domain Name").Value
+                                    strHostName = rsHostList("Host Name").Value
+                                    strDomainName = rsHostList("Domain Name").Value
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strHostName))
                                     ' Reset so the error code logged for an unreachable host comes
                                     ' from this host's ping, not an earlier one.
-                                    lngRootHostBindResult = 0
-                                    If HyperVFunctions.IsHostPinging(strHostName, lngRootHostBindResult) Then
+                                    lngPingStatus = 0
+                                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                                             Dim strWindowsVersion As String
 
@@ -425,52 +425,52 @@ ErrHandler:
                                                         Dim vmNameElement As String() = New String(0) {strElementName}
                                                         vmNameArray = vmNameElement
                                                         'Memory attributes
-                                                        strComputerState = ""
-                                                        strVirtMachineType = ""
+                                                        strUpTime = ""
+                                                        strHeartbeat = ""
                                                         strAssignedMemory = ""
-                                                        strStatusValue = ""
-                                                        strOperationalStatus = ""
-                                                        lngLogonCount = 0
-                                                        SetAutoUpdatesNotified = 0
-                                                        SetOpenInIEQueried = 0
+                                                        strMemoryAvailable = ""
+                                                        strGuestOperatingSystem = ""
+                                                        intAvailableMemoryBuffer = 0
+                                                        shtNumberOfProcessors = 0
+                                                        shtProcessorLoad = 0
                                                         lngMaximumMemorySize = 0
                                                         lngMinimumMemorySize = 0
                                                         lngStartupMemory = 0
                                                         blnDynamicMemoryEnabled = False
                                                         lngMemoryWeight = 0
                                                         usMemoryBuffer = 0
-                                                        strWindowsDirectory = ""
-                                                        strUserName = ""
+                                                        strAllocationUnits = ""
+                                                        strNotes = ""
                                                         strVMStatus = ""
                                                         lngMemoryDemand = 0
 
                                                         HyperVFunctions.GetVMMemoryStatus(strHostName, strElementName, mstrUserName, mstrPassword, strVMStatus)
 
-                                                        commonutilities.VMSummaryInformation.GetMemoryInformation(vmNameArray, processTargetScope, lngMaximumMemorySize, lngMinimumMemorySize, lngStartupMemory, blnDynamicMemoryEnabled, usMemoryBuffer, lngMemoryWeight, strWindowsDirectory)
+                                                        commonutilities.VMSummaryInformation.GetMemoryInformation(vmNameArray, processTargetScope, lngMaximumMemorySize, lngMinimumMemorySize, lngStartupMemory, blnDynamicMemoryEnabled, usMemoryBuffer, lngMemoryWeight, strAllocationUnits)
                                                         ' The summary outputs, including assigned memory and
-                                                        ' status value, are queried only for running VMs.
+                                                        ' memory available, are queried only for running VMs.
                                                         If item.Value = "Running" Then
                                                             commonutilities.VMSummaryInformation.GetSummaryInformation(vmNameArray,
                                                                                                                        processTargetScope,
-                                                                                                                       strComputerState,
+                                                                                                                       strUpTime,
                                                                                                                        "",
-                                                                                                                       strVirtMachineType,
+                                                                                                                       strHeartbeat,
                                                                                                                        strAssignedMemory,
-                                                                                                                       strStatusValue,
-                                                                                                                       strOperationalStatus,
-                                                                                                                       lngLogonCount,
-                                                                                                                       SetAutoUpdatesNotified,
-                                                                                                                       SetOpenInIEQueried,
-                                                                                                                       strUserName)
+                                                                                                                       strMemoryAvailable,
+                                                                                                                       strGuestOperatingSystem,
+                                                                                                                       intAvailableMemoryBuffer,
+                                                                                                                       shtNumberOfProcessors,
+                                                                                                                       shtProcessorLoad,
+                                                                                                                       strNotes)
                                                         End If
                                                         Try
-                                                            ' Demand is assigned memory scaled by (100 - status
-                                                            ' value) percent. For example, 2048 assigned with a
-                                                            ' status value of 25 gives 2048 * 75 / 100 = 1536.
+                                                            ' Demand is assigned memory scaled by (100 - memory
+                                                            ' available) percent. For example, 2048 assigned with
+                                                            ' 25 available gives 2048 * 75 / 100 = 1536.
                                                             ' For a VM that is not running both strings are
                                                             ' still empty, so the conversion throws and demand
                                                             ' stays at the 0 set above.
-                                                            lngMemoryDemand = CType(strAssignedMemory * (100 - CType(strStatusValue, Double)) / 100, ULong)
+                                                            lngMemoryDemand = CType(strAssignedMemory * (100 - CType(strMemoryAvailable, Double)) / 100, ULong)
                                                         Catch ex As Exception
                                                         End Try
                                                         'Memory Header attributes
@@ -504,7 +504,7 @@ ErrHandler:
                                         ' Only a failed ping is logged here. A host that answers
                                         ' but is not a Hyper-V host, or whose scope does not
                                         ' connect, is passed over without an error entry.
-                                        HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngRootHostBindResult, "Unable to Bind to computer", C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
                                     End If
                                 Catch ex As Exception
                                     HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
@@ -514,20 +514,20 @@ ErrHandler:
                                 ' failing row would be read again forever.
                                 lngLoopCount = lngLoopCount + 1
                                 objProcessingDlg.SetProgress(lngLoopCount, lngLoopMax)
-                                rsTempData.MoveNext()
+                                rsHostList.MoveNext()
                             Loop
                             'Close the recordset and connection object
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                                 blnCloseRecordset = True
-                                CloseRecordset(rsTempData, blnCloseRecordset)
+                                CloseRecordset(rsHostList, blnCloseRecordset)
                             Else
-                                CloseRecordsetEx(rsTempData)
+                                CloseRecordsetEx(rsHostList)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                            CloseConnection(conTempConnection)
+                            CloseConnection(conHostList)
                         Else
-                            CloseDBConnectionEx(conTempConnection)
+                            CloseDBConnectionEx(conHostList)
                         End If
                     End If
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
@@ -566,27 +566,27 @@ ErrHandler:
         Dim strHostName As String
         Dim VMCollectionList As New Dictionary(Of String, String)
         Dim strElementName As String = String.Empty
-        Dim strComputerState As String = String.Empty
-        Dim strVirtMachineType As String = String.Empty
+        Dim strUpTime As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
         Dim strAssignedMemory As String = String.Empty
-        Dim strStatusValue As String = String.Empty
-        Dim strOperationalStatus As String = String.Empty
-        Dim lngLogonCount As Integer = 0
-        Dim SetAutoUpdatesNotified As UShort = 0
-        Dim SetOpenInIEQueried As UShort = 0
+        Dim strMemoryAvailable As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim shtNumberOfProcessors As UShort = 0
+        Dim shtProcessorLoad As UShort = 0
         Dim lngMaximumMemorySize As ULong = 0
         Dim lngMinimumMemorySize As ULong = 0
         Dim lngStartupMemory As ULong = 0
         Dim lngMemoryWeight As UInt32 = 0
         Dim usMemoryBuffer As UInt32 = 0
         Dim blnDynamicMemoryEnabled As Boolean
-        Dim strWindowsDirectory As String = String.Empty
-        Dim strUserName As String = String.Empty
+        Dim strAllocationUnits As String = String.Empty
+        Dim strNotes As String = String.Empty
         Dim strVMStatus As String = String.Empty
         Dim lngMemoryDemand As ULong = 0
-        Dim lngRootHostBindResult As Long
+        Dim lngPingStatus As Long
 
-        Dim type As System.Management.ManagementPath = Nothing
+        Dim objManagementPath As System.Management.ManagementPath = Nothing
         Dim processTargetScope As ManagementScope = Nothing
 
         Try
@@ -595,8 +595,8 @@ ErrHandler:
             'Get the number of records for the progress bar
             lngLoopMax = 0
 
-            lngRootHostBindResult = 0
-            If HyperVFunctions.IsHostPinging(strHostName, lngRootHostBindResult) Then
+            lngPingStatus = 0
+            If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                     Dim strWindowsVersion As String
 
@@ -632,7 +632,7 @@ ErrHandler:
                     End If
                 End If
             Else
-                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngRootHostBindResult, "Unable to Bind to computer", C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
                 Exit Sub
             End If
 
@@ -678,46 +678,46 @@ ErrHandler:
                                     Dim vmNameElement As String() = New String(0) {strElementName}
                                     vmNameArray = vmNameElement
                                     'Memory attributes
-                                    strComputerState = ""
-                                    strVirtMachineType = ""
+                                    strUpTime = ""
+                                    strHeartbeat = ""
                                     strAssignedMemory = ""
-                                    strStatusValue = ""
-                                    strOperationalStatus = ""
-                                    lngLogonCount = 0
-                                    SetAutoUpdatesNotified = 0
-                                    SetOpenInIEQueried = 0
+                                    strMemoryAvailable = ""
+                                    strGuestOperatingSystem = ""
+                                    intAvailableMemoryBuffer = 0
+                                    shtNumberOfProcessors = 0
+                                    shtProcessorLoad = 0
                                     lngMaximumMemorySize = 0
                                     lngMinimumMemorySize = 0
                                     lngStartupMemory = 0
                                     blnDynamicMemoryEnabled = False
                                     lngMemoryWeight = 0
                                     usMemoryBuffer = 0
-                                    strWindowsDirectory = ""
-                                    strUserName = ""
+                                    strAllocationUnits = ""
+                                    strNotes = ""
                                     strVMStatus = ""
                                     lngMemoryDemand = 0
 
                                     HyperVFunctions.GetVMMemoryStatus(strHostName, strElementName, mstrUserName, mstrPassword, strVMStatus)
 
-                                    commonutilities.VMSummaryInformation.GetMemoryInformation(vmNameArray, processTargetScope, lngMaximumMemorySize, lngMinimumMemorySize, lngStartupMemory, blnDynamicMemoryEnabled, usMemoryBuffer, lngMemoryWeight, strWindowsDirectory)
+                                    commonutilities.VMSummaryInformation.GetMemoryInformation(vmNameArray, processTargetScope, lngMaximumMemorySize, lngMinimumMemorySize, lngStartupMemory, blnDynamicMemoryEnabled, usMemoryBuffer, lngMemoryWeight, strAllocationUnits)
                                     If item.Value = "Running" Then
                                         commonutilities.VMSummaryInformation.GetSummaryInformation(vmNameArray,
                                                                                                    processTargetScope,
-                                                                                                   strComputerState,
+                                                                                                   strUpTime,
                                                                                                    "",
-                                                                                                   strVirtMachineType,
+                                                                                                   strHeartbeat,
                                                                                                    strAssignedMemory,
-                                                                                                   strStatusValue,
-                                                                                                   strOperationalStatus,
-                                                                                                   lngLogonCount,
-                                                                                                   SetAutoUpdatesNotified,
-                                                                                                   SetOpenInIEQueried,
-                                                                                                   strUserName)
+                                                                                                   strMemoryAvailable,
+                                                                                                   strGuestOperatingSystem,
+                                                                                                   intAvailableMemoryBuffer,
+                                                                                                   shtNumberOfProcessors,
+                                                                                                   shtProcessorLoad,
+                                                                                                   strNotes)
                                     End If
                                     Try
                                         ' Same derivation as in the domain loop: an empty assigned
-                                        ' memory or status value leaves demand at 0.
-                                        lngMemoryDemand = CType(strAssignedMemory * (100 - CType(strStatusValue, Double)) / 100, ULong)
+                                        ' memory or memory available leaves demand at 0.
+                                        lngMemoryDemand = CType(strAssignedMemory * (100 - CType(strMemoryAvailable, Double)) / 100, ULong)
                                     Catch ex As Exception
                                     End Try
                                     'Memory Header attributes
@@ -781,26 +781,26 @@ ErrHandler:
         Dim strHostName As String
         Dim VMCollectionList As New Dictionary(Of String, String)
         Dim strElementName As String
-        Dim strComputerState As String = String.Empty
-        Dim strVirtMachineType As String = String.Empty
+        Dim strUpTime As String = String.Empty
+        Dim strHeartbeat As String = String.Empty
         Dim strAssignedMemory As String = String.Empty
-        Dim strStatusValue As String = String.Empty
-        Dim strOperationalStatus As String = String.Empty
-        Dim lngLogonCount As Integer = 0
-        Dim SetAutoUpdatesNotified As UShort = 0
-        Dim SetOpenInIEQueried As UShort = 0
+        Dim strMemoryAvailable As String = String.Empty
+        Dim strGuestOperatingSystem As String = String.Empty
+        Dim intAvailableMemoryBuffer As Integer = 0
+        Dim shtNumberOfProcessors As UShort = 0
+        Dim shtProcessorLoad As UShort = 0
         Dim lngMaximumMemorySize As ULong = 0
         Dim lngMinimumMemorySize As ULong = 0
         Dim lngStartupMemory As ULong = 0
         Dim lngMemoryWeight As UInt32 = 0
         Dim usMemoryBuffer As UInt32 = 0
         Dim blnDynamicMemoryEnabled As Boolean
-        Dim strWindowsDirectory As String = String.Empty
-        Dim strUserName As String = String.Empty
+        Dim strAllocationUnits As String = String.Empty
+        Dim strNotes As String = String.Empty
         Dim strVMStatus As String = String.Empty
         Dim lngMemoryDemand As ULong = 0
-        Dim lngRootHostBindResult As Long
-        Dim type As System.Management.ManagementPath = Nothing
+        Dim lngPingStatus As Long
+        Dim objManagementPath As System.Management.ManagementPath = Nothing
         Dim processTargetScope As ManagementScope = Nothing
         Try
             strHostName = mstrHostName
@@ -808,9 +808,9 @@ ErrHandler:
             strElementName = mstrVMName
             'Get the number of records for the progress bar
             lngLoopMax = 0
-            lngRootHostBindResult = 0
+            lngPingStatus = 0
 
-            If HyperVFunctions.IsHostPinging(strHostName, lngRootHostBindResult) Then
+            If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                     Dim strWindowsVersion As String
 
@@ -845,7 +845,7 @@ ErrHandler:
                     End If
                 End If
             Else
-                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngRootHostBindResult, "Unable to Bind to computer", C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", C_MODULENAME, "GetCurrentStatusReport", "Memory", TimeStamp)
                 Exit Sub
             End If
 
@@ -880,48 +880,48 @@ ErrHandler:
                             Dim vmNameElement As String() = New String(0) {mstrVMName}
                             vmNameArray = vmNameElement
                             'Memory attributes
-                            strComputerState = ""
-                            strVirtMachineType = ""
+                            strUpTime = ""
+                            strHeartbeat = ""
                             strAssignedMemory = ""
-                            strStatusValue = ""
-                            strOperationalStatus = ""
-                            lngLogonCount = 0
-                            SetAutoUpdatesNotified = 0
-                            SetOpenInIEQueried = 0
+                            strMemoryAvailable = ""
+                            strGuestOperatingSystem = ""
+                            intAvailableMemoryBuffer = 0
+                            shtNumberOfProcessors = 0
+                            shtProcessorLoad = 0
                             lngMaximumMemorySize = 0
                             lngMinimumMemorySize = 0
                             lngStartupMemory = 0
                             blnDynamicMemoryEnabled = False
                             lngMemoryWeight = 0
                             usMemoryBuffer = 0
-                            strWindowsDirectory = ""
-                            strUserName = ""
+                            strAllocationUnits = ""
+                            strNotes = ""
                             strVMStatus = ""
                             lngMemoryDemand = 0
 
                             HyperVFunctions.GetVMMemoryStatus(strHostName, mstrVMName, mstrUserName, mstrPassword, strVMStatus)
 
-                            commonutilities.VMSummaryInformation.GetMemoryInformation(vmNameArray, processTargetScope, lngMaximumMemorySize, lngMinimumMemorySize, lngStartupMemory, blnDynamicMemoryEnabled, usMemoryBuffer, lngMemoryWeight, strWindowsDirectory)
+                            commonutilities.VMSummaryInformation.GetMemoryInformation(vmNameArray, processTargetScope, lngMaximumMemorySize, lngMinimumMemorySize, lngStartupMemory, blnDynamicMemoryEnabled, usMemoryBuffer, lngMemoryWeight, strAllocationUnits)
                             ' A VM name missing from the host's list makes this lookup throw; the
                             ' Catch below logs it against the host.
                             If VMCollectionList(mstrVMName).ToString = "Running" Then
                                 commonutilities.VMSummaryInformation.GetSummaryInformation(vmNameArray,
                                                                                            processTargetScope,
-                                                                                           strComputerState,
+                                                                                           strUpTime,
                                                                                            "",
-                                                                                           strVirtMachineType,
+                                                                                           strHeartbeat,
                                                                                            strAssignedMemory,
-                                                                                           strStatusValue,
-                                                                                           strOperationalStatus,
-                                                                                           lngLogonCount,
-                                                                                           SetAutoUpdatesNotified,
-                                                                                           SetOpenInIEQueried,
-                                                                                           strUserName)
+                                                                                           strMemoryAvailable,
+                                                                                           strGuestOperatingSystem,
+                                                                                           intAvailableMemoryBuffer,
+                                                                                           shtNumberOfProcessors,
+                                                                                           shtProcessorLoad,
+                                                                                           strNotes)
                             End If
                             Try
                                 ' Same derivation as above; a VM that is not running keeps demand
                                 ' 0.
-                                lngMemoryDemand = CType(strAssignedMemory * (100 - CType(strStatusValue, Double)) / 100, ULong)
+                                lngMemoryDemand = CType(strAssignedMemory * (100 - CType(strMemoryAvailable, Double)) / 100, ULong)
                             Catch ex As Exception
                             End Try
                             'Memory Header attributes
