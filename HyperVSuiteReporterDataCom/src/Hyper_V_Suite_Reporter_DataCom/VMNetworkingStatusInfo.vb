@@ -424,25 +424,25 @@ ErrHandler:
     Private Sub GetNetworkingStatusReport(ByVal iScanOption As Short, _
                                                            ByVal strDatabaseName As String)
 
-        Dim str As String
+        Dim strSourceDatabase As String
         Dim oConn As Object = Nothing
         Dim rsSysInfo As Object = Nothing
-        Dim blnFlag As Boolean = False
-        Dim blnConnFlag As Boolean = False
-        Dim blnConnFlag1 As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim blnInsertRsOpen As Boolean = False
+        Dim blnHostListRsOpen As Boolean = False
         Dim iRecordCount As Integer
         Dim i As Integer
-        Dim strSQLforScanProfile As String
+        Dim strHostListCondition As String
         Dim strSQL_Query As String
         Dim strHostName As String
         Dim strDomain As String
         Dim strVirtualMachine As String = ""
-        Dim strCurrentHost As String = ""
-        Dim cmdHostInfo As Object = Nothing
-        Dim dtHostInfo As Object = Nothing
-        Dim blnFlagHostInfo As Boolean = False
+        Dim strHostListTable As String = ""
+        Dim conHostList As Object = Nothing
+        Dim rsHostList As Object = Nothing
+        Dim blnHostListConnOpen As Boolean = False
         Dim isv2ManagementAPI As Boolean
-        Dim intTstat As Long
+        Dim lngPingStatus As Long
         Dim scope As ManagementScope
         Dim path As ManagementPath
         Dim kvp As System.Collections.Generic.KeyValuePair(Of String, String)
@@ -462,7 +462,7 @@ ErrHandler:
 
             ' Every host list is filtered by domain name. Option 2 appends the profile name to the
             ' same condition, so the count and the query stay in step.
-            strSQLforScanProfile = "[Domain Name] = " & Quotes(mstrDomainName)
+            strHostListCondition = "[Domain Name] = " & Quotes(mstrDomainName)
 
             ' The scan option picks the host list. Option 0 reads tblServers or tblADServers
             ' according to EnumMode, option 1 reads tblDomainSummaryHostsList, and option 2 reads
@@ -477,41 +477,41 @@ ErrHandler:
                     HyperVMonitoring.HyperVFunctions.GetComputersInDomain(mstrDomainName, _
                                                     strDatabaseName, "Networking", TimeStamp)
 
-                    str = strDatabaseName
+                    strSourceDatabase = strDatabaseName
 
-                    strCurrentHost = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblServers"
+                    strHostListTable = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblServers"
 
                 Else
 
-                    str = strDatabaseName
+                    strSourceDatabase = strDatabaseName
 
-                    strCurrentHost = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblADServers"
+                    strHostListTable = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblADServers"
 
                 End If
 
             ElseIf iScanOption = 1 Then
 
-                str = strDatabaseName
+                strSourceDatabase = strDatabaseName
 
-                strCurrentHost = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblDomainSummaryHostsList"
+                strHostListTable = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblDomainSummaryHostsList"
 
             ElseIf iScanOption = 2 Then
 
-                str = strDatabaseName
+                strSourceDatabase = strDatabaseName
 
-                strCurrentHost = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblProfileComputerList"
+                strHostListTable = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblProfileComputerList"
 
-                strSQLforScanProfile = strSQLforScanProfile & " AND [Profile Name] = " & Quotes(strScanProfileName)
+                strHostListCondition = strHostListCondition & " AND [Profile Name] = " & Quotes(strScanProfileName)
 
             End If
 
-            strSQL_Query = "SELECT * from " & strCurrentHost & " WHERE " _
-                                & strSQLforScanProfile
+            strSQL_Query = "SELECT * from " & strHostListTable & " WHERE " _
+                                & strHostListCondition
 
             ' The count uses the same table and the same filter as strSQL_Query, so the bar's
             ' maximum equals the number of hosts the loop will visit. For example, 12 matching
             ' hosts give a maximum of 12 and twelve steps of one.
-            iRecordCount = HyperVMonitoring.HyperVFunctions.GetRecordCount(strCurrentHost, strDatabaseName, "Networking", strSQLforScanProfile)
+            iRecordCount = HyperVMonitoring.HyperVFunctions.GetRecordCount(strHostListTable, strDatabaseName, "Networking", strHostListCondition)
             objProcessingDlg.SetMaxProgressBarValue(iRecordCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(i, iRecordCount)
@@ -522,44 +522,44 @@ ErrHandler:
             ' read-only.
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                blnFlag = OpenConnection(oConn, str)
+                blnInsertConnOpen = OpenConnection(oConn, strSourceDatabase)
                 ' The WHERE 1=2 filter matches no rows. This opens an empty recordset that carries
                 ' only the tblVMNetworkingStatus columns, and it is used only to append one row
                 ' per VM with AddNew and Update. It is opened optimistic rather than read-only so
                 ' that those appends are allowed.
-                blnConnFlag = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", oConn, _
+                blnInsertRsOpen = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", oConn, _
                                             mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
                 ' Get Host name 
-                If blnFlag And blnConnFlag Then
-                    blnFlagHostInfo = OpenConnection(cmdHostInfo, str)
-                    blnConnFlag1 = OpenRecordSet(dtHostInfo, strSQL_Query, cmdHostInfo, _
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = OpenConnection(conHostList, strSourceDatabase)
+                    blnHostListRsOpen = OpenRecordSet(rsHostList, strSQL_Query, conHostList, _
                                                  mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 End If
 
 
             Else ' SQL DBMS
 
-                blnFlag = OpenDBConnectionEx(oConn, str)
-                blnConnFlag = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
+                blnInsertConnOpen = OpenDBConnectionEx(oConn, strSourceDatabase)
+                blnInsertRsOpen = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
 
                 ' Get Host name
 
-                If blnFlag And blnConnFlag Then
-                    blnFlagHostInfo = OpenDBConnectionEx(cmdHostInfo, str)
-                    blnConnFlag1 = OpenRecordsetEx(cmdHostInfo, dtHostInfo, strSQL_Query)
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = OpenDBConnectionEx(conHostList, strSourceDatabase)
+                    blnHostListRsOpen = OpenRecordsetEx(conHostList, rsHostList, strSQL_Query)
                 End If
 
             End If
 
-            If blnFlag = True Then
+            If blnInsertConnOpen = True Then
 
-                If blnConnFlag = True Then
-                    If blnFlagHostInfo = True Then
-                        If blnConnFlag1 = True Then
+                If blnInsertRsOpen = True Then
+                    If blnHostListConnOpen = True Then
+                        If blnHostListRsOpen = True Then
                             ' Cancelling is checked only between hosts. A host already in progress
                             ' finishes all of its VMs before the loop ends.
-                            Do While (Not mblnReportCollectionCanceled) And (Not dtHostInfo.EOF)
+                            Do While (Not mblnReportCollectionCanceled) And (Not rsHostList.EOF)
 
                                 Try
 
@@ -574,16 +574,16 @@ ErrHandler:
                                     ' scope is built cannot reach the previous host's connection.
                                     scope = Nothing
                                     path = Nothing
-                                    strHostName = dtHostInfo("Host Name").Value
-                                    strDomain = dtHostInfo("Domain Name").Value
+                                    strHostName = rsHostList("Host Name").Value
+                                    strDomain = rsHostList("Domain Name").Value
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbCrLf, strHostName))
 
                                     ' Reset before each ping, so the status code logged for an
                                     ' unreachable host comes from this host's ping and not an
                                     ' earlier one.
-                                    intTstat = 0
+                                    lngPingStatus = 0
 
-                                    If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, intTstat) Then
+                                    If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
 
                                         If HyperVMonitoring.HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomain) Then
 
@@ -712,7 +712,7 @@ ErrHandler:
                                         ' not connect, or that has no VMs, is passed over with no
                                         ' entry at all.
                                         HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, _
-                                                   mstrTabName, mstrTabName, intTstat, "Unable to Bind to computer", _
+                                                   mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", _
                                                    cm, "GetNetworkingStatusReport", "Networking", TimeStamp)
 
                                     End If
@@ -732,7 +732,7 @@ ErrHandler:
                                 i = i + 1
 
                                 objProcessingDlg.SetProgress(i, iRecordCount)
-                                dtHostInfo.MoveNext()
+                                rsHostList.MoveNext()
                             Loop
 
                             ' Objects are closed in reverse order of opening: host recordset, host
@@ -740,19 +740,19 @@ ErrHandler:
                             ' reached only when its own open and every earlier open returned True.
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                                CloseRecordset(dtHostInfo, True)
+                                CloseRecordset(rsHostList, True)
                             Else
 
-                                CloseRecordsetEx(dtHostInfo)
+                                CloseRecordsetEx(rsHostList)
                             End If
                         End If
 
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                            CloseConnection(cmdHostInfo)
+                            CloseConnection(conHostList)
                         Else
 
-                            CloseDBConnectionEx(cmdHostInfo)
+                            CloseDBConnectionEx(conHostList)
                         End If
 
                     End If
@@ -796,8 +796,8 @@ ErrHandler:
 
         Dim oConn As Object = Nothing
         Dim rsSysInfo As Object = Nothing
-        Dim blnFlag As Boolean = False
-        Dim blnConnFlag As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim blnInsertRsOpen As Boolean = False
         Dim iRecordCount As Integer
         Dim i As Integer
         Dim strHostName As String
@@ -805,7 +805,7 @@ ErrHandler:
         Dim strVirtualMachine As String
         Dim strVersion As String
         Dim isv2ManagementAPI As Boolean
-        Dim intTstat As Long
+        Dim lngPingStatus As Long
         Dim scope As ManagementScope = Nothing
         Dim kvp As System.Collections.Generic.KeyValuePair(Of String, String)
         Dim strAdapter As String = String.Empty
@@ -822,9 +822,9 @@ ErrHandler:
             ' set before collection starts.
             strHostName = mstrHostName
             strDomain = mstrDomainName
-            intTstat = 0
+            lngPingStatus = 0
 
-            If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, intTstat) Then
+            If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
 
                 If HyperVMonitoring.HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomain) Then
 
@@ -870,7 +870,7 @@ ErrHandler:
                 ' An unreachable host is logged with its ping status code and nothing else is
                 ' collected.
                 HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, _
-                           mstrTabName, mstrTabName, intTstat, "Unable to Bind to computer", _
+                           mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", _
                            cm, "GetNetworkingStatusReportForHost", "Networking", TimeStamp)
                 Exit Sub
             End If
@@ -884,20 +884,20 @@ ErrHandler:
 
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                blnFlag = OpenConnection(oConn, strDatabaseName)
-                blnConnFlag = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", oConn, _
+                blnInsertConnOpen = OpenConnection(oConn, strDatabaseName)
+                blnInsertRsOpen = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", oConn, _
                                             mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
             Else ' SQL DBMS
 
-                blnFlag = OpenDBConnectionEx(oConn, strDatabaseName)
-                blnConnFlag = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
+                blnInsertConnOpen = OpenDBConnectionEx(oConn, strDatabaseName)
+                blnInsertRsOpen = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
 
             End If
 
-            If blnFlag = True Then
+            If blnInsertConnOpen = True Then
 
-                If blnConnFlag = True Then
+                If blnInsertRsOpen = True Then
 
                     Try
 
@@ -1019,8 +1019,8 @@ ErrHandler:
 
         Dim oConn As Object = Nothing
         Dim rsSysInfo As Object = Nothing
-        Dim blnFlag As Boolean = False
-        Dim blnConnFlag As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim blnInsertRsOpen As Boolean = False
         Dim iRecordCount As Integer
         Dim i As Integer
         Dim strHostName As String
@@ -1028,7 +1028,7 @@ ErrHandler:
         Dim strVirtualMachine As String
         Dim strVersion As String
         Dim isv2ManagementAPI As Boolean
-        Dim intTstat As Long
+        Dim lngPingStatus As Long
         Dim scope As ManagementScope = Nothing
         Dim strAdapter As String = String.Empty
         Dim strVirtualSwitch As String = String.Empty
@@ -1045,10 +1045,10 @@ ErrHandler:
             ' Reports only the VM named by VMName on the host named by HostName. Both must be set
             ' before this runs.
             strVirtualMachine = mstrVMName
-            intTstat = 0
+            lngPingStatus = 0
 
 
-            If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, intTstat) Then
+            If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
 
                 If HyperVMonitoring.HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomain) Then
 
@@ -1095,7 +1095,7 @@ ErrHandler:
                 End If
             Else
                 HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, _
-                                       mstrTabName, mstrTabName, intTstat, "Unable to Bind to computer", _
+                                       mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", _
                                        cm, "GetSummaryReportforVM", "Networking", TimeStamp)
                 Exit Sub
             End If
@@ -1106,20 +1106,20 @@ ErrHandler:
 
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                blnFlag = OpenConnection(oConn, strDatabaseName)
-                blnConnFlag = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", oConn, _
+                blnInsertConnOpen = OpenConnection(oConn, strDatabaseName)
+                blnInsertRsOpen = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", oConn, _
                                             mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
             Else ' SQL DBMS
 
-                blnFlag = OpenDBConnectionEx(oConn, strDatabaseName)
-                blnConnFlag = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
+                blnInsertConnOpen = OpenDBConnectionEx(oConn, strDatabaseName)
+                blnInsertRsOpen = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
 
             End If
 
-            If blnFlag = True Then
+            If blnInsertConnOpen = True Then
 
-                If blnConnFlag = True Then
+                If blnInsertRsOpen = True Then
 
                     Try
 
@@ -1223,25 +1223,25 @@ ErrHandler:
     Private Sub GetNetworkAdapterAdvancedFeature(ByVal iScanOption As Short, _
                                       ByVal strDatabaseName As String)
 
-        Dim str As String
+        Dim strSourceDatabase As String
         Dim oConn As Object = Nothing
         Dim rsSysInfo As Object = Nothing
-        Dim blnFlag As Boolean = False
-        Dim blnConnFlag As Boolean = False
-        Dim blnConnFlag1 As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim blnInsertRsOpen As Boolean = False
+        Dim blnHostListRsOpen As Boolean = False
         Dim iRecordCount As Integer
         Dim i As Integer
-        Dim strSQLforScanProfile As String
+        Dim strHostListCondition As String
         Dim strSQL_Query As String
         Dim strHostName As String
         Dim strDomain As String
         Dim strVirtualMachine As String = ""
-        Dim strCurrentHost As String = ""
-        Dim cmdHostInfo As Object = Nothing
-        Dim dtHostInfo As Object = Nothing
-        Dim blnFlagHostInfo As Boolean = False
+        Dim strHostListTable As String = ""
+        Dim conHostList As Object = Nothing
+        Dim rsHostList As Object = Nothing
+        Dim blnHostListConnOpen As Boolean = False
         Dim isv2ManagementAPI As Boolean
-        Dim intTstat As Long
+        Dim lngPingStatus As Long
         Dim scope As ManagementScope
         Dim path As ManagementPath
         Dim kvp As System.Collections.Generic.KeyValuePair(Of String, String)
@@ -1256,7 +1256,7 @@ ErrHandler:
 
         Try
 
-            strSQLforScanProfile = "[Domain Name] = " & Quotes(mstrDomainName)
+            strHostListCondition = "[Domain Name] = " & Quotes(mstrDomainName)
 
             If iScanOption = 0 Then
 
@@ -1265,78 +1265,78 @@ ErrHandler:
                     HyperVMonitoring.HyperVFunctions.GetComputersInDomain(mstrDomainName, _
                                                     strDatabaseName, "Networking", TimeStamp)
 
-                    str = strDatabaseName
+                    strSourceDatabase = strDatabaseName
 
-                    strCurrentHost = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblServers"
+                    strHostListTable = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblServers"
 
                 Else
 
-                    str = strDatabaseName
+                    strSourceDatabase = strDatabaseName
 
-                    strCurrentHost = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblADServers"
+                    strHostListTable = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblADServers"
 
                 End If
 
             ElseIf iScanOption = 1 Then
 
-                str = strDatabaseName
+                strSourceDatabase = strDatabaseName
 
-                strCurrentHost = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblDomainSummaryHostsList"
+                strHostListTable = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblDomainSummaryHostsList"
 
             ElseIf iScanOption = 2 Then
 
-                str = strDatabaseName
+                strSourceDatabase = strDatabaseName
 
-                strCurrentHost = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblProfileComputerList"
+                strHostListTable = GetSQLTablesPrefixName("Networking", TimeStamp) & "tblProfileComputerList"
 
-                strSQLforScanProfile = strSQLforScanProfile & " AND [Profile Name] = " & Quotes(strScanProfileName)
+                strHostListCondition = strHostListCondition & " AND [Profile Name] = " & Quotes(strScanProfileName)
 
             End If
 
-            strSQL_Query = "SELECT * from " & strCurrentHost & " WHERE " _
-                                & strSQLforScanProfile
+            strSQL_Query = "SELECT * from " & strHostListTable & " WHERE " _
+                                & strHostListCondition
 
-            iRecordCount = HyperVMonitoring.HyperVFunctions.GetRecordCount(strCurrentHost, strDatabaseName, "Networking", strSQLforScanProfile)
+            iRecordCount = HyperVMonitoring.HyperVFunctions.GetRecordCount(strHostListTable, strDatabaseName, "Networking", strHostListCondition)
             objProcessingDlg.SetMaxProgressBarValue(iRecordCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(i, iRecordCount)
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                blnFlag = OpenConnection(oConn, str)
+                blnInsertConnOpen = OpenConnection(oConn, strSourceDatabase)
                 ' Same empty-recordset approach as the Summary report, here on
                 ' tblAdvancedFeatures.
-                blnConnFlag = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", oConn, _
+                blnInsertRsOpen = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", oConn, _
                                             mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
                 ' Get Host name 
-                If blnFlag And blnConnFlag Then
-                    blnFlagHostInfo = OpenConnection(cmdHostInfo, str)
-                    blnConnFlag1 = OpenRecordSet(dtHostInfo, strSQL_Query, cmdHostInfo, _
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = OpenConnection(conHostList, strSourceDatabase)
+                    blnHostListRsOpen = OpenRecordSet(rsHostList, strSQL_Query, conHostList, _
                                                  mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 End If
 
 
             Else ' SQL DBMS
 
-                blnFlag = OpenDBConnectionEx(oConn, str)
-                blnConnFlag = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
+                blnInsertConnOpen = OpenDBConnectionEx(oConn, strSourceDatabase)
+                blnInsertRsOpen = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
 
                 ' Get Host name
 
-                If blnFlag And blnConnFlag Then
-                    blnFlagHostInfo = OpenDBConnectionEx(cmdHostInfo, str)
-                    blnConnFlag1 = OpenRecordsetEx(cmdHostInfo, dtHostInfo, strSQL_Query)
+                If blnInsertConnOpen And blnInsertRsOpen Then
+                    blnHostListConnOpen = OpenDBConnectionEx(conHostList, strSourceDatabase)
+                    blnHostListRsOpen = OpenRecordsetEx(conHostList, rsHostList, strSQL_Query)
                 End If
 
             End If
 
-            If blnFlag = True Then
+            If blnInsertConnOpen = True Then
 
-                If blnConnFlag = True Then
-                    If blnFlagHostInfo = True Then
-                        If blnConnFlag1 = True Then
+                If blnInsertRsOpen = True Then
+                    If blnHostListConnOpen = True Then
+                        If blnHostListRsOpen = True Then
                             ' Cancelling is checked only between hosts, as in the Summary scan.
-                            Do While (Not mblnReportCollectionCanceled) And (Not dtHostInfo.EOF)
+                            Do While (Not mblnReportCollectionCanceled) And (Not rsHostList.EOF)
 
                                 Try
 
@@ -1346,14 +1346,14 @@ ErrHandler:
                                     End If
                                     scope = Nothing
                                     path = Nothing
-                                    strHostName = dtHostInfo("Host Name").Value
-                                    strDomain = dtHostInfo("Domain Name").Value
+                                    strHostName = rsHostList("Host Name").Value
+                                    strDomain = rsHostList("Domain Name").Value
 
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbCrLf, strHostName))
 
-                                    intTstat = 0
+                                    lngPingStatus = 0
 
-                                    If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, intTstat) Then
+                                    If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
 
                                         If HyperVMonitoring.HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomain) Then
 
@@ -1428,7 +1428,7 @@ ErrHandler:
                                         ' status code. Hosts that answer but yield no VMs are
                                         ' passed over silently.
                                         HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, _
-                                                     mstrTabName, mstrTabName, intTstat, "Unable to Bind to computer", _
+                                                     mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", _
                                                      cm, "GetNetworkAdapterAdvancedFeature", "Networking", TimeStamp)
 
                                     End If
@@ -1448,16 +1448,16 @@ ErrHandler:
 
                                 objProcessingDlg.SetProgress(i, iRecordCount)
 
-                                dtHostInfo.MoveNext()
+                                rsHostList.MoveNext()
 
                             Loop
 
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                                CloseRecordset(dtHostInfo, True)
+                                CloseRecordset(rsHostList, True)
                             Else
 
-                                CloseRecordsetEx(dtHostInfo)
+                                CloseRecordsetEx(rsHostList)
                             End If
 
 
@@ -1465,10 +1465,10 @@ ErrHandler:
 
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                            CloseConnection(cmdHostInfo)
+                            CloseConnection(conHostList)
                         Else
 
-                            CloseDBConnectionEx(cmdHostInfo)
+                            CloseDBConnectionEx(conHostList)
                         End If
 
                     End If
@@ -1509,8 +1509,8 @@ ErrHandler:
 
         Dim oConn As Object = Nothing
         Dim rsSysInfo As Object = Nothing
-        Dim blnFlag As Boolean = False
-        Dim blnConnFlag As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim blnInsertRsOpen As Boolean = False
         Dim iRecordCount As Integer
         Dim i As Integer
         Dim strHostName As String
@@ -1518,7 +1518,7 @@ ErrHandler:
         Dim strVirtualMachine As String
         Dim strVersion As String
         Dim isv2ManagementAPI As Boolean
-        Dim intTstat As Long
+        Dim lngPingStatus As Long
         Dim scope As ManagementScope = Nothing
         Dim kvp As System.Collections.Generic.KeyValuePair(Of String, String)
         Dim strMACAddressSpoofing As String = String.Empty
@@ -1533,10 +1533,10 @@ ErrHandler:
 
             strHostName = mstrHostName
             strDomain = mstrDomainName
-            intTstat = 0
+            lngPingStatus = 0
 
 
-            If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, intTstat) Then
+            If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
 
                 If HyperVMonitoring.HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomain) Then
 
@@ -1578,7 +1578,7 @@ ErrHandler:
                 End If
             Else
                 HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, _
-                           mstrTabName, mstrTabName, intTstat, "Unable to Bind to computer", _
+                           mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", _
                            cm, "GetManagementReportForHost", "Networking", TimeStamp)
                 Exit Sub
             End If
@@ -1589,20 +1589,20 @@ ErrHandler:
 
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                blnFlag = OpenConnection(oConn, strDatabaseName)
-                blnConnFlag = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", oConn, _
+                blnInsertConnOpen = OpenConnection(oConn, strDatabaseName)
+                blnInsertRsOpen = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", oConn, _
                                             mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
             Else ' SQL DBMS
 
-                blnFlag = OpenDBConnectionEx(oConn, strDatabaseName)
-                blnConnFlag = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
+                blnInsertConnOpen = OpenDBConnectionEx(oConn, strDatabaseName)
+                blnInsertRsOpen = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
 
             End If
 
-            If blnFlag = True Then
+            If blnInsertConnOpen = True Then
 
-                If blnConnFlag = True Then
+                If blnInsertRsOpen = True Then
 
                     Try
 
@@ -1704,15 +1704,15 @@ ErrHandler:
 
         Dim oConn As Object = Nothing
         Dim rsSysInfo As Object = Nothing
-        Dim blnFlag As Boolean = False
-        Dim blnConnFlag As Boolean = False
+        Dim blnInsertConnOpen As Boolean = False
+        Dim blnInsertRsOpen As Boolean = False
         Dim iRecordCount As Integer
         Dim i As Integer
         Dim strHostName As String
         Dim strDomain As String
         Dim strVersion As String
         Dim isv2ManagementAPI As Boolean
-        Dim intTstat As Long
+        Dim lngPingStatus As Long
         Dim scope As ManagementScope = Nothing
         Dim strMACAddressSpoofing As String = String.Empty
         Dim strDHCPGuard As String = String.Empty
@@ -1725,10 +1725,10 @@ ErrHandler:
         Try
             strHostName = mstrHostName
             strDomain = mstrDomainName
-            intTstat = 0
+            lngPingStatus = 0
 
 
-            If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, intTstat) Then
+            If HyperVMonitoring.HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
 
                 If HyperVMonitoring.HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomain) Then
 
@@ -1777,7 +1777,7 @@ ErrHandler:
                 End If
             Else
                 HyperVMonitoring.HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, _
-                                       mstrTabName, mstrTabName, intTstat, "Unable to Bind to computer", _
+                                       mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", _
                                        cm, "GetManagementReportforVM", "Networking", TimeStamp)
                 Exit Sub
             End If
@@ -1789,20 +1789,20 @@ ErrHandler:
 
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
 
-                blnFlag = OpenConnection(oConn, strDatabaseName)
-                blnConnFlag = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", oConn, _
+                blnInsertConnOpen = OpenConnection(oConn, strDatabaseName)
+                blnInsertRsOpen = OpenRecordSet(rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", oConn, _
                                             mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
             Else ' SQL DBMS
 
-                blnFlag = OpenDBConnectionEx(oConn, strDatabaseName)
-                blnConnFlag = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
+                blnInsertConnOpen = OpenDBConnectionEx(oConn, strDatabaseName)
+                blnInsertRsOpen = OpenRecordsetEx(oConn, rsSysInfo, "select * from " & GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
 
             End If
 
-            If blnFlag = True Then
+            If blnInsertConnOpen = True Then
 
-                If blnConnFlag = True Then
+                If blnInsertRsOpen = True Then
 
                     Try
 
