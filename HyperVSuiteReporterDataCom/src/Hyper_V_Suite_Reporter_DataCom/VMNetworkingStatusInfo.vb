@@ -286,7 +286,7 @@ ErrHandler:
                             ' connection, so n listed VMs cost n separate host connections.
                             For Each k In schedulevms
                                 mstrVMName = k
-                                Call GetSummaryReportforVM(mstrReportDBName)
+                                Call GetNetworkingStatusReportforVM(mstrReportDBName)
                             Next
                         Else
                             Call GetNetworkingStatusReportForHost(mstrReportDBName)
@@ -298,7 +298,7 @@ ErrHandler:
                     End If
 
                 ElseIf IS_RESOURCE_VM Then
-                    Call GetSummaryReportforVM(mstrReportDBName)
+                    Call GetNetworkingStatusReportforVM(mstrReportDBName)
 
                 End If
 
@@ -312,16 +312,16 @@ ErrHandler:
                             ' collector for each listed VM.
                             For Each k In schedulevms
                                 mstrVMName = k
-                                Call GetManagementReportforVM(mstrReportDBName)
+                                Call GetNetworkAdapterAdvancedFeatureforVM(mstrReportDBName)
                             Next
                         Else
-                            Call GetManagementReportForHost(mstrReportDBName)
+                            Call GetNetworkAdapterAdvancedFeatureForHost(mstrReportDBName)
                         End If
                     Else
-                        Call GetManagementReportForHost(mstrReportDBName)
+                        Call GetNetworkAdapterAdvancedFeatureForHost(mstrReportDBName)
                     End If
                 ElseIf IS_RESOURCE_VM Then
-                    Call GetManagementReportforVM(mstrReportDBName)
+                    Call GetNetworkAdapterAdvancedFeatureforVM(mstrReportDBName)
                 End If
 
         End Select
@@ -1015,7 +1015,7 @@ ErrHandler:
     ' Date        : 13th July, 2009
     '=========================================================================
 
-    Private Sub GetSummaryReportforVM(ByVal strDatabaseName As String)
+    Private Sub GetNetworkingStatusReportforVM(ByVal strDatabaseName As String)
 
         Dim oConn As Object = Nothing
         Dim rsSysInfo As Object = Nothing
@@ -1505,7 +1505,7 @@ ErrHandler:
     ' Date        : 9/10/09
     '=========================================================================
 
-    Private Sub GetManagementReportForHost(ByVal strDatabaseName As String)
+    Private Sub GetNetworkAdapterAdvancedFeatureForHost(ByVal strDatabaseName As String)
 
         Dim oConn As Object = Nothing
         Dim rsSysInfo As Object = Nothing
@@ -1700,7 +1700,7 @@ ErrHandler:
     ' Date        : 13th July, 2009
     '=========================================================================
 
-    Private Sub GetManagementReportforVM(ByVal strDatabaseName As String)
+    Private Sub GetNetworkAdapterAdvancedFeatureforVM(ByVal strDatabaseName As String)
 
         Dim oConn As Object = Nothing
         Dim rsSysInfo As Object = Nothing
