@@ -206,7 +206,7 @@ ErrCollectData:
                 ' here and in the status save below.
                 If mVariables.IS_RESOURCE_DOMAIN Then
 
-                    GetCurrentStatusReport(Me.miScanOption, Me.mstrReportDBName)
+                    GetProcessorReport(Me.miScanOption, Me.mstrReportDBName)
 
                 ElseIf mVariables.IS_RESOURCE_HOST Then
                     ' For a host, a non-empty ScheduleVMCollection collects each listed VM in turn
@@ -359,7 +359,7 @@ ErrHandler:
     ''' Summary for a domain, summary-host list or profile: walks the host list and writes one
     ''' tblProcessorInfo row per VM on each reachable Hyper-V host.
     ''' </summary>
-    Private Sub GetCurrentStatusReport(ByVal iScanOption As Short, ByVal strDatabaseName As String)
+    Private Sub GetProcessorReport(ByVal iScanOption As Short, ByVal strDatabaseName As String)
         Dim strDomainName As String
         Dim strHostName As String
         Dim strVMName As String = String.Empty
