@@ -248,19 +248,19 @@ ErrorLabel:
     ''' exception becomes a SetErrorInfo row for the domain.
     ''' </summary>
     Private Sub GetHardDiskInfo(ByVal iScanOption As Short, ByVal strDatabaseName As String)
-        Dim blnUTOpen_Access As Boolean = False
-        Dim blnUTOpen_Back As Boolean = False
+        Dim blnWriteConnOpen As Boolean = False
+        Dim blnReadConnOpen As Boolean = False
         Dim enumConState As ApplicationState.ConnectionStatus
         Dim lngProgress As Integer = 0
         Dim lngMaxCount As Integer
-        Dim objconACcess As Object = Nothing
-        Dim objrsAccess As Object = Nothing
-        Dim objcon As Object = Nothing
-        Dim objRs As Object = Nothing
-        Dim blnRSOpen_Access As Boolean = False
-        Dim blnRSOpen_Back As Boolean = False
+        Dim objWriteConnection As Object = Nothing
+        Dim objWriteRecordset As Object = Nothing
+        Dim objReadConnection As Object = Nothing
+        Dim objReadRecordset As Object = Nothing
+        Dim blnWriteRsOpen As Boolean = False
+        Dim blnReadRsOpen As Boolean = False
         Dim strWhere As String
-        Dim strTimeStamp As String
+        Dim strSourceDatabase As String
         Dim strTableName As String = ""
         Dim strSQLQuery As String
         Dim strComputerName As String = Nothing
@@ -296,17 +296,17 @@ ErrorLabel:
                 ' stands.
                 If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, "HardDisk", TimeStamp)
-                    strTimeStamp = strDatabaseName
+                    strSourceDatabase = strDatabaseName
                     strTableName = GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblServers"
                 Else
-                    strTimeStamp = strDatabaseName
+                    strSourceDatabase = strDatabaseName
                     strTableName = GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblADServers"
                 End If
             ElseIf iScanOption = 1 Then
-                strTimeStamp = strDatabaseName
+                strSourceDatabase = strDatabaseName
                 strTableName = GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf iScanOption = 2 Then
-                strTimeStamp = strDatabaseName
+                strSourceDatabase = strDatabaseName
                 strTableName = GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblProfileComputerList"
                 ' The profile filter is added to the domain filter, so only rows matching both the
                 ' domain and the profile are read.
@@ -325,35 +325,35 @@ ErrorLabel:
             ' Both backends get a writer and a reader, each on its own connection. The open and
             ' close helpers must come from the same pair for the chosen backend.
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
+                blnWriteConnOpen = OpenConnection(objWriteConnection, strDatabaseName)
                 ' "where 1=2" opens the output table with no rows. This recordset only serves
-                ' AddNew/Update, so it is opened with optimistic locking, while the host list at
-                ' 262 is read-only.
-                blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                ' AddNew/Update, so it is opened with optimistic locking, while the host list
+                ' below is read-only.
+                blnWriteRsOpen = OpenRecordSet(objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2", objWriteConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
-                'The Following condition was falling down, because Whenever this condition was true, we are trying to close the Connection (objconACcess)
-                If blnUTOpen_Access And blnRSOpen_Access Then
-                    blnUTOpen_Back = OpenConnection(objcon, strDatabaseName)
-                    blnRSOpen_Back = OpenRecordSet(objRs, strSQLQuery, objcon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                ' The reader is opened only when the writer and its recordset opened.
+                If blnWriteConnOpen And blnWriteRsOpen Then
+                    blnReadConnOpen = OpenConnection(objReadConnection, strDatabaseName)
+                    blnReadRsOpen = OpenRecordSet(objReadRecordset, strSQLQuery, objReadConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 End If
             Else
-                blnUTOpen_Access = OpenDBConnectionEx(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordsetEx(objconACcess, objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2")
+                blnWriteConnOpen = OpenDBConnectionEx(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordsetEx(objWriteConnection, objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2")
 
-                'The Following condition blnUTOpen_Back was falling down, because Whenever this condition was true, we are trying to close the Connection (objconACcess)
-                If blnUTOpen_Access And blnRSOpen_Access Then
-                    blnUTOpen_Back = OpenDBConnectionEx(objcon, strDatabaseName)
-                    blnRSOpen_Back = OpenRecordsetEx(objcon, objRs, strSQLQuery)
+                ' The reader is opened only when the writer and its recordset opened.
+                If blnWriteConnOpen And blnWriteRsOpen Then
+                    blnReadConnOpen = OpenDBConnectionEx(objReadConnection, strDatabaseName)
+                    blnReadRsOpen = OpenRecordsetEx(objReadConnection, objReadRecordset, strSQLQuery)
                 End If
             End If
 
-            If blnUTOpen_Access Then
-                If blnRSOpen_Access Then
-                    If blnUTOpen_Back Then
-                        If blnRSOpen_Back Then
+            If blnWriteConnOpen Then
+                If blnWriteRsOpen Then
+                    If blnReadConnOpen Then
+                        If blnReadRsOpen Then
                             ' The cancel flag is checked once per host row. A host already in
                             ' progress finishes all its VMs and disks first.
-                            While Not mblnReportCollectionCanceled And Not objRs.EOF
+                            While Not mblnReportCollectionCanceled And Not objReadRecordset.EOF
                                 Try
                                     ' Messages are pumped only when GetInputState reports pending
                                     ' input. That is what allows a Cancel click to reach
@@ -368,8 +368,8 @@ ErrorLabel:
                                     ' The host list tables must provide "Host Name" and "Domain
                                     ' Name". The row's domain, not mstrDomainName, is written to
                                     ' the output and used for the hosting check.
-                                    strComputerName = CStr(objRs("Host Name").Value)
-                                    strTempDomainName = CStr(objRs("Domain Name").Value)
+                                    strComputerName = CStr(objReadRecordset("Host Name").Value)
+                                    strTempDomainName = CStr(objReadRecordset("Domain Name").Value)
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strComputerName))
                                     lngNumHosts = 0
                                     ' IsHostPinging fills lngNumHosts. That value is what
@@ -449,15 +449,15 @@ ErrorLabel:
                                                                         For Each hDrive As String In lstHardDisks
                                                                             HyperVCommonUtilities.VMSummaryInformation.GetVirtualHardDiskSettings(strVMName, objManagementScope, hDrive, strHardDiskName, strPermission, strAccessType, strLocation, lngHardDiskSize, strVirtualHardDiskPath, lngCurrentSize)
                                                                             'Insert the data into table
-                                                                            objrsAccess.AddNew()
-                                                                            objrsAccess("Domain Name") = strTempDomainName
-                                                                            objrsAccess("Host Name") = strComputerName
-                                                                            objrsAccess("VM Name") = strVMName
-                                                                            objrsAccess("State") = item.Value
-                                                                            objrsAccess("Hard Disk Name") = strHardDiskName
-                                                                            objrsAccess("Format") = strPermission
-                                                                            objrsAccess("Type") = strAccessType
-                                                                            objrsAccess("Location") = strLocation
+                                                                            objWriteRecordset.AddNew()
+                                                                            objWriteRecordset("Domain Name") = strTempDomainName
+                                                                            objWriteRecordset("Host Name") = strComputerName
+                                                                            objWriteRecordset("VM Name") = strVMName
+                                                                            objWriteRecordset("State") = item.Value
+                                                                            objWriteRecordset("Hard Disk Name") = strHardDiskName
+                                                                            objWriteRecordset("Format") = strPermission
+                                                                            objWriteRecordset("Type") = strAccessType
+                                                                            objWriteRecordset("Location") = strLocation
                                                                             ' Sizes arrive in bytes and are stored in GB. "/"
                                                                             ' yields a Double, so fractions survive: 42949672960
                                                                             ' / 1073741824 = 40, and 1610612736 gives 1.5.
@@ -465,35 +465,35 @@ ErrorLabel:
                                                                             ' one more factor of 1024 would overflow. A size of
                                                                             ' zero leaves the column unset rather than writing
                                                                             ' 0.
-                                                                            If lngHardDiskSize <> 0 Then objrsAccess("Maximum Disk Size (GB)") = lngHardDiskSize / (1024 * 1024 * 1024)
-                                                                            objrsAccess("Parent Path") = strVirtualHardDiskPath
+                                                                            If lngHardDiskSize <> 0 Then objWriteRecordset("Maximum Disk Size (GB)") = lngHardDiskSize / (1024 * 1024 * 1024)
+                                                                            objWriteRecordset("Parent Path") = strVirtualHardDiskPath
                                                                             ' Current size follows the same rule: bytes /
                                                                             ' 1073741824, and zero leaves the column unset.
-                                                                            If lngCurrentSize <> 0 Then objrsAccess("Current File Size (GB)") = lngCurrentSize / (1024 * 1024 * 1024)
+                                                                            If lngCurrentSize <> 0 Then objWriteRecordset("Current File Size (GB)") = lngCurrentSize / (1024 * 1024 * 1024)
                                                                             ' Now is taken per row, so rows written for one host
                                                                             ' can carry different times.
-                                                                            objrsAccess("Status Recorded as on") = Now
-                                                                            objrsAccess.Update()
+                                                                            objWriteRecordset("Status Recorded as on") = Now
+                                                                            objWriteRecordset.Update()
                                                                         Next
                                                                     Else
                                                                         HyperVCommonUtilities.VMSummaryInformation.GetVirtualHardDiskPathforV(strVMName, objManagementScope, lstHardDisks)
                                                                         For Each hDrive As String In lstHardDisks
                                                                             HyperVCommonUtilities.VMSummaryInformation.GetVirtualHardDiskInfoForV(strVMName, objManagementScope, hDrive, strHardDiskName, strPermission, strAccessType, strLocation, lngHardDiskSize, strVirtualHardDiskPath, lngCurrentSize)
                                                                             'Insert the data into table
-                                                                            objrsAccess.AddNew()
-                                                                            objrsAccess("Domain Name") = strTempDomainName
-                                                                            objrsAccess("Host Name") = strComputerName
-                                                                            objrsAccess("VM Name") = strVMName
-                                                                            objrsAccess("State") = item.Value
-                                                                            objrsAccess("Hard Disk Name") = strHardDiskName
-                                                                            objrsAccess("Format") = strPermission
-                                                                            objrsAccess("Type") = strAccessType
-                                                                            objrsAccess("Location") = strLocation
-                                                                            If lngHardDiskSize <> 0 Then objrsAccess("Maximum Disk Size (GB)") = lngHardDiskSize / (1024 * 1024 * 1024)
-                                                                            objrsAccess("Parent Path") = strVirtualHardDiskPath
-                                                                            If lngCurrentSize <> 0 Then objrsAccess("Current file Size (GB)") = lngCurrentSize / (1024 * 1024 * 1024)
-                                                                            objrsAccess("Status Recorded as on") = Now
-                                                                            objrsAccess.Update()
+                                                                            objWriteRecordset.AddNew()
+                                                                            objWriteRecordset("Domain Name") = strTempDomainName
+                                                                            objWriteRecordset("Host Name") = strComputerName
+                                                                            objWriteRecordset("VM Name") = strVMName
+                                                                            objWriteRecordset("State") = item.Value
+                                                                            objWriteRecordset("Hard Disk Name") = strHardDiskName
+                                                                            objWriteRecordset("Format") = strPermission
+                                                                            objWriteRecordset("Type") = strAccessType
+                                                                            objWriteRecordset("Location") = strLocation
+                                                                            If lngHardDiskSize <> 0 Then objWriteRecordset("Maximum Disk Size (GB)") = lngHardDiskSize / (1024 * 1024 * 1024)
+                                                                            objWriteRecordset("Parent Path") = strVirtualHardDiskPath
+                                                                            If lngCurrentSize <> 0 Then objWriteRecordset("Current file Size (GB)") = lngCurrentSize / (1024 * 1024 * 1024)
+                                                                            objWriteRecordset("Status Recorded as on") = Now
+                                                                            objWriteRecordset.Update()
                                                                         Next
                                                                     End If
                                                                 End If
@@ -519,34 +519,34 @@ ErrorLabel:
                                 ' lngMaxCount when the loop runs to EOF. On cancel it stops short.
                                 lngProgress += 1
                                 objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
-                                objRs.MoveNext()
+                                objReadRecordset.MoveNext()
                             End While
 
                             ' Closing order is reader recordset, reader connection, writer
                             ' recordset, writer connection. Each close sits inside the check that
                             ' its open succeeded.
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                                CloseRecordset(objRs, True)
+                                CloseRecordset(objReadRecordset, True)
                             Else
-                                CloseRecordsetEx(objRs)
+                                CloseRecordsetEx(objReadRecordset)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                            CloseConnection(objcon)
+                            CloseConnection(objReadConnection)
                         Else
-                            CloseDBConnectionEx(objcon)
+                            CloseDBConnectionEx(objReadConnection)
                         End If
                     End If
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(objrsAccess, True)
+                        CloseRecordset(objWriteRecordset, True)
                     Else
-                        CloseRecordsetEx(objrsAccess)
+                        CloseRecordsetEx(objWriteRecordset)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(objconACcess)
+                    CloseConnection(objWriteConnection)
                 Else
-                    CloseDBConnectionEx(objconACcess)
+                    CloseDBConnectionEx(objWriteConnection)
                 End If
             End If
         Catch ex As Exception
@@ -558,16 +558,16 @@ ErrorLabel:
     ''' database connection is used.
     ''' </summary>
     Private Sub GetHardDiskInfoforHost(ByVal strDatabaseName As String)
-        Dim blnUTOpen_Access As Boolean = False
+        Dim blnWriteConnOpen As Boolean = False
         Dim enumConState As ApplicationState.ConnectionStatus
         Dim lngProgress As Integer = 0
         Dim lngMaxCount As Integer = 0
         Dim strHostName As String = Nothing
         Dim strDomainName As String
         Dim strVMName As String = String.Empty
-        Dim objconACcess As Object = Nothing
-        Dim objrsAccess As Object = Nothing
-        Dim blnRSOpen_Access As Boolean = False
+        Dim objWriteConnection As Object = Nothing
+        Dim objWriteRecordset As Object = Nothing
+        Dim blnWriteRsOpen As Boolean = False
         Dim strbuiltversion As String = String.Empty
         Dim strPermission As String = String.Empty
         Dim strAccessType As String = String.Empty
@@ -635,15 +635,15 @@ ErrorLabel:
             objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
 
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                blnWriteConnOpen = OpenConnection(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordSet(objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2", objWriteConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
-                blnUTOpen_Access = OpenDBConnectionEx(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordsetEx(objconACcess, objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2")
+                blnWriteConnOpen = OpenDBConnectionEx(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordsetEx(objWriteConnection, objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2")
             End If
 
-            If blnUTOpen_Access Then
-                If blnRSOpen_Access Then
+            If blnWriteConnOpen Then
+                If blnWriteRsOpen Then
                     ' One Try covers the whole VM loop. An exception on any VM, including a
                     ' Nothing disk list, ends the loop for the remaining VMs and is recorded once
                     ' through SetErrorInfo.
@@ -672,40 +672,40 @@ ErrorLabel:
                                         For Each hDrive As String In mlstrHardDisk
                                             HyperVCommonUtilities.VMSummaryInformation.GetVirtualHardDiskSettings(strVMName, objManagementScope, hDrive, strHostDiskName, strPermission, strAccessType, strLocation, arrHostDiskSize, strVirtualHDPath, arrCurrentSize)
                                             'Insert the data into table
-                                            objrsAccess.AddNew()
-                                            objrsAccess("Domain Name") = strDomainName
-                                            objrsAccess("Host Name") = strHostName
-                                            objrsAccess("VM Name") = strVMName
-                                            objrsAccess("State") = item.Value
-                                            objrsAccess("Hard Disk Name") = strHostDiskName
-                                            objrsAccess("Format") = strPermission
-                                            objrsAccess("Type") = strAccessType
-                                            objrsAccess("Location") = strLocation
-                                            If arrHostDiskSize <> 0 Then objrsAccess("Maximum Disk Size (GB)") = arrHostDiskSize / (1024 * 1024 * 1024)
-                                            objrsAccess("Parent Path") = strVirtualHDPath
-                                            If arrCurrentSize <> 0 Then objrsAccess("Current File Size (GB)") = arrCurrentSize / (1024 * 1024 * 1024)
-                                            objrsAccess("Status Recorded as on") = Now
-                                            objrsAccess.Update()
+                                            objWriteRecordset.AddNew()
+                                            objWriteRecordset("Domain Name") = strDomainName
+                                            objWriteRecordset("Host Name") = strHostName
+                                            objWriteRecordset("VM Name") = strVMName
+                                            objWriteRecordset("State") = item.Value
+                                            objWriteRecordset("Hard Disk Name") = strHostDiskName
+                                            objWriteRecordset("Format") = strPermission
+                                            objWriteRecordset("Type") = strAccessType
+                                            objWriteRecordset("Location") = strLocation
+                                            If arrHostDiskSize <> 0 Then objWriteRecordset("Maximum Disk Size (GB)") = arrHostDiskSize / (1024 * 1024 * 1024)
+                                            objWriteRecordset("Parent Path") = strVirtualHDPath
+                                            If arrCurrentSize <> 0 Then objWriteRecordset("Current File Size (GB)") = arrCurrentSize / (1024 * 1024 * 1024)
+                                            objWriteRecordset("Status Recorded as on") = Now
+                                            objWriteRecordset.Update()
                                         Next
                                     Else
                                         HyperVCommonUtilities.VMSummaryInformation.GetVirtualHardDiskPathforV(strVMName, objManagementScope, mlstrHardDisk)
                                         For Each hDrive As String In mlstrHardDisk
                                             HyperVCommonUtilities.VMSummaryInformation.GetVirtualHardDiskInfoForV(strVMName, objManagementScope, hDrive, strHostDiskName, strPermission, strAccessType, strLocation, arrHostDiskSize, strVirtualHDPath, arrCurrentSize)
                                             'Insert the data into table
-                                            objrsAccess.AddNew()
-                                            objrsAccess("Domain Name") = strDomainName
-                                            objrsAccess("Host Name") = strHostName
-                                            objrsAccess("VM Name") = strVMName
-                                            objrsAccess("State") = item.Value
-                                            objrsAccess("Hard Disk Name") = strHostDiskName
-                                            objrsAccess("Format") = strPermission
-                                            objrsAccess("Type") = strAccessType
-                                            objrsAccess("Location") = strLocation
-                                            If arrHostDiskSize <> 0 Then objrsAccess("Maximum Disk Size (GB)") = arrHostDiskSize / (1024 * 1024 * 1024)
-                                            objrsAccess("Parent Path") = strVirtualHDPath
-                                            If arrCurrentSize <> 0 Then objrsAccess("Current file Size (GB)") = arrCurrentSize / (1024 * 1024 * 1024)
-                                            objrsAccess("Status Recorded as on") = Now
-                                            objrsAccess.Update()
+                                            objWriteRecordset.AddNew()
+                                            objWriteRecordset("Domain Name") = strDomainName
+                                            objWriteRecordset("Host Name") = strHostName
+                                            objWriteRecordset("VM Name") = strVMName
+                                            objWriteRecordset("State") = item.Value
+                                            objWriteRecordset("Hard Disk Name") = strHostDiskName
+                                            objWriteRecordset("Format") = strPermission
+                                            objWriteRecordset("Type") = strAccessType
+                                            objWriteRecordset("Location") = strLocation
+                                            If arrHostDiskSize <> 0 Then objWriteRecordset("Maximum Disk Size (GB)") = arrHostDiskSize / (1024 * 1024 * 1024)
+                                            objWriteRecordset("Parent Path") = strVirtualHDPath
+                                            If arrCurrentSize <> 0 Then objWriteRecordset("Current file Size (GB)") = arrCurrentSize / (1024 * 1024 * 1024)
+                                            objWriteRecordset("Status Recorded as on") = Now
+                                            objWriteRecordset.Update()
                                         Next
                                     End If
                                 End If
@@ -720,15 +720,15 @@ ErrorLabel:
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(objrsAccess, True)
+                        CloseRecordset(objWriteRecordset, True)
                     Else
-                        CloseRecordsetEx(objrsAccess)
+                        CloseRecordsetEx(objWriteRecordset)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(objconACcess)
+                    CloseConnection(objWriteConnection)
                 Else
-                    CloseDBConnectionEx(objconACcess)
+                    CloseDBConnectionEx(objWriteConnection)
                 End If
             End If
         Catch ex As Exception
@@ -740,16 +740,16 @@ ErrorLabel:
     ''' result.
     ''' </summary>
     Private Sub GetHardDiskInfoforVM(ByVal strDatabaseName As String)
-        Dim blnUTOpen_Access As Boolean = False
+        Dim blnWriteConnOpen As Boolean = False
         Dim enumConState As ApplicationState.ConnectionStatus
         Dim lngProgress As Integer = 0
         Dim lngMaxCount As Integer = 0
         Dim strHostName As String = Nothing
         Dim strDomainName As String
         Dim strVMName As String
-        Dim objconACcess As Object = Nothing
-        Dim objrsAccess As Object = Nothing
-        Dim blnRSOpen_Access As Boolean = False
+        Dim objWriteConnection As Object = Nothing
+        Dim objWriteRecordset As Object = Nothing
+        Dim blnWriteRsOpen As Boolean = False
         Dim strbuiltversion As String = String.Empty
         Dim strPermission As String = String.Empty
         Dim strAccessType As String = String.Empty
@@ -819,15 +819,15 @@ ErrorLabel:
             objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
 
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                blnWriteConnOpen = OpenConnection(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordSet(objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2", objWriteConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
-                blnUTOpen_Access = OpenDBConnectionEx(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordsetEx(objconACcess, objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2")
+                blnWriteConnOpen = OpenDBConnectionEx(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordsetEx(objWriteConnection, objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskInfo where 1=2")
             End If
 
-            If blnUTOpen_Access Then
-                If blnRSOpen_Access Then
+            If blnWriteConnOpen Then
+                If blnWriteRsOpen Then
                     Try
                         If ApplicationState.GetInputState() <> 0 Then Application.DoEvents()
 
@@ -849,43 +849,43 @@ ErrorLabel:
                                 For Each hDrive As String In mlstrHardDisk
                                     HyperVCommonUtilities.VMSummaryInformation.GetVirtualHardDiskSettings(mstrVMName, objManagementScope, hDrive, strHostDiskName, strPermission, strAccessType, strLocation, arrHostDiskSize, strVirtualHDPath, arrCurrentSize)
                                     'Insert the data into table
-                                    objrsAccess.AddNew()
-                                    objrsAccess("Domain Name") = strDomainName
-                                    objrsAccess("Host Name") = strHostName
-                                    objrsAccess("VM Name") = mstrVMName
+                                    objWriteRecordset.AddNew()
+                                    objWriteRecordset("Domain Name") = strDomainName
+                                    objWriteRecordset("Host Name") = strHostName
+                                    objWriteRecordset("VM Name") = mstrVMName
                                     ' The indexer throws KeyNotFoundException when mstrVMName is
                                     ' not a key of the host's collection. That ends the disk loop,
                                     ' and the Catch at 715 records it.
-                                    objrsAccess("State") = rsVMCollection(mstrVMName).ToString
-                                    objrsAccess("Hard Disk Name") = strHostDiskName
-                                    objrsAccess("Format") = strPermission
-                                    objrsAccess("Type") = strAccessType
-                                    objrsAccess("Location") = strLocation
-                                    If arrHostDiskSize <> 0 Then objrsAccess("Maximum Disk Size (GB)") = arrHostDiskSize / (1024 * 1024 * 1024)
-                                    objrsAccess("Parent Path") = strVirtualHDPath
-                                    If arrCurrentSize <> 0 Then objrsAccess("Current File Size (GB)") = arrCurrentSize / (1024 * 1024 * 1024)
-                                    objrsAccess("Status Recorded as on") = Now
-                                    objrsAccess.Update()
+                                    objWriteRecordset("State") = rsVMCollection(mstrVMName).ToString
+                                    objWriteRecordset("Hard Disk Name") = strHostDiskName
+                                    objWriteRecordset("Format") = strPermission
+                                    objWriteRecordset("Type") = strAccessType
+                                    objWriteRecordset("Location") = strLocation
+                                    If arrHostDiskSize <> 0 Then objWriteRecordset("Maximum Disk Size (GB)") = arrHostDiskSize / (1024 * 1024 * 1024)
+                                    objWriteRecordset("Parent Path") = strVirtualHDPath
+                                    If arrCurrentSize <> 0 Then objWriteRecordset("Current File Size (GB)") = arrCurrentSize / (1024 * 1024 * 1024)
+                                    objWriteRecordset("Status Recorded as on") = Now
+                                    objWriteRecordset.Update()
                                 Next
                             Else
                                 HyperVCommonUtilities.VMSummaryInformation.GetVirtualHardDiskPathforV(mstrVMName, objManagementScope, mlstrHardDisk)
                                 For Each hDrive As String In mlstrHardDisk
                                     HyperVCommonUtilities.VMSummaryInformation.GetVirtualHardDiskInfoForV(mstrVMName, objManagementScope, hDrive, strHostDiskName, strPermission, strAccessType, strLocation, arrHostDiskSize, strVirtualHDPath, arrCurrentSize)
                                     'Insert the data into table
-                                    objrsAccess.AddNew()
-                                    objrsAccess("Domain Name") = strDomainName
-                                    objrsAccess("Host Name") = strHostName
-                                    objrsAccess("VM Name") = mstrVMName
-                                    objrsAccess("State") = rsVMCollection(mstrVMName).ToString
-                                    objrsAccess("Hard Disk Name") = strHostDiskName
-                                    objrsAccess("Format") = strPermission
-                                    objrsAccess("Type") = strAccessType
-                                    objrsAccess("Location") = strLocation
-                                    If arrHostDiskSize <> 0 Then objrsAccess("Maximum Disk Size (GB)") = arrHostDiskSize / (1024 * 1024 * 1024)
-                                    objrsAccess("Parent Path") = strVirtualHDPath
-                                    If arrCurrentSize <> 0 Then objrsAccess("Current file Size (GB)") = arrCurrentSize / (1024 * 1024 * 1024)
-                                    objrsAccess("Status Recorded as on") = Now
-                                    objrsAccess.Update()
+                                    objWriteRecordset.AddNew()
+                                    objWriteRecordset("Domain Name") = strDomainName
+                                    objWriteRecordset("Host Name") = strHostName
+                                    objWriteRecordset("VM Name") = mstrVMName
+                                    objWriteRecordset("State") = rsVMCollection(mstrVMName).ToString
+                                    objWriteRecordset("Hard Disk Name") = strHostDiskName
+                                    objWriteRecordset("Format") = strPermission
+                                    objWriteRecordset("Type") = strAccessType
+                                    objWriteRecordset("Location") = strLocation
+                                    If arrHostDiskSize <> 0 Then objWriteRecordset("Maximum Disk Size (GB)") = arrHostDiskSize / (1024 * 1024 * 1024)
+                                    objWriteRecordset("Parent Path") = strVirtualHDPath
+                                    If arrCurrentSize <> 0 Then objWriteRecordset("Current file Size (GB)") = arrCurrentSize / (1024 * 1024 * 1024)
+                                    objWriteRecordset("Status Recorded as on") = Now
+                                    objWriteRecordset.Update()
                                 Next
                             End If
                             lngProgress += 1
@@ -896,15 +896,15 @@ ErrorLabel:
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(objrsAccess, True)
+                        CloseRecordset(objWriteRecordset, True)
                     Else
-                        CloseRecordsetEx(objrsAccess)
+                        CloseRecordsetEx(objWriteRecordset)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(objconACcess)
+                    CloseConnection(objWriteConnection)
                 Else
-                    CloseDBConnectionEx(objconACcess)
+                    CloseDBConnectionEx(objWriteConnection)
                 End If
             End If
         Catch ex As Exception
@@ -916,19 +916,19 @@ ErrorLabel:
     ''' writes one tblHardDiskACL row per access rule on each disk of each VM.
     ''' </summary>
     Private Sub GetHardDiskACL(ByVal iScanOption As Short, ByVal strDatabaseName As String)
-        Dim blnUTOpen_Access As Boolean = False
-        Dim blnUTOpen_Back As Boolean = False
+        Dim blnWriteConnOpen As Boolean = False
+        Dim blnReadConnOpen As Boolean = False
         Dim enumConState As ApplicationState.ConnectionStatus
         Dim lngProgress As Integer = 0
         Dim lngMaxCount As Integer
-        Dim objconACcess As Object = Nothing
-        Dim objrsAccess As Object = Nothing
-        Dim objcon As Object = Nothing
-        Dim objRs As Object = Nothing
-        Dim blnRSOpen_Access As Boolean = False
-        Dim blnRSOpen_Back As Boolean = False
+        Dim objWriteConnection As Object = Nothing
+        Dim objWriteRecordset As Object = Nothing
+        Dim objReadConnection As Object = Nothing
+        Dim objReadRecordset As Object = Nothing
+        Dim blnWriteRsOpen As Boolean = False
+        Dim blnReadRsOpen As Boolean = False
         Dim strWhere As String
-        Dim strTimeStamp As String
+        Dim strSourceDatabase As String
         Dim strTableName As String = ""
         Dim strSQLQuery As String
         Dim strComputerName As String = Nothing
@@ -959,17 +959,17 @@ ErrorLabel:
             If iScanOption = 0 Then
                 If EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, "HardDisk", TimeStamp)
-                    strTimeStamp = strDatabaseName
+                    strSourceDatabase = strDatabaseName
                     strTableName = GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblServers"
                 Else
-                    strTimeStamp = strDatabaseName
+                    strSourceDatabase = strDatabaseName
                     strTableName = GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblADServers"
                 End If
             ElseIf iScanOption = 1 Then
-                strTimeStamp = strDatabaseName
+                strSourceDatabase = strDatabaseName
                 strTableName = GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf iScanOption = 2 Then
-                strTimeStamp = strDatabaseName
+                strSourceDatabase = strDatabaseName
                 strTableName = GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblProfileComputerList"
                 strWhere = strWhere & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
@@ -982,40 +982,40 @@ ErrorLabel:
             objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
 
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                blnWriteConnOpen = OpenConnection(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordSet(objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2", objWriteConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
-                'The Following condition was falling down, because Whenever this condition was true, we are trying to close the Connection (objconACcess)
-                If blnUTOpen_Access And blnRSOpen_Access Then
-                    blnUTOpen_Back = OpenConnection(objcon, strDatabaseName)
-                    blnRSOpen_Back = OpenRecordSet(objRs, strSQLQuery, objcon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                ' The reader is opened only when the writer and its recordset opened.
+                If blnWriteConnOpen And blnWriteRsOpen Then
+                    blnReadConnOpen = OpenConnection(objReadConnection, strDatabaseName)
+                    blnReadRsOpen = OpenRecordSet(objReadRecordset, strSQLQuery, objReadConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 End If
             Else
-                blnUTOpen_Access = OpenDBConnectionEx(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordsetEx(objconACcess, objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2")
+                blnWriteConnOpen = OpenDBConnectionEx(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordsetEx(objWriteConnection, objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2")
 
-                'The Following condition blnUTOpen_Back was falling down, because Whenever this condition was true, we are trying to close the Connection (objconACcess)
-                If blnUTOpen_Access And blnRSOpen_Access Then
-                    blnUTOpen_Back = OpenDBConnectionEx(objcon, strDatabaseName)
-                    blnRSOpen_Back = OpenRecordsetEx(objcon, objRs, strSQLQuery)
+                ' The reader is opened only when the writer and its recordset opened.
+                If blnWriteConnOpen And blnWriteRsOpen Then
+                    blnReadConnOpen = OpenDBConnectionEx(objReadConnection, strDatabaseName)
+                    blnReadRsOpen = OpenRecordsetEx(objReadConnection, objReadRecordset, strSQLQuery)
                 End If
             End If
 
-            If blnUTOpen_Access Then
-                If blnRSOpen_Access Then
-                    If blnUTOpen_Back Then
-                        If blnRSOpen_Back Then
+            If blnWriteConnOpen Then
+                If blnWriteRsOpen Then
+                    If blnReadConnOpen Then
+                        If blnReadRsOpen Then
                             ' Cancel is checked once per host row, so the current host's disks and
                             ' rules are all written before the loop stops.
-                            While Not mblnReportCollectionCanceled And Not objRs.EOF
+                            While Not mblnReportCollectionCanceled And Not objReadRecordset.EOF
                                 Try
                                     If ApplicationState.GetInputState() <> 0 Then Application.DoEvents()
 
                                     objManagementScope = Nothing
                                     objManagementPath = Nothing
                                     objLoggedOnUsers = Nothing
-                                    strComputerName = CStr(objRs("Host Name").Value)
-                                    strtempDomainName = CStr(objRs("Domain Name").Value)
+                                    strComputerName = CStr(objReadRecordset("Host Name").Value)
+                                    strtempDomainName = CStr(objReadRecordset("Domain Name").Value)
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strComputerName))
                                     lngNumHosts = 0
                                     If HyperVFunctions.IsHostPinging(strComputerName, lngNumHosts) Then
@@ -1092,19 +1092,19 @@ ErrorLabel:
                                                                                 HyperVFunctions.GetPathPermissions(strComputerName, objAccessRule, strPermission, strAccessType, strUserName, strIsInherited)
 
                                                                                 'Insert the data into table
-                                                                                objrsAccess.AddNew()
-                                                                                objrsAccess("Domain Name") = strtempDomainName
-                                                                                objrsAccess("Host Name") = strComputerName
-                                                                                objrsAccess("VM Name") = strVMName
-                                                                                objrsAccess("State") = item.Value
-                                                                                objrsAccess("Hard Disk Name") = strHardDiskName
-                                                                                objrsAccess("Location") = strLocation
-                                                                                objrsAccess("Permission") = strPermission
-                                                                                objrsAccess("Access Type") = strAccessType
-                                                                                objrsAccess("User Name") = strUserName
-                                                                                objrsAccess("Is Inherited") = strIsInherited
-                                                                                objrsAccess("Status Recorded as on") = Now
-                                                                                objrsAccess.Update()
+                                                                                objWriteRecordset.AddNew()
+                                                                                objWriteRecordset("Domain Name") = strtempDomainName
+                                                                                objWriteRecordset("Host Name") = strComputerName
+                                                                                objWriteRecordset("VM Name") = strVMName
+                                                                                objWriteRecordset("State") = item.Value
+                                                                                objWriteRecordset("Hard Disk Name") = strHardDiskName
+                                                                                objWriteRecordset("Location") = strLocation
+                                                                                objWriteRecordset("Permission") = strPermission
+                                                                                objWriteRecordset("Access Type") = strAccessType
+                                                                                objWriteRecordset("User Name") = strUserName
+                                                                                objWriteRecordset("Is Inherited") = strIsInherited
+                                                                                objWriteRecordset("Status Recorded as on") = Now
+                                                                                objWriteRecordset.Update()
                                                                             Next
                                                                         Next
                                                                     Else
@@ -1122,19 +1122,19 @@ ErrorLabel:
                                                                                 HyperVFunctions.GetPathPermissions(strComputerName, objAccessRule, strPermission, strAccessType, strUserName, strIsInherited)
 
                                                                                 'Insert the data into table
-                                                                                objrsAccess.AddNew()
-                                                                                objrsAccess("Domain Name") = strtempDomainName
-                                                                                objrsAccess("Host Name") = strComputerName
-                                                                                objrsAccess("VM Name") = strVMName
-                                                                                objrsAccess("State") = item.Value
-                                                                                objrsAccess("Hard Disk Name") = strHardDiskName
-                                                                                objrsAccess("Location") = strLocation
-                                                                                objrsAccess("Permission") = strPermission
-                                                                                objrsAccess("Access Type") = strAccessType
-                                                                                objrsAccess("User Name") = strUserName
-                                                                                objrsAccess("Is Inherited") = strIsInherited
-                                                                                objrsAccess("Status Recorded as on") = Now
-                                                                                objrsAccess.Update()
+                                                                                objWriteRecordset.AddNew()
+                                                                                objWriteRecordset("Domain Name") = strtempDomainName
+                                                                                objWriteRecordset("Host Name") = strComputerName
+                                                                                objWriteRecordset("VM Name") = strVMName
+                                                                                objWriteRecordset("State") = item.Value
+                                                                                objWriteRecordset("Hard Disk Name") = strHardDiskName
+                                                                                objWriteRecordset("Location") = strLocation
+                                                                                objWriteRecordset("Permission") = strPermission
+                                                                                objWriteRecordset("Access Type") = strAccessType
+                                                                                objWriteRecordset("User Name") = strUserName
+                                                                                objWriteRecordset("Is Inherited") = strIsInherited
+                                                                                objWriteRecordset("Status Recorded as on") = Now
+                                                                                objWriteRecordset.Update()
                                                                             Next
                                                                         Next
                                                                     End If
@@ -1155,31 +1155,31 @@ ErrorLabel:
                                 End Try
                                 lngProgress += 1
                                 objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
-                                objRs.MoveNext()
+                                objReadRecordset.MoveNext()
                             End While
 
                             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                                CloseRecordset(objRs, True)
+                                CloseRecordset(objReadRecordset, True)
                             Else
-                                CloseRecordsetEx(objRs)
+                                CloseRecordsetEx(objReadRecordset)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                            CloseConnection(objcon)
+                            CloseConnection(objReadConnection)
                         Else
-                            CloseDBConnectionEx(objcon)
+                            CloseDBConnectionEx(objReadConnection)
                         End If
                     End If
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(objrsAccess, True)
+                        CloseRecordset(objWriteRecordset, True)
                     Else
-                        CloseRecordsetEx(objrsAccess)
+                        CloseRecordsetEx(objWriteRecordset)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(objconACcess)
+                    CloseConnection(objWriteConnection)
                 Else
-                    CloseDBConnectionEx(objconACcess)
+                    CloseDBConnectionEx(objWriteConnection)
                 End If
             End If
         Catch ex As Exception
@@ -1190,16 +1190,16 @@ ErrorLabel:
     ''' Permissions for every VM on mstrHostName. One tblHardDiskACL row per access rule per disk.
     ''' </summary>
     Private Sub GetHardDiskACLForHost(ByVal strDatabaseName As String)
-        Dim blnUTOpen_Access As Boolean = False
+        Dim blnWriteConnOpen As Boolean = False
         Dim enumConState As ApplicationState.ConnectionStatus
         Dim lngProgress As Integer = 0
         Dim lngMaxCount As Integer = 0
         Dim strHostName As String = Nothing
         Dim strDomainName As String
         Dim strVMName As String = String.Empty
-        Dim objconACcess As Object = Nothing
-        Dim objrsAccess As Object = Nothing
-        Dim blnRSOpen_Access As Boolean = False
+        Dim objWriteConnection As Object = Nothing
+        Dim objWriteRecordset As Object = Nothing
+        Dim blnWriteRsOpen As Boolean = False
         Dim strbuiltversion As String = String.Empty
         Dim strHostDiskName As String = String.Empty
         Dim strLocation As String = String.Empty
@@ -1260,15 +1260,15 @@ ErrorLabel:
             objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
 
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                blnWriteConnOpen = OpenConnection(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordSet(objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2", objWriteConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
-                blnUTOpen_Access = OpenDBConnectionEx(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordsetEx(objconACcess, objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2")
+                blnWriteConnOpen = OpenDBConnectionEx(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordsetEx(objWriteConnection, objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2")
             End If
 
-            If blnUTOpen_Access Then
-                If blnRSOpen_Access Then
+            If blnWriteConnOpen Then
+                If blnWriteRsOpen Then
                     Try
                         If ApplicationState.GetInputState() <> 0 Then Application.DoEvents()
 
@@ -1307,19 +1307,19 @@ ErrorLabel:
                                                     HyperVFunctions.GetPathPermissions(strHostName, objAccessRule, strPermission, strAccessType, strUserName, strIsInherited)
 
                                                     'Insert the data into table
-                                                    objrsAccess.AddNew()
-                                                    objrsAccess("Domain Name") = strDomainName
-                                                    objrsAccess("Host Name") = strHostName
-                                                    objrsAccess("VM Name") = strVMName
-                                                    objrsAccess("State") = item.Value
-                                                    objrsAccess("Hard Disk Name") = strHostDiskName
-                                                    objrsAccess("Location") = strLocation
-                                                    objrsAccess("Permission") = strPermission
-                                                    objrsAccess("Access Type") = strAccessType
-                                                    objrsAccess("User Name") = strUserName
-                                                    objrsAccess("Is Inherited") = strIsInherited
-                                                    objrsAccess("Status Recorded as on") = Now
-                                                    objrsAccess.Update()
+                                                    objWriteRecordset.AddNew()
+                                                    objWriteRecordset("Domain Name") = strDomainName
+                                                    objWriteRecordset("Host Name") = strHostName
+                                                    objWriteRecordset("VM Name") = strVMName
+                                                    objWriteRecordset("State") = item.Value
+                                                    objWriteRecordset("Hard Disk Name") = strHostDiskName
+                                                    objWriteRecordset("Location") = strLocation
+                                                    objWriteRecordset("Permission") = strPermission
+                                                    objWriteRecordset("Access Type") = strAccessType
+                                                    objWriteRecordset("User Name") = strUserName
+                                                    objWriteRecordset("Is Inherited") = strIsInherited
+                                                    objWriteRecordset("Status Recorded as on") = Now
+                                                    objWriteRecordset.Update()
                                                 Next
                                             Next
                                         Else
@@ -1334,19 +1334,19 @@ ErrorLabel:
                                                     HyperVFunctions.GetPathPermissions(strHostName, objAccessRule, strPermission, strAccessType, strUserName, strIsInherited)
 
                                                     'Insert the data into table
-                                                    objrsAccess.AddNew()
-                                                    objrsAccess("Domain Name") = strDomainName
-                                                    objrsAccess("Host Name") = strHostName
-                                                    objrsAccess("VM Name") = strVMName
-                                                    objrsAccess("State") = item.Value
-                                                    objrsAccess("Hard Disk Name") = strHostDiskName
-                                                    objrsAccess("Location") = strLocation
-                                                    objrsAccess("Permission") = strPermission
-                                                    objrsAccess("Access Type") = strAccessType
-                                                    objrsAccess("User Name") = strUserName
-                                                    objrsAccess("Is Inherited") = strIsInherited
-                                                    objrsAccess("Status Recorded as on") = Now
-                                                    objrsAccess.Update()
+                                                    objWriteRecordset.AddNew()
+                                                    objWriteRecordset("Domain Name") = strDomainName
+                                                    objWriteRecordset("Host Name") = strHostName
+                                                    objWriteRecordset("VM Name") = strVMName
+                                                    objWriteRecordset("State") = item.Value
+                                                    objWriteRecordset("Hard Disk Name") = strHostDiskName
+                                                    objWriteRecordset("Location") = strLocation
+                                                    objWriteRecordset("Permission") = strPermission
+                                                    objWriteRecordset("Access Type") = strAccessType
+                                                    objWriteRecordset("User Name") = strUserName
+                                                    objWriteRecordset("Is Inherited") = strIsInherited
+                                                    objWriteRecordset("Status Recorded as on") = Now
+                                                    objWriteRecordset.Update()
                                                 Next
                                             Next
                                         End If
@@ -1363,15 +1363,15 @@ ErrorLabel:
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(objrsAccess, True)
+                        CloseRecordset(objWriteRecordset, True)
                     Else
-                        CloseRecordsetEx(objrsAccess)
+                        CloseRecordsetEx(objWriteRecordset)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(objconACcess)
+                    CloseConnection(objWriteConnection)
                 Else
-                    CloseDBConnectionEx(objconACcess)
+                    CloseDBConnectionEx(objWriteConnection)
                 End If
             End If
         Catch ex As Exception
@@ -1383,16 +1383,16 @@ ErrorLabel:
     ''' has a schedule list.
     ''' </summary>
     Private Sub GetHardDiskACLforVM(ByVal strDatabaseName As String)
-        Dim blnUTOpen_Access As Boolean = False
+        Dim blnWriteConnOpen As Boolean = False
         Dim enumConState As ApplicationState.ConnectionStatus
         Dim lngProgress As Integer = 0
         Dim lngMaxCount As Integer = 0
         Dim strHostName As String = Nothing
         Dim strDomainName As String
         Dim strVMName As String
-        Dim objconACcess As Object = Nothing
-        Dim objrsAccess As Object = Nothing
-        Dim blnRSOpen_Access As Boolean = False
+        Dim objWriteConnection As Object = Nothing
+        Dim objWriteRecordset As Object = Nothing
+        Dim blnWriteRsOpen As Boolean = False
         Dim strbuiltversion As String = String.Empty
         Dim strHostDiskName As String = String.Empty
         Dim strLocation As String = String.Empty
@@ -1457,15 +1457,15 @@ ErrorLabel:
             objProcessingDlg.SetProgress(lngProgress, lngMaxCount)
 
             If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                blnUTOpen_Access = OpenConnection(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordSet(objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2", objconACcess, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                blnWriteConnOpen = OpenConnection(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordSet(objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2", objWriteConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
-                blnUTOpen_Access = OpenDBConnectionEx(objconACcess, strDatabaseName)
-                blnRSOpen_Access = OpenRecordsetEx(objconACcess, objrsAccess, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2")
+                blnWriteConnOpen = OpenDBConnectionEx(objWriteConnection, strDatabaseName)
+                blnWriteRsOpen = OpenRecordsetEx(objWriteConnection, objWriteRecordset, "select * from " & GetSQLTablesPrefixName("HardDisk", TimeStamp) & "tblHardDiskACL where 1=2")
             End If
 
-            If blnUTOpen_Access Then
-                If blnRSOpen_Access Then
+            If blnWriteConnOpen Then
+                If blnWriteRsOpen Then
                     Try
                         If ApplicationState.GetInputState() <> 0 Then Application.DoEvents()
 
@@ -1502,21 +1502,21 @@ ErrorLabel:
                                                 HyperVFunctions.GetPathPermissions(strHostName, objAccessRule, strPermission, strAccessType, strUserName, strIsInherited)
 
                                                 'Insert the data into table
-                                                objrsAccess.AddNew()
-                                                objrsAccess("Domain Name") = strDomainName
-                                                objrsAccess("Host Name") = strHostName
-                                                objrsAccess("VM Name") = strVMName
+                                                objWriteRecordset.AddNew()
+                                                objWriteRecordset("Domain Name") = strDomainName
+                                                objWriteRecordset("Host Name") = strHostName
+                                                objWriteRecordset("VM Name") = strVMName
                                                 ' A VM name missing from rsVMCollection throws here
                                                 ' and is only logged by the Catch at 1307.
-                                                objrsAccess("State") = rsVMCollection(mstrVMName).ToString
-                                                objrsAccess("Hard Disk Name") = strHostDiskName
-                                                objrsAccess("Location") = strLocation
-                                                objrsAccess("Permission") = strPermission
-                                                objrsAccess("Access Type") = strAccessType
-                                                objrsAccess("User Name") = strUserName
-                                                objrsAccess("Is Inherited") = strIsInherited
-                                                objrsAccess("Status Recorded as on") = Now
-                                                objrsAccess.Update()
+                                                objWriteRecordset("State") = rsVMCollection(mstrVMName).ToString
+                                                objWriteRecordset("Hard Disk Name") = strHostDiskName
+                                                objWriteRecordset("Location") = strLocation
+                                                objWriteRecordset("Permission") = strPermission
+                                                objWriteRecordset("Access Type") = strAccessType
+                                                objWriteRecordset("User Name") = strUserName
+                                                objWriteRecordset("Is Inherited") = strIsInherited
+                                                objWriteRecordset("Status Recorded as on") = Now
+                                                objWriteRecordset.Update()
                                             Next
                                         Next
                                     Else
@@ -1532,19 +1532,19 @@ ErrorLabel:
                                                 HyperVFunctions.GetPathPermissions(strHostName, objAccessRule, strPermission, strAccessType, strUserName, strIsInherited)
 
                                                 'Insert the data into table
-                                                objrsAccess.AddNew()
-                                                objrsAccess("Domain Name") = strDomainName
-                                                objrsAccess("Host Name") = strHostName
-                                                objrsAccess("VM Name") = strVMName
-                                                objrsAccess("State") = rsVMCollection(mstrVMName).ToString
-                                                objrsAccess("Hard Disk Name") = strHostDiskName
-                                                objrsAccess("Location") = strLocation
-                                                objrsAccess("Permission") = strPermission
-                                                objrsAccess("Access Type") = strAccessType
-                                                objrsAccess("User Name") = strUserName
-                                                objrsAccess("Is Inherited") = strIsInherited
-                                                objrsAccess("Status Recorded as on") = Now
-                                                objrsAccess.Update()
+                                                objWriteRecordset.AddNew()
+                                                objWriteRecordset("Domain Name") = strDomainName
+                                                objWriteRecordset("Host Name") = strHostName
+                                                objWriteRecordset("VM Name") = strVMName
+                                                objWriteRecordset("State") = rsVMCollection(mstrVMName).ToString
+                                                objWriteRecordset("Hard Disk Name") = strHostDiskName
+                                                objWriteRecordset("Location") = strLocation
+                                                objWriteRecordset("Permission") = strPermission
+                                                objWriteRecordset("Access Type") = strAccessType
+                                                objWriteRecordset("User Name") = strUserName
+                                                objWriteRecordset("Is Inherited") = strIsInherited
+                                                objWriteRecordset("Status Recorded as on") = Now
+                                                objWriteRecordset.Update()
                                             Next
                                         Next
                                     End If
@@ -1558,15 +1558,15 @@ ErrorLabel:
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(objrsAccess, True)
+                        CloseRecordset(objWriteRecordset, True)
                     Else
-                        CloseRecordsetEx(objrsAccess)
+                        CloseRecordsetEx(objWriteRecordset)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-                    CloseConnection(objconACcess)
+                    CloseConnection(objWriteConnection)
                 Else
-                    CloseDBConnectionEx(objconACcess)
+                    CloseDBConnectionEx(objWriteConnection)
                 End If
             End If
         Catch ex As Exception
