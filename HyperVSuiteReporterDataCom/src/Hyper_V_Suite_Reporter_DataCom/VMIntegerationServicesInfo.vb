@@ -229,21 +229,21 @@ ErrHandler:
     ''' Hyper-V host. ienumMode is the scan option from CollectData. EnumMode is the separate
     ''' property that picks the table when ienumMode is 0.
     ''' </summary>
-    Private Sub GetIntegerationServicesReportForDomain(ByVal ienumMode As Int16, ByVal mstrDBName As String)
+    Private Sub GetIntegerationServicesReportForDomain(ByVal ienumMode As Int16, ByVal strDBName As String)
         Dim lngComputers As Integer
-        Dim adoCompNonAdDbConnection As Object = Nothing
-        Dim adoCompNonAdDbRecordset As Object = Nothing
-        Dim adoCompADDbConnection As Object = Nothing
-        Dim adoCompADDbRecordset As Object = Nothing
-        Dim blnADDBConnectionOpened As Boolean = False
-        Dim blnADDBRecordsetOpened As Boolean = False
-        Dim blnCompADDBConnectionOpened As Boolean = False
-        Dim blnCompADDbRecordsetOpened As Boolean = False
+        Dim adoInsertConnection As Object = Nothing
+        Dim adoInsertRecordset As Object = Nothing
+        Dim adoHostListConnection As Object = Nothing
+        Dim adoHostListRecordset As Object = Nothing
+        Dim blnInsertConnectionOpened As Boolean = False
+        Dim blnInsertRecordsetOpened As Boolean = False
+        Dim blnHostListConnectionOpened As Boolean = False
+        Dim blnHostListRecordsetOpened As Boolean = False
         Dim strWhereClause As String = String.Empty
         Dim strKeyArray() As String = Nothing
         Dim strTableName As String = ""
         Dim intADState As ApplicationState.ConnectionStatus
-        Dim dctionaryADList As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
 
         Dim strVMName As String
         Dim strDomainName As String
@@ -255,9 +255,9 @@ ErrHandler:
         Dim strWMIVersion As String = String.Empty
         Dim intProcessCount As Int32
         Dim strSQL As String
-        Dim lngTimeTaken As Long
+        Dim lngPingStatus As Long
         Dim strHostName As String
-        Dim CountTable As String
+        Dim strSourceDatabase As String
         Try
 
             intADState = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
@@ -267,62 +267,62 @@ ErrHandler:
             ' reads the profile computer list, narrowed to the scan profile.
             If ienumMode = 0 Then
                 If EnumMode = Hyper_V_Suite_Common.mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
-                    Call GetComputersInDomain(mstrDomainName, mstrDBName, "IntegrationServices", TimeStamp)
-                    CountTable = mstrDBName
+                    Call GetComputersInDomain(mstrDomainName, strDBName, "IntegrationServices", TimeStamp)
+                    strSourceDatabase = strDBName
                     strTableName = GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblServers"
                 Else
-                    CountTable = mstrDBName
+                    strSourceDatabase = strDBName
                     strTableName = GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblADServers"
                 End If
             ElseIf ienumMode = 1 Then
-                CountTable = mstrDBName
+                strSourceDatabase = strDBName
                 strTableName = GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf ienumMode = 2 Then
-                CountTable = mstrDBName
+                strSourceDatabase = strDBName
                 strTableName = GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblProfileComputerList"
                 strWhereClause = strWhereClause & " AND [Profile Name] = " & Quotes(mScanProfileName)
             End If
             strSQL = "SELECT * from " & strTableName & " WHERE " & strWhereClause
             ' The count uses the same table and WHERE clause as strSQL, so the progress maximum
             ' matches the number of rows the loop reads.
-            lngComputers = HyperVFunctions.GetRecordCount(strTableName, mstrDBName, "IntegrationServices", strWhereClause)
+            lngComputers = HyperVFunctions.GetRecordCount(strTableName, strDBName, "IntegrationServices", strWhereClause)
             objProcessingDlg.SetMaxProgressBarValue(lngComputers)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(intProcessCount, lngComputers)
             'Retrieve Server(s) details from AD or Non-AD DB Tables...
             If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                blnADDBConnectionOpened = OpenConnection(adoCompNonAdDbConnection, mstrDBName)
+                blnInsertConnectionOpened = OpenConnection(adoInsertConnection, strDBName)
                 ' "where 1=2" returns no rows and only the table's columns, giving an empty
                 ' recordset that AddNew can append to without loading existing data.
-                blnADDBRecordsetOpened = OpenRecordSet(adoCompNonAdDbRecordset, "select * from " & _
+                blnInsertRecordsetOpened = OpenRecordSet(adoInsertRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2", _
-                adoCompNonAdDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                If blnADDBConnectionOpened And blnADDBRecordsetOpened Then
-                    blnCompADDBConnectionOpened = OpenConnection(adoCompADDbConnection, mstrDBName)
+                adoInsertConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                If blnInsertConnectionOpened And blnInsertRecordsetOpened Then
+                    blnHostListConnectionOpened = OpenConnection(adoHostListConnection, strDBName)
                     ' A second connection reads the host list forward-only and read-only while the
                     ' first one takes inserts.
-                    blnCompADDbRecordsetOpened = OpenRecordSet(adoCompADDbRecordset, strSQL, adoCompADDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    blnHostListRecordsetOpened = OpenRecordSet(adoHostListRecordset, strSQL, adoHostListConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 End If
             Else
                 'SQL
-                blnADDBConnectionOpened = OpenDBConnectionEx(adoCompNonAdDbConnection, mstrDBName)
-                blnADDBRecordsetOpened = OpenRecordsetEx(adoCompNonAdDbConnection, adoCompNonAdDbRecordset, "select * from " & _
+                blnInsertConnectionOpened = OpenDBConnectionEx(adoInsertConnection, strDBName)
+                blnInsertRecordsetOpened = OpenRecordsetEx(adoInsertConnection, adoInsertRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2")
-                If blnADDBConnectionOpened And blnADDBRecordsetOpened Then
-                    blnCompADDBConnectionOpened = OpenDBConnectionEx(adoCompADDbConnection, mstrDBName)
-                    blnCompADDbRecordsetOpened = OpenRecordsetEx(adoCompADDbConnection, adoCompADDbRecordset, strSQL)
+                If blnInsertConnectionOpened And blnInsertRecordsetOpened Then
+                    blnHostListConnectionOpened = OpenDBConnectionEx(adoHostListConnection, strDBName)
+                    blnHostListRecordsetOpened = OpenRecordsetEx(adoHostListConnection, adoHostListRecordset, strSQL)
                 End If
             End If
             ' Each recordset and connection is closed only if it opened, innermost first. A failed
             ' open skips the work but still closes whatever opened before it.
-            If blnADDBConnectionOpened Then
-                If blnADDBRecordsetOpened Then
-                    If blnCompADDBConnectionOpened Then
-                        If blnCompADDbRecordsetOpened Then
+            If blnInsertConnectionOpened Then
+                If blnInsertRecordsetOpened Then
+                    If blnHostListConnectionOpened Then
+                        If blnHostListRecordsetOpened Then
                             ' Cancel is checked once per host, so a cancel lets the current host
                             ' finish.
                             While Not mblnReportCollectionCanceled And _
-                                 Not adoCompADDbRecordset.EOF
+                                 Not adoHostListRecordset.EOF
                                 Try
                                     ' Pumps messages only when input is pending, so a cancel click
                                     ' can be processed without a DoEvents call on every row.
@@ -330,15 +330,15 @@ ErrHandler:
                                         Application.DoEvents()
                                     End If
                                     Dim objScope As Management.ManagementScope = Nothing
-                                    strHostName = adoCompADDbRecordset("Host Name").Value
-                                    strDomainName = adoCompADDbRecordset("Domain Name").Value
+                                    strHostName = adoHostListRecordset("Host Name").Value
+                                    strDomainName = adoHostListRecordset("Domain Name").Value
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbCrLf, strHostName))
-                                    lngTimeTaken = 0
+                                    lngPingStatus = 0
                                     ' A host that does not answer gets an "Unable to Bind to
-                                    ' computer" error row with the ping time. A host that answers
-                                    ' but fails IsHostingComputerSystem produces no row and no
-                                    ' error.
-                                    If IsHostPinging(strHostName, lngTimeTaken) Then
+                                    ' computer" error row with the ping reply status. A host
+                                    ' that answers but fails IsHostingComputerSystem produces no
+                                    ' row and no error.
+                                    If IsHostPinging(strHostName, lngPingStatus) Then
                                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                                             strWMIVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                                             ' Version strings beginning "6.0" or "6.1" use the
@@ -363,16 +363,16 @@ ErrHandler:
                                                 ' The dictionary maps each VM name to its state
                                                 ' text. An empty or Nothing result adds no rows for
                                                 ' the host.
-                                                dctionaryADList = GetVMState(strHostName, mstrUserName, mstrPassword, strWMIVersion, "", Nothing)
-                                                If Not dctionaryADList Is Nothing Then
-                                                    If dctionaryADList.Count > 0 Then
-                                                        For Each listItem As KeyValuePair(Of String, String) In dctionaryADList
+                                                dictVMStates = GetVMState(strHostName, mstrUserName, mstrPassword, strWMIVersion, "", Nothing)
+                                                If Not dictVMStates Is Nothing Then
+                                                    If dictVMStates.Count > 0 Then
+                                                        For Each listItem As KeyValuePair(Of String, String) In dictVMStates
                                                             strVMName = listItem.Key
                                                             ' An entry whose name equals the host name is never
                                                             ' written as a VM row.
                                                             If Not String.Equals(strVMName, strHostName) Then
-                                                                adoCompNonAdDbRecordset.AddNew()
-                                                                adoCompNonAdDbRecordset("Domain Name").Value = strDomainName
+                                                                adoInsertRecordset.AddNew()
+                                                                adoInsertRecordset("Domain Name").Value = strDomainName
                                                                 ReDim strKeyArray(0)
                                                                 strKeyArray(0) = strVMName
                                                                 ' The five outputs are reset for each VM so values
@@ -389,18 +389,18 @@ ErrHandler:
                                                                 If listItem.Value = "Running" Then
                                                                     Call GetVMIntegerationServices(strHostName, strVMName, mstrUserName, mstrPassword, strOSshotdown, strTimeSync, strDataExchange, strHeatbeat, strVolumeSnapshot)
                                                                 End If
-                                                                adoCompNonAdDbRecordset("Host Name").Value = strHostName
-                                                                adoCompNonAdDbRecordset("VM Name").Value = strVMName
-                                                                adoCompNonAdDbRecordset("State").Value = listItem.Value
-                                                                adoCompNonAdDbRecordset("Operating system shutdown").Value = strOSshotdown
-                                                                adoCompNonAdDbRecordset("Time synchronization").Value = strTimeSync
-                                                                adoCompNonAdDbRecordset("Data Exchange").Value = strDataExchange
-                                                                adoCompNonAdDbRecordset("Heartbeat").Value = strHeatbeat
-                                                                adoCompNonAdDbRecordset("Backup (Volume snapshot)").Value = strVolumeSnapshot
+                                                                adoInsertRecordset("Host Name").Value = strHostName
+                                                                adoInsertRecordset("VM Name").Value = strVMName
+                                                                adoInsertRecordset("State").Value = listItem.Value
+                                                                adoInsertRecordset("Operating system shutdown").Value = strOSshotdown
+                                                                adoInsertRecordset("Time synchronization").Value = strTimeSync
+                                                                adoInsertRecordset("Data Exchange").Value = strDataExchange
+                                                                adoInsertRecordset("Heartbeat").Value = strHeatbeat
+                                                                adoInsertRecordset("Backup (Volume snapshot)").Value = strVolumeSnapshot
                                                                 ' Each row gets its own local time of writing, not
                                                                 ' one time for the whole run.
-                                                                adoCompNonAdDbRecordset("Status Recorded as on").Value = Date.Now()
-                                                                adoCompNonAdDbRecordset.Update()
+                                                                adoInsertRecordset("Status Recorded as on").Value = Date.Now()
+                                                                adoInsertRecordset.Update()
                                                             End If
                                                         Next
                                                     End If
@@ -411,8 +411,8 @@ ErrHandler:
                                         End If
                                     Else
                                         ' The logged procedure name is "GetCurrentStatusReport"
-                                        ' for both error paths in this method.
-                                        SetErrorInfo(mstrDBName, strHostName, mstrTabName, mstrTabName, lngTimeTaken, _
+                                        ' for every error path in this method.
+                                        SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, lngPingStatus, _
                                               "Unable to Bind to computer", _
                                               DATA_COLLECTION_MODULE, "GetCurrentStatusReport", "IntegrationServices", TimeStamp)
 
@@ -422,7 +422,7 @@ ErrHandler:
                                 Catch ex As Exception
                                     ' A failure on one host is logged and the loop moves on to the
                                     ' next host.
-                                    SetErrorInfo(mstrDBName, strHostName, mstrTabName, mstrTabName, Err.Number, _
+                                    SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, Err.Number, _
                                               Err.Description, _
                                               DATA_COLLECTION_MODULE, "GetCurrentStatusReport", "IntegrationServices", TimeStamp)
                                 End Try
@@ -431,36 +431,36 @@ ErrHandler:
                                 ' failed or was skipped.
                                 intProcessCount = intProcessCount + 1
                                 objProcessingDlg.SetProgress(intProcessCount, lngComputers)
-                                adoCompADDbRecordset.MoveNext()
+                                adoHostListRecordset.MoveNext()
                             End While
                             If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                                CloseRecordset(adoCompADDbRecordset, True)
+                                CloseRecordset(adoHostListRecordset, True)
                             Else
-                                CloseRecordsetEx(adoCompADDbRecordset)
+                                CloseRecordsetEx(adoHostListRecordset)
                             End If
                         End If
                         If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                            CloseConnection(adoCompADDbConnection)
+                            CloseConnection(adoHostListConnection)
                         Else
-                            CloseDBConnectionEx(adoCompADDbConnection)
+                            CloseDBConnectionEx(adoHostListConnection)
                         End If
                     End If
                     If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(adoCompNonAdDbRecordset, True)
+                        CloseRecordset(adoInsertRecordset, True)
                     Else
-                        CloseRecordsetEx(adoCompNonAdDbRecordset)
+                        CloseRecordsetEx(adoInsertRecordset)
                     End If
 
                 End If
                 If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                    CloseConnection(adoCompNonAdDbConnection)
+                    CloseConnection(adoInsertConnection)
                 Else
-                    CloseDBConnectionEx(adoCompNonAdDbConnection)
+                    CloseDBConnectionEx(adoInsertConnection)
                 End If
 
             End If
         Catch ex As Exception
-            SetErrorInfo(mstrDBName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, DATA_COLLECTION_MODULE, "GetCurrentStatusReport", "IntegrationServices", TimeStamp)
+            SetErrorInfo(strDBName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, DATA_COLLECTION_MODULE, "GetCurrentStatusReport", "IntegrationServices", TimeStamp)
         End Try
     End Sub
 
@@ -468,14 +468,14 @@ ErrHandler:
     ''' Collects every VM on mstrHostName into tblIntegerationServices. The host is checked and its
     ''' VM list fetched before any database connection is opened.
     ''' </summary>
-    Private Sub GetIntegerationServicesReportForHost(ByVal mstrDBName As String)
-        Dim adoCompNonAdDbConnection As Object = Nothing
-        Dim adoCompNonAdDbRecordset As Object = Nothing
-        Dim blnADDBConnectionOpened As Boolean = False
-        Dim blnADDBRecordsetOpened As Boolean = False
+    Private Sub GetIntegerationServicesReportForHost(ByVal strDBName As String)
+        Dim adoInsertConnection As Object = Nothing
+        Dim adoInsertRecordset As Object = Nothing
+        Dim blnInsertConnectionOpened As Boolean = False
+        Dim blnInsertRecordsetOpened As Boolean = False
         Dim strKeyArray() As String = Nothing
         Dim intADState As ApplicationState.ConnectionStatus
-        Dim dctionaryADList As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
 
         Dim strVMName As String
         Dim strDomainName As String
@@ -488,7 +488,7 @@ ErrHandler:
 
         Dim intProcessCount As Int32
         Dim intTotalCount As Integer
-        Dim lngTimeTaken As Long
+        Dim lngPingStatus As Long
         Dim strHostName As String
         Try
 
@@ -499,10 +499,10 @@ ErrHandler:
             strHostName = mstrHostName
             strDomainName = mstrDomainName
 
-            lngTimeTaken = 0
+            lngPingStatus = 0
             ' An unreachable host logs one error and returns before any database connection is
             ' opened.
-            If IsHostPinging(strHostName, lngTimeTaken) Then
+            If IsHostPinging(strHostName, lngPingStatus) Then
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                     strWMIVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                     If strWMIVersion.StartsWith("6.0") Or strWMIVersion.StartsWith("6.1") Then
@@ -517,12 +517,12 @@ ErrHandler:
                     End If
                     objScope.Connect()
                     If objScope.IsConnected Then
-                        dctionaryADList = GetVMState(strHostName, mstrUserName, mstrPassword, strWMIVersion, "", Nothing)
-                        If Not dctionaryADList Is Nothing Then
+                        dictVMStates = GetVMState(strHostName, mstrUserName, mstrPassword, strWMIVersion, "", Nothing)
+                        If Not dictVMStates Is Nothing Then
                             ' An empty or Nothing VM list returns silently, with no rows and no
                             ' error entry.
-                            If dctionaryADList.Count > 0 Then
-                                intTotalCount = dctionaryADList.Count
+                            If dictVMStates.Count > 0 Then
+                                intTotalCount = dictVMStates.Count
                             Else
                                 Exit Sub
                             End If
@@ -532,7 +532,7 @@ ErrHandler:
                     End If
                 End If
             Else
-                SetErrorInfo(mstrDBName, strHostName, mstrTabName, mstrTabName, lngTimeTaken, _
+                SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, lngPingStatus, _
                              "Unable to Bind to computer", _
                              DATA_COLLECTION_MODULE, "GetIntegerationServicesReportForHost", "IntegrationServices", TimeStamp)
                 Exit Sub
@@ -545,31 +545,31 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(intProcessCount, intTotalCount)
             If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                blnADDBConnectionOpened = OpenConnection(adoCompNonAdDbConnection, mstrDBName)
-                blnADDBRecordsetOpened = OpenRecordSet(adoCompNonAdDbRecordset, "select * from " & _
+                blnInsertConnectionOpened = OpenConnection(adoInsertConnection, strDBName)
+                blnInsertRecordsetOpened = OpenRecordSet(adoInsertRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2", _
-                adoCompNonAdDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                adoInsertConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
                 'SQL
-                blnADDBConnectionOpened = OpenDBConnectionEx(adoCompNonAdDbConnection, mstrDBName)
-                blnADDBRecordsetOpened = OpenRecordsetEx(adoCompNonAdDbConnection, adoCompNonAdDbRecordset, "select * from " & _
+                blnInsertConnectionOpened = OpenDBConnectionEx(adoInsertConnection, strDBName)
+                blnInsertRecordsetOpened = OpenRecordsetEx(adoInsertConnection, adoInsertRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2")
             End If
-            If blnADDBConnectionOpened Then
-                If blnADDBRecordsetOpened Then
+            If blnInsertConnectionOpened Then
+                If blnInsertRecordsetOpened Then
                     Try
                         ' Input is pumped only once, before the loop.
                         If GetInputState() Then
                             Application.DoEvents()
                         End If
-                        For Each listItem As KeyValuePair(Of String, String) In dctionaryADList
+                        For Each listItem As KeyValuePair(Of String, String) In dictVMStates
                             strVMName = listItem.Key
                             ' After a cancel, the remaining entries are still iterated but nothing
                             ' is written and progress stops.
                             If Not mblnReportCollectionCanceled Then
                                 If Not String.Equals(strVMName, strHostName) Then
-                                    adoCompNonAdDbRecordset.AddNew()
-                                    adoCompNonAdDbRecordset("Domain Name").Value = strDomainName
+                                    adoInsertRecordset.AddNew()
+                                    adoInsertRecordset("Domain Name").Value = strDomainName
                                     ReDim strKeyArray(0)
                                     strKeyArray(0) = strVMName
                                     strOSshotdown = ""
@@ -580,16 +580,16 @@ ErrHandler:
                                     If listItem.Value = "Running" Then
                                         Call GetVMIntegerationServices(strHostName, strVMName, mstrUserName, mstrPassword, strOSshotdown, strTimeSync, strDataExchange, strHeatbeat, strVolumeSnapshot)
                                     End If
-                                    adoCompNonAdDbRecordset("Host Name").Value = strHostName
-                                    adoCompNonAdDbRecordset("VM Name").Value = strVMName
-                                    adoCompNonAdDbRecordset("State").Value = listItem.Value
-                                    adoCompNonAdDbRecordset("Operating system shutdown").Value = strOSshotdown
-                                    adoCompNonAdDbRecordset("Time synchronization").Value = strTimeSync
-                                    adoCompNonAdDbRecordset("Data Exchange").Value = strDataExchange
-                                    adoCompNonAdDbRecordset("Heartbeat").Value = strHeatbeat
-                                    adoCompNonAdDbRecordset("Backup (Volume snapshot)").Value = strVolumeSnapshot
-                                    adoCompNonAdDbRecordset("Status Recorded as on").Value = Date.Now()
-                                    adoCompNonAdDbRecordset.Update()
+                                    adoInsertRecordset("Host Name").Value = strHostName
+                                    adoInsertRecordset("VM Name").Value = strVMName
+                                    adoInsertRecordset("State").Value = listItem.Value
+                                    adoInsertRecordset("Operating system shutdown").Value = strOSshotdown
+                                    adoInsertRecordset("Time synchronization").Value = strTimeSync
+                                    adoInsertRecordset("Data Exchange").Value = strDataExchange
+                                    adoInsertRecordset("Heartbeat").Value = strHeatbeat
+                                    adoInsertRecordset("Backup (Volume snapshot)").Value = strVolumeSnapshot
+                                    adoInsertRecordset("Status Recorded as on").Value = Date.Now()
+                                    adoInsertRecordset.Update()
                                 End If
                                 intProcessCount = intProcessCount + 1
                                 objProcessingDlg.SetProgress(intProcessCount, intTotalCount)
@@ -600,26 +600,26 @@ ErrHandler:
                     Catch ex As Exception
                         ' One failure ends the whole host, since the Try wraps the entire loop.
                         ' Rows already updated stay written.
-                        SetErrorInfo(mstrDBName, strHostName, mstrTabName, mstrTabName, Err.Number, _
+                        SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, Err.Number, _
                               Err.Description, _
                               DATA_COLLECTION_MODULE, "GetIntegerationServicesReportForHost", "IntegrationServices", TimeStamp)
                     End Try
 
                     If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(adoCompNonAdDbRecordset, True)
+                        CloseRecordset(adoInsertRecordset, True)
                     Else
-                        CloseRecordsetEx(adoCompNonAdDbRecordset)
+                        CloseRecordsetEx(adoInsertRecordset)
                     End If
                 End If
                 If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                    CloseConnection(adoCompNonAdDbConnection)
+                    CloseConnection(adoInsertConnection)
                 Else
-                    CloseDBConnectionEx(adoCompNonAdDbConnection)
+                    CloseDBConnectionEx(adoInsertConnection)
                 End If
 
             End If
         Catch ex As Exception
-            SetErrorInfo(mstrDBName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, DATA_COLLECTION_MODULE, "GetIntegerationServicesReportForHost", "IntegrationServices", TimeStamp)
+            SetErrorInfo(strDBName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, DATA_COLLECTION_MODULE, "GetIntegerationServicesReportForHost", "IntegrationServices", TimeStamp)
         End Try
     End Sub
 
@@ -627,14 +627,14 @@ ErrHandler:
     ''' Collects the single VM named mstrVMName on mstrHostName. The host's full state list is
     ''' fetched only to look up that VM's state.
     ''' </summary>
-    Private Sub GetIntegerationServicesReportforVM(ByVal mstrDBName As String)
-        Dim adoCompNonAdDbConnection As Object = Nothing
-        Dim adoCompNonAdDbRecordset As Object = Nothing
-        Dim blnADDBConnectionOpened As Boolean = False
-        Dim blnADDBRecordsetOpened As Boolean = False
+    Private Sub GetIntegerationServicesReportforVM(ByVal strDBName As String)
+        Dim adoInsertConnection As Object = Nothing
+        Dim adoInsertRecordset As Object = Nothing
+        Dim blnInsertConnectionOpened As Boolean = False
+        Dim blnInsertRecordsetOpened As Boolean = False
         Dim strKeyArray() As String = Nothing
         Dim intADState As ApplicationState.ConnectionStatus
-        Dim dctionaryADList As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
 
         Dim strVMName As String
         Dim strDomainName As String
@@ -646,7 +646,7 @@ ErrHandler:
         Dim strWMIVersion As String = String.Empty
         Dim intProcessCount As Int32
         Dim intTotalCount As Integer
-        Dim lngTimeTaken As Long
+        Dim lngPingStatus As Long
         Dim strHostName As String
         Try
             intADState = ApplicationState.ConnectionStatus.ConMGRConnectionStatusNotConnected
@@ -657,8 +657,8 @@ ErrHandler:
             strDomainName = mstrDomainName
             strVMName = mstrVMName
 
-            lngTimeTaken = 0
-            If IsHostPinging(strHostName, lngTimeTaken) Then
+            lngPingStatus = 0
+            If IsHostPinging(strHostName, lngPingStatus) Then
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                     strWMIVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                     If strWMIVersion.StartsWith("6.0") Or strWMIVersion.StartsWith("6.1") Then
@@ -673,9 +673,9 @@ ErrHandler:
                     End If
                     objScope.Connect()
                     If objScope.IsConnected Then
-                        dctionaryADList = GetVMState(strHostName, mstrUserName, mstrPassword, strWMIVersion, "", Nothing)
-                        If Not dctionaryADList Is Nothing Then
-                            If dctionaryADList.Count > 0 Then
+                        dictVMStates = GetVMState(strHostName, mstrUserName, mstrPassword, strWMIVersion, "", Nothing)
+                        If Not dictVMStates Is Nothing Then
+                            If dictVMStates.Count > 0 Then
                                 ' Exactly one row is expected, so the progress maximum is 1.
                                 intTotalCount = 1
                             Else
@@ -687,7 +687,7 @@ ErrHandler:
                     Else
                         ' A scope that fails to connect is logged with the current Err values and
                         ' no row is written.
-                        SetErrorInfo(mstrDBName, strHostName, mstrTabName, mstrTabName, Err.Number, _
+                        SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, Err.Number, _
                               Err.Description, _
                               DATA_COLLECTION_MODULE, "GetIntegerationServicesReportforVM", "IntegrationServices", TimeStamp)
                         Exit Sub
@@ -695,7 +695,7 @@ ErrHandler:
                 End If
 
             Else
-                SetErrorInfo(mstrDBName, strHostName, mstrTabName, mstrTabName, lngTimeTaken, _
+                SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, lngPingStatus, _
                              "Unable to Bind to computer", _
                              DATA_COLLECTION_MODULE, "GetIntegerationServicesReportforVM", "IntegrationServices", TimeStamp)
                 Exit Sub
@@ -706,18 +706,18 @@ ErrHandler:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(intProcessCount, intTotalCount)
             If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                blnADDBConnectionOpened = OpenConnection(adoCompNonAdDbConnection, mstrDBName)
-                blnADDBRecordsetOpened = OpenRecordSet(adoCompNonAdDbRecordset, "select * from " & _
+                blnInsertConnectionOpened = OpenConnection(adoInsertConnection, strDBName)
+                blnInsertRecordsetOpened = OpenRecordSet(adoInsertRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2", _
-                adoCompNonAdDbConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                adoInsertConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
                 'SQL
-                blnADDBConnectionOpened = OpenDBConnectionEx(adoCompNonAdDbConnection, mstrDBName)
-                blnADDBRecordsetOpened = OpenRecordsetEx(adoCompNonAdDbConnection, adoCompNonAdDbRecordset, "select * from " & _
+                blnInsertConnectionOpened = OpenDBConnectionEx(adoInsertConnection, strDBName)
+                blnInsertRecordsetOpened = OpenRecordsetEx(adoInsertConnection, adoInsertRecordset, "select * from " & _
                 GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2")
             End If
-            If blnADDBConnectionOpened Then
-                If blnADDBRecordsetOpened Then
+            If blnInsertConnectionOpened Then
+                If blnInsertRecordsetOpened Then
                     Try
                         If GetInputState() Then
                             Application.DoEvents()
@@ -726,8 +726,8 @@ ErrHandler:
                         ' Nothing is written when the VM name equals the host name or a cancel has
                         ' already been raised.
                         If Not String.Equals(mstrVMName, strHostName) And Not mblnReportCollectionCanceled Then
-                            adoCompNonAdDbRecordset.AddNew()
-                            adoCompNonAdDbRecordset("Domain Name").Value = strDomainName
+                            adoInsertRecordset.AddNew()
+                            adoInsertRecordset("Domain Name").Value = strDomainName
                             ReDim strKeyArray(0)
                             strKeyArray(0) = strVMName
                             strOSshotdown = ""
@@ -738,44 +738,44 @@ ErrHandler:
                             ' The lookup throws KeyNotFoundException when the VM is not in the
                             ' host's list. That exception is caught below and logged as an error
                             ' for the host.
-                            If dctionaryADList(mstrVMName).ToString = "Running" Then
+                            If dictVMStates(mstrVMName).ToString = "Running" Then
                                 Call GetVMIntegerationServices(strHostName, strVMName, mstrUserName, mstrPassword, strOSshotdown, strTimeSync, strDataExchange, strHeatbeat, strVolumeSnapshot)
                             End If
-                            adoCompNonAdDbRecordset("Host Name").Value = strHostName
-                            adoCompNonAdDbRecordset("VM Name").Value = strVMName
-                            adoCompNonAdDbRecordset("State").Value = dctionaryADList(mstrVMName).ToString
-                            adoCompNonAdDbRecordset("Operating system shutdown").Value = strOSshotdown
-                            adoCompNonAdDbRecordset("Time synchronization").Value = strTimeSync
-                            adoCompNonAdDbRecordset("Data Exchange").Value = strDataExchange
-                            adoCompNonAdDbRecordset("Heartbeat").Value = strHeatbeat
-                            adoCompNonAdDbRecordset("Backup (Volume snapshot)").Value = strVolumeSnapshot
-                            adoCompNonAdDbRecordset("Status Recorded as on").Value = Date.Now()
-                            adoCompNonAdDbRecordset.Update()
+                            adoInsertRecordset("Host Name").Value = strHostName
+                            adoInsertRecordset("VM Name").Value = strVMName
+                            adoInsertRecordset("State").Value = dictVMStates(mstrVMName).ToString
+                            adoInsertRecordset("Operating system shutdown").Value = strOSshotdown
+                            adoInsertRecordset("Time synchronization").Value = strTimeSync
+                            adoInsertRecordset("Data Exchange").Value = strDataExchange
+                            adoInsertRecordset("Heartbeat").Value = strHeatbeat
+                            adoInsertRecordset("Backup (Volume snapshot)").Value = strVolumeSnapshot
+                            adoInsertRecordset("Status Recorded as on").Value = Date.Now()
+                            adoInsertRecordset.Update()
                             intProcessCount = intProcessCount + 1
                             objProcessingDlg.SetProgress(intProcessCount, intTotalCount)
 
                         End If
                     Catch ex As Exception
-                        SetErrorInfo(mstrDBName, strHostName, mstrTabName, mstrTabName, Err.Number, _
+                        SetErrorInfo(strDBName, strHostName, mstrTabName, mstrTabName, Err.Number, _
                               Err.Description, _
                               DATA_COLLECTION_MODULE, "GetIntegerationServicesReportforVM", "IntegrationServices", TimeStamp)
                     End Try
 
                     If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                        CloseRecordset(adoCompNonAdDbRecordset, True)
+                        CloseRecordset(adoInsertRecordset, True)
                     Else
-                        CloseRecordsetEx(adoCompNonAdDbRecordset)
+                        CloseRecordsetEx(adoInsertRecordset)
                     End If
                 End If
                 If BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
-                    CloseConnection(adoCompNonAdDbConnection)
+                    CloseConnection(adoInsertConnection)
                 Else
-                    CloseDBConnectionEx(adoCompNonAdDbConnection)
+                    CloseDBConnectionEx(adoInsertConnection)
                 End If
 
             End If
         Catch ex As Exception
-            SetErrorInfo(mstrDBName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, DATA_COLLECTION_MODULE, "GetIntegerationServicesReportforVM", "IntegrationServices", TimeStamp)
+            SetErrorInfo(strDBName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, DATA_COLLECTION_MODULE, "GetIntegerationServicesReportforVM", "IntegrationServices", TimeStamp)
         End Try
     End Sub
 
