@@ -855,7 +855,7 @@ ErrorLabel:
                                     objWriteRecordset("VM Name") = mstrVMName
                                     ' The indexer throws KeyNotFoundException when mstrVMName is
                                     ' not a key of the host's collection. That ends the disk loop,
-                                    ' and the Catch at 715 records it.
+                                    ' and the Catch below records it.
                                     objWriteRecordset("State") = rsVMCollection(mstrVMName).ToString
                                     objWriteRecordset("Hard Disk Name") = strHostDiskName
                                     objWriteRecordset("Format") = strPermission
@@ -1473,7 +1473,7 @@ ErrorLabel:
                         'need to check with VM name
                         If Not String.Equals(mstrVMName, strHostName) And Not mblnReportCollectionCanceled Then
                             ' Failures inside this Try, including a missing State key, go to
-                            ' WriteToLog only. The outer Catch at 1311 then sees nothing.
+                            ' WriteToLog only. The enclosing Catch then sees nothing.
                             Try
                                 If Not String.Equals(mstrVMName, strHostName) Then
                                     arrVMName = Nothing
@@ -1507,7 +1507,7 @@ ErrorLabel:
                                                 objWriteRecordset("Host Name") = strHostName
                                                 objWriteRecordset("VM Name") = strVMName
                                                 ' A VM name missing from rsVMCollection throws here
-                                                ' and is only logged by the Catch at 1307.
+                                                ' and is only logged by the Catch below.
                                                 objWriteRecordset("State") = rsVMCollection(mstrVMName).ToString
                                                 objWriteRecordset("Hard Disk Name") = strHostDiskName
                                                 objWriteRecordset("Location") = strLocation
