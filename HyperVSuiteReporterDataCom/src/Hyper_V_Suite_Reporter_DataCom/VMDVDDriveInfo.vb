@@ -227,8 +227,8 @@ PrepareReport_Err:
 	''' </summary>
 	Private Sub GetDVDDriveInfo(ByVal iScanOption As Short, ByVal strDatabaseName As String)
 
-		Dim DOMAIN_BASED As String
-		Dim blnResult As Boolean
+		Dim strCondition As String
+		Dim blnReportConnOpen As Boolean
 		Dim intCount As Integer
 		Dim intRecordCount As Integer
 		Dim strSQL As String
@@ -236,29 +236,29 @@ PrepareReport_Err:
 		Dim connReportInfo As Object
 		rsReportInfo = Nothing
 		connReportInfo = Nothing
-		Dim blnDuplicateRsCreated As Boolean
-		Dim blnDuplicateConnCreated As Boolean
-		Dim strTablePrefix As String
-		Dim strDbSQL As String
-		strTablePrefix = ""
+		Dim blnHostListRsOpen As Boolean
+		Dim blnHostListConnOpen As Boolean
+		Dim strHostListTable As String
+		Dim strSourceDatabase As String
+		strHostListTable = ""
 		rsReportInfo = Nothing
 		connReportInfo = Nothing
-		blnDuplicateRsCreated = False
-		blnDuplicateConnCreated = False
-		Dim DuplicateConnection As Object
-		DuplicateConnection = Nothing
-		Dim DuplicateRecordSet As Object
-		DuplicateRecordSet = Nothing
+		blnHostListRsOpen = False
+		blnHostListConnOpen = False
+		Dim objHostListConnection As Object
+		objHostListConnection = Nothing
+		Dim objHostListRecordSet As Object
+		objHostListRecordSet = Nothing
 		Dim bIsHostAlive As Boolean
-		Dim blnHostExists As Boolean
+		Dim blnReportRsOpen As Boolean
 		Dim sVMName As String
 		Dim sWindowsversion As String
-		Dim sHostName_Renamed, sDomain, sController, slocation As String
+		Dim sHostName, sDomain, sController, slocation As String
 		Dim strTmpBuff As String
 
-		Dim mblnHostComputerSystem As Boolean
+		Dim blnIsHyperVHost As Boolean
 
-		Dim VMScopeConnection As Boolean = False
+		Dim blnV2Scope As Boolean = False
 		bIsHostAlive = False
 		sVMName = String.Empty
 		sWindowsversion = String.Empty
@@ -267,66 +267,66 @@ PrepareReport_Err:
 		slocation = String.Empty
 
 		Try
-			DOMAIN_BASED = "[Domain Name] = " & Quotes(mstrDomainName)
+			strCondition = "[Domain Name] = " & Quotes(mstrDomainName)
 			Select Case iScanOption
 				Case 0 'Last scanned detail
 					If Me.EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
 						' EnumMode 0 first refreshes the domain computer list into tblServers and
 						' then reads it. Any other mode reads tblADServers as it stands.
 						HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, "DVDDrive", Me.TimeStamp)
-						strDbSQL = strDatabaseName
-						strTablePrefix = GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblServers"
+						strSourceDatabase = strDatabaseName
+						strHostListTable = GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblServers"
 					Else
-						strDbSQL = strDatabaseName
-						strTablePrefix = GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblADServers"
+						strSourceDatabase = strDatabaseName
+						strHostListTable = GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblADServers"
 					End If
 
 				Case 1 ' All scanned in current domain
-					strDbSQL = strDatabaseName
-					strTablePrefix = GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblDomainSummaryHostsList"
+					strSourceDatabase = strDatabaseName
+					strHostListTable = GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblDomainSummaryHostsList"
 				Case 2 'Last scanned in profile
-					strDbSQL = strDatabaseName
-					strTablePrefix = GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblProfileComputerList"
+					strSourceDatabase = strDatabaseName
+					strHostListTable = GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblProfileComputerList"
 					' Profile scans further restrict the host list to the current profile name.
-					DOMAIN_BASED = DOMAIN_BASED & " AND [Profile Name] = " & Quotes(msProfileName)
+					strCondition = strCondition & " AND [Profile Name] = " & Quotes(msProfileName)
 			End Select
-			strSQL = "SELECT * from " & strTablePrefix & _
+			strSQL = "SELECT * from " & strHostListTable & _
 						" WHERE " & _
-							DOMAIN_BASED
+							strCondition
 
 			' The progress maximum is counted with the same table and filter as the host query, so
 			' one step equals one host record.
-			intRecordCount = HyperVFunctions.GetRecordCount(strTablePrefix, strDatabaseName, "DVDDrive", DOMAIN_BASED)
+			intRecordCount = HyperVFunctions.GetRecordCount(strHostListTable, strDatabaseName, "DVDDrive", strCondition)
 			objProcessingDlg.SetMaxProgressBarValue(intRecordCount)
 			objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
 			objProcessingDlg.SetProgress(intCount, intRecordCount)
 
 			'Establish a connection with the database and create a recordset
 			If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-				blnResult = OpenConnection(connReportInfo, strDatabaseName)
+				blnReportConnOpen = OpenConnection(connReportInfo, strDatabaseName)
 				' The 1=2 filter matches no rows, so this recordset starts empty and is used only
 				' to append new rows to the DVD drive table, without loading the rows already
 				' there.
-				blnHostExists = OpenRecordSet(rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2", connReportInfo, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+				blnReportRsOpen = OpenRecordSet(rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2", connReportInfo, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
-				If blnResult And blnHostExists Then
-					blnDuplicateConnCreated = OpenConnection(DuplicateConnection, strDatabaseName)
-					blnDuplicateRsCreated = OpenRecordSet(DuplicateRecordSet, strSQL, DuplicateConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+				If blnReportConnOpen And blnReportRsOpen Then
+					blnHostListConnOpen = OpenConnection(objHostListConnection, strDatabaseName)
+					blnHostListRsOpen = OpenRecordSet(objHostListRecordSet, strSQL, objHostListConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
 				End If
 			Else
-				blnResult = OpenDBConnectionEx(connReportInfo, strDatabaseName)
-				blnHostExists = OpenRecordsetEx(connReportInfo, rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2")
+				blnReportConnOpen = OpenDBConnectionEx(connReportInfo, strDatabaseName)
+				blnReportRsOpen = OpenRecordsetEx(connReportInfo, rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2")
 
-				If blnResult And blnHostExists Then
-					blnDuplicateConnCreated = OpenDBConnectionEx(DuplicateConnection, strDatabaseName)
-					blnDuplicateRsCreated = OpenRecordsetEx(DuplicateConnection, DuplicateRecordSet, strSQL)
+				If blnReportConnOpen And blnReportRsOpen Then
+					blnHostListConnOpen = OpenDBConnectionEx(objHostListConnection, strDatabaseName)
+					blnHostListRsOpen = OpenRecordsetEx(objHostListConnection, objHostListRecordSet, strSQL)
 				End If
 			End If
-			If blnResult = True Then
-				If blnHostExists = True Then
-					If blnDuplicateConnCreated = True Then
-						If blnDuplicateRsCreated Then
-							While (Not mblnReportCollectionCanceled And Not DuplicateRecordSet.EOF)
+			If blnReportConnOpen = True Then
+				If blnReportRsOpen = True Then
+					If blnHostListConnOpen = True Then
+						If blnHostListRsOpen Then
+							While (Not mblnReportCollectionCanceled And Not objHostListRecordSet.EOF)
 								Try
 									' Window messages are pumped only when input is pending. This
 									' is where a Cancel click reaches the handler that sets
@@ -334,40 +334,40 @@ PrepareReport_Err:
 									' checks once per host.
 									If ApplicationState.GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
 									Dim oVMScope As System.Management.ManagementScope = Nothing
-									Dim oResultCollection As System.Management.ManagementPath = Nothing
+									Dim oManagementPath As System.Management.ManagementPath = Nothing
 									Dim VMList As Dictionary(Of String, String) = Nothing
-									sHostName_Renamed = CStr(DuplicateRecordSet("Host Name").Value)
-									sDomain = DuplicateRecordSet("Domain Name").Value
-									objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, sHostName_Renamed))
-									Dim lngtmpBufferLen As Long
-									lngtmpBufferLen = 0
-									bIsHostAlive = HyperVFunctions.IsHostPinging(sHostName_Renamed, lngtmpBufferLen)
+									sHostName = CStr(objHostListRecordSet("Host Name").Value)
+									sDomain = objHostListRecordSet("Domain Name").Value
+									objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, sHostName))
+									Dim lngPingStatus As Long
+									lngPingStatus = 0
+									bIsHostAlive = HyperVFunctions.IsHostPinging(sHostName, lngPingStatus)
 									If bIsHostAlive = True Then
-										mblnHostComputerSystem = HyperVFunctions.IsHostingComputerSystem(sHostName_Renamed, mstrUserName, mstrPassword, sDomain)
+										blnIsHyperVHost = HyperVFunctions.IsHostingComputerSystem(sHostName, mstrUserName, mstrPassword, sDomain)
 										' A host that is not a hosting computer system jumps
 										' straight to GetNextHost. The counter still advances and
 										' the recordset still moves on, so the loop cannot stall
 										' on that host.
-										If mblnHostComputerSystem = False Then GoTo GetNextHost
-										sWindowsversion = HyperVFunctions.GetWindowsVersion(sHostName_Renamed, mstrUserName, mstrPassword)
+										If blnIsHyperVHost = False Then GoTo GetNextHost
+										sWindowsversion = HyperVFunctions.GetWindowsVersion(sHostName, mstrUserName, mstrPassword)
 										' Hosts reporting version 6.0 or 6.1 are read through
 										' root\virtualization and every other version through
-										' root\virtualization\v2. VMScopeConnection records which
+										' root\virtualization\v2. blnV2Scope records which
 										' namespace was chosen, and it alone decides which
 										' GetMountedMedia variant runs for each VM.
 										If sWindowsversion.StartsWith("6.0") Or sWindowsversion.StartsWith("6.1") Then
 
-											oVMScope = New System.Management.ManagementScope("\\" & sHostName_Renamed & "\root\virtualization")
-											VMScopeConnection = False
+											oVMScope = New System.Management.ManagementScope("\\" & sHostName & "\root\virtualization")
+											blnV2Scope = False
 										Else
-											oVMScope = New System.Management.ManagementScope("\\" & sHostName_Renamed & "\root\virtualization\v2")
-											VMScopeConnection = True
+											oVMScope = New System.Management.ManagementScope("\\" & sHostName & "\root\virtualization\v2")
+											blnV2Scope = True
 										End If
 
 										' Credentials go on the scope only when both user name and
 										' password are set and the host is not the local machine.
 										' WMI refuses explicit credentials on a local connection.
-										If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not sHostName_Renamed.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+										If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not sHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
 											oVMScope.Options.Username = mstrUserName
 											oVMScope.Options.Password = mstrPassword
 										End If
@@ -377,14 +377,14 @@ PrepareReport_Err:
 										' If the scope fails to connect, the host is passed over
 										' without writing an error row.
 										If oVMScope.IsConnected = True Then
-											VMList = HyperVFunctions.GetVMState(sHostName_Renamed, mstrUserName, mstrPassword, sWindowsversion, "", Nothing)
+											VMList = HyperVFunctions.GetVMState(sHostName, mstrUserName, mstrPassword, sWindowsversion, "", Nothing)
 											If Not VMList Is Nothing Then
 												If VMList.Count > 0 Then
 													For Each vm As KeyValuePair(Of String, String) In VMList
 														sVMName = vm.Key
 														' An entry whose key matches the host name exactly
 														' (case-sensitive) gets no row.
-														If Not String.Equals(sVMName, sHostName_Renamed) Then
+														If Not String.Equals(sVMName, sHostName) Then
 
 
 															' The row is started before the media lookup, and
@@ -401,7 +401,7 @@ PrepareReport_Err:
 															sController = ""
 															slocation = ""
 															Try
-																If VMScopeConnection Then
+																If blnV2Scope Then
 																	VMSummaryInformation.GetMountedMedia(sVMName, oVMScope, strTmpBuff, sController, slocation)
 																Else
 																	VMSummaryInformation.GetMountedMediaforV(sVMName, oVMScope, strTmpBuff, sController, slocation)
@@ -410,7 +410,7 @@ PrepareReport_Err:
 															Catch ex As Exception
 																HyperVFunctions.SetErrorInfo(strDatabaseName, sVMName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReport", "DVDDrive", Me.TimeStamp)
 															End Try
-															rsReportInfo("Host Name") = sHostName_Renamed
+															rsReportInfo("Host Name") = sHostName
 															rsReportInfo("VM Name") = sVMName
 															rsReportInfo("State") = vm.Value
 															rsReportInfo("Mounted Media") = strTmpBuff
@@ -427,36 +427,36 @@ PrepareReport_Err:
 										End If
 
 									Else
-										' lngtmpBufferLen starts at 0 for each host, and whatever
+										' lngPingStatus starts at 0 for each host, and whatever
 										' it holds after the ping is logged as the error number.
-										HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName_Renamed, mstrTabName, mstrTabName, lngtmpBufferLen, "Unable to Bind to computer", MODULE_NAME, "GetDVDDriveReport", "DVDDrive", Me.TimeStamp)
+										HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", MODULE_NAME, "GetDVDDriveReport", "DVDDrive", Me.TimeStamp)
 									End If
 
 								Catch ex As Exception
 									' A failure for one host is logged against that host, and the
 									' loop carries on with the next record.
-									HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName_Renamed, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReport", "DVDDrive", Me.TimeStamp)
+									HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReport", "DVDDrive", Me.TimeStamp)
 								End Try
 GetNextHost:
 								intCount = intCount + 1
 								objProcessingDlg.SetProgress(intCount, intRecordCount)
-								DuplicateRecordSet.MoveNext()
+								objHostListRecordSet.MoveNext()
 
 							End While
 
 							' Resources are closed in reverse order of opening: host list
 							' recordset, its connection, report recordset, report connection.
 							If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-								CloseRecordset(DuplicateRecordSet, True)
+								CloseRecordset(objHostListRecordSet, True)
 							Else
-								mGlob.CloseRecordsetEx(DuplicateRecordSet)
+								mGlob.CloseRecordsetEx(objHostListRecordSet)
 							End If
 						End If
 
 						If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-							CloseConnection(DuplicateConnection)
+							CloseConnection(objHostListConnection)
 						Else
-							mGlob.CloseDBConnectionEx(DuplicateConnection)
+							mGlob.CloseDBConnectionEx(objHostListConnection)
 						End If
 					End If
 
@@ -478,8 +478,8 @@ GetNextHost:
 
 		Catch ex As Exception
 			HyperVFunctions.SetErrorInfo(strDatabaseName, mstrDomainName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReport", "DVDDrive", Me.TimeStamp)
-			CloseReportObjects(DuplicateRecordSet, DuplicateConnection, blnDuplicateRsCreated, blnDuplicateConnCreated)
-			CloseReportObjects(rsReportInfo, connReportInfo, blnHostExists, blnResult)
+			CloseReportObjects(objHostListRecordSet, objHostListConnection, blnHostListRsOpen, blnHostListConnOpen)
+			CloseReportObjects(rsReportInfo, connReportInfo, blnReportRsOpen, blnReportConnOpen)
 		End Try
 
 	End Sub
@@ -489,7 +489,7 @@ GetNextHost:
 	''' </summary>
 	Private Sub GetDVDDriveInfoForHost(ByVal strDatabaseName As String)
 
-		Dim blnResult As Boolean
+		Dim blnReportConnOpen As Boolean
 		Dim intCount As Integer
 		Dim intRecordCount As Integer
 		Dim rsReportInfo As Object
@@ -497,13 +497,13 @@ GetNextHost:
 		rsReportInfo = Nothing
 		connReportInfo = Nothing
 		Dim bIsHostAlive As Boolean
-		Dim blnHostExists As Boolean
+		Dim blnReportRsOpen As Boolean
 		Dim sVMName As String
 		Dim sWindowsversion As String
 
-		Dim mblnHostComputerSystem As Boolean
+		Dim blnIsHyperVHost As Boolean
 
-		Dim VMScopeConnection As Boolean = False
+		Dim blnV2Scope As Boolean = False
 		bIsHostAlive = False
 		sVMName = String.Empty
 		sWindowsversion = String.Empty
@@ -511,34 +511,34 @@ GetNextHost:
 		Try
 
 			Dim oVMScope As System.Management.ManagementScope = Nothing
-			Dim oHostResultCollection As System.Management.ManagementPath = Nothing
+			Dim oManagementPath As System.Management.ManagementPath = Nothing
 			Dim HostVMList As New Dictionary(Of String, String)
-			Dim sHostName_Renamed, sDomain, sController, slocation As String
+			Dim sHostName, sDomain, sController, slocation As String
 			Dim strTmpBuff As String
-			Dim lngtmpBufferLen As Long
-			sHostName_Renamed = mstrHostName
+			Dim lngPingStatus As Long
+			sHostName = mstrHostName
 			sDomain = mstrDomainName
 
-			lngtmpBufferLen = 0
+			lngPingStatus = 0
 
-			bIsHostAlive = HyperVFunctions.IsHostPinging(sHostName_Renamed, lngtmpBufferLen)
+			bIsHostAlive = HyperVFunctions.IsHostPinging(sHostName, lngPingStatus)
 			If bIsHostAlive = True Then
-				mblnHostComputerSystem = HyperVFunctions.IsHostingComputerSystem(sHostName_Renamed, mstrUserName, mstrPassword, sDomain)
+				blnIsHyperVHost = HyperVFunctions.IsHostingComputerSystem(sHostName, mstrUserName, mstrPassword, sDomain)
 				' If the host is not a hosting computer system, or the scope does not connect,
 				' HostVMList stays the empty dictionary created above. The loop below then writes
 				' no rows.
-				If mblnHostComputerSystem = True Then
-					sWindowsversion = HyperVFunctions.GetWindowsVersion(sHostName_Renamed, mstrUserName, mstrPassword)
+				If blnIsHyperVHost = True Then
+					sWindowsversion = HyperVFunctions.GetWindowsVersion(sHostName, mstrUserName, mstrPassword)
 					If sWindowsversion.StartsWith("6.0") Or sWindowsversion.StartsWith("6.1") Then
 
-						oVMScope = New System.Management.ManagementScope("\\" & sHostName_Renamed & "\root\virtualization")
-						VMScopeConnection = False
+						oVMScope = New System.Management.ManagementScope("\\" & sHostName & "\root\virtualization")
+						blnV2Scope = False
 					Else
-						oVMScope = New System.Management.ManagementScope("\\" & sHostName_Renamed & "\root\virtualization\v2")
-						VMScopeConnection = True
+						oVMScope = New System.Management.ManagementScope("\\" & sHostName & "\root\virtualization\v2")
+						blnV2Scope = True
 					End If
 
-					If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not sHostName_Renamed.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+					If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not sHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
 						oVMScope.Options.Username = mstrUserName
 						oVMScope.Options.Password = mstrPassword
 					End If
@@ -546,7 +546,7 @@ GetNextHost:
 					oVMScope.Connect()
 
 					If oVMScope.IsConnected = True Then
-						HostVMList = HyperVFunctions.GetVMState(sHostName_Renamed, mstrUserName, mstrPassword, sWindowsversion, "", Nothing)
+						HostVMList = HyperVFunctions.GetVMState(sHostName, mstrUserName, mstrPassword, sWindowsversion, "", Nothing)
 						If Not HostVMList Is Nothing AndAlso HostVMList.Count > 0 Then
 							' The count includes any entry named after the host. The counter below
 							' advances for that entry too, so the bar still reaches its maximum.
@@ -558,7 +558,7 @@ GetNextHost:
 
 				End If
 			Else
-				HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName_Renamed, mstrTabName, mstrTabName, lngtmpBufferLen, "Unable to Bind to computer", MODULE_NAME, "GetDVDDriveReportForHost", "DVDDrive", Me.TimeStamp)
+				HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", MODULE_NAME, "GetDVDDriveReportForHost", "DVDDrive", Me.TimeStamp)
 				Exit Sub
 			End If
 
@@ -568,15 +568,15 @@ GetNextHost:
 
 			'Establish a connection with the database and create a recordset
 			If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-				blnResult = OpenConnection(connReportInfo, strDatabaseName)
-				blnHostExists = OpenRecordSet(rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2", connReportInfo, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+				blnReportConnOpen = OpenConnection(connReportInfo, strDatabaseName)
+				blnReportRsOpen = OpenRecordSet(rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2", connReportInfo, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 			Else
-				blnResult = OpenDBConnectionEx(connReportInfo, strDatabaseName)
-				blnHostExists = OpenRecordsetEx(connReportInfo, rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2")
+				blnReportConnOpen = OpenDBConnectionEx(connReportInfo, strDatabaseName)
+				blnReportRsOpen = OpenRecordsetEx(connReportInfo, rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2")
 			End If
 
-			If blnResult = True Then
-				If blnHostExists = True Then
+			If blnReportConnOpen = True Then
+				If blnReportRsOpen = True Then
 
 					Try
 						' Messages are pumped once here, before the loop, not once per VM.
@@ -588,7 +588,7 @@ GetNextHost:
 							If Not mblnReportCollectionCanceled Then
 								sVMName = HostVM.Key
 
-								If Not String.Equals(sVMName, sHostName_Renamed) Then
+								If Not String.Equals(sVMName, sHostName) Then
 
 
 									rsReportInfo.AddNew()
@@ -600,7 +600,7 @@ GetNextHost:
 									sController = ""
 									slocation = ""
 									Try
-										If VMScopeConnection Then
+										If blnV2Scope Then
 											VMSummaryInformation.GetMountedMedia(sVMName, oVMScope, strTmpBuff, sController, slocation)
 										Else
 											VMSummaryInformation.GetMountedMediaforV(sVMName, oVMScope, strTmpBuff, sController, slocation)
@@ -609,7 +609,7 @@ GetNextHost:
 									Catch ex As Exception
 										HyperVFunctions.SetErrorInfo(strDatabaseName, sVMName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReport", "DVDDrive", Me.TimeStamp)
 									End Try
-									rsReportInfo("Host Name") = sHostName_Renamed
+									rsReportInfo("Host Name") = sHostName
 									rsReportInfo("VM Name") = sVMName
 									rsReportInfo("State") = HostVM.Value
 									rsReportInfo("Mounted Media") = strTmpBuff
@@ -624,7 +624,7 @@ GetNextHost:
 							End If
 						Next
 					Catch ex As Exception
-						HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName_Renamed, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReportForHost", "DVDDrive", Me.TimeStamp)
+						HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReportForHost", "DVDDrive", Me.TimeStamp)
 					End Try
 
 
@@ -655,7 +655,7 @@ GetNextHost:
 	''' </summary>
 	Private Sub GetDVDDriveInfoForVM(ByVal strDatabaseName As String)
 
-		Dim blnResult As Boolean
+		Dim blnReportConnOpen As Boolean
 		Dim intCount As Integer
 		Dim intRecordCount As Integer
 		Dim rsReportInfo As Object
@@ -663,13 +663,13 @@ GetNextHost:
 		rsReportInfo = Nothing
 		connReportInfo = Nothing
 		Dim bIsHostAlive As Boolean
-		Dim blnHostExists As Boolean
+		Dim blnReportRsOpen As Boolean
 		Dim sVMName As String
 		Dim sWindowsversion As String
 
-		Dim mblnHostComputerSystem As Boolean
+		Dim blnIsHyperVHost As Boolean
 
-		Dim VMScopeConnection As Boolean = False
+		Dim blnV2Scope As Boolean = False
 		bIsHostAlive = False
 		sVMName = String.Empty
 		sWindowsversion = String.Empty
@@ -678,34 +678,34 @@ GetNextHost:
 		Try
 
 			Dim oVMScope As System.Management.ManagementScope = Nothing
-			Dim oHostResultCollection As System.Management.ManagementPath = Nothing
+			Dim oManagementPath As System.Management.ManagementPath = Nothing
 			Dim HostVMList As New Dictionary(Of String, String)
-			Dim sHostName_Renamed, sDomain, sController, slocation As String
+			Dim sHostName, sDomain, sController, slocation As String
 			Dim strTmpBuff As String
-			Dim lngtmpBufferLen As Long
-			sHostName_Renamed = mstrHostName
+			Dim lngPingStatus As Long
+			sHostName = mstrHostName
 			sDomain = mstrDomainName
 			' In scheduled host mode, PrepareReport sets mstrVMName to each listed VM in turn
 			' before calling this method.
 			sVMName = mstrVMName
 
-			lngtmpBufferLen = 0
+			lngPingStatus = 0
 
-			bIsHostAlive = HyperVFunctions.IsHostPinging(sHostName_Renamed, lngtmpBufferLen)
+			bIsHostAlive = HyperVFunctions.IsHostPinging(sHostName, lngPingStatus)
 			If bIsHostAlive = True Then
-				mblnHostComputerSystem = HyperVFunctions.IsHostingComputerSystem(sHostName_Renamed, mstrUserName, mstrPassword, sDomain)
-				If mblnHostComputerSystem = True Then
-					sWindowsversion = HyperVFunctions.GetWindowsVersion(sHostName_Renamed, mstrUserName, mstrPassword)
+				blnIsHyperVHost = HyperVFunctions.IsHostingComputerSystem(sHostName, mstrUserName, mstrPassword, sDomain)
+				If blnIsHyperVHost = True Then
+					sWindowsversion = HyperVFunctions.GetWindowsVersion(sHostName, mstrUserName, mstrPassword)
 					If sWindowsversion.StartsWith("6.0") Or sWindowsversion.StartsWith("6.1") Then
 
-						oVMScope = New System.Management.ManagementScope("\\" & sHostName_Renamed & "\root\virtualization")
-						VMScopeConnection = False
+						oVMScope = New System.Management.ManagementScope("\\" & sHostName & "\root\virtualization")
+						blnV2Scope = False
 					Else
-						oVMScope = New System.Management.ManagementScope("\\" & sHostName_Renamed & "\root\virtualization\v2")
-						VMScopeConnection = True
+						oVMScope = New System.Management.ManagementScope("\\" & sHostName & "\root\virtualization\v2")
+						blnV2Scope = True
 					End If
 
-					If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not sHostName_Renamed.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+					If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not sHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
 						oVMScope.Options.Username = mstrUserName
 						oVMScope.Options.Password = mstrPassword
 					End If
@@ -713,7 +713,7 @@ GetNextHost:
 					oVMScope.Connect()
 
 					If oVMScope.IsConnected = True Then
-						HostVMList = HyperVFunctions.GetVMState(sHostName_Renamed, mstrUserName, mstrPassword, sWindowsversion, "", Nothing)
+						HostVMList = HyperVFunctions.GetVMState(sHostName, mstrUserName, mstrPassword, sWindowsversion, "", Nothing)
 						If Not HostVMList Is Nothing AndAlso HostVMList.Count > 0 Then
 							' This path writes a single VM, so the progress bar has one step.
 							intRecordCount = 1
@@ -721,12 +721,12 @@ GetNextHost:
 							Exit Sub
 						End If
 					Else
-						HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName_Renamed, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReportforVM", "DVDDrive", Me.TimeStamp)
+						HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReportforVM", "DVDDrive", Me.TimeStamp)
 						Exit Sub
 					End If
 				End If
 			Else
-				HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName_Renamed, mstrTabName, mstrTabName, lngtmpBufferLen, "Unable to Bind to computer", MODULE_NAME, "GetDVDDriveReportforVM", "DVDDrive", Me.TimeStamp)
+				HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", MODULE_NAME, "GetDVDDriveReportforVM", "DVDDrive", Me.TimeStamp)
 				Exit Sub
 			End If
 
@@ -736,15 +736,15 @@ GetNextHost:
 
 			'Establish a connection with the database and create a recordset
 			If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
-				blnResult = OpenConnection(connReportInfo, strDatabaseName)
-				blnHostExists = OpenRecordSet(rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2", connReportInfo, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+				blnReportConnOpen = OpenConnection(connReportInfo, strDatabaseName)
+				blnReportRsOpen = OpenRecordSet(rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2", connReportInfo, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 			Else
-				blnResult = OpenDBConnectionEx(connReportInfo, strDatabaseName)
-				blnHostExists = OpenRecordsetEx(connReportInfo, rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2")
+				blnReportConnOpen = OpenDBConnectionEx(connReportInfo, strDatabaseName)
+				blnReportRsOpen = OpenRecordsetEx(connReportInfo, rsReportInfo, "select * from " & GetSQLTablesPrefixName("DVDDrive", Me.TimeStamp) & "tblVMDVDDriveInfo where 1=2")
 			End If
 
-			If blnResult = True Then
-				If blnHostExists = True Then
+			If blnReportConnOpen = True Then
+				If blnReportRsOpen = True Then
 
 					Try
 
@@ -753,7 +753,7 @@ GetNextHost:
 						objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrHostName), vbNewLine, mstrVMName))
 
 
-						If Not String.Equals(mstrVMName, sHostName_Renamed) And Not mblnReportCollectionCanceled Then
+						If Not String.Equals(mstrVMName, sHostName) And Not mblnReportCollectionCanceled Then
 							' The indexer throws KeyNotFoundException if the VM is not in the
 							' host's list. The Catch below logs that against the host name.
 							Dim strVMState As String = HostVMList(mstrVMName).ToString
@@ -766,7 +766,7 @@ GetNextHost:
 							sController = ""
 							slocation = ""
 							Try
-								If VMScopeConnection Then
+								If blnV2Scope Then
 									VMSummaryInformation.GetMountedMedia(sVMName, oVMScope, strTmpBuff, sController, slocation)
 								Else
 									VMSummaryInformation.GetMountedMediaforV(sVMName, oVMScope, strTmpBuff, sController, slocation)
@@ -775,7 +775,7 @@ GetNextHost:
 							Catch ex As Exception
 								HyperVFunctions.SetErrorInfo(strDatabaseName, sVMName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReport", "DVDDrive", Me.TimeStamp)
 							End Try
-							rsReportInfo("Host Name") = sHostName_Renamed
+							rsReportInfo("Host Name") = sHostName
 							rsReportInfo("VM Name") = sVMName
 							rsReportInfo("State") = strVMState
 							rsReportInfo("Mounted Media") = strTmpBuff
@@ -789,7 +789,7 @@ GetNextHost:
 						End If
 
 					Catch ex As Exception
-						HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName_Renamed, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReportforVM", "DVDDrive", Me.TimeStamp)
+						HyperVFunctions.SetErrorInfo(strDatabaseName, sHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReportforVM", "DVDDrive", Me.TimeStamp)
 					End Try
 
 
@@ -810,7 +810,7 @@ GetNextHost:
 			End If
 		Catch ex As Exception
 			HyperVFunctions.SetErrorInfo(strDatabaseName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetDVDDriveReportforVM", "DVDDrive", Me.TimeStamp)
-			CloseReportObjects(rsReportInfo, connReportInfo, blnHostExists, blnResult)
+			CloseReportObjects(rsReportInfo, connReportInfo, blnReportRsOpen, blnReportConnOpen)
 		End Try
 
 	End Sub
