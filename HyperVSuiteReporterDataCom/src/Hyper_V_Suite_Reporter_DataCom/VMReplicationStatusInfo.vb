@@ -272,18 +272,18 @@ Err_Handler:
         Dim objADRow As Object = Nothing
         Dim strDomainName As String
         Dim aResName() As String = Nothing
-        Dim oVMDCStatusInfo As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
         Dim strRepState As String = String.Empty
         Dim strRepHealth As String = String.Empty
         Dim strReptime As String = String.Empty
         Dim strRSDesc As String = String.Empty
-        Dim strResouceName As String
+        Dim strSourceDatabase As String
         Dim strReplicationType As String = String.Empty
         Dim strClusterName As String = String.Empty
         Dim strVMName As String = String.Empty
         Dim strPrimServerName As String = String.Empty
         Dim strReplicaServerName As String = String.Empty
-        Dim strReplicationSummaryTableName As String = String.Empty
+        Dim strHostListTable As String = String.Empty
         Dim objWmiPath As ManagementPath = Nothing
         Dim objWmiScope As ManagementScope = Nothing
         Dim intPingStatus As Long
@@ -298,27 +298,27 @@ Err_Handler:
                 ' this domain's computers when it is read.
                 If Me.EnumMode = mVariables.ADGroupsEnumMode.ADGM_DIRECTORY Then
                     HyperVFunctions.GetComputersInDomain(mstrDomainName, strDatabaseName, CategoryType.Replication.ToString, TimeStamp)
-                    strResouceName = strDatabaseName
-                    strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblServers"
+                    strSourceDatabase = strDatabaseName
+                    strHostListTable = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblServers"
                 Else
-                    strResouceName = strDatabaseName
-                    strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblADServers"
+                    strSourceDatabase = strDatabaseName
+                    strHostListTable = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblADServers"
                 End If
             ElseIf iScanOption = 1 Then
-                strResouceName = strDatabaseName
-                strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblDomainSummaryHostsList"
+                strSourceDatabase = strDatabaseName
+                strHostListTable = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf iScanOption = 2 Then
-                strResouceName = strDatabaseName
-                strReplicationSummaryTableName = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblProfileComputerList"
+                strSourceDatabase = strDatabaseName
+                strHostListTable = GetSQLTablesPrefixName(CategoryType.Replication.ToString, TimeStamp) & "tblProfileComputerList"
                 ' Quotes wraps the profile name for the SQL filter.
                 strFilterExp = strFilterExp & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
 
-            strSQLQuery = "SELECT * from " & strReplicationSummaryTableName & " WHERE " & strFilterExp
+            strSQLQuery = "SELECT * from " & strHostListTable & " WHERE " & strFilterExp
 
             ' The count uses the same table and filter as the query, so the progress bar maximum
             ' matches the number of hosts read.
-            lngRecCount = HyperVFunctions.GetRecordCount(strReplicationSummaryTableName, strDatabaseName, CategoryType.Replication.ToString, strFilterExp)
+            lngRecCount = HyperVFunctions.GetRecordCount(strHostListTable, strDatabaseName, CategoryType.Replication.ToString, strFilterExp)
             objProcessingDlg.SetMaxProgressBarValue(lngRecCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngProcRecCount, lngRecCount)
@@ -389,9 +389,9 @@ Err_Handler:
 
                                                 ' Returns VM names mapped to their state text. A
                                                 ' null or empty result writes nothing for this host.
-                                                oVMDCStatusInfo = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strWinVerison, "", Nothing)
-                                                If oVMDCStatusInfo IsNot Nothing AndAlso oVMDCStatusInfo.Count > 0 Then
-                                                    For Each strVMKVPair As KeyValuePair(Of String, String) In oVMDCStatusInfo
+                                                dictVMStates = HyperVFunctions.GetVMState(strHostName, mstrUserName, mstrPassword, strWinVerison, "", Nothing)
+                                                If dictVMStates IsNot Nothing AndAlso dictVMStates.Count > 0 Then
+                                                    For Each strVMKVPair As KeyValuePair(Of String, String) In dictVMStates
                                                         strVMName = strVMKVPair.Key
                                                         ' The entry that equals the host name is not a VM.
                                                         ' String.Equals is case-sensitive, so a differently
@@ -522,7 +522,7 @@ Err_Handler:
         Dim adoCNForAdd As Object = Nothing
         Dim adoRSForAdd As Object = Nothing
         Dim aResName() As String = Nothing
-        Dim oVMDCStatusInfo As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
         Dim strRepState As String = String.Empty
         Dim strRepHealth As String = String.Empty
         Dim strReptime As String = String.Empty
@@ -557,12 +557,12 @@ Err_Handler:
                     If objWmiScope.IsConnected Then
                         Dim strWinVerison As String = HyperVFunctions.GetWindowsVersion(hostname, mstrUserName, mstrPassword)
 
-                        oVMDCStatusInfo = HyperVFunctions.GetVMState(hostname, mstrUserName, mstrPassword, strWinVerison, "", Nothing)
+                        dictVMStates = HyperVFunctions.GetVMState(hostname, mstrUserName, mstrPassword, strWinVerison, "", Nothing)
                         ' The progress maximum is the number of dictionary entries, including the
                         ' host's own entry if present. A null or empty result ends the method with
                         ' no rows and no error entry.
-                        If oVMDCStatusInfo IsNot Nothing AndAlso oVMDCStatusInfo.Count > 0 Then
-                            lngRecCount = oVMDCStatusInfo.Count
+                        If dictVMStates IsNot Nothing AndAlso dictVMStates.Count > 0 Then
+                            lngRecCount = dictVMStates.Count
                         Else
                             Exit Sub
                         End If
@@ -596,7 +596,7 @@ Err_Handler:
                         If GetInputState() <> 0 Then
                             System.Windows.Forms.Application.DoEvents()
                         End If
-                        For Each vmName As KeyValuePair(Of String, String) In oVMDCStatusInfo
+                        For Each vmName As KeyValuePair(Of String, String) In dictVMStates
                             ' After a cancel the loop still walks the remaining entries but writes
                             ' nothing and stops advancing the progress bar.
                             If Not mblnReportCollectionCanceled Then
@@ -685,7 +685,7 @@ Err_Handler:
         Dim adoCNForAdd As Object = Nothing
         Dim adoRSForAdd As Object = Nothing
         Dim aResName() As String = Nothing
-        Dim oVMDCStatusInfo As New Dictionary(Of String, String)
+        Dim dictVMStates As New Dictionary(Of String, String)
         Dim strRepState As String = String.Empty
         Dim strRepHealth As String = String.Empty
         Dim strReptime As String = String.Empty
@@ -719,8 +719,8 @@ Err_Handler:
                     If objWmiScope.IsConnected Then
                         Dim strWinVerison As String = HyperVFunctions.GetWindowsVersion(hostname, mstrUserName, mstrPassword)
 
-                        oVMDCStatusInfo = HyperVFunctions.GetVMState(hostname, mstrUserName, mstrPassword, strWinVerison, "", Nothing)
-                        If oVMDCStatusInfo IsNot Nothing AndAlso oVMDCStatusInfo.Count > 0 Then
+                        dictVMStates = HyperVFunctions.GetVMState(hostname, mstrUserName, mstrPassword, strWinVerison, "", Nothing)
+                        If dictVMStates IsNot Nothing AndAlso dictVMStates.Count > 0 Then
                             ' Only one VM is written, so the progress maximum is 1 whatever the
                             ' host holds.
                             lngRecCount = 1
@@ -787,7 +787,7 @@ Err_Handler:
                             ' The VM must be a key in the GetVMState result. If it is not, the
                             ' indexer throws, the Catch below logs it, and the row started by
                             ' AddNew is never updated.
-                            adoRSForAdd("State") = oVMDCStatusInfo(mstrVMName).ToString
+                            adoRSForAdd("State") = dictVMStates(mstrVMName).ToString
                             adoRSForAdd("Replication Type") = strReplicationType
                             adoRSForAdd("Replication State") = strRepState
                             adoRSForAdd("Replication Health") = strRepHealth
