@@ -1474,7 +1474,7 @@ ErrTrap:
 
         ' Declare variables
         Dim objWMIConnection As Object = Nothing
-        Dim objWMIService As Object = Nothing
+        Dim objErrorInfo As Object = Nothing
         Dim objResults As Object
         Dim objItem As Object
         Dim strWindowsVersion As String
@@ -1487,7 +1487,7 @@ ErrTrap:
         Try
             ' Verify a connection to the target machine is possible, otherwise
             ' log error and pass Not Responding flag
-            If WMIOpenObjectEx(strHostName, "root\cimv2", strUserName, strPassword, objWMIConnection, objWMIService) Then
+            If WMIOpenObjectEx(strHostName, "root\cimv2", strUserName, strPassword, objWMIConnection, objErrorInfo) Then
 
                 ' enumerate objects
                 objResults = objWMIConnection.ExecQuery("SELECT * FROM Win32_OperatingSystem")
@@ -1523,10 +1523,10 @@ ErrTrap:
                     End If
                 End If
             Else
-                ' On a failed connect, objWMIService holds the two-element error array filled by
-                ' WMIOpenObjectEx. It stays Nothing if the locator could not be created.
-                If Not IsNothing(objWMIService) Then
-                    WriteToLog(objWMIService(0), objWMIService(1) & vbTab & "Connect to computer", "DataCom-mFunctions", "GetWindowsVersion")
+                ' On a failed connect, and when no locator could be created, objErrorInfo holds
+                ' the two-element error array filled by WMIOpenObjectEx.
+                If Not IsNothing(objErrorInfo) Then
+                    WriteToLog(objErrorInfo(0), objErrorInfo(1) & vbTab & "Connect to computer", "DataCom-mFunctions", "GetWindowsVersion")
                 End If
 
             End If
@@ -1537,7 +1537,7 @@ ErrTrap:
             WriteToLog(Err.Number, strHostName & Space(3) & ex.Message, "DataCom-mFunctions", "GetWindowsVersion")
         Finally
             objWMIConnection = Nothing
-            objWMIService = Nothing
+            objErrorInfo = Nothing
             objResults = Nothing
 
         End Try
