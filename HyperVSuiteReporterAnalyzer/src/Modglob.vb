@@ -422,7 +422,7 @@ CloseRecordset_Err:
     End Function
     Public Function IsValidDBInputs(ByVal Servername As String, ByVal IsWindows As Boolean, ByVal Username As String, ByVal password As String)
         'with this module servername, sqlusername- null or empty should be  checked
-        Dim strbool As Boolean = False
+        Dim blnValid As Boolean = False
         Try
             If String.IsNullOrEmpty(Servername) Then
                 Exit Try
@@ -435,11 +435,11 @@ CloseRecordset_Err:
                     Exit Try
                 End If
             End If
-            strbool = True
+            blnValid = True
         Catch ex As Exception
             mGlob.WriteToLog(Err().Number, Err().Description, MODULE_NAME, "IsValidDBInputs")
         End Try
-        IsValidDBInputs = strbool
+        IsValidDBInputs = blnValid
     End Function
     '*****************************************************************************
     ' Function      :  GetReportStatus
@@ -458,7 +458,7 @@ CloseRecordset_Err:
 
         Dim lCon As Object = Nothing
         Dim strerrstr As String
-        Dim i As frmshowerror
+        Dim frmError As frmshowerror
         Dim Lrs As Object = Nothing
         Dim strsql As String
         Dim intCount As Integer
@@ -485,8 +485,8 @@ CloseRecordset_Err:
             ' not report the same errors again.
             If HasData(strquery, Astr_DbName) Then
                 If ABShowMessage Then
-                    i = New frmshowerror
-                    With i
+                    frmError = New frmshowerror
+                    With frmError
                         .mstr_DbName = Astr_DbName
                         .mstr_ErrorTableName = ADConnectionManager.GetSQLTablesName & TimeStamp & strResname & "tblError"
                         .ShowDialog()
@@ -564,7 +564,7 @@ GetStatus_End:
 
         lCon = Nothing
         Lrs = Nothing
-        i = Nothing
+        frmError = Nothing
 
         Exit Function
 
