@@ -20,7 +20,7 @@ Module modGlob
     ''' This is the Win32 call. A window handle freezes that window's painting, and 0 releases it.
     ''' </summary>
     Public Declare Function LockWindowUpdate Lib "user32" (ByVal hwndLock As Integer) As Integer
-    ' Zap a Recordset 'v3.0.005
+    ' Zap a Recordset
     Public Const adExecuteNoRecords As Short = 128
     Public Const adAsyncFetchNonBlocking As Short = 64
     Public Const adCmdText As Short = 1
@@ -30,7 +30,6 @@ Module modGlob
     ''' callers must quote its values.
     ''' </summary>
     Public Function Zap(ByVal Astr_TableName As String, ByVal Astr_DbName As String, Optional ByVal astrCondition As String = "") As Boolean
-        'i3.0.043 - W
         On Error GoTo Err_Zap
         Dim lObjCn As Object
         lObjCn = CreateObject("ADODB.Connection")
@@ -45,7 +44,7 @@ Module modGlob
         Return True
 ' Any error, including a missing file or table, returns False.
 Err_Zap:
-        Zap = False 'i3.0.043 - W
+        Zap = False
         CloseConnection(lObjCn)
     End Function
     Public Function CreateMDB(ByRef AStr_Path As String) As Boolean
@@ -75,7 +74,7 @@ Err_CreateMDB:
                 adoConPrivate = CreateObject("ADODB.Connection")
                 adoRsPrivate = CreateObject("ADODB.Recordset")
                 adoConPrivate.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & AStr_DbFullName)
-                If adoConPrivate.State Then  'W i3.0.020
+                If adoConPrivate.State Then
                     adoRsPrivate.Open(AStr_Query, _
                           adoConPrivate, _
                           (CursorTypeEnum.adOpenForwardOnly), _
@@ -312,7 +311,7 @@ CloseRecordset_Err:
     End Function
     Public Function CheckSQLExistence(ByVal SQLDBName As String) As Boolean
         'This module is used to find the existing database inthe sql server instance
-        Dim blnStatus As Boolean = False 'i3.0.056
+        Dim blnStatus As Boolean = False
         Dim Sqlcon As New SqlClient.SqlConnection
         Dim strsql As String = String.Empty
         Dim Sqlcom As SqlCommand = Nothing
@@ -471,7 +470,7 @@ CloseRecordset_Err:
             mGlob.OpenDBConnectionEx(lCon, Astr_DbName)
         End If
 
-        If lCon.State Then  'W i3.0.020
+        If lCon.State Then
             Dim strquery As String = String.Empty
             ' On SQL Server each report has its own tables, named by prefix, time stamp and
             ' resource name. On Access the table names are fixed.
@@ -529,7 +528,7 @@ CloseRecordset_Err:
                        "", " And ReportName=" & Quotes(StatusOf)))
 
             End If
-            If Lrs.State Then  'W i3.0.020
+            If Lrs.State Then
                 ' No status row for this key and report name means the report was never collected,
                 ' whatever the error check found.
                 If Lrs.EOF Then
@@ -552,12 +551,12 @@ GetStatus_End:
         Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
 
         If Not Lrs Is Nothing Then
-            If Lrs.State Then  'W i3.0.020
+            If Lrs.State Then
                 Lrs.Close()
             End If
         End If
         If Not lCon Is Nothing Then
-            If lCon.State Then 'W i3.0.020
+            If lCon.State Then
                 lCon.Close()
             End If
         End If
@@ -608,7 +607,7 @@ GetStatus_Err:
 
             ' On Access the table prefix stays empty, so the query reads [tblFilter] in
             ' HyperVInfo.src.
-            If Lcon.State Then 'W i3.0.20
+            If Lcon.State Then
                 StrQuery = "Select * from [" & strinfoTable & "tblFilter] Where " _
                             & _
                             "RLevel=" & Quotes(.GStr_Resource) & " And STab=" & Quotes(.GStr_Tab)
@@ -623,7 +622,7 @@ GetStatus_Err:
                     OpenRecordsetEx(Lcon, Lrs, StrQuery)
                 End If
 
-                If Lrs.State Then  'W i3.0.20
+                If Lrs.State Then
                     While Not Lrs.EOF
                         GetFilter = GetFilter & Lrs("Conditions").Value
                         Lrs.MoveNext()
@@ -678,7 +677,7 @@ GetFilter_Err:
                 OpenDBConnectionEx(Lcon, ADConnectionManager.GetSQLDBName)
                 strInfoTable = ADConnectionManager.GetSQLTablesName & "Info"
             End If
-            If Lcon.State Then  'W i3.0.020
+            If Lcon.State Then
                 ' On Access the table prefix stays empty, so the query reads [tblCustomview] in
                 ' HyperVInfo.src.
                 StrQuery = "Select SFields from [" & strInfoTable & "tblCustomview] Where " _
@@ -694,7 +693,7 @@ GetFilter_Err:
                     OpenRecordsetEx(Lcon, Lrs, StrQuery)
                 End If
 
-                If Lrs.State Then  'W i3.0.020
+                If Lrs.State Then
                     ' Only the first matching row's SFields is used. No row gives an empty string.
                     If (Not Lrs.EOF) Then
                         GetCustom = Lrs("SFields").Value
