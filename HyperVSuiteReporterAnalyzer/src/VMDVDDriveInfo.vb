@@ -231,20 +231,20 @@ ErrHand:
             blnInGUI = False
         End If
         Dim Resp As MsgBoxResult
-        Dim obj As Hyper_V_Suite_Reporter_DataCom.VMDVDDriveInfo
-        Dim domain_name, host_name As String
-        Dim src As String
+        Dim objDVDDriveInfo As Hyper_V_Suite_Reporter_DataCom.VMDVDDriveInfo
+        Dim strCollectionKey, strResource As String
+        Dim strDbName As String
         With m_DataHandler
-            host_name = m_DataHandler.GStr_Resource
-            domain_name = m_DataHandler.CollectionKey
+            strResource = m_DataHandler.GStr_Resource
+            strCollectionKey = m_DataHandler.CollectionKey
             ' The source database depends on the backend: DbName for backend 0, SingleSQLDbName
             ' otherwise.
-            src = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, m_DataHandler.DbName(host_name), m_DataHandler.SingleSQLDbName(host_name))
+            strDbName = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, m_DataHandler.DbName(strResource), m_DataHandler.SingleSQLDbName(strResource))
             Collect = True
             ' A forced refresh skips the status check and always clears and recollects.
             If blnRefreshData Then
             Else
-                strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain)), domain_name, src, blnInGUI, .GetTableResName(host_name), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain)), strCollectionKey, strDbName, blnInGUI, .GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
                 If strStatus = "Error" Then
                     Exit Function
                 Else
@@ -312,34 +312,34 @@ ErrHand:
                     End If
                 End If
             End If
-            obj = New Hyper_V_Suite_Reporter_DataCom.VMDVDDriveInfo
-            obj.AppPath = m_DataHandler.GStr_Path
-            obj.DomainName = m_DataHandler.GStr_Domain
-            obj.HostName = m_DataHandler.GStr_Host
-            obj.VMName = m_DataHandler.Gstr_VM
-            obj.ConnectAsUser = ConnectAsUserName
-            obj.ConnectAsPassword = ConnectAsUserPassword
-            obj.ConnectionMGRObject = m_ConnectionMGR
-            obj.ErrorLogFileName = m_DataHandler.GStr_Path & "HyperVSuiteErrorLog.Log"
-            obj.EnumMode = EnumMode
+            objDVDDriveInfo = New Hyper_V_Suite_Reporter_DataCom.VMDVDDriveInfo
+            objDVDDriveInfo.AppPath = m_DataHandler.GStr_Path
+            objDVDDriveInfo.DomainName = m_DataHandler.GStr_Domain
+            objDVDDriveInfo.HostName = m_DataHandler.GStr_Host
+            objDVDDriveInfo.VMName = m_DataHandler.Gstr_VM
+            objDVDDriveInfo.ConnectAsUser = ConnectAsUserName
+            objDVDDriveInfo.ConnectAsPassword = ConnectAsUserPassword
+            objDVDDriveInfo.ConnectionMGRObject = m_ConnectionMGR
+            objDVDDriveInfo.ErrorLogFileName = m_DataHandler.GStr_Path & "HyperVSuiteErrorLog.Log"
+            objDVDDriveInfo.EnumMode = EnumMode
             ' The timestamp must equal Gstr_TableTimeStamp so the collector writes to the prefixed
             ' tables that Tables and FromClause read.
-            DirectCast(obj, DataCollectionBase).TimeStamp = m_DataHandler.Gstr_TableTimeStamp
-            obj.ScheduleVMCollection = m_ScheduleVMCollection
-            obj.CollectData(domain_name, host_name, domain_name, src, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
+            DirectCast(objDVDDriveInfo, DataCollectionBase).TimeStamp = m_DataHandler.Gstr_TableTimeStamp
+            objDVDDriveInfo.ScheduleVMCollection = m_ScheduleVMCollection
+            objDVDDriveInfo.CollectData(strCollectionKey, strResource, strCollectionKey, strDbName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
         End With
 ' Reached after a normal collection and, through Resume, after an error. The status is therefore
 ' reread in both cases. Only the early Exit Function paths skip this.
 ErrHand:
-        obj = Nothing
+        objDVDDriveInfo = Nothing
         On Error Resume Next
         ' The status source matches the resource scope used when clearing tblStatus.
         If IS_RESOURCE_DOMAIN Then
-            strStatus = GetReportStatus((m_DataHandler.GStr_Domain), domain_name, src, blnInGUI, m_DataHandler.GetTableResName(host_name), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((m_DataHandler.GStr_Domain), strCollectionKey, strDbName, blnInGUI, m_DataHandler.GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus((m_DataHandler.GStr_Host), domain_name, src, blnInGUI, m_DataHandler.GetTableResName(host_name), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((m_DataHandler.GStr_Host), strCollectionKey, strDbName, blnInGUI, m_DataHandler.GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus((m_DataHandler.Gstr_VM), domain_name, src, blnInGUI, m_DataHandler.GetTableResName(host_name), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((m_DataHandler.Gstr_VM), strCollectionKey, strDbName, blnInGUI, m_DataHandler.GetTableResName(strResource), GeneratedDate, m_DataHandler.Gstr_TableTimeStamp)
         End If
         Exit Function
 ' Errors are logged, then execution resumes at ErrHand so strStatus is still updated.
