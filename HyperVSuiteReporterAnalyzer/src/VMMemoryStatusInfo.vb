@@ -243,36 +243,36 @@ ErrorExit:
         On Error GoTo ErrorHandler
         Dim Idx As Short
         Dim dbhVMStatusInfo As DomPlugIn.VMMemoryStatusInfo
-        Dim blnDetached As Boolean
-        Dim IsrcID As String, IRptName As String, iDBName As String
+        Dim blnInteractive As Boolean
+        Dim strCollectionKey As String, strResource As String, strDBName As String
         Dim Rtn As MsgBoxResult
-        ' A positive window handle marks a detached run. Only a detached run asks the user about a
-        ' cancelled collection.
+        ' A positive window handle marks an interactive run. Only an interactive run asks the user
+        ' about a cancelled collection.
         If lngWndHandle > 0 Then
-            blnDetached = True
+            blnInteractive = True
         Else
-            blnDetached = False
+            blnInteractive = False
         End If
         '** Initialize Report Source and Data Status
         With gObjDataHandler
-            IRptName = .GStr_Resource
-            IsrcID = .CollectionKey
-            iDBName = IIf(ADConnMgr.BackEndDatabase = mGlob.DatabaseOption.MDB, .DbName(IRptName), .SingleSQLDbName(IRptName))
+            strResource = .GStr_Resource
+            strCollectionKey = .CollectionKey
+            strDBName = IIf(ADConnMgr.BackEndDatabase = mGlob.DatabaseOption.MDB, .DbName(strResource), .SingleSQLDbName(strResource))
             ' True unless the user picks Cancel in the refresh prompt. A logged error does not
             ' clear it.
             Collect = True
             If blnRefreshData = False Then
                 '** Get the Status for this Report
-                strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain)), IsrcID, iDBName, blnDetached, gObjDataHandler.GetTableResName(IRptName), GeneratedDate, gObjDataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain)), strCollectionKey, strDBName, blnInteractive, gObjDataHandler.GetTableResName(strResource), GeneratedDate, gObjDataHandler.Gstr_TableTimeStamp)
 
                 If strStatus = "Error" Then
                     Exit Function
                 ElseIf strStatus = "Done" Then
                     Exit Function
                 ElseIf strStatus = "Canceled" Then
-                    ' If not detached, a cancelled run returns True with no refresh and no new
+                    ' If not interactive, a cancelled run returns True with no refresh and no new
                     ' collection.
-                    If Not blnDetached Then Exit Function
+                    If Not blnInteractive Then Exit Function
                     ' OkCancel (1) plus AbortRetryIgnore (2) makes 3, which is YesNoCancel. That
                     ' is why the reply is compared with vbYes, vbNo and vbCancel.
                     Rtn = MsgBox("The previous data collection was canceled." & vbCrLf & "Do you want to refresh data ?", MsgBoxStyle.Question + MsgBoxStyle.OkCancel + MsgBoxStyle.AbortRetryIgnore, mVariables.GStr_MsgCap)
@@ -344,7 +344,7 @@ ErrorExit:
             dbhVMStatusInfo.EnumMode = EnumMode
             dbhVMStatusInfo.TimeStamp = .Gstr_TableTimeStamp
             dbhVMStatusInfo.ScheduleVMCollection = ScheduledVMs
-            dbhVMStatusInfo.CollectData(IsrcID, IRptName, IsrcID, iDBName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
+            dbhVMStatusInfo.CollectData(strCollectionKey, strResource, strCollectionKey, strDBName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
         End With
         ' release the plugin object
 ErrorExit:
@@ -356,11 +356,11 @@ ErrorExit:
         If IS_RESOURCE_DOMAIN Then
             ' The final status is read for the source that matches the scope. With no scope flag
             ' set, strStatus keeps its earlier value.
-            strStatus = GetReportStatus(gObjDataHandler.GStr_Domain, IsrcID, iDBName, blnDetached, gObjDataHandler.GetTableResName(IRptName), GeneratedDate, gObjDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(gObjDataHandler.GStr_Domain, strCollectionKey, strDBName, blnInteractive, gObjDataHandler.GetTableResName(strResource), GeneratedDate, gObjDataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus(gObjDataHandler.GStr_Host, IsrcID, iDBName, blnDetached, gObjDataHandler.GetTableResName(IRptName), GeneratedDate, gObjDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(gObjDataHandler.GStr_Host, strCollectionKey, strDBName, blnInteractive, gObjDataHandler.GetTableResName(strResource), GeneratedDate, gObjDataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus(gObjDataHandler.Gstr_VM, IsrcID, iDBName, blnDetached, gObjDataHandler.GetTableResName(IRptName), GeneratedDate, gObjDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(gObjDataHandler.Gstr_VM, strCollectionKey, strDBName, blnInteractive, gObjDataHandler.GetTableResName(strResource), GeneratedDate, gObjDataHandler.Gstr_TableTimeStamp)
         End If
         Exit Function
 
