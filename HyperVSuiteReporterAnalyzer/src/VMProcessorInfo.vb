@@ -233,27 +233,27 @@ Err_:     WriteToLog(Err.Number, Err.Description, mstrModuleName, "Tables")
     End Property
     Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional iScanOption As Short = 0, Optional strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
         On Error GoTo Err_
-        Dim savIsWindow As Boolean
+        Dim blnInteractive As Boolean
         ' A positive handle means a UI window owns this call and the cancelled-data prompt may be
         ' shown.
         If lngWndHandle > 0 Then
-            savIsWindow = True
+            blnInteractive = True
         Else
-            savIsWindow = False
+            blnInteractive = False
         End If
         Dim objDC As Hyper_V_Suite_Reporter_DataCom.VMProcessorInfo
-        Dim ReportName As String
-        Dim DbName As String
-        Dim ResourceName As String
-        ResourceName = m_dh.GStr_Resource
-        ReportName = m_dh.CollectionKey
+        Dim strCollectionKey As String
+        Dim strDbName As String
+        Dim strResource As String
+        strResource = m_dh.GStr_Resource
+        strCollectionKey = m_dh.CollectionKey
         ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called whatever the
         ' backend.
-        DbName = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, m_dh.DbName(ResourceName), m_dh.SingleSQLDbName(ResourceName))
+        strDbName = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, m_dh.DbName(strResource), m_dh.SingleSQLDbName(strResource))
         Collect = True
         ' A forced refresh skips the status check and always clears and re-collects.
         If blnRefreshData = False Then
-            strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, m_dh.GStr_Host, IIf(IS_RESOURCE_VM, m_dh.Gstr_VM, m_dh.GStr_Domain)), ReportName, DbName, savIsWindow, m_dh.GetTableResName(ResourceName), GeneratedDate, m_dh.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(IIf(IS_RESOURCE_HOST, m_dh.GStr_Host, IIf(IS_RESOURCE_VM, m_dh.Gstr_VM, m_dh.GStr_Domain)), strCollectionKey, strDbName, blnInteractive, m_dh.GetTableResName(strResource), GeneratedDate, m_dh.Gstr_TableTimeStamp)
             Select Case strStatus
                 ' Error and Done both return True without collecting or clearing anything.
                 Case "Error"
@@ -264,7 +264,7 @@ Err_:     WriteToLog(Err.Number, Err.Description, mstrModuleName, "Tables")
                     Dim MsgReply As MsgBoxResult
                     ' With no window handle there is no one to ask, so cancelled data is left as
                     ' is and the call returns True.
-                    If savIsWindow = False Then
+                    If blnInteractive = False Then
                         Exit Function
                     End If
                     ' OkCancel (1) Or AbortRetryIgnore (2) gives 3, the YesNoCancel button set, so
@@ -343,7 +343,7 @@ L0:
         objDC.EnumMode = EnumMode
         objDC.TimeStamp = m_dh.Gstr_TableTimeStamp
         objDC.ScheduleVMCollection = m_VMscheduleQuery
-        objDC.CollectData(ReportName, ResourceName, ReportName, DbName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
+        objDC.CollectData(strCollectionKey, strResource, strCollectionKey, strDbName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
 
 L1:
         ' The collector is released before its status is read back.
@@ -352,11 +352,11 @@ L1:
         ' The status key depends on the resource kind. If none of the three flags is set,
         ' strStatus keeps its earlier value.
         If IS_RESOURCE_DOMAIN Then
-            strStatus = GetReportStatus((m_dh.GStr_Domain), ReportName, DbName, savIsWindow, m_dh.GetTableResName(ResourceName), GeneratedDate, m_dh.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((m_dh.GStr_Domain), strCollectionKey, strDbName, blnInteractive, m_dh.GetTableResName(strResource), GeneratedDate, m_dh.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus((m_dh.GStr_Host), ReportName, DbName, savIsWindow, m_dh.GetTableResName(ResourceName), GeneratedDate, m_dh.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((m_dh.GStr_Host), strCollectionKey, strDbName, blnInteractive, m_dh.GetTableResName(strResource), GeneratedDate, m_dh.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus((m_dh.Gstr_VM), ReportName, DbName, savIsWindow, m_dh.GetTableResName(ResourceName), GeneratedDate, m_dh.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((m_dh.Gstr_VM), strCollectionKey, strDbName, blnInteractive, m_dh.GetTableResName(strResource), GeneratedDate, m_dh.Gstr_TableTimeStamp)
         End If
         Exit Function
 ' Collect was already set to True, so an error after that point still returns True. The status is
