@@ -355,27 +355,27 @@ HandlerErr:
 
     Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional ByVal iScanOption As Short = 0, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
         On Error GoTo HandlerErr
-        Dim blnTmpStatus As Boolean
+        Dim blnInteractive As Boolean
         Dim strReportDatabase As String
         Dim i As Short
         Dim response As MsgBoxResult
         Dim objVmSnapshotsInfo As Hyper_V_Suite_Reporter_DataCom.VMSnapshotsInfo
         Dim strCollectionKey As String
-        Dim strReportName As String
+        Dim strResource As String
         ' A positive window handle marks an interactive run. Only then is the user asked about a
         ' cancelled collection, and the flag is also passed on to GetReportStatus.
         If lngWndHandle > 0 Then
-            blnTmpStatus = True
+            blnInteractive = True
         Else
-            blnTmpStatus = False
+            blnInteractive = False
         End If
         Dim mdlDataHandler As DataHandler
         mdlDataHandler = Me.mGobj_DataHandler
-        strReportName = Me.mGobj_DataHandler.GStr_Resource
+        strResource = Me.mGobj_DataHandler.GStr_Resource
         strCollectionKey = Me.mGobj_DataHandler.CollectionKey
         ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called whatever the
         ' backend is.
-        strReportDatabase = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Me.mGobj_DataHandler.DbName(strReportName), Me.mGobj_DataHandler.SingleSQLDbName(strReportName))
+        strReportDatabase = IIf(ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Me.mGobj_DataHandler.DbName(strResource), Me.mGobj_DataHandler.SingleSQLDbName(strResource))
         ' Collect stays True on every later path except the user answering Cancel, including when
         ' an error is logged after this line.
         Collect = True
@@ -383,14 +383,14 @@ HandlerErr:
             GoTo RefreshData
         End If
         ' The status is keyed on the name for the current scope: host, VM, or else the domain.
-        strStatus = modGlob.GetReportStatus(IIf(IS_RESOURCE_HOST, mdlDataHandler.GStr_Host, IIf(IS_RESOURCE_VM, mdlDataHandler.Gstr_VM, mdlDataHandler.GStr_Domain)), strCollectionKey, strReportDatabase, blnTmpStatus, mdlDataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
+        strStatus = modGlob.GetReportStatus(IIf(IS_RESOURCE_HOST, mdlDataHandler.GStr_Host, IIf(IS_RESOURCE_VM, mdlDataHandler.Gstr_VM, mdlDataHandler.GStr_Domain)), strCollectionKey, strReportDatabase, blnInteractive, mdlDataHandler.GetTableResName(strResource), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
         ' An Error or Done status returns without collecting. Any status other than these and
         ' Cancelled falls through to collecting without clearing old rows.
         If strStatus = "Error" Then Exit Function
         If strStatus = "Done" Then Exit Function
         If strStatus = "Canceled" Then
             ' Without a window, a cancelled collection is left as it is and nothing is collected.
-            If blnTmpStatus = False Then
+            If blnInteractive = False Then
                 Exit Function
             Else
                 response = MsgBox("The previous data collection was canceled." & vbNewLine & "Do you want to refresh data ?", MsgBoxStyle.YesNoCancel + MsgBoxStyle.Question, mVariables.GStr_MsgCap)
@@ -473,7 +473,7 @@ CollectData:
             objVmSnapshotsInfo.TimeStamp = mdlDataHandler.Gstr_TableTimeStamp
             ' blnRefreshData is passed as the caller gave it, so after a Yes to the prompt the
             ' collector still receives False.
-            objVmSnapshotsInfo.CollectData(strCollectionKey, strReportName, strCollectionKey, strReportDatabase, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
+            objVmSnapshotsInfo.CollectData(strCollectionKey, strResource, strCollectionKey, strReportDatabase, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
             ' This clears only the local reference. The status read below goes through
             ' mGobj_DataHandler, which also keeps it working after an error.
             mdlDataHandler = Nothing
@@ -483,11 +483,11 @@ CollectData:
         ' As in the first check, the status source follows the scope: domain, host or VM name.
         ' With no scope flag set, strStatus keeps its earlier value.
         If IS_RESOURCE_DOMAIN Then
-            strStatus = modGlob.GetReportStatus(mGobj_DataHandler.GStr_Domain, strCollectionKey, strReportDatabase, blnTmpStatus, mGobj_DataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(mGobj_DataHandler.GStr_Domain, strCollectionKey, strReportDatabase, blnInteractive, mGobj_DataHandler.GetTableResName(strResource), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = modGlob.GetReportStatus(mGobj_DataHandler.GStr_Host, strCollectionKey, strReportDatabase, blnTmpStatus, mGobj_DataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(mGobj_DataHandler.GStr_Host, strCollectionKey, strReportDatabase, blnInteractive, mGobj_DataHandler.GetTableResName(strResource), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = modGlob.GetReportStatus(mGobj_DataHandler.Gstr_VM, strCollectionKey, strReportDatabase, blnTmpStatus, mGobj_DataHandler.GetTableResName(strReportName), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = modGlob.GetReportStatus(mGobj_DataHandler.Gstr_VM, strCollectionKey, strReportDatabase, blnInteractive, mGobj_DataHandler.GetTableResName(strResource), GeneratedDate, Me.mGobj_DataHandler.Gstr_TableTimeStamp)
         End If
         Exit Function
 HandlerErr:
