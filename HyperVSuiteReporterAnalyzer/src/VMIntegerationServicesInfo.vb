@@ -238,16 +238,16 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim VMDynamicObject As Hyper_V_Suite_Reporter_DataCom.VMIntegerationServicesInfo
         Dim lngAnswer As Microsoft.VisualBasic.MsgBoxResult
-        Dim bln As Boolean
+        Dim blnInteractive As Boolean
         Dim strDBName As String
         Dim strKey As String
         Dim strPrefixKey As String
         Dim strResource As String
         Dim blnAtStatusRead As Boolean
-        bln = False
+        blnInteractive = False
         ' A window handle above zero marks an interactive run in which prompts may be shown.
         If lngWndHandle > 0 Then
-            bln = True
+            blnInteractive = True
         End If
 
         With mObj_DataHandler
@@ -266,7 +266,7 @@ ErrorHandler:
             If blnRefreshData Then
             Else
 
-                strStatus = GetReportStatus(IIf(IS_RESOURCE_DOMAIN, .GStr_Domain, IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain))), strKey, strDBName, bln, .GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(IIf(IS_RESOURCE_DOMAIN, .GStr_Domain, IIf(IS_RESOURCE_HOST, .GStr_Host, IIf(IS_RESOURCE_VM, .Gstr_VM, .GStr_Domain))), strKey, strDBName, blnInteractive, .GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
 
                 Select Case strStatus
                     Case "Error"
@@ -276,7 +276,7 @@ ErrorHandler:
                         Exit Function
                     Case "Canceled"
                         ' Without a window the cancelled data is kept and no prompt is shown.
-                        If bln = False Then Exit Function
+                        If blnInteractive = False Then Exit Function
                         ' OkCancel (1) Or AbortRetryIgnore (2) gives 3, the Yes/No/Cancel style,
                         ' which is why Yes and No are tested.
                         lngAnswer = MsgBox("The previous data collection was canceled." & vbCr & vbLf & "Do you want to refresh data ?", MsgBoxStyle.Question Or MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore, GStr_MsgCap)
@@ -369,11 +369,11 @@ Ptr_3:
 
         ' Like the first status check, this one uses the name for the current scope.
         If IS_RESOURCE_DOMAIN Then
-            strStatus = GetReportStatus(mObj_DataHandler.GStr_Domain, strKey, strDBName, bln, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(mObj_DataHandler.GStr_Domain, strKey, strDBName, blnInteractive, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus(mObj_DataHandler.GStr_Host, strKey, strDBName, bln, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(mObj_DataHandler.GStr_Host, strKey, strDBName, blnInteractive, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus(mObj_DataHandler.Gstr_VM, strKey, strDBName, bln, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(mObj_DataHandler.Gstr_VM, strKey, strDBName, blnInteractive, mObj_DataHandler.GetTableResName(strResource), GeneratedDate, Me.mObj_DataHandler.Gstr_TableTimeStamp)
         End If
 
 
