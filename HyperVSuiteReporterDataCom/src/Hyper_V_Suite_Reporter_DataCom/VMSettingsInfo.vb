@@ -549,29 +549,29 @@ PrepareReport_Err:
 
             Dim strMemory() As String = Nothing
 
-            Dim strvmname As String = String.Empty
-            Dim intTotalMemory As UInt64 = 0
-            Dim blmemory As Boolean
+            Dim strUpTime As String = String.Empty
+            Dim intMaximumMemory As UInt64 = 0
+            Dim blnDynamicMemoryEnabled As Boolean
             Dim intMinMemory As UInt64 = 0
             Dim intStartMemory As UInt64 = 0
             Dim MemoryBuffer As UInt32 = 0
-            Dim intMemoryBufferValue As UInt64 = 0
-            Dim MemoryDemand As UInt32 = 0
-            Dim strPartitionCurrentMemoryUsage As String = String.Empty
+            Dim intMemoryDemand As UInt64 = 0
+            Dim intMemoryWeight As UInt32 = 0
+            Dim strAllocationUnits As String = String.Empty
             Dim strDomainName As String
             Dim DicMemoryFree As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
 
             Dim strHostName As String
             Dim strHyperVName As String = String.Empty
-            Dim strLoginTime As String = String.Empty
+            Dim strHeartbeat As String = String.Empty
             Dim strAssignedMemory As String = String.Empty
-            Dim strMemoryBuffer As String = String.Empty
-            Dim strVersion As String = String.Empty
-            Dim strGuest As String = String.Empty
+            Dim strMemoryAvailable As String = String.Empty
+            Dim strGuestOperatingSystem As String = String.Empty
+            Dim strNotes As String = String.Empty
             Dim strPerformance As String = String.Empty
-            Dim intNumberofDisks As Integer = 0
-            Dim intNumberofAdapters As UInt16 = 0
-            Dim intNumberofMemoryModule As UInt16 = 0
+            Dim intAvailableMemoryBuffer As Integer = 0
+            Dim shtNumberOfProcessors As UInt16 = 0
+            Dim shtProcessorLoad As UInt16 = 0
             Dim intRecCount As Integer = 0
             Try
                 ' Each section builds a new DataTable, so the Contains test is always false. The
@@ -599,8 +599,8 @@ PrepareReport_Err:
                     "Memory Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
                     '
-                    Dim llSizeToCheck As Long = 0
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    Dim lngPingStatus As Long = 0
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSVersion.StartsWith("6.0") Or strOSVersion.StartsWith("6.1")) Then
@@ -659,29 +659,29 @@ PrepareReport_Err:
                                                 ' A new one-element array for each VM, so no name
                                                 ' from the previous VM is passed on.
                                                 strMemory = New String() {strHyperVName}
-                                                strvmname = ""
-                                                strLoginTime = ""
+                                                strUpTime = ""
+                                                strHeartbeat = ""
                                                 strAssignedMemory = ""
-                                                strMemoryBuffer = ""
-                                                strVersion = ""
-                                                intNumberofDisks = 0
-                                                intNumberofAdapters = 0
-                                                intNumberofMemoryModule = 0
-                                                intTotalMemory = 0
+                                                strMemoryAvailable = ""
+                                                strGuestOperatingSystem = ""
+                                                intAvailableMemoryBuffer = 0
+                                                shtNumberOfProcessors = 0
+                                                shtProcessorLoad = 0
+                                                intMaximumMemory = 0
                                                 intMinMemory = 0
                                                 intStartMemory = 0
-                                                blmemory = False
-                                                MemoryDemand = 0
+                                                blnDynamicMemoryEnabled = False
+                                                intMemoryWeight = 0
                                                 MemoryBuffer = 0
-                                                strPartitionCurrentMemoryUsage = ""
-                                                strGuest = ""
+                                                strAllocationUnits = ""
+                                                strNotes = ""
                                                 strPerformance = ""
-                                                intMemoryBufferValue = 0
+                                                intMemoryDemand = 0
 
                                                 HyperVFunctions.GetVMMemoryStatus(strHostName, strHyperVName, mstrUserName, mstrPassword, strPerformance)
                                                 ' strMemory is a one-element array holding the VM
                                                 ' name, which tells the helper which VM to read.
-                                                VMSummaryInformation.GetMemoryInformation(strMemory, objScope, intTotalMemory, intMinMemory, intStartMemory, blmemory, MemoryBuffer, MemoryDemand, strPartitionCurrentMemoryUsage)
+                                                VMSummaryInformation.GetMemoryInformation(strMemory, objScope, intMaximumMemory, intMinMemory, intStartMemory, blnDynamicMemoryEnabled, MemoryBuffer, intMemoryWeight, strAllocationUnits)
 
                                                 ' Summary data such as assigned memory and buffer is
                                                 ' read only for running VMs. Stopped VMs show "" in
@@ -690,19 +690,19 @@ PrepareReport_Err:
                                                 If kvp.Value = "Running" Then
                                                     'Get Summary information 
 
-                                                    VMSummaryInformation.GetSummaryInformation(strMemory, objScope, strvmname, "", strLoginTime, strAssignedMemory, strMemoryBuffer, strVersion, intNumberofDisks, intNumberofAdapters, intNumberofMemoryModule, strGuest)
+                                                    VMSummaryInformation.GetSummaryInformation(strMemory, objScope, strUpTime, "", strHeartbeat, strAssignedMemory, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, shtNumberOfProcessors, shtProcessorLoad, strNotes)
 
                                                 End If
 
                                                 Try
                                                     ' Derived value: assigned memory reduced by the
-                                                    ' buffer percentage. For example, 2048 MB assigned
-                                                    ' with a 20% buffer gives 2048 * (100 - 20) / 100 =
-                                                    ' 1638.4, which CULng rounds to 1638. For a VM that
-                                                    ' is not running, strAssignedMemory and
-                                                    ' strMemoryBuffer stay "", so CDbl throws. The empty
-                                                    ' Catch then leaves the value at 0.
-                                                    intMemoryBufferValue = CULng(CDbl(strAssignedMemory) * (100 - CDbl(strMemoryBuffer)) / 100)
+                                                    ' memory-available percentage. For example, 2048 MB
+                                                    ' assigned with 20% available gives 2048 * (100 - 20)
+                                                    ' / 100 = 1638.4, which CULng rounds to 1638. For a VM
+                                                    ' that is not running, strAssignedMemory and
+                                                    ' strMemoryAvailable stay "", so CDbl throws. The
+                                                    ' empty Catch then leaves the value at 0.
+                                                    intMemoryDemand = CULng(CDbl(strAssignedMemory) * (100 - CDbl(strMemoryAvailable)) / 100)
                                                 Catch ex As Exception
                                                 End Try
 
@@ -735,7 +735,7 @@ PrepareReport_Err:
 
                                                 Else
 
-                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = blmemory.ToString
+                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = blnDynamicMemoryEnabled.ToString
                                                     intNumber += 1
                                                 End If
                                                 If Not m_objUserColl.Rows(intNumber)("Attributes").ToString = "Minimum Memory (MB)" Then
@@ -749,7 +749,7 @@ PrepareReport_Err:
 
                                                 Else
 
-                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intTotalMemory
+                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intMaximumMemory
                                                     intNumber += 1
                                                 End If
                                                 If Not m_objUserColl.Rows(intNumber)("Attributes").ToString = "Assigned Memory (MB)" Then
@@ -772,7 +772,7 @@ PrepareReport_Err:
 
                                                 Else
 
-                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intMemoryBufferValue
+                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intMemoryDemand
                                                     intNumber += 1
                                                 End If
 
@@ -792,9 +792,9 @@ PrepareReport_Err:
 
                         End If
                     Else
-                        ' The error row passes llSizeToCheck from the ping check where the other
-                        ' calls pass an error number.
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
+                        ' The error row passes the ping reply status where the other calls pass
+                        ' an error number.
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
 
                     End If
 
