@@ -817,43 +817,43 @@ PrepareReport_Err:
             Dim fFlagTableexists As Boolean = False
             Dim strClockspeed As String = String.Empty
             Dim conMGR As ApplicationState.ConnectionStatus
-            Dim intAffinity As UInt64 = 0
+            Dim intLimit As UInt64 = 0
             Dim lngIndex As Integer
             Dim lngRCount As Integer
             Dim iNoOfNumaNodes As UInt16 = 0
             Dim intNoofvCPU As UInt16 = 0
-            Dim intCurrentFreeCPU As UInt16 = 0
+            Dim shtNumberOfSockets As UInt16 = 0
 
             Dim objMonitorColl As Object = Nothing
             Dim objSubMonitorColl As Object = Nothing
             Dim DBAllRS As Object = Nothing
             Dim DBAllCon As Object = Nothing
             Dim m_DBAllCommand As Object = Nothing
-            Dim fQos As Boolean
-            Dim intNumberofMemoryModule As UInt16 = 0
-            Dim intReserve As UInt64 = 0
+            Dim blnProcessorCompatibility As Boolean
+            Dim shtProcessorLoad As UInt16 = 0
+            Dim intReservation As UInt64 = 0
             Dim strroleName As String = String.Empty
             Dim strperformance As String
             Dim strFlagexists As String
             Dim strDomainName As String
             Dim Flag As String = ""
             Dim strExternalClockspeed As String = String.Empty
-            Dim strVersion As String = String.Empty
-            Dim strLoginTime As String = String.Empty
+            Dim strGuestOperatingSystem As String = String.Empty
+            Dim strHeartbeat As String = String.Empty
             Dim strHostName As String
-            Dim strLoggonUser As String = String.Empty
-            Dim strheartbeat As String = String.Empty
-            Dim strGuest As String = String.Empty
-            Dim strvmname As String = String.Empty
+            Dim strMemoryAvailable As String = String.Empty
+            Dim strMemoryUsage As String = String.Empty
+            Dim strNotes As String = String.Empty
+            Dim strUpTime As String = String.Empty
             Dim strHyperVName As String = String.Empty
             Dim strOSVersion As String
             Dim strCharacteristics As String = String.Empty
             Dim DicVmprocessor As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
-            Dim strCount() As String = Nothing
-            Dim intTotal As UInt32 = 0
-            Dim intNumberofDisks As Integer = 0
+            Dim strVMNames() As String = Nothing
+            Dim intWeight As UInt32 = 0
+            Dim intAvailableMemoryBuffer As Integer = 0
             Dim strArch As String = String.Empty
-            Dim strState As String = String.Empty
+            Dim strCreationTime As String = String.Empty
 
             Try
                 m_objUserColl = New DataTable
@@ -878,8 +878,8 @@ PrepareReport_Err:
                     "Processor Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
                     '
-                    Dim llSizeToCheck As Long = 0
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    Dim lngPingStatus As Long = 0
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSVersion.StartsWith("6.0") Or strOSVersion.StartsWith("6.1")) Then
@@ -933,23 +933,23 @@ PrepareReport_Err:
                                                     m_objUserColl.Columns.Add(strHyperVName, GetType(System.String))
 
                                                 End If
-                                                strCount = Nothing
-                                                strCount = New String() {strHyperVName}
-                                                strvmname = ""
-                                                strLoginTime = ""
-                                                strheartbeat = ""
-                                                strLoggonUser = ""
-                                                strVersion = ""
-                                                intNumberofDisks = 0
+                                                strVMNames = Nothing
+                                                strVMNames = New String() {strHyperVName}
+                                                strUpTime = ""
+                                                strHeartbeat = ""
+                                                strMemoryUsage = ""
+                                                strMemoryAvailable = ""
+                                                strGuestOperatingSystem = ""
+                                                intAvailableMemoryBuffer = 0
                                                 intNoofvCPU = 0
-                                                intNumberofMemoryModule = 0
-                                                strState = ""
-                                                strGuest = ""
+                                                shtProcessorLoad = 0
+                                                strCreationTime = ""
+                                                strNotes = ""
                                                 iNoOfNumaNodes = 0
-                                                intAffinity = 0
-                                                intReserve = 0
-                                                intTotal = 0
-                                                intCurrentFreeCPU = 0
+                                                intLimit = 0
+                                                intReservation = 0
+                                                intWeight = 0
+                                                shtNumberOfSockets = 0
                                                 strperformance = ""
                                                 HyperVFunctions.GetVMProcessorStatus(strHostName, strHyperVName, mstrUserName, mstrPassword, strperformance)
 
@@ -958,17 +958,17 @@ PrepareReport_Err:
                                                 If kvp.Value = "Running" Then
 
 
-                                                    VMSummaryInformation.GetSummaryInformation(strCount, objScope, strvmname, strState, strLoginTime, strheartbeat, strLoggonUser, strVersion, intNumberofDisks, intNoofvCPU, intNumberofMemoryModule, strGuest)
-                                                    ' Affinity (the limit row) and reserve come only
+                                                    VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, intNoofvCPU, shtProcessorLoad, strNotes)
+                                                    ' The limit and reserve rows come only
                                                     ' from running VMs. Stopped VMs show "0" in those
                                                     ' rows.
-                                                    VMSummaryInformation.GetProcessorInformation(strCount(0), _
+                                                    VMSummaryInformation.GetProcessorInformation(strVMNames(0), _
                                                                 objScope, _
-                                                               intAffinity, _
-                                                               intReserve, _
-                                                               intTotal, _
-                                                               intCurrentFreeCPU, _
-                                                               fQos)
+                                                               intLimit, _
+                                                               intReservation, _
+                                                               intWeight, _
+                                                               shtNumberOfSockets, _
+                                                               blnProcessorCompatibility)
 
                                                 End If
 
@@ -1025,13 +1025,13 @@ PrepareReport_Err:
                                                 If Not m_objUserColl.Rows(intNumber)("Attributes").ToString = "Virtual machine limit (Percentage)" Then
 
                                                 Else
-                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intAffinity.ToString
+                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intLimit.ToString
                                                     intNumber += 1
                                                 End If
                                                 If Not m_objUserColl.Rows(intNumber)("Attributes").ToString = "Virtual machine reserve (Percentage)" Then
 
                                                 Else
-                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intReserve.ToString
+                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intReservation.ToString
                                                     intNumber += 1
                                                 End If
 
@@ -1054,7 +1054,7 @@ PrepareReport_Err:
 
                         End If
                     Else
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
