@@ -405,7 +405,7 @@ ErrHandler:
         Dim iVMLimit As ULong = 0
         Dim iVMReserve As ULong = 0
         Dim iVMRelativeWeight As UInteger = 0
-        Dim blnEnableHWThread As Boolean
+        Dim blnProcessorCompatibility As Boolean
         Dim strHostListCondition As String
         Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Dim strVMNames() As String = Nothing
@@ -654,7 +654,7 @@ ErrHandler:
                                                                 ' and processor info are read for every VM.
                                                                 If pair.Value = "Running" Then
                                                                     VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
-                                                                    VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                                                    VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnProcessorCompatibility)
                                                                 End If
 
                                                                 iNuofofNUMAnodes = HyperVFunctions.GetNumberofNUMAnodes(strHostName, strVMName, mstrUserName, mstrPassword)
@@ -843,7 +843,7 @@ ErrHandler:
         Dim iVMLimit As ULong = 0
         Dim iVMReserve As ULong = 0
         Dim iVMRelativeWeight As UInteger = 0
-        Dim blnEnableHWThread As Boolean
+        Dim blnProcessorCompatibility As Boolean
         ' The dictionary starts empty, so when the host fails IsHostingComputerSystem or the scope
         ' does not connect, control falls through and the VM loop runs zero times.
         Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
@@ -981,7 +981,7 @@ ErrHandler:
 
                                     If pair.Value = "Running" Then
                                         VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
-                                        VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                        VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnProcessorCompatibility)
                                     End If
 
                                     iNuofofNUMAnodes = HyperVFunctions.GetNumberofNUMAnodes(strHostNameProcessor, strVMNameProcessor, mstrUserName, mstrPassword)
@@ -1107,7 +1107,7 @@ ErrHandler:
         Dim iVMLimit As ULong = 0
         Dim iVMReserve As ULong = 0
         Dim iVMRelativeWeight As UInteger = 0
-        Dim blnEnableHWThread As Boolean
+        Dim blnProcessorCompatibility As Boolean
         ' The dictionary starts empty, so a host that fails IsHostingComputerSystem falls through
         ' to the state lookup below. That lookup then throws, and the catch logs it.
         Dim conVFView As Dictionary(Of String, String) = New Dictionary(Of String, String)
@@ -1250,7 +1250,7 @@ ErrHandler:
                             ' host's machines, and the catch below logs it.
                             If conVFView.Item(mstrVMName).ToString = "Running" Then
                                 VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
-                                VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnProcessorCompatibility)
                             End If
 
                             iNuofofNUMAnodes = HyperVFunctions.GetNumberofNUMAnodes(strHostNameProcessor, mstrVMName, mstrUserName, mstrPassword)
@@ -1977,7 +1977,7 @@ ErrHandler:
         Dim iVMLimit As ULong = 0
         Dim iVMReserve As ULong = 0
         Dim iVMRelativeWeight As UInteger = 0
-        Dim blnEnableHWThread As Boolean
+        Dim blnProcessorCompatibility As Boolean
         Dim strHostListCondition As String
         Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Dim strVMNames() As String = Nothing
@@ -2107,7 +2107,7 @@ ErrHandler:
                                                                 ' skipped.
                                                                 Try
 
-                                                                    VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                                                    VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnProcessorCompatibility)
 
                                                                     VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
 
@@ -2127,9 +2127,9 @@ ErrHandler:
                                                                 rsDetails("Number of Sockets") = iNumOfSocket.ToString
 
                                                                 ' "Processor Compatibility" is "Enabled" exactly
-                                                                ' when blnEnableHWThread is True, and "Disabled"
+                                                                ' when blnProcessorCompatibility is True, and "Disabled"
                                                                 ' otherwise.
-                                                                If (blnEnableHWThread = True) Then
+                                                                If (blnProcessorCompatibility = True) Then
 
                                                                     rsDetails("Processor Compatibility") = "Enabled"
 
@@ -2237,7 +2237,7 @@ ErrHandler:
         Dim iVMLimit As ULong = 0
         Dim iVMReserve As ULong = 0
         Dim iVMRelativeWeight As UInteger = 0
-        Dim blnEnableHWThread As Boolean
+        Dim blnProcessorCompatibility As Boolean
         Dim dictVMStates As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
@@ -2354,7 +2354,7 @@ ErrHandler:
                                     ' A failed lookup is ignored, and the row keeps the cleared
                                     ' defaults.
                                     Try
-                                        VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                        VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnProcessorCompatibility)
                                         VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
 
                                     Catch excp As Exception
@@ -2372,7 +2372,7 @@ ErrHandler:
                                     rsDetails("Number of NUMA nodes") = iNuofofNUMAnodes.ToString
                                     rsDetails("Number of Sockets") = iNumOfSocket.ToString
 
-                                    If (blnEnableHWThread = True) Then
+                                    If (blnProcessorCompatibility = True) Then
 
                                         rsDetails("Processor Compatibility") = "Enabled"
 
@@ -2475,7 +2475,7 @@ ErrHandler:
         Dim iVMLimit As ULong = 0
         Dim iVMReserve As ULong = 0
         Dim iVMRelativeWeight As UInteger = 0
-        Dim blnEnableHWThread As Boolean
+        Dim blnProcessorCompatibility As Boolean
         Dim conVFView As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Dim strVMNames() As String = Nothing
         Dim VMStatenNumberofSocket As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
@@ -2581,7 +2581,7 @@ ErrHandler:
                             ' A failed lookup is ignored here, so the row is still written with
                             ' defaults.
                             Try
-                                VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnEnableHWThread)
+                                VMSummaryInformation.GetProcessorInformation(strVMNames(0), objScope, iVMLimit, iVMReserve, iVMRelativeWeight, iNumOfSocket, blnProcessorCompatibility)
                                 VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, iNumberOfProcessors, iProcessorLoad, strNotes)
                             Catch excp As Exception
                             End Try
@@ -2595,7 +2595,7 @@ ErrHandler:
                             rsDetails("Number of Processors") = iNumberOfProcessors.ToString
                             rsDetails("Number of NUMA nodes") = iNuofofNUMAnodes.ToString
                             rsDetails("Number of Sockets") = iNumOfSocket.ToString
-                            If (blnEnableHWThread = True) Then
+                            If (blnProcessorCompatibility = True) Then
                                 rsDetails("Processor Compatibility") = "Enabled"
                             Else
                                 rsDetails("Processor Compatibility") = "Disabled"
