@@ -276,7 +276,7 @@ PrepareReport_Err:
             Dim strFields As String = ""
             Dim strSqlFields As String = ""
 
-            Dim llSizeToCheck As Long = 0
+            Dim lngPingStatus As Long = 0
 
 
             Dim strHostName As String
@@ -294,7 +294,7 @@ PrepareReport_Err:
 
                 ' If the host does not answer or is not a hosting system, the method ends quietly.
                 ' The sections' "Unable to Bind" error rows are never reached from here.
-                If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                     If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                         strOsversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
 
@@ -1118,8 +1118,8 @@ PrepareReport_Err:
                     objProcessingDlg.SetReportDescription("Collecting " & _
                     "Networking Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    Dim lngPingStatus As Long = 0
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSversion.StartsWith("6.0") Or strOSversion.StartsWith("6.1")) Then
@@ -1240,7 +1240,7 @@ PrepareReport_Err:
                             End If
                         End If
                     Else
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
@@ -1303,8 +1303,8 @@ PrepareReport_Err:
                     objProcessingDlg.SetReportDescription("Collecting " & _
                     "Replication Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    Dim lngPingStatus As Long = 0
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         ' Unlike the other sections, replication always connects to
                         ' root\virtualization\v2, with no version test. GetReplicationInfo and
                         ' GetReplicationSettings are then called with the host name and
@@ -1425,7 +1425,7 @@ PrepareReport_Err:
                         End If
 
                     Else
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
@@ -1439,7 +1439,7 @@ PrepareReport_Err:
         Private Sub GetHardDiskSettingsReport(ByVal iTabIndex As Short, ByVal strPath As String)
 
             Dim lngIndex As Integer
-            Dim strHosName As String
+            Dim strHostName As String
             Dim blnCreateListObject As Boolean = False
             Dim blnCheck As Boolean = False
             Dim blnUseriOption As Boolean = False
@@ -1489,30 +1489,30 @@ PrepareReport_Err:
                     Dim objPath As ManagementPath = Nothing
                     Dim DicUserLogined As Dictionary(Of String, LoggedOnUsersDetails) = Nothing
 
-                    strHosName = mstrHostName
+                    strHostName = mstrHostName
                     strDomainName = mstrDomainName
 
 
                     objProcessingDlg.SetReportDescription("Collecting " & _
-                    "HardDisk Information for " & Quotes(strHosName) & _
+                    "HardDisk Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
+                    Dim lngPingStatus As Long = 0
 
-                    If HyperVFunctions.IsHostPinging(strHosName, llSizeToCheck) Then
-                        If HyperVFunctions.IsHostingComputerSystem(strHosName, mstrUserName, mstrPassword, strDomainName) Then
-                            strOSversion = HyperVFunctions.GetWindowsVersion(strHosName, mstrUserName, mstrPassword)
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
+                        If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                            strOSversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSversion.StartsWith("6.0") Or strOSversion.StartsWith("6.1")) Then
-                                objScope = New ManagementScope("\\" & strHosName & "\root\virtualization")
+                                objScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                                 fIsV2 = False
                             Else
-                                objScope = New ManagementScope("\\" & strHosName & "\root\virtualization\v2")
+                                objScope = New ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                                 fIsV2 = True
                             End If
                             'if username and password are entered then
                             'put the connection options to the scope and connect the namespace
                             If Not String.IsNullOrEmpty(mstrUserName) And _
                                 Not String.IsNullOrEmpty(mstrPassword) And _
-                                Not strHosName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                                Not strHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
                                 objScope.Options.Username = mstrUserName
                                 objScope.Options.Password = mstrPassword
                             End If
@@ -1544,8 +1544,8 @@ PrepareReport_Err:
                                             ' that VM already wrote stay in the table.
                                             Try
                                                 strHyperVName = kvp.Key
-                                                If Not String.Equals(strHyperVName, strHosName) Then
-                                                    objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "HardDisk", Quotes(strHosName), vbNewLine, strHyperVName))
+                                                If Not String.Equals(strHyperVName, strHostName) Then
+                                                    objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "HardDisk", Quotes(strHostName), vbNewLine, strHyperVName))
                                                     objProcessingDlg.SetProgress(lngIndex, lngRCount)
                                                     intNumber = 0
                                                     If m_objUserColl.Columns.Contains(strHyperVName) = False Then
@@ -1737,10 +1737,10 @@ PrepareReport_Err:
                         End If
 
                     Else
-                        HyperVFunctions.SetErrorInfo(strPath, strHosName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
-                    HyperVFunctions.SetErrorInfo(strPath, strHosName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
+                    HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
                 End Try
 
             Catch ex As Exception
@@ -1801,9 +1801,9 @@ PrepareReport_Err:
                     objProcessingDlg.SetReportDescription("Collecting " & _
                     "IntegerationServices Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
+                    Dim lngPingStatus As Long = 0
 
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSversion.StartsWith("6.0") Or strOSversion.StartsWith("6.1")) Then
@@ -1915,7 +1915,7 @@ PrepareReport_Err:
                             End If
                         End If
                     Else
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
@@ -1980,9 +1980,9 @@ PrepareReport_Err:
                     objProcessingDlg.SetReportDescription("Collecting " & _
                     "DVD Drive Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
+                    Dim lngPingStatus As Long = 0
 
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSversion.StartsWith("6.0") Or strOSversion.StartsWith("6.1")) Then
@@ -2094,7 +2094,7 @@ PrepareReport_Err:
                         End If
                     Else
 
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
@@ -2157,9 +2157,9 @@ PrepareReport_Err:
                     objProcessingDlg.SetReportDescription("Collecting " & _
                     "Snapshots Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
+                    Dim lngPingStatus As Long = 0
 
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSversion.StartsWith("6.0") Or strOSversion.StartsWith("6.1")) Then
@@ -2310,7 +2310,7 @@ PrepareReport_Err:
                         End If
                     Else
 
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
