@@ -275,7 +275,7 @@ ErrorLabel:
         Dim lngHardDiskSize As Long = 0
         Dim lngCurrentSize As Long = 0
         Dim blnIsHostingWindows2012 As Boolean = False
-        Dim lngNumHosts As Long
+        Dim lngPingStatus As Long
         Dim arrVMName() As String = Nothing
         Dim lstHardDisks As List(Of String) = Nothing
         Dim collVMCollectionState As New Dictionary(Of String, String)
@@ -371,11 +371,11 @@ ErrorLabel:
                                     strComputerName = CStr(objReadRecordset("Host Name").Value)
                                     strTempDomainName = CStr(objReadRecordset("Domain Name").Value)
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strComputerName))
-                                    lngNumHosts = 0
-                                    ' IsHostPinging fills lngNumHosts. That value is what
+                                    lngPingStatus = 0
+                                    ' IsHostPinging fills lngPingStatus. That value is what
                                     ' SetErrorInfo records as the error number when the host does
                                     ' not respond.
-                                    If HyperVFunctions.IsHostPinging(strComputerName, lngNumHosts) Then
+                                    If HyperVFunctions.IsHostPinging(strComputerName, lngPingStatus) Then
                                         ' A host that responds but fails this check, or whose
                                         ' scope does not connect, writes no rows and no error
                                         ' entry, yet still advances the progress bar.
@@ -509,7 +509,7 @@ ErrorLabel:
                                             End If
                                         End If
                                     Else
-                                        HyperVFunctions.SetErrorInfo(strDatabaseName, strComputerName, mstrTabName, mstrTabName, lngNumHosts, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskReport", "HardDisk", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strDatabaseName, strComputerName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskReport", "HardDisk", TimeStamp)
                                     End If
                                 Catch ex As Exception
                                     HyperVFunctions.SetErrorInfo(strDatabaseName, strComputerName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskReport", "HardDisk", TimeStamp)
@@ -579,7 +579,7 @@ ErrorLabel:
         Dim blnIsHostingWindows2012 As Boolean = False
         Dim objManagementScope As ManagementScope
         Dim objManagementPath As ManagementPath
-        Dim lngNumber As Long
+        Dim lngPingStatus As Long
         Dim rsVMCollection As New Dictionary(Of String, String)
         Dim mlstrHardDisk As List(Of String) = Nothing
         Dim arrVMName() As String = Nothing
@@ -589,8 +589,8 @@ ErrorLabel:
             objManagementPath = Nothing
             strHostName = mstrHostName
             strDomainName = mstrDomainName
-            lngNumber = 0
-            If HyperVFunctions.IsHostPinging(strHostName, lngNumber) Then
+            lngPingStatus = 0
+            If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                     'Create Scope
                     strbuiltversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
@@ -623,7 +623,7 @@ ErrorLabel:
                     End If
                 End If
             Else
-                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngNumber, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskReportForHost", "HardDisk", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskReportForHost", "HardDisk", TimeStamp)
                 Exit Sub
             End If
 
@@ -761,7 +761,7 @@ ErrorLabel:
         Dim blnIsHostingWindows2012 As Boolean = False
         Dim objManagementScope As ManagementScope
         Dim objManagementPath As ManagementPath
-        Dim lngNumber As Long
+        Dim lngPingStatus As Long
         Dim rsVMCollection As New Dictionary(Of String, String)
         Dim mlstrHardDisk As List(Of String) = Nothing
         Dim arrVMName() As String = Nothing
@@ -774,8 +774,8 @@ ErrorLabel:
             ' mstrVMName must be a key in the host's VM collection, because the State lookup below
             ' uses it directly.
             strVMName = mstrVMName
-            lngNumber = 0
-            If HyperVFunctions.IsHostPinging(strHostName, lngNumber) Then
+            lngPingStatus = 0
+            If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                     'Create Scope
                     strbuiltversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
@@ -810,7 +810,7 @@ ErrorLabel:
                     End If
                 End If
             Else
-                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngNumber, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskReportforVM", "HardDisk", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskReportforVM", "HardDisk", TimeStamp)
                 Exit Sub
             End If
 
@@ -942,7 +942,7 @@ ErrorLabel:
         Dim strIsInherited As String
         Dim strbuiltversion As String = String.Empty
         Dim blnIsHostingWindows2012 As Boolean = False
-        Dim lngNumHosts As Long
+        Dim lngPingStatus As Long
         Dim arrVMName() As String = Nothing
         Dim lstHardDisks As List(Of String) = Nothing
         Dim rsVMCollection As New Dictionary(Of String, String)
@@ -1017,8 +1017,8 @@ ErrorLabel:
                                     strComputerName = CStr(objReadRecordset("Host Name").Value)
                                     strtempDomainName = CStr(objReadRecordset("Domain Name").Value)
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strComputerName))
-                                    lngNumHosts = 0
-                                    If HyperVFunctions.IsHostPinging(strComputerName, lngNumHosts) Then
+                                    lngPingStatus = 0
+                                    If HyperVFunctions.IsHostPinging(strComputerName, lngPingStatus) Then
                                         If HyperVFunctions.IsHostingComputerSystem(strComputerName, mstrUserName, mstrPassword, strtempDomainName) Then
                                             'Create Scope
                                             strbuiltversion = HyperVFunctions.GetWindowsVersion(strComputerName, mstrUserName, mstrPassword)
@@ -1148,7 +1148,7 @@ ErrorLabel:
                                             End If
                                         End If
                                     Else
-                                        HyperVFunctions.SetErrorInfo(strDatabaseName, strComputerName, mstrTabName, mstrTabName, lngNumHosts, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskACL", "HardDisk", TimeStamp)
+                                        HyperVFunctions.SetErrorInfo(strDatabaseName, strComputerName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskACL", "HardDisk", TimeStamp)
                                     End If
                                 Catch ex As Exception
                                     HyperVFunctions.SetErrorInfo(strDatabaseName, strComputerName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_NAME, "GetHardDiskACL", "HardDisk", TimeStamp)
@@ -1210,7 +1210,7 @@ ErrorLabel:
         Dim blnIsHostingWindows2012 As Boolean = False
         Dim objManagementScope As ManagementScope
         Dim objManagementPath As ManagementPath
-        Dim lngNumber As Long
+        Dim lngPingStatus As Long
         Dim rsVMCollection As New Dictionary(Of String, String)
         Dim mlstrHardDisk As List(Of String) = Nothing
         Dim arrVMName() As String = Nothing
@@ -1220,8 +1220,8 @@ ErrorLabel:
             objManagementPath = Nothing
             strHostName = mstrHostName
             strDomainName = mstrDomainName
-            lngNumber = 0
-            If HyperVFunctions.IsHostPinging(strHostName, lngNumber) Then
+            lngPingStatus = 0
+            If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                     'Create Scope
                     strbuiltversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
@@ -1251,7 +1251,7 @@ ErrorLabel:
                     End If
                 End If
             Else
-                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngNumber, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskACLForHost", "HardDisk", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskACLForHost", "HardDisk", TimeStamp)
                 Exit Sub
             End If
 
@@ -1403,7 +1403,7 @@ ErrorLabel:
         Dim blnIsHostingWindows2012 As Boolean = False
         Dim objManagementScope As ManagementScope
         Dim objManagementPath As ManagementPath
-        Dim lngNumber As Long
+        Dim lngPingStatus As Long
         Dim rsVMCollection As New Dictionary(Of String, String)
         Dim mlstrHardDisk As List(Of String) = Nothing
         Dim arrVMName() As String = Nothing
@@ -1414,8 +1414,8 @@ ErrorLabel:
             strHostName = mstrHostName
             strDomainName = mstrDomainName
             strVMName = mstrVMName
-            lngNumber = 0
-            If HyperVFunctions.IsHostPinging(strHostName, lngNumber) Then
+            lngPingStatus = 0
+            If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                 If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                     'Create Scope
                     strbuiltversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
@@ -1448,7 +1448,7 @@ ErrorLabel:
                     End If
                 End If
             Else
-                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngNumber, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskACLforVM", "HardDisk", TimeStamp)
+                HyperVFunctions.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", MODULE_NAME, "GetHardDiskACLforVM", "HardDisk", TimeStamp)
                 Exit Sub
             End If
 
