@@ -78,7 +78,7 @@ Partial Public Class DataHandler
     ''' Backing field for EnumMode; it holds the enum as a plain Integer, and no range check is
     ''' made, so any integer can be stored.
     ''' </summary>
-    Private ieDam As Integer
+    Private mEnumMode As Integer
     ''' <summary>
     ''' this property variable is used to get the list of account
     ''' </summary>
@@ -91,12 +91,12 @@ Partial Public Class DataHandler
     Public Property EnumMode() As Integer
         Get
             'return the enum integral value
-            Return ieDam
+            Return mEnumMode
         End Get
         Set(ByVal value As Integer)
 
             'set the enum integral value
-            ieDam = value
+            mEnumMode = value
         End Set
     End Property
     ''' <summary>
