@@ -1053,7 +1053,7 @@ ErrTrap:
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function VirtualMachineSnapshotEoot(ByVal strVMName As String, ByVal msc As System.Management.ManagementScope) As String
-        Dim strSnapshotRoot As String = String.Empty
+        Dim strVMGuid As String = String.Empty
         Dim vmCollection As Management.ManagementObjectCollection
         Dim query0 As Management.ObjectQuery
         Try
@@ -1064,13 +1064,13 @@ ErrTrap:
             For Each mo0 As Management.ManagementObject In vmCollection
                 ' Returns the Name property of the last matching Msvm_ComputerSystem, or an empty
                 ' string when none matches.
-                strSnapshotRoot = mo0.GetPropertyValue("Name").ToString()
+                strVMGuid = mo0.GetPropertyValue("Name").ToString()
             Next
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "DataCom-mFunctions", "VirtualMachineGUID")
         End Try
 
-        VirtualMachineSnapshotEoot = strSnapshotRoot
+        VirtualMachineSnapshotEoot = strVMGuid
     End Function
 
 #End Region
