@@ -276,7 +276,7 @@ PrepareReport_Err:
             Dim strFields As String = ""
             Dim strSqlFields As String = ""
 
-            Dim llSizeToCheck As Long = 0
+            Dim lngPingStatus As Long = 0
 
 
             Dim strHostName As String
@@ -294,7 +294,7 @@ PrepareReport_Err:
 
                 ' If the host does not answer or is not a hosting system, the method ends quietly.
                 ' The sections' "Unable to Bind" error rows are never reached from here.
-                If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                     If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                         strOsversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
 
@@ -549,29 +549,29 @@ PrepareReport_Err:
 
             Dim strMemory() As String = Nothing
 
-            Dim strvmname As String = String.Empty
-            Dim intTotalMemory As UInt64 = 0
-            Dim blmemory As Boolean
+            Dim strUpTime As String = String.Empty
+            Dim intMaximumMemory As UInt64 = 0
+            Dim blnDynamicMemoryEnabled As Boolean
             Dim intMinMemory As UInt64 = 0
             Dim intStartMemory As UInt64 = 0
             Dim MemoryBuffer As UInt32 = 0
-            Dim intMemoryBufferValue As UInt64 = 0
-            Dim MemoryDemand As UInt32 = 0
-            Dim strPartitionCurrentMemoryUsage As String = String.Empty
+            Dim intMemoryDemand As UInt64 = 0
+            Dim intMemoryWeight As UInt32 = 0
+            Dim strAllocationUnits As String = String.Empty
             Dim strDomainName As String
             Dim DicMemoryFree As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
 
             Dim strHostName As String
             Dim strHyperVName As String = String.Empty
-            Dim strLoginTime As String = String.Empty
+            Dim strHeartbeat As String = String.Empty
             Dim strAssignedMemory As String = String.Empty
-            Dim strMemoryBuffer As String = String.Empty
-            Dim strVersion As String = String.Empty
-            Dim strGuest As String = String.Empty
+            Dim strMemoryAvailable As String = String.Empty
+            Dim strGuestOperatingSystem As String = String.Empty
+            Dim strNotes As String = String.Empty
             Dim strPerformance As String = String.Empty
-            Dim intNumberofDisks As Integer = 0
-            Dim intNumberofAdapters As UInt16 = 0
-            Dim intNumberofMemoryModule As UInt16 = 0
+            Dim intAvailableMemoryBuffer As Integer = 0
+            Dim shtNumberOfProcessors As UInt16 = 0
+            Dim shtProcessorLoad As UInt16 = 0
             Dim intRecCount As Integer = 0
             Try
                 ' Each section builds a new DataTable, so the Contains test is always false. The
@@ -599,8 +599,8 @@ PrepareReport_Err:
                     "Memory Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
                     '
-                    Dim llSizeToCheck As Long = 0
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    Dim lngPingStatus As Long = 0
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSVersion.StartsWith("6.0") Or strOSVersion.StartsWith("6.1")) Then
@@ -659,29 +659,29 @@ PrepareReport_Err:
                                                 ' A new one-element array for each VM, so no name
                                                 ' from the previous VM is passed on.
                                                 strMemory = New String() {strHyperVName}
-                                                strvmname = ""
-                                                strLoginTime = ""
+                                                strUpTime = ""
+                                                strHeartbeat = ""
                                                 strAssignedMemory = ""
-                                                strMemoryBuffer = ""
-                                                strVersion = ""
-                                                intNumberofDisks = 0
-                                                intNumberofAdapters = 0
-                                                intNumberofMemoryModule = 0
-                                                intTotalMemory = 0
+                                                strMemoryAvailable = ""
+                                                strGuestOperatingSystem = ""
+                                                intAvailableMemoryBuffer = 0
+                                                shtNumberOfProcessors = 0
+                                                shtProcessorLoad = 0
+                                                intMaximumMemory = 0
                                                 intMinMemory = 0
                                                 intStartMemory = 0
-                                                blmemory = False
-                                                MemoryDemand = 0
+                                                blnDynamicMemoryEnabled = False
+                                                intMemoryWeight = 0
                                                 MemoryBuffer = 0
-                                                strPartitionCurrentMemoryUsage = ""
-                                                strGuest = ""
+                                                strAllocationUnits = ""
+                                                strNotes = ""
                                                 strPerformance = ""
-                                                intMemoryBufferValue = 0
+                                                intMemoryDemand = 0
 
                                                 HyperVFunctions.GetVMMemoryStatus(strHostName, strHyperVName, mstrUserName, mstrPassword, strPerformance)
                                                 ' strMemory is a one-element array holding the VM
                                                 ' name, which tells the helper which VM to read.
-                                                VMSummaryInformation.GetMemoryInformation(strMemory, objScope, intTotalMemory, intMinMemory, intStartMemory, blmemory, MemoryBuffer, MemoryDemand, strPartitionCurrentMemoryUsage)
+                                                VMSummaryInformation.GetMemoryInformation(strMemory, objScope, intMaximumMemory, intMinMemory, intStartMemory, blnDynamicMemoryEnabled, MemoryBuffer, intMemoryWeight, strAllocationUnits)
 
                                                 ' Summary data such as assigned memory and buffer is
                                                 ' read only for running VMs. Stopped VMs show "" in
@@ -690,19 +690,19 @@ PrepareReport_Err:
                                                 If kvp.Value = "Running" Then
                                                     'Get Summary information 
 
-                                                    VMSummaryInformation.GetSummaryInformation(strMemory, objScope, strvmname, "", strLoginTime, strAssignedMemory, strMemoryBuffer, strVersion, intNumberofDisks, intNumberofAdapters, intNumberofMemoryModule, strGuest)
+                                                    VMSummaryInformation.GetSummaryInformation(strMemory, objScope, strUpTime, "", strHeartbeat, strAssignedMemory, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, shtNumberOfProcessors, shtProcessorLoad, strNotes)
 
                                                 End If
 
                                                 Try
                                                     ' Derived value: assigned memory reduced by the
-                                                    ' buffer percentage. For example, 2048 MB assigned
-                                                    ' with a 20% buffer gives 2048 * (100 - 20) / 100 =
-                                                    ' 1638.4, which CULng rounds to 1638. For a VM that
-                                                    ' is not running, strAssignedMemory and
-                                                    ' strMemoryBuffer stay "", so CDbl throws. The empty
-                                                    ' Catch then leaves the value at 0.
-                                                    intMemoryBufferValue = CULng(CDbl(strAssignedMemory) * (100 - CDbl(strMemoryBuffer)) / 100)
+                                                    ' memory-available percentage. For example, 2048 MB
+                                                    ' assigned with 20% available gives 2048 * (100 - 20)
+                                                    ' / 100 = 1638.4, which CULng rounds to 1638. For a VM
+                                                    ' that is not running, strAssignedMemory and
+                                                    ' strMemoryAvailable stay "", so CDbl throws. The
+                                                    ' empty Catch then leaves the value at 0.
+                                                    intMemoryDemand = CULng(CDbl(strAssignedMemory) * (100 - CDbl(strMemoryAvailable)) / 100)
                                                 Catch ex As Exception
                                                 End Try
 
@@ -735,7 +735,7 @@ PrepareReport_Err:
 
                                                 Else
 
-                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = blmemory.ToString
+                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = blnDynamicMemoryEnabled.ToString
                                                     intNumber += 1
                                                 End If
                                                 If Not m_objUserColl.Rows(intNumber)("Attributes").ToString = "Minimum Memory (MB)" Then
@@ -749,7 +749,7 @@ PrepareReport_Err:
 
                                                 Else
 
-                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intTotalMemory
+                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intMaximumMemory
                                                     intNumber += 1
                                                 End If
                                                 If Not m_objUserColl.Rows(intNumber)("Attributes").ToString = "Assigned Memory (MB)" Then
@@ -772,7 +772,7 @@ PrepareReport_Err:
 
                                                 Else
 
-                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intMemoryBufferValue
+                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intMemoryDemand
                                                     intNumber += 1
                                                 End If
 
@@ -792,9 +792,9 @@ PrepareReport_Err:
 
                         End If
                     Else
-                        ' The error row passes llSizeToCheck from the ping check where the other
-                        ' calls pass an error number.
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
+                        ' The error row passes the ping reply status where the other calls pass
+                        ' an error number.
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
 
                     End If
 
@@ -817,43 +817,43 @@ PrepareReport_Err:
             Dim fFlagTableexists As Boolean = False
             Dim strClockspeed As String = String.Empty
             Dim conMGR As ApplicationState.ConnectionStatus
-            Dim intAffinity As UInt64 = 0
+            Dim intLimit As UInt64 = 0
             Dim lngIndex As Integer
             Dim lngRCount As Integer
             Dim iNoOfNumaNodes As UInt16 = 0
             Dim intNoofvCPU As UInt16 = 0
-            Dim intCurrentFreeCPU As UInt16 = 0
+            Dim shtNumberOfSockets As UInt16 = 0
 
             Dim objMonitorColl As Object = Nothing
             Dim objSubMonitorColl As Object = Nothing
             Dim DBAllRS As Object = Nothing
             Dim DBAllCon As Object = Nothing
             Dim m_DBAllCommand As Object = Nothing
-            Dim fQos As Boolean
-            Dim intNumberofMemoryModule As UInt16 = 0
-            Dim intReserve As UInt64 = 0
+            Dim blnProcessorCompatibility As Boolean
+            Dim shtProcessorLoad As UInt16 = 0
+            Dim intReservation As UInt64 = 0
             Dim strroleName As String = String.Empty
             Dim strperformance As String
             Dim strFlagexists As String
             Dim strDomainName As String
             Dim Flag As String = ""
             Dim strExternalClockspeed As String = String.Empty
-            Dim strVersion As String = String.Empty
-            Dim strLoginTime As String = String.Empty
+            Dim strGuestOperatingSystem As String = String.Empty
+            Dim strHeartbeat As String = String.Empty
             Dim strHostName As String
-            Dim strLoggonUser As String = String.Empty
-            Dim strheartbeat As String = String.Empty
-            Dim strGuest As String = String.Empty
-            Dim strvmname As String = String.Empty
+            Dim strMemoryAvailable As String = String.Empty
+            Dim strMemoryUsage As String = String.Empty
+            Dim strNotes As String = String.Empty
+            Dim strUpTime As String = String.Empty
             Dim strHyperVName As String = String.Empty
             Dim strOSVersion As String
             Dim strCharacteristics As String = String.Empty
             Dim DicVmprocessor As Dictionary(Of String, ULong) = New Dictionary(Of String, ULong)
-            Dim strCount() As String = Nothing
-            Dim intTotal As UInt32 = 0
-            Dim intNumberofDisks As Integer = 0
+            Dim strVMNames() As String = Nothing
+            Dim intWeight As UInt32 = 0
+            Dim intAvailableMemoryBuffer As Integer = 0
             Dim strArch As String = String.Empty
-            Dim strState As String = String.Empty
+            Dim strCreationTime As String = String.Empty
 
             Try
                 m_objUserColl = New DataTable
@@ -878,8 +878,8 @@ PrepareReport_Err:
                     "Processor Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
                     '
-                    Dim llSizeToCheck As Long = 0
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    Dim lngPingStatus As Long = 0
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSVersion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSVersion.StartsWith("6.0") Or strOSVersion.StartsWith("6.1")) Then
@@ -933,23 +933,23 @@ PrepareReport_Err:
                                                     m_objUserColl.Columns.Add(strHyperVName, GetType(System.String))
 
                                                 End If
-                                                strCount = Nothing
-                                                strCount = New String() {strHyperVName}
-                                                strvmname = ""
-                                                strLoginTime = ""
-                                                strheartbeat = ""
-                                                strLoggonUser = ""
-                                                strVersion = ""
-                                                intNumberofDisks = 0
+                                                strVMNames = Nothing
+                                                strVMNames = New String() {strHyperVName}
+                                                strUpTime = ""
+                                                strHeartbeat = ""
+                                                strMemoryUsage = ""
+                                                strMemoryAvailable = ""
+                                                strGuestOperatingSystem = ""
+                                                intAvailableMemoryBuffer = 0
                                                 intNoofvCPU = 0
-                                                intNumberofMemoryModule = 0
-                                                strState = ""
-                                                strGuest = ""
+                                                shtProcessorLoad = 0
+                                                strCreationTime = ""
+                                                strNotes = ""
                                                 iNoOfNumaNodes = 0
-                                                intAffinity = 0
-                                                intReserve = 0
-                                                intTotal = 0
-                                                intCurrentFreeCPU = 0
+                                                intLimit = 0
+                                                intReservation = 0
+                                                intWeight = 0
+                                                shtNumberOfSockets = 0
                                                 strperformance = ""
                                                 HyperVFunctions.GetVMProcessorStatus(strHostName, strHyperVName, mstrUserName, mstrPassword, strperformance)
 
@@ -958,17 +958,17 @@ PrepareReport_Err:
                                                 If kvp.Value = "Running" Then
 
 
-                                                    VMSummaryInformation.GetSummaryInformation(strCount, objScope, strvmname, strState, strLoginTime, strheartbeat, strLoggonUser, strVersion, intNumberofDisks, intNoofvCPU, intNumberofMemoryModule, strGuest)
-                                                    ' Affinity (the limit row) and reserve come only
+                                                    VMSummaryInformation.GetSummaryInformation(strVMNames, objScope, strUpTime, strCreationTime, strHeartbeat, strMemoryUsage, strMemoryAvailable, strGuestOperatingSystem, intAvailableMemoryBuffer, intNoofvCPU, shtProcessorLoad, strNotes)
+                                                    ' The limit and reserve rows come only
                                                     ' from running VMs. Stopped VMs show "0" in those
                                                     ' rows.
-                                                    VMSummaryInformation.GetProcessorInformation(strCount(0), _
+                                                    VMSummaryInformation.GetProcessorInformation(strVMNames(0), _
                                                                 objScope, _
-                                                               intAffinity, _
-                                                               intReserve, _
-                                                               intTotal, _
-                                                               intCurrentFreeCPU, _
-                                                               fQos)
+                                                               intLimit, _
+                                                               intReservation, _
+                                                               intWeight, _
+                                                               shtNumberOfSockets, _
+                                                               blnProcessorCompatibility)
 
                                                 End If
 
@@ -1025,13 +1025,13 @@ PrepareReport_Err:
                                                 If Not m_objUserColl.Rows(intNumber)("Attributes").ToString = "Virtual machine limit (Percentage)" Then
 
                                                 Else
-                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intAffinity.ToString
+                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intLimit.ToString
                                                     intNumber += 1
                                                 End If
                                                 If Not m_objUserColl.Rows(intNumber)("Attributes").ToString = "Virtual machine reserve (Percentage)" Then
 
                                                 Else
-                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intReserve.ToString
+                                                    m_objUserColl.Rows(intNumber)(strHyperVName) = intReservation.ToString
                                                     intNumber += 1
                                                 End If
 
@@ -1054,7 +1054,7 @@ PrepareReport_Err:
 
                         End If
                     Else
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
@@ -1118,8 +1118,8 @@ PrepareReport_Err:
                     objProcessingDlg.SetReportDescription("Collecting " & _
                     "Networking Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    Dim lngPingStatus As Long = 0
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSversion.StartsWith("6.0") Or strOSversion.StartsWith("6.1")) Then
@@ -1240,7 +1240,7 @@ PrepareReport_Err:
                             End If
                         End If
                     Else
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
@@ -1303,8 +1303,8 @@ PrepareReport_Err:
                     objProcessingDlg.SetReportDescription("Collecting " & _
                     "Replication Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    Dim lngPingStatus As Long = 0
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         ' Unlike the other sections, replication always connects to
                         ' root\virtualization\v2, with no version test. GetReplicationInfo and
                         ' GetReplicationSettings are then called with the host name and
@@ -1425,7 +1425,7 @@ PrepareReport_Err:
                         End If
 
                     Else
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
@@ -1439,7 +1439,7 @@ PrepareReport_Err:
         Private Sub GetHardDiskSettingsReport(ByVal iTabIndex As Short, ByVal strPath As String)
 
             Dim lngIndex As Integer
-            Dim strHosName As String
+            Dim strHostName As String
             Dim blnCreateListObject As Boolean = False
             Dim blnCheck As Boolean = False
             Dim blnUseriOption As Boolean = False
@@ -1489,30 +1489,30 @@ PrepareReport_Err:
                     Dim objPath As ManagementPath = Nothing
                     Dim DicUserLogined As Dictionary(Of String, LoggedOnUsersDetails) = Nothing
 
-                    strHosName = mstrHostName
+                    strHostName = mstrHostName
                     strDomainName = mstrDomainName
 
 
                     objProcessingDlg.SetReportDescription("Collecting " & _
-                    "HardDisk Information for " & Quotes(strHosName) & _
+                    "HardDisk Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
+                    Dim lngPingStatus As Long = 0
 
-                    If HyperVFunctions.IsHostPinging(strHosName, llSizeToCheck) Then
-                        If HyperVFunctions.IsHostingComputerSystem(strHosName, mstrUserName, mstrPassword, strDomainName) Then
-                            strOSversion = HyperVFunctions.GetWindowsVersion(strHosName, mstrUserName, mstrPassword)
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
+                        If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                            strOSversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSversion.StartsWith("6.0") Or strOSversion.StartsWith("6.1")) Then
-                                objScope = New ManagementScope("\\" & strHosName & "\root\virtualization")
+                                objScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                                 fIsV2 = False
                             Else
-                                objScope = New ManagementScope("\\" & strHosName & "\root\virtualization\v2")
+                                objScope = New ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                                 fIsV2 = True
                             End If
                             'if username and password are entered then
                             'put the connection options to the scope and connect the namespace
                             If Not String.IsNullOrEmpty(mstrUserName) And _
                                 Not String.IsNullOrEmpty(mstrPassword) And _
-                                Not strHosName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                                Not strHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
                                 objScope.Options.Username = mstrUserName
                                 objScope.Options.Password = mstrPassword
                             End If
@@ -1544,8 +1544,8 @@ PrepareReport_Err:
                                             ' that VM already wrote stay in the table.
                                             Try
                                                 strHyperVName = kvp.Key
-                                                If Not String.Equals(strHyperVName, strHosName) Then
-                                                    objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "HardDisk", Quotes(strHosName), vbNewLine, strHyperVName))
+                                                If Not String.Equals(strHyperVName, strHostName) Then
+                                                    objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "HardDisk", Quotes(strHostName), vbNewLine, strHyperVName))
                                                     objProcessingDlg.SetProgress(lngIndex, lngRCount)
                                                     intNumber = 0
                                                     If m_objUserColl.Columns.Contains(strHyperVName) = False Then
@@ -1737,10 +1737,10 @@ PrepareReport_Err:
                         End If
 
                     Else
-                        HyperVFunctions.SetErrorInfo(strPath, strHosName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
-                    HyperVFunctions.SetErrorInfo(strPath, strHosName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
+                    HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
                 End Try
 
             Catch ex As Exception
@@ -1801,9 +1801,9 @@ PrepareReport_Err:
                     objProcessingDlg.SetReportDescription("Collecting " & _
                     "IntegerationServices Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
+                    Dim lngPingStatus As Long = 0
 
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSversion.StartsWith("6.0") Or strOSversion.StartsWith("6.1")) Then
@@ -1915,7 +1915,7 @@ PrepareReport_Err:
                             End If
                         End If
                     Else
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
@@ -1980,9 +1980,9 @@ PrepareReport_Err:
                     objProcessingDlg.SetReportDescription("Collecting " & _
                     "DVD Drive Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
+                    Dim lngPingStatus As Long = 0
 
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSversion.StartsWith("6.0") Or strOSversion.StartsWith("6.1")) Then
@@ -2094,7 +2094,7 @@ PrepareReport_Err:
                         End If
                     Else
 
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
@@ -2157,9 +2157,9 @@ PrepareReport_Err:
                     objProcessingDlg.SetReportDescription("Collecting " & _
                     "Snapshots Information for " & Quotes(strHostName) & _
                     Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
-                    Dim llSizeToCheck As Long = 0
+                    Dim lngPingStatus As Long = 0
 
-                    If HyperVFunctions.IsHostPinging(strHostName, llSizeToCheck) Then
+                    If HyperVFunctions.IsHostPinging(strHostName, lngPingStatus) Then
                         If HyperVFunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                             strOSversion = HyperVFunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                             If (strOSversion.StartsWith("6.0") Or strOSversion.StartsWith("6.1")) Then
@@ -2310,7 +2310,7 @@ PrepareReport_Err:
                         End If
                     Else
 
-                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, llSizeToCheck, "Unable to Bind to computer", CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
+                        HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
                     End If
                 Catch ex As Exception
                     HyperVFunctions.SetErrorInfo(strPath, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
