@@ -79,7 +79,9 @@ Partial Public Class pgDomainSelection
         Dim tmpDomain = New List(Of String)
 
         For Each i In hostDomainMap.Values
-            tmpDomain.Add(i)
+            If Not tmpDomain.Contains(i) Then
+                tmpDomain.Add(i)
+            End If
         Next
 
         Dim tvItem As TreeViewItem
