@@ -414,6 +414,13 @@ Partial Public Class Schedule
         End If
         objTask = Nothing
         objMgr = Nothing
+        If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
+            CloseRecordset(objRS, True)
+            CloseConnection(objConn)
+        ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
+            CloseRecordsetEx(objRS)
+            CloseDBConnectionEx(objConn)
+        End If
 
         Return blnResult
     End Function
