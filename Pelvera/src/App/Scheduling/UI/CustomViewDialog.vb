@@ -67,7 +67,7 @@ Friend Class CustomViewDialog
             Next
             ' The first column of the default query, FirstFieldName, is always kept in a saved list, even
             ' if the user unchecked it.
-            If Not StrSFields.Contains(FirstFieldName) Then
+            If Not StrSFields.Contains("[" & FirstFieldName & "]") Then
                 StrSFields = "[" & FirstFieldName & "], " & StrSFields
             End If
         End If
