@@ -134,4 +134,16 @@ Public Class MainProgramTests
         Assert.StartsWith("OR", saved(1))
         Assert.Equal({"HV01", "HV01"}, SavedRows("tblFilter", "Host Name"))
     End Sub
+
+    <Fact>
+    Public Sub FilterOpensWhenItsSavedConditionsCannotBeRead()
+        OpenReport()
+        IO.File.Delete(UIGlob.GObj_DataHandler.DbName("Filter"))
+        Dim dialog As New FilterForm With {.SelectedDom = "HVLAB"}
+        dialog.Show()
+        GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(dialog, {EventArgs.Empty})
+        Assert.True(dialog.cbField.Items.Count > 0)
+        Assert.Equal(0, dialog.lbConditions.Items.Count)
+        Assert.Equal("&Add to Filter", dialog.cbnAdd0.Text)
+    End Sub
 End Class

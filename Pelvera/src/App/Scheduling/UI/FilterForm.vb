@@ -647,10 +647,10 @@ MyError:
                 WriteToLog(Err.Number, Err.Number, MODULE_NAME, "LoadConditions")
             Finally
 
-                If Not mobjConnection = Nothing Then
+                If Not mobjConnection Is Nothing Then
                     mobjConnection = Nothing
                 End If
-                If Not mobjRecordSet = Nothing Then
+                If Not mobjRecordSet Is Nothing Then
                     mobjRecordSet = Nothing
                 End If
             End Try
