@@ -74,8 +74,8 @@ namespace Hyper_V_Suite_Installer
             DirectorySecurity dSecurity = dInfo.GetAccessControl();
 
             FileSystemAccessRule accessRule = new FileSystemAccessRule(
-                new SecurityIdentifier(WellKnownSidType.WorldSid, null),
-                FileSystemRights.FullControl, InheritanceFlags.ObjectInherit | InheritanceFlags.ContainerInherit, PropagationFlags.InheritOnly, AccessControlType.Allow);
+                new SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, null),
+                FileSystemRights.Modify, InheritanceFlags.ObjectInherit | InheritanceFlags.ContainerInherit, PropagationFlags.InheritOnly, AccessControlType.Allow);
 
             dSecurity.AddAccessRule(accessRule);
             dInfo.SetAccessControl(dSecurity);
