@@ -22,4 +22,13 @@ Public Class DirectoryTests
         Assert.Equal("CHILD", ADConnectionManager.GetNetBiosDomainName("child.hvlab.test", "hvlab.test", "HVLAB\Administrator", Password))
         Assert.Equal("HVLAB", ADConnectionManager.GetNetBiosDomainName("hvlab.test", "hvlab.test", "HVLAB\Administrator", Password))
     End Sub
+
+    ' A domain-level bind with the domain's administrator succeeds: the entry of the domain comes back, and so
+    ' does True.
+    <Fact>
+    Public Sub DomainBindReturnsItsEntryAndSuccess()
+        Dim objEntry As System.DirectoryServices.DirectoryEntry = Nothing
+        Assert.True(ADConnectionManager.OpenLDAPBinding("hvlab.test", "HVLAB\Administrator", Password, objEntry))
+        Assert.False(String.IsNullOrEmpty(objEntry.Path))
+    End Sub
 End Class

@@ -171,6 +171,7 @@ Partial Public Class ADConnectionManager
             objDomain = Nothing
             oEntry = Nothing
         End Try
+        OpenLDAPBinding = blnStatus
     End Function
 
     Public Shared Function GetBindingOptions(ByVal strDomainName As String, Optional ByRef blnIsLocal As Boolean = False, Optional ByVal parent As IWin32Window = Nothing) As Boolean
