@@ -110,6 +110,7 @@ Partial Public Class ADConnectionManager
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EstablishLDAPForestConnection")
         End Try
+        EstablishLDAPForestConnection = bIsConnected
     End Function
     Public Shared Sub DeleteForestConnectionEntry(ByVal DCName As String, ByVal dgGrid As DataGridView)
         Dim drCollectionState() As DataRow = Nothing
