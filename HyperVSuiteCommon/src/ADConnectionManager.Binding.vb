@@ -558,6 +558,7 @@ Partial Public Class ADConnectionManager
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EstablishLDAPConnection")
         End Try
+        EstablishLDAPConnection = blnRetVal
     End Function
 
     ''' <summary>
@@ -652,6 +653,7 @@ Partial Public Class ADConnectionManager
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EstablishLDAPConnection")
         End Try
+        EstablishLDAPConnectionForWPF = blnRetVal
     End Function
 
     Public Shared Function CollectADComputersInDomain(ByVal strDomainName As String, ByVal strDatabaseName As String, ByVal strSqlResName As String) As Boolean
