@@ -1046,7 +1046,7 @@ Public Class Utilities
                     End If
                     For i = 0 To entriesread - 1
                         DomainDetail = CType(Marshal.PtrToStructure(iptr, GetType(SERVER_INFO_101)), SERVER_INFO_101)
-                        If Not (DomainDetail.sv101_Type And &H800) Then
+                        If (DomainDetail.sv101_Type And &H800) = 0 Then
                             objosname = GetOSType(DomainDetail.sv101_version_major, DomainDetail.sv101_version_minor, DomainDetail.sv101_Type)
                             If Not (((objresultdata And 0) AndAlso objresultdata) And objosname) AndAlso (blncn And blnrs) Then
                                 Dim strdnsname As String = String.Empty
@@ -1173,7 +1173,7 @@ Public Class Utilities
                     End If
                     For i = 0 To entriesread - 1
                         DomainDetail = CType(Marshal.PtrToStructure(iptr, GetType(SERVER_INFO_101)), SERVER_INFO_101)
-                        If Not (DomainDetail.sv101_Type And &H800) Then
+                        If (DomainDetail.sv101_Type And &H800) = 0 Then
                             objosname = GetOSType(DomainDetail.sv101_version_major, DomainDetail.sv101_version_minor, DomainDetail.sv101_Type)
                             If Not (((objresultdata And 0) AndAlso objresultdata) And objosname) AndAlso (blncn And blnrs) Then
                                 objrs.AddNew()
@@ -1226,8 +1226,9 @@ Public Class Utilities
     End Function
 
     ''' <summary>
-    ''' lngOSType 0 keeps every listed server. Otherwise it is an Or of OS_TYPE_* constants, and a
-    ''' server is kept only when its GetOSType value shares a bit with it.
+    ''' Unix and Xenix servers are skipped. lngOSType 0 keeps every other listed server. Otherwise it
+    ''' is an Or of OS_TYPE_* constants, and a server is kept only when its GetOSType value shares a
+    ''' bit with it.
     ''' </summary>
     Public Shared Function GetComputersCollectionsInDomain(ByVal DomainName As String, ByRef ComputerItems As List(Of String), ByVal lngOSType As Integer) As Integer
         Dim pBuf As System.IntPtr
@@ -1254,7 +1255,7 @@ Public Class Utilities
                 Try
                     For i = 0 To entriesread - 1
                         DomainDetail = CType(Marshal.PtrToStructure(iptr, GetType(SERVER_INFO_101)), SERVER_INFO_101)
-                        If Not (DomainDetail.sv101_Type And &H800) Then
+                        If (DomainDetail.sv101_Type And &H800) = 0 Then
                             If objresultdata <> 0 Then
                                 GetOSType1 = GetOSType(DomainDetail.sv101_version_major, DomainDetail.sv101_version_minor, DomainDetail.sv101_Type)
                                 ' For example, lngOSType &HA00 (OS_TYPE_WINDOWS_2008_SERVER_R2 Or
