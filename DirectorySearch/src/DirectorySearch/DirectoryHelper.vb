@@ -277,7 +277,7 @@ Module DirectoryHelper
             End Try
             ' Runs after the export step whether or not that step threw.
             objReportExporter.EndCustomExportprocess(objCustomFormat, Legends)
-            blnReturn = False
+            blnReturn = True
             Windows.Forms.Cursor.Current = Cursors.WaitCursor
         Catch ex As Exception
             WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
@@ -343,7 +343,7 @@ Module DirectoryHelper
                 WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
             End Try
             objReportExporter.EndCustomExportprocess(objCustomFormat, Legends)
-            blnReturn = False
+            blnReturn = True
             Windows.Forms.Cursor.Current = Cursors.WaitCursor
         Catch ex As Exception
             WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
@@ -408,7 +408,7 @@ Module DirectoryHelper
                 WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
             End Try
             objReportExporter.EndCustomExportprocess(objCustomFormat, Legends)
-            blnReturn = False
+            blnReturn = True
             Windows.Forms.Cursor.Current = Cursors.WaitCursor
         Catch ex As Exception
             WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
