@@ -31,4 +31,14 @@ Public Class DirectoryTests
         Assert.True(ADConnectionManager.OpenLDAPBinding("hvlab.test", "HVLAB\Administrator", Password, objEntry))
         Assert.False(String.IsNullOrEmpty(objEntry.Path))
     End Sub
+
+    ' A domain connection saved with its profile is made again by the background reconnection (columns Is
+    ' LogonContext, User Name, Is Credential Saved of the connection table) and is then marked Connected.
+    <Fact>
+    Public Sub SavedDomainConnectionIsMadeAgainInTheBackground()
+        ProfileManagment.AddProfile("HVLAB\hvance", Password)
+        ADConnectionManager.SaveInConnectionTable(Nothing, "HVLAB", "hvlab.test", 0, False, "HVLAB\hvance", True, "Not Connected", "", True)
+        ADConnectionManager.ConnectUsingInVisibleMode()
+        Assert.Equal("Connected", ADConnectionManager.ConnectionTable.Rows.Find("HVLAB")("Connection Status"))
+    End Sub
 End Class

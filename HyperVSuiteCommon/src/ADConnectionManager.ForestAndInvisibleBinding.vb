@@ -200,9 +200,9 @@ Partial Public Class ADConnectionManager
                         strUserName = dr(0).ToString()
                         ' CBool accepts only "True" or "False" text. Any other value throws, and
                         ' because the Catch is outside the loop, every later row is skipped too.
-                        bIsLocal = CBool(dr(3).ToString())
-                        strProfileUserName = dr(4).ToString()
-                        bIsCredentialsSaved = CBool(dr(5).ToString())
+                        bIsLocal = CBool(dr(2).ToString())
+                        strProfileUserName = dr(3).ToString()
+                        bIsCredentialsSaved = CBool(dr(4).ToString())
                         If bIsLocal Then
                             ' With IsLocal True, MakeBindingInvisibleMode ignores the password and
                             ' binds with the current logon context.
