@@ -22,4 +22,23 @@ Public Class DirectoryTests
         Assert.Equal("CHILD", ADConnectionManager.GetNetBiosDomainName("child.hvlab.test", "hvlab.test", "HVLAB\Administrator", Password))
         Assert.Equal("HVLAB", ADConnectionManager.GetNetBiosDomainName("hvlab.test", "hvlab.test", "HVLAB\Administrator", Password))
     End Sub
+
+    ' A domain-level bind with the domain's administrator succeeds: the entry of the domain comes back, and so
+    ' does True.
+    <Fact>
+    Public Sub DomainBindReturnsItsEntryAndSuccess()
+        Dim objEntry As System.DirectoryServices.DirectoryEntry = Nothing
+        Assert.True(ADConnectionManager.OpenLDAPBinding("hvlab.test", "HVLAB\Administrator", Password, objEntry))
+        Assert.False(String.IsNullOrEmpty(objEntry.Path))
+    End Sub
+
+    ' A domain connection saved with its profile is made again by the background reconnection (columns Is
+    ' LogonContext, User Name, Is Credential Saved of the connection table) and is then marked Connected.
+    <Fact>
+    Public Sub SavedDomainConnectionIsMadeAgainInTheBackground()
+        ProfileManagment.AddProfile("HVLAB\hvance", Password)
+        ADConnectionManager.SaveInConnectionTable(Nothing, "HVLAB", "hvlab.test", 0, False, "HVLAB\hvance", True, "Not Connected", "", True)
+        ADConnectionManager.ConnectUsingInVisibleMode()
+        Assert.Equal("Connected", ADConnectionManager.ConnectionTable.Rows.Find("HVLAB")("Connection Status"))
+    End Sub
 End Class

@@ -171,6 +171,7 @@ Partial Public Class ADConnectionManager
             objDomain = Nothing
             oEntry = Nothing
         End Try
+        OpenLDAPBinding = blnStatus
     End Function
 
     Public Shared Function GetBindingOptions(ByVal strDomainName As String, Optional ByRef blnIsLocal As Boolean = False, Optional ByVal parent As IWin32Window = Nothing) As Boolean
@@ -557,6 +558,7 @@ Partial Public Class ADConnectionManager
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EstablishLDAPConnection")
         End Try
+        EstablishLDAPConnection = blnRetVal
     End Function
 
     ''' <summary>
@@ -651,6 +653,7 @@ Partial Public Class ADConnectionManager
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EstablishLDAPConnection")
         End Try
+        EstablishLDAPConnectionForWPF = blnRetVal
     End Function
 
     Public Shared Function CollectADComputersInDomain(ByVal strDomainName As String, ByVal strDatabaseName As String, ByVal strSqlResName As String) As Boolean
