@@ -344,7 +344,9 @@ Partial Public Class VMSnapshotsInfo
 
                                                                         ' This first row of the checkpoint's block holds the
                                                                         ' identity values, and later rows are added blank by
-                                                                        ' the detail steps.
+                                                                        ' the detail steps. Rows left by a checkpoint whose
+                                                                        ' block failed part-way are dropped first.
+                                                                        dtRowCollection.Rows.Clear()
                                                                         dtRowCollection.Rows.Add(New Object() {strDomainName, strComputerName, strVMName, sName})
 
                                                                         HyperVCommonUtilities.VMSummaryInformation.GetSnapshotMemoryInformation(sName, objWMIScope, dCurrentLimit, dCurrentReservation, dStartupMemory, IsDynamicMemoryEnabled, intMemoryBuffer, shtMemoryWeight, strAllocationUnits)
