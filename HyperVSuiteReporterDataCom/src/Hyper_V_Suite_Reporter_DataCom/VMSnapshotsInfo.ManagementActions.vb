@@ -200,9 +200,14 @@ Partial Public Class VMSnapshotsInfo
 
                                                             ' These are cleared before each VM so that a failed
                                                             ' lookup leaves snapshots as Nothing and the VM is
-                                                            ' still recorded through the placeholder branch.
+                                                            ' still recorded through the placeholder branch, with
+                                                            ' no values of an earlier VM's snapshot.
                                                             snapshots = Nothing
                                                             snapshotID = ""
+                                                            startAction = ""
+                                                            stopAction = ""
+                                                            startDelay = TimeSpan.Parse("00000000000000:000000:000")
+                                                            smartPagingFileLocation = ""
                                                             Try
 
                                                                 ' A failure here is only logged, so one unreadable
