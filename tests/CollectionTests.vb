@@ -90,6 +90,42 @@ Public Class CollectionTests
         Assert.Equal(expected.Split(","c), Rows("select [" & column & "] from [" & table & "] where [VM Name]='" & vm & "'"))
     End Sub
 
+    ' Snapshot tabs with two more VMs on HV01 (the sample inventory with them, named by HYPERV_INVENTORY): NEW01,
+    ' listed by the host without its settings, so its snapshot lookup returns nothing and it gets an empty row;
+    ' DEV01, running, whose checkpoint has no notes, so reading its details fails part-way and the host is logged as
+    ' an error. Neither carries a value into the row of the VM or the checkpoint after it.
+    <Theory>
+    <InlineData("Management Actions", "D", "HV01", "tblSnapshotManagementInfo", "WEB01,NEW01,DEV01", "NEW01", "Automatic Start Action", "")>
+    <InlineData("Show All", "D", "HV01+HV02", "tblSnapshotAllInfo", "WEB01,WEB01,WEB01,WEB01,WEB01,WEB01,NEW01,FILE01,FILE01,FILE01,FILE01,FILE01,FILE01", "FILE01", "Memory",
+                "Startup Memory (MB) =2048,Dynamic Memory Enabled =True,Minimum Memory(MB) =512,Maximum Memory(MB) =4096,Memory Buffer =20,Memory Weight =5000")>
+    Public Sub SnapshotRowsTakeNothingFromAnEarlierVMOrCheckpoint(ByVal tab As String, ByVal level As String, ByVal name As String, ByVal table As String,
+                                                                ByVal vms As String, ByVal vm As String, ByVal column As String, ByVal expected As String)
+        Dim inventory = XDocument.Load(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HyperVInventory.xml"))
+        inventory.Root.Elements("Host").First(Function(h) h.@Name = "HV01").Elements("Namespace").First(Function(n) n.@Name = "root\virtualization").Add(
+            <Msvm_ComputerSystem CreationClassName="Msvm_ComputerSystem" Name="8D3E5F44-9130-4243-AD54-3FA0B1C24344" ElementName="NEW01"
+                Caption="Virtual Machine" Description="Microsoft Virtual Machine" EnabledState="3" HealthState="5" OperationalStatus="2"/>,
+            <Msvm_ComputerSystem CreationClassName="Msvm_ComputerSystem" Name="9E4F6055-A241-4354-BE65-40B1C2D35455" ElementName="DEV01"
+                Caption="Virtual Machine" Description="Microsoft Virtual Machine" EnabledState="2" HealthState="5" OperationalStatus="2">
+                <Msvm_VirtualSystemSettingData _via="Msvm_SettingsDefineState" InstanceID="Microsoft:9E4F6055-A241-4354-BE65-40B1C2D35455" ElementName="DEV01"
+                    SystemName="9E4F6055-A241-4354-BE65-40B1C2D35455" VirtualSystemType="301" CreationTime="20140105090000.000000+000" Notes=""/>
+                <Msvm_VirtualSystemSettingData _via="Msvm_SnapshotOfVirtualSystem" InstanceID="Microsoft:AF507166-B352-4465-8F76-51C2D3E46566"
+                    ElementName="DEV01 - Before update (2/3/2014 - 4:05:06 PM)" SystemName="9E4F6055-A241-4354-BE65-40B1C2D35455" VirtualSystemType="301"
+                    CreationTime="20140203160506.000000+000">
+                    <Msvm_MemorySettingData _via="Msvm_VirtualSystemSettingDataComponent" InstanceID="Microsoft:AF507166-B352-4465-8F76-51C2D3E46566\4764334d-e001-4176-82ee-5594ec9b530e"
+                        ElementName="Memory" ResourceType="4" AllocationUnits="MB" VirtualQuantity="1024" Reservation="1024" Limit="1024"
+                        DynamicMemoryEnabled="false" TargetMemoryBuffer="20" Weight="5000"/>
+                </Msvm_VirtualSystemSettingData>
+            </Msvm_ComputerSystem>)
+        IO.Directory.CreateDirectory(folder)
+        inventory.Save(folder & "HyperVInventory.xml")
+        Environment.SetEnvironmentVariable("HYPERV_INVENTORY", folder & "HyperVInventory.xml")
+        Try
+            CategoryIsCollectedIntoItsTable("Snapshots", tab, level, name, table, vms, vm, column, expected)
+        Finally
+            Environment.SetEnvironmentVariable("HYPERV_INVENTORY", Nothing)
+        End Try
+    End Sub
+
     ' Management actions on each resource level: EXCH01's start delay of 2 minutes 30 seconds is stored in seconds.
     <Theory>
     <InlineData("D", "HV02")>
