@@ -115,19 +115,23 @@ Public Class ReportServicesTests
         Return IO.Directory.GetFiles(IO.Path.Combine(folder, "Export"), pattern, IO.SearchOption.AllDirectories)
     End Function
 
-    <Fact>
-    Public Sub InteractiveExportWritesTheChosenFormatIntoATimeStampedFolder()
-        ' As the main program's ExportReportUsingReportServices calls it.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub InteractiveExportWritesTheChosenFormatIntoATimeStampedFolder(ByVal withHeaders As Boolean)
+        ' As the main program's ExportReportUsingReportServices calls it, or with the report headers left out.
         Dim result As Object = Nothing
         Dim captions = ActivationTests.AsUser(Sub()
-                                  Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", "", result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}}, 10, "HTML", False, 0)
+                                  Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", "", result, If(withHeaders, New Dictionary(Of String, String) From {{"Report Name", "Summary"}}, Nothing), 10, "HTML", False, 0)
                                   report.ExportReportsInteractivewithMDB(result, db, SummaryQuery, False, Nothing, "Attributes", Nothing, Nothing, Nothing, False, Nothing, "")
                                   report.EndCustomExportprocess(result, "")
                               End Sub, ExportOptionsAnswers("CSV"))
         Assert.Equal({"HyperVManagementSuite"}, captions)
         Dim file = Assert.Single(Exported("Summary.CSV"))
         Assert.Matches("\d{4}-\d\d-\d\d \d\d\.\d\d\.\d\d$", IO.Path.GetDirectoryName(file))
-        Assert.Equal(10, VmRows(IO.File.ReadAllText(file)))
+        Dim text = IO.File.ReadAllText(file)
+        Assert.Equal(10, VmRows(text))
+        Assert.Contains("""Report Name"",""Summary""", text)
     End Sub
 
     <Theory>

@@ -258,7 +258,7 @@ Public Class Main
                 End If
 
                 With objCustomformat
-                    .ReportHeaders = ReportHeadervals
+                    .ReportHeaders = ReportHeaders
                     .ReportName = ReportName
                     .Productname = ApplicationName
                     .ProductVersion = ApplicationVersion
