@@ -43,10 +43,11 @@ Public Class ReportServicesTests
         Return Not Hyper_V_Suite_Common.mGlob.GB_FullVersion
     End Function
 
-    ' Exports a query as the runner does and returns the file's text (an XLSX file's first sheet).
-    Private Function ScheduledExport(ByVal format As String, ByVal query As String, Optional ByVal vmSettingColours As Dictionary(Of String, String) = Nothing) As String
+    ' Exports a query as the runner does and returns the file's text (an XLSX file's first sheet); the caller's
+    ' report headers are left out when withHeaders is False.
+    Private Function ScheduledExport(ByVal format As String, ByVal query As String, Optional ByVal vmSettingColours As Dictionary(Of String, String) = Nothing, Optional ByVal withHeaders As Boolean = True) As String
         Dim result As Object = Nothing
-        Dim exporter As New ScheduleExporter("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", Now.ToString, format, result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}, {"Source", "HV01"}}, 10, 2)
+        Dim exporter As New ScheduleExporter("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", Now.ToString, format, result, If(withHeaders, New Dictionary(Of String, String) From {{"Report Name", "Summary"}, {"Source", "HV01"}}, Nothing), 10, 2)
         exporter.ScheduleReportExportMDB(result, db, query, vmSettingColours IsNot Nothing, Nothing, "Attributes", Nothing, Nothing, Nothing, False, vmSettingColours, "")
         exporter.EndCustomExportprocess(result, "")
         Return FileText(IO.Path.Combine(folder, "Summary." & format))
@@ -70,13 +71,16 @@ Public Class ReportServicesTests
     End Function
 
     <Theory>
-    <InlineData("HTML")>
-    <InlineData("CSV")>
-    <InlineData("XLSX")>
-    Public Sub ScheduledExportWritesTheQueryRowsUpToTheEvaluationCount(ByVal format As String)
-        Dim text = ScheduledExport(format, SummaryQuery)
+    <InlineData("HTML", True)>
+    <InlineData("CSV", True)>
+    <InlineData("XLSX", True)>
+    <InlineData("XLSX", False)>
+    Public Sub ScheduledExportWritesTheQueryRowsUpToTheEvaluationCount(ByVal format As String, ByVal withHeaders As Boolean)
+        Dim text = ScheduledExport(format, SummaryQuery, withHeaders:=withHeaders)
         Assert.Equal(10, VmRows(text))
         Assert.Contains("vm10", text)
+        ' The report name is among the report headers, also when the caller gives none.
+        Assert.Contains("Report Name", text)
         If format = "CSV" Then
             ' Report headers are quoted once; inner quotes, a leading one too, are doubled.
             Assert.Contains("""Source"",""HV01""", text)

@@ -233,10 +233,9 @@ Public Class ScheduleExporter
             ' Nothing, or passed an object without these members, the error is logged and
             ' StartReportProcessing is not called.
             With objCustomformat
-                ' The formatter gets the caller's dictionary as passed, which may be Nothing. The
-                ' merged ReportHeadervalues, with "Report Name" included, goes to
-                ' ExportSettingsInfo in the export methods.
-                .ReportHeaders = ReportHeaders
+                ' The formatter gets the merged ReportHeadervalues, with "Report Name" included,
+                ' as ExportSettingsInfo does in the export methods.
+                .ReportHeaders = ReportHeadervalues
                 .ReportName = ReportName
                 .Productname = ApplicationName
                 .ProductVersion = ApplicationVersion
