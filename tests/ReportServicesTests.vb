@@ -43,10 +43,11 @@ Public Class ReportServicesTests
         Return Not Hyper_V_Suite_Common.mGlob.GB_FullVersion
     End Function
 
-    ' Exports a query as the runner does and returns the file's text (an XLSX file's first sheet).
-    Private Function ScheduledExport(ByVal format As String, ByVal query As String, Optional ByVal vmSettingColours As Dictionary(Of String, String) = Nothing) As String
+    ' Exports a query as the runner does and returns the file's text (an XLSX file's first sheet); the caller's
+    ' report headers are left out when withHeaders is False.
+    Private Function ScheduledExport(ByVal format As String, ByVal query As String, Optional ByVal vmSettingColours As Dictionary(Of String, String) = Nothing, Optional ByVal withHeaders As Boolean = True) As String
         Dim result As Object = Nothing
-        Dim exporter As New ScheduleExporter("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", Now.ToString, format, result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}, {"Source", "HV01"}}, 10, 2)
+        Dim exporter As New ScheduleExporter("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", Now.ToString, format, result, If(withHeaders, New Dictionary(Of String, String) From {{"Report Name", "Summary"}, {"Source", "HV01"}}, Nothing), 10, 2)
         exporter.ScheduleReportExportMDB(result, db, query, vmSettingColours IsNot Nothing, Nothing, "Attributes", Nothing, Nothing, Nothing, False, vmSettingColours, "")
         exporter.EndCustomExportprocess(result, "")
         Return FileText(IO.Path.Combine(folder, "Summary." & format))
@@ -70,13 +71,16 @@ Public Class ReportServicesTests
     End Function
 
     <Theory>
-    <InlineData("HTML")>
-    <InlineData("CSV")>
-    <InlineData("XLSX")>
-    Public Sub ScheduledExportWritesTheQueryRowsUpToTheEvaluationCount(ByVal format As String)
-        Dim text = ScheduledExport(format, SummaryQuery)
+    <InlineData("HTML", True)>
+    <InlineData("CSV", True)>
+    <InlineData("XLSX", True)>
+    <InlineData("XLSX", False)>
+    Public Sub ScheduledExportWritesTheQueryRowsUpToTheEvaluationCount(ByVal format As String, ByVal withHeaders As Boolean)
+        Dim text = ScheduledExport(format, SummaryQuery, withHeaders:=withHeaders)
         Assert.Equal(10, VmRows(text))
         Assert.Contains("vm10", text)
+        ' The report name is among the report headers, also when the caller gives none.
+        Assert.Contains("Report Name", text)
         If format = "CSV" Then
             ' Report headers are quoted once; inner quotes, a leading one too, are doubled.
             Assert.Contains("""Source"",""HV01""", text)
@@ -115,19 +119,23 @@ Public Class ReportServicesTests
         Return IO.Directory.GetFiles(IO.Path.Combine(folder, "Export"), pattern, IO.SearchOption.AllDirectories)
     End Function
 
-    <Fact>
-    Public Sub InteractiveExportWritesTheChosenFormatIntoATimeStampedFolder()
-        ' As the main program's ExportReportUsingReportServices calls it.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub InteractiveExportWritesTheChosenFormatIntoATimeStampedFolder(ByVal withHeaders As Boolean)
+        ' As the main program's ExportReportUsingReportServices calls it, or with the report headers left out.
         Dim result As Object = Nothing
         Dim captions = ActivationTests.AsUser(Sub()
-                                  Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", "", result, New Dictionary(Of String, String) From {{"Report Name", "Summary"}}, 10, "HTML", False, 0)
+                                  Dim report As New Main("Hyper-V Management Suite", "HyperVManagementSuite", "1.0", folder, mGlob.ErrLogFilePath, isEval, "Summary", "", result, If(withHeaders, New Dictionary(Of String, String) From {{"Report Name", "Summary"}}, Nothing), 10, "HTML", False, 0)
                                   report.ExportReportsInteractivewithMDB(result, db, SummaryQuery, False, Nothing, "Attributes", Nothing, Nothing, Nothing, False, Nothing, "")
                                   report.EndCustomExportprocess(result, "")
                               End Sub, ExportOptionsAnswers("CSV"))
         Assert.Equal({"HyperVManagementSuite"}, captions)
         Dim file = Assert.Single(Exported("Summary.CSV"))
         Assert.Matches("\d{4}-\d\d-\d\d \d\d\.\d\d\.\d\d$", IO.Path.GetDirectoryName(file))
-        Assert.Equal(10, VmRows(IO.File.ReadAllText(file)))
+        Dim text = IO.File.ReadAllText(file)
+        Assert.Equal(10, VmRows(text))
+        Assert.Contains("""Report Name"",""Summary""", text)
     End Sub
 
     <Theory>
