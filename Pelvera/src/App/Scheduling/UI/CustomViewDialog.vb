@@ -200,22 +200,23 @@ ErrRoutine:
 
     ''' <summary>
     ''' Lists every column of the tab's default query, all checked, as the starting state before
-    ''' saved choices are applied.
+    ''' saved choices are applied. A query that cannot be opened leaves the list empty.
     ''' </summary>
     Private Sub FillFromFields()
+        Dim blnOpen As Boolean
         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Call Hyper_V_Suite_Common.mGlob.OpenConnection(GObj_Conn, GObj_DataHandler.DbName("."))
-            Call Hyper_V_Suite_Common.mGlob.OpenRecordSet(GObj_RC1, GStr_QryStr, GObj_Conn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+            blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(GObj_RC1, GStr_QryStr, GObj_Conn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
         ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(GObj_Conn, GObj_DataHandler.SingleSQLDbName(".")) Then
-                Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(GObj_Conn, GObj_RC1, GStr_QryStr)
+                blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(GObj_Conn, GObj_RC1, GStr_QryStr)
             End If
         End If
         Dim lCnt As Short
         LstFields.Items.Clear()
         ' The first column's name is kept so that saving can always include it.
-        FirstFieldName = GObj_RC1.Fields(0).Name
-        While lCnt < GObj_RC1.Fields.Count
+        If blnOpen Then FirstFieldName = GObj_RC1.Fields(0).Name
+        While blnOpen AndAlso lCnt < GObj_RC1.Fields.Count
             LstFields.Items.Add(GObj_RC1.Fields(lCnt).Name)
             LstFields.SetItemChecked(LstFields.Items.Count - 1, True)
             lCnt = lCnt + 1
@@ -225,7 +226,7 @@ ErrRoutine:
         Else
             Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(GObj_RC1)
         End If
-        GObj_Conn.Close()
+        If Not GObj_Conn Is Nothing AndAlso GObj_Conn.State = 1 Then GObj_Conn.Close()
     End Sub
 
     ''' <summary>
@@ -236,6 +237,7 @@ ErrRoutine:
         Dim lCnt As Short
         Dim [CStr] As String
         Dim objDBName As String = String.Empty
+        Dim blnOpen As Boolean
 
         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             objDBName = GObj_DataHandler.GetTableResName("CustomView")
@@ -246,14 +248,14 @@ ErrRoutine:
 
         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Call Hyper_V_Suite_Common.mGlob.OpenConnection(GObj_Conn, GObj_DataHandler.DbName("CustomView"))
-            Call Hyper_V_Suite_Common.mGlob.OpenRecordSet(GObj_RC1, [CStr], GObj_Conn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+            blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordSet(GObj_RC1, [CStr], GObj_Conn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
         ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
             If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(GObj_Conn, GObj_DataHandler.SingleSQLDbName("CustomView")) Then
-                Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(GObj_Conn, GObj_RC1, [CStr])
+                blnOpen = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(GObj_Conn, GObj_RC1, [CStr])
             End If
         End If
 
-        While Not GObj_RC1.EOF
+        While blnOpen AndAlso Not GObj_RC1.EOF
             For lCnt = 0 To LstFields.Items.Count - 1
                 ' The name is matched with its brackets, so "[Host]" is not found inside "[Host
                 ' Name]". If several rows match, a column stays checked only if every row lists
@@ -269,7 +271,7 @@ ErrRoutine:
         Else
             Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(GObj_RC1)
         End If
-        GObj_Conn.Close()
+        If Not GObj_Conn Is Nothing AndAlso GObj_Conn.State = 1 Then GObj_Conn.Close()
     End Sub
 
 End Class
