@@ -946,6 +946,7 @@ MyError:
 
             Dim I As Short 'LOOP
             Dim strTableName As String = String.Empty
+            Dim bOpen As Boolean
 
             ' Unlike LoadConditions, the domain test is always present here, and for Access the
             ' table name has no prefix. The dynamic, pessimistic cursor lets the recordset delete
@@ -953,12 +954,17 @@ MyError:
             If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 OpenConnection(mobjConnection, GObj_DataHandler.DbName("Filter"))
 
-                OpenRecordSet(mobjRecordSet, "Select * from tblFilter Where RLevel=" & Quotes(mstrResource) & " And STab=" & Quotes(mstrTab) & " And [Domain Name]=" & Quotes(mstrDomain) & IIf(Len(mstrHost) = 0, "", " And [Host Name]=" & Quotes(mstrHost)) & " Order By Sno", mobjConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                bOpen = OpenRecordSet(mobjRecordSet, "Select * from tblFilter Where RLevel=" & Quotes(mstrResource) & " And STab=" & Quotes(mstrTab) & " And [Domain Name]=" & Quotes(mstrDomain) & IIf(Len(mstrHost) = 0, "", " And [Host Name]=" & Quotes(mstrHost)) & " Order By Sno", mobjConnection, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenDynamic, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockPessimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
                 If OpenDBConnectionEx(mobjConnection, GObj_DataHandler.SingleSQLDbName("Filter")) Then
                     strTableName = GObj_DataHandler.GetTableResName("Filter")
-                    OpenRecordsetEx(mobjConnection, mobjRecordSet, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableName & "tblFilter] Where RLevel=" & Quotes(mstrResource) & " And STab=" & Quotes(mstrTab) & " And [Domain Name]=" & Quotes(mstrDomain) & IIf(Len(mstrHost) = 0, "", " And [Host Name]=" & Quotes(mstrHost)) & " Order By Sno")
+                    bOpen = OpenRecordsetEx(mobjConnection, mobjRecordSet, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableName & "tblFilter] Where RLevel=" & Quotes(mstrResource) & " And STab=" & Quotes(mstrTab) & " And [Domain Name]=" & Quotes(mstrDomain) & IIf(Len(mstrHost) = 0, "", " And [Host Name]=" & Quotes(mstrHost)) & " Order By Sno")
                 End If
+            End If
+            If Not bOpen Then
+                ' Nothing is saved when the filter database or its table cannot be opened.
+                If Not mobjConnection Is Nothing AndAlso mobjConnection.State = 1 Then mobjConnection.Close()
+                Exit Sub
             End If
             'FILTER WILL BE SAVED AS RESOURCE BASED
             'ONE ROW WILL BE UPDATED FOR EACH ITEM IN CONDITIONS LIST
