@@ -814,7 +814,7 @@ MyError:
                     iFrom = InStrRev(MStrWhere, ",", iLen)
                     If iFrom Then
                         'IF FOUND LOOK FOR PREVIOUS COMMA (MULTIPLE FIELD VALUES AVAILABLE)
-                        Value = Mid(MStrWhere, iFrom, iLen - 1) & "." & Value
+                        Value = Mid(MStrWhere, iFrom + 1, iLen - iFrom - 1) & "." & Value
                     Else
                         'IF TABLE.FIELDNAME AT FIRST FIELD BEFORE FROM (ONLY ONE FIELD)
                         Value = Replace(Strings.Left(MStrWhere, iLen - 1), "Select", "") & "." & Value
