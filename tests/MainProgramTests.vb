@@ -145,5 +145,27 @@ Public Class MainProgramTests
         Assert.True(dialog.cbField.Items.Count > 0)
         Assert.Equal(0, dialog.lbConditions.Items.Count)
         Assert.Equal("&Add to Filter", dialog.cbnAdd0.Text)
+        dialog.OkButton.PerformClick()
+        Assert.False(dialog.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub CustomViewOpensEmptyWhenTheSqlServerCannotBeReached()
+        OpenReport()
+        ' An error in the dialog's Load reaches the user as an unhandled-exception message.
+        Dim failure As Exception = Nothing
+        Dim record As Threading.ThreadExceptionEventHandler = Sub(s, e) failure = e.Exception
+        AddHandler Application.ThreadException, record
+        ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.SQL
+        Try
+            Dim dialog As New CustomViewDialog With {.SelectedDom = "HVLAB"}
+            dialog.Show()
+            Assert.Null(failure)
+            Assert.Empty(dialog.LstFields.Items)
+            dialog.Close()
+        Finally
+            ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB
+            RemoveHandler Application.ThreadException, record
+        End Try
     End Sub
 End Class
