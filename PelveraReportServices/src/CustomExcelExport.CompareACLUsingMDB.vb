@@ -348,12 +348,10 @@ Partial Public Class CustomExcelExport
                         ExcelReportwriter.WriteEndElement()
                         ExcelReportwriter.Close()
 
+                        ' This also opens the writer on the new sheet, with Worksheet, the
+                        ' column widths and SheetData started.
                         InsertNewSheetAndUpdateSheetsIndex()
                         WorksheetPartItem = Items(StartIndex)
-                        ExcelReportwriter = DocumentFormat.OpenXml.OpenXmlWriter.Create(WorksheetPartItem)
-
-                        ExcelReportwriter.WriteStartElement(New Worksheet)
-                        ExcelReportwriter.WriteStartElement(New SheetData)
 
 
                         If Not IsReportInitialized Then

@@ -324,18 +324,12 @@ Partial Public Class CustomExcelExport
                         'toggle state to Reader and close the ExcelWriter instance
                         ExcelReportwriter.Close()
 
-                        'create a new ExcelWriter instance based on a new WorksheetPart from the existing Items
+                        'create a new ExcelWriter instance based on a new WorksheetPart from the existing Items,
+                        'with the Worksheet, column widths and SheetData elements started
                         InsertNewSheetAndUpdateSheetsIndex()
 
                         'set the internal WorksheetPartItem variable to the WorksheetPart at the given index
                         WorksheetPartItem = Items(CInt(StartIndex))
-
-                        'toggle the state of the ExcelWriter instance
-                        ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
-
-                        'start the Worksheet and SheetData elements, which have to be written next
-                        ExcelReportwriter.WriteStartElement(New Worksheet())
-                        ExcelReportwriter.WriteStartElement(New SheetData())
                         'For single and multiple account merging (Same folder structure with Different accounts) We need to write Headers for each worksheet
                         If Not IsReportInitialized Then
                             IsReportInitialized = True

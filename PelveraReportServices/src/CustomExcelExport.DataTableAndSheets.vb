@@ -131,14 +131,10 @@ Partial Public Class CustomExcelExport
 
                         ' This closes and reopens ReportDocument, which is why
                         ' CurrentWorkbookPart, Items and WorksheetPartItem are read
-                        ' again afterwards.
+                        ' again afterwards. It also opens the writer on the new sheet, with
+                        ' Worksheet, the column widths and SheetData started.
                         InsertNewSheetAndUpdateSheetsIndex()
                         WorksheetPartItem = Items(CInt(StartIndex))
-
-                        ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
-                        'Create a new worksheet and write to it
-                        ExcelReportwriter.WriteStartElement(New Worksheet())
-                        ExcelReportwriter.WriteStartElement(New SheetData())
 
                         If IsReportInitialized = False Then
                             IsReportInitialized = True

@@ -259,11 +259,10 @@ Partial Public Class CustomExcelExport
 							ExcelReportwriter.WriteEndElement()
 							ExcelReportwriter.WriteEndElement()
 							ExcelReportwriter.Close()
+							' This also opens the writer on the new sheet, with Worksheet, the
+							' column widths and SheetData started.
 							InsertNewSheetAndUpdateSheetsIndex()
 							WorksheetPartItem = Items(StartIndex)
-							ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
-							ExcelReportwriter.WriteStartElement(New Worksheet())
-							ExcelReportwriter.WriteStartElement(New SheetData())
 							If Not IsReportInitialized Then
 								IsReportInitialized = True
 								Dim rn As DocumentFormat.OpenXml.Spreadsheet.Row = New DocumentFormat.OpenXml.Spreadsheet.Row()

@@ -342,11 +342,10 @@ Partial Public Class CustomExcelExport
                         ExcelReportwriter.WriteEndElement()
                         ExcelReportwriter.WriteEndElement()
                         ExcelReportwriter.Close()
+                        ' This also opens the writer on the new sheet, with Worksheet, the
+                        ' column widths and SheetData started.
                         InsertNewSheetAndUpdateSheetsIndex()
                         WorksheetPartItem = Items.Item(CInt(StartIndex))
-                        ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
-                        ExcelReportwriter.WriteStartElement(New Worksheet())
-                        ExcelReportwriter.WriteStartElement(New SheetData())
                         If Not IsReportInitialized Then
                             IsReportInitialized = True
 

@@ -281,11 +281,10 @@ ColumnScanCompleted:
                         ExcelReportwriter.WriteEndElement()
                         ExcelReportwriter.WriteEndElement()
                         ExcelReportwriter.Close()
+                        ' This also opens the writer on the new sheet, with Worksheet, the
+                        ' column widths and SheetData started.
                         InsertNewSheetAndUpdateSheetsIndex()
                         WorksheetPartItem = Items(CInt(StartIndex))
-                        ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
-                        ExcelReportwriter.WriteStartElement(New Worksheet)
-                        ExcelReportwriter.WriteStartElement(New [SheetData]())
                         ' Continuation sheets repeat only the column headings. The title and
                         ' report header flags are never reset, so those lines appear on the
                         ' first sheet only.
