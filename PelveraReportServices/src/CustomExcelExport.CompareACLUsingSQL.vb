@@ -318,10 +318,10 @@ Partial Public Class CustomExcelExport
                         ' Clearing this flag makes the column-header row be written again at
                         ' the top of the new sheet.
                         IsReportInitialized = False ' reset value after every worksheet
+                        ExcelReportwriter.WriteEndElement() ' the open data row
                         ExcelReportwriter.WriteEndElement() ' SheetData
-                        ExcelReportwriter.WriteEndElement() ' Worksheet
 
-                        'toggle state to Reader and close the ExcelWriter instance
+                        'toggle state to Reader and close the ExcelWriter instance, which ends the Worksheet
                         ExcelReportwriter.Close()
 
                         'create a new ExcelWriter instance based on a new WorksheetPart from the existing Items,
