@@ -318,24 +318,18 @@ Partial Public Class CustomExcelExport
                         ' Clearing this flag makes the column-header row be written again at
                         ' the top of the new sheet.
                         IsReportInitialized = False ' reset value after every worksheet
+                        ExcelReportwriter.WriteEndElement() ' the open data row
                         ExcelReportwriter.WriteEndElement() ' SheetData
-                        ExcelReportwriter.WriteEndElement() ' Worksheet
 
-                        'toggle state to Reader and close the ExcelWriter instance
+                        'toggle state to Reader and close the ExcelWriter instance, which ends the Worksheet
                         ExcelReportwriter.Close()
 
-                        'create a new ExcelWriter instance based on a new WorksheetPart from the existing Items
+                        'create a new ExcelWriter instance based on a new WorksheetPart from the existing Items,
+                        'with the Worksheet, column widths and SheetData elements started
                         InsertNewSheetAndUpdateSheetsIndex()
 
                         'set the internal WorksheetPartItem variable to the WorksheetPart at the given index
                         WorksheetPartItem = Items(CInt(StartIndex))
-
-                        'toggle the state of the ExcelWriter instance
-                        ExcelReportwriter = OpenXmlWriter.Create(WorksheetPartItem)
-
-                        'start the Worksheet and SheetData elements, which have to be written next
-                        ExcelReportwriter.WriteStartElement(New Worksheet())
-                        ExcelReportwriter.WriteStartElement(New SheetData())
                         'For single and multiple account merging (Same folder structure with Different accounts) We need to write Headers for each worksheet
                         If Not IsReportInitialized Then
                             IsReportInitialized = True
