@@ -229,7 +229,7 @@ ErrHandler:
 
                             For Each strVMItem As String In mVMNamesCol
                                 mstrVMName = strVMItem
-                                GetManagementReportForHost(mstrReportDBName)
+                                GetManagementReportforVM(mstrReportDBName)
                             Next
 
                         ElseIf mVMNamesCol.Count < 1 Then
