@@ -126,14 +126,19 @@ Public Class CollectionTests
         End Try
     End Sub
 
-    ' Management actions on each resource level: EXCH01's start delay of 2 minutes 30 seconds is stored in seconds.
+    ' Management actions on each resource level, and on a host for the VMs a schedule lists: EXCH01's start delay
+    ' of 2 minutes 30 seconds is stored in seconds, once.
     <Theory>
-    <InlineData("D", "HV02")>
-    <InlineData("H", "HV02")>
-    <InlineData("V", "HV02/EXCH01")>
-    Public Sub ManagementStoresTheWholeStartDelay(ByVal level As String, ByVal name As String)
-        Assert.Equal("Done", Collect(New VMSummaryInfo, "Summary", "Management", level, name))
+    <InlineData("D", "HV02", "")>
+    <InlineData("H", "HV02", "")>
+    <InlineData("H", "HV02", "EXCH01,FILE01")>
+    <InlineData("V", "HV02/EXCH01", "")>
+    Public Sub ManagementStoresTheWholeStartDelay(ByVal level As String, ByVal name As String, ByVal scheduled As String)
+        Dim report As New VMSummaryInfo
+        If scheduled <> "" Then report.ScheduleVMCollection = scheduled.Split(","c).ToList()
+        Assert.Equal("Done", Collect(report, "Summary", "Management", level, name))
         Assert.Equal({"150 Seconds"}, Rows("select [Automatic Start Delay] from tblManagementInfo where [VM Name]='EXCH01'"))
+        If scheduled <> "" Then Assert.Equal(scheduled.Split(","c), Rows("select [VM Name] from tblManagementInfo"))
     End Sub
 
     ' VM settings are stored one row an attribute, one column a VM, in a table named after the host.
