@@ -141,6 +141,15 @@ Public Class CollectionTests
         If scheduled <> "" Then Assert.Equal(scheduled.Split(","c), Rows("select [VM Name] from tblManagementInfo"))
     End Sub
 
+    ' A host's hard disk summary for the VMs a schedule lists holds each listed VM's disks once, and no other VM's.
+    <Fact>
+    Public Sub HostHardDiskSummaryTakesOnlyTheScheduledVMs()
+        Dim report As Object = UIGlob.CreateObjectForHyperVManager("HardDisk")
+        report.ScheduleVMCollection = New List(Of String) From {"EXCH01", "FILE01"}
+        Assert.Equal("Done", Collect(report, "HardDisk", "Summary", "H", "HV02"))
+        Assert.Equal({"EXCH01", "FILE01"}, Rows("select [VM Name] from tblHardDiskInfo"))
+    End Sub
+
     ' VM settings are stored one row an attribute, one column a VM, in a table named after the host.
     <Fact>
     Public Sub VMSettingsAreCollectedAsAttributeRowsOfTheHost()

@@ -157,14 +157,14 @@ ErrGetDllMachineList:
                 If IS_RESOURCE_DOMAIN Then
                     GetHardDiskInfo(miScanOption, mstrReportDBName)
                 ElseIf IS_RESOURCE_HOST Then
-                    ' A schedule list with entries overwrites mstrVMName with each name in turn,
-                    ' and mstrVMName keeps the last name afterwards. A Nothing or empty list
+                    ' A schedule list with entries collects each listed VM in turn through
+                    ' mstrVMName, which keeps the last name afterwards. A Nothing or empty list
                     ' collects the whole host.
                     If Not IsNothing(mcolScheduleVMCollection) Then
                         If mcolScheduleVMCollection.Count >= 1 Then
                             For Each vmName As String In mcolScheduleVMCollection
                                 mstrVMName = vmName
-                                GetHardDiskInfoforHost(mstrReportDBName)
+                                GetHardDiskInfoforVM(mstrReportDBName)
                             Next
                         Else
                             GetHardDiskInfoforHost(mstrReportDBName)
