@@ -5,7 +5,8 @@ Partial Public Class DataHandler
 	
 	''' <summary>
 	''' Makes sure the database for the named resource is ready. An existing settings database
-	''' (Filter, CustomView, CustomReport, Favorites or Schedule) is passed to SeedDefaultSettings and kept. Any
+	''' (Filter, CustomView, CustomReport, Favorites or Schedule) is passed to SeedDefaultSettings and kept, and an
+	''' existing DomainList or ServerList file is kept as it is. Any
 	''' other name, or a missing file, gets a new file with the tables that name needs. Returns
 	''' False only when CreateMDB reports failure. Errors after that point are swallowed by the
 	''' handler, so True does not prove that every table exists.
@@ -38,9 +39,6 @@ Partial Public Class DataHandler
 					' connection string is used for the new file below.
 					LObj_Conn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DbName(AStr_Resource))
 					
-					' DomainList and ServerList also open the existing file here, but this inner
-					' Select has no case for them. They skip the reuse exit and go on to the
-					' creation step below.
 					Select Case AStr_Resource
 						Case "Filter", "CustomView", "CustomReport", "Favorites", "Schedule"
 							If Len(Trim(Dir(DbName(AStr_Resource), FileAttribute.Normal))) Then
@@ -53,6 +51,11 @@ Partial Public Class DataHandler
 								LObj_Conn = Nothing
 								Exit Function
 							End If
+						Case Else
+							' An existing DomainList or ServerList file is kept as it is.
+							LObj_Conn.Close()
+							LObj_Conn = Nothing
+							Exit Function
 					End Select
 				End If
 			Case Else
