@@ -8,13 +8,12 @@ Partial Public Class DataHandler
 	''' (Filter, CustomView, CustomReport, Favorites or Schedule) is passed to SeedDefaultSettings and kept, and an
 	''' existing DomainList or ServerList file is kept as it is. Any
 	''' other name, or a missing file, gets a new file with the tables that name needs. Returns
-	''' False only when CreateMDB reports failure. Errors after that point are swallowed by the
-	''' handler, so True does not prove that every table exists.
+	''' False when CreateMDB, the open or any table creation fails.
 	''' </summary>
 	Public Function CheckDb(ByVal AStr_Resource As String) As Boolean
 		
-		' Every error goes to ErrHandler, which resumes at the next statement, so a failing step
-		' never stops the steps after it.
+		' Every error goes to ErrHandler, which sets the result to False and resumes at the next
+		' statement, so a failing step never stops the steps after it.
 		On Error GoTo ErrHandler
 		Dim LObj_Conn As Object
 		
@@ -44,8 +43,10 @@ Partial Public Class DataHandler
 							If Len(Trim(Dir(DbName(AStr_Resource), FileAttribute.Normal))) Then
 								' An existing settings file is handed to SeedDefaultSettings and the function
 								' returns. None of the Create Table statements below run against
-								' it.
+								' it. A failed seed does not fail the check.
+								On Error Resume Next
 								SeedDefaultSettings(LObj_Conn)
+								On Error GoTo ErrHandler
 								
 								LObj_Conn.Close()
 								LObj_Conn = Nothing
@@ -61,12 +62,12 @@ Partial Public Class DataHandler
 			Case Else
 		End Select
 		
-		' From here on the result is False until the tables have been sent, so a CreateMDB failure
-		' is reported as False.
+		' A CreateMDB failure is reported as False.
 		CheckDb = False
 		
 		' Tables are only created after CreateMDB reports success for this path.
 		If Not modGlob.CreateMDB(DbName(AStr_Resource)) Then Exit Function
+		CheckDb = True
 		
 		LObj_Conn = CreateObject("ADODB.Connection")
 		LObj_Conn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DbName(AStr_Resource))
@@ -108,8 +109,10 @@ Partial Public Class DataHandler
 				
 				' On a new file, SeedDefaultSettings runs before the tables below exist, so whatever it does
 				' cannot touch them. On the reuse path above it runs on the whole existing file
-				' instead.
+				' instead. As there, a failed seed does not fail the check.
+				On Error Resume Next
 				SeedDefaultSettings(LObj_Conn)
+				On Error GoTo ErrHandler
 				
 				LObj_Conn.execute("Create table [tblPrimaryKeyList] ([Report Name] Text(255),[Report Category] Text(255),[Key1] Text(255),[Key2] Text(255),[Key3] Text(255),[Key4] Text(255),[Key5] Text(255),[Key6] Text(255),[Key7] Text(255))", , adExecuteNoRecords)
 				LObj_Conn.execute("Create table [tblArchiveList] ([ArchiveName] Text(255),[ReportName] Text(255),[ServerReportName] Text(255),[ExportPath] Text(255),[ReportCategory] Text(255),[ArchivedDate] Text(255),[ArchivedTime] Text(255))", , adExecuteNoRecords)
@@ -295,15 +298,15 @@ Partial Public Class DataHandler
 		
 		' Reached even when statements above failed, because the handler resumes after each error.
 		LObj_Conn.Close()
-		CheckDb = True
 		Exit Function
 		
-' Err.Description is read, and Resume Next continues with the statement after the one that failed.
-' No error is passed to the caller. For example, if Open fails, every Execute after it fails too
-' and the function still returns True.
+' Err.Description is read, the result is set to False, and Resume Next continues with the
+' statement after the one that failed. For example, if Open fails, every Execute after it fails
+' too and the function returns False.
 ErrHandler: 
 		Dim LStr_Err As String
 		LStr_Err = Err.Description
+		CheckDb = False
 		Resume Next
 		
 	End Function
