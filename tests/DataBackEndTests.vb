@@ -71,6 +71,12 @@ Public Class DataBackEndTests
         mGlob.CloseConnection(cn)
         Assert.True(handler.CheckDb("Schedule"))
         Assert.True(mGlob.HasData("Select * from tblScheduleMain where TaskName='Nightly'", handler.DbName("Schedule")))
+        ' So is the list database; a settings file that cannot be opened is a failure.
+        AddServer("CONTOSO", "HV01")
+        Assert.True(handler.CheckDb("DomainList"))
+        Assert.True(mGlob.HasData("Select * from [tblServers] where [Host Name]='HV01'", db))
+        IO.File.WriteAllText(IO.Path.Combine(folder, "HyperVInfo.src"), "not a database")
+        Assert.False(handler.CheckDb("Schedule"))
     End Sub
 
     <Fact>
