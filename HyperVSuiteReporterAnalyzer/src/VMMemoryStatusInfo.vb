@@ -12,7 +12,7 @@ Imports Hyper_V_Suite_Common
 ''' Report component for virtual machine memory status. COM clients create it through this ProgId,
 ''' which differs from the class name. Every query it builds assumes the tab category is "Summary".
 ''' </summary>
-<ProgId("VmCurrentStatusInfo_NET.VmCurrentStatusInfo")> Public Class VMMemoryStatusInfo
+<ProgId("VmCurrentStatusInfo_NET.VMMemoryStatusInfo")> Public Class VMMemoryStatusInfo
     '** Report ClassName
     Const MODULE_NAME As String = "VmMemoryStatusInfo"
     '** GlobalObject

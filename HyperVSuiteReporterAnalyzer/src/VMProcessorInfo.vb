@@ -4,7 +4,7 @@ Imports Hyper_V_Suite_Common
 ''' <summary>
 ''' ProgId exposes the class to COM callers under this name.
 ''' </summary>
-<ProgId("VmSummaryInfo_NET.VmSummaryInfo")> _
+<ProgId("VmSummaryInfo_NET.VMProcessorInfo")> _
 Public Class VMProcessorInfo
     Private Const mstrModuleName As String = "VmProcessorInfo"
     Dim m_dh As DataHandler

@@ -14,7 +14,7 @@ Imports Hyper_V_Suite_Reporter_Analyzer.ReportCustomizer
 ''' <summary>
 ''' COM clients create this class by the ProgId given here, not by its class name.
 ''' </summary>
-<ProgIdAttribute("VmCurrentStatusInfo_NET.VmCurrentStatusInfo")> _
+<ProgIdAttribute("VmCurrentStatusInfo_NET.VMReplicationStatusInfo")> _
 Public Class VMReplicationStatusInfo
     Private Const C_MODULE = "VMReplicationStatusInfo"
     Private mobj_DataHandler As DataHandler

@@ -9,7 +9,7 @@ Imports Hyper_V_Suite_Common
 ''' Builds the snapshot report queries for the category on the data handler's tab, and runs
 ''' collection for the current domain, host or VM scope. Exposed to COM under the ProgId below.
 ''' </summary>
-<System.Runtime.InteropServices.ProgId("VmCurrentStatusInfo_NET.VmCurrentStatusInfo")> Public Class VMSnapshotsInfo
+<System.Runtime.InteropServices.ProgId("VmCurrentStatusInfo_NET.VMSnapshotsInfo")> Public Class VMSnapshotsInfo
     Const cn As String = "VmSnapshotsInfo"
 	Private mGobj_DataHandler As DataHandler
 	Private mConnectionManagerObj As Object

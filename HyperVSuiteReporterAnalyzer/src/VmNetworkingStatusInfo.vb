@@ -3,7 +3,7 @@ Imports Hyper_V_Suite_Common
 ''' <summary>
 ''' Registers the class for COM callers under this ProgId.
 ''' </summary>
-<System.Runtime.InteropServices.ProgId("VmCurrentStatusInfo_NET.VmCurrentStatusInfo")> _
+<System.Runtime.InteropServices.ProgId("VmCurrentStatusInfo_NET.VMNetworkingStatusInfo")> _
 Public Class VMNetworkingStatusInfo
     Private Const msclsName = "VmNetworkingStatusInfo"
     Private obj_DataHandler As DataHandler
