@@ -79,6 +79,19 @@ Public Class DataBackEndTests
         Assert.False(handler.CheckDb("Schedule"))
     End Sub
 
+    ' A COM client gets each report class by its own ProgId.
+    <Theory>
+    <InlineData("VmCurrentStatusInfo_NET.VmCurrentStatusInfo", "VMCurrentStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMNetworkingStatusInfo", "VMNetworkingStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMMemoryStatusInfo", "VMMemoryStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMReplicationStatusInfo", "VMReplicationStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMSnapshotsInfo", "VMSnapshotsInfo")>
+    <InlineData("VmSummaryInfo_NET.VmSummaryInfo", "VMSummaryInfo")>
+    <InlineData("VmSummaryInfo_NET.VMProcessorInfo", "VMProcessorInfo")>
+    Public Sub ReportClassesAreCreatedByTheirOwnProgId(ByVal progId As String, ByVal className As String)
+        Assert.Equal(className, CreateObject(progId).GetType().Name)
+    End Sub
+
     <Fact>
     Public Sub RequiredComponentsCheckFindsTheDataComponents()
         ' A failed check shows a message box: it is closed and shows up as a failure.
