@@ -278,7 +278,7 @@ Module DirectoryHelper
             ' Runs after the export step whether or not that step threw.
             objReportExporter.EndCustomExportprocess(objCustomFormat, Legends)
             blnReturn = True
-            Windows.Forms.Cursor.Current = Cursors.WaitCursor
+            Windows.Forms.Cursor.Current = Cursors.Default
         Catch ex As Exception
             WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
             blnReturn = False
@@ -344,7 +344,7 @@ Module DirectoryHelper
             End Try
             objReportExporter.EndCustomExportprocess(objCustomFormat, Legends)
             blnReturn = True
-            Windows.Forms.Cursor.Current = Cursors.WaitCursor
+            Windows.Forms.Cursor.Current = Cursors.Default
         Catch ex As Exception
             WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
             blnReturn = False
@@ -409,7 +409,7 @@ Module DirectoryHelper
             End Try
             objReportExporter.EndCustomExportprocess(objCustomFormat, Legends)
             blnReturn = True
-            Windows.Forms.Cursor.Current = Cursors.WaitCursor
+            Windows.Forms.Cursor.Current = Cursors.Default
         Catch ex As Exception
             WriteToLogFile(ModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
             blnReturn = False
