@@ -48,6 +48,8 @@ Public Class MailerTests
         Try
             Dim received = Threading.Tasks.Task.Run(Function() ScheduledRunnerTests.ReceiveMails(listener))
             Assert.Equal(EMailStaus.Success, NewMailer().SendMailInScheduleModeUsingMDB("admin@hvlab.test", "VM Summary", "The report is attached.", "CSV", True, "SELECT * FROM tblVMSummary", db, "", False, Nothing, "Attributes", Nothing, Nothing, Nothing, False, Nothing, "", "", Nothing))
+            ' The export leaves the cursor reset, not on wait.
+            Assert.Equal(Cursors.Default, Cursor.Current)
             listener.Stop()
             Assert.True(received.Wait(30000))
             Dim lines As String() = Assert.Single(received.Result).Split({vbCrLf, vbLf}, StringSplitOptions.None)
