@@ -71,6 +71,25 @@ Public Class DataBackEndTests
         mGlob.CloseConnection(cn)
         Assert.True(handler.CheckDb("Schedule"))
         Assert.True(mGlob.HasData("Select * from tblScheduleMain where TaskName='Nightly'", handler.DbName("Schedule")))
+        ' So is the list database; a settings file that cannot be opened is a failure.
+        AddServer("CONTOSO", "HV01")
+        Assert.True(handler.CheckDb("DomainList"))
+        Assert.True(mGlob.HasData("Select * from [tblServers] where [Host Name]='HV01'", db))
+        IO.File.WriteAllText(IO.Path.Combine(folder, "HyperVInfo.src"), "not a database")
+        Assert.False(handler.CheckDb("Schedule"))
+    End Sub
+
+    ' A COM client gets each report class by its own ProgId.
+    <Theory>
+    <InlineData("VmCurrentStatusInfo_NET.VmCurrentStatusInfo", "VMCurrentStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMNetworkingStatusInfo", "VMNetworkingStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMMemoryStatusInfo", "VMMemoryStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMReplicationStatusInfo", "VMReplicationStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMSnapshotsInfo", "VMSnapshotsInfo")>
+    <InlineData("VmSummaryInfo_NET.VmSummaryInfo", "VMSummaryInfo")>
+    <InlineData("VmSummaryInfo_NET.VMProcessorInfo", "VMProcessorInfo")>
+    Public Sub ReportClassesAreCreatedByTheirOwnProgId(ByVal progId As String, ByVal className As String)
+        Assert.Equal(className, CreateObject(progId).GetType().Name)
     End Sub
 
     <Fact>
