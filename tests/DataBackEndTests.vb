@@ -79,17 +79,26 @@ Public Class DataBackEndTests
         Assert.False(handler.CheckDb("Schedule"))
     End Sub
 
-    ' A COM client gets each report class by its own ProgId.
+    ' A COM client gets each report class (007) and collector (010) by its own ProgId.
     <Theory>
-    <InlineData("VmCurrentStatusInfo_NET.VmCurrentStatusInfo", "VMCurrentStatusInfo")>
-    <InlineData("VmCurrentStatusInfo_NET.VMNetworkingStatusInfo", "VMNetworkingStatusInfo")>
-    <InlineData("VmCurrentStatusInfo_NET.VMMemoryStatusInfo", "VMMemoryStatusInfo")>
-    <InlineData("VmCurrentStatusInfo_NET.VMReplicationStatusInfo", "VMReplicationStatusInfo")>
-    <InlineData("VmCurrentStatusInfo_NET.VMSnapshotsInfo", "VMSnapshotsInfo")>
-    <InlineData("VmSummaryInfo_NET.VmSummaryInfo", "VMSummaryInfo")>
-    <InlineData("VmSummaryInfo_NET.VMProcessorInfo", "VMProcessorInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VmCurrentStatusInfo", "Hyper_V_Suite_Reporter_Analyzer.VMCurrentStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMNetworkingStatusInfo", "Hyper_V_Suite_Reporter_Analyzer.VMNetworkingStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMMemoryStatusInfo", "Hyper_V_Suite_Reporter_Analyzer.VMMemoryStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMReplicationStatusInfo", "Hyper_V_Suite_Reporter_Analyzer.VMReplicationStatusInfo")>
+    <InlineData("VmCurrentStatusInfo_NET.VMSnapshotsInfo", "Hyper_V_Suite_Reporter_Analyzer.VMSnapshotsInfo")>
+    <InlineData("VmSummaryInfo_NET.VmSummaryInfo", "Hyper_V_Suite_Reporter_Analyzer.VMSummaryInfo")>
+    <InlineData("VmSummaryInfo_NET.VMProcessorInfo", "Hyper_V_Suite_Reporter_Analyzer.VMProcessorInfo")>
+    <InlineData("VMSettingsInfo_NET.VMSettingsInfo", "Hyper_V_Suite_Reporter_Analyzer.VMSettingsInfo")>
+    <InlineData("ComputerStatusInfo_NET.ComputerStatusInfo", "Hyper_V_Suite_Reporter_DataCom.VMCurrentStatusInfo")>
+    <InlineData("ComputerStatusInfo_NET.VMNetworkingStatusInfo", "Hyper_V_Suite_Reporter_DataCom.VMNetworkingStatusInfo")>
+    <InlineData("ComputerStatusInfo_NET.VMMemoryStatusInfo", "Hyper_V_Suite_Reporter_DataCom.VMMemoryStatusInfo")>
+    <InlineData("ComputerStatusInfo_NET.VMReplicationStatusInfo", "Hyper_V_Suite_Reporter_DataCom.VMReplicationStatusInfo")>
+    <InlineData("ComputerStatusInfo_NET.VMSnapshotsInfo", "Hyper_V_Suite_Reporter_DataCom.VMSnapshotsInfo")>
+    <InlineData("ComputerStatusInfo_NET.VMSummaryInfo", "Hyper_V_Suite_Reporter_DataCom.VMSummaryInfo")>
+    <InlineData("ComputerStatusInfo_NET.VMProcessorInfo", "Hyper_V_Suite_Reporter_DataCom.VMProcessorInfo")>
+    <InlineData("ComputerStatusInfo_NET.VMSettingsInfo", "Hyper_V_Suite_Reporter_DataCom.VMSettingsInfo")>
     Public Sub ReportClassesAreCreatedByTheirOwnProgId(ByVal progId As String, ByVal className As String)
-        Assert.Equal(className, CreateObject(progId).GetType().Name)
+        Assert.Equal(className, CreateObject(progId).GetType().FullName)
     End Sub
 
     <Fact>

@@ -12,7 +12,7 @@ Namespace Hyper_V_Suite_Reporter_DataCom
 ''' progress dialog. PrepareReport gathers VM memory settings per domain, host or VM and records the
 ''' collection status. Settings reach it through write-only properties and shared fields.
 ''' </summary>
-<System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.ComputerStatusInfo")> _
+<System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.VMMemoryStatusInfo")> _
 Public Class VMMemoryStatusInfo
     Inherits Hyper_V_Suite_Common.DataCollectionBase
 

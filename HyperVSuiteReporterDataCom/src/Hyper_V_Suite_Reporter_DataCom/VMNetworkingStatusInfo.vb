@@ -6,7 +6,7 @@ Namespace Hyper_V_Suite_Reporter_DataCom
 ''' The name COM clients use to create this class. Callers that create it by that name depend on it
 ''' staying the same.
 ''' </summary>
-<System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.ComputerStatusInfo")> _
+<System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.VMNetworkingStatusInfo")> _
 Public Class VMNetworkingStatusInfo
     Inherits DataCollectionBase
 

@@ -10,7 +10,7 @@ Namespace Hyper_V_Suite_Reporter_DataCom
 ''' The class collects processor data for the Summary, NUMA Topology and Configuration tabs, for a
 ''' domain, a profile, one host or one VM.
 ''' </summary>
-<ProgId("ComputerStatusInfo_NET.ComputerStatusInfo")>
+<ProgId("ComputerStatusInfo_NET.VMProcessorInfo")>
 Public Class VMProcessorInfo
     Inherits DataCollectionBase
 

@@ -13,7 +13,7 @@ Namespace Hyper_V_Suite_Reporter_DataCom
 ''' <summary>
 ''' The ProgId lets COM clients create this class by that name, which differs from the class name.
 ''' </summary>
-<ProgId("ComputerStatusInfo_NET.ComputerStatusInfo")> _
+<ProgId("ComputerStatusInfo_NET.VMReplicationStatusInfo")> _
 Public Class VMReplicationStatusInfo
     Inherits Hyper_V_Suite_Common.DataCollectionBase
 

@@ -11,7 +11,7 @@ Namespace Hyper_V_Suite_Reporter_DataCom
     ''' <summary>
     ''' The COM ProgId under which this class is registered for late-bound callers.
     ''' </summary>
-    <System.Runtime.InteropServices.ProgId("VMSettingsInfo_NET.VMSettingsInfo")> _
+    <System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.VMSettingsInfo")> _
     Public Class VMSettingsInfo
         Inherits Hyper_V_Suite_Common.DataCollectionBase
 

@@ -3,7 +3,7 @@ Imports System.Management
 Imports HyperVMonitoring
 Namespace Hyper_V_Suite_Reporter_DataCom
 
-    <ProgId("ComputerStatusInfo_NET.ComputerStatusInfo")>
+    <ProgId("ComputerStatusInfo_NET.VMSnapshotsInfo")>
     Partial Public Class VMSnapshotsInfo
         Inherits Hyper_V_Suite_Common.DataCollectionBase
 

@@ -7,7 +7,7 @@ Namespace Hyper_V_Suite_Reporter_DataCom
 ''' <summary>
 ''' Registers the class for COM creation under this ProgId.
 ''' </summary>
-<System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.ComputerStatusInfo")> _
+<System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.VMSummaryInfo")> _
 Public Class VMSummaryInfo
     Inherits DataCollectorBase
 
