@@ -374,7 +374,7 @@ ex:
             objSqlDataReader.Close()
             objSqlcon.Close()
 
-            Cursor.Current = Cursors.WaitCursor
+            Cursor.Current = Cursors.Default
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number.ToString(), ex.Message, MODULE_NAME, "ExportReportsInteractivewithSQL")
