@@ -157,7 +157,7 @@ Partial Public Module mGlob
                     If Not blnBindingFound AndAlso .GFrm.IsCancelled Then
                         If (ADConnectionManager.EnumerationMode = ServerEnumeration.ActiveDirectory) Then
                             EnumCols = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & strDomain & "'"
-                            If Not HasData(EnumCols, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))) Then
+                            If Not HasData(EnumCols, IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))) Then
                                 ADCs1 = GetWMITables(.GStr_Resource, .GStr_Tab, "")
                                 If (ADConnectionManager.BackEndDatabase = DatabaseOption.MDB) Then
                                     For Each ADComputerTableName In ADCs1

@@ -195,7 +195,7 @@ Partial Public Module mGlob
                             ' An empty time stamp is passed for the prefix here. The
                             ' pre-collection check above passes Gstr_TableTimeStamp instead.
                             strServersQuery = "Select * from [" & GetSQLTablesPrefixName(.GStr_Resource, "") & "tblADServers] where [Domain Name]='" & Replace(strDomain1, "'", "''") & "'"
-                            Dim strFile As String = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.SQL, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))
+                            Dim strFile As String = IIf(ADConnectionManager.BackEndDatabase = DatabaseOption.MDB, CurrentPath("HyperVMain.lst", True), .SingleSQLDbName("."))
                             If Not HasData(strServersQuery, strFile) Then
                                 Dim arrJunktables() As String
                                 arrJunktables = GetWMITables(.GStr_Resource, .GStr_Tab, "")
