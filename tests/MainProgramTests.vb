@@ -146,4 +146,62 @@ Public Class MainProgramTests
         Assert.Equal(0, dialog.lbConditions.Items.Count)
         Assert.Equal("&Add to Filter", dialog.cbnAdd0.Text)
     End Sub
+
+    ' A report on a VM or on a domain whose connection dialog the user cancels leaves the host chosen before it.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub ReportKeepsTheChosenHost(ByVal vmReport As Boolean)
+        OpenReport()
+        UIGlob.GObj_DataHandler.GFrm = New ReportWindow
+        Answered(Function()
+                     If vmReport Then UIGlob.GenerateReportForVM(False, False, "", "") Else UIGlob.ShowReport(False, False, "", "")
+                     Return True
+                 End Function)
+        Assert.Equal("HV01", UIGlob.GObj_DataHandler.GStr_Host)
+    End Sub
+
+    ' WEB01's Advanced Features report is collected, then shown again from its stored result in a cancelled window,
+    ' under Active Directory enumeration with the domain's hosts in HyperVMain.lst of the data folder: its rows stay.
+    <Fact>
+    Public Sub VMReportShownAgainKeepsTheDomainsRows()
+        OpenReport()
+        Dim dataPath As String = mGlob.CommonAppDataPath
+        mGlob.CommonAppDataPath = folder
+        ProductConfiguration.ConfigurationManager.ProductConfig.CommonAppPath = folder
+        ProductConfiguration.ConfigurationManager.Serialize()
+        ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory
+        ADConnectionManager.SaveInConnectionTable(Nothing, "HVLAB", "hvlab.test", 0, False, "HVLAB\Administrator", False, "Connected", "HvLab#2024", True)
+        mVariables.IS_RESOURCE_VM = True
+        Dim window As New ReportWindow
+        With UIGlob.GObj_DataHandler
+            .GStr_Path = mGlob.CurrentPath("", True)
+            .GStr_Resource = "Networking"
+            .GStr_Tab = "Advanced Features"
+            IO.Directory.CreateDirectory(.GStr_Path)
+            .CheckDb(".")
+            .CheckDb("ServerList")
+            .GStr_Domain = "HVLAB"
+            .Gstr_VM = "WEB01"
+            .GstrCustomDomainName = "HVLAB"
+            .GFrm = window
+        End With
+        Try
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & mGlob.CurrentPath("HyperVMain.lst", True))
+            cn.Execute("insert into tblADServers values ('HVLAB','HV01','Member')")
+            cn.Close()
+            UIGlob.GenerateReportForVM(False, True, "", "")
+            window.IsCancelled = True
+            UIGlob.GenerateReportForVM(False, False, "", "")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & UIGlob.GObj_DataHandler.DbName("."))
+            Dim rs As Object = cn.Execute("select [VM Name] from tblAdvancedFeatures where [Domain Name]='HVLAB'")
+            Assert.False(rs.EOF)
+            cn.Close()
+        Finally
+            ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService
+            mVariables.IS_RESOURCE_VM = False
+            mGlob.CommonAppDataPath = dataPath
+        End Try
+    End Sub
 End Class
