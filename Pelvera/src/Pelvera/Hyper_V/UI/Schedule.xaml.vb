@@ -107,6 +107,7 @@ Partial Public Class Schedule
         Dim oTaskSummaries As ObservableCollection(Of SummaryItem)
         Dim strExportFolder As String
         Dim strTaskProperty As String = String.Empty
+        Dim blnRSOpened As Boolean
         Me.Cursor = Cursors.Wait
 
         LoadTaskProperties(hostName)
@@ -122,17 +123,17 @@ Partial Public Class Schedule
             OpenConnection(objConn, GObj_DataHandler.DbName("Schedule"))
             ' Access uses the plain table name. SQL Server prefixes it with the tables name and
             ' the GetTableResName result.
-            OpenRecordSet(objRS, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [tblScheduledReports]" & _
+            blnRSOpened = OpenRecordSet(objRS, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [tblScheduledReports]" & _
                           " where TaskName=" & Quotes(hostName) & " order by [Report Name]", objConn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
         ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             If OpenDBConnectionEx(objConn, GObj_DataHandler.SingleSQLDbName("Schedule")) = True Then
                 strTaskProperty = GObj_DataHandler.GetTableResName("Schedule")
-                OpenRecordsetEx(objConn, objRS, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [" & ADConnectionManager.GetSQLTablesName() & strTaskProperty & "tblScheduledReports]" & _
+                blnRSOpened = OpenRecordsetEx(objConn, objRS, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [" & ADConnectionManager.GetSQLTablesName() & strTaskProperty & "tblScheduledReports]" & _
                                 " where TaskName=" & Quotes(hostName) & " order by [Report Name]")
             End If
         End If
         oTaskSummaries = New ObservableCollection(Of SummaryItem)
-        Do While Not objRS.EOF
+        Do While blnRSOpened AndAlso Not objRS.EOF
             oTaskSummary = New SummaryItem
             If Not IsDBNull(objRS("Report Name").value) Then
                 oTaskSummary.ReportName = objRS("Report Name").Value
