@@ -234,6 +234,7 @@ Partial Public Class Schedule
         Dim oScheduleItem As ScheduleItem
         Dim oScheduleItems As ObservableCollection(Of ScheduleItem)
         Dim strTaskString As String = String.Empty
+        Dim blnRSOpened As Boolean
         DisplayList.ItemsSource = Nothing
         Me.Cursor = Cursors.Wait
         DisplayList.Visibility = System.Windows.Visibility.Visible
@@ -253,18 +254,18 @@ Partial Public Class Schedule
             objConn1 = CreateObject("ADODB.Connection")
             objRS1 = CreateObject("ADODB.Recordset")
             OpenConnection(objConn1, GObj_DataHandler.DbName("Schedule"))
-            OpenRecordSet(objRS1, "Select * From tblScheduleMain", objConn1, _
+            blnRSOpened = OpenRecordSet(objRS1, "Select * From tblScheduleMain", objConn1, _
                           CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
         ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             ' Not (... = False) reads as "the connection opened".
             If Not OpenDBConnectionEx(objConn1, GObj_DataHandler.SingleSQLDbName("Schedule")) = False Then
                 strTaskString = GObj_DataHandler.GetTableResName("Schedule")
-                OpenRecordsetEx(objConn1, objRS1, "Select * From [" & ADConnectionManager.GetSQLTablesName() & strTaskString & "tblScheduleMain]")
+                blnRSOpened = OpenRecordsetEx(objConn1, objRS1, "Select * From [" & ADConnectionManager.GetSQLTablesName() & strTaskString & "tblScheduleMain]")
             End If
 
         End If
         oScheduleItems = New ObservableCollection(Of ScheduleItem)
-        Do While Not objRS1.EOF
+        Do While blnRSOpened AndAlso Not objRS1.EOF
             ' Cleared per row so an error from one task does not make the next task look missing.
             Err.Clear()
             Dim blnIsComputerValid As Boolean
