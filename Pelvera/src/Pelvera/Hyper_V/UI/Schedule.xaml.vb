@@ -347,6 +347,7 @@ Partial Public Class Schedule
         Dim strTaskString As String = String.Empty
         Dim arrTasks As List(Of String) = New List(Of String)
         Dim blnResult As Boolean
+        Dim blnRSOpened As Boolean
         Dim intTaskCounter As Integer
         Dim objMgr As Object
         Dim objTask As Object
@@ -366,17 +367,17 @@ Partial Public Class Schedule
             objConn = CreateObject("ADODB.Connection")
             objRS = CreateObject("ADODB.Recordset")
             OpenConnection(objConn, GObj_DataHandler.DbName("Schedule"))
-            OpenRecordSet(objRS, "Select * From tblScheduleMain", objConn, _
+            blnRSOpened = OpenRecordSet(objRS, "Select * From tblScheduleMain", objConn, _
                           CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
         ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             If Not OpenDBConnectionEx(objConn, GObj_DataHandler.SingleSQLDbName("Schedule")) = False Then
                 strTaskString = GObj_DataHandler.GetTableResName("Schedule")
-                OpenRecordsetEx(objConn, objRS, "Select * From [" & ADConnectionManager.GetSQLTablesName() & strTaskString & "tblScheduleMain]")
+                blnRSOpened = OpenRecordsetEx(objConn, objRS, "Select * From [" & ADConnectionManager.GetSQLTablesName() & strTaskString & "tblScheduleMain]")
             End If
 
         End If
         intTaskCounter = 0
-        Do While Not objRS.EOF
+        Do While blnRSOpened AndAlso Not objRS.EOF
             ' The scan ends at the first task name already added. Rows after a repeat are not
             ' read, even ones with new names.
             If arrTasks.Contains(objRS("TaskName").Value) Then
