@@ -552,9 +552,9 @@ ErrorHandler:
             If Hostlist.ContainsKey(chkList.Content) Then
                 Hostlist.Remove(chkList.Content)
             End If
-            ' Unchecking any VM also removes its host from HostsDomain, whatever state the host
-            ' checkbox is in.
-            If HostsDomain.ContainsKey(hostName) Then
+            ' The host leaves HostsDomain only when neither its own checkbox nor another of its
+            ' VMs is still ticked.
+            If HostsDomain.ContainsKey(hostName) AndAlso Not Hostlist.ContainsKey(hostName) AndAlso Not Hostlist.ContainsValue(hostName) Then
                 HostsDomain.Remove(hostName)
             End If
 
@@ -610,7 +610,8 @@ ErrorHandler:
             If Hostlist.ContainsKey(chkList.Content) Then
                 Hostlist.Remove(hostName)
             End If
-            If HostsDomain.ContainsKey(hostName) Then
+            ' A host with a VM still ticked stays in HostsDomain.
+            If HostsDomain.ContainsKey(hostName) AndAlso Not Hostlist.ContainsValue(hostName) Then
                 HostsDomain.Remove(hostName)
             End If
         End If
