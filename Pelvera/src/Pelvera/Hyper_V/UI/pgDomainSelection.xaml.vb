@@ -1075,6 +1075,9 @@ ErrorHandler:
 
     Public Sub RefreshDomain()
         RootNode.Items.Clear()
+        ' The tree is rebuilt unchecked, so the selections made in the old tree go with it.
+        Hostlist.Clear()
+        HostsDomain.Clear()
         DomainList.Clear()
         If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
 
@@ -1134,6 +1137,8 @@ ErrorHandler:
             EnterpriseTreeView.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
 
             tvItem.Items.Clear()
+            Hostlist.Clear()
+            HostsDomain.Clear()
             Dim stkPnlDomain As New StackPanel
             stkPnlDomain.Orientation = Controls.Orientation.Horizontal
             stkPnlDomain.Height = 15
