@@ -107,6 +107,7 @@ Partial Public Class Schedule
         Dim oTaskSummaries As ObservableCollection(Of SummaryItem)
         Dim strExportFolder As String
         Dim strTaskProperty As String = String.Empty
+        Dim blnRSOpened As Boolean
         Me.Cursor = Cursors.Wait
 
         LoadTaskProperties(hostName)
@@ -122,17 +123,17 @@ Partial Public Class Schedule
             OpenConnection(objConn, GObj_DataHandler.DbName("Schedule"))
             ' Access uses the plain table name. SQL Server prefixes it with the tables name and
             ' the GetTableResName result.
-            OpenRecordSet(objRS, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [tblScheduledReports]" & _
+            blnRSOpened = OpenRecordSet(objRS, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [tblScheduledReports]" & _
                           " where TaskName=" & Quotes(hostName) & " order by [Report Name]", objConn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
         ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             If OpenDBConnectionEx(objConn, GObj_DataHandler.SingleSQLDbName("Schedule")) = True Then
                 strTaskProperty = GObj_DataHandler.GetTableResName("Schedule")
-                OpenRecordsetEx(objConn, objRS, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [" & ADConnectionManager.GetSQLTablesName() & strTaskProperty & "tblScheduledReports]" & _
+                blnRSOpened = OpenRecordsetEx(objConn, objRS, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [" & ADConnectionManager.GetSQLTablesName() & strTaskProperty & "tblScheduledReports]" & _
                                 " where TaskName=" & Quotes(hostName) & " order by [Report Name]")
             End If
         End If
         oTaskSummaries = New ObservableCollection(Of SummaryItem)
-        Do While Not objRS.EOF
+        Do While blnRSOpened AndAlso Not objRS.EOF
             oTaskSummary = New SummaryItem
             If Not IsDBNull(objRS("Report Name").value) Then
                 oTaskSummary.ReportName = objRS("Report Name").Value
@@ -233,6 +234,7 @@ Partial Public Class Schedule
         Dim oScheduleItem As ScheduleItem
         Dim oScheduleItems As ObservableCollection(Of ScheduleItem)
         Dim strTaskString As String = String.Empty
+        Dim blnRSOpened As Boolean
         DisplayList.ItemsSource = Nothing
         Me.Cursor = Cursors.Wait
         DisplayList.Visibility = System.Windows.Visibility.Visible
@@ -252,18 +254,18 @@ Partial Public Class Schedule
             objConn1 = CreateObject("ADODB.Connection")
             objRS1 = CreateObject("ADODB.Recordset")
             OpenConnection(objConn1, GObj_DataHandler.DbName("Schedule"))
-            OpenRecordSet(objRS1, "Select * From tblScheduleMain", objConn1, _
+            blnRSOpened = OpenRecordSet(objRS1, "Select * From tblScheduleMain", objConn1, _
                           CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
         ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             ' Not (... = False) reads as "the connection opened".
             If Not OpenDBConnectionEx(objConn1, GObj_DataHandler.SingleSQLDbName("Schedule")) = False Then
                 strTaskString = GObj_DataHandler.GetTableResName("Schedule")
-                OpenRecordsetEx(objConn1, objRS1, "Select * From [" & ADConnectionManager.GetSQLTablesName() & strTaskString & "tblScheduleMain]")
+                blnRSOpened = OpenRecordsetEx(objConn1, objRS1, "Select * From [" & ADConnectionManager.GetSQLTablesName() & strTaskString & "tblScheduleMain]")
             End If
 
         End If
         oScheduleItems = New ObservableCollection(Of ScheduleItem)
-        Do While Not objRS1.EOF
+        Do While blnRSOpened AndAlso Not objRS1.EOF
             ' Cleared per row so an error from one task does not make the next task look missing.
             Err.Clear()
             Dim blnIsComputerValid As Boolean
@@ -345,6 +347,7 @@ Partial Public Class Schedule
         Dim strTaskString As String = String.Empty
         Dim arrTasks As List(Of String) = New List(Of String)
         Dim blnResult As Boolean
+        Dim blnRSOpened As Boolean
         Dim intTaskCounter As Integer
         Dim objMgr As Object
         Dim objTask As Object
@@ -364,17 +367,17 @@ Partial Public Class Schedule
             objConn = CreateObject("ADODB.Connection")
             objRS = CreateObject("ADODB.Recordset")
             OpenConnection(objConn, GObj_DataHandler.DbName("Schedule"))
-            OpenRecordSet(objRS, "Select * From tblScheduleMain", objConn, _
+            blnRSOpened = OpenRecordSet(objRS, "Select * From tblScheduleMain", objConn, _
                           CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
         ElseIf ADConnectionManager.BackEndDatabase = DatabaseOption.SQL Then
             If Not OpenDBConnectionEx(objConn, GObj_DataHandler.SingleSQLDbName("Schedule")) = False Then
                 strTaskString = GObj_DataHandler.GetTableResName("Schedule")
-                OpenRecordsetEx(objConn, objRS, "Select * From [" & ADConnectionManager.GetSQLTablesName() & strTaskString & "tblScheduleMain]")
+                blnRSOpened = OpenRecordsetEx(objConn, objRS, "Select * From [" & ADConnectionManager.GetSQLTablesName() & strTaskString & "tblScheduleMain]")
             End If
 
         End If
         intTaskCounter = 0
-        Do While Not objRS.EOF
+        Do While blnRSOpened AndAlso Not objRS.EOF
             ' The scan ends at the first task name already added. Rows after a repeat are not
             ' read, even ones with new names.
             If arrTasks.Contains(objRS("TaskName").Value) Then

@@ -552,9 +552,9 @@ ErrorHandler:
             If Hostlist.ContainsKey(chkList.Content) Then
                 Hostlist.Remove(chkList.Content)
             End If
-            ' Unchecking any VM also removes its host from HostsDomain, whatever state the host
-            ' checkbox is in.
-            If HostsDomain.ContainsKey(hostName) Then
+            ' The host leaves HostsDomain only when neither its own checkbox nor another of its
+            ' VMs is still ticked.
+            If HostsDomain.ContainsKey(hostName) AndAlso Not Hostlist.ContainsKey(hostName) AndAlso Not Hostlist.ContainsValue(hostName) Then
                 HostsDomain.Remove(hostName)
             End If
 
@@ -610,7 +610,8 @@ ErrorHandler:
             If Hostlist.ContainsKey(chkList.Content) Then
                 Hostlist.Remove(hostName)
             End If
-            If HostsDomain.ContainsKey(hostName) Then
+            ' A host with a VM still ticked stays in HostsDomain.
+            If HostsDomain.ContainsKey(hostName) AndAlso Not Hostlist.ContainsValue(hostName) Then
                 HostsDomain.Remove(hostName)
             End If
         End If
@@ -1074,6 +1075,9 @@ ErrorHandler:
 
     Public Sub RefreshDomain()
         RootNode.Items.Clear()
+        ' The tree is rebuilt unchecked, so the selections made in the old tree go with it.
+        Hostlist.Clear()
+        HostsDomain.Clear()
         DomainList.Clear()
         If ADConnectionManager.EnumerationMode = ServerEnumeration.BrowserService Then
 
@@ -1133,6 +1137,8 @@ ErrorHandler:
             EnterpriseTreeView.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
 
             tvItem.Items.Clear()
+            Hostlist.Clear()
+            HostsDomain.Clear()
             Dim stkPnlDomain As New StackPanel
             stkPnlDomain.Orientation = Controls.Orientation.Horizontal
             stkPnlDomain.Height = 15
