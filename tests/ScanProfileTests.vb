@@ -111,8 +111,10 @@ Public Class ScanProfileTests
 
     ' Chooses the import profile type, picks the file through its browse button and file dialog, imports, and reads
     ' the entries (domain|host|address|status, a row each) from the ImportDialog the import shows for errors, or else
-    ' from its Verify button; then saves the profile. A connection dialog the import opens is cancelled.
-    Private Function ImportInDialog(ByVal name As String, ByVal kind As Integer, ByVal file As String, ByRef messages As List(Of String)) As List(Of String)
+    ' from its Verify button; then saves the profile (first under the option okUnder, if given, and then under its own).
+    ' A connection dialog the import opens is cancelled.
+    Private Function ImportInDialog(ByVal name As String, ByVal kind As Integer, ByVal file As String, ByRef messages As List(Of String),
+                                    Optional ByVal okUnder As Integer = 0) As List(Of String)
         Dim rows As New List(Of String)
         messages = CreateInDialog(name, Sub(f)
                                             CType(f.Controls.Find("_optProfileType_" & kind, True)(0), RadioButton).Checked = True
@@ -137,6 +139,11 @@ Public Class ScanProfileTests
                                             Click(f, "_cmdImportEntries_" & (kind - 2))
                                             If rows.Count = 0 Then Click(f, "_cmdVerifyImportedList_" & (kind - 2))
                                             t.Dispose()
+                                            If okUnder > 0 Then
+                                                CType(f.Controls.Find("_optProfileType_" & okUnder, True)(0), RadioButton).Checked = True
+                                                Click(f, "cmdOk")
+                                                CType(f.Controls.Find("_optProfileType_" & kind, True)(0), RadioButton).Checked = True
+                                            End If
                                             Click(f, "cmdOk")
                                             saveTried = True
                                         End Sub)
@@ -163,6 +170,21 @@ Public Class ScanProfileTests
         Assert.StartsWith("CHILD|HV02||The computer 'HV02' does not belong to 'CHILD' domain.", rows(1))
         Assert.Equal("HVLAB|HV02||OK", rows(2))
         Assert.Contains("Profile created successfully.", messages)
+        Assert.Equal(ScanProfile.ScanProfileTypeEnum.spTypeImportedComputerList, ProfileType("Imported"))
+        Assert.Equal({"HV01", "HV02"}, Computers("Imported", "HVLAB"))
+    End Sub
+
+    ' A computer list imported and then saved under the IP list option is not taken as the IP list: that option asks for
+    ' its own import, and back under its own option the list is saved as the computer list it is.
+    <Fact>
+    Public Sub AnImportedComputerListIsNotSavedAsTheIPList()
+        Dim file = IO.Path.Combine(folder, "hosts.txt")
+        IO.File.WriteAllText(file, "HVLAB\HV01" & vbLf & "HVLAB\HV02" & vbLf)
+        ConnectDomains()
+        Dim messages As List(Of String) = Nothing
+        Dim rows = ImportInDialog("Imported", 2, file, messages, 3)
+        Assert.Equal({"HVLAB|HV01||OK", "HVLAB|HV02||OK"}, rows)
+        Assert.Contains("Click 'Import' to import list of IP addresses from the selected file.", messages)
         Assert.Equal(ScanProfile.ScanProfileTypeEnum.spTypeImportedComputerList, ProfileType("Imported"))
         Assert.Equal({"HV01", "HV02"}, Computers("Imported", "HVLAB"))
     End Sub
