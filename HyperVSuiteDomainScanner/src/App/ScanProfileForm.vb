@@ -63,6 +63,11 @@ Friend Class ScanProfileForm
     ''' has been done yet.
     ''' </summary>
     Private m_cImportedComputers As Object
+    ''' <summary>
+    ''' The profile type whose import filled m_cImportedComputers. Validation takes the list only for
+    ''' that type, so one option's import is not saved under the other.
+    ''' </summary>
+    Private m_eImportedType As HyperVSuiteDomainScanner.ScanProfile.ScanProfileTypeEnum
 
     ''' <summary>
     ''' Re-evaluates only the Import and Verify buttons of the checked import option. Import needs a
@@ -129,6 +134,7 @@ Friend Class ScanProfileForm
         ' ImportData fills m_cImportedComputers from the text file. A False result means the file
         ' could not be used at all, while problems with single lines show up in ErrorItemsCount.
         If m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, ScanConstants.ImportDataSource.ImportDataFromTextFile, sImportFile) Then
+            m_eImportedType = lProfileType
             EnableControls()
             If m_cImportedComputers.ErrorItemsCount = 0 Then
                 MsgBox("Imported successfully.", MsgBoxStyle.Information, "Scan Profile (Host Computers)")
@@ -182,6 +188,7 @@ ErrorHandler:
         ' IIf evaluates both branches, so CurrentPath and GetSQLDBName are both called whichever
         ' back end is active.
         bSuccess = m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, 0, IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("SavedProfiles.dat", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()))
+        If bSuccess Then m_eImportedType = lProfileType
         LoadImportedList = bSuccess
     End Function
 
@@ -784,14 +791,14 @@ ErrorHandler:
             If IsNothing(Trim(txtComputerListFileName.Text)) Then
                 MsgBox("Specify file name to import computer list.", MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                 Me.cmdBrowseFile(0).Focus()
-            ElseIf m_cImportedComputers Is Nothing Then
+            ElseIf m_cImportedComputers Is Nothing OrElse m_eImportedType <> Type Then
                 'Display a message that the list needs to be imported first.
                 MsgBox("Click 'Import' to import computer list from the selected file.", MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                 If cmdImportEntries(0).Enabled Then
                     Me.cmdImportEntries(0).Focus()
                 End If
             End If
-            If m_cImportedComputers IsNot Nothing Then
+            If m_cImportedComputers IsNot Nothing AndAlso m_eImportedType = Type Then
                 Dim lTotalComputerNames As Integer = CInt(m_cImportedComputers.TotalItemsCount)
                 Dim lErrorComputers As Integer = CInt(m_cImportedComputers.ErrorItemsCount)
                 ' Needs at least one entry that is not an error. Five entries with five errors are
@@ -841,14 +848,14 @@ ErrorHandler:
             If IsNothing(Trim(txtIPAddressListFileName.Text)) Then
                 MsgBox("Specify file name to import IP addresses.", MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                 Me.cmdBrowseFile(1).Focus()
-            ElseIf m_cImportedComputers Is Nothing Then
+            ElseIf m_cImportedComputers Is Nothing OrElse m_eImportedType <> Type Then
                 'Display a message that the list needs to be imported first.
                 MsgBox("Click 'Import' to import list of IP addresses from the selected file.", MsgBoxStyle.Exclamation, "Scan Profile (Host Computers)")
                 If Me.cmdImportEntries(1).Enabled Then
                     Me.cmdImportEntries(1).Focus()
                 End If
             End If
-            If m_cImportedComputers IsNot Nothing Then
+            If m_cImportedComputers IsNot Nothing AndAlso m_eImportedType = Type Then
                 Dim lTotalComputerNames As Integer = CInt(m_cImportedComputers.TotalItemsCount)
                 Dim lErrorComputers As Integer = CInt(m_cImportedComputers.ErrorItemsCount)
                 ' Same rule as for the computer list: at least one imported address must be free
@@ -1409,6 +1416,7 @@ ErrorHandler:
             m_cImportedComputers = New ImportResults
         End If
         If m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, ScanConstants.ImportDataSource.ImportDataFromTextFile, sImportFile) Then
+            m_eImportedType = lProfileType
             EnableControls()
             If m_cImportedComputers.ErrorItemsCount = 0 Then
                 MsgBox("Imported successfully.", MsgBoxStyle.Information, "Scan Profile (Host Computers)")
@@ -1477,6 +1485,7 @@ ErrorHandler:
             m_cImportedComputers = New ImportResults
         End If
         If m_ProfileObject.ImportData(sProfileName, lProfileType, m_cImportedComputers, ScanConstants.ImportDataSource.ImportDataFromTextFile, sImportFile) Then
+            m_eImportedType = lProfileType
             EnableControls()
             If m_cImportedComputers.ErrorItemsCount = 0 Then
                 MsgBox("Imported successfully.", MsgBoxStyle.Information, "Scan Profile (Host Computers)")
