@@ -877,7 +877,7 @@ Err_Handler:
             End If
 
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, MODULE_DATA_COLLECTORNAME, "GetSummaryReportForHost")
+            HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_DATA_COLLECTORNAME, "GetSummaryReportForHost", "Summary", TimeStamp)
         End Try      'Sub GetSummaryReportForHost ends
 
     End Sub
@@ -1094,7 +1094,7 @@ Err_Handler:
                 End If
             End If
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, MODULE_DATA_COLLECTORNAME, "GetSummaryReportforVM")
+            HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_DATA_COLLECTORNAME, "GetSummaryReportforVM", "Summary", TimeStamp)
         End Try     'Sub GetSummaryReportforVM ends
 
     End Sub
@@ -1598,7 +1598,7 @@ Err_Handler:
                 End If
             End If
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, MODULE_DATA_COLLECTORNAME, "GetManagementReportForHost")
+            HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_DATA_COLLECTORNAME, "GetManagementReportForHost", "Summary", TimeStamp)
         End Try      'Sub GetManagementReportForHost ends
 
     End Sub
@@ -1799,7 +1799,7 @@ Err_Handler:
                 End If
             End If
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, MODULE_DATA_COLLECTORNAME, "GetManagementReportforVM")
+            HyperVFunctions.SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, MODULE_DATA_COLLECTORNAME, "GetManagementReportforVM", "Summary", TimeStamp)
         End Try         'Sub GetManagementReportforVM ends
 
     End Sub
