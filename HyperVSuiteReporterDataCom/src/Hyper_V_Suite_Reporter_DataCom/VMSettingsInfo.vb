@@ -2417,9 +2417,8 @@ PrepareReport_Err:
                 strSql = "SELECT * FROM [" & ADConnectionManager.GetSQLDBName & "].dbo." & MainTable & " Where 1=2"
 
 
-                ' The empty Catch below means that a failed open or insert ends the loop with no
-                ' log entry. Rows after the failing one are not written, but their [S No] numbers
-                ' are still reserved.
+                ' A failed insert ends the loop, and the Catch below logs it. Rows after the failing
+                ' one are not written, and the failing row's [S No] number is not used again.
                 If OpenSQLConnection(DBCon, ADConnectionManager.GetSQLDBName) Then
                     For Each DataRow In DataTab.Rows
                         strSqlFields = ""
@@ -2458,6 +2457,7 @@ PrepareReport_Err:
                 End If
 
             Catch ex As Exception
+                WriteToLog(Err.Number, ex.Message, CLASS_NAME, "StoreBasicFolderSecuritySQL")
             End Try
         End Sub
 
