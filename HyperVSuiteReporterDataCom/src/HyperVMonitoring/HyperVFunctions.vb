@@ -1723,6 +1723,8 @@ ErrTrap:
                 For Each mo0 As Management.ManagementObject In vmCollection
                     ' Format is always reported as "VHD". With several disks, each output holds
                     ' the values of the last one.
+                    Location = mo0.GetPropertyValue("Path")
+                    strHardDiskName = Location.Substring(Location.LastIndexOf("\") + 1)
                     Format = "VHD"
                     Size = mo0.GetPropertyValue("FileSize").ToString()
 
