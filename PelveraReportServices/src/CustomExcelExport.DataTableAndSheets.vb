@@ -197,7 +197,7 @@ Partial Public Class CustomExcelExport
             sds = ReportDocument.WorkbookPart.Workbook.Descendants(Of DefinedNames).FirstOrDefault()
 
             If sds IsNot Nothing Then
-                For Each aNode As DefinedName In sds
+                For Each aNode As DefinedName In sds.ToList()
                     ' Only names whose formula text contains "<sheet>!" are removed; names for
                     ' other sheets stay.
                     If aNode.Text.Contains(newsheetName & "!") Then
@@ -208,7 +208,7 @@ Partial Public Class CustomExcelExport
             Dim workbookPart As WorkbookPart = ReportDocument.WorkbookPart
             Dim calculationChainPart = workbookPart.CalculationChainPart
             If calculationChainPart IsNot Nothing Then
-                Dim calculationCellsToDelete = calculationChainPart.CalculationChain.Descendants(Of CalculationCell)().Where(Function(calc) calc.SheetId = existingsheetid)
+                Dim calculationCellsToDelete = calculationChainPart.CalculationChain.Descendants(Of CalculationCell)().Where(Function(calc) calc.SheetId = existingsheetid).ToList()
 
                 For Each calculationCell In calculationCellsToDelete
                     calculationCell.Remove()
@@ -245,7 +245,7 @@ Partial Public Class CustomExcelExport
             sds = aBook.Workbook.Descendants(Of DefinedNames).FirstOrDefault()
 
             If sds IsNot Nothing Then
-                For Each aNode As DefinedName In sds
+                For Each aNode As DefinedName In sds.ToList()
                     If aNode.Text.Contains(newsheetName & "!") Then
                         aNode.Remove()
                     End If
