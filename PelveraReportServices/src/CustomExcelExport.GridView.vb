@@ -74,9 +74,9 @@ Partial Public Class CustomExcelExport
 					While (Not sr.EndOfStream)
 						Dim newRow = New Row()
 						xmlWriter.WriteStartElement(newRow)
-						' Empty fields are dropped, so "a,,b" yields two cells, a and b, and later
-						' values move left into earlier columns.
-						For Each lineItem As String In sr.ReadLine().Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(L) L)
+						' Empty fields are kept, so "a,,b" yields three cells and each value stays in
+						' its own column.
+						For Each lineItem As String In sr.ReadLine().Split({","c}, StringSplitOptions.None).Select(Function(L) L)
 							Dim newCell As Cell = New Cell()
 							newCell.DataType = CellValues.String
 							Dim newCellValue As CellValue = New CellValue()
@@ -111,6 +111,8 @@ Partial Public Class CustomExcelExport
 								xmlWriter.WriteStartElement(New Row())
 							Else
 								WriteToLog(Err.Number, "Exiting since there are no more sheets to fill data", MODULE_NAME, NameOf(ExportContentsToExcelUsingCSV))
+								' Closing the writer ends the open row, SheetData and Worksheet.
+								xmlWriter.Close()
 								Exit Sub
 							End If
 						End If
