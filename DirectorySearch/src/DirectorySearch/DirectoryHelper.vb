@@ -443,6 +443,8 @@ Module DirectoryHelper
             objReader = objCommand.ExecuteReader()
             intFieldCount = objReader.FieldCount
             intReturn = CShort(intFieldCount)
+            objReader.Close()
+            objConnection.Close()
         Catch ex As Exception
         End Try
         Return intReturn
@@ -482,6 +484,9 @@ Module DirectoryHelper
             intFieldCount = objReader.FieldCount
             objReturn = intFieldCount
         Catch ex As Exception
+        Finally
+            If objReader IsNot Nothing Then objReader.Close()
+            If objConnection IsNot Nothing Then objConnection.Close()
         End Try
         Return objReturn
     End Function
