@@ -41,4 +41,31 @@ Public Class DirectoryTests
         ADConnectionManager.ConnectUsingInVisibleMode()
         Assert.Equal("Connected", ADConnectionManager.ConnectionTable.Rows.Find("HVLAB")("Connection Status"))
     End Sub
+
+    ' The forest hvlab.test holds its root domain and the child child.hvlab.test. Once its domains are added through
+    ' its domain controller (as "Add domains from forest" does), the forest list shows the forest once, choosing it
+    ' lists both of its domains, and the connection table names the forest for each.
+    <Fact>
+    Public Sub AForestsDomainsAreListedUnderTheForest()
+        Dim dataPath As String = mGlob.CommonAppDataPath
+        mGlob.CommonAppDataPath = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "hvsforest" & Guid.NewGuid.ToString("N"))).FullName
+        ProductConfiguration.ConfigurationManager.ProductConfig.CommonAppPath = mGlob.CommonAppDataPath
+        ProductConfiguration.ConfigurationManager.Serialize()
+        ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB
+        Dim dh As New Hyper_V_Suite_Reporter_Analyzer.DataHandler With {.GStr_Path = mGlob.CurrentPath("", True)}
+        IO.Directory.CreateDirectory(dh.GStr_Path)
+        dh.CheckDb("ServerList")
+        Dim forests As New Windows.Forms.ComboBox, domains As New Windows.Forms.ComboBox
+        Try
+            ADConnectionManager.GetADDomainListUsingContextFromForest(False, False, "hvlab.test", "HVLAB\Administrator", Password, False)
+            ADConnectionManager.GetDomainsandForestComboAD(forests, False, False, "", False)
+            ADConnectionManager.GetDomainsForSelectedForestComboAD("hvlab.test", domains, False, False, "", False)
+            Assert.Equal({"hvlab.test"}, forests.Items.Cast(Of String)())
+            Assert.Equal({"CHILD", "HVLAB"}, domains.Items.Cast(Of String)().OrderBy(Function(d) d))
+            Assert.Equal("hvlab.test", ADConnectionManager.ConnectionTable.Rows.Find("CHILD")("Forest Name"))
+        Finally
+            ADConnectionManager.ConnectionTable.Clear()
+            mGlob.CommonAppDataPath = dataPath
+        End Try
+    End Sub
 End Class
