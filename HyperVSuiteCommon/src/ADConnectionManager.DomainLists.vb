@@ -142,7 +142,7 @@ Partial Public Class ADConnectionManager
                         End If
                         ' This runs for every domain in the forest, whether or not the domain was
                         ' already stored and even when its name came back empty.
-                        SaveInConnectionTableForEnumDomains(strNetBiosName, objDomain.Name.ToString, 0, True, "", True, "Not Connected", "", False)
+                        SaveInConnectionTableForEnumDomains(strNetBiosName, objForest.Name.ToString, 0, True, "", True, "Not Connected", "", False)
                     Next
 
                     'Check the data in the connection table at tree enumeration level  
@@ -217,7 +217,7 @@ Partial Public Class ADConnectionManager
     End Sub
 
     ''' <summary>
-    ''' Like LoadADDomainList, but also stores the DNS name as Forest Name. Instead of merging
+    ''' Like LoadADDomainList, but also stores the forest's DNS name as Forest Name. Instead of merging
     ''' ConnectionTable, it calls GetConnectedForestEntries.
     ''' </summary>
     Public Shared Sub LoadADDomainList_te()
@@ -262,7 +262,7 @@ Partial Public Class ADConnectionManager
                             If Not String.IsNullOrEmpty(strNetBiosName) Then
                                 objRs.Addnew()
                                 objRs("Domain Name") = strNetBiosName
-                                objRs("Forest Name") = objDomain.Name.ToString
+                                objRs("Forest Name") = MyForest.Name.ToString
                                 objRs.Update()
                             End If
                         End If
@@ -370,7 +370,7 @@ Partial Public Class ADConnectionManager
                         If Not String.IsNullOrEmpty(strNetBiosName) Then
                             objRs.Addnew()
                             objRs("Domain Name") = strNetBiosName
-                            objRs("Forest Name") = objDomain.Name.ToString
+                            objRs("Forest Name") = objForest.Name.ToString
                             objRs.Update()
                         End If
                     Next

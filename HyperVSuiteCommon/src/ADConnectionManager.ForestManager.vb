@@ -381,7 +381,7 @@ Partial Public Class ADConnectionManager
                         If Not bExists AndAlso Not String.IsNullOrEmpty(strDomainNetbios) Then
                             objRs.Addnew()
                             objRs("Domain Name") = strDomainNetbios
-                            objRs("Forest Name") = objDomain.Name.ToString
+                            objRs("Forest Name") = objForest.Name.ToString
                             objRs.Update()
                         End If
 
@@ -547,7 +547,7 @@ Partial Public Class ADConnectionManager
 
                             objRs.Addnew()
                             objRs("Domain Name") = strDomainNetbios
-                            objRs("Forest Name") = objDomain.Name.ToString
+                            objRs("Forest Name") = objForest.Name.ToString
                             objRs.Update()
                         End If
                     Next

@@ -80,10 +80,9 @@ Partial Public Class ADConnectionManager
                             If String.IsNullOrEmpty(strNetBiosName) = False Then
                                 objOtherRS.Addnew()
                                 objOtherRS("Domain Name") = strNetBiosName
-                                ' Forest Name is filled from the domain's own name, and
-                                ' GetDomainsForSelectedForestComboAD filters on this column, so
-                                ' lookups must use the same value.
-                                objOtherRS("Forest Name") = d.Name.ToString
+                                ' Forest Name is the forest's name, which
+                                ' GetDomainsForSelectedForestComboAD filters on.
+                                objOtherRS("Forest Name") = objForest.Name.ToString
                                 objOtherRS.Update()
                             End If
 
@@ -522,12 +521,12 @@ L1:
                         If String.IsNullOrEmpty(strNetBiosName) = False Then
                             objOtherRS.Addnew()
                             objOtherRS("Domain Name") = strNetBiosName
-                            objOtherRS("Forest Name") = objDomain.Name.ToString
+                            objOtherRS("Forest Name") = objforest.Name.ToString
                             objOtherRS.Update()
                             ' Credentials are passed as saved, so no temporary password entry is
                             ' made, and IsEditMode False keeps any row already in ConnectionTable
                             ' for this domain.
-                            Call SaveInConnectionTableForEnumDomains(strNetBiosName, objDomain.Name.ToString, 0, True, "", True, "Not Connected", "", False)
+                            Call SaveInConnectionTableForEnumDomains(strNetBiosName, objforest.Name.ToString, 0, True, "", True, "Not Connected", "", False)
 
                         End If
                     Next objDomain
