@@ -911,7 +911,7 @@ Public Class Utilities
                             End If
                         End If
                         ' Move the pointer forward
-                        iptr = New System.IntPtr(iptr.ToInt32() + Marshal.SizeOf(DomainDetail))
+                        iptr = New System.IntPtr(iptr.ToInt64() + Marshal.SizeOf(DomainDetail))
                     Next
                     If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                         CloseRecordset(objrs, True)
@@ -972,7 +972,7 @@ Public Class Utilities
                             lstDomaainList.Add(DomainDetail.sv100_name)
                         End If
                         ' Move the pointer forward
-                        iptr = New System.IntPtr(iptr.ToInt32() + Marshal.SizeOf(DomainDetail))
+                        iptr = New System.IntPtr(iptr.ToInt64() + Marshal.SizeOf(DomainDetail))
                     Next
 
                 Catch ex As Exception
@@ -1058,7 +1058,7 @@ Public Class Utilities
                                         strdnsname = DomainDetail.sv101_name
                                     Else
                                         ' Move the pointer forward
-                                        iptr = New System.IntPtr(iptr.ToInt32() + Marshal.SizeOf(DomainDetail))
+                                        iptr = New System.IntPtr(iptr.ToInt64() + Marshal.SizeOf(DomainDetail))
                                         Continue For
                                     End If
                                 Else
@@ -1079,7 +1079,7 @@ Public Class Utilities
                             End If
                         End If
                         ' Move the pointer forward
-                        iptr = New System.IntPtr(iptr.ToInt32() + Marshal.SizeOf(DomainDetail))
+                        iptr = New System.IntPtr(iptr.ToInt64() + Marshal.SizeOf(DomainDetail))
                     Next
                 Catch ex As Exception
                     retpuncode = Err.Number
@@ -1188,7 +1188,7 @@ Public Class Utilities
                             End If
                         End If
                         ' Move the pointer forward
-                        iptr = New System.IntPtr(iptr.ToInt32() + Marshal.SizeOf(DomainDetail))
+                        iptr = New System.IntPtr(iptr.ToInt64() + Marshal.SizeOf(DomainDetail))
                     Next
                 Catch ex As Exception
                     retpuncode = Err.Number
@@ -1276,7 +1276,7 @@ Public Class Utilities
                             End If
                         End If
                         ' Move the pointer forward
-                        iptr = New System.IntPtr(iptr.ToInt32() + Marshal.SizeOf(DomainDetail))
+                        iptr = New System.IntPtr(iptr.ToInt64() + Marshal.SizeOf(DomainDetail))
                     Next
                 Catch ex As Exception
                     retpuncode = Err.Number
