@@ -529,8 +529,8 @@ Err_Handler:
 
             If blnRSOpened = True Then
                 ' Only the first row's format is taken, although the task may list several
-                ' reports.
-                strExpFrmt = objRSTaskSetting("Export Format").value
+                ' reports; a task with no report rows keeps its format.
+                If Not objRSTaskSetting.EOF Then strExpFrmt = objRSTaskSetting("Export Format").value
                 If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                     CloseRecordset(objRSTaskSetting, True)
                 Else
